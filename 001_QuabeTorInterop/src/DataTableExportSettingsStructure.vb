@@ -1,0 +1,7 @@
+''' <summary>
+''' MustInherit with no members, so only derived export settings can be created.
+''' </summary>
+Public MustInherit Class DataTableExportSettingsStructure
+  Inherits EntityStructure
+
+End Class

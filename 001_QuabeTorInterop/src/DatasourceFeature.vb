@@ -1,0 +1,16 @@
+''' <summary>
+''' Members take values 0 to 10 by position; inserting one shifts later values.
+''' </summary>
+Public Enum DatasourceFeature As Byte
+    Expressions
+    Themes
+    Reloading
+    Saving
+    SavingToFileSystem
+    SavingReducedToFileSystem
+    FieldFilterRestrictions
+    SqlQueries
+    DaxOrDmvQueries
+    Impersonation
+    Filterable
+End Enum

@@ -1,0 +1,5 @@
+Public Enum GraphicCroppingMode As Byte
+    DoNotCrop
+    Custom
+    Automatic
+End Enum

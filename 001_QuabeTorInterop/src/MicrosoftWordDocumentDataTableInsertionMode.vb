@@ -1,0 +1,8 @@
+''' <summary>
+''' CreateNewTable is 0, so it applies when no mode is set.
+''' </summary>
+Public Enum MicrosoftWordDocumentDataTableInsertionMode As Byte
+    CreateNewTable
+    WriteIntoExistingTable
+    FillMsoChart
+End Enum

@@ -1,0 +1,8 @@
+''' <summary>
+''' Common base that lets users and groups both be notification recipients.
+''' </summary>
+Public Class UserContainerStructure
+	Inherits RootEntityStructure
+
+
+End Class

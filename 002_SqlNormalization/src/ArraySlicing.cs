@@ -1,0 +1,13 @@
+using EvdeFen.Sql;
+
+namespace SqlNormalization {
+	internal partial class ArraySlicing : SlicingMode {
+		/// <summary>
+		/// Returns the internal array itself, not a copy.
+		/// </summary>
+		internal string[][] GetRows() {
+			string[][] rows = this.r;
+			return rows;
+		}
+	}
+}

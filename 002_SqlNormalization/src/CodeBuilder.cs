@@ -1,0 +1,331 @@
+using System;
+using System.Data.Common;
+
+namespace SqlNormalization
+{
+	/// <summary>
+	/// Builds generated source text with two-space indentation and numbered variable names.
+	/// </summary>
+	internal abstract class CodeBuilder
+	{
+		protected internal SqlTextBuilder buffer = new SqlTextBuilder();
+
+		private int indentLevel = 0;
+
+		private KeyedMap<string, int> variableCounts = new KeyedMap<string, int>();
+
+		private IPropertyBag properties = null;
+
+		public CodeBuilder()
+		{
+			try
+			{
+				// Declares "ctx" up front so CurrentContextName works at once and returns "ctx".
+				// Later DeclareContext calls give "ctx1", "ctx2", and so on.
+				this.DeclareVariable("ctx");
+			}
+			catch (CodedException)
+			{
+			}
+		}
+
+		public override string ToString()
+		{
+			string result = this.buffer.ToString();
+			return result;
+		}
+
+		public CodeBuilder Indent()
+		{
+			this.indentLevel++;
+			this.buffer.Ug("  ");
+			return this;
+		}
+
+		public CodeBuilder Outdent()
+		{
+			this.indentLevel--;
+			if (this.indentLevel < 0)
+			{
+				this.indentLevel = 0;
+			}
+			// Removes one indent unit only if the buffer ends with it, which undoes an Indent
+			// written since the last NewLine.
+			if (this.buffer.P() >= "  ".Length && "  ".Equals(StringSlicer.u(this.buffer, this.buffer.P() - "  ".Length)))
+			{
+				this.buffer.W(this.buffer.P() - "  ".Length);
+			}
+			return this;
+		}
+
+		public CodeBuilder NewLine()
+		{
+			this.buffer.Ug(StringHelper.bfn);
+			int num = this.indentLevel;
+			while (num > 0)
+			{
+				this.buffer.Ug("  ");
+				num--;
+			}
+			return this;
+		}
+
+		public CodeBuilder EndStatement()
+		{
+			CodeBuilder result = this.Write(";").NewLine();
+			return result;
+		}
+
+		public CodeBuilder Write(string text)
+		{
+			if (text != null)
+			{
+				this.buffer.Ug(text);
+			}
+			return this;
+		}
+
+		public CodeBuilder WriteLineComment(string text)
+		{
+			this.WriteEscaped(text, "//", "//", "");
+			return this;
+		}
+
+		public CodeBuilder WriteNodeComment(NodeInfo node)
+		{
+            CodeBuilder result = this.WriteLineComment(node.djt.H(node.g, node.T));
+			return result;
+		}
+
+		public CodeBuilder WriteFormat(string format, params string[] args)
+		{
+			this.buffer.Ug(StringHelper.FormatString(format, args));
+			return this;
+		}
+
+		public CodeBuilder WriteQuoted(string text)
+		{
+			CodeBuilder result = this.WriteEscaped(text, "\"", "  + \"", "\"");
+			return result;
+		}
+
+		/// <summary>
+		/// Truncates the buffer by count characters. The count is not checked against the buffer
+		/// length.
+		/// </summary>
+		public CodeBuilder Backspace(int count)
+		{
+			this.buffer.W(this.buffer.P() - count);
+			return this;
+		}
+
+		/// <summary>
+		/// Count 0 maps to the bare name and n to name+n. A negative count means every declaration
+		/// was released, so the lookup throws.
+		/// </summary>
+		public string GetVariableName(string name)
+		{
+			if (StringHelper.IsNullOrEmpty(name) || !this.variableCounts.ContainsKey(name) || this.variableCounts.v(name) < 0)
+			{
+				throw new CodedException("rsb:compile", "Cannot find variable named: " + name + ".");
+			}
+			int num = this.variableCounts.v(name);
+			if (num > 0)
+			{
+				name += num;
+			}
+			return name;
+		}
+
+		public string DeclareVariable(string name)
+		{
+			if (StringHelper.IsNullOrEmpty(name))
+			{
+				throw new CodedException("rsb:compile", "The basename should not be empty.");
+			}
+			int num = -1;
+			if (this.variableCounts.ContainsKey(name))
+			{
+				num = this.variableCounts.v(name);
+			}
+			// A new name starts at count 0. Each redeclaration adds one, so "x", then "x1", "x2"
+			// are produced.
+			this.variableCounts.v(name, num + 1);
+			string result = this.GetVariableName(name);
+			return result;
+		}
+
+		/// <summary>
+		/// Returns the current name before decrementing, so declare and release calls must pair up
+		/// like a stack.
+		/// </summary>
+		public string ReleaseVariable(string name)
+		{
+			if (StringHelper.IsNullOrEmpty(name))
+			{
+				throw new CodedException("rsb:compile", "The basename should not be empty.");
+			}
+			string result = this.GetVariableName(name);
+			this.variableCounts.v(name, this.variableCounts.v(name) - 1);
+			return result;
+		}
+
+		public string DeclareContext()
+		{
+			string result = this.DeclareVariable("ctx");
+			return result;
+		}
+
+		public string CurrentContextName()
+		{
+			string result = this.GetVariableName("ctx");
+			return result;
+		}
+
+        public string ReleaseContext()
+		{
+			string result = this.ReleaseVariable("ctx");
+			return result;
+		}
+
+		public CodeBuilder WriteCurrentContext()
+		{
+			CodeBuilder result = this.Write(this.CurrentContextName());
+			return result;
+		}
+
+		/// <summary>
+		/// Writes text between prefix and suffix with C-style escapes. A newline closes the piece
+		/// with suffix, breaks the line and reopens it with continuation, so multi-line strings
+		/// become concatenated pieces. Null text writes the literal null without any prefix.
+		/// </summary>
+		protected internal CodeBuilder WriteEscaped(string text, string prefix, string continuation, string suffix)
+		{
+			if (text == null)
+			{
+				return this.Write("null");
+			}
+			this.buffer.Ug(prefix);
+			for (int i = 0; i < text.Length; i++)
+			{
+				char c = text[i];
+				switch (c)
+				{
+				case '\b':
+					this.buffer.Ug("\\b");
+					break;
+				default:
+					switch (c)
+					{
+					case '"':
+					case '\\':
+						this.buffer.Ug('\\').Ug(c);
+						break;
+					default:
+						switch (c)
+						{
+						case '\n':
+							this.buffer.Ug("\\n").Ug(suffix);
+							this.NewLine();
+							this.buffer.Ug(continuation);
+							break;
+						case '\f':
+							this.buffer.Ug("\\f");
+							break;
+						case '\r':
+							this.buffer.Ug("\\r");
+							break;
+						default:
+							switch (c)
+							{
+							case '\t':
+								this.buffer.Ug("\\t");
+								break;
+							default:
+								this.buffer.Ug(c);
+								break;
+							}
+							break;
+						}
+						break;
+					}
+					break;
+				}
+			}
+			this.buffer.Ug(suffix);
+			return this;
+		}
+
+		protected internal static string ToIdentifier(string name)
+		{
+			name = StringHelper.Qy(name, ".", "_");
+			name = StringHelper.Qy(name, ":", "_");
+			name = StringHelper.Qy(name, "-", "_");
+			string result = name;
+			return result;
+		}
+
+		public void Unsupported(string feature)
+		{
+			throw new CodedException("rsb:compile", feature + " is not supported in " + this.LanguageName() + ".");
+		}
+
+		public abstract string LanguageName();
+
+		public static string ToPackageName(string path)
+		{
+			string result = CodeBuilder.ToPackagePath(path, false);
+			return result;
+		}
+
+		/// <summary>
+		/// Turns a path into a dotted package under a fixed root. The last part, the file name, is
+		/// excluded. ".." removes the previous part, and "~" is ignored.
+		/// </summary>
+		public static string ToPackagePath(string path, bool lowerCase)
+		{
+			path = StringHelper.Qy(path, "/", "\\");
+			string[] array = StringHelper.Qt(path, true, "\\");
+			DataTypeList parts = new DataTypeList();
+			if (lowerCase)
+			{
+                	parts.Add("melmetro");
+            }
+			else
+			{
+            	parts.Add("MelmeTro");
+            }
+			for (int i = 0; i < array.Length - 1; i++)
+			{
+				if (array[i].Equals(".."))
+				{
+					if (parts.A() > 0)
+					{
+						parts.c(parts.A() - 1);
+					}
+				}
+				else if (!array[i].Equals("~"))
+				{
+					parts.Add(CodeBuilder.ToIdentifier(array[i]));
+				}
+			}
+			string result = StringHelper.um(".", (string[])parts.ToArray(typeof(string)));
+			return result;
+		}
+
+		/// <summary>
+		/// Uses only the last path part, with ".", ":" and "-" turned into "_".
+		/// </summary>
+		public static string ToClassName(string path)
+		{
+			path = StringHelper.Qy(path, "/", "\\");
+			string[] array = StringHelper.Qt(path, true, "\\");
+			if (array.Length <= 0)
+			{
+				throw new CodedException("", "Cannot get class name from filename: " + path);
+			}
+			string result = CodeBuilder.ToIdentifier(array[array.Length - 1]);
+			return result;
+		}
+	}
+}

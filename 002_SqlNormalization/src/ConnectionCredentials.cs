@@ -1,0 +1,253 @@
+using System;
+namespace SqlNormalization {
+	/// <summary>
+	/// Each string setting lives in its own ItemList, while the mechanism is a plain int kept
+	/// within 0 to 5.
+	/// </summary>
+	internal sealed class ConnectionCredentials : ICloneable {
+		private int authMechanism;
+		/// <summary>
+		/// Clear all credential properties.
+		/// </summary>
+		public
+		void
+		ClearAll
+		(
+		)
+		{
+			userName.O();
+			password.O();
+			authSource.O();
+			authMechanismProperties.O();
+			// Zero lies inside the range SetAuthMechanism accepts, so the cleared state stays
+			// valid without going through the setter.
+			authMechanism = 0;
+			databaseName.O();
+			serviceName.O();
+			hostName.O();
+			replicaSetName.O();
+			applicationName.O();
+		}
+		public
+		string
+		GetUserName
+		(
+		)
+		{
+			string objectString = userName.u();
+			return objectString;
+		}
+		public
+		void
+		SetUserName
+		(
+		string value
+		)
+		{
+			userName.m(value);
+		}
+		public
+		string
+		GetPassword
+		(
+		)
+		{
+			string objectString = password.u();
+			return objectString;
+		}
+		public
+		void
+		SetPassword
+		(
+		string value
+		)
+		{
+			password.m(value);
+		}
+		public
+		string
+		GetAuthSource
+		(
+		)
+		{
+			string objectString = authSource.u();
+			return objectString;
+		}
+		public
+		void
+		SetAuthSource
+		(
+		string value
+		)
+		{
+			authSource.m(value);
+		}
+		public
+		string
+		GetAuthMechanismProperties
+		(
+		)
+		{
+			string objectString = authMechanismProperties.u();
+			return objectString;
+		}
+		public
+		void
+		SetAuthMechanismProperties
+		(
+		string value
+		)
+		{
+			authMechanismProperties.m(value);
+		}
+		public
+		int
+		GetAuthMechanism
+		(
+		)
+		{
+			int num = authMechanism;
+			return num;
+		}
+		public
+		void
+		SetAuthMechanism
+		(
+		int value
+		)
+		{
+			// Both bounds are inclusive: 0 and 5 are accepted.
+			bool flag = value >= 0 && value <= 5;
+			if ( !flag) {
+				// The check runs before the assignment, so a rejected value such as 6 or -1 leaves
+				// the current mechanism unchanged. The error carries code 202.
+				throw (new AuthMechanismException(202, "Invalid AuthMechanism, must be 0, 1, 2, 3, 4, or 5."));
+			}
+			authMechanism = value;
+		}
+		public
+		string
+		GetDatabaseName
+		(
+		)
+		{
+			string objectString = databaseName.u();
+			return objectString;
+		}
+		public
+		void
+		SetDatabaseName
+		(
+		string value
+		)
+		{
+			databaseName.m(value);
+		}
+		public
+		string
+		GetServiceName
+		(
+		)
+		{
+			string objectString = serviceName.u();
+			return objectString;
+		}
+		public
+		void
+		SetServiceName
+		(
+		string value
+		)
+		{
+			serviceName.m(value);
+		}
+		public
+		string
+		GetHostName
+		(
+		)
+		{
+			string objectString = hostName.u();
+			return objectString;
+		}
+		public
+		void
+		SetHostName
+		(
+		string value
+		)
+		{
+			hostName.m(value);
+		}
+		public
+		string
+		GetReplicaSetName
+		(
+		)
+		{
+			string objectString = replicaSetName.u();
+			return objectString;
+		}
+		public
+		void
+		SetReplicaSetName
+		(
+		string value
+		)
+		{
+			replicaSetName.m(value);
+		}
+		public
+		string
+		GetApplicationName
+		(
+		)
+		{
+			string objectString = applicationName.u();
+			return objectString;
+		}
+		public
+		void
+		SetApplicationName
+		(
+		string value
+		)
+		{
+			applicationName.m(value);
+		}
+		// Implement ICloneable.
+		
+		public
+		object
+		Clone
+		(
+		)
+		
+		{
+			// MemberwiseClone copies each ItemList field as a reference, so the clone and the
+			// original share the same ItemList objects. Calling a setter or ClearAll on one is
+			// therefore seen through the other; only authMechanism, an int, is copied
+			// independently.
+			object obj = MemberwiseClone();
+			return obj;
+		}
+		private
+		ItemList
+		userName  = 
+		(
+		new
+		ItemList
+		(
+		)
+		)
+		;
+		private ItemList password = (new ItemList());
+		private ItemList authSource = (new ItemList());
+		private ItemList authMechanismProperties = (new ItemList());
+		private ItemList databaseName = (new ItemList());
+		private ItemList serviceName = (new ItemList());
+		private ItemList hostName = (new ItemList());
+		private ItemList replicaSetName = (new ItemList());
+		private ItemList applicationName = (new ItemList());
+	}
+}

@@ -1,0 +1,9 @@
+namespace SqlNormalization
+{
+    internal class ConnectionDefaults
+    {
+        public ConnectionDefaults()
+        {
+        }
+    }
+}

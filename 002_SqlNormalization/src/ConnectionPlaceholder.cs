@@ -1,0 +1,5 @@
+namespace SqlNormalization {
+    internal class ConnectionPlaceholder {
+    }
+
+}

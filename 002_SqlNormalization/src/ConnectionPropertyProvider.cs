@@ -1,0 +1,56 @@
+namespace SqlNormalization {
+	using System;
+	internal class ConnectionPropertyProvider : EvdeFen.Sql.IConnectionProperties {
+		private EvdeFen.Sql.IDataConnection connection;
+
+		private KeyedMap<string, string> properties;
+
+		/// <summary>
+		/// Names starting with '_' go to the connection. Other names are looked up in the local map
+		/// under the key given by StringHelper.fH, and a missing one returns null.
+		/// </summary>
+		public string GetConnectionProperty(string propertyName) {
+			bool isMeta = propertyName.StartsWith("_");
+			if (isMeta == false) {
+				string key = StringHelper.fH(propertyName);
+				bool found = properties.ContainsKey(key);
+				if (found) {
+					string value = properties.v(key);
+					return value;
+				} else return null;
+			}
+			string result = connection.GetConnectionProperty(propertyName);
+			return result;
+		}
+
+		public bool GetConnectionPropertyAsBoolean(string propertyName, bool defaultValue) {
+			bool result = StringHelper.QD(GetConnectionProperty(propertyName), defaultValue);
+			return result;
+		}
+
+		/// <summary>
+		/// Any exception while converting falls back to defaultValue.
+		/// </summary>
+		public int GetConnectionPropertyAsInt(string propertyName, int defaultValue) {
+			try {
+				return StringHelper.Ql(GetConnectionProperty(propertyName), defaultValue);
+			} catch (Exception) {
+				return defaultValue;
+			}
+		}
+
+		public void SetConnectionProperty(string propertyName, string value) {
+			try {
+				// Failures from the connection are swallowed, so the caller gets no signal that
+				// the set did not happen.
+				connection.SetConnectionProperty(propertyName, value);
+			} catch (Exception) {
+			}
+		}
+
+		public EvdeFen.Sql.IDataConnection Connection() {
+			EvdeFen.Sql.IDataConnection result = connection;
+			return result;
+		}
+	}
+}

@@ -1,0 +1,80 @@
+using System;
+using System.Data.Common;
+
+namespace SqlNormalization
+{
+	internal sealed class DefaultCodeBuilder : CodeBuilder
+	{
+		public override string LanguageName()
+		{
+			string result = "Default Code Builder";
+			return result;
+		}
+
+		/// <summary>
+		/// Declares a variable named from the type name, then writes "Type var = new Type(args)"
+		/// and returns the variable name.
+		/// </summary>
+		public string NewVariable(string typeName, params object[] args)
+		{
+			string text = this.DeclareVariable(StringHelper.fH(typeName));
+			this.buffer.Ug(typeName).Ug(" ").Ug(text).Ug(" = ");
+			this.WriteConstructorCall(typeName, args);
+			return text;
+		}
+
+		public CodeBuilder WriteConstructorCall(string typeName, params object[] args)
+		{
+			// "this" and "super" are written as chained constructor calls without "new".
+			if (!typeName.Equals("this") && !typeName.Equals("super"))
+			{
+				this.buffer.Ug("new ");
+			}
+			this.buffer.Ug(typeName).Ug("(");
+			if (args != null && args.Length > 0)
+			{
+				for (int i = 0; i < args.Length; i++)
+				{
+					if (i > 0)
+					{
+						this.buffer.Ug(", ");
+					}
+					object obj = args[i];
+					if (obj == null)
+					{
+						this.buffer.Ug("null");
+					}
+					else if (obj is string || obj is ICodeLiteral)
+					{
+						string text = obj.ToString();
+						// These two call expressions are written as code. All other strings are
+						// quoted and escaped.
+						if (text.Equals("getFileBeingParsed()") || text.Equals("getWorkingDirectory()"))
+						{
+							this.Write(obj.ToString());
+						}
+						else
+						{
+							this.WriteQuoted(obj.ToString());
+						}
+					}
+					else if (obj is bool)
+					{
+						// Booleans are lowercased so the output reads true or false.
+						this.Write(obj.ToString().ToLower());
+					}
+					else if (obj is CodeFragment)
+					{
+						this.Write(((CodeFragment)obj).r);
+					}
+					else
+					{
+						this.buffer.Ug(obj);
+					}
+				}
+			}
+			this.buffer.Ug(")");
+			return this;
+		}
+	}
+}

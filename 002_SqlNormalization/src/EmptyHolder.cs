@@ -1,0 +1,9 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Holds no state or members.
+    /// </summary>
+    internal class EmptyHolder
+    {
+    }
+}

@@ -1,0 +1,10 @@
+using CData;
+using EvdeFen.Sql;
+
+namespace SqlNormalization {
+    /// <summary>
+    /// Holds no members; only the class type itself is available.
+    /// </summary>
+    internal class ErrorUtilities {
+    }
+}

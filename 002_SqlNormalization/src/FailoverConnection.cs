@@ -1,0 +1,465 @@
+namespace SqlNormalization {
+	using System;
+	
+	/// <summary>
+	/// Wraps another ConnectionBase and adds server failover once Server or Port is given as a
+	/// comma list of more than one entry. Until then every call goes straight to the inner
+	/// connection.
+	/// </summary>
+	internal class FailoverConnection : ConnectionBase, EvdeFen.Sql.IDataConnection, IBlobWriter {
+		/// <summary>
+		/// The wrapped connection. Every member here that does not deal with Server, Port, the
+		/// source name or failover calls through to it.
+		/// </summary>
+		private ConnectionBase inner;
+		private string sourceName;
+		/// <summary>
+		/// Index into servers for the server in use. TrySwitchServer keeps it in the range 0 to
+		/// servers.GetCount() - 1.
+		/// </summary>
+		private int serverIndex;
+		/// <summary>
+		/// Set only by SetConnectionProperty when Server or Port holds more than one entry. Nothing
+		/// here ever clears it.
+		/// </summary>
+		private bool clusterEnabled;
+		/// <summary>
+		/// Null unless Port was given as a list. It may be shorter than servers, so every read
+		/// checks serverIndex against its count first.
+		/// </summary>
+		private ItemCollection<string> ports;
+		private ItemCollection<string> servers;
+		/// <summary>
+		/// Set by OnDisconnected and cleared by a successful switch. ShouldFailover falls back to
+		/// it when the thrown error is not a cluster error.
+		/// </summary>
+		private System.Exception pendingError;
+        public FailoverConnection() {
+        }
+        /// <summary>
+        /// Decides whether a failed call may be retried on another server, and performs the switch
+        /// when it can. It returns false at once when clustering is off.
+        /// </summary>
+        public bool ShouldFailover(System.Exception exc, EvdeFen.Sql.IDataAccess iDataAccess) {
+            bool switched;
+			bool proceed = this.clusterEnabled;
+			if (!proceed) {
+				bool result = false;
+				return result;
+			}
+			// Walks the InnerException chain. It stops at the first link that carries the cluster
+			// behavior or is a ProviderException, and ends at null when no link qualifies.
+			System.Exception innerException = exc;
+			while (true) {
+				proceed = (innerException == null ? false : !FailoverErrors.HasRetryBehavior2(innerException) && !(innerException is ProviderException));
+				if (!proceed) {
+					break;
+				}
+				innerException = innerException.InnerException;
+			}
+			// No qualifying link was found, so the only trigger left is a disconnect recorded
+			// earlier. It counts only if that error carries the cluster behavior.
+			proceed = innerException == null;
+			if (!proceed) {
+				// The outer exception is passed on, not the matching inner link, so the log shows
+				// the error the caller actually saw.
+				switched = this.TrySwitchServer(exc, iDataAccess);
+			} else {
+				proceed = (this.pendingError == null ? false : FailoverErrors.HasRetryBehavior2(this.pendingError));
+				if (!proceed) {
+					switched = false;
+				} else {
+					switched = this.TrySwitchServer(this.pendingError, iDataAccess);
+				}
+			}
+			return switched;
+        }
+
+        public string GetCatalogName() {
+            string result = this.inner.GetCatalogName();
+            return result;
+        }
+
+        public string GetSchemaName() {
+            string result = this.inner.GetSchemaName();
+            return result;
+        }
+
+        public ItemCollection<string> ListConnectionPropertyNames() {
+            ItemCollection<string> result = this.inner.ListConnectionPropertyNames();
+            return result;
+        }
+
+        public EvdeFen.Sql.IDataAccess GetInnerDataAccess() {
+            EvdeFen.Sql.IDataAccess result = this.inner.GetInnerDataAccess();
+            return result;
+        }
+
+        public EvdeFen.Sql.IDataAccess GetInnerDataAccessAlt() {
+            EvdeFen.Sql.IDataAccess result = this.inner.GetInnerDataAccessAlt();
+            return result;
+        }
+
+        public CacheConnection GetInnerDriverInfo() {
+            CacheConnection result = this.inner.GetInnerDriverInfo();
+            return result;
+        }
+
+        public EvdeFen.Sql.IRealDbDataAccess GetRealDbDataAccess(bool flag) {
+            EvdeFen.Sql.IRealDbDataAccess result = this.inner.GetRealDbDataAccess(flag);
+            return result;
+        }
+
+        public IParameterResolver GetInnerSourceInfo() {
+            IParameterResolver result = this.inner.GetInnerSourceInfo();
+            return result;
+        }
+
+        public string GetConnectionProperty(string name) {
+            string result;
+			// With clustering on, Server reports the active list entry instead of the stored list
+			// string.
+			bool passThrough = !this.clusterEnabled || !StringHelper.IsKeyMatch(name, "Server");
+			if (!passThrough) {
+				result = this.servers.ItemAt(this.serverIndex);
+			} else {
+				// Port is overridden only when a port list exists and has an entry at serverIndex.
+				// Otherwise the inner connection's single Port value applies.
+				passThrough = !this.clusterEnabled || this.ports == null || this.serverIndex >= this.ports.GetCount() || !StringHelper.IsKeyMatch(name, "Port");
+				if (!passThrough) {
+					result = this.ports.ItemAt(this.serverIndex);
+				} else {
+					result = this.inner.GetConnectionProperty(name);
+				}
+			}
+			return result;
+        }
+
+        public object GetOptionValue(EvdeFen.Sql.DbOptions dbOptions) {
+            object result = this.inner.GetOptionValue(dbOptions);
+            return result;
+        }
+
+        public bool GetBoolSetting(string key, bool defaultValue) {
+            bool result = this.inner.GetBoolSetting(key, defaultValue);
+            return result;
+        }
+
+        public int GetIntSetting(string key, int defaultValue) {
+            int result = this.inner.GetIntSetting(key, defaultValue);
+            return result;
+        }
+
+        public string GetStringOption(EvdeFen.Sql.DbOptions dbOptions, string defaultValue) {
+            string result = this.inner.GetStringOption(dbOptions, defaultValue);
+            return result;
+        }
+
+        public bool GetBoolOption(EvdeFen.Sql.DbOptions dbOptions, bool defaultValue) {
+            bool result = this.inner.GetBoolOption(dbOptions, defaultValue);
+            return result;
+        }
+
+        public int GetIntOption(EvdeFen.Sql.DbOptions dbOptions, int defaultValue) {
+            int result = this.inner.GetIntOption(dbOptions, defaultValue);
+            return result;
+        }
+
+        public string GetSourceName() {
+            string result = this.sourceName;
+            return result;
+        }
+
+        public void SetSourceName(string str) {
+            this.sourceName = str;
+        }
+
+        public bool HasProperty(string str) {
+            bool result = this.inner.HasProperty(str);
+            return result;
+        }
+
+        public string GetInnerPropertyValue() {
+            string result = this.inner.GetInnerPropertyValue();
+            return result;
+        }
+
+        public string[] GetOptionValues(EvdeFen.Sql.DbOptions dbOptions, string[] defaultValue) {
+            string[] result = this.inner.GetOptionValues(dbOptions, defaultValue);
+            return result;
+        }
+
+        public EvdeFen.Sql.SourceDataTimeFormats GetInnerTimeFormats() {
+            EvdeFen.Sql.SourceDataTimeFormats result = this.inner.GetInnerTimeFormats();
+            return result;
+        }
+
+        public ValueConverter2 GetInnerResultFormat() {
+            ValueConverter2 result = this.inner.GetInnerResultFormat();
+            return result;
+        }
+
+        public ValueConverter2 GetInnerResultFormatAlt() {
+            ValueConverter2 result = this.inner.GetInnerResultFormatAlt();
+            return result;
+        }
+
+        public ValueConverter2 GetInnerResultFormatOther() {
+            ValueConverter2 result = this.inner.GetInnerResultFormatOther();
+            return result;
+        }
+
+        /// <summary>
+        /// A Server or Port value with more than one comma-separated entry is kept here as a list
+        /// and never reaches the inner connection. A single value is passed through unchanged.
+        /// </summary>
+        public void SetConnectionProperty(string name, string value) {
+            bool skip = !StringHelper.IsKeyMatch(name, "Server");
+			if (!skip) {
+				string[] serverValues = StringHelper.Qt(value, true, ",");
+				skip = serverValues.Length <= 1;
+				if (!skip) {
+					// A new list replaces any earlier one, so serverIndex may point past its end
+					// until the next switch.
+					this.servers = new ItemCollection<string>();
+					int index = 0;
+					while (index < serverValues.Length) {
+						this.servers.Add(serverValues[index]);
+						index++;
+					}
+					// At least two entries are certain at this point, so the count check never
+					// blocks. Clustering is switched on the first time a list is seen.
+					skip = this.clusterEnabled || !(this.servers.GetCount() > 0);
+					if (!skip) {
+						this.clusterEnabled = true;
+					}
+					return;
+				}
+			} else {
+				skip = !StringHelper.IsKeyMatch(name, "Port");
+				if (!skip) {
+					// A Port list alone also turns clustering on. In that state servers may still
+					// be null, and GetConnectionProperty("Server") and TrySwitchServer read it
+					// without a null check.
+					string[] portValues = StringHelper.Qt(value, true, ",");
+					skip = portValues.Length <= 1;
+					if (!skip) {
+						this.ports = new ItemCollection<string>();
+						int portIndex = 0;
+						while (portIndex < portValues.Length) {
+							this.ports.Add(portValues[portIndex]);
+							portIndex++;
+						}
+						skip = this.clusterEnabled || !(this.ports.GetCount() > 0);
+						if (!skip) {
+							this.clusterEnabled = true;
+						}
+						return;
+					}
+				}
+			}
+			this.inner.SetConnectionProperty(name, value);
+        }
+
+        public EvdeFen.Sql.CatalogInfo[] GetCatalogs() {
+            EvdeFen.Sql.CatalogInfo[] result = this.inner.GetCatalogs();
+            return result;
+        }
+
+        public EvdeFen.Sql.SchemaInfo[] GetSchemas(string catalog) {
+            EvdeFen.Sql.SchemaInfo[] result = this.inner.GetSchemas(catalog);
+            return result;
+        }
+
+        public EvdeFen.Sql.TableInfo[] GetTables(string schema, string tableName, string tableType) {
+            EvdeFen.Sql.TableInfo[] result = this.inner.GetTables(schema, tableName, tableType);
+            return result;
+        }
+
+        public EvdeFen.Sql.TableInfo[] GetViews(string schema, string viewName, string viewType) {
+            EvdeFen.Sql.TableInfo[] result = this.inner.GetViews(schema, viewName, viewType);
+            return result;
+        }
+
+        public EvdeFen.Sql.ColumnInfo[] GetColumns(string schema, string tableName, string columnName) {
+            EvdeFen.Sql.ColumnInfo[] result = this.inner.GetColumns(schema, tableName, columnName);
+            return result;
+        }
+
+        public EvdeFen.Sql.SpInfo[] GetProcedures(string schema, string procName, string version) {
+            EvdeFen.Sql.SpInfo[] result = this.inner.GetProcedures(schema, procName, version);
+            return result;
+        }
+
+        public EvdeFen.Sql.SpParameterInfo[] GetProcedureParameters(string schema, string procName, string version) {
+            EvdeFen.Sql.SpParameterInfo[] result = this.inner.GetProcedureParameters(schema, procName, version);
+            return result;
+        }
+
+        public object GetDbOption(EvdeFen.Sql.DbOptions dbOptions) {
+            object result = this.inner.GetDbOption(dbOptions);
+            return result;
+        }
+
+        public EvdeFen.Sql.FormulaEvaluationContext GetFormulaContext() {
+            EvdeFen.Sql.FormulaEvaluationContext result = this.inner.GetFormulaContext();
+            return result;
+        }
+
+        public EvdeFen.Sql.NormalizationOption GetNormalizationOption() {
+            EvdeFen.Sql.NormalizationOption result = this.inner.GetNormalizationOption();
+            return result;
+        }
+
+        public ILogSettings GetInnerOptionsHolder() {
+            ILogSettings result = this.inner.GetInnerOptionsHolder();
+            return result;
+        }
+
+        public void RegisterFunction(EvdeFen.Sql.IFunction func) {
+            this.inner.RegisterFunction(func);
+        }
+
+        public EvdeFen.Sql.IFunctionResolver GetFunctionResolver(EvdeFen.Sql.SqlStatement stmt) {
+            EvdeFen.Sql.IFunctionResolver result = this.inner.GetFunctionResolver(stmt);
+            return result;
+        }
+
+        public EvdeFen.Sql.IQueryEvaluation GetQueryEvaluation() {
+            EvdeFen.Sql.IQueryEvaluation result = this.inner.GetQueryEvaluation();
+            return result;
+        }
+
+        public CacheSession GetInnerFunctionRegistry() {
+            CacheSession result = this.inner.GetInnerFunctionRegistry();
+            return result;
+        }
+
+        public object GetTypedOption(Type type) {
+            object result = this.inner.GetTypedOption(type);
+            return result;
+        }
+
+        public void WriteLog(int i, EvdeFen.Sql.ILogModule iLogModule, string str, params object[] objArray) {
+            this.inner.WriteLog(i, iLogModule, str, objArray);
+        }
+
+        public void ResetState() {
+        }
+
+        public void NoOpCatalogHook(string connStr, string outputFile, string logID) {
+        }
+
+        public KeyedMap<string, ColumnCollection> GetStatementResolution(EvdeFen.Sql.SqlStatement stmt) {
+            KeyedMap<string, ColumnCollection> result = this.inner.GetStatementResolution(stmt);
+            return result;
+        }
+
+        public ConnectionCapabilities GetInnerTypeMapper() {
+            ConnectionCapabilities result = this.inner.GetInnerTypeMapper();
+            return result;
+        }
+
+        public uint GetZeroCode() {
+            uint num = 0;
+            return num;
+        }
+
+        public DataConnection GetInnerCapabilities() {
+            DataConnection result = this.inner.GetInnerCapabilities();
+            return result;
+        }
+
+        public void ClearSessionState() {
+        }
+
+        public BulkRowsTable GetNullPolicy() {
+            BulkRowsTable result = null;
+            return result;
+        }
+
+        public ItemCollection<string> GetHostNames(string category) {
+            ItemCollection<string> result = this.inner.GetHostNames(category);
+            return result;
+        }
+
+        public EvdeFen.Sql.ILogger GetLogger() {
+            EvdeFen.Sql.ILogger result = this.inner.GetLogger();
+            return result;
+        }
+
+        public void OnWarning(int byteSize, string text) {
+        }
+
+        public void OnInfo(string key, int byteSize, string text) {
+        }
+
+        public void OnBinaryEvent(byte[] bytes, bool flag) {
+        }
+
+        /// <summary>
+        /// Only records the disconnect as a cluster error. The switch happens on the next failing
+        /// call, through ShouldFailover.
+        /// </summary>
+        public void OnDisconnected(int i, string str) {
+            this.pendingError = FailoverErrors.CreateUnsupportedException(new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.CLUSTER, 0, "Connection disconnected."), null);
+        }
+
+        public void OnReconnected(int byteSize, string text) {
+        }
+
+        public void OnClosed() {
+        }
+
+        public void OnDataReceived(byte[] digest, string type, string reqMsg, string resMsg, bool[] results) {
+        }
+
+        public void OnMessage(string msg) {
+        }
+
+        /// <summary>
+        /// Tries each server after the current one in circular order and stops at the first whose
+        /// TestConnection passes. The current server is never retried.
+        /// </summary>
+        private bool TrySwitchServer(System.Exception exc, EvdeFen.Sql.IDataAccess iDataAccess) {
+            bool flag = false;
+			int startIndex = this.serverIndex;
+			// Example with 3 servers and startIndex 1: it tries index 2, then 0, and stops when i
+			// reaches 4, because 4 % 3 equals 1. With a single server the loop does not run.
+			for (int i = startIndex + 1; i % this.servers.GetCount() != startIndex % this.servers.GetCount(); i++) {
+				// serverIndex is updated before the test so that the data access connects to the
+				// candidate. If every candidate fails, it is left on the last one tried.
+				this.serverIndex = i % this.servers.GetCount();
+				try {
+					iDataAccess.TestConnection();
+				}
+				catch (System.Exception) {
+					continue;
+				}
+				flag = true;
+				string server = this.servers.ItemAt(this.serverIndex);
+				// Used only for the log message. It falls back to the inner Port when no
+				// per-server port exists.
+				string port = this.ports != null && this.serverIndex < this.ports.GetCount() ? this.ports.ItemAt(this.serverIndex) : this.inner.GetConnectionProperty("Port");
+				EvdeFen.Sql.ILogger logger = this.inner.GetLogger();
+				bool noLogger = logger == null;
+				if (!noLogger) {
+					logger.Log(2, LogModule.InfoConnect.WithCode("Cluster"), "Switch to Server [{0}:{1}], caused by [{2}]", server, port, StringHelper.GetMessage(exc));
+				}
+				break;
+			}
+			bool notSwitched = !flag;
+			if (!notSwitched) {
+				// Clearing the recorded disconnect stops a later unrelated error from triggering
+				// another switch.
+				this.pendingError = null;
+			}
+			return flag;
+        }
+
+        public bool IsClusterEnabled() {
+            bool result = this.clusterEnabled;
+            return result;
+        }
+    }
+}

@@ -1,0 +1,7 @@
+namespace SqlNormalization
+{
+	internal abstract class HandlerBase2
+	{
+		protected HandlerBase2() { }
+	}
+}

@@ -1,0 +1,10 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Writes one node.
+    /// </summary>
+    internal interface IArchiveWriter
+    {
+        void Write(NodeInfo node);
+    }
+}

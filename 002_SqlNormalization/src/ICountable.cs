@@ -1,0 +1,10 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Exposes a row index.
+    /// </summary>
+    internal interface ICountable
+    {
+        int GetRowIndex();
+    }
+}

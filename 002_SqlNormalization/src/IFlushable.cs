@@ -1,0 +1,10 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Called when no channels are available for output.
+    /// </summary>
+    internal interface IFlushable
+    {
+        void OnChannelsUnavailable();
+    }
+}

@@ -1,0 +1,10 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Exposes a boolean flag.
+    /// </summary>
+    internal interface IHasFlag
+    {
+        bool GetFlag();
+    }
+}

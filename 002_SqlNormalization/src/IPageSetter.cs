@@ -1,0 +1,10 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Sets the page number.
+    /// </summary>
+    internal interface IPageSetter
+    {
+        void SetPage(int page);
+    }
+}

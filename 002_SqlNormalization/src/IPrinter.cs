@@ -1,0 +1,10 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Prints text.
+    /// </summary>
+    internal interface IPrinter
+    {
+        void Print(string text);
+    }
+}

@@ -1,0 +1,10 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Recovers state.
+    /// </summary>
+    internal interface IRefreshable
+    {
+        void Recover();
+    }
+}

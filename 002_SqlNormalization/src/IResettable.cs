@@ -1,0 +1,10 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Closes the inner object.
+    /// </summary>
+    internal interface IResettable
+    {
+        void CloseInner();
+    }
+}

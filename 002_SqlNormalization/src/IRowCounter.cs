@@ -1,0 +1,10 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Reports how many rows are held.
+    /// </summary>
+    internal interface IRowCounter
+    {
+        int GetRowCount();
+    }
+}

@@ -1,0 +1,12 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Indexed access to selected rows.
+    /// </summary>
+    internal interface IRowSelector
+    {
+        int GetCount();
+
+        IExpressionCollection GetRow(int index);
+    }
+}

@@ -1,0 +1,12 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Provides the script group and removes handles.
+    /// </summary>
+    internal interface ISessionStore
+    {
+        ScriptGroupElement GetGroup();
+
+        void Remove(ResultSinkHandle handle);
+    }
+}

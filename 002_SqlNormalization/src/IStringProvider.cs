@@ -1,0 +1,10 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Supplies one piece of text.
+    /// </summary>
+    internal interface IStringProvider
+    {
+        string GetText();
+    }
+}

@@ -1,0 +1,10 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Validates a value against a log file.
+    /// </summary>
+    internal interface IValidator
+    {
+        bool Validate(LogFile file, string value);
+    }
+}

@@ -1,0 +1,10 @@
+namespace SqlNormalization
+{
+    /// <summary>
+    /// Returns a score computed from a feature vector.
+    /// </summary>
+    internal interface IVectorScorer
+    {
+        double Predict(double[] features);
+    }
+}

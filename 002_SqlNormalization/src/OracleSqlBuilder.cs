@@ -1,0 +1,32 @@
+using System;
+
+using EvdeFen.Sql;
+
+namespace SqlNormalization
+{
+	internal sealed class OracleSqlBuilder : SqlBuilder
+	{
+		/// <summary>
+		/// Pairs the Oracle dialect object with a clone of the Oracle build options, so changes to
+		/// this builder's options never reach the shared set.
+		/// </summary>
+		public OracleSqlBuilder() : base(new EvdeFen.Sql.OracleDialect())
+		{
+			SetBuildOptions(RebuildOptions.Oracle.Clone());
+		}
+
+		public override String GetDialect()
+		{
+			String value = ORACLE_DIALECT;
+			return value;
+		}
+
+		public override SqlBuilder Clone()
+		{
+			// A new instance rather than a copy, so option changes made after construction are not
+			// carried over.
+			SqlBuilder clone = new OracleSqlBuilder();
+			return clone;
+		}
+	}
+}

@@ -1,0 +1,7 @@
+namespace SqlNormalization {
+    /// <summary>
+    /// Has no members; holds no options.
+    /// </summary>
+    internal class ReservedOptions {
+    }
+}

@@ -1,0 +1,31 @@
+using System;
+
+using EvdeFen.Sql;
+
+namespace SqlNormalization
+{
+	internal sealed class SQLiteSqlBuilder : SqlBuilder
+	{
+		/// <summary>
+		/// Passes no dialect object to the base; the dialect name comes from DEFAULT_DIALECT and
+		/// the options from a clone of the SQLite set.
+		/// </summary>
+		public SQLiteSqlBuilder() : base(null)
+		{
+			SetBuildOptions(RebuildOptions.SQLite.Clone());
+		}
+
+		public override String GetDialect()
+		{
+			String value = DEFAULT_DIALECT;
+			return value;
+		}
+
+		public override SqlBuilder Clone()
+		{
+			// Builds a fresh instance, so the clone gets its own copy of the build options.
+			SqlBuilder clone = new SQLiteSqlBuilder();
+			return clone;
+		}
+	}
+}

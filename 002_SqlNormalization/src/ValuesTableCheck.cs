@@ -1,0 +1,20 @@
+using EvdeFen.Sql;
+
+namespace SqlNormalization {
+    internal class ValuesTableCheck {
+        /// <summary>
+        /// True only for the derived table the parser names VALUES_DERIVED_TABLE, matched
+        /// case-insensitively.
+        /// </summary>
+        public static bool IsValuesTable(SqlTable table) {
+  
+            bool ret = table.IsFunctionValueTable() &&
+                       StringComparisons.EqualsIgnoreCase(table.GetName(), "VALUES_DERIVED_TABLE");
+
+            
+
+            return ret;
+        }
+        public ValuesTableCheck() {  }
+    }
+}

@@ -1,0 +1,29 @@
+using SqlNormalization;
+namespace SqlNormalization
+{
+  internal class YearFunction : ScalarFunctionBase
+  {
+	public YearFunction() : base( "YEAR", (short) 11, 1, 1 )
+	{
+	}
+
+	/*
+	 * Evaluate returns an integer value which is the year
+	 */
+	public override object Evaluate (EvdeFen.Sql.FunctionEvaluationContext context ,params object[] args)
+	{
+		ValidateArguments(args);
+
+		if (IsNullValue(args[0]))
+		{
+			return null; // NULL-safe  	
+		}
+			
+		// An unconvertible value falls back to a default DateValue, so its year is returned
+		// instead of an error.
+		DateValue inputDateTime = converter.GetValueAsRSBDateTime(args[0],  new DateValue());	
+		
+		return inputDateTime.GetYear();
+	}
+  }
+}

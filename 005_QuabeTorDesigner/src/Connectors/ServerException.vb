@@ -1,0 +1,33 @@
+Namespace Connectors
+
+    Public Class ServerException
+        Inherits Exception
+
+        Friend Sub New(pException As Interop.ExceptionStructure)
+
+            MyBase.New(pException.Message)
+
+            _Exception = pException
+
+        End Sub
+
+        Friend ReadOnly Property Exception As Interop.ExceptionStructure
+
+    End Class
+
+    Friend Class ServerNotificationException
+        Inherits Exception
+
+        Friend Sub New(pNotification As Interop.LocalizedNotificationStructure)
+
+            MyBase.New(pNotification.Message)
+
+            _Notification = pNotification
+
+        End Sub
+
+        Friend ReadOnly Property Notification As Interop.LocalizedNotificationStructure
+
+    End Class
+
+End Namespace

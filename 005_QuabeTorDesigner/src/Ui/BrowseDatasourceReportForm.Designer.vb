@@ -1,0 +1,130 @@
+Imports QuabeTor.Designer.Data
+Imports QuabeTor.Interop
+Imports QuabeTor.Designer.Runtime
+
+Namespace Ui
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
+Partial Class BrowseDatasourceReportForm
+	Inherits BaseForm
+
+	<System.Diagnostics.DebuggerNonUserCode()>
+	Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+		Try
+			If disposing AndAlso components IsNot Nothing Then
+				components.Dispose()
+			End If
+		Finally
+			MyBase.Dispose(disposing)
+		End Try
+	End Sub
+
+	Private components As System.ComponentModel.IContainer
+
+	<System.Diagnostics.DebuggerStepThrough()>
+	Private Sub InitializeComponent()
+		Me.components = New System.ComponentModel.Container()
+		Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(BrowseDatasourceReportForm))
+		Me.ItemsLvw = New System.Windows.Forms.ListView()
+		Me.ItemsLvw_NameClm = New System.Windows.Forms.ColumnHeader()
+		Me.ItemsLvw_ReportIdClm = New System.Windows.Forms.ColumnHeader()
+		Me.ItemsLvw_DatasourceClm = New System.Windows.Forms.ColumnHeader()
+		Me.ImagesIlt = New System.Windows.Forms.ImageList(Me.components)
+		Me.OkayBtn = New System.Windows.Forms.Button()
+		Me.CancelBtn = New System.Windows.Forms.Button()
+		Me.FilterFld = New TextField()
+		Me.SuspendLayout()
+		'
+		'ItemsLvw
+		'
+		Me.ItemsLvw.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.ItemsLvw_NameClm, Me.ItemsLvw_ReportIdClm, Me.ItemsLvw_DatasourceClm})
+		Me.ItemsLvw.Font = New System.Drawing.Font("Segoe UI", 9.75!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+		Me.ItemsLvw.FullRowSelect = True
+		Me.ItemsLvw.HideSelection = False
+		Me.ItemsLvw.Location = New System.Drawing.Point(15, 91)
+		Me.ItemsLvw.Name = "ItemsLvw"
+		Me.ItemsLvw.Size = New System.Drawing.Size(707, 228)
+		Me.ItemsLvw.SmallImageList = Me.ImagesIlt
+		Me.ItemsLvw.TabIndex = 1
+		Me.ItemsLvw.UseCompatibleStateImageBehavior = False
+		Me.ItemsLvw.View = System.Windows.Forms.View.Details
+		'
+		'ItemsLvw_NameClm
+		'
+		Me.ItemsLvw_NameClm.Text = "Name"
+		Me.ItemsLvw_NameClm.Width = 220
+		'
+		'ItemsLvw_ReportIdClm
+		'
+		Me.ItemsLvw_ReportIdClm.Text = "Report ID"
+		Me.ItemsLvw_ReportIdClm.Width = 220
+		'
+		'ItemsLvw_DatasourceClm
+		'
+		Me.ItemsLvw_DatasourceClm.Text = "Datasource"
+		Me.ItemsLvw_DatasourceClm.Width = 220
+		'
+		'ImagesIlt
+		'
+		Me.ImagesIlt.ImageStream = CType(resources.GetObject("ImagesIlt.ImageStream"), System.Windows.Forms.ImageListStreamer)
+		Me.ImagesIlt.TransparentColor = System.Drawing.Color.Transparent
+		Me.ImagesIlt.Images.SetKeyName(0, "Image.DatasourceElement.016")
+		'
+		'OkayBtn
+		'
+		Me.OkayBtn.Anchor = System.Windows.Forms.AnchorStyles.None
+		Me.OkayBtn.BackgroundImageLayout = System.Windows.Forms.ImageLayout.None
+		Me.OkayBtn.Image = My.Resources.Image_Okay_016
+		Me.OkayBtn.Location = New System.Drawing.Point(675, 412)
+		Me.OkayBtn.Name = "OkayBtn"
+		Me.OkayBtn.Size = New System.Drawing.Size(28, 26)
+		Me.OkayBtn.TabIndex = 1000
+		Me.OkayBtn.UseVisualStyleBackColor = True
+		'
+		'CancelBtn
+		'
+		Me.CancelBtn.Anchor = System.Windows.Forms.AnchorStyles.None
+		Me.CancelBtn.Image = My.Resources.Image_Cancel_016
+		Me.CancelBtn.Location = New System.Drawing.Point(709, 412)
+		Me.CancelBtn.Name = "CancelBtn"
+		Me.CancelBtn.Size = New System.Drawing.Size(28, 26)
+		Me.CancelBtn.TabIndex = 1001
+		Me.CancelBtn.UseVisualStyleBackColor = True
+		'
+		'FilterFld
+		'
+		Me.FilterFld.BackColor = System.Drawing.Color.Gainsboro
+		Me.FilterFld.Location = New System.Drawing.Point(211, 58)
+		Me.FilterFld.Name = "FilterFld"
+		Me.FilterFld.Size = New System.Drawing.Size(540, 27)
+		Me.FilterFld.TabIndex = 0
+		Me.FilterFld.Value = ""
+		'
+		'BrowseDatasourceReportForm
+		'
+		Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
+		Me.ClientSize = New System.Drawing.Size(734, 450)
+		Me.Controls.Add(Me.FilterFld)
+		Me.Controls.Add(Me.OkayBtn)
+		Me.Controls.Add(Me.CancelBtn)
+		Me.Controls.Add(Me.ItemsLvw)
+		Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
+		Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+		Me.MaximizeBox = False
+		Me.MinimizeBox = False
+		Me.Name = "BrowseDatasourceReportForm"
+		Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
+		Me.Text = "BrowseDatasourceFieldForm"
+		Me.ResumeLayout(False)
+
+	End Sub
+
+	Friend WithEvents ItemsLvw As ListView
+	Friend WithEvents ItemsLvw_NameClm As ColumnHeader
+	Friend WithEvents ItemsLvw_DatasourceClm As ColumnHeader
+	Friend WithEvents OkayBtn As Button
+	Friend WithEvents CancelBtn As Button
+	Friend WithEvents FilterFld As TextField
+	Friend WithEvents ImagesIlt As ImageList
+	Friend WithEvents ItemsLvw_ReportIdClm As ColumnHeader
+End Class
+End Namespace

@@ -1,0 +1,48 @@
+Namespace Ui
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class CsvTemplateContentEditor
+    Inherits Global.QuabeTor.Designer.Ui.ContentEditor
+
+    'UserControl overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.CsvEdt = New QuabeTor.Designer.Ui.CodeEditor()
+        Me.SuspendLayout()
+        '
+        'CsvEdt
+        '
+        Me.CsvEdt.Location = New System.Drawing.Point(87, 80)
+        Me.CsvEdt.Name = "CsvEdt"
+        Me.CsvEdt.Size = New System.Drawing.Size(684, 468)
+        Me.CsvEdt.TabIndex = 16
+        '
+        'CsvTemplateContentEditor
+        '
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.None
+        Me.Controls.Add(Me.CsvEdt)
+        Me.Name = "CsvTemplateContentEditor"
+        Me.Size = New System.Drawing.Size(560, 324)
+        Me.Controls.SetChildIndex(Me.CsvEdt, 0)
+        Me.ResumeLayout(False)
+
+    End Sub
+    Friend WithEvents CsvEdt As CodeEditor
+End Class
+End Namespace

@@ -1,0 +1,91 @@
+Imports QuabeTor.Designer.Interop.MsPowerPoint
+Imports QuabeTor.Designer.Runtime
+Imports QuabeTor.Interop
+
+Namespace Ui
+<System.ComponentModel.ToolboxItem(true)> _
+Partial Friend Class MsPowerPointEditor
+    Inherits MsOfficeEditor
+
+
+    Public Sub New()
+        MyBase.New
+
+        Me.Content = Nothing
+        InitializeComponent
+    End Sub
+
+    '-----------------
+    ' Content-Handling
+    '-----------------
+
+    Private Property Content As MsPowerPointContent
+    Friend overrides Function OpenContent(pContent As Byte(), pFileType As FileType) As Boolean
+        ' One document per editor; CloseContent must run before another document is opened.
+        If Me.Content IsNot Nothing Then Throw New Exception("This editor already contains content.")
+
+        ' These two known failures show a warning and return False. Content stays Nothing, so the
+        ' editor stays empty; other exceptions propagate.
+        Try
+            Me.Content = New MsPowerPointContent(pContent, pFileType)
+        Catch ex As MsPowerPointInstanceRunningException
+            System.Windows.Forms.MessageBox.Show(
+                RuntimeContext.LanguageDictionary.Localize("[@Designer.Phrase.Message.PowerPointInstanceOpen.Text@]"),
+                RuntimeContext.LanguageDictionary.Localize("[@Designer.Phrase.Message.PowerPointInstanceOpen.Title@]"),
+                Windows.Forms.MessageBoxButtons.OK,
+                Windows.Forms.MessageBoxIcon.Warning
+            )
+            Return false
+        Catch ex As MsPowerPointTemplateOpenException
+            System.Windows.Forms.MessageBox.Show(
+                RuntimeContext.LanguageDictionary.Localize("[@Designer.Phrase.Message.PowerPointTemplateOpen.Text@]"),
+                RuntimeContext.LanguageDictionary.Localize("[@Designer.Phrase.Message.PowerPointTemplateOpen.Title@]"),
+                Windows.Forms.MessageBoxButtons.OK,
+                Windows.Forms.MessageBoxIcon.Warning
+            )
+            Return false
+        End Try
+       
+        ' The window is parented before positioning, so the position is relative to this control.
+        Me.Content.Window.SetParent(Me)
+        Me.UpdateContentPosition
+        Me.EnableRegularUiUpdates(Me.Content.Window)
+
+        Return True
+    End Function
+
+    Friend overrides Function GetContent() As Byte()
+        Return Me.Content.GetBytes
+    End Function
+
+    Friend overrides Sub CloseContent()
+        ' The timer is stopped before closing, so no tick touches the closed window.
+        Me.DisableRegularUiUpdates
+        ' Also works after a failed open, when Content is Nothing.
+        If Me.Content Is Nothing = false Then
+            Me.Content.Close
+        End If
+        Me.Content = Nothing
+    End Sub
+
+    Friend overrides Function HasUnsavedChanges() As Boolean
+        If Me.Content Is Nothing Then
+            Return False
+        Else
+            Return Me.Content.HasUnsavedChanges
+        End If
+    End Function
+
+    '--------------------------
+    ' Positionen aktualisieren
+    '--------------------------
+
+    Protected overrides Sub UpdateContentPosition
+        If Me.Content IsNot Nothing Then
+            ' The offsets leave 8 scaled pixels hidden left, right and bottom and 50 above; e.g. a
+            ' 400x300 client gives a 416x358 window at (-8,-50).
+            Me.Content.Window.SetPosition(Me.DpiContext.Scale(-8), Me.DpiContext.Scale(-50), Me.ClientRectangle.Width + Me.DpiContext.Scale(16), Me.ClientRectangle.Height + Me.DpiContext.Scale(58))
+        End If
+    End Sub
+End Class
+End Namespace

@@ -1,0 +1,69 @@
+Namespace Ui
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class RemoveAllDatasourceFieldFiltersActionForm
+    Inherits EntityForm
+
+    'Form overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(RemoveAllDatasourceFieldFiltersActionForm))
+        Me.DatasourceFld = New DropDownField()
+        Me.DatasourceLbl = New System.Windows.Forms.Label()
+        Me.SuspendLayout()
+        '
+        'DatasourceFld
+        '
+        Me.DatasourceFld.BackColor = System.Drawing.Color.Gainsboro
+        Me.DatasourceFld.Location = New System.Drawing.Point(122, 21)
+        Me.DatasourceFld.Name = "DatasourceFld"
+        Me.DatasourceFld.Size = New System.Drawing.Size(341, 27)
+        Me.DatasourceFld.TabIndex = 0
+        '
+        'DatasourceLbl
+        '
+        Me.DatasourceLbl.AutoSize = True
+        Me.DatasourceLbl.Font = New System.Drawing.Font("Segoe UI", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.DatasourceLbl.Location = New System.Drawing.Point(21, 26)
+        Me.DatasourceLbl.Name = "DatasourceLbl"
+        Me.DatasourceLbl.Size = New System.Drawing.Size(74, 17)
+        Me.DatasourceLbl.TabIndex = 10007
+        Me.DatasourceLbl.Text = "Datasource"
+        '
+        'RemoveAllDatasourceFieldFiltersActionForm
+        '
+        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
+        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+        Me.ClientSize = New System.Drawing.Size(484, 136)
+        Me.Controls.Add(Me.DatasourceLbl)
+        Me.Controls.Add(Me.DatasourceFld)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
+        Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
+        Me.Name = "RemoveAllDatasourceFieldFiltersActionForm"
+        Me.Text = "ActivateDatasourceBookmarkActionForm"
+        Me.Controls.SetChildIndex(Me.DatasourceFld, 0)
+        Me.Controls.SetChildIndex(Me.DatasourceLbl, 0)
+        Me.ResumeLayout(False)
+        Me.PerformLayout()
+
+    End Sub
+    Friend WithEvents DatasourceFld As DropDownField
+    Friend WithEvents DatasourceLbl As Label
+End Class
+End Namespace

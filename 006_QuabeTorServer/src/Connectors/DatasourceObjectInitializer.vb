@@ -1,0 +1,6 @@
+Namespace Connectors
+    Friend MustInherit Class DatasourceObjectInitializer
+        Friend MustOverride Sub InitializeObject()
+    End Class
+
+End Namespace

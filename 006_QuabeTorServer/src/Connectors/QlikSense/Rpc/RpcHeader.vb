@@ -1,0 +1,32 @@
+Namespace Connectors.QlikSense.Rpc
+
+    ''' <summary>
+    ''' A name and value pair. It is set as a request header on every socket connect, including
+    ''' reconnects.
+    ''' </summary>
+    Friend Class RpcHeader
+
+        Private _Name As String = String.Empty
+        Private _Value As String = String.Empty
+
+        Friend ReadOnly Property Name As String
+            Get
+                Return Me._Name
+            End Get
+        End Property
+
+        Friend ReadOnly Property Value As String
+            Get
+                Return Me._Value
+            End Get
+        End Property
+
+        Friend Sub New(ByVal pName As String, ByVal pValue As String)
+
+            Me._Name = pName
+            Me._Value = pValue
+        End Sub
+
+    End Class
+
+End Namespace

@@ -1,0 +1,27 @@
+Imports QuabeTor.Server.Persistency.Model
+
+Namespace Persistency.Entities
+  ''' <summary>
+  ''' Module stored as a component of its owning entity. Name serves both IModule and IHaveAName.
+  ''' </summary>
+  Friend Class LocalModule
+    Inherits ComponentEntity
+    Implements IModule
+    Implements IHaveAName
+
+    ''' <summary>
+    ''' Forwards to Name so both interfaces report the same value.
+    ''' </summary>
+    Private ReadOnly Property IHaveAName_Name As String Implements IHaveAName.Name
+      Get
+        Return Name
+      End Get
+    End Property
+
+    <EntityProperty>
+    Friend Property Name As String = String.Empty Implements IModule.Name
+
+    <EntityProperty>
+    Friend Property Code As String = String.Empty Implements IModule.Code
+  End Class
+End Namespace

@@ -1,0 +1,10 @@
+Namespace Persistency.Entities
+
+  ''' <summary>
+  ''' Declares no members. All behavior comes from ParameterInputFieldSpecification.
+  ''' </summary>
+  Friend Class TextParameterInputFieldSpecification : Inherits ParameterInputFieldSpecification
+
+  End Class
+
+End Namespace

@@ -1,0 +1,34 @@
+Imports QuabeTor.Server.Persistency.Abstraction
+
+Namespace Persistency.Upgrading
+
+    ''' <summary>
+    ''' This step only sets 3005010100, its branch threshold. Anything lower would keep
+    ''' RepositoryUpgrader looping on this same step.
+    ''' </summary>
+    Class Version3005010100Upgrader
+        Inherits VersionSpecificRepositoryUpgrader
+
+        Friend Shared Sub Upgrade()
+
+            Dim repository As AbstractRepository = Nothing
+
+            repository = New AbstractRepository(Runtime.RuntimeContext.RepositoryPath)
+
+            Using repository.CreateExclusiveWriteContext()
+                repository.BeginTransaction()
+                Try
+                    repository.SetVersionNumber(3005010100)
+                    repository.CommitTransaction()
+                Catch ex As Exception
+                    LogWriter.WriteWarning(ex, "Error occurred. Rolling back transaction.")
+                    repository.RollbackTransaction()
+                    Throw
+                End Try
+            End Using
+
+        End Sub
+
+    End Class
+
+End Namespace

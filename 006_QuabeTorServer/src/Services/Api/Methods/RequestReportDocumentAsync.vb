@@ -1,0 +1,126 @@
+Imports QuabeTor.Server.Io
+Imports QuabeTor.Server.Persistency.Entities
+Imports QuabeTor.Server.Http
+Imports QuabeTor.Server.Persistency
+Imports QuabeTor.Server.Runtime
+Imports QuabeTor.Server.Interop
+Imports QuabeTor.Server.Data
+Imports QuabeTor.Interop
+Imports System.Text.Json.Nodes
+Imports QuabeTor.Server.Logging
+
+Namespace Services.Api.Methods
+	''' <summary>
+	''' Requests the creation of a report document.
+	''' </summary>
+	Friend Class RequestReportDocumentAsync
+		Inherits ApiMethod
+
+#Region "Properties"
+        '''<summary>Indicates the HTTP method to be used for a request to execute this API method, e.g. "GET" or "POST".</summary>
+        Friend Overrides ReadOnly Property RequiredHttpRequestMethod As String = "POST"
+#End Region
+
+#Region "Creation"
+        Friend Sub New(ByVal pRequest As HttpRequest)
+            MyBase.New(pRequest)
+        End Sub
+#End Region
+
+#Region "Execution"
+        Friend Overrides Function Execute() As IInteropObject
+            Dim result As IInteropObject
+            Dim createReportDocumentRequest As CreateReportDocumentRequest = Nothing
+            Dim persistencyOperationResult As QuabeTor.Server.Persistency.RepositoryOperationResult = Nothing
+            Dim datasource As Datasource = Nothing
+            Dim globalPageSize As GlobalPageSize = Nothing
+            Dim requestJsonData As JsonObject
+            Dim rootCustomActionAdded As Boolean = False
+            requestJsonData = CType(JsonNode.Parse(Me.Request.Parameters("RequestData")), JsonObject)
+            EnhancedTaskExecutionLogger.Instance.Write(Me.GetType().Name, Function()
+                                                                              Dim userDirectory As String = "?"
+                                                                              Dim userId As String = "?"
+                                                                              Try
+                                                                                  userDirectory = requestJsonData.GetObject("ImpersonationIdentity", Nothing).GetString("UserDirectory", "")
+                                                                              Catch ex As Exception
+                                                                              End Try
+                                                                              Try
+                                                                                  userId = requestJsonData.GetObject("ImpersonationIdentity", Nothing).GetString("UserId", "")
+                                                                              Catch ex As Exception
+                                                                              End Try
+                                                                              Return New With {.UserId = userId, .UserDirectory = userDirectory}
+                                                                          End Function)
+            Dim workspace = RuntimeContext.Repository.QueryEntity(Of Workspace)(New Guid(requestJsonData.GetString("WorkspaceId", "")))
+            If workspace Is Nothing Then Throw New Exception(String.Format("A workspace with the given ID does not exist."))
+            datasource = workspace.GetDatasource(New Guid(requestJsonData.GetString("DatasourceId", "")))
+            If datasource Is Nothing Then Throw New Exception(String.Format("A datasource with the given ID does not exist."))
+            globalPageSize = RuntimeContext.Repository.QueryEntity(Of GlobalPageSize)(New Guid(requestJsonData.GetString("PageSizeId", "")))
+            If globalPageSize Is Nothing Then Throw New Exception(String.Format("A global page size with the given ID does not exist."))
+            createReportDocumentRequest = New CreateReportDocumentRequest
+            With createReportDocumentRequest
+                .Specification = New Entities.CreateReportDocumentFromDatasourceObjectSpecification
+                .Specification.CustomPreparationActions.Add(New Entities.ActivateDatasourceThemeAction)
+                With .Specification.CustomPreparationActions.Last.CastAs(Of Entities.ActivateDatasourceThemeAction)
+                    .Datasource = datasource
+                    .ThemeId = Expression.FromConstant(requestJsonData.GetString("ThemeId", ""))
+                End With
+                If requestJsonData.GetObject("CustomFilterCollection", Nothing) IsNot Nothing Then
+                    .CustomFilters = CType(InteropConverter.ConvertFromInteropStructure(InteropContext.DeserializeStructure(requestJsonData.GetObject("CustomFilterCollection", Nothing).ToJsonString)), Entities.DatasourceFilterCollection)
+                End If
+                If requestJsonData.GetObject("CustomActions", Nothing) IsNot Nothing Then
+                    Dim customActions As IEnumerable(Of InteropStructure)
+                    Dim customAction As Object
+                    Dim customFilterAction As Entities.FilterDatasourceFieldAction
+                    Dim resetFilterAction As Entities.RemoveMultipleDatasourceFieldFilterRestrictionsAction
+                    customActions = InteropContext.DeserializeCollection(requestJsonData.GetObject("CustomActions", Nothing).ToJsonString)
+                    For Each customActionStructure As InteropStructure In customActions
+                        customAction = InteropConverter.ConvertFromInteropStructure(customActionStructure)
+                        If Not rootCustomActionAdded Then
+                            customFilterAction = TryCast(customAction, Entities.FilterDatasourceFieldAction)
+                            If customFilterAction IsNot Nothing Then
+                                resetFilterAction = New Entities.RemoveMultipleDatasourceFieldFilterRestrictionsAction
+                                resetFilterAction.Datasource = customFilterAction.DatasourceField.Datasource
+                                resetFilterAction.FieldSelector = "*"
+                                .CustomActions.Add(resetFilterAction)
+                                rootCustomActionAdded = True
+                            End If
+                        End If
+                        .CustomActions.Add(CType(customAction, Server.Persistency.Entities.Action))
+                    Next customActionStructure
+                End If
+                With .Specification.CastAs(Of Entities.CreateReportDocumentFromDatasourceObjectSpecification)
+                    .DatasourceObject = New Entities.DatasourceObjectReference(datasource, requestJsonData.GetString("ObjectId", ""))
+                    .ExportAsTable = requestJsonData.GetBoolean("ExportAsTable", False)
+                    .IndentRows = requestJsonData.GetBoolean("IndentRows", False)
+                    .IncludeTotals = requestJsonData.GetBoolean("IncludeTotals", False)
+                    .FileType = CType(requestJsonData.GetInt32("FileType", Integer.MinValue), FileType)
+                    If .FileType = FileType.AdobePdfDocument Then .FileTypeSettings = New Entities.AdobePdfDocumentFileTypeSettings
+                    .PageSize = globalPageSize
+                    .PageOrientation = CType(requestJsonData.GetInt32("PageOrientation", Integer.MinValue), PageOrientation)
+                    If requestJsonData.GetString("DocumentTitle", "") = String.Empty Then
+                        .ReportDocumentTitle = Expression.FromConstant("Export")
+                    Else
+                        .ReportDocumentTitle = Expression.FromConstant(requestJsonData.GetString("DocumentTitle", ""))
+                    End If
+                End With
+                .Origin = Entities.Request.RequestOrigin.ApiService
+                If requestJsonData.GetBoolean("DistributeByEMail", False) Then
+                    .SendByEMail = True
+                    .EMailAddresses = requestJsonData.GetString("EMailAddresses", "").Split(CChar(";"))
+                    .CustomEMailMessageSubject = Expression.FromConstant(requestJsonData.GetString("EMailSubject", ""))
+                    .CustomEMailMessageBody = Expression.FromConstant(requestJsonData.GetString("EMailBody", ""))
+                End If
+                .User = RuntimeContext.Repository.QueryEntity(Of User)(New Guid(requestJsonData.GetString("UserId", "")))
+                .RecipientUser = .User
+            End With
+            persistencyOperationResult = createReportDocumentRequest.Persist
+            If persistencyOperationResult.Success = False Then
+                result = InteropConverter.ConvertRepositoryOperationResultToInteropStructure(persistencyOperationResult)
+            Else
+                result = New GuidStructure(createReportDocumentRequest.Id)
+            End If
+            Return result
+        End Function
+#End Region
+    End Class
+End Namespace

@@ -1,0 +1,42 @@
+Namespace Web
+
+    ''' <summary>
+    ''' A margin-top style property.
+    ''' </summary>
+    Friend Class CssStyleMarginTopProperty
+        Inherits CssStyleLengthValueProperty
+
+#Region "Properties"
+        Private _Name As String = "margin-top"
+        Friend Overrides ReadOnly Property Name As String
+            Get
+                Return Me._Name
+            End Get
+        End Property
+#End Region
+
+#Region "Constructors"
+        ''' <summary>
+        ''' Creates a new margin-top style property for a length value.
+        ''' </summary>
+        ''' <param name="pValue">The length.</param>
+        ''' <param name="pType">The type of length value</param>
+        Protected Sub New(ByVal pValue As Integer, ByVal pType As LengthType)
+            ' Protected, so only FromPixels and subclasses create instances.
+            MyBase.New(pValue, pType)
+        End Sub ' New
+#End Region
+
+#Region "Shared methods"
+        ''' <summary>
+        ''' Only whole-pixel margins can be built. A negative value passes through and is valid CSS
+        ''' that pulls the element upward.
+        ''' </summary>
+        Friend Shared Function FromPixels(ByVal pPixels As Integer) As CssStyleMarginTopProperty
+            Return New CssStyleMarginTopProperty(pPixels, LengthType.Pixels)
+        End Function
+#End Region
+
+    End Class ' CssStyleMarginTopProperty
+
+End Namespace
