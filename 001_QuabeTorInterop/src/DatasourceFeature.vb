@@ -1,5 +1,5 @@
 ''' <summary>
-''' Members take values 0 to 10 by position; inserting one shifts later values.
+''' Members take values 0 to 17 by position; inserting one shifts later values.
 ''' </summary>
 Public Enum DatasourceFeature As Byte
     Expressions
@@ -13,4 +13,11 @@ Public Enum DatasourceFeature As Byte
     DaxOrDmvQueries
     Impersonation
     Filterable
+    StoredProcedures
+    SaveAsQvw
+    VariableDefinitions
+    InlineTables
+    QlikViewUiAlerts
+    NPrintingConnections
+    ExecuteSqlStatement
 End Enum

@@ -14,6 +14,11 @@ Public Class InteropStructurePropertyAttribute
         End Get
     End Property
 
+    ''' <summary>
+    ''' Marks a property whose value belongs to one workspace.
+    ''' </summary>
+    Public Property IsWorkspaceScoped As Boolean = False
+
     Public Sub New(Optional ByVal pSkipComparison As Boolean = False)
         _SkipComparison = pSkipComparison
     End Sub
