@@ -695,7 +695,7 @@ Public Class ApiConnector
         With newRequest.QueryParameters
 
             If pNamePattern <> String.Empty Then .Add("NamePattern", pNamePattern)
-            If pEMailAddress <> String.Empty Then .Add("EMailAddress", pEMailAddress)
+            If pEMailAddress <> String.Empty Then .Add("EMailAddressPattern", pEMailAddress)
             If pCustomUsername <> String.Empty Then .Add("CustomUsername", pCustomUsername)
             If pWindowsAccountName <> String.Empty Then .Add("WindowsAccountName", pWindowsAccountName)
 
