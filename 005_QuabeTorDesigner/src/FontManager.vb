@@ -27,7 +27,7 @@ Friend Class FontManager
     ''' <remarks>
     ''' Static usage only.
     ''' </remarks>
-    Friend Shared Function GetNormalUiFont(ByVal pSize As Single, ByVal pStyle As FontStyle) As Font
+    Friend Shared Function GetNormalUiFont(ByVal pSize As Single, Optional ByVal pStyle As FontStyle = FontStyle.Regular) As Font
         ' Each call creates a new Font.
         Return New Font("Segoe UI", pSize, pStyle)
     End Function

@@ -162,7 +162,7 @@ Namespace Connectors
 
             Dim lNotificationStructure = New LocalizedNotificationStructure
 
-            lNotificationStructure.Type = NotificationType.Exclamation
+            lNotificationStructure.Type = NotificationType.Warning
             lNotificationStructure.Title = RuntimeContext.LanguageDictionary.Localize("[@Designer.Phrase.Message.ConnectionError.Title@]")
             lNotificationStructure.Message = RuntimeContext.LanguageDictionary.Localize("[@Designer.Phrase.Message.ConnectionError.Text@]")
             lNotificationStructure.AdditionalInformation = pException.Message

@@ -3,7 +3,7 @@ Namespace Connectors
     Public Class ServerException
         Inherits Exception
 
-        Friend Sub New(pException As Interop.ExceptionStructure)
+        Friend Sub New(pException As QuabeTor.Interop.ExceptionStructure)
 
             MyBase.New(pException.Message)
 
@@ -11,14 +11,14 @@ Namespace Connectors
 
         End Sub
 
-        Friend ReadOnly Property Exception As Interop.ExceptionStructure
+        Friend ReadOnly Property Exception As QuabeTor.Interop.ExceptionStructure
 
     End Class
 
     Friend Class ServerNotificationException
         Inherits Exception
 
-        Friend Sub New(pNotification As Interop.LocalizedNotificationStructure)
+        Friend Sub New(pNotification As QuabeTor.Interop.LocalizedNotificationStructure)
 
             MyBase.New(pNotification.Message)
 
@@ -26,7 +26,7 @@ Namespace Connectors
 
         End Sub
 
-        Friend ReadOnly Property Notification As Interop.LocalizedNotificationStructure
+        Friend ReadOnly Property Notification As QuabeTor.Interop.LocalizedNotificationStructure
 
     End Class
 

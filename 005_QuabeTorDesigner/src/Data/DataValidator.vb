@@ -136,14 +136,14 @@ Friend Class DataValidator
     ' Only the fields for the selected source are required, and each is tested for Nothing only.
     ' Any other source adds no message here.
     Select Case pElement.Source
-      Case TableReportElementStructure.TableReportElementSource.SqlExpression
+      Case TableReportElementStructure.TableReportElementSource.SqlQuery
         If pElement.SqlQueryDatasource Is Nothing Then
           pMessages.Add(New ValidationMessage(My.Resources.Image_Exception_016, pElement, RuntimeContext.Localize("[@Designer.Phrase.Validator.Message.TableReportElement.SqlDatasourceCannotBeEmpty@]")))
         End If
         If pElement.SqlQuery Is Nothing Then
           pMessages.Add(New ValidationMessage(My.Resources.Image_Exception_016, pElement, RuntimeContext.Localize("[@Designer.Phrase.Validator.Message.TableReportElement.SqlQueryCannotBeEmpty@]")))
         End If
-      Case TableReportElementStructure.TableReportElementSource.DaxOrDmvQueryExpression
+      Case TableReportElementStructure.TableReportElementSource.DaxOrDmvQuery
         If pElement.DaxOrDmvQueryDatasource Is Nothing Then
           pMessages.Add(New ValidationMessage(My.Resources.Image_Exception_016, pElement, RuntimeContext.Localize("[@Designer.Phrase.Validator.Message.TableReportElement.DaxOrDmvQueryDatasourceCannotBeEmpty@]")))
         End If
@@ -157,21 +157,21 @@ Friend Class DataValidator
     End Select
     ' Column numbers are required only when columns are explicitly included or excluded.
     Select Case pElement.ColumnSelector
-      Case TableReportElementStructure.TableReportElementColumnSelector.Include, TableReportElementStructure.TableReportElementColumnSelector.Exclude
+      Case TableReportElementStructure.TableReportElementColumnSelector.IncludeSpecified, TableReportElementStructure.TableReportElementColumnSelector.ExcludeSpecified
         If pElement.ColumnNumbers Is Nothing Then
           pMessages.Add(New ValidationMessage(My.Resources.Image_Exception_016, pElement, RuntimeContext.Localize("[@Designer.Phrase.Validator.Message.TableReportElement.ColumnNumbersCannotBeEmpty@]")))
         End If
     End Select
-    ' Both Fixed and Expression widths need a ColumnWidth value.
+    ' Both Pixels and Percentage widths need a ColumnWidth value.
     Select Case pElement.ColumnWidthType
-      Case TableReportElementStructure.TableReportElementColumnWidthType.Fixed, TableReportElementStructure.TableReportElementColumnWidthType.Expression
+      Case TableReportElementStructure.TableReportElementColumnWidthType.Pixels, TableReportElementStructure.TableReportElementColumnWidthType.Percentage
         If pElement.ColumnWidth Is Nothing Then
           pMessages.Add(New ValidationMessage(My.Resources.Image_Exception_016, pElement, RuntimeContext.Localize("[@Designer.Phrase.Validator.Message.TableReportElement.ColumnWidthsCannotBeEmpty@]")))
         End If
     End Select
-    ' Only expression-based row heights need a RowHeight value.
+    ' Only Pixels row heights need a RowHeight value.
     Select Case pElement.RowHeightType
-      Case TableReportElementStructure.TableReportElementRowHeightType.Expression
+      Case TableReportElementStructure.TableReportElementRowHeightType.Pixels
         If pElement.RowHeight Is Nothing Then
           pMessages.Add(New ValidationMessage(My.Resources.Image_Exception_016, pElement, RuntimeContext.Localize("[@Designer.Phrase.Validator.Message.TableReportElement.RowHeightsCannotBeEmpty@]")))
         End If

@@ -12,7 +12,7 @@ Friend Class ImageSupporter
   Friend Shared Function ConvertToImage(ByVal pContent() As Byte) As Image
     ' The MemoryStream wraps the array and is disposed when this method returns. A Nothing array
     ' throws ArgumentNullException.
-    Using Result As New IO.MemoryStream(pContent)
+    Using Result As New System.IO.MemoryStream(pContent)
       Return ImageSupporter.ConvertToImage(Result)
     End Using
   End Function
@@ -22,7 +22,7 @@ Friend Class ImageSupporter
   ''' </summary>
   ''' <param name="pStream">The image to be converted</param>
   ''' <returns>The converted image</returns>
-  Friend Shared Function ConvertToImage(ByVal pStream As IO.Stream) As Image
+  Friend Shared Function ConvertToImage(ByVal pStream As System.IO.Stream) As Image
     ' Image.FromStream throws ArgumentException when the data is not a valid image.
     Return Image.FromStream(pStream)
   End Function
@@ -33,7 +33,7 @@ Friend Class ImageSupporter
   ''' <param name="pContent">The image to be converted</param>
   ''' <returns>The converted image</returns>
   Friend Shared Function ConvertToIcon(ByVal pContent() As Byte) As Icon
-    Using Result As New IO.MemoryStream(pContent)
+    Using Result As New System.IO.MemoryStream(pContent)
       Return ImageSupporter.ConvertToIcon(Result)
     End Using
   End Function
@@ -43,7 +43,7 @@ Friend Class ImageSupporter
   ''' </summary>
   ''' <param name="pStream">The image to be converted</param>
   ''' <returns>The converted image</returns>
-  Friend Shared Function ConvertToIcon(ByVal pStream As IO.Stream) As Icon
+  Friend Shared Function ConvertToIcon(ByVal pStream As System.IO.Stream) As Icon
     ' Invalid icon data makes the Icon constructor throw.
     Return New Icon(pStream)
   End Function

@@ -22,13 +22,13 @@ Namespace Io
         Friend Shared Function GetImage(pFileType As FileType) As Drawing.Image
 
             ' Only the seven types listed here have an icon. Any other value,
-            ' MicrosoftExcelWorkbookMacro included, throws instead of returning Nothing.
+            ' MicrosoftExcelMacroEnabledWorkbook included, throws instead of returning Nothing.
             Select Case pFileType
 
-                Case FileType.Pdf
+                Case FileType.AdobePdfDocument
                     Return My.Resources.Image_Pdf_016
 
-                Case FileType.HtmlPage
+                Case FileType.HtmlDocument
                     Return My.Resources.Image_HtmlPage_016
 
                 Case FileType.MicrosoftExcelWorkbook
@@ -40,10 +40,10 @@ Namespace Io
                 Case FileType.MicrosoftWordDocument
                     Return My.Resources.Image_MicrosoftWord_016
 
-                Case FileType.Csv
+                Case FileType.CsvFile
                     Return My.Resources.Image_Csv_016
 
-                Case FileType.Xml
+                Case FileType.XmlFile
                     Return My.Resources.Image_Xml_016
 
                 Case Else
@@ -65,19 +65,19 @@ Namespace Io
             ' string, so a caller appending it gets a name with no extension.
             Select Case pFileType
 
-                Case FileType.Pdf
+                Case FileType.AdobePdfDocument
                     Return ".pdf"
 
-                Case FileType.Csv
+                Case FileType.CsvFile
                     Return ".csv"
 
-                Case FileType.HtmlPage
+                Case FileType.HtmlDocument
                     Return ".htm"
 
                 Case FileType.MicrosoftExcelWorkbook
                     Return ".xlsx"
 
-                Case FileType.MicrosoftExcelWorkbookMacro
+                Case FileType.MicrosoftExcelMacroEnabledWorkbook
                     Return ".xlsm"
 
                 Case FileType.MicrosoftPowerPointPresentation
@@ -86,7 +86,7 @@ Namespace Io
                 Case FileType.MicrosoftWordDocument
                     Return ".docx"
 
-                Case FileType.Xml
+                Case FileType.XmlFile
                     Return ".xml"
 
                 Case Else
@@ -289,7 +289,7 @@ Namespace Io
             If contentTypes.Contains("application/vnd.ms-excel.sheet.macroEnabled.main+xml") Then
                 ' Only the macro-enabled main part type leads to the .xlsm type; any other content
                 ' counts as a plain workbook.
-                Return FileType.MicrosoftExcelWorkbookMacro
+                Return FileType.MicrosoftExcelMacroEnabledWorkbook
             Else
                 Return FileType.MicrosoftExcelWorkbook
             End If
@@ -697,13 +697,13 @@ Namespace Io
                 Select Case Data.DataContext.TemplateBasedReport.GetType
 
                     Case GetType(CsvReportStructure)
-                        Return FileType.Csv
+                        Return FileType.CsvFile
 
                     Case GetType(HtmlReportStructure)
-                        Return FileType.HtmlPage
+                        Return FileType.HtmlDocument
 
                     Case GetType(XmlReportStructure)
-                        Return FileType.Xml
+                        Return FileType.XmlFile
 
                     Case GetType(MicrosoftWordReportStructure)
                         Return FileType.MicrosoftWordDocument

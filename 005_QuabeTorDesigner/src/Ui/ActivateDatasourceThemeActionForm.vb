@@ -82,7 +82,7 @@ Friend Class ActivateDatasourceThemeActionForm
             With DatasourceFld
                 .ClearItems()
                 For Each qDatasource In (From qItem In DataContext.Datasources
-                                         Where qItem Is DataContext.Datasources
+                                         Where qItem.HasFeatures(DatasourceFeature.Themes)
                                          Order By qItem.Name)
                     ' The item value is the datasource Id; SaveEntityStructure reads it back as a
                     ' Guid.

@@ -6,12 +6,12 @@ Partial Friend Class BrowseDatasourceFieldForm
     Inherits BaseForm
 
 #Region "Properties"
-    Private m_RequiredFeatures() As Interop.DatasourceFeature = {}
-    Friend Property RequiredFeatures() As Interop.DatasourceFeature()
+    Private m_RequiredFeatures() As QuabeTor.Interop.DatasourceFeature = {}
+    Friend Property RequiredFeatures() As QuabeTor.Interop.DatasourceFeature()
         Get
             Return Me.m_RequiredFeatures
         End Get
-        Set(value As Interop.DatasourceFeature())
+        Set(value As QuabeTor.Interop.DatasourceFeature())
             ' Initialize runs ReloadItems, so the list is rebuilt at once for the new features.
             Me.m_RequiredFeatures = value
             Me.Initialize()
@@ -120,8 +120,8 @@ Partial Friend Class BrowseDatasourceFieldForm
 
                                 ' Keep this key equal to the one re-added in PerformLayouting, or
                                 ' rows show no icon.
-                                .Tag = New Interop.DatasourceFieldReferenceStructure
-                                With DirectCast(.Tag, Interop.DatasourceFieldReferenceStructure)
+                                .Tag = New QuabeTor.Interop.DatasourceFieldReferenceStructure
+                                With DirectCast(.Tag, QuabeTor.Interop.DatasourceFieldReferenceStructure)
                                     .DatasourceId = qDatasourceCache.Datasource.Id
                                     .FieldName = qFieldName
                                 End With
@@ -139,13 +139,13 @@ Partial Friend Class BrowseDatasourceFieldForm
     ''' <summary>
     ''' Stays Nothing unless the dialog closed through OK with one row selected.
     ''' </summary>
-    Protected Friend Value As Interop.DatasourceFieldReferenceStructure = Nothing
+    Protected Friend Value As QuabeTor.Interop.DatasourceFieldReferenceStructure = Nothing
 
     Private Sub OkayBtn_Click(sender As Object, e As EventArgs) Handles OkayBtn.Click
         ' With no selection or several, the click is ignored and the dialog stays open with Value
         ' unchanged.
         If Me.ItemsLvw.SelectedItems.Count = 1 Then
-            Me.Value = DirectCast(Me.ItemsLvw.SelectedItems(0).Tag, Interop.DatasourceFieldReferenceStructure)
+            Me.Value = DirectCast(Me.ItemsLvw.SelectedItems(0).Tag, QuabeTor.Interop.DatasourceFieldReferenceStructure)
 
             Me.DialogResult = DialogResult.OK
             Me.Close()

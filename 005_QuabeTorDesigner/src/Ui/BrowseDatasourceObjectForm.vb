@@ -19,7 +19,7 @@ Friend Class BrowseDatasourceObjectForm
     End Sub
 
     Friend Sub New(pRequiredReportElementTypeName As String, _
-                   pRequiredFeatures As DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType())
+                   ParamArray pRequiredFeatures As DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType())
 
         ' This call is required by the designer.
         InitializeComponent()
@@ -187,9 +187,9 @@ Friend Class BrowseDatasourceObjectForm
                                         ' name lands in the fifth column, under its header.
                                         Case DatasourceObjectStructure.DatasourceObjectParentContainerType.None
                                             .SubItems.Add("-")
-                                        Case DatasourceObjectStructure.DatasourceObjectParentContainerType.Object
+                                        Case DatasourceObjectStructure.DatasourceObjectParentContainerType.Sheet
                                             .SubItems.Add(myObject.ParentContainerName)
-                                        Case DatasourceObjectStructure.DatasourceObjectParentContainerType.Design
+                                        Case DatasourceObjectStructure.DatasourceObjectParentContainerType.CustomFolder
                                             .SubItems.Add(myObject.ParentContainerName)
                                     End Select
 

@@ -94,8 +94,8 @@ Partial Friend Class BrowseDatasourceReportForm
 			' The list is rebuilt on every filter change, which drops any current selection.
 			Me.ItemsLvw.Items.Clear()
 
-			For Each qDatasourceCache In DataContext.DatasourceCaches.OrderBy(Function(qDatasourceCache) qDatasourceCache.Datasource.Name)
-				For Each qReport In qDatasourceCache.Reports.Select(Function(qReport) qReport).OrderBy(Function(qReport) qReport.Name)
+			For Each qDatasourceCache In DataContext.DatasourceCaches.OrderBy(Function(q) q.Datasource.Name)
+				For Each qReport In qDatasourceCache.Reports.Select(Function(q) q).OrderBy(Function(q) q.Name)
 					If (lFilter = String.Empty OrElse qDatasourceCache.Datasource.Name.ToLower().Contains(lFilter) OrElse qReport.Name.ToLower().Contains(lFilter) OrElse qReport.ReportId.ToLower().Contains(lFilter)) Then
 						lItem = New ListViewItem()
 						lItem.Text = (Space(1) & qReport.Name)

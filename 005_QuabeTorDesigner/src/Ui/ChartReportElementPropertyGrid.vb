@@ -2,9 +2,9 @@ Namespace Ui
 Partial Class ChartReportElementPropertyGrid
     Inherits PropertyGrid
 
-    Private ReadOnly Property ChartElement As Interop.ChartReportElementStructure
+    Private ReadOnly Property ChartElement As QuabeTor.Interop.ChartReportElementStructure
         Get
-            Return Entity.CastAs(Of Interop.ChartReportElementStructure)()
+            Return Entity.CastAs(Of QuabeTor.Interop.ChartReportElementStructure)()
         End Get
     End Property
 
@@ -25,22 +25,22 @@ Partial Class ChartReportElementPropertyGrid
         ' through 1.5.
         ContentCtg_ScaleFld.Value = CInt(Decimal.Multiply(ChartElement.ScaleFactor, 100))
         ContentCtg_ShowTitleFld.Value = ChartElement.ShowTitle
-        TrueChartParametersCtg_TrueChartParametersFld.Value = ChartElement.ExtractionParametersCollection.GetExtractionParameters(Of Interop.TrueChartGraphicExtractionParametersStructure)()
+        TrueChartParametersCtg_TrueChartParametersFld.Value = ChartElement.ExtractionParametersCollection.GetExtractionParameters(Of QuabeTor.Interop.TrueChartGraphicExtractionParametersStructure)()
         CroppingCtg_CroppingSettingsFld.Value = ChartElement.CroppingSettings
 
         ' This matches the exact runtime type, so a report of a derived type matches no case and
         ' the exclusion editors stay unloaded.
         Select Case Data.DataContext.Report.GetType()
-            Case GetType(Interop.HtmlReportStructure)
+            Case GetType(QuabeTor.Interop.HtmlReportStructure)
                 ' The cast fails if the stored exclusion settings are not of the type that belongs
                 ' to this report format.
-                ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.Value = CType(CType(ChartElement, Interop.VisualizationReportElementStructure).ExclusionSettings, Interop.HtmlReportVisualizationReportElementExclusionSettingsStructure)
-            Case GetType(Interop.MicrosoftExcelReportStructure)
-                ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.Value = CType(CType(ChartElement, Interop.VisualizationReportElementStructure).ExclusionSettings, Interop.MicrosoftExcelReportVisualizationReportElementExclusionSettingsStructure)
-            Case GetType(Interop.MicrosoftPowerPointReportStructure)
-                ExclusionSettingsCtg_MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsFld.Value = CType(CType(ChartElement, Interop.VisualizationReportElementStructure).ExclusionSettings, Interop.MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsStructure)
-            Case GetType(Interop.MicrosoftWordReportStructure)
-                ExclusionSettingsCtg_MicrosoftWordReportVisualizationReportElementExclusionSettingsFld.Value = CType(CType(ChartElement, Interop.VisualizationReportElementStructure).ExclusionSettings, Interop.MicrosoftWordReportVisualizationReportElementExclusionSettingsStructure)
+                ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.Value = CType(CType(ChartElement, QuabeTor.Interop.VisualizationReportElementStructure).ExclusionSettings, QuabeTor.Interop.HtmlReportVisualizationReportElementExclusionSettingsStructure)
+            Case GetType(QuabeTor.Interop.MicrosoftExcelReportStructure)
+                ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.Value = CType(CType(ChartElement, QuabeTor.Interop.VisualizationReportElementStructure).ExclusionSettings, QuabeTor.Interop.MicrosoftExcelReportVisualizationReportElementExclusionSettingsStructure)
+            Case GetType(QuabeTor.Interop.MicrosoftPowerPointReportStructure)
+                ExclusionSettingsCtg_MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsFld.Value = CType(CType(ChartElement, QuabeTor.Interop.VisualizationReportElementStructure).ExclusionSettings, QuabeTor.Interop.MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsStructure)
+            Case GetType(QuabeTor.Interop.MicrosoftWordReportStructure)
+                ExclusionSettingsCtg_MicrosoftWordReportVisualizationReportElementExclusionSettingsFld.Value = CType(CType(ChartElement, QuabeTor.Interop.VisualizationReportElementStructure).ExclusionSettings, QuabeTor.Interop.MicrosoftWordReportVisualizationReportElementExclusionSettingsStructure)
         End Select
     End Sub
 
@@ -56,7 +56,7 @@ Partial Class ChartReportElementPropertyGrid
         ChartElement.ShowTitle = ContentCtg_ShowTitleFld.Value
         ' Existing parameters are removed first so that switching to a data source object without
         ' this feature does not keep old parameters on the element.
-        ChartElement.ExtractionParametersCollection.RemoveExtractionParameters(Of Interop.TrueChartGraphicExtractionParametersStructure)()
+        ChartElement.ExtractionParametersCollection.RemoveExtractionParameters(Of QuabeTor.Interop.TrueChartGraphicExtractionParametersStructure)()
         ' This checks the data source object in the editor, which matches the value saved a few
         ' lines above.
         If CurrentlySupportsTrueChartExtractionParameters() Then
@@ -67,13 +67,13 @@ Partial Class ChartReportElementPropertyGrid
         ' Only the editor for the current report format is visible, and only its value is written
         ' back.
         Select Case Data.DataContext.Report.GetType()
-            Case GetType(Interop.HtmlReportStructure)
+            Case GetType(QuabeTor.Interop.HtmlReportStructure)
                 ChartElement.ExclusionSettings = ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.Value
-            Case GetType(Interop.MicrosoftExcelReportStructure)
+            Case GetType(QuabeTor.Interop.MicrosoftExcelReportStructure)
                 ChartElement.ExclusionSettings = ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.Value
-            Case GetType(Interop.MicrosoftPowerPointReportStructure)
+            Case GetType(QuabeTor.Interop.MicrosoftPowerPointReportStructure)
                 ChartElement.ExclusionSettings = ExclusionSettingsCtg_MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsFld.Value
-            Case GetType(Interop.MicrosoftWordReportStructure)
+            Case GetType(QuabeTor.Interop.MicrosoftWordReportStructure)
                 ChartElement.ExclusionSettings = ExclusionSettingsCtg_MicrosoftWordReportVisualizationReportElementExclusionSettingsFld.Value
         End Select
     End Sub
@@ -83,7 +83,7 @@ Partial Class ChartReportElementPropertyGrid
     End Function
 
     Private Function CurrentlySupportsShownOrHiddenTitle() As Boolean
-        Dim objObject As Interop.DatasourceObjectStructure = Nothing
+        Dim objObject As QuabeTor.Interop.DatasourceObjectStructure = Nothing
 
         objObject = ContentCtg_DatasourceObjectFld.GetDatasourceObject()
         ' With no data source object selected, both the title checkbox and the TrueChart category
@@ -94,23 +94,23 @@ Partial Class ChartReportElementPropertyGrid
 
         If CurrentlySupportsTrueChartExtractionParameters() Then
             ' When any extraction mode other than None is chosen, the title checkbox is hidden.
-            If TrueChartParametersCtg_TrueChartParametersFld.Value.ExtractionMode <> Interop.TrueChartGraphicExtractionParametersStructure.TrueChartGraphicExtractionMode.None Then
+            If TrueChartParametersCtg_TrueChartParametersFld.Value.ExtractionMode <> QuabeTor.Interop.TrueChartGraphicExtractionParametersStructure.TrueChartGraphicExtractionMode.ExtractFullChart Then
                 Return False
             End If
         End If
 
-        Return objObject.Type.SupportsFeature(Interop.DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.TITLE_EXTRACTION)
+        Return objObject.Type.SupportsFeature(QuabeTor.Interop.DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.HasHideableTitle)
     End Function
 
     Private Function CurrentlySupportsTrueChartExtractionParameters() As Boolean
-        Dim objObject As Interop.DatasourceObjectStructure = Nothing
+        Dim objObject As QuabeTor.Interop.DatasourceObjectStructure = Nothing
 
         objObject = ContentCtg_DatasourceObjectFld.GetDatasourceObject()
         If objObject Is Nothing Then
             Return False
         End If
 
-        Return objObject.Type.SupportsFeature(Interop.DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.TRUECHART_GRAPHIC_EXTRACTION_PARAMETERS)
+        Return objObject.Type.SupportsFeature(QuabeTor.Interop.DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.SupportsTrueChartSubChartExtraction)
     End Function
 
     Friend Overrides Sub UpdateUi()
@@ -121,10 +121,10 @@ Partial Class ChartReportElementPropertyGrid
         ContentCtg_ShowTitleFld.Visible = CurrentlySupportsShownOrHiddenTitle()
         TrueChartParametersCtg.Visible = CurrentlySupportsTrueChartExtractionParameters()
 
-        ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.Visible = TypeOf Data.DataContext.Report Is Interop.HtmlReportStructure
-        ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.Visible = TypeOf Data.DataContext.Report Is Interop.MicrosoftExcelReportStructure
-        ExclusionSettingsCtg_MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsFld.Visible = TypeOf Data.DataContext.Report Is Interop.MicrosoftPowerPointReportStructure
-        ExclusionSettingsCtg_MicrosoftWordReportVisualizationReportElementExclusionSettingsFld.Visible = TypeOf Data.DataContext.Report Is Interop.MicrosoftWordReportStructure
+        ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.Visible = TypeOf Data.DataContext.Report Is QuabeTor.Interop.HtmlReportStructure
+        ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.Visible = TypeOf Data.DataContext.Report Is QuabeTor.Interop.MicrosoftExcelReportStructure
+        ExclusionSettingsCtg_MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsFld.Visible = TypeOf Data.DataContext.Report Is QuabeTor.Interop.MicrosoftPowerPointReportStructure
+        ExclusionSettingsCtg_MicrosoftWordReportVisualizationReportElementExclusionSettingsFld.Visible = TypeOf Data.DataContext.Report Is QuabeTor.Interop.MicrosoftWordReportStructure
     End Sub
 
     ''' <summary>

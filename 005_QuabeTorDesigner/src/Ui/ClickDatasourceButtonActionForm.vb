@@ -51,7 +51,7 @@ Partial Friend Class ClickDatasourceButtonActionForm : Inherits EntityForm
         Me.ButtonLbl.Text = RuntimeContext.Localize("[@Designer.Ui.ClickDatasourceButtonActionForm.ButtonField.Title@]:")
         ' Only TriggerDatasourceObject is required here. The initialize form requires
         ' InitializeDatasourceObject instead.
-        Me.ButtonFld.RequiredFeatures.Add(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.TriggerDatasourceObject)
+        Me.ButtonFld.RequiredFeatures.Add(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.SupportsClicking)
 
         MyBase.Initialize()
         ' Initialize ←

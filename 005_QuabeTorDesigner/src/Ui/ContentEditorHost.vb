@@ -228,7 +228,7 @@ Friend Partial Class ContentEditorHost
 
                     Select Case lFileType
                         Case FileType.MicrosoftExcelWorkbook : lImageKey = "Image.MicrosoftExcel.016"
-                        Case FileType.MicrosoftExcelWorkbookWithMacros : lImageKey = "Image.MicrosoftExcelWithMacros.016"
+                        Case FileType.MicrosoftExcelMacroEnabledWorkbook : lImageKey = "Image.MicrosoftExcelWithMacros.016"
                     End Select
 
                     lContentEditor = New MicrosoftOfficeTemplateContentEditor()

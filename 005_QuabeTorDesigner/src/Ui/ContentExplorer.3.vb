@@ -95,12 +95,12 @@ Namespace Ui
         MainTab_ReportTpg_ReportElementGroupCmn_NewRepeaterElementItm.Visible = DataContext.SupportsRepeaterElements()
         MainTab_ReportTpg_TemplateCmn.Font = MenuItemFont
         ' Preview items appear only for file types the report lists as supported.
-        MainTab_ReportTpg_TemplateCmn_CreateAdobePdfPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.AdobePdfFile)
-        MainTab_ReportTpg_TemplateCmn_CreateHtmlPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.HtmlFile)
-        MainTab_ReportTpg_TemplateCmn_CreateMicrosoftExcelPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.MicrosoftExcelFile)
-        MainTab_ReportTpg_TemplateCmn_CreateMicrosoftExcelWithMacrosPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.MicrosoftExcelWithMacrosFile)
-        MainTab_ReportTpg_TemplateCmn_CreateMicrosoftPowerPointPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.MicrosoftPowerPointFile)
-        MainTab_ReportTpg_TemplateCmn_CreateMicrosoftWordPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.MicrosoftWordFile)
+        MainTab_ReportTpg_TemplateCmn_CreateAdobePdfPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.AdobePdfDocument)
+        MainTab_ReportTpg_TemplateCmn_CreateHtmlPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.HtmlDocument)
+        MainTab_ReportTpg_TemplateCmn_CreateMicrosoftExcelPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.MicrosoftExcelWorkbook)
+        MainTab_ReportTpg_TemplateCmn_CreateMicrosoftExcelWithMacrosPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.MicrosoftExcelMacroEnabledWorkbook)
+        MainTab_ReportTpg_TemplateCmn_CreateMicrosoftPowerPointPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.MicrosoftPowerPointPresentation)
+        MainTab_ReportTpg_TemplateCmn_CreateMicrosoftWordPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.MicrosoftWordDocument)
         MainTab_ReportTpg_TemplateCmn_CreateCsvPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.CsvFile)
         MainTab_ReportTpg_TemplateCmn_CreateXmlPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes().Contains(FileType.XmlFile)
         ' TemplateBasedReport is read only when templates are supported.

@@ -186,10 +186,10 @@ Partial Class ContentExplorer
 
         Select Case IoSupporter.GetMicrosoftExcelWorkbookFileType(pTemplate)
 
-          Case FileType.MicrosoftExcel
+          Case FileType.MicrosoftExcelWorkbook
             Return My.Resources.Image_MicrosoftExcel_016
 
-          Case FileType.MicrosoftExcelWithMacros
+          Case FileType.MicrosoftExcelMacroEnabledWorkbook
             Return My.Resources.Image_MicrosoftExcelWithMacros_016
 
         End Select
@@ -368,7 +368,7 @@ Partial Class ContentExplorer
         ' initializer can still change it.
         With NewElement.CastAs(Of TableReportElementStructure)()
           .CellSettings.Add(New TableReportElementDataTableCellSettingsStructure)
-          .CellSettings.Last.Selector = TableReportElementDataTableCellSettingsStructure.TableReportElementDataTableCellSettingsCellSelector.Conditional
+          .CellSettings.Last.Selector = TableReportElementDataTableCellSettingsStructure.TableReportElementDataTableCellSettingsCellSelector.ByCustomCondition
         End With
       End If
 

@@ -87,11 +87,11 @@ Partial Friend Class ContentExplorer
                     datasourceContainers.Clear()
                     ' Folder-type objects are registered first, keyed by ObjectId, and carry their
                     ' own DatasourceObject. A repeated ObjectId makes Add throw.
-                    For Each datasourceContainer In datasourceCache.Objects.Select(Function(qObject) qObject).Where(Function(qObject) qObject.ContainerType = DatasourceObjectStructure.DatasourceObjectContainerType.Folder)
+                    For Each datasourceContainer In datasourceCache.Objects.Select(Function(qObject) qObject).Where(Function(qObject) qObject.ContainerType = DatasourceObjectStructure.DatasourceObjectContainerType.Sheet)
                         datasourceContainers.Add(datasourceContainer.ObjectId, New DatasourceBrowser_DatasourceContainerInfo)
                         With datasourceContainers(datasourceContainer.ObjectId)
                             .Name = datasourceContainer.Name
-                            .Type = DatasourceObjectStructure.DatasourceObjectParentContainerType.Folder
+                            .Type = DatasourceObjectStructure.DatasourceObjectParentContainerType.Sheet
                             .DatasourceId = datasourceCache.Datasource.Id
                             .DatasourceObject = datasourceContainer
                         End With
@@ -115,8 +115,8 @@ Partial Friend Class ContentExplorer
                         datasourceContainerNode = New TreeNode
                         With datasourceContainerNode
                             Select Case datasourceContainer.Value.Type
-                                Case DatasourceObjectStructure.DatasourceObjectParentContainerType.Folder : .Image = datasourceFolderImage
-                                Case DatasourceObjectStructure.DatasourceObjectParentContainerType.Table : .Image = datasourceTableFolderImage
+                                Case DatasourceObjectStructure.DatasourceObjectParentContainerType.Sheet : .Image = datasourceFolderImage
+                                Case DatasourceObjectStructure.DatasourceObjectParentContainerType.CustomFolder : .Image = datasourceTableFolderImage
                             End Select
                             .Text = datasourceContainer.Value.Name
                             .Tag = datasourceContainer.Value

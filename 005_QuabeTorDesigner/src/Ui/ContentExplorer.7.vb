@@ -12,7 +12,7 @@ Namespace Ui
     Partial Friend Class ContentExplorer
         Inherits BaseControl
 
-        Private Sub MainTab_ReportTpg_ContentTvw_SelectedNodeChanged()
+        Private Sub MainTab_ReportTpg_ContentTvw_SelectedNodeChanged() Handles MainTab_ReportTpg_ContentTvw.SelectedNodeChanged
             Using DataContext.CreateLock()
                 ' With no selection, or an untagged node, no grid and no object are activated.
                 If MainTab_ReportTpg_ContentTvw.SelectedNode Is Nothing OrElse MainTab_ReportTpg_ContentTvw.SelectedNode.Tag Is Nothing Then
@@ -78,7 +78,7 @@ Namespace Ui
         ''' group and element menus receive the tree node instead. Menu handlers must read Tag
         ''' accordingly; the parameter and module delete handlers rely on the model object.
         ''' </summary>
-        Private Sub MainTab_ReportTpg_ContentTvw_NodeRightClicked(ByVal pNode As TreeNode, ByVal pClickLocation As Point)
+        Private Sub MainTab_ReportTpg_ContentTvw_NodeRightClicked(ByVal pNode As TreeNode, ByVal pClickLocation As Point) Handles MainTab_ReportTpg_ContentTvw.NodeRightClicked
 
             ' Folder nodes are recognised by reference identity, not by their tag.
             If pNode Is ReportTreeViewParametersFolderNode Then
@@ -118,7 +118,7 @@ Namespace Ui
             End If
         End Sub
 
-        Private Sub MainTab_ReportTpg_ContentTvw_NodeDoubleClicked(ByVal pNode As TreeNode)
+        Private Sub MainTab_ReportTpg_ContentTvw_NodeDoubleClicked(ByVal pNode As TreeNode) Handles MainTab_ReportTpg_ContentTvw.NodeDoubleClicked
             ' Only modules and templates open a content editor; double-clicking any other node
             ' does nothing.
             If pNode.Tag IsNot Nothing AndAlso TypeOf pNode.Tag Is LocalModuleStructure Then
@@ -134,7 +134,7 @@ Namespace Ui
         ''' Untagged nodes and any tag that is not a ReportElementStructure refuse to drag, so
         ''' folders, parameters, modules and templates stay in place.
         ''' </summary>
-        Private Sub MainTab_ReportTpg_ContentTvw_NodeAllowDrag(ByVal pNode As TreeNode, ByRef pAllow As Boolean)
+        Private Sub MainTab_ReportTpg_ContentTvw_NodeAllowDrag(ByVal pNode As TreeNode, ByRef pAllow As Boolean) Handles MainTab_ReportTpg_ContentTvw.NodeAllowDrag
 
             If pNode.Tag Is Nothing OrElse Not TypeOf pNode.Tag Is ReportElementStructure Then
                 pAllow = False
@@ -144,7 +144,7 @@ Namespace Ui
 
         End Sub
 
-        Private Sub MainTab_ReportTpg_ContentTvw_NodeAllowDrop(ByVal pDraggedNode As TreeNode, ByVal pDroppedNode As TreeNode, ByRef pAllow As Boolean)
+        Private Sub MainTab_ReportTpg_ContentTvw_NodeAllowDrop(ByVal pDraggedNode As TreeNode, ByVal pDroppedNode As TreeNode, ByRef pAllow As Boolean) Handles MainTab_ReportTpg_ContentTvw.NodeAllowDrop
 
             'Do not allow dropping on itself
             If pDroppedNode Is pDraggedNode Then
@@ -169,7 +169,7 @@ Namespace Ui
             End If
         End Sub
 
-        Private Sub MainTab_ReportTpg_ContentTvw_NodeDragged(ByVal pNode As TreeNode)
+        Private Sub MainTab_ReportTpg_ContentTvw_NodeDragged(ByVal pNode As TreeNode) Handles MainTab_ReportTpg_ContentTvw.NodeDragged
 
             Dim vImage As Image = Nothing
             Dim vHtml As String = String.Empty
@@ -367,7 +367,7 @@ Namespace Ui
             End If
         End Sub
 
-        Private Sub MainTab_ReportTpg_ContentTvw_NodeDropped(ByVal pDraggedNode As TreeNode, ByVal pDroppedNode As TreeNode)
+        Private Sub MainTab_ReportTpg_ContentTvw_NodeDropped(ByVal pDraggedNode As TreeNode, ByVal pDroppedNode As TreeNode) Handles MainTab_ReportTpg_ContentTvw.NodeDropped
             Using DataContext.CreateLock()
                 'Remove dragged element from parent
                 If MainTab_ReportTpg_ContentTvw.GetParentNode(pDraggedNode) Is ReportTreeViewElementsFolderNode Then
@@ -396,7 +396,7 @@ Namespace Ui
             End Using
         End Sub
 
-        Private Sub MainTab_ReportTpg_ParameterCmn_DeleteParameterItm_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Private Sub MainTab_ReportTpg_ParameterCmn_DeleteParameterItm_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MainTab_ReportTpg_ParameterCmn_DeleteParameterItm.Click
             Using DataContext.CreateLock()
                 ' Tag holds the ParameterStructure stored when the menu was opened on right-click.
                 DataContext.Report.Parameters.Remove(MainTab_ReportTpg_ParameterCmn.Tag)
@@ -409,7 +409,7 @@ Namespace Ui
             End Using
         End Sub
 
-        Private Sub MainTab_ReportTpg_ParametersCmn_NewParameterItm_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Private Sub MainTab_ReportTpg_ParametersCmn_NewParameterItm_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MainTab_ReportTpg_ParametersCmn_NewParameterItm.Click
             ' Declared outside the Using so the new parameter can still be located in the rebuilt
             ' tree after the lock is released.
             Dim vParameter As ParameterStructure = Nothing
@@ -430,7 +430,7 @@ Namespace Ui
             MainTab_ReportTpg_ContentTvw.SelectedNode = MainTab_ReportTpg_ContentTvw.GetNodeByTag(vParameter)
         End Sub
 
-        Private Sub MainTab_ReportTpg_ModuleCmn_DeleteModuleItm_Click(ByVal sender As Object, ByVal e As EventArgs)
+        Private Sub MainTab_ReportTpg_ModuleCmn_DeleteModuleItm_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MainTab_ReportTpg_ModuleCmn_DeleteModuleItm.Click
             Using DataContext.CreateLock()
                 ' Tag holds the LocalModuleStructure stored when the menu was opened on
                 ' right-click.

@@ -10,17 +10,6 @@ Namespace Ui
 Partial Friend Class ContentExplorer
     Inherits BaseControl
 
-    ''' <summary>
-    ''' Section folder nodes. Handlers expand them after adding items and select them when the
-    ''' selected item is deleted.
-    ''' </summary>
-    Friend ReportTreeViewModulesFolderNode As TreeNode
-    Friend ReportTreeViewTemplatesFolderNode As TreeNode
-    Friend ReportTreeViewElementsFolderNode As TreeNode
-
-    Private ActiveReportPropertyGrid As PropertyGrid
-    Private ContentEditorHost As ContentEditorHost
-
 #Region "Modules"
 
 #Region "Commands"
@@ -151,7 +140,7 @@ Partial Friend Class ContentExplorer
     Private Sub MainTab_ReportTpg_TemplateCmn_CreateAdobePdfPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTab_ReportTpg_TemplateCmn_CreateAdobePdfPreviewItm.Click
         ' The template is passed to the preview by its Name, not by object. The other preview
         ' handlers do the same.
-        RuntimeContext.MainForm.CreatePreview(FileType.AdobePdf, True, CType(MainTab_ReportTpg_TemplateCmn.Tag, ReportTemplateStructure).Name)
+        RuntimeContext.MainForm.CreatePreview(FileType.AdobePdfDocument, True, CType(MainTab_ReportTpg_TemplateCmn.Tag, ReportTemplateStructure).Name)
     End Sub
 
 #End Region
@@ -191,7 +180,7 @@ Partial Friend Class ContentExplorer
 #Region "HTML"
 
     Private Sub MainTab_ReportTpg_TemplateCmn_CreateHtmlPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTab_ReportTpg_TemplateCmn_CreateHtmlPreviewItm.Click
-        RuntimeContext.MainForm.CreatePreview(FileType.Html, True, CType(MainTab_ReportTpg_TemplateCmn.Tag, ReportTemplateStructure).Name)
+        RuntimeContext.MainForm.CreatePreview(FileType.HtmlDocument, True, CType(MainTab_ReportTpg_TemplateCmn.Tag, ReportTemplateStructure).Name)
     End Sub
 
 #End Region
@@ -199,7 +188,7 @@ Partial Friend Class ContentExplorer
 #Region "CSV"
 
     Private Sub MainTab_ReportTpg_TemplateCmn_CreateCsvPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTab_ReportTpg_TemplateCmn_CreateCsvPreviewItm.Click
-        RuntimeContext.MainForm.CreatePreview(FileType.Csv, True, CType(MainTab_ReportTpg_TemplateCmn.Tag, ReportTemplateStructure).Name)
+        RuntimeContext.MainForm.CreatePreview(FileType.CsvFile, True, CType(MainTab_ReportTpg_TemplateCmn.Tag, ReportTemplateStructure).Name)
     End Sub
 
 #End Region
@@ -207,7 +196,7 @@ Partial Friend Class ContentExplorer
 #Region "XML"
 
     Private Sub MainTab_ReportTpg_TemplateCmn_CreateXmlPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTab_ReportTpg_TemplateCmn_CreateXmlPreviewItm.Click
-        RuntimeContext.MainForm.CreatePreview(FileType.Xml, True, CType(MainTab_ReportTpg_TemplateCmn.Tag, ReportTemplateStructure).Name)
+        RuntimeContext.MainForm.CreatePreview(FileType.XmlFile, True, CType(MainTab_ReportTpg_TemplateCmn.Tag, ReportTemplateStructure).Name)
     End Sub
 
 #End Region

@@ -66,7 +66,7 @@ Partial Class ContentExplorer : Inherits BaseControl
         ' AndAlso short-circuits, so DatasourceObject.Type is read only when IsDatasourceObject is
         ' true. A container without a datasource object shows neither item.
         MainTab_DatasourceBrowserTpg_ContainerCmn_NewChartElementItm.Visible = (DataContext.SupportsTableElements AndAlso DataContext.SupportsChartElements AndAlso qContainer.IsDatasourceObject AndAlso qContainer.DatasourceObject.Type.VisualizationReportElementTypeNames.Contains("ChartReportElement"))
-        MainTab_DatasourceBrowserTpg_ContainerCmn_NewExpressionElementWithObjectTitleItm.Visible = (DataContext.SupportsExpressionElements AndAlso qContainer.IsDatasourceObject AndAlso qContainer.DatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.HasObjectTitle))
+        MainTab_DatasourceBrowserTpg_ContainerCmn_NewExpressionElementWithObjectTitleItm.Visible = (DataContext.SupportsExpressionElements AndAlso qContainer.IsDatasourceObject AndAlso qContainer.DatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.HasTitle))
         MainTab_DatasourceBrowserTpg_ContainerCmn.Tag = pNode.Tag
         ' This runs after the Visible flags are set, so the layout works on the final set of
         ' items.
@@ -80,7 +80,7 @@ Partial Class ContentExplorer : Inherits BaseControl
         ' this line throws.
         MainTab_DatasourceBrowserTpg_ObjectCmn_NewChartElementItm.Visible = DataContext.SupportsTemplates AndAlso DataContext.SupportsChartElements AndAlso qObject.DatasourceObject.Type.VisualizationReportElementTypeNames.Contains("ChartReportElement")
         MainTab_DatasourceBrowserTpg_ObjectCmn_NewTableElementItm.Visible = DataContext.SupportsTemplates AndAlso DataContext.SupportsTableElements AndAlso qObject.DatasourceObject.Type.VisualizationReportElementTypeNames.Contains("TableReportElement")
-        MainTab_DatasourceBrowserTpg_ObjectCmn_NewExpressionElementWithObjectTitleItm.Visible = (DataContext.SupportsExpressionElements AndAlso qObject.DatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.HasObjectTitle))
+        MainTab_DatasourceBrowserTpg_ObjectCmn_NewExpressionElementWithObjectTitleItm.Visible = (DataContext.SupportsExpressionElements AndAlso qObject.DatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.HasTitle))
         MainTab_DatasourceBrowserTpg_ObjectCmn.Tag = pNode.Tag
         UiSupporter.LayoutContextMenu(MainTab_DatasourceBrowserTpg_ObjectCmn, Me.DpiContext)
         MainTab_DatasourceBrowserTpg_ObjectCmn.Show(MainTab_DatasourceBrowserTpg_ContentTvw, pClickLocation)
@@ -224,22 +224,11 @@ Partial Class ContentExplorer : Inherits BaseControl
       qObject = MainTab_DatasourceBrowserTpg_ObjectCmn.Tag
       MainTab.SelectedTab = MainTab_ReportTpg
 
-      ' The datasource name is looked up once, outside the lambda, while the lock is held.
-      Dim qDataSourceId As Guid = qObject.DatasourceId
-      Dim qDataSourceName As String = DataContext.GetDatasource(qDataSourceId).Name
-      ' The two parts are joined into FilterScript below. For example, datasource "Sales" and
-      ' object "Orders" give [Datasource].[Sales].[Object].[Orders].
-      Dim qDataSourceTitle As String = "[Datasource].[" & qDataSourceName
-      Dim qAdditionalString As String = "].[Object].[" & qObject.DatasourceObject.ObjectId & "]"
-
       Report_CreateReportElement(ReportTreeViewElementsFolderNode, GetType(ChartReportElementStructure),
                                  Sub(pElement As ReportElementStructure)
                                    Dim qChartElement As ChartReportElementStructure = pElement.CastAs(Of ChartReportElementStructure)()
                                    qChartElement.Code = GetValidReportElementCode(qObject.DatasourceObject.ObjectId)
                                    qChartElement.Name = qObject.DatasourceObject.Name
-                                   ' Charts created from an object node start with a filter on
-                                   ' that object. Charts created from a container node do not.
-                                   qChartElement.FilterScript = qDataSourceTitle & qAdditionalString
                                    qChartElement.DatasourceObject = New DatasourceObjectReferenceStructure
                                    qChartElement.DatasourceObject.DatasourceId = qObject.DatasourceId
                                    qChartElement.DatasourceObject.ObjectId = qObject.DatasourceObject.ObjectId
@@ -254,19 +243,11 @@ Partial Class ContentExplorer : Inherits BaseControl
       qObject = MainTab_DatasourceBrowserTpg_ObjectCmn.Tag
       MainTab.SelectedTab = MainTab_ReportTpg
 
-      ' This builds the same FilterScript as the object chart handler, so both element types start
-      ' filtered to the chosen object.
-      Dim qDataSourceId As Guid = qObject.DatasourceId
-      Dim qDataSourceName As String = DataContext.GetDatasource(qDataSourceId).Name
-      Dim qDataSourceTitle As String = "[Datasource].[" & qDataSourceName
-      Dim qAdditionalString As String = "].[Object].[" & qObject.DatasourceObject.ObjectId & "]"
-
       Report_CreateReportElement(ReportTreeViewElementsFolderNode, GetType(TableReportElementStructure),
                                  Sub(pElement As ReportElementStructure)
                                    Dim qTableElement As TableReportElementStructure = pElement.CastAs(Of TableReportElementStructure)()
                                    qTableElement.Code = GetValidReportElementCode(qObject.DatasourceObject.ObjectId)
                                    qTableElement.Name = qObject.DatasourceObject.Name
-                                   qTableElement.FilterScript = qDataSourceTitle & qAdditionalString
                                    qTableElement.DatasourceObject = New DatasourceObjectReferenceStructure
                                    qTableElement.DatasourceObject.DatasourceId = qObject.DatasourceId
                                    qTableElement.DatasourceObject.ObjectId = qObject.DatasourceObject.ObjectId
@@ -303,13 +284,13 @@ Partial Class ContentExplorer : Inherits BaseControl
                                    Dim qExpressionElement As ExpressionReportElementStructure = pElement.CastAs(Of ExpressionReportElementStructure)()
                                    ' Variables are referenced by Name, so the element's code and
                                    ' name both come from it.
-                                   qExpressionElement.Code = GetValidReportElementCode(qVariableReference.Name)
-                                   qExpressionElement.Name = qVariableReference.Name
+                                   qExpressionElement.Code = GetValidReportElementCode(qVariableReference.VariableName)
+                                   qExpressionElement.Name = qVariableReference.VariableName
                                    ' For example, variable "Year" in datasource "Sales" gives
                                    ' [Datasource].[Sales].[Variable].[Year].
                                    qExpressionElement.Content =
                                      New ExpressionStructure("[Datasource].[" & DataContext.GetDatasource(qVariableReference.DatasourceId).Name &
-                                              "].[Variable].[" & qVariableReference.Name & "]")
+                                              "].[Variable].[" & qVariableReference.VariableName & "]")
                                  End Sub)
     End Using
   End Sub

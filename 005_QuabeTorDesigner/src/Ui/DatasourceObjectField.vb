@@ -96,7 +96,7 @@ Friend Class DatasourceObjectField
             End Using
             ' A missing datasource or cache blanks its part of the text, but the object id is
             ' always shown.
-            GdiPlusRenderer.RenderText(e.Graphics, New Rectangle(0, 0, ValueCvs.ClientRectangle.Width, ValueCvs.ClientRectangle.Height), GdiPlusText.Parse("<b>" & If(qDatasource Is Nothing, String.Empty, qDatasource.Name) & ":</b>" & If(qDatasourceCache Is Nothing, String.Empty, Space(1) & qDatasourceCache.GetObject(Value.ObjectId).Name) & " (" & Value.ObjectId & ")"), FontManager.GetNormalUiFont(9.75F, FontStyle.Regular), Color.Black, HorizontalContentAlignment.Left, VerticalContentAlignment.Center, False)
+            GdiPlusRenderer.RenderText(e.Graphics, New Rectangle(0, 0, ValueCvs.ClientRectangle.Width, ValueCvs.ClientRectangle.Height), GdiPlusText.Parse("<b>" & If(qDatasource Is Nothing, String.Empty, qDatasource.Name) & ":</b>" & If(qDatasourceCache Is Nothing, String.Empty, Space(1) & qDatasourceCache.GetObject(Value.ObjectId).Name) & " (" & Value.ObjectId & ")"), FontManager.GetNormalUiFont(9.75F, FontStyle.Regular), Color.Black, HorizontalContentAlignment.Left, VerticalContentAlignment.Middle, False)
         End If
     End Sub
 

@@ -10,18 +10,18 @@ Friend Class EntityForm
         End Get
     End Property
 
-    Protected m_Entity As Interop.EntityStructure = Nothing
+    Protected m_Entity As QuabeTor.Interop.EntityStructure = Nothing
 
-    Protected Friend Property Entity() As Interop.EntityStructure
+    Protected Friend Property Entity() As QuabeTor.Interop.EntityStructure
         Get
             Return Me.m_Entity
         End Get
-        Protected Set(ByVal value As Interop.EntityStructure)
+        Protected Set(ByVal value As QuabeTor.Interop.EntityStructure)
             Me.m_Entity = value
         End Set
     End Property
 
-    Private Property OriginalEntity() As Interop.EntityStructure = Nothing
+    Private Property OriginalEntity() As QuabeTor.Interop.EntityStructure = Nothing
 
     Protected Overridable ReadOnly Property PersistEntity() As Boolean
         Get
@@ -32,18 +32,18 @@ Friend Class EntityForm
     Friend Overloads Function ShowDialog() As DialogResult
         ' Subclasses must override EntityStructureType; the default Nothing makes
         ' Activator.CreateInstance throw.
-        Dim lNewEntity As Interop.EntityStructure = Activator.CreateInstance(EntityStructureType)
+        Dim lNewEntity As QuabeTor.Interop.EntityStructure = Activator.CreateInstance(EntityStructureType)
         lNewEntity.Id = Guid.NewGuid()
 
         Return ShowDialog(lNewEntity)
     End Function
 
-    Friend Overloads Function ShowDialog(ByVal pEntity As Interop.EntityStructure) As DialogResult
+    Friend Overloads Function ShowDialog(ByVal pEntity As QuabeTor.Interop.EntityStructure) As DialogResult
         Me.Entity = pEntity
 
         ' The snapshot is taken before the form loads the entity, so Cancel can copy it back onto
         ' the same instance the caller holds.
-        Me.OriginalEntity = CType(Me.Entity.GetClone(), Interop.EntityStructure)
+        Me.OriginalEntity = CType(Me.Entity.GetClone(), QuabeTor.Interop.EntityStructure)
 
         LoadEntityStructure()
 
@@ -108,10 +108,10 @@ Friend Class EntityForm
 
             ' Only subclasses that override PersistEntity and edit a root entity are saved to the
             ' server.
-            If (PersistEntity) AndAlso (TypeOf Entity Is Interop.RootEntityStructure) Then
+            If (PersistEntity) AndAlso (TypeOf Entity Is QuabeTor.Interop.RootEntityStructure) Then
                 Try
                     Using New UiProcessingStatusContext
-                        Runtime.RuntimeContext.ServerConnector.Persist(CType(Entity, Interop.RootEntityStructure))
+                        Runtime.RuntimeContext.ServerConnector.Persist(CType(Entity, QuabeTor.Interop.RootEntityStructure))
                     End Using
                 Catch ex As ServerNotificationException
                     NotificationForm.Show(ex.Notification)

@@ -200,7 +200,7 @@ Friend Class ExpressionEditorForm
                 ' The lock is held while enumerating datasources. Only datasources that support
                 ' expression execution are listed, ordered by name.
                 Using DataContext.CreateLock
-                    For Each lDatasource In (From qDatasource As DatasourceStructure In DataContext.Datasources Select qDatasource Where qDatasource.HasFeatures(DatasourceFeature.ExpressionExecutionSupported) Order By qDatasource.Name)
+                    For Each lDatasource In (From qDatasource As DatasourceStructure In DataContext.Datasources Select qDatasource Where qDatasource.HasFeatures(DatasourceFeature.Expressions) Order By qDatasource.Name)
                         Dim lItem As New ToolStripMenuItem
                         lItem.Text = lDatasource.Name
                         lItem.Image = My.Resources.Image_Datasource_016
@@ -536,7 +536,7 @@ Friend Class ExpressionEditorForm
     End Sub
 
     Private Sub InsertValueCmn_DatasourceObjectTitleItm_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles InsertValueCmn_DatasourceObjectTitleItm.Click
-        Dim lForm As New BrowseDatasourceObjectForm(String.Empty, DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.Name)
+        Dim lForm As New BrowseDatasourceObjectForm(String.Empty, DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.HasTitle)
         If lForm.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Using DataContext.CreateLock
                 ' The object id is inserted as given by the picker, inside the brackets.
@@ -546,7 +546,7 @@ Friend Class ExpressionEditorForm
     End Sub
 
     Private Sub InsertValueCmn_DatasourceObjectVisitorUrlItm_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles InsertValueCmn_DatasourceObjectVisitorUrlItm.Click
-        Dim lForm As New BrowseDatasourceObjectForm(String.Empty, DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.TextBasedIdentifier)
+        Dim lForm As New BrowseDatasourceObjectForm(String.Empty, DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.SupportsVisitorUrl)
         If lForm.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Using DataContext.CreateLock
                 ' This uses the same form as the object title, with VisitorURL as the member.

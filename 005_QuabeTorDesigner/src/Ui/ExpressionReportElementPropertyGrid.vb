@@ -1,4 +1,3 @@
-Imports Interop = QuabeTor.Interop
 Imports QuabeTor.Designer.Runtime
 
 Namespace Ui
@@ -9,9 +8,9 @@ Partial Class ExpressionReportElementPropertyGrid
     ''' Entity is cast again on every access rather than cached, so this always reflects whatever
     ''' Entity currently holds.
     ''' </summary>
-    Private ReadOnly Property ExpressionElement As Interop.ExpressionReportElementStructure
+    Private ReadOnly Property ExpressionElement As QuabeTor.Interop.ExpressionReportElementStructure
         Get
-            Return Entity.CastAs(Of Interop.ExpressionReportElementStructure)()
+            Return Entity.CastAs(Of QuabeTor.Interop.ExpressionReportElementStructure)()
         End Get
     End Property
 
@@ -46,19 +45,19 @@ Partial Class ExpressionReportElementPropertyGrid
             ' Select Case compares the exact runtime type of the report, so a subclass of these
             ' report structures matches no case, and any other report type leaves every exclusion
             ' editor without a value.
-            Case GetType(Interop.HtmlReportStructure)
+            Case GetType(QuabeTor.Interop.HtmlReportStructure)
                 ' DirectCast throws InvalidCastException when the element's exclusion settings are
                 ' not of the type that fits the report's format; a Nothing value passes through
                 ' unchanged.
-                ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.Value = DirectCast(ExpressionElement.ExclusionSettings, Interop.HtmlReportVisualizationReportElementExclusionSettingsStructure)
-            Case GetType(Interop.MicrosoftExcelReportStructure)
-                ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.Value = DirectCast(ExpressionElement.ExclusionSettings, Interop.MicrosoftExcelReportVisualizationReportElementExclusionSettingsStructure)
-            Case GetType(Interop.MicrosoftPowerPointReportStructure)
-                ExclusionSettingsCtg_MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsFld.Value = DirectCast(ExpressionElement.ExclusionSettings, Interop.MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsStructure)
-            Case GetType(Interop.MicrosoftWordReportStructure)
-                ExclusionSettingsCtg_MicrosoftWordReportVisualizationReportElementExclusionSettingsFld.Value = DirectCast(ExpressionElement.ExclusionSettings, Interop.MicrosoftWordReportVisualizationReportElementExclusionSettingsStructure)
-            Case GetType(Interop.XmlReportStructure)
-                ExclusionSettingsCtg_XmlReportVisualizationReportElementExclusionSettingsFld.Value = DirectCast(ExpressionElement.ExclusionSettings, Interop.XmlReportVisualizationReportElementExclusionSettingsStructure)
+                ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.Value = DirectCast(ExpressionElement.ExclusionSettings, QuabeTor.Interop.HtmlReportVisualizationReportElementExclusionSettingsStructure)
+            Case GetType(QuabeTor.Interop.MicrosoftExcelReportStructure)
+                ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.Value = DirectCast(ExpressionElement.ExclusionSettings, QuabeTor.Interop.MicrosoftExcelReportVisualizationReportElementExclusionSettingsStructure)
+            Case GetType(QuabeTor.Interop.MicrosoftPowerPointReportStructure)
+                ExclusionSettingsCtg_MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsFld.Value = DirectCast(ExpressionElement.ExclusionSettings, QuabeTor.Interop.MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsStructure)
+            Case GetType(QuabeTor.Interop.MicrosoftWordReportStructure)
+                ExclusionSettingsCtg_MicrosoftWordReportVisualizationReportElementExclusionSettingsFld.Value = DirectCast(ExpressionElement.ExclusionSettings, QuabeTor.Interop.MicrosoftWordReportVisualizationReportElementExclusionSettingsStructure)
+            Case GetType(QuabeTor.Interop.XmlReportStructure)
+                ExclusionSettingsCtg_XmlReportVisualizationReportElementExclusionSettingsFld.Value = DirectCast(ExpressionElement.ExclusionSettings, QuabeTor.Interop.XmlReportVisualizationReportElementExclusionSettingsStructure)
         End Select
     End Sub
 
@@ -84,15 +83,15 @@ Partial Class ExpressionReportElementPropertyGrid
         Select Case Data.DataContext.Report.GetType()
             ' Only the editor that fits the report's format is written back, and for an unlisted
             ' report type ExclusionSettings keeps its previous value.
-            Case GetType(Interop.HtmlReportStructure)
+            Case GetType(QuabeTor.Interop.HtmlReportStructure)
                 ExpressionElement.ExclusionSettings = ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.Value
-            Case GetType(Interop.MicrosoftExcelReportStructure)
+            Case GetType(QuabeTor.Interop.MicrosoftExcelReportStructure)
                 ExpressionElement.ExclusionSettings = ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.Value
-            Case GetType(Interop.MicrosoftPowerPointReportStructure)
+            Case GetType(QuabeTor.Interop.MicrosoftPowerPointReportStructure)
                 ExpressionElement.ExclusionSettings = ExclusionSettingsCtg_MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsFld.Value
-            Case GetType(Interop.MicrosoftWordReportStructure)
+            Case GetType(QuabeTor.Interop.MicrosoftWordReportStructure)
                 ExpressionElement.ExclusionSettings = ExclusionSettingsCtg_MicrosoftWordReportVisualizationReportElementExclusionSettingsFld.Value
-            Case GetType(Interop.XmlReportStructure)
+            Case GetType(QuabeTor.Interop.XmlReportStructure)
                 ExpressionElement.ExclusionSettings = ExclusionSettingsCtg_XmlReportVisualizationReportElementExclusionSettingsFld.Value
         End Select
     End Sub

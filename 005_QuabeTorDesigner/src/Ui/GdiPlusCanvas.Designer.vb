@@ -34,7 +34,6 @@ Partial Class GdiPlusCanvas
         Me.VerticalSbr.Enabled = False
         Me.VerticalSbr.Location = New System.Drawing.Point(621, 0)
         Me.VerticalSbr.Name = "VerticalSbr"
-        Me.VerticalSbr.ScaleScrollBarForDpiChange = False
         Me.VerticalSbr.Size = New System.Drawing.Size(17, 279)
         Me.VerticalSbr.TabIndex = 0
         '

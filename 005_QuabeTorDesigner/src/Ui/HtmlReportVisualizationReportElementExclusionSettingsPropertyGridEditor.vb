@@ -35,7 +35,7 @@ Namespace Ui
       MyBase.LoadSupportingData()
       ' With only one behaviour offered, ReplaceContent always ends up selected, whatever was
       ' chosen before.
-      SetAvailableBehaviors(InteropEnum.ReplaceContent)
+      SetAvailableBehaviors(InteropEnum.ExcludeElement)
 
     End Sub
 

@@ -39,7 +39,7 @@ Partial Class HyperlinkReportElementPropertyGrid
         Select Case DataContext.Report.GetType
             Case GetType(HtmlReportStructure)
                 Me.ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.SetAvailableBehaviors(New HtmlReportVisualizationReportElementExclusionBehavior() {
-                                                                                                                       HtmlReportVisualizationReportElementExclusionBehavior.None})
+                                                                                                                       HtmlReportVisualizationReportElementExclusionBehavior.ExcludeElement})
             Case GetType(MicrosoftExcelReportStructure)
                 ' CType on these reference types throws InvalidCastException if the element's
                 ' ExclusionSettings is not of this format's settings type. A Nothing value passes

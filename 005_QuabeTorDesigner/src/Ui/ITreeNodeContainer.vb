@@ -4,6 +4,7 @@ Friend Interface ITreeNodeContainer
 #Region "Properties"
 
     ReadOnly Property ParentContainer As ITreeNodeContainer
+    ReadOnly Property Nodes As TreeNodeCollection
 
 #End Region
 

@@ -50,7 +50,7 @@ Partial Friend Class InitializeDatasourceObjectActionForm : Inherits EntityForm
 
         Me.DatasourceObjectLbl.Text = RuntimeContext.Localize("[@Designer.Ui.InitializeDatasourceObjectActionForm.DatasourceObjectField.Title@]:")
         ' The feature filter is added before MyBase.Initialize runs.
-        Me.DatasourceObjectFld.RequiredFeatures.Add(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.InitializeDatasourceObject)
+        Me.DatasourceObjectFld.RequiredFeatures.Add(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.SupportsInitialization)
 
         MyBase.Initialize()
         ' Initialize ←

@@ -100,7 +100,7 @@ Friend Class InputFieldPropertyGridEditor
         End If
 
         ' Draw
-        Call GdiPlusRenderer.RenderText(e.Graphics, New Rectangle(DpiContext.Scale(10.0!), 0, TitleCvs.ClientRectangle.Width - DpiContext.Scale(13.0!), TitleCvs.ClientRectangle.Height), GdiPlusText.Parse(TitleCvs.Text), New Font("Segoe UI", 9.0!, FontStyle.Regular), pForeColor, HorizontalContentAlignment.Left, VerticalContentAlignment.Center, False)
+        Call GdiPlusRenderer.RenderText(e.Graphics, New Rectangle(DpiContext.Scale(10.0!), 0, TitleCvs.ClientRectangle.Width - DpiContext.Scale(13.0!), TitleCvs.ClientRectangle.Height), GdiPlusText.Parse(TitleCvs.Text), New Font("Segoe UI", 9.0!, FontStyle.Regular), pForeColor, HorizontalContentAlignment.Left, VerticalContentAlignment.Middle, False)
     End Sub
 End Class
 End Namespace

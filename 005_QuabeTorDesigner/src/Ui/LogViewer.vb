@@ -134,7 +134,7 @@ Friend Class LogViewer
                         Case NotificationType.Warning
                             lIconImage = lIconWarning
 
-                        Case NotificationType.CriticalError
+                        Case NotificationType.[Exception]
                             lIconImage = lIconCriticalError
 
                     End Select
@@ -154,7 +154,7 @@ Friend Class LogViewer
                         Case ExecutionLogEntryStructure.ExecutionLogEntryIndentType.Fixed
                             lDynamicIndent = lEntry.IndentParameter
 
-                        Case ExecutionLogEntryStructure.ExecutionLogEntryIndentType.DecreaseByOneLevel
+                        Case ExecutionLogEntryStructure.ExecutionLogEntryIndentType.CloseGroup
                             lDynamicIndent = lFixedIndent - 1
 
                         Case Else
@@ -170,10 +170,10 @@ Friend Class LogViewer
 
                 Select Case lEntry.IndentType
 
-                    Case ExecutionLogEntryStructure.ExecutionLogEntryIndentType.IncreaseByOneLevel
+                    Case ExecutionLogEntryStructure.ExecutionLogEntryIndentType.OpenGroup
                         lFixedIndent += 1
 
-                    Case ExecutionLogEntryStructure.ExecutionLogEntryIndentType.DecreaseByOneLevel
+                    Case ExecutionLogEntryStructure.ExecutionLogEntryIndentType.CloseGroup
                         lFixedIndent -= 1
 
                 End Select

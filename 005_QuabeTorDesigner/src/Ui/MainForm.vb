@@ -22,6 +22,7 @@ Namespace Ui
     ''' When True, PerformLayouting returns without laying out or saving.
     ''' </summary>
     Private Property SuppressLayouting As Boolean = False
+    Private ReadOnly Property UiLayout As New UiLayout
 
     ' Constructors/destructors
     Public Sub New()
@@ -84,14 +85,14 @@ Namespace Ui
         Me.SuppressLayouting = False
 
         ' Customize the MainTsp based on the current report file format.
-        Me.MainTsp_CreateMicrosoftExcelPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.MicrosoftExcel)
-        Me.MainTsp_CreateMicrosoftExcelWithMacrosPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.MicrosoftExcelWithMacros)
-        Me.MainTsp_CreateMicrosoftPowerPointPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.MicrosoftPowerPoint)
-        Me.MainTsp_CreateMicrosoftWordPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.MicrosoftWord)
-        Me.MainTsp_CreateHtmlPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.HtmlPage)
-        Me.MainTsp_CreateAdobePdfPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.AdobePdf)
-        Me.MainTsp_CreateCsvPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.Csv)
-        Me.MainTsp_CreateXmlPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.Xml)
+        Me.MainTsp_CreateMicrosoftExcelPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.MicrosoftExcelWorkbook)
+        Me.MainTsp_CreateMicrosoftExcelWithMacrosPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.MicrosoftExcelMacroEnabledWorkbook)
+        Me.MainTsp_CreateMicrosoftPowerPointPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.MicrosoftPowerPointPresentation)
+        Me.MainTsp_CreateMicrosoftWordPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.MicrosoftWordDocument)
+        Me.MainTsp_CreateHtmlPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.HtmlDocument)
+        Me.MainTsp_CreateAdobePdfPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.AdobePdfDocument)
+        Me.MainTsp_CreateCsvPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.CsvFile)
+        Me.MainTsp_CreateXmlPreviewItm.Visible = DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.XmlFile)
         ' All image items are hidden first. The drop-down becomes visible only if at least one of
         ' PNG, BMP or JPEG is supported.
         Me.MainTsp_CreateImagePreviewItm.Visible = False
@@ -99,17 +100,17 @@ Namespace Ui
         Me.MainTsp_CreateImagePreviewItm_CreateBmpPreviewItm.Visible = False
         Me.MainTsp_CreateImagePreviewItm_CreateJpegPreviewItm.Visible = False
 
-        If DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.Png) Then
+        If DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.PngImage) Then
           Me.MainTsp_CreateImagePreviewItm.Visible = True
           Me.MainTsp_CreateImagePreviewItm_CreatePngPreviewItm.Visible = True
         End If
 
-        If DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.Bmp) Then
+        If DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.BmpImage) Then
           Me.MainTsp_CreateImagePreviewItm.Visible = True
           Me.MainTsp_CreateImagePreviewItm_CreateBmpPreviewItm.Visible = True
         End If
 
-        If DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.Jpeg) Then
+        If DataContext.Report.GetSupportedFileTypes.Contains(QuabeTor.Interop.FileType.JpegImage) Then
           Me.MainTsp_CreateImagePreviewItm.Visible = True
           Me.MainTsp_CreateImagePreviewItm_CreateJpegPreviewItm.Visible = True
         End If
@@ -138,7 +139,7 @@ Namespace Ui
       ' Try to remove the temporary directory.
       Try
         ' The directory is deleted recursively. Any failure is ignored so that exit still happens.
-        IO.Directory.Delete(IoSupporter.GetTemporaryDirectoryPath, True)
+        System.IO.Directory.Delete(IoSupporter.GetTemporaryDirectoryPath, True)
       Catch ex As Exception
       End Try
 
@@ -327,7 +328,7 @@ Namespace Ui
     ''' then check the license. Any failure returns before the preview dialog opens. The report is
     ''' not persisted here.
     ''' </summary>
-    Friend Sub CreatePreview(ByVal pFileType As Interop.FileType, ByVal pApplySingleTemplateName As Boolean, ByVal pSingleTemplateName As String)
+    Friend Sub CreatePreview(ByVal pFileType As QuabeTor.Interop.FileType, ByVal pApplySingleTemplateName As Boolean, ByVal pSingleTemplateName As String)
 
       ' Save the report.
       Using New UiProcessingStatusContext()
@@ -549,39 +550,39 @@ Namespace Ui
 #Region "MainTsp preview creation events."
 #Region "Document formats"
     Private Sub MainTsp_CreateMicrosoftExcelPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTsp_CreateMicrosoftExcelPreviewItm.Click
-      Me.CreatePreview(QuabeTor.Interop.FileType.MicrosoftExcel, False, String.Empty)
+      Me.CreatePreview(QuabeTor.Interop.FileType.MicrosoftExcelWorkbook, False, String.Empty)
     End Sub
     Private Sub MainTsp_CreateMicrosoftExcelWithMacrosPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTsp_CreateMicrosoftExcelWithMacrosPreviewItm.Click
-      Me.CreatePreview(QuabeTor.Interop.FileType.MicrosoftExcelWithMacros, False, String.Empty)
+      Me.CreatePreview(QuabeTor.Interop.FileType.MicrosoftExcelMacroEnabledWorkbook, False, String.Empty)
     End Sub
     Private Sub MainTsp_CreateMicrosoftPowerPointPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTsp_CreateMicrosoftPowerPointPreviewItm.Click
-      Me.CreatePreview(QuabeTor.Interop.FileType.MicrosoftPowerPoint, False, String.Empty)
+      Me.CreatePreview(QuabeTor.Interop.FileType.MicrosoftPowerPointPresentation, False, String.Empty)
     End Sub
     Private Sub MainTsp_CreateMicrosoftWordPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTsp_CreateMicrosoftWordPreviewItm.Click
-      Me.CreatePreview(QuabeTor.Interop.FileType.MicrosoftWord, False, String.Empty)
+      Me.CreatePreview(QuabeTor.Interop.FileType.MicrosoftWordDocument, False, String.Empty)
     End Sub
     Private Sub MainTsp_CreateHtmlPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTsp_CreateHtmlPreviewItm.Click
-      Me.CreatePreview(QuabeTor.Interop.FileType.HtmlPage, False, String.Empty)
+      Me.CreatePreview(QuabeTor.Interop.FileType.HtmlDocument, False, String.Empty)
     End Sub
     Private Sub MainTsp_CreateAdobePdfPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTsp_CreateAdobePdfPreviewItm.Click
-      Me.CreatePreview(QuabeTor.Interop.FileType.AdobePdf, False, String.Empty)
+      Me.CreatePreview(QuabeTor.Interop.FileType.AdobePdfDocument, False, String.Empty)
     End Sub
     Private Sub MainTsp_CreateCsvPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTsp_CreateCsvPreviewItm.Click
-      Me.CreatePreview(QuabeTor.Interop.FileType.Csv, False, String.Empty)
+      Me.CreatePreview(QuabeTor.Interop.FileType.CsvFile, False, String.Empty)
     End Sub
     Private Sub MainTsp_CreateXmlPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTsp_CreateXmlPreviewItm.Click
-      Me.CreatePreview(QuabeTor.Interop.FileType.Xml, False, String.Empty)
+      Me.CreatePreview(QuabeTor.Interop.FileType.XmlFile, False, String.Empty)
     End Sub
 #End Region
 #Region "Image formats"
     Private Sub MainTsp_CreateImagePreviewItm_CreatePngPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTsp_CreateImagePreviewItm_CreatePngPreviewItm.Click
-      Me.CreatePreview(QuabeTor.Interop.FileType.Png, False, String.Empty)
+      Me.CreatePreview(QuabeTor.Interop.FileType.PngImage, False, String.Empty)
     End Sub
     Private Sub MainTsp_CreateImagePreviewItm_CreateBmpPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTsp_CreateImagePreviewItm_CreateBmpPreviewItm.Click
-      Me.CreatePreview(QuabeTor.Interop.FileType.Bmp, False, String.Empty)
+      Me.CreatePreview(QuabeTor.Interop.FileType.BmpImage, False, String.Empty)
     End Sub
     Private Sub MainTsp_CreateImagePreviewItm_CreateJpegPreviewItm_Click(sender As Object, e As EventArgs) Handles MainTsp_CreateImagePreviewItm_CreateJpegPreviewItm.Click
-      Me.CreatePreview(QuabeTor.Interop.FileType.Jpeg, False, String.Empty)
+      Me.CreatePreview(QuabeTor.Interop.FileType.JpegImage, False, String.Empty)
     End Sub
 #End Region
 #End Region

@@ -22,8 +22,8 @@ Namespace Ui
 
         ' Replacement text only supported if content is either removed or replaced
         Select Case ls.ExclusionBehavior
-          Case InteropEnum.OutputReplacementText, _
-               InteropEnum.OutputReplacementTextAndRemoveContent
+          Case InteropEnum.ExcludeElement, _
+               InteropEnum.ExcludeChart
             ls.ReplacementText = ReplacementTextFld.Value
           Case Else
             ' The text field keeps its contents, so switching back to a replacement behaviour
@@ -80,7 +80,7 @@ Namespace Ui
       ' Must list the same behaviours as the Value getter, or text the user can enter would be
       ' dropped.
       Select Case ExclusionBehaviorFld.GetValueAs(Of InteropEnum)()
-        Case InteropEnum.OutputReplacementText, InteropEnum.OutputReplacementTextAndRemoveContent
+        Case InteropEnum.ExcludeElement, InteropEnum.ExcludeChart
           ReplacementTextFld.Enabled = True
         Case Else
           ReplacementTextFld.Enabled = False

@@ -129,7 +129,7 @@ Friend Class MicrosoftOfficeTemplateContentEditor
 
                     Editor = MsPowerPointEdt
 
-                    If Not Editor.OpenContent(File.ReadAllBytes(TemplateFilePath), FileType.Pptx) Then
+                    If Not Editor.OpenContent(File.ReadAllBytes(TemplateFilePath), FileType.MicrosoftPowerPointPresentation) Then
                         Return False
                     End If
                 Case GetType(MicrosoftWordReportStructure)
@@ -140,7 +140,7 @@ Friend Class MicrosoftOfficeTemplateContentEditor
 
                     Editor = MsWordEdt
 
-                    If Not Editor.OpenContent(File.ReadAllBytes(TemplateFilePath), FileType.Docx) Then
+                    If Not Editor.OpenContent(File.ReadAllBytes(TemplateFilePath), FileType.MicrosoftWordDocument) Then
                         Return False
                     End If
             End Select

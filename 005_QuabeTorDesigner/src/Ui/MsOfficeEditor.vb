@@ -114,7 +114,7 @@ Friend Class MsOfficeEditor
         '--------------------
 
         'Controls aktualisieren
-        If Me.Visible AndAlso lParentForm.Visible AndAlso (Not lParentForm.WindowState = FormWindowState.Minimized) AndAlso Not ContextMenu.IsAnyContextMenuOpen Then
+        If Me.Visible AndAlso lParentForm.Visible AndAlso (Not lParentForm.WindowState = FormWindowState.Minimized) AndAlso Not Ui.ContextMenu.IsAnyContextMenuOpen Then
             If lIsOfficeInstanceInForeground AndAlso Not lMouseAboveControl Then
                 'Wenn das Office-Fenster im Vordergrund liegt, aber die Maus nicht darüber, soll das Office-Fenster
                 'inaktiv gesetzt werden

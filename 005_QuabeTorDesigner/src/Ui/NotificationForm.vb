@@ -99,9 +99,9 @@ Namespace Ui
             Dim vInstance As New NotificationForm With {.Text = pNotification.Title}
             ' Any other type leaves the picture box without an image.
             Select Case pNotification.Type
-                Case NotificationType.Info : vInstance.ImagePbx.Image = vInstance.DpiContext.Scale(My.Resources.Image_Win32MessageBox_Information_030)
+                Case NotificationType.Information : vInstance.ImagePbx.Image = vInstance.DpiContext.Scale(My.Resources.Image_Win32MessageBox_Information_030)
                 Case NotificationType.Warning : vInstance.ImagePbx.Image = vInstance.DpiContext.Scale(My.Resources.Image_Win32MessageBox_Warning_030)
-                Case NotificationType.Error : vInstance.ImagePbx.Image = vInstance.DpiContext.Scale(My.Resources.Image_Win32MessageBox_Error_030)
+                Case NotificationType.[Exception] : vInstance.ImagePbx.Image = vInstance.DpiContext.Scale(My.Resources.Image_Win32MessageBox_Error_030)
             End Select
 
             ' Show form

@@ -7,16 +7,16 @@ Friend Class RemoveAllDatasourceFieldFiltersActionForm
 
     Protected Overrides ReadOnly Property EntityStructureType() As System.Type
         Get
-            Return GetType(Interop.RemoveAllDatasourceFieldFiltersActionStructure)
+            Return GetType(QuabeTor.Interop.RemoveAllDatasourceFieldFiltersActionStructure)
         End Get
     End Property
 
-    Protected Shadows Property Entity() As Interop.RemoveAllDatasourceFieldFiltersActionStructure
+    Protected Shadows Property Entity() As QuabeTor.Interop.RemoveAllDatasourceFieldFiltersActionStructure
         Get
             ' Throws if the base entity is not of the type named in EntityStructureType.
-            Return CType(MyBase.Entity, Interop.RemoveAllDatasourceFieldFiltersActionStructure)
+            Return CType(MyBase.Entity, QuabeTor.Interop.RemoveAllDatasourceFieldFiltersActionStructure)
         End Get
-        Set(ByVal value As Interop.RemoveAllDatasourceFieldFiltersActionStructure)
+        Set(ByVal value As QuabeTor.Interop.RemoveAllDatasourceFieldFiltersActionStructure)
             MyBase.Entity = value
         End Set
     End Property

@@ -196,9 +196,9 @@ Friend Class RepeaterReportElementLevelForm
 
             With SortOrderFld
                 .ClearItems()
-                .AddItem(New DropDownItem(Runtime.RuntimeContext.Localize("[@Designer.Enum.SortOrder.None@]"), Interop.SortOrder.None))
-                .AddItem(New DropDownItem(Runtime.RuntimeContext.Localize("[@Designer.Enum.SortOrder.Ascending@]"), Interop.SortOrder.Ascending))
-                .AddItem(New DropDownItem(Runtime.RuntimeContext.Localize("[@Designer.Enum.SortOrder.Descending@]"), Interop.SortOrder.Descending))
+                .AddItem(New DropDownItem(Runtime.RuntimeContext.Localize("[@Designer.Enum.SortOrder.None@]"), QuabeTor.Interop.SortOrder.None))
+                .AddItem(New DropDownItem(Runtime.RuntimeContext.Localize("[@Designer.Enum.SortOrder.Ascending@]"), QuabeTor.Interop.SortOrder.Ascending))
+                .AddItem(New DropDownItem(Runtime.RuntimeContext.Localize("[@Designer.Enum.SortOrder.Descending@]"), QuabeTor.Interop.SortOrder.Descending))
             End With
         End Using
     End Sub
@@ -293,7 +293,7 @@ Friend Class RepeaterReportElementLevelForm
             Case RepeaterReportElementLevelStructure.RepeaterReportElementLevelSource.TableRows
                 ' Table rows always save SortOrder.None, which matches the sort picker being
                 ' disabled for that source.
-                Me.Entity.SortOrder = Interop.SortOrder.None
+                Me.Entity.SortOrder = QuabeTor.Interop.SortOrder.None
             Case Else
                 Me.Entity.SortOrder = SortOrderFld.Value
         End Select

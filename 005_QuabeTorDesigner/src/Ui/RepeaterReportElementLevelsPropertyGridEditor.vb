@@ -130,10 +130,10 @@ Friend Class RepeaterReportElementLevelsPropertyGridEditor
                             Case RepeaterReportElementLevelStructure.RepeaterReportElementLevelSource.Expression
                                 .Text = "<b>" & Runtime.RuntimeContext.Localize("[@Designer.Ui.RepeaterReportElementLevelsPropertyGridEditor.Item.Expression@]") & "</b>: " & element.Values.Code
 
-                            Case RepeaterReportElementLevelStructure.RepeaterReportElementLevelSource.Field
+                            Case RepeaterReportElementLevelStructure.RepeaterReportElementLevelSource.DatasourceField
                                 .Text = "<b>" & Data.DataContext.GetDatasource(element.DatasourceField.DatasourceId).Name & "</b>: " & element.DatasourceField.FieldName
 
-                            Case RepeaterReportElementLevelStructure.RepeaterReportElementLevelSource.Object
+                            Case RepeaterReportElementLevelStructure.RepeaterReportElementLevelSource.TableRows
                                 .Text = "<b>" & Data.DataContext.GetDatasource(element.DatasourceObject.DatasourceId).Name & "</b>: " & element.DatasourceObject.ObjectId
 
                         End Select

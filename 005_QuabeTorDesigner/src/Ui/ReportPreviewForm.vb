@@ -143,7 +143,7 @@ Friend Class ReportPreviewForm
 
                     ' The file is written and opened only for a successful run with exactly one
                     ' document.
-                    If .Status = ExecutionStatus.Succeeded AndAlso .CreatedReportDocuments.Count = 1 Then
+                    If .Status = ExecutionStatus.Success AndAlso .CreatedReportDocuments.Count = 1 Then
                         With .CreatedReportDocuments.First()
                             lResultFilePath = IoSupporter.GetTemporaryDirectoryPath() &
                                               "\" &
@@ -160,10 +160,10 @@ Friend Class ReportPreviewForm
                                                 MessageBoxIcon.Warning)
                             End While
 
-                            IO.File.WriteAllBytes(lResultFilePath, .Content)
+                            System.IO.File.WriteAllBytes(lResultFilePath, .Content)
 
                             Select Case .FileType
-                                Case FileType.Text
+                                Case FileType.TextFile
                                     Process.Start("notepad.exe", lResultFilePath)
                                 Case Else
                                     IoSupporter.LaunchFile(lResultFilePath)

@@ -5,7 +5,7 @@ Namespace Ui
         ''' Stays MicrosoftExcelWorkbook unless OK is clicked, so a cancelled dialog still reports
         ''' the standard workbook type.
         ''' </summary>
-        Friend Property SelectedFileType As Interop.FileType = Interop.FileType.MicrosoftExcelWorkbook
+        Friend Property SelectedFileType As QuabeTor.Interop.FileType = QuabeTor.Interop.FileType.MicrosoftExcelWorkbook
         Friend Sub New()
             ' this call is required by the designer.
             InitializeComponent()
@@ -68,11 +68,11 @@ Namespace Ui
         Private Sub LoadSupportingData()
 
             With Me.TemplateTypeFld
-                .AddItem(New DropDownItem(RuntimeContext.Localize("[@Designer.Phrase.FileSystem.MicrosoftExcelWorkbookFileType@]"), Interop.FileType.MicrosoftExcelWorkbook))
-                .AddItem(New DropDownItem(RuntimeContext.Localize("[@Designer.Phrase.FileSystem.MicrosoftExcelMacroEnabledWorkbookFileType@]"), Interop.FileType.MicrosoftExcelMacroEnabledWorkbook))
+                .AddItem(New DropDownItem(RuntimeContext.Localize("[@Designer.Phrase.FileSystem.MicrosoftExcelWorkbookFileType@]"), QuabeTor.Interop.FileType.MicrosoftExcelWorkbook))
+                .AddItem(New DropDownItem(RuntimeContext.Localize("[@Designer.Phrase.FileSystem.MicrosoftExcelMacroEnabledWorkbookFileType@]"), QuabeTor.Interop.FileType.MicrosoftExcelMacroEnabledWorkbook))
 
                 ' Preselects the same type as the SelectedFileType default.
-                .Value = Interop.FileType.MicrosoftExcelWorkbook
+                .Value = QuabeTor.Interop.FileType.MicrosoftExcelWorkbook
             End With
         End Sub
         Private Sub CancelBtn_Click(sender As Object, e As EventArgs) Handles CancelBtn.Click
@@ -80,7 +80,7 @@ Namespace Ui
             Me.Close()
         End Sub
         Private Sub OkayBtn_Click(sender As Object, e As EventArgs) Handles OkayBtn.Click
-            Me.SelectedFileType = CType(Me.TemplateTypeFld.Value, Interop.FileType)
+            Me.SelectedFileType = CType(Me.TemplateTypeFld.Value, QuabeTor.Interop.FileType)
             Me.DialogResult = DialogResult.OK
             Me.Close()
         End Sub

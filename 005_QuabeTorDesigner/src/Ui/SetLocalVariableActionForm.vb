@@ -91,15 +91,15 @@ Friend Class SetLocalVariableActionForm
     ''' </summary>
     Protected Overrides ReadOnly Property EntityStructureType As Type
         Get
-            Return GetType(Interop.SetLocalVariableActionStructure)
+            Return GetType(QuabeTor.Interop.SetLocalVariableActionStructure)
         End Get
     End Property
 
-    Protected Shadows Property Entity As Interop.SetLocalVariableActionStructure
+    Protected Shadows Property Entity As QuabeTor.Interop.SetLocalVariableActionStructure
         Get
-            Return DirectCast(MyBase.Entity, Interop.SetLocalVariableActionStructure)
+            Return DirectCast(MyBase.Entity, QuabeTor.Interop.SetLocalVariableActionStructure)
         End Get
-        Set(value As Interop.SetLocalVariableActionStructure)
+        Set(value As QuabeTor.Interop.SetLocalVariableActionStructure)
             MyBase.Entity = value
         End Set
     End Property

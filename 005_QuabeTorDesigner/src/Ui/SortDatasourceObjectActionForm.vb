@@ -35,7 +35,7 @@ Friend Class SortDatasourceObjectActionForm
         Me.SortSpecificationsLbl.Text = RuntimeContext.Localize("[@Designer.Ui.SortDatasourceObjectActionForm.SortSpecificationsField.Title@]:")
         
         ' The datasource object field requires the collength feature.
-        Me.DatasourceObjectFld.RequiredFeatures.Add(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.collength)
+        Me.DatasourceObjectFld.RequiredFeatures.Add(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.SupportsSorting)
         
         'Initialisierung
         MyBase.Initialize

@@ -400,7 +400,7 @@ Friend Class TableReportElementDataTableCellSettingsForm
     ' After the move, ContentGrp.Top equals GeneralGrp.Top, but the recursive call puts ContentGrp
     ' below CellSelectorGrp again, so this block runs once more. Recursion only stops because
     ' Height already equals vPreferredDialogHeight on that second pass.
-    If ((Me.Entity IsNot Nothing) AndAlso (Entity.Selector = TableReportElementDataTableCellSettingsStructure.TableReportElementDataTableCellSettingsCellSelector.None) AndAlso (Me.ContentGrp.Top <> Me.GeneralGrp.Top)) Then '//If no selector has been selected, we'll try to make the dialog more compact
+    If ((Me.Entity IsNot Nothing) AndAlso (Entity.Selector = TableReportElementDataTableCellSettingsStructure.TableReportElementDataTableCellSettingsCellSelector.Fallback) AndAlso (Me.ContentGrp.Top <> Me.GeneralGrp.Top)) Then '//If no selector has been selected, we'll try to make the dialog more compact
       Me.ContentGrp.Top = Me.GeneralGrp.Top
       Me.StylingGrp.Top = Me.ContentGrp.Bottom + Me.DpiContext.Scale(5)
       ' The General and Cell Selector groups stay in place but are hidden, so ContentGrp can be
@@ -425,6 +425,29 @@ Friend Class TableReportElementDataTableCellSettingsForm
   End Sub
 
 #End Region
+
+  ''' <summary>
+  ''' Enables the selector fields that the chosen selector uses and the style field of the chosen
+  ''' application mode, then lays the dialog out again.
+  ''' </summary>
+  Private Sub UpdateUi()
+    Dim vSelector As TableReportElementDataTableCellSettingsStructure.TableReportElementDataTableCellSettingsCellSelector = Me.CellSelectorGrp_SelectorFld.GetValueAs(Of TableReportElementDataTableCellSettingsStructure.TableReportElementDataTableCellSettingsCellSelector)()
+    Dim vMode As DataTableCellStyleApplicationSettingsStructure.StyleApplicationMode = Me.StylingGrp_ApplicationModeFld.GetValueAs(Of DataTableCellStyleApplicationSettingsStructure.StyleApplicationMode)()
+    ' The selector's name tells what it uses, e.g. ByRowAndColumnNumber rows and columns.
+    Dim vUsesColumns As Boolean = vSelector.ToString().Contains("ColumnNumber")
+    Dim vUsesRows As Boolean = vSelector.ToString().Contains("RowNumber") OrElse (vSelector = TableReportElementDataTableCellSettingsStructure.TableReportElementDataTableCellSettingsCellSelector.ByRowAndColumnNumber)
+
+    Me.CellSelectorGrp_FromColumnNumberFld.Enabled = vUsesColumns
+    Me.CellSelectorGrp_ToColumnNumberFld.Enabled = vUsesColumns
+    Me.CellSelectorGrp_FromRowNumberFld.Enabled = vUsesRows
+    Me.CellSelectorGrp_ToRowNumberFld.Enabled = vUsesRows
+    Me.CellSelectorGrp_CellTypesPnl.Enabled = vSelector.ToString().Contains("CellType")
+    Me.CellSelectorGrp_ConditionFld.Enabled = (vSelector = TableReportElementDataTableCellSettingsStructure.TableReportElementDataTableCellSettingsCellSelector.ByCustomCondition)
+    Me.StylingGrp_GlobalStyleFld.Enabled = (vMode = DataTableCellStyleApplicationSettingsStructure.StyleApplicationMode.GlobalStyle)
+    Me.StylingGrp_EditCustomStyleBtn.Enabled = (vMode = DataTableCellStyleApplicationSettingsStructure.StyleApplicationMode.Custom)
+
+    Me.PerformLayouting()
+  End Sub
 
 #Region "Loading"
 

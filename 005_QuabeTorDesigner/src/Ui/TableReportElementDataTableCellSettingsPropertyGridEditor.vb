@@ -30,7 +30,7 @@ Friend Class TableReportElementDataTableCellSettingsPropertyGridEditor
                             .Image = My.Resources.Image_TableCell_016
 
                             Select Case vSetting.Selector
-                                Case TableReportElementDataTableCellSettingsStructure.TableReportElementDataTableCellSettingsCellSelector.Default
+                                Case TableReportElementDataTableCellSettingsStructure.TableReportElementDataTableCellSettingsCellSelector.Fallback
                                     ' The default rule shows a localized label in <i> tags instead
                                     ' of its name.
                                     .Text = "<i>" + Runtime.RuntimeContext.Localize("[@Designer.Phrase.General.DefaultSettings@]") + "</i>"
@@ -123,7 +123,7 @@ Friend Class TableReportElementDataTableCellSettingsPropertyGridEditor
 
             Select Case vWidthStruct.Selector
                 ' The default rule can be edited but never deleted or moved, so it stays last.
-                Case TableReportElementDataTableCellSettingsStructure.TableReportElementDataTableCellSettingsCellSelector.Default
+                Case TableReportElementDataTableCellSettingsStructure.TableReportElementDataTableCellSettingsCellSelector.Fallback
                     Me.EditSettingsBtn.Enabled = True
                     Me.DeleteSettingsBtn.Enabled = False
                     Me.MoveSettingsCompletelyUpBtn.Enabled = False

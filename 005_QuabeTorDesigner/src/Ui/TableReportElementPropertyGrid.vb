@@ -42,7 +42,7 @@ Partial Friend Class TableReportElementPropertyGrid
             .ClearItems()
             For Each qDatasource As DatasourceStructure In From qDatasource_ As DatasourceStructure
                                                                In DataContext.Datasources
-                                                           Where qDatasource_.AllowFillingMsoChart
+                                                           Where qDatasource_.HasFeatures(DatasourceFeature.SqlQueries)
                                                            Order By qDatasource_.Name
                 .AddItems(New DropDownItem(qDatasource.Name,
                                            qDatasource))
@@ -54,7 +54,7 @@ Partial Friend Class TableReportElementPropertyGrid
             .ClearItems()
             For Each qDatasource As DatasourceStructure In From qDatasource_ As DatasourceStructure
                                                                In DataContext.Datasources
-                                                           Where qDatasource_.AllowExtractingDataTableUsingDaxOrDmvQuery
+                                                           Where qDatasource_.HasFeatures(DatasourceFeature.DaxOrDmvQueries)
                                                            Order By qDatasource_.Name
                 .AddItems(New DropDownItem(qDatasource.Name,
                                            qDatasource))
@@ -352,13 +352,13 @@ Partial Friend Class TableReportElementPropertyGrid
     Private Function CurrentlyFillsMsoChart() As Boolean
 
         If ExportSettingsCtg_MicrosoftPowerPointExportSettingsFld.Value IsNot Nothing AndAlso
-           ExportSettingsCtg_MicrosoftPowerPointExportSettingsFld.Value.InsertionMode = MicrosoftPowerPointPresentationDataTableInsertionMode.FillChart Then
+           ExportSettingsCtg_MicrosoftPowerPointExportSettingsFld.Value.InsertionMode = MicrosoftPowerPointPresentationDataTableInsertionMode.FillMsoChart Then
             Return True
         ElseIf ExportSettingsCtg_MicrosoftWordExportSettingsFld.Value IsNot Nothing AndAlso
-               ExportSettingsCtg_MicrosoftWordExportSettingsFld.Value.InsertionMode = MicrosoftWordDocumentDataTableInsertionMode.FillChart Then
+               ExportSettingsCtg_MicrosoftWordExportSettingsFld.Value.InsertionMode = MicrosoftWordDocumentDataTableInsertionMode.FillMsoChart Then
             Return True
         ElseIf ExportSettingsCtg_MicrosoftExcelExportSettingsFld.Value IsNot Nothing AndAlso
-               ExportSettingsCtg_MicrosoftExcelExportSettingsFld.Value.InsertionMode = MicrosoftExcelWorkbookDataTableInsertionMode.FillChart Then
+               ExportSettingsCtg_MicrosoftExcelExportSettingsFld.Value.InsertionMode = MicrosoftExcelWorkbookDataTableInsertionMode.FillMsoChart Then
             Return True
         End If
 
@@ -381,7 +381,7 @@ Partial Friend Class TableReportElementPropertyGrid
                 ElseIf qDatasourceObject Is Nothing Then
                     Return False
                 Else
-                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.GrandTotals))
+                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.ProvidesGrandTotals))
                 End If
             Case Else
                 Return False
@@ -403,7 +403,7 @@ Partial Friend Class TableReportElementPropertyGrid
                 ElseIf qDatasourceObject Is Nothing Then
                     Return False
                 Else
-                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.TrueChartExtractionParameters))
+                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.SupportsTrueChartSubChartExtraction))
                 End If
             Case Else
                 Return False
@@ -456,7 +456,7 @@ Partial Friend Class TableReportElementPropertyGrid
                 ElseIf qDatasourceObject Is Nothing Then
                     Return False
                 Else
-                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.OriginalColumnWidths))
+                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.ProvidesColumnWidths))
                 End If
             Case Else
                 Return False
@@ -526,7 +526,7 @@ Partial Friend Class TableReportElementPropertyGrid
                 ElseIf qDatasourceObject Is Nothing Then
                     Return False
                 Else
-                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.OriginalRowHeights))
+                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.ProvidesRowHeights))
                 End If
             Case Else
                 Return False
@@ -548,7 +548,7 @@ Partial Friend Class TableReportElementPropertyGrid
                 ElseIf qDatasourceObject Is Nothing Then
                     Return False
                 Else
-                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.Pivoting))
+                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.AcceptsDataTablePivotSettings))
                 End If
             Case Else
                 Return False
@@ -571,7 +571,7 @@ Partial Friend Class TableReportElementPropertyGrid
         ElseIf qDatasourceObject Is Nothing Then
             Return False
         Else
-            Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.PivotExpansionSettings))
+            Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.AcceptsDataTablePivotExpansionSettings))
         End If
     End Function
 
@@ -591,7 +591,7 @@ Partial Friend Class TableReportElementPropertyGrid
         ElseIf qDatasourceObject Is Nothing Then
             Return False
         Else
-            Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.IndentedRowsPivoting))
+            Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.SupportsIndentedRowsPivoting))
         End If
     End Function
 

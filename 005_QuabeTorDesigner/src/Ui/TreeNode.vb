@@ -52,7 +52,7 @@ Namespace Ui
 
         Friend Property Tag As Object = Nothing
 
-        Friend ReadOnly Property Nodes As TreeNodeCollection = New TreeNodeCollection(Me)
+        Friend ReadOnly Property Nodes As TreeNodeCollection = New TreeNodeCollection(Me) Implements ITreeNodeContainer.Nodes
 
         Friend Property Expanded As Boolean
             Get
@@ -193,9 +193,9 @@ Namespace Ui
             If Selected Then
                 pDevice.FillRectangle(New SolidBrush(Color.FromKnownColor(KnownColor.Highlight)), selectionRectangle)
 
-                GdiPlusRenderer.RenderText(pDevice, textRectangle, Text, pFont, Color.FromKnownColor(KnownColor.HighlightText), HorizontalContentAlignment.Left, VerticalContentAlignment.Center, False)
+                GdiPlusRenderer.RenderText(pDevice, textRectangle, Text, pFont, Color.FromKnownColor(KnownColor.HighlightText), HorizontalContentAlignment.Left, VerticalContentAlignment.Middle, False)
             Else
-                GdiPlusRenderer.RenderText(pDevice, textRectangle, Text, pFont, Color.Black, HorizontalContentAlignment.Left, VerticalContentAlignment.Center, False)
+                GdiPlusRenderer.RenderText(pDevice, textRectangle, Text, pFont, Color.Black, HorizontalContentAlignment.Left, VerticalContentAlignment.Middle, False)
             End If
 
             nextY = nextY + pNodeHeight

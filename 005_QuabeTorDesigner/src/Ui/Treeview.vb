@@ -35,7 +35,7 @@ Friend Partial Class TreeView
       End Get
    End Property
    Private _ParentContainer As ITreeNodeContainer = Nothing
-   Friend ReadOnly Property Nodes() As TreeNodeCollection
+   Friend ReadOnly Property Nodes() As TreeNodeCollection Implements ITreeNodeContainer.Nodes
       Get
          Return _Nodes
       End Get

@@ -343,7 +343,7 @@ Friend Class TrueChartGraphicCustomGridPropertyGridEditor
                 With CellRegions(pRowIndex)(pCellIndex)
                     ' The text width leaves room for two buttons plus their spacing, so the label
                     ' does not run under the cell buttons.
-                    Device.RenderText(New Rectangle(.X + CellPadding(), .Y + CellPadding(), .Width - CellButtonSpacing() - (2 * ButtonSize()) - (2 * CellPadding()), .Height - (2 * CellPadding())), Rendering.GdiPlus.GdiPlusTextLine.Parse(Content(pRowIndex).Cells(pCellIndex).SubChartId()), New Font("Segoe UI", 8), ButtonNormalForegroundColor(), HorizontalContentAlignment.Near, VerticalContentAlignment.Center, False)
+                    Device.RenderText(New Rectangle(.X + CellPadding(), .Y + CellPadding(), .Width - CellButtonSpacing() - (2 * ButtonSize()) - (2 * CellPadding()), .Height - (2 * CellPadding())), Rendering.GdiPlus.GdiPlusTextLine.Parse(Content(pRowIndex).Cells(pCellIndex).SubChartId()), New Font("Segoe UI", 8), ButtonNormalForegroundColor(), HorizontalContentAlignment.Left, VerticalContentAlignment.Middle, False)
                 End With
             End if
         End Sub

@@ -73,8 +73,8 @@ Namespace Ui
                 aTextRectangle = New Rectangle(aImageRectangle.Right + Me.DpiContext.Scale(5F), aImageTextY, (Me.ContentCvs.ClientRectangle.Width - aImageRectangle.Right - Me.DpiContext.Scale(15F)) * 0.25F, aNormalFontHeight)
                 aTextRectangle2 = New Rectangle(aTextRectangle.Right + Me.DpiContext.Scale(5F), aImageTextY, aTextRectangle.Width * 3F, aNormalFontHeight)
                 pDevice.DrawImage(aValidationMessage.Image, aImageRectangle.X, aImageRectangle.Y, aImageHeight, aImageHeight)
-                GdiPlusRenderer.RenderText(pDevice, aTextRectangle, GdiPlusText.Parse(Me.GetTargetCaption(aValidationMessage.Target)), aNormalFont, Color.Black, HorizontalContentAlignment.Left, VerticalContentAlignment.Center, False)
-                GdiPlusRenderer.RenderText(pDevice, aTextRectangle2, GdiPlusText.Parse(aValidationMessage.Message), aNormalFont, Color.Black, HorizontalContentAlignment.Left, VerticalContentAlignment.Center, False)
+                GdiPlusRenderer.RenderText(pDevice, aTextRectangle, GdiPlusText.Parse(Me.GetTargetCaption(aValidationMessage.Target)), aNormalFont, Color.Black, HorizontalContentAlignment.Left, VerticalContentAlignment.Middle, False)
+                GdiPlusRenderer.RenderText(pDevice, aTextRectangle2, GdiPlusText.Parse(aValidationMessage.Message), aNormalFont, Color.Black, HorizontalContentAlignment.Left, VerticalContentAlignment.Middle, False)
                 ' The hit region spans the full canvas width, so hovering anywhere on a row
                 ' selects it.
                 Me.ItemRegionsByIndex.Add(New Rectangle(0, aImageTextY, Me.ContentCvs.Width, aNormalFontHeight), aRowIndex)

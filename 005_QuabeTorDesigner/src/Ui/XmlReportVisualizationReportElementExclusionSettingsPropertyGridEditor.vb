@@ -9,13 +9,13 @@ Friend Class XmlReportVisualizationReportElementExclusionSettingsPropertyGridEdi
     ''' </summary>
     Friend Property Value As QuabeTor.Interop.XmlReportVisualizationReportElementExclusionSettingsStructure
         Get
-            Dim myStructure = New Interop.XmlReportVisualizationReportElementExclusionSettingsStructure
+            Dim myStructure = New QuabeTor.Interop.XmlReportVisualizationReportElementExclusionSettingsStructure
             ' The behavior is stored as a byte; the drop-down value must fit in one.
             myStructure.ExclusionBehavior = CByte(Me.ExclusionBehaviorFld.Value)
             ' Replacement text is kept only for DontExclude, matching when UpdateUi enables the
             ' field; any other behavior saves Nothing.
             Select Case myStructure.ExclusionBehavior
-                Case Interop.XmlReportVisualizationReportElementExclusionBehavior.DontExclude
+                Case QuabeTor.Interop.XmlReportVisualizationReportElementExclusionBehavior.ExcludeElement
                     myStructure.ReplacementText = Me.ReplacementTextFld.Value
                 Case Else
                     myStructure.ReplacementText = Nothing
@@ -25,7 +25,7 @@ Friend Class XmlReportVisualizationReportElementExclusionSettingsPropertyGridEdi
         Set(value As QuabeTor.Interop.XmlReportVisualizationReportElementExclusionSettingsStructure)
             ' A Nothing value loads the defaults of a new structure.
             If (value Is Nothing) Then
-                value = New Interop.XmlReportVisualizationReportElementExclusionSettingsStructure
+                value = New QuabeTor.Interop.XmlReportVisualizationReportElementExclusionSettingsStructure
             End If
 
             Me.ExclusionBehaviorFld.Value = value.ExclusionBehavior
@@ -54,8 +54,8 @@ Friend Class XmlReportVisualizationReportElementExclusionSettingsPropertyGridEdi
     Friend Overrides Sub UpdateUi()
         MyBase.UpdateUi()
 
-        Select Case Me.ExclusionBehaviorFld.GetValueAs(Of Interop.XmlReportVisualizationReportElementExclusionBehavior)
-            Case Interop.XmlReportVisualizationReportElementExclusionBehavior.DontExclude
+        Select Case Me.ExclusionBehaviorFld.GetValueAs(Of QuabeTor.Interop.XmlReportVisualizationReportElementExclusionBehavior)
+            Case QuabeTor.Interop.XmlReportVisualizationReportElementExclusionBehavior.ExcludeElement
                 Me.ReplacementTextFld.Enabled = True
             Case Else
                 Me.ReplacementTextFld.Enabled = False

@@ -5,10 +5,10 @@ Namespace Ui
 Friend Class XmlTemplateContentEditor
     Inherits ContentEditor
 
-    Private ReadOnly Property Template As Interop.ReportTemplateStructure
+    Private ReadOnly Property Template As QuabeTor.Interop.ReportTemplateStructure
         Get
             ' Content must hold a ReportTemplateStructure or the cast throws.
-            Return DirectCast(Me.Content, Interop.ReportTemplateStructure)
+            Return DirectCast(Me.Content, QuabeTor.Interop.ReportTemplateStructure)
         End Get
     End Property
 

@@ -21,7 +21,7 @@ Namespace Interop.MsExcel
             End Get
         End Property
 
-        Private ReadOnly _FileType As FileType = FileType.Xlsx
+        Private ReadOnly _FileType As FileType = FileType.MicrosoftExcelWorkbook
         Private ReadOnly Property FileType As FileType
             Get
                 Return Me._FileType

@@ -90,7 +90,7 @@ Namespace Interop.MsPowerPoint
 
             'save the file
             Dim fullName As String = String.Empty
-            fullName = Path.GetTempFileName & IoSupporter.GetExtension(FileType.Pptx)
+            fullName = Path.GetTempFileName & IoSupporter.GetExtension(FileType.MicrosoftPowerPointPresentation)
 
             ' The fresh path yields the bytes to return. Saving back to FilePath points the
             ' presentation at its own temp file again, so Close deletes the right file.

@@ -24,7 +24,7 @@ Namespace Interop.MsWord
             End Set
         End Property
 
-        Private ReadOnly _FileType As FileType = FileType.Docx
+        Private ReadOnly _FileType As FileType = FileType.MicrosoftWordDocument
         Private ReadOnly Property FileType As FileType
             Get
                 Return Me._FileType

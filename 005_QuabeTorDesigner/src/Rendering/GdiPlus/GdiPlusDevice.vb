@@ -386,11 +386,11 @@ Namespace Rendering.GdiPlus
             Select Case pAlignment
                 Case HorizontalContentAlignment.Left
                     Return 0
-                Case HorizontalContentAlignment.Center
+                Case HorizontalContentAlignment.Centered
                     Return CInt(pRegionWidth / 2 - pContentWidth / 2)
                 Case HorizontalContentAlignment.Right
                     Return pRegionWidth - pContentWidth
-                Case HorizontalContentAlignment.Justify
+                Case HorizontalContentAlignment.Justified
                     Throw New Exception("The horizontal content alignment '" & pAlignment.ToString & "' is not supported.")
                 Case Else
                     Throw New Exception("The horizontal content alignment '" & pAlignment.ToString & "' is unknown.")

@@ -505,7 +505,7 @@ Namespace Rendering.GdiPlus
             Select Case pAlignment
                 Case QuabeTor.Interop.VerticalContentAlignment.Top
                     Return 0
-                Case QuabeTor.Interop.VerticalContentAlignment.Center
+                Case QuabeTor.Interop.VerticalContentAlignment.Middle
                     ' For example, a region of 100 and content of 35 give 50 - 17.5 = 32.5, which
                     ' CInt rounds to even, giving 32. Content taller than the region gives a
                     ' negative offset, so it starts above the region.
@@ -530,13 +530,13 @@ Namespace Rendering.GdiPlus
             Select Case pAlignment
                 Case QuabeTor.Interop.HorizontalContentAlignment.Left
                     Return 0
-                Case QuabeTor.Interop.HorizontalContentAlignment.Center
+                Case QuabeTor.Interop.HorizontalContentAlignment.Centered
                     ' Same rounding as the vertical centre. Content wider than the region starts
                     ' left of it.
                     Return CInt(pRegionWidth / 2 - pContentWidth / 2)
                 Case QuabeTor.Interop.HorizontalContentAlignment.Right
                     Return pRegionWidth - pContentWidth
-                Case QuabeTor.Interop.HorizontalContentAlignment.Justify
+                Case QuabeTor.Interop.HorizontalContentAlignment.Justified
                     ' Justified text is rejected here, so callers must not pass it.
                     Throw New Exception("The horizontal content alignment '" & pAlignment.ToString & "' is not supported.")
                 Case Else

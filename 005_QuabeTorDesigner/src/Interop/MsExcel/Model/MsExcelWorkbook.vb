@@ -110,7 +110,7 @@ Friend Class MsExcelWorkbook
     End Try
 
     'Save the content
-    Me.InvokeComMethod("SaveAs", pFilePath, If(pFileType = FileType.PDF, 51, 52), String.Empty, String.Empty, False, False, 1, 2, False)
+    Me.InvokeComMethod("SaveAs", pFilePath, If(pFileType = FileType.AdobePdfDocument, 51, 52), String.Empty, String.Empty, False, False, 1, 2, False)
 
     'Restore DisplayAlerts
     Me.Application.DisplayAlerts = OldDisplayValue

@@ -25,6 +25,24 @@ Namespace Interop.MsPowerPoint.Model
 
 #End Region
 
+#Region "constructors"
+
+        Friend Sub New()
+            MyBase.New(CreateProxyObject())
+        End Sub
+
+        ''' <summary>
+        ''' PowerPoint serves all callers from one process, so a PowerPoint that is already running
+        ''' is refused before the instance is created.
+        ''' </summary>
+        Private Shared Function CreateProxyObject() As Object
+            If Process.GetProcessesByName("POWERPNT").Length > 0 Then Throw New MsPowerPointInstanceRunningException()
+
+            Return Activator.CreateInstance(Type.GetTypeFromProgID("PowerPoint.Application"))
+        End Function
+
+#End Region
+
 #Region "internal functions"
 
         Friend Sub Close()

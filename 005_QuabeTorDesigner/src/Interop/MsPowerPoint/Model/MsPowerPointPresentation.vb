@@ -39,7 +39,7 @@ Namespace Interop.MsPowerPoint.Model
             Me._Application = pApplication
 
             'find the corresponding window
-            For Each window In Platform.Windows.Win32Window.GetAllWindows
+            For Each window As Platform.Windows.Win32Window In Platform.Windows.Win32Window.GetAllWindows
                 ' The first window whose title contains the file name is taken.
                 If window.Title.Contains(pFileName) Then
                     Me._Window = window

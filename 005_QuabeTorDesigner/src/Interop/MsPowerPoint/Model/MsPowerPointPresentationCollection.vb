@@ -42,7 +42,7 @@ Namespace Interop.MsPowerPoint.Model
         ''' </summary>
         Friend Function Open(pFilePath As String) As MsPowerPointPresentation
 
-            Dim presentation = New MsPowerPointPresentation(InvokeComMethod("Open", pFilePath), Me.Application, IO.Path.GetFileNameWithoutExtension(pFilePath))
+            Dim presentation = New MsPowerPointPresentation(InvokeComMethod("Open", pFilePath), Me.Application, System.IO.Path.GetFileNameWithoutExtension(pFilePath))
             RegisterChildObject(presentation)
 
             Return presentation

@@ -1,0 +1,6 @@
+Namespace Ui
+Friend Class Canvas
+    Inherits Control
+
+End Class
+End Namespace

@@ -1,0 +1,191 @@
+Imports System.Reflection
+Imports QuabeTor.Designer.Connectors
+Imports QuabeTor.Designer.Data
+Imports QuabeTor.Designer.Runtime
+Imports QuabeTor.Designer.Ui
+Imports QuabeTor.Interop
+
+''' <summary>
+''' Opens a report from the (loopback) DesignerService the way the designer's start does, and works
+''' on it through the content tree (its events as ContentExplorer joins them, its context menus),
+''' the editors and dialogs, and saving back to the service.
+''' </summary>
+<Collection("DataContext")>
+Public Class ReportSessionTests
+    Implements IDisposable
+
+    Private ReadOnly Server As New DesignerServiceListener()
+    Private ReadOnly Host As New BaseForm()
+    Private ReadOnly Explorer As New ContentExplorer()
+    Private ReadOnly Editors As New ContentEditorHost()
+
+    Public Sub New()
+        Dim lReport As New HtmlReportStructure With {.Name = "Sales"}
+        Dim lGroup As New ReportElementGroupStructure With {.Name = "Group"}
+        lReport.Elements.Add(New ExpressionReportElementStructure With {.Code = "Total", .Name = "Total"})
+        lGroup.Elements.Add(New ExpressionReportElementStructure With {.Code = "Inner", .Name = "Inner"})
+        lReport.ElementGroups.Add(lGroup)
+        lReport.Parameters.Add(New ParameterStructure With {.Name = "Year"})
+        lReport.Modules.Add(New LocalModuleStructure With {.Name = "Helpers"})
+
+        Me.Server.Answer("GetReport", Function(pBody) lReport)
+        Me.Server.Answer("GetConnections", Function(pBody) New InteropStructureCollection(Of ConnectionStructure))
+        Dim lDatasources As New InteropStructureCollection(Of DatasourceStructure)
+        lDatasources.Add(New QlikViewLocalDocumentDatasourceStructure With {.Name = "Legacy document"})
+        lDatasources.Add(New QlikSenseDesktopAppDatasourceStructure With {.Name = "Sales app"})
+        Me.Server.Answer("GetDatasources", Function(pBody) lDatasources)
+        Me.Server.Answer("GetDatasourceCaches", Function(pBody) New InteropStructureCollection(Of DatasourceCacheStructure))
+        Me.Server.Answer("GetGlobalModules", Function(pBody) New InteropStructureCollection(Of GlobalModuleStructure))
+        Me.Server.Answer("GetGlobalStyles", Function(pBody) New InteropStructureCollection(Of GlobalStyleStructure))
+        Me.Server.Answer("GetGlobalVariables", Function(pBody) New InteropStructureCollection(Of GlobalVariableStructure))
+        Me.Server.Answer("GetValueTables", Function(pBody) New InteropStructureCollection(Of ValueTableStructure))
+
+        RuntimeContext.ReportId = lReport.Id
+        RuntimeContext.ServerConnector = New ServerConnector(Me.Server.Url, "service token")
+        DataContext.Initialize()
+
+        Me.Host.Controls.Add(Me.Explorer)
+        Me.Host.Controls.Add(Me.Editors)
+        Me.Explorer.Initialize(Me.Editors)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Me.Host.Dispose()
+        Me.Server.Dispose()
+    End Sub
+
+    Private ReadOnly Property Tree As TreeView
+        Get
+            Return Me.Explorer.MainTab_ReportTpg_ContentTvw
+        End Get
+    End Property
+
+    Private Function Element(ByVal pCode As String) As ReportElementStructure
+        Return DataContext.TemplateBasedReport.Elements.Concat(DataContext.TemplateBasedReport.ElementGroups.SelectMany(Function(q) q.Elements)).Single(Function(q) q.Code = pCode)
+    End Function
+
+    Private Function NodeOf(ByVal pTag As Object) As TreeNode
+        Return Me.Tree.GetNodeByTag(pTag)
+    End Function
+
+    ''' <summary>
+    ''' Raises one of the tree's events to whatever the explorer joined to it.
+    ''' </summary>
+    Private Function RaiseTreeEvent(ByVal pEvent As String, ParamArray pArguments() As Object) As Object()
+        Dim lHandlers As [Delegate] = CType(GetType(TreeView).GetField(pEvent & "Event", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Me.Tree), [Delegate])
+
+        Assert.NotNull(lHandlers)
+        lHandlers.DynamicInvoke(pArguments)
+        Return pArguments
+    End Function
+
+    Private Function AllowsDrag(ByVal pNode As TreeNode) As Boolean
+        Return CBool(Me.RaiseTreeEvent("NodeAllowDrag", pNode, False)(1))
+    End Function
+
+    Private Function AllowsDrop(ByVal pDragged As TreeNode, ByVal pTarget As TreeNode) As Boolean
+        Return CBool(Me.RaiseTreeEvent("NodeAllowDrop", pDragged, pTarget, False)(2))
+    End Function
+
+    <Fact>
+    Public Sub OpeningTheReport_ShowsItsParametersModulesTemplatesAndElementsInTheTree()
+        Assert.Equal("service token", Me.Server.ServiceTokens.First())
+        Assert.NotNull(Me.NodeOf(DataContext.Report.Parameters.Single()))
+        Assert.NotNull(Me.NodeOf(DataContext.Report.Modules.Single()))
+        Assert.Same(Me.Explorer.ReportTreeViewElementsFolderNode, Me.Tree.GetParentNode(Me.NodeOf(Me.Element("Total"))))
+        Assert.Same(DataContext.TemplateBasedReport.ElementGroups.Single(), Me.Tree.GetParentNode(Me.NodeOf(Me.Element("Inner"))).Tag)
+    End Sub
+
+    <Fact>
+    Public Sub ContentTree_LetsOnlyElementsBeDragged()
+        Assert.True(Me.AllowsDrag(Me.NodeOf(Me.Element("Total"))))
+        Assert.False(Me.AllowsDrag(Me.NodeOf(DataContext.TemplateBasedReport.ElementGroups.Single())))
+        Assert.False(Me.AllowsDrag(Me.NodeOf(DataContext.Report.Parameters.Single())))
+        Assert.False(Me.AllowsDrag(Me.Explorer.ReportTreeViewElementsFolderNode))
+    End Sub
+
+    <Fact>
+    Public Sub ContentTree_TakesAnElementOnlyOnAnotherGroupOrTheElementsFolder()
+        Dim lTotal As TreeNode = Me.NodeOf(Me.Element("Total"))
+        Dim lInner As TreeNode = Me.NodeOf(Me.Element("Inner"))
+        Dim lGroup As TreeNode = Me.NodeOf(DataContext.TemplateBasedReport.ElementGroups.Single())
+        Dim lFolder As TreeNode = Me.Explorer.ReportTreeViewElementsFolderNode
+
+        Assert.True(Me.AllowsDrop(lTotal, lGroup))
+        Assert.True(Me.AllowsDrop(lInner, lFolder))
+        Assert.False(Me.AllowsDrop(lTotal, lTotal))
+        Assert.False(Me.AllowsDrop(lTotal, lFolder))
+        Assert.False(Me.AllowsDrop(lInner, lGroup))
+        Assert.False(Me.AllowsDrop(lInner, lTotal))
+        Assert.False(Me.AllowsDrop(lTotal, Me.Explorer.ReportTreeViewParametersFolderNode))
+    End Sub
+
+    <Fact>
+    Public Sub DroppingAnElementOnAGroup_MovesItThereAndSavingSendsTheMove()
+        Dim lGroup As ReportElementGroupStructure = DataContext.TemplateBasedReport.ElementGroups.Single()
+        Dim lVersion As Guid = Guid.NewGuid()
+        Me.Server.Answer("Persist", Function(pBody) New GuidStructure With {.Value = lVersion})
+
+        Me.RaiseTreeEvent("NodeDropped", Me.NodeOf(Me.Element("Total")), Me.NodeOf(lGroup))
+
+        Assert.DoesNotContain(Me.Element("Total"), DataContext.TemplateBasedReport.Elements)
+        Assert.Contains(Me.Element("Total"), lGroup.Elements)
+        Assert.Same(lGroup, Me.Tree.GetParentNode(Me.NodeOf(Me.Element("Total"))).Tag)
+
+        RuntimeContext.ServerConnector.Persist(DataContext.Report)
+
+        Dim lSaved As HtmlReportStructure = InteropContext.DeserializeStructure(Of HtmlReportStructure)(Me.Server.PostedBodies("Persist"))
+        Assert.Empty(lSaved.Elements)
+        Assert.Equal({"Inner", "Total"}, lSaved.ElementGroups.Single().Elements.Select(Function(q) q.Code).OrderBy(Function(q) q))
+        Assert.Equal(lVersion, DataContext.Report.Version)
+    End Sub
+
+    <Fact>
+    Public Sub ContextMenus_AddAndDeleteParametersAndDeleteModules()
+        Me.Explorer.MainTab_ReportTpg_ParametersCmn_NewParameterItm.PerformClick()
+
+        Dim lNew As ParameterStructure = DataContext.Report.Parameters.Last()
+        Assert.Equal(2, DataContext.Report.Parameters.Count)
+        Assert.Same(lNew, Me.Tree.SelectedNode.Tag)
+
+        Me.Explorer.MainTab_ReportTpg_ParameterCmn.Tag = lNew
+        Me.Explorer.MainTab_ReportTpg_ParameterCmn_DeleteParameterItm.PerformClick()
+        Assert.DoesNotContain(lNew, DataContext.Report.Parameters)
+        Assert.Null(Me.NodeOf(lNew))
+
+        Me.Explorer.MainTab_ReportTpg_ModuleCmn.Tag = DataContext.Report.Modules.Single()
+        Me.Explorer.MainTab_ReportTpg_ModuleCmn_DeleteModuleItm.PerformClick()
+        Assert.Empty(DataContext.Report.Modules)
+        Assert.Same(Me.Explorer.ReportTreeViewModulesFolderNode, Me.Tree.SelectedNode)
+    End Sub
+
+    <Fact>
+    Public Sub DoubleClickingAModule_OpensItsCodeEditorWhichSavesIntoTheReport()
+        Dim lModule As LocalModuleStructure = DataContext.Report.Modules.Single()
+
+        Me.RaiseTreeEvent("NodeDoubleClicked", Me.NodeOf(lModule))
+
+        Dim lEditor As LocalModuleContentEditor = Me.Editors.EditorsTab.SelectedTab.Controls.OfType(Of LocalModuleContentEditor)().Single()
+        lEditor.CodeEdt.Content = "Public Const Answer As Integer = 42"
+        Assert.True(Me.Editors.Save())
+        Assert.Equal("Public Const Answer As Integer = 42", lModule.Code)
+    End Sub
+
+    <Fact>
+    Public Sub ActionForms_OfferTheDatasourcesTheActionCanWorkOn()
+        Using lThemeForm As New ActivateDatasourceThemeActionForm(), lBookmarkForm As New ActivateDatasourceBookmarkActionForm()
+            Assert.Equal({"Sales app"}, lThemeForm.DatasourceFld.ValueFld.Items.Cast(Of DropDownItem)().Select(Function(q) q.Caption))
+            Assert.Equal({"Legacy document", "Sales app"}, lBookmarkForm.DatasourceFld.ValueFld.Items.Cast(Of DropDownItem)().Select(Function(q) q.Caption))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ServerNotification_ComesBackAsServerNotificationException()
+        Me.Server.Answer("Persist", Function(pBody) New LocalizedNotificationStructure With {.Type = NotificationType.Warning, .Title = "Locked", .Message = "The report is locked."})
+
+        Dim lException = Assert.Throws(Of ServerNotificationException)(Sub() RuntimeContext.ServerConnector.Persist(DataContext.Report))
+
+        Assert.Equal("Locked", lException.Notification.Title)
+    End Sub
+
+End Class
