@@ -14,7 +14,10 @@ using SqlNormalization;
 [assembly: AssemblyVersion("25.0.0.40")]
 [assembly: AssemblyFileVersion("25.0.0.40")]
 [assembly: ComVisible(false)]
+// The strong-name key file is not in the project: the assembly is built unsigned.
+#if STRONG_NAME
 [assembly: AssemblyKeyFile("CData.ADO.NET.PowerBIXMLA.25.snk")]
+#endif
 
 #if WINFORM_DESIGN
 #else

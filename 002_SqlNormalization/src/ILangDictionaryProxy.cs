@@ -1,0 +1,7 @@
+namespace SqlNormalization
+{
+    public interface ILangDictionaryProxy
+    {
+        string LocalizedFormat(string text);
+    }
+}
