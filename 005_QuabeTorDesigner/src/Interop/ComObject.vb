@@ -81,12 +81,24 @@ Friend MustInherit Class ComObject
     pProxyObjectType.InvokeMember(pCloseMethodName, BindingFlags.InvokeMethod, Nothing, NewInstance1, Nothing)
 
     'Finally release the close object
-    Marshal.FinalReleaseComObject(NewInstance1)
+    If Marshal.IsComObject(NewInstance1) Then Marshal.FinalReleaseComObject(NewInstance1)
     Me.ProxyObject = NewInstance2
   End Sub
 #End Region
 
 #Region "Methods"
+  ''' <summary>
+  ''' Gets the type of a ProgId. Mono has no COM activation and throws NotImplementedException;
+  ''' there the class that CreateObject finds for the ProgId (a stand-in) is taken.
+  ''' </summary>
+  Protected Shared Function GetTypeFromProgID(ByVal pProgId As String) As Type
+    Try
+      Return Type.GetTypeFromProgID(pProgId)
+    Catch ex As NotImplementedException
+      Return CreateObject(pProgId).GetType()
+    End Try
+  End Function
+
   ''' <summary>
   ''' Gets a property
   ''' </summary>
@@ -137,7 +149,7 @@ Friend MustInherit Class ComObject
       Next
 
       'Release the proxyobject
-      Marshal.FinalReleaseComObject(Me.ProxyObject)
+      If Marshal.IsComObject(Me.ProxyObject) Then Marshal.FinalReleaseComObject(Me.ProxyObject)
       Me.ProxyObject = Nothing
     End If
   End Sub

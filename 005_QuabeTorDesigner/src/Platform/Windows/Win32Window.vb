@@ -33,8 +33,19 @@ Namespace Platform.Windows
             End Get
         End Property
 
+        ''' <summary>
+        ''' The control of this process that has the handle, if any. Where user32 is not to be had
+        ''' (Mono), such a window (the Office stand-in's) is handled through Windows Forms.
+        ''' </summary>
+        Private ReadOnly Property Control As Control
+            Get
+                Return System.Windows.Forms.Control.FromHandle(Handle)
+            End Get
+        End Property
+
         Friend ReadOnly Property Title As String
             Get
+                If Me.Control IsNot Nothing Then Return Me.Control.Text
 
                 ' One extra character leaves room for the terminating null, since GetWindowText
                 ' copies at most capacity minus one characters.
@@ -68,9 +79,20 @@ Namespace Platform.Windows
 
 #Region "Methods"
 
-        <DllImport("user32.dll", SetLastError:=True)> _
-        Friend Shared Function GetForegroundWindow() As IntPtr
+        <DllImport("user32.dll", EntryPoint:="GetForegroundWindow", SetLastError:=True)> _
+        Private Shared Function GetNativeForegroundWindow() As IntPtr
 
+        End Function
+
+        ''' <summary>
+        ''' Without user32 (Mono) the active form of this process is the foreground window.
+        ''' </summary>
+        Friend Shared Function GetForegroundWindow() As IntPtr
+            Try
+                Return GetNativeForegroundWindow()
+            Catch ex As TypeLoadException
+                Return If(Form.ActiveForm Is Nothing, IntPtr.Zero, Form.ActiveForm.Handle)
+            End Try
         End Function
 
         <DllImport("user32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
@@ -101,6 +123,7 @@ Namespace Platform.Windows
 
         Friend Sub Activate()
 
+            If Me.Control IsNot Nothing Then Me.Control.BringToFront() : Return
             ' IntPtr.Zero as the insert-after handle is HWND_TOP.
             SetWindowPos(Handle, IntPtr.Zero, 0, 0, 0, 0, _
                          Windows.Win32SetWindowPosFlag.IgnoreMove Or _
@@ -110,6 +133,19 @@ Namespace Platform.Windows
         End Sub
 
         Friend Sub SetParent(pControl As Control)
+
+            Dim lControl As Control = Me.Control
+            If lControl IsNot Nothing Then
+                ' As with SetParent, the window stays as visible as it was and remains this window,
+                ' though Windows Forms hides a form that stops being top-level and gives it a new
+                ' handle as a child.
+                Dim lVisible As Boolean = lControl.Visible
+                If TypeOf lControl Is Form Then DirectCast(lControl, Form).TopLevel = False
+                lControl.Parent = pControl
+                lControl.Visible = lVisible
+                Me._Handle = lControl.Handle
+                Return
+            End If
 
             ' Makes the window a child of the control's native window, so it moves and closes with
             ' that control.
@@ -143,6 +179,7 @@ Namespace Platform.Windows
         Friend Sub SetPosition(pX As Integer, pY As Integer, pWidth As Integer, pHeight As Integer)
 
             ' Changes position and size without activating the window.
+            If Me.Control IsNot Nothing Then Me.Control.SetBounds(pX, pY, pWidth, pHeight) : Return
             SetWindowPos(Handle, IntPtr.Zero, pX, pY, pWidth, pHeight, Windows.Win32SetWindowPosFlag.DoNotActivate)
 
         End Sub
@@ -158,13 +195,18 @@ Namespace Platform.Windows
 
             ' EnumWindows visits top-level windows only. Returning True keeps the enumeration
             ' going until all have been visited.
-            EnumWindows(Function(ByVal pHandle As Integer, ByVal pParameter As IntPtr) As Boolean
+            Try
+                EnumWindows(Function(ByVal pHandle As Integer, ByVal pParameter As IntPtr) As Boolean
 
-                            returnValue.Add(New Win32Window(pHandle))
+                                returnValue.Add(New Win32Window(pHandle))
 
-                            Return True
+                                Return True
 
-                        End Function, IntPtr.Zero)
+                            End Function, IntPtr.Zero)
+            Catch ex As TypeLoadException
+                ' Without user32 (Mono): the forms of this process.
+                returnValue.AddRange(Application.OpenForms.Cast(Of Form)().Where(Function(q) q.IsHandleCreated).Select(Function(q) New Win32Window(q.Handle)))
+            End Try
 
             ' Callers get a read-only view of the list.
             Return New ObjectModel.ReadOnlyCollection(Of Win32Window)(returnValue)

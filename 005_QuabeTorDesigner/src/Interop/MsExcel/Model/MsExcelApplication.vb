@@ -69,7 +69,7 @@ Friend Class MsExcelApplication
   Friend Sub New()
     ' Uses the two-instance constructor: one Excel instance is quit and released, and the second
     ' is kept.
-    MyBase.New(Type.GetTypeFromProgID("Excel.Application"), "Quit")
+    MyBase.New(GetTypeFromProgID("Excel.Application"), "Quit")
     If Me.WindowHandle <> 0 Then
       _Window = New Platform.Windows.Win32Window(New IntPtr(Me.WindowHandle))
     End If

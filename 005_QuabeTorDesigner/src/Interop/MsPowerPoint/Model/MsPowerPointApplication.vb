@@ -38,7 +38,7 @@ Namespace Interop.MsPowerPoint.Model
         Private Shared Function CreateProxyObject() As Object
             If Process.GetProcessesByName("POWERPNT").Length > 0 Then Throw New MsPowerPointInstanceRunningException()
 
-            Return Activator.CreateInstance(Type.GetTypeFromProgID("PowerPoint.Application"))
+            Return Activator.CreateInstance(GetTypeFromProgID("PowerPoint.Application"))
         End Function
 
 #End Region

@@ -37,7 +37,7 @@ Namespace Interop.MsWord.Model
 
         Friend Sub New()
 
-            MyBase.New(Type.GetTypeFromProgID("Word.Application"), "Quit")
+            MyBase.New(GetTypeFromProgID("Word.Application"), "Quit")
 
             'position ms word document in the top left hand corner (out of the screen)
             Dim rnd As New Random
@@ -68,6 +68,10 @@ Namespace Interop.MsWord.Model
                     Exit For
                 End If
             Next
+
+            ' No Word process runs where Word is a stand-in in this process (Mono): its window is
+            ' the one titled for Word.
+            If processes.Length = 0 Then Me._Window = Windows.Win32Window.GetAllWindows.FirstOrDefault(Function(q) q.Title.EndsWith("Word"))
 
             If Me.Window Is Nothing Then
                 Throw New Exception("The window of the Microsoft Word Application could not be determined.")
