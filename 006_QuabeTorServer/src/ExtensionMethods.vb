@@ -18,7 +18,7 @@ Friend Module ExtensionMethods
   ''' </summary>
   ''' <param name="pTask">The task to await or to cancel.</param>
   <Extension()>
-  Friend Sub [Await](pTask As Task)
+  Friend Sub [Await](pTask As System.Threading.Tasks.Task)
     ' A timeout of -1 milliseconds tells Task.Wait to wait without limit, so this overload never
     ' throws TimeoutException.
     [Await](pTask, TimeSpan.FromMilliseconds(-1))
@@ -34,7 +34,7 @@ Friend Module ExtensionMethods
   ''' <exception cref="TimeoutException">The timeout to exceed has been exceeded.</exception>
   ''' <exception cref="Exception">An error occurred while waiting for the specified task.</exception>
   <Extension()>
-  Friend Sub [Await](pTask As Task, pTimeout As TimeSpan)
+  Friend Sub [Await](pTask As System.Threading.Tasks.Task, pTimeout As TimeSpan)
     Try
       ' Task.Wait returns False when the timeout elapses. The task is not cancelled and keeps
       ' running after the TimeoutException.
@@ -61,7 +61,7 @@ Friend Module ExtensionMethods
   ''' <param name="pTask">The task to await or to cancel.</param>
   ''' <returns>The return value of the task to await.</returns>
   <Extension()>
-  Friend Function [Await](Of T)(pTask As Task) As T
+  Friend Function [Await](Of T)(pTask As System.Threading.Tasks.Task(Of T)) As T
     Return [Await](Of T)(pTask, TimeSpan.FromMilliseconds(-1))
   End Function
 
@@ -77,15 +77,13 @@ Friend Module ExtensionMethods
   ''' <exception cref="TimeoutException">The timeout to exceed has been exceeded.</exception>
   ''' <exception cref="Exception">An error occurred while waiting for the specified task.</exception>
   <Extension()>
-  Friend Function [Await](Of T)(pTask As Task, pTimeout As TimeSpan) As T
+  Friend Function [Await](Of T)(pTask As System.Threading.Tasks.Task(Of T), pTimeout As TimeSpan) As T
     Try
       If (Not pTask.Wait(pTimeout)) Then
         Throw New TimeoutException
       End If
-      ' Result is read late-bound because pTask is typed as Task. pTask must be a Task(Of ...)
-      ' whose result converts to T, otherwise this fails at run time. The read happens only after
-      ' a successful Wait, so it does not block.
-      Return CObj(pTask).Result
+      ' The read happens only after a successful Wait, so it does not block.
+      Return pTask.Result
     Catch e As AggregateException
       ' Unwraps the first inner exception, the same as the non-generic overload.
       Throw e.InnerException
@@ -201,7 +199,7 @@ Friend Module ExtensionMethods
     End If
     ' The Decimal from GetNumber narrows to Byte with banker's rounding (2.5 gives 2, 3.5 gives
     ' 4). Values outside 0 to 255 raise OverflowException.
-    Return GetNumber(lNode.AsValue().GetValue(Of Text.Json.JsonElement))
+    Return GetNumber(lNode.AsValue().GetValue(Of System.Text.Json.JsonElement))
   End Function
 
   ''' <summary>
@@ -228,7 +226,7 @@ Friend Module ExtensionMethods
       Else
         ' Values go through Decimal, so magnitudes beyond Decimal's range (about 7.9E+28) fail,
         ' and precision is limited to Decimal's 28 to 29 digits.
-        Return GetNumber(lNode.AsValue().GetValue(Of Text.Json.JsonElement))
+        Return GetNumber(lNode.AsValue().GetValue(Of System.Text.Json.JsonElement))
       End If
     End If
   End Function
@@ -253,7 +251,7 @@ Friend Module ExtensionMethods
     End If
     ' Decimal narrows to Int32 with banker's rounding (7.5 gives 8). Values outside the Int32
     ' range raise OverflowException.
-    Return GetNumber(lNode.AsValue().GetValue(Of Text.Json.JsonElement))
+    Return GetNumber(lNode.AsValue().GetValue(Of System.Text.Json.JsonElement))
   End Function
 
   ''' <summary>
@@ -318,24 +316,24 @@ Friend Module ExtensionMethods
   ''' </summary>
   ''' <param name="pElement">The JSON element containing the number.</param>
   ''' <returns>The number value.</returns>
-  Private Function GetNumber(pElement As Text.Json.JsonElement) As Decimal
+  Private Function GetNumber(pElement As System.Text.Json.JsonElement) As Decimal
     ' Nothing assigns 0 here; TryParse fills this in.
     Dim lValue As Decimal = Nothing
 
     Select Case pElement.ValueKind
-      Case Text.Json.JsonValueKind.Array
+      Case System.Text.Json.JsonValueKind.Array
         Throw New Exception("A JSON array cannot be converted to a number.")
-      Case Text.Json.JsonValueKind.True, Text.Json.JsonValueKind.False
+      Case System.Text.Json.JsonValueKind.True, System.Text.Json.JsonValueKind.False
         Throw New Exception("A JSON boolean cannot be converted to a number.")
-      Case Text.Json.JsonValueKind.Null
+      Case System.Text.Json.JsonValueKind.Null
         ' JSON null reads as 0, not as the caller's default.
         Return 0
-      Case Text.Json.JsonValueKind.Number
+      Case System.Text.Json.JsonValueKind.Number
         ' GetDecimal throws when the number does not fit a Decimal.
         Return pElement.GetDecimal
-      Case Text.Json.JsonValueKind.Object
+      Case System.Text.Json.JsonValueKind.Object
         Throw New Exception("A JSON object cannot be converted to a number.")
-      Case Text.Json.JsonValueKind.String
+      Case System.Text.Json.JsonValueKind.String
         ' NumberStyles.Any with the invariant culture accepts strings like "1e3" (1000) and
         ' "(1,200.5)" (-1200.5). The comma is a group separator, so "1,5" reads as 15.
         If (Decimal.TryParse(pElement.GetString, Globalization.NumberStyles.Any, Globalization.CultureInfo.InvariantCulture, lValue)) Then
@@ -423,5 +421,20 @@ Friend Module ExtensionMethods
 
     ' Returned as a filled list, so every expression has already been evaluated when this returns.
     Return lList
+  End Function
+  ''' <summary>
+  ''' The localized singular name of an entity type (LocalizationSupporter.GetEntityTypeSingularName).
+  ''' </summary>
+  <Extension()>
+  Friend Function GetEntityTypeSingularName(pType As Type) As LocalizableString
+    Return LocalizationSupporter.GetEntityTypeSingularName(pType)
+  End Function
+
+  ''' <summary>
+  ''' The localized caption of an enum value (LocalizationSupporter.GetEnumValueCaption).
+  ''' </summary>
+  <Extension()>
+  Friend Function GetEnumValueCaption(pValue As [Enum]) As LocalizableString
+    Return LocalizationSupporter.GetEnumValueCaption(pValue)
   End Function
 End Module

@@ -79,8 +79,8 @@ Namespace Backup
 						If Not currentDestinationDirectoryPath.EndsWith("\") Then
 							currentDestinationDirectoryPath = currentDestinationDirectoryPath + "\"
 						End If
-						If Not IO.Directory.Exists(currentDestinationDirectoryPath) Then
-							IO.Directory.CreateDirectory(currentDestinationDirectoryPath)
+						If Not System.IO.Directory.Exists(currentDestinationDirectoryPath) Then
+							System.IO.Directory.CreateDirectory(currentDestinationDirectoryPath)
 						End If
 						' A second backup on the same day gets the same name as the first.
 						backupFileName = "QuabeTor_RepositoryBackup_" + Date.Today.ToString("yyyyMMdd") + ".bak"
@@ -105,8 +105,8 @@ Namespace Backup
 						While True
 							With backupDirectoryFilePaths
 								.Clear()
-								.AddRange(IO.Directory.GetFiles(currentDestinationDirectoryPath, "QuabeTor_RepositoryBackup_*.bak"))
-								.AddRange(IO.Directory.GetFiles(currentDestinationDirectoryPath, "QuabeTor_RepositoryBackup_*.bak.zip"))
+								.AddRange(System.IO.Directory.GetFiles(currentDestinationDirectoryPath, "QuabeTor_RepositoryBackup_*.bak"))
+								.AddRange(System.IO.Directory.GetFiles(currentDestinationDirectoryPath, "QuabeTor_RepositoryBackup_*.bak.zip"))
 								If (.Count <= currentBackupConfiguration.NumberOfBackupsToKeep) Then
 									Exit While
 								End If
@@ -114,7 +114,7 @@ Namespace Backup
 							' Names differ only by their yyyyMMdd stamp, so sorting by name puts
 							' the oldest backup first. One file is deleted per pass until at most
 							' NumberOfBackupsToKeep remain, counting .bak and .bak.zip together.
-							IO.File.Delete(backupDirectoryFilePaths.Select(Function(qBackupFilePath As String) qBackupFilePath).OrderBy(Function(qBackupFilePath As String) qBackupFilePath).First())
+							System.IO.File.Delete(backupDirectoryFilePaths.Select(Function(qBackupFilePath As String) qBackupFilePath).OrderBy(Function(qBackupFilePath As String) qBackupFilePath).First())
 						End While
 						LogWriter.WriteInformation("Old backups removed successfully.")
 					Catch ex As Exception

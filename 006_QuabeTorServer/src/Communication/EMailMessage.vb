@@ -101,11 +101,11 @@ Namespace Communication
                         ' Only pixel sizes are copied into the width and height attributes,
                         ' written with invariant digits. Other units leave those attributes as
                         ' they were.
-                        If mStyle.WidthProperty IsNot Nothing AndAlso mStyle.WidthProperty.Type = CssStyleProperty.MeasurementType.Pixel Then
+                        If mStyle.WidthProperty IsNot Nothing AndAlso mStyle.WidthProperty.Type = CssStyleLengthValueProperty.LengthType.Pixels Then
                             mImage.SetAttribute("width", Convert.ToInt32(mStyle.WidthProperty.Value).ToString(Globalization.CultureInfo.InvariantCulture))
                         End If
 
-                        If mStyle.HeightProperty IsNot Nothing AndAlso mStyle.HeightProperty.Type = CssStyleProperty.MeasurementType.Pixel Then
+                        If mStyle.HeightProperty IsNot Nothing AndAlso mStyle.HeightProperty.Type = CssStyleLengthValueProperty.LengthType.Pixels Then
                             mImage.SetAttribute("height", Convert.ToInt32(mStyle.HeightProperty.Value).ToString(Globalization.CultureInfo.InvariantCulture))
                         End If
 

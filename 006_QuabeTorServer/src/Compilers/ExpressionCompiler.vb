@@ -135,7 +135,7 @@ Namespace Compilers
 				' as pDynamicValues.
 				lResultAsObject = lMethodInfo.Invoke(lEngineInstance, {lDynamicValues})
 
-			Catch lException As Threading.ThreadAbortException
+			Catch lException As System.Threading.ThreadAbortException
 				Throw
 
 			Catch lException As Exception

@@ -262,7 +262,7 @@ Namespace Compilers
             Else
                 ' The feature check runs before the connector is called, so a datasource without
                 ' DAX/DMV support fails here with an error naming this function.
-                If (vDatasource.GetFeatures.Contains(DatasourceFeature.DaxOrDmvSupport)) Then
+                If (vDatasource.GetFeatures.Contains(DatasourceFeature.DaxOrDmvQueries)) Then
                     Return Execution.TaskExecutionContext.Current.GetDatasourceConnector(vDatasource).EvaluateDaxOrDmvDatasourceExpression(pDaxOrDmvQuery, pReturnValueType)
                 Else
                     Throw New Exception(String.Format("Datasource with the name '{0}' does support '{1}'.", pDatasourceName, NameOf(EvaluateDaxOrDmvDatasourceExpression)))
@@ -731,7 +731,7 @@ Namespace Compilers
             If (vValueTable Is Nothing) Then
                 Throw New Exception(String.Concat("A value table named '", pName, "' does not exist in the current workspace."))
             End If
-            If (vValueTable.UserMatchingMode <> Persistency.ValueTableUserMatchingMode.None) Then
+            If (vValueTable.UserMatchingMode <> Persistency.Entities.ValueTable.ValueTableUserMatchingMode.None) Then
                 Throw New Exception("The value table has user matching mode. Please use the QueryValueTable(<valuetablename>, <usermatch>) function to query values from that value table.")
             End If
             For Each vRow In vValueTable.Query(String.Empty)
@@ -752,7 +752,7 @@ Namespace Compilers
             If (vValueTable Is Nothing) Then
                 Throw New Exception(String.Concat("A value table named '", pName, "' does not exist in the current workspace."))
             End If
-            If (vValueTable.UserMatchingMode = Persistency.ValueTableUserMatchingMode.None) Then
+            If (vValueTable.UserMatchingMode = Persistency.Entities.ValueTable.ValueTableUserMatchingMode.None) Then
                 Throw New Exception("The value table has no user matching mode. Please use the QueryValueTable(<valuetablename>) function to query values from that value table.")
             End If
             For Each vRow In vValueTable.Query(pUserMatch)

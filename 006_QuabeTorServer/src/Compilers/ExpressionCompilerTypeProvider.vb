@@ -1380,7 +1380,7 @@ Namespace Compilers
         For Each lRow As DataTableRow In Me.Table.GetHeaderRows
           For I As Integer = 0 To lRow.Cells.Count - 1
             With lRow.Cells(I)
-              If (.Type = DataTableCellType.Spreadsheet) AndAlso (.Value IsNot Nothing) AndAlso (.ValueType = DataTableCellValueType.Text) Then
+              If (.Type = DataTableCellType.DataTopHeader) AndAlso (.Value IsNot Nothing) AndAlso (.ValueType = DataTableCellValueType.Raw) Then
                 If .GetDisplayValue = pName Then
                   ' Column name found 
                   Return (I + 1)

@@ -230,7 +230,7 @@ Namespace Connectors
 
       ' Every call scans all types of the executing assembly. Only the simple name is compared,
       ' not the namespace, and the first type that matches and is assignable wins.
-      For Each lRelevantType As Type In Reflection.Assembly.GetExecutingAssembly().GetTypes
+      For Each lRelevantType As Type In System.Reflection.Assembly.GetExecutingAssembly().GetTypes
         If lRelevantType.Name = lExtractionFacility.ExtractorTypeName AndAlso pRequiredBaseType.IsAssignableFrom(lRelevantType) Then Return New ExtractorTypeQueryResult(New ExtractorTypeInformation(lRelevantType, lExtractionFacility.GetExtractorSettingsAsNamedValueCollection))
       Next
 

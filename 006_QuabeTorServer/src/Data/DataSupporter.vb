@@ -116,7 +116,7 @@ Namespace Data
 #End Region
 
 #Region "GetIndexOf"
-		Friend Shared Function GetIndexOf(pCollection As Collections.IEnumerable, pItem As Object) As Integer
+		Friend Shared Function GetIndexOf(pCollection As System.Collections.IEnumerable, pItem As Object) As Integer
 			Dim lIndex As Integer = 0
 			For Each lKey In pCollection
 				If (lKey.Equals(pItem) = True) Then

@@ -587,7 +587,7 @@ Namespace Data
             If lVerticalGroupsByAxis.Count > 0 Then
                 For Each lRow In Rows
                     Select Case lRow.Cells.First.IndentationBehavior
-                        Case DataTableCellIndentationBehavior.AllLevels
+                        Case DataTableCellIndentationBehavior.GetRightBorderFromLastLeftHeaderCell
                             With lRow.Cells.First.Style
                                 .RightBorderColor.CopyFrom(lRow.Cells(lVerticalGroupsByAxis.Count - 1).Style.RightBorderColor)
                                 .RightBorderLineType.CopyFrom(lRow.Cells(lVerticalGroupsByAxis.Count - 1).Style.RightBorderLineType)
@@ -708,7 +708,7 @@ Namespace Data
                 Rows.Add(New DataTableRow)
             Next
             For Each lRow In lRows
-                Columns.Add(New DataTableColumn(DataTableColumnWidthType.AutoFit))
+                Columns.Add(New DataTableColumn(DataTableColumnWidthType.Automatic))
             Next
             For i As Integer = 0 To lRows.Count - 1
                 For j As Integer = 0 To lRows(i).Cells.Count - 1
@@ -825,7 +825,7 @@ Namespace Data
         ''' </summary>
         Friend Sub DumpToHtml(pFilePath As String)
 
-            Dim lHtml As New Text.StringBuilder()
+            Dim lHtml As New System.Text.StringBuilder()
 
             lHtml.AppendLine("<html><body><table border=1>")
             For Each lRow In Rows
@@ -876,7 +876,7 @@ Namespace Data
             lHtml.AppendLine("<tr><td bgcolor='#E0DEC7'>DATA</td></tr>")
             lHtml.AppendLine("</table>")
 
-            IO.File.WriteAllText(pFilePath, lHtml.ToString)
+            System.IO.File.WriteAllText(pFilePath, lHtml.ToString)
 
         End Sub
 

@@ -33,7 +33,7 @@ Namespace Data
     ''' </summary>
     Friend Function GetRowArea() As DataTableArea
       For Each wCell In Me.Cells
-        If wCell.Category = DataTableCellCategory.Header Then
+        If wCell.Category = DataTableCellCategory.TopHeader Then
           Return DataTableArea.Header
         End If
       Next

@@ -69,7 +69,7 @@ Namespace Data
             ' as a blockquote containing its title followed by its items. There is no enclosing
             ' list element, and messages and titles are appended verbatim. With no items and no
             ' categories, the result is an empty string.
-            Dim lBuilder As New Text.StringBuilder
+            Dim lBuilder As New System.Text.StringBuilder
 
             For Each lItem As LocalizedNotificationItem In Me.Items
                 lBuilder.Append("<li>" & lItem.Message & "</li>")

@@ -23,7 +23,7 @@ Namespace Data
 
 #Region "Lifecycle"
 
-    Friend Sub New(pType As NotificationType, pTitle As Localization.LocalizableString, pMessage As Localization.LocalizableString, pAdditionalInformation As String, pStackTrace As String)
+    Friend Sub New(pType As NotificationType, pTitle As Localization.LocalizableString, pMessage As Localization.LocalizableString, Optional pAdditionalInformation As String = "", Optional pStackTrace As String = "")
       MyBase.New()
 
       ' Initialize
@@ -34,7 +34,7 @@ Namespace Data
       StackTrace = pStackTrace
 
     End Sub
-    Friend Sub New(pType As NotificationType, pPath As String, pParameters As Localization.LocalizableString(), pAdditionalInformation As String, pStackTrace As String)
+    Friend Sub New(pType As NotificationType, pPath As String, Optional pParameters As Localization.LocalizableString() = Nothing, Optional pAdditionalInformation As String = "", Optional pStackTrace As String = "")
       Me.New(pType, New Localization.LocalizableString("[@" & pPath & ".Title@]"), New Localization.LocalizableString("[@" & pPath & ".Message@]", pParameters), pAdditionalInformation, pStackTrace)
 
     End Sub

@@ -107,7 +107,7 @@ Namespace Data
 
             Select Case pFileType
                 Case FileType.HtmlDocument
-                    Dim lBuilder As New Text.StringBuilder
+                    Dim lBuilder As New System.Text.StringBuilder
                     ' The title and messages are appended as they are.
                     lBuilder.AppendLine("<html><head><title>" & pTitle & "</title></head><body style='font-family:Segoe UI;'>")
                     For Each lNotification As Notification In Me
@@ -120,7 +120,7 @@ Namespace Data
                     lBuilder.AppendLine("</body></html>")
 
                     ' Encoding.UTF8.GetBytes writes no byte order mark.
-                    Return Text.Encoding.UTF8.GetBytes(lBuilder.ToString)
+                    Return System.Text.Encoding.UTF8.GetBytes(lBuilder.ToString)
 
                 ' HTML is the only export format, and every other file type throws.
                 Case Else : Throw New Exception("A notification collection cannot be exported to file type '" & pFileType.ToString & "'.")

@@ -24,26 +24,26 @@ Namespace Debugging
       Using [Lock].CreateLock
 
         ' Check if debug folder exists
-        If Not IO.Directory.Exists(RuntimeContext.DebugDirectoryPath) Then
+        If Not System.IO.Directory.Exists(RuntimeContext.DebugDirectoryPath) Then
 
           ' Create directory
-          IO.Directory.CreateDirectory(RuntimeContext.DebugDirectoryPath)
+          System.IO.Directory.CreateDirectory(RuntimeContext.DebugDirectoryPath)
 
         End If
 
         ' Check if dumps folder exists
-        If Not IO.Directory.Exists(RuntimeContext.DebugDirectoryPath & "\Dumps") Then
+        If Not System.IO.Directory.Exists(RuntimeContext.DebugDirectoryPath & "\Dumps") Then
 
           ' Create directory
-          IO.Directory.CreateDirectory(RuntimeContext.DebugDirectoryPath & "\Dumps")
+          System.IO.Directory.CreateDirectory(RuntimeContext.DebugDirectoryPath & "\Dumps")
 
         End If
 
         ' Check if runtime dumps folder exists
-        If Not IO.Directory.Exists(RuntimeContext.DebugDirectoryPath & "\Dumps\" & RuntimeContext.Id.ToString) Then
+        If Not System.IO.Directory.Exists(RuntimeContext.DebugDirectoryPath & "\Dumps\" & RuntimeContext.Id.ToString) Then
 
           ' Create directory
-          IO.Directory.CreateDirectory(RuntimeContext.DebugDirectoryPath & "\Dumps\" & RuntimeContext.Id.ToString)
+          System.IO.Directory.CreateDirectory(RuntimeContext.DebugDirectoryPath & "\Dumps\" & RuntimeContext.Id.ToString)
 
         End If
 
@@ -79,7 +79,7 @@ Namespace Debugging
 
       ' Save html
       DebuggingContext.EnsureDumpDirectory()
-      IO.File.WriteAllText(DebuggingContext.GetTimestampedPath(pTitle) & ".htm", pHtmlCode)
+      System.IO.File.WriteAllText(DebuggingContext.GetTimestampedPath(pTitle) & ".htm", pHtmlCode)
 
     End Sub
     Friend Shared Sub DumpImage(pTitle As String, pImage As System.Drawing.Image)
@@ -111,7 +111,7 @@ Namespace Debugging
 
       ' Save text
       DebuggingContext.EnsureDumpDirectory()
-      IO.File.WriteAllText(DebuggingContext.GetTimestampedPath(pTitle) & ".txt", pText)
+      System.IO.File.WriteAllText(DebuggingContext.GetTimestampedPath(pTitle) & ".txt", pText)
 
     End Sub
     Friend Shared Sub DumpRpc(pOperation As String, pUrl As String, pMessage As Object)
@@ -133,7 +133,7 @@ Namespace Debugging
         lContext = DebuggingContext.GetContext
         ' Columns are tab-separated and padded to widths of 40, 20 and 80. Longer values are not
         ' cut, so they push later columns right.
-        IO.File.AppendAllText(RuntimeContext.DebugDirectoryPath & "\Dumps\" & RuntimeContext.Id.ToString & "\RPC.txt", lContext.PadRight(40) & vbTab & pOperation.PadRight(20) & vbTab & pUrl.PadRight(80) & vbTab & lMessage & System.Environment.NewLine)
+        System.IO.File.AppendAllText(RuntimeContext.DebugDirectoryPath & "\Dumps\" & RuntimeContext.Id.ToString & "\RPC.txt", lContext.PadRight(40) & vbTab & pOperation.PadRight(20) & vbTab & pUrl.PadRight(80) & vbTab & lMessage & System.Environment.NewLine)
 
       End Using
 

@@ -17,7 +17,7 @@ Namespace Deployment
     ''' is built. The past deployment is logged only when the result did not fail and silent mode is
     ''' off.
     ''' </summary>
-    Friend Shared Function DeployEntities(pName As String, pDescription As String, pHost As String, pPort As Short, pAccessKey As String, pProtocol As WebProtocol, pEntities As IEnumerable(Of Persistency.Entities.WorkspaceEntity), pSilentMode As Boolean) As DeploymentResult
+    Friend Shared Function DeployEntities(pName As String, pDescription As String, pHost As String, pPort As Short, pAccessKey As String, pProtocol As Web.WebProtocol, pEntities As IEnumerable(Of Persistency.Entities.WorkspaceEntity), pSilentMode As Boolean) As DeploymentResult
       Dim lServer As String = String.Empty
       Dim lUri As String = String.Empty
       Dim lRootEntities As New Persistency.EntityList(Of Persistency.RootEntity)

@@ -2,6 +2,7 @@ Imports QuabeTor.Server.Data
 
 Namespace Deployment
   Friend Class DeploymentResult
+    Inherits Disposable
 
 #Region "Lifecycle"
 

@@ -17,7 +17,16 @@ Namespace Execution
       ' Sees only the assemblies already loaded when this runs, so call it after all action
       ' assemblies are loaded. The list is never cleared, so a second call adds every type again.
       For Each _Assembly In AppDomain.CurrentDomain.GetAssemblies()
-        For Each _Type In _Assembly.GetTypes()
+        ' A library whose types refer to another build of a dependency (the Snowflake client's
+        ' netstandard build against the AWS core's net472 build) throws here; the types that load
+        ' are enough, since actions are the server's own.
+        Dim _Types As Type()
+        Try
+          _Types = _Assembly.GetTypes()
+        Catch _Exception As ReflectionTypeLoadException
+          _Types = _Exception.Types.Where(Function(qType) qType IsNot Nothing).ToArray()
+        End Try
+        For Each _Type In _Types
           ' IsAbstract is also true for interfaces, so interfaces and abstract Action types are
           ' both skipped.
           If _Type.IsAbstract = False AndAlso GetType(Persistency.Entities.Action).IsAssignableFrom(_Type) Then

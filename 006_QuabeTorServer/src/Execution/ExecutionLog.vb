@@ -63,7 +63,7 @@ Namespace Execution
 						"ExecutionLogEntry" _
 						, Function()
 							Return New With {
-								.Message = pEntry.Notification.Message.GetLocalizedText(EnLanguageDictionaryForEnhancedTaskExecutionLogger).ConvertHtmlToPlainText,
+								.Message = Web.HtmlSupporter.ConvertHtmlToPlainText(pEntry.Notification.Message.GetLocalizedText(EnLanguageDictionaryForEnhancedTaskExecutionLogger)),
 								.Type = pEntry.Notification.Type.ToString(),
 								.AdditionalInformation = If(pEntry.Notification.HasAdditionalInformation, pEntry.Notification.AdditionalInformation, Nothing),
 								.StackTrace = If(pEntry.Notification.HasStackTrace, pEntry.Notification.StackTrace, Nothing)
@@ -181,7 +181,7 @@ Namespace Execution
 						lValueComplete &= ";""" & LocalizationSupporter.GetEnumValueCaption(lNotification.Type).GetLocalizedText(pDictionary) & """"
 
 						'Message
-						lValueComplete &= ";""" & New String(" ", lEntry.Value * 4) & lNotification.Message.ConvertHtmlToPlainText() & """"
+						lValueComplete &= ";""" & New String(" ", lEntry.Value * 4) & Web.HtmlSupporter.ConvertHtmlToPlainText(lNotification.Message) & """"
 
 						'AdditionalInformation
 						lValueComplete &= ";""" & lNotification.AdditionalInformation.Replace(Environment.NewLine, "\n") & """"
@@ -210,7 +210,7 @@ Namespace Execution
 						lValueComplete &= vbTab & LocalizationSupporter.GetEnumValueCaption(lNotification.Type).GetLocalizedText(pDictionary).PadRight(15)
 
 						'Message
-						lValueComplete &= vbTab & New String(vbTab, lEntry.Value) & lNotification.Message.ConvertHtmlToPlainText()
+						lValueComplete &= vbTab & New String(vbTab, lEntry.Value) & Web.HtmlSupporter.ConvertHtmlToPlainText(lNotification.Message)
 
 						'AdditionalInformation
 						lValueComplete &= vbTab & lNotification.AdditionalInformation.Replace(Environment.NewLine, "\n")

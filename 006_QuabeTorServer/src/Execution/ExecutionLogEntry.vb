@@ -54,7 +54,7 @@ Namespace Execution
 		''' <param name="pNotificationParameters">The parameters of the message text of the <see cref="Notification"/> to be distplayed to the user</param>
 		''' <param name="pNotificationAdditionalInformation">Additional information about the <see cref="Notification"/> to be distplayed to the user</param>
 		''' <param name="pNotificationStackTrace">The stack trace of the <see cref="Notification"/> to be distplayed to the user</param>
-		Friend Sub New(pIndentType As ExecutionLogEntryIndentType, pNotificationType As Notification.NotificationType, pNotificationMessagePath As String, pNotificationParameters() As Localization.LocalizableString, pNotificationAdditionalInformation As String, pNotificationStackTrace As String)
+		Friend Sub New(pIndentType As ExecutionLogEntryIndentType, pNotificationType As Notification.NotificationType, pNotificationMessagePath As String, pNotificationParameters() As Localization.LocalizableString, Optional pNotificationAdditionalInformation As String = "", Optional pNotificationStackTrace As String = "")
 			' Non-fixed entries get Short.MinValue as the indent parameter.
 			Me.New(pIndentType, Short.MinValue, pNotificationType, pNotificationMessagePath, pNotificationParameters, pNotificationAdditionalInformation, pNotificationStackTrace)
 		End Sub
@@ -96,7 +96,7 @@ Namespace Execution
 		''' Writes the log entry to a specified <see cref="IO.BinaryWriter"/>.
 		''' </summary>
 		''' <param name="pWriter">The <see cref="IO.BinaryWriter"/> to serialize the log entry to</param>
-		Friend Sub Serialize(pWriter As IO.BinaryWriter)
+		Friend Sub Serialize(pWriter As System.IO.BinaryWriter)
 
 			' Binary layout: 1 byte indent type, 2 bytes indent parameter, 8 bytes ticks, then the
 			' notification. Deserialize must read in exactly this order.
@@ -114,7 +114,7 @@ Namespace Execution
 		''' </summary>
 		''' <param name="pReader">The <see cref="IO.BinaryReader"/> to deserialize the log entry from</param>
 		''' <returns>The deserialized log entry</returns>
-		Friend Shared Function Deserialize(pReader As IO.BinaryReader) As ExecutionLogEntry
+		Friend Shared Function Deserialize(pReader As System.IO.BinaryReader) As ExecutionLogEntry
 			' VB evaluates arguments left to right, so this argument order is the read order.
 			' Reordering the constructor parameters would break the format. CType does not
 			' validate the byte, so an unknown value yields an undefined indent type instead of an

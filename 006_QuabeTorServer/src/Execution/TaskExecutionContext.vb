@@ -111,7 +111,7 @@ Friend Class TaskExecutionContext
           Return InstancesByThread(lCurrentThread)
         End If
 
-        lCurrentThread = lCurrentThread.GetParentThread
+        lCurrentThread = Threading.ThreadSupporter.GetParentThread(lCurrentThread)
       Loop While lCurrentThread IsNot Nothing
 
       Return Nothing
@@ -219,7 +219,7 @@ Friend Class TaskExecutionContext
   Friend Function ActivateImpersonationContext(pDatasource As Datasource, pIdentity As UserIdentity, pIdentityType As DatasourceIdentityType) As DatasourceImpersonationContext
     ' The datasource is upgraded before the identity is pushed, so a connector created afterwards
     ' already sees the upgraded identity.
-    If pIdentityType <> DatasourceIdentityType.ServerIdentity Then
+    If pIdentityType <> DatasourceIdentityType.SubjectOrAccountIdentifier Then
       pDatasource.UpgradeToSubjectOrAccountNameIdentity(pIdentity, pIdentityType)
     End If
 
@@ -258,7 +258,7 @@ Friend Class TaskExecutionContext
 
       ' The license is checked only when a connector has to be created; reusing an existing
       ' connector skips the check.
-      If LicensePackage.GetLicenseStatusForType(RuntimeContext.GetLicense(), pDatasource.GetType) <> LicensePackage.LicenseStatus.Available Then
+      If LicensePackage.GetLicenseStatusForType(RuntimeContext.GetLicense(), pDatasource.GetType) <> LicensePackageStatus.Licensed Then
         Throw New Exception($"License does not contain a package which allows the use of the '{pDatasource.GetType}' datasource.")
       End If
 
@@ -609,9 +609,9 @@ Friend Class TaskExecutionContext
                 End Using
               Next
 
-            Case FileType.PortableNetworkGraphic,
-                 FileType.JointPhotographicExpertsGroup,
-                 FileType.TaggedImageFileFormat
+            Case FileType.PngImage,
+                 FileType.JpegImage,
+                 FileType.BmpImage
 
               For i = 0 To lPdfDocument.GetPageCount - 1
                 lPathOrName = pPathOrNameExpression.EvaluateScalar(Of String)(New Expression.ExpressionParameterValue("PageNumber", New ExpressionCompilerTypeProvider.ExpressionValue(i + 1)),
@@ -654,9 +654,9 @@ Friend Class TaskExecutionContext
                 End Using
               Next
 
-            Case FileType.PortableNetworkGraphic,
-                 FileType.JointPhotographicExpertsGroup,
-                 FileType.TaggedImageFileFormat
+            Case FileType.PngImage,
+                 FileType.JpegImage,
+                 FileType.BmpImage
 
               For i = 0 To lWorkbook.GetWorksheetCount - 1
                 lIterator = lWorkbook.GetWorksheetId(i)
@@ -681,9 +681,9 @@ Friend Class TaskExecutionContext
 
           Select Case pFileType
 
-            Case FileType.PortableNetworkGraphic,
-                 FileType.JointPhotographicExpertsGroup,
-                 FileType.TaggedImageFileFormat
+            Case FileType.PngImage,
+                 FileType.JpegImage,
+                 FileType.BmpImage
 
               For i = 0 To lPresentation.GetSlideCount - 1
                 lPathOrName = pPathOrNameExpression.EvaluateScalar(Of String)(New Expression.ExpressionParameterValue("PageNumber", New ExpressionCompilerTypeProvider.ExpressionValue(i + 1)),
@@ -704,9 +704,9 @@ Friend Class TaskExecutionContext
         Using lDocument As New MicrosoftWordDocument(lReportDocument.Content)
 
           Select Case pFileType
-            Case FileType.PortableNetworkGraphic,
-                 FileType.JointPhotographicExpertsGroup,
-                 FileType.TaggedImageFileFormat
+            Case FileType.PngImage,
+                 FileType.JpegImage,
+                 FileType.BmpImage
 
               For i = 0 To lDocument.GetPageCount - 1
                 lPathOrName = pPathOrNameExpression.EvaluateScalar(Of String)(New Expression.ExpressionParameterValue("PageNumber", New ExpressionCompilerTypeProvider.ExpressionValue(i + 1)),
@@ -785,7 +785,7 @@ Friend Class TaskExecutionContext
   Friend Sub TrackEMail(pRecipient As String, pReportDocument As ReportDocument, pTaskId As Guid, pWorkspaceId As Guid, pSubject As String)
     ' Only documents produced by a task are tracked; others are silently ignored. The time stored
     ' is UTC.
-    If pReportDocument.Origin <> Enums.ReportDocumentOrigin.Task Then Return
+    If pReportDocument.Origin <> ReportDocument.ReportDocumentOrigin.Report Then Return
 
     TrackedEMailedReports.Add(New TrackedEMailedReport(Date.UtcNow, pRecipient, pReportDocument.OriginId, pTaskId, pWorkspaceId, pSubject))
   End Sub

@@ -29,7 +29,7 @@ Namespace Fonts
 			' Attempting to create a font with a style other than Regular, when that font as a Regular style, will not throw an exception.
 			' Only if all possible combinations for an attempted style are unavailable will GDI+ throw a System.Drawing.FontSyle exception.
 
-			lFont = New Font(pFamilyName & " " & FontStyle.Regular.ToString(), 10)
+			lFont = New Font(pFamilyName & " " & System.Drawing.FontStyle.Regular.ToString(), 10)
 			If lFont.Name.ToLower().StartsWith(pFamilyName.ToLower()) Then
 				lResult = New FontSettings(lFont.Name, False)
 			Else

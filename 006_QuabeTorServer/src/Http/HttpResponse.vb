@@ -42,13 +42,13 @@ Friend Class HttpResponse
         Return HttpResponse.FromXmlCode(pXmlDocument.GetXmlCode)
     End Function
 
-    Friend Shared Function FromFile(pFileType As FileType, pContent As Byte(), pFileName As String) As HttpResponse
+    Friend Shared Function FromFile(pFileType As Io.FileType, pContent As Byte(), pFileName As String) As HttpResponse
         ' PDF, HTML and CSV are served with their MIME type and no file name. Office formats go
         ' out as named attachments. Any other type throws.
         Select Case pFileType
-            Case FileType.AdobePdfDocument, FileType.HtmlDocument, FileType.CsvFile
+            Case Io.FileType.AdobePdfDocument, Io.FileType.HtmlDocument, Io.FileType.CsvFile
                 Return New HttpResponse(WebSupporter.GetMimeType(pFileType), pContent)
-            Case FileType.MicrosoftWordDocument, FileType.MicrosoftExcelWorkbook, FileType.MicrosoftPowerPointPresentation, FileType.MicrosoftExcelMacroEnabledWorkbook
+            Case Io.FileType.MicrosoftWordDocument, Io.FileType.MicrosoftExcelWorkbook, Io.FileType.MicrosoftPowerPointPresentation, Io.FileType.MicrosoftExcelMacroEnabledWorkbook
                 Return HttpResponse.FromFileDownload(HttpFileDownload.CreateFromFile(pFileType, pContent, pFileName))
             Case Else
                 Throw New Exception("The file type '" & pFileType.ToString & "' is not supported.")

@@ -429,7 +429,7 @@ Namespace Interop
           Case ExecutionResultType.Skipped : .Status = ExecutionStatus.Skipped
           Case ExecutionResultType.Aborted : .Status = ExecutionStatus.Aborted
           Case ExecutionResultType.Failed : .Status = ExecutionStatus.Failed
-          Case ExecutionResultType.Success : .Status = ExecutionStatus.Completed
+          Case ExecutionResultType.Success : .Status = ExecutionStatus.Success
         End Select
 
         .StartDateTimeUtc = pResult.StartDateTimeUtc
@@ -489,7 +489,7 @@ Namespace Interop
           Case PastTaskExecution.PastTaskExecutionResult.Skipped : .Status = ExecutionStatus.Skipped
           Case PastTaskExecution.PastTaskExecutionResult.Aborted : .Status = ExecutionStatus.Aborted
           Case PastTaskExecution.PastTaskExecutionResult.Failed : .Status = ExecutionStatus.Failed
-          Case PastTaskExecution.PastTaskExecutionResult.Success : .Status = ExecutionStatus.Completed
+          Case PastTaskExecution.PastTaskExecutionResult.Success : .Status = ExecutionStatus.Success
         End Select
 
         .StartDateTimeUtc = pExecution.StartDateTimeUtc

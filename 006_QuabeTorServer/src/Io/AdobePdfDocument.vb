@@ -38,12 +38,12 @@ Namespace Io
     Friend Sub New(pContent As Byte())
       MyBase.New
       ' The MemoryStream is not disposed here and lives as long as Document.
-      Me.Document = New Document(New IO.MemoryStream(pContent))
+      Me.Document = New Document(New System.IO.MemoryStream(pContent))
     End Sub
 
     Friend Sub New(pContent As Byte(), pPassword As String)
       MyBase.New
-      Me.Document = New Document(New IO.MemoryStream(pContent), pPassword, False)
+      Me.Document = New Document(New System.IO.MemoryStream(pContent), pPassword, False)
     End Sub
 
 #End Region
@@ -55,7 +55,7 @@ Namespace Io
     End Sub
 
     Friend Function GetContent() As Byte()
-      Using stream As New IO.MemoryStream()
+      Using stream As New System.IO.MemoryStream()
         Me.Document.Save(stream)
         Return stream.ToArray()
       End Using
@@ -149,8 +149,8 @@ Namespace Io
       ' before it is deleted.
       tempFilePath = RuntimeContext.TemporaryDataDirectoryPath & "\" & Guid.NewGuid().ToString() & IoSupporter.GetExtension(pFileType)
       device.Process(Me.Document.Pages(pPageNumber), tempFilePath)
-      Dim renderedImage As System.Drawing.Image = Data.ImageSupporter.ConvertToImage(IO.File.ReadAllBytes(tempFilePath))
-      IO.File.Delete(tempFilePath)
+      Dim renderedImage As System.Drawing.Image = Data.ImageSupporter.ConvertToImage(System.IO.File.ReadAllBytes(tempFilePath))
+      System.IO.File.Delete(tempFilePath)
       Return renderedImage
     End Function
 

@@ -33,7 +33,7 @@ Namespace Io
       MyBase.New()
       Me.Entries = New List(Of Entry)
       ' Lines that are empty or only whitespace are skipped, so Entries holds no empty rows.
-      For Each line In IO.File.ReadAllLines(pFilePath)
+      For Each line In System.IO.File.ReadAllLines(pFilePath)
         If Not line.Trim() = String.Empty Then
           Me.Entries.Add(Entry.FromString(line))
         End If

@@ -40,7 +40,7 @@ Namespace Io
       Me.Sections.Clear()
 
       'Loop through each line
-      For Each line As String In IO.File.ReadAllLines(pFilePath)
+      For Each line As String In System.IO.File.ReadAllLines(pFilePath)
         'Trim the line
         tmpLine = line.Trim()
         'Is this a section?
@@ -70,7 +70,7 @@ Namespace Io
       End With
 
       'Write file
-      IO.File.WriteAllText(pFilePath, builder.ToString())
+      System.IO.File.WriteAllText(pFilePath, builder.ToString())
     End Sub
 
     ''' <summary>

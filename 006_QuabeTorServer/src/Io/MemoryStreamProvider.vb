@@ -10,14 +10,14 @@ Namespace Io
   ''' issue of locking documents on the disk and consuming handles.
   ''' </summary>
   Friend Class MemoryStreamProvider
-    Implements ICreateStreamProvider
+    Implements ICreateStreamProvider, IDisposable
 
 #Region " Instance "
 
 #Region " Declarations "
 
     Private ReadOnly Property FilePath As String = String.Empty
-    Private ReadOnly Property Streams As New List(Of IO.Stream)
+    Private ReadOnly Property Streams As New List(Of System.IO.Stream)
 
 #End Region
 
@@ -36,16 +36,16 @@ Namespace Io
     ''' Each call adds a new MemoryStream. Every stream stays in Streams until Dispose, so the
     ''' provider owns all of them.
     ''' </summary>
-    Friend Function GetStream(pName As String, pExtension As String) As IO.Stream Implements ICreateStreamProvider.GetStream
-      Me.Streams.Add(New IO.MemoryStream)
+    Friend Function GetStream(pName As String, pExtension As String) As System.IO.Stream Implements ICreateStreamProvider.GetStream
+      Me.Streams.Add(New System.IO.MemoryStream)
       Return Me.Streams.Last()
     End Function
 
     ''' <summary>
     ''' The page number is ignored, so no separate per-page output is produced.
     ''' </summary>
-    Friend Function GetStream(pName As String, pExtension As String, pPage As Integer) As IO.Stream Implements ICreateStreamProvider.GetStream
-      Me.Streams.Add(New IO.MemoryStream)
+    Friend Function GetStream(pName As String, pExtension As String, pPage As Integer) As System.IO.Stream Implements ICreateStreamProvider.GetStream
+      Me.Streams.Add(New System.IO.MemoryStream)
       Return Me.Streams.Last()
     End Function
 
@@ -53,19 +53,19 @@ Namespace Io
     ''' Only the first stream's bytes reach FilePath, whichever stream is released. The file is
     ''' written before the released stream is disposed.
     ''' </summary>
-    Friend Sub ReleaseStream(pStream As IO.Stream) Implements ICreateStreamProvider.ReleaseStream
+    Friend Sub ReleaseStream(pStream As System.IO.Stream) Implements ICreateStreamProvider.ReleaseStream
       Me.SaveAs()
       pStream.Dispose()
     End Sub
 
-    Friend Sub Dispose()
+    Friend Sub Dispose() Implements IDisposable.Dispose
       For Each stream In Me.Streams
         stream.Dispose()
       Next
     End Sub
 
     Private Sub SaveAs()
-      IO.File.WriteAllBytes(Me.FilePath, DirectCast(Me.Streams.First(), IO.MemoryStream).ToArray())
+      System.IO.File.WriteAllBytes(Me.FilePath, DirectCast(Me.Streams.First(), System.IO.MemoryStream).ToArray())
     End Sub
 
 #End Region

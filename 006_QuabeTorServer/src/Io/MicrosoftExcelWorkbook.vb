@@ -1457,7 +1457,7 @@ Namespace Io
     Friend Sub DeleteChart(ByVal pReference As WorkbookChartReference, ByVal pHasReplacementText As Boolean, ByVal pReplacementText As String)
       Dim lChart As Chart = Me.GetChart(pReference)
       Dim lCell As Cell = Nothing
-      Dim lCellStyle As Style = Nothing
+      Dim lCellStyle As Aspose.Cells.Style = Nothing
 
       If pHasReplacementText Then
         lCell = Me.GetCell(pReference.WorksheetId, CInt((lChart.ChartObject.UpperLeftRow + lChart.ChartObject.LowerRightRow) / 2), CInt((lChart.ChartObject.UpperLeftColumn + lChart.ChartObject.LowerRightColumn) / 2))
@@ -1626,7 +1626,7 @@ Namespace Io
     Private Sub DeletePicture(ByVal pWorksheetId As String, ByVal pId As Integer, ByVal pHasReplacementText As Boolean, ByVal pReplacementText As String)
       Dim lPicture As Aspose.Cells.Drawing.Picture = Me.GetPicture(pWorksheetId, pId)
       Dim lCell As Cell = Nothing
-      Dim lCellStyle As Style = Nothing
+      Dim lCellStyle As Aspose.Cells.Style = Nothing
 
       If pHasReplacementText Then
         lCell = Me.GetCell(pWorksheetId, CInt((lPicture.UpperLeftRow + lPicture.LowerRightRow) / 2), CInt((lPicture.UpperLeftColumn + lPicture.LowerRightColumn) / 2))
@@ -2103,7 +2103,7 @@ Namespace Io
     ''' deletion, the filter, and last the row-above deletion.
     ''' </summary>
     Private Function SetCellContentToTable(ByVal pReference As WorkbookCellReference, ByVal pTable As QuabeTor.Server.Data.DataTable) As MicrosoftExcelWorkbookChanges
-      Dim lStyle As Style = Nothing
+      Dim lStyle As Aspose.Cells.Style = Nothing
       Dim lGraphic As Graphic = Nothing
       Dim lCell As Cell = Nothing
       Dim lSheet As Worksheet = Nothing
@@ -2133,7 +2133,7 @@ Namespace Io
         ' filter is set.
         With pTable.GetHeaderRows.Last
           For lColumnIndex As Integer = 0 To .Cells.Count - 1
-            If .Cells(lColumnIndex).Type = DataTableCellType.Body OrElse .Cells(lColumnIndex).Type = DataTableCellType.SubTotalsTopHeader OrElse .Cells(lColumnIndex).Type = DataTableCellType.TotalsTopHeader Then
+            If .Cells(lColumnIndex).Type = DataTableCellType.Data OrElse .Cells(lColumnIndex).Type = DataTableCellType.SubTotalsTopHeader OrElse .Cells(lColumnIndex).Type = DataTableCellType.TotalsTopHeader Then
               lRangeLastColumnIndex = lColumnIndex
               Exit For
             End If
@@ -2523,9 +2523,9 @@ Namespace Io
 #Region "Copy style"
 
     Friend Sub CopyStyle(ByVal pSourceWorksheetId As String, ByVal pSourceRowIndex As Integer, ByVal pSourceColumnIndex As Integer, ByVal pTargetWorksheetId As String, ByVal pTargetRowIndex As Integer, ByVal pTargetColumnIndex As Integer)
-      Dim lSourceStyle As Style = Nothing
+      Dim lSourceStyle As Aspose.Cells.Style = Nothing
       Dim lTargetCell As Cell = Nothing
-      Dim lTargetStyle As Style = Nothing
+      Dim lTargetStyle As Aspose.Cells.Style = Nothing
 
       lSourceStyle = Me.GetCell(pSourceWorksheetId, pSourceRowIndex, pSourceColumnIndex).GetStyle
       lTargetCell = Me.GetCell(pTargetWorksheetId, pTargetRowIndex, pTargetColumnIndex)
@@ -2561,7 +2561,7 @@ Namespace Io
     ''' fill pattern exists, and it comes from ForegroundColor, which is the pattern fill color.
     ''' </summary>
     Friend Function GetStyle(ByVal pCell As Cell) As EffectiveDataTableCellStyle
-      Dim lCellStyle As Style = pCell.GetStyle
+      Dim lCellStyle As Aspose.Cells.Style = pCell.GetStyle
       Dim lBackgroundPattern As TexturePattern = TexturePattern.None
       Dim lWorkbookStyle As New EffectiveDataTableCellStyle
 
@@ -2637,7 +2637,7 @@ Namespace Io
     ''' written back to the cell once, at the end.
     ''' </summary>
     Private Sub SetStyle(ByVal pCell As Cell, ByVal pStyle As EffectiveDataTableCellStyle)
-      Dim lCellStyle As Style = Nothing
+      Dim lCellStyle As Aspose.Cells.Style = Nothing
       Dim lBooleanValue As Boolean = Nothing
 
       lCellStyle = pCell.GetStyle

@@ -958,8 +958,10 @@ Namespace Io
             .AlternativeText = String.Empty
             ' Pixels become points: 400 px gives 300 pt, the reverse of the conversion in
             ' FindContent.
-            .Width = Convert.ToSingle(CType(pValue, Graphic).IntendedWidth * 0.75D)
-            .Height = Convert.ToSingle(CType(pValue, Graphic).IntendedHeight * 0.75D)
+            ' Late bound (CObj): the document library's stand-in (stubs/Aspose) still declares
+            ' Width and Height read-only; the library itself sets them.
+            CObj(_PictureFrame).Width = Convert.ToSingle(CType(pValue, Graphic).IntendedWidth * 0.75D)
+            CObj(_PictureFrame).Height = Convert.ToSingle(CType(pValue, Graphic).IntendedHeight * 0.75D)
             .PictureFrameLock.AspectRatioLocked = _AspectRatioLocked
           End With
           _PresentationShapePictureReference = Nothing
@@ -1384,8 +1386,9 @@ Namespace Io
       If _MsoSettings.InsertionMode = MicrosoftPowerPointPresentationDataTableInsertionMode.WriteIntoExistingTable Then
         With CType(pReference, PresentationShapeTableCellReference).Cell
           _Table = CType(.Table, Aspose.Slides.Table)
-          _RowOffset = .FirstRowIndex
-          _ColumnOffset = .FirstColumnIndex
+          ' Late bound (CObj): the stand-in's Cell lacks FirstRowIndex and FirstColumnIndex.
+          _RowOffset = CObj(CType(pReference, PresentationShapeTableCellReference).Cell).FirstRowIndex
+          _ColumnOffset = CObj(CType(pReference, PresentationShapeTableCellReference).Cell).FirstColumnIndex
           Select Case _MsoSettings.ExistingTableInsertionMode
             Case MicrosoftPowerPointPresentationDataTableExistingTableInsertionMode.Overwrite
 
@@ -1515,7 +1518,7 @@ Namespace Io
                 For Each _Paragraph As Paragraph In _Table.Rows(_RowOffset + _RowIndex).AsICellCollection(_ColumnOffset + _ColumnIndex).TextFrame.Paragraphs
 
                   If Not _Cell.Style.HorizontalContentAlignment.IsApplicable OrElse
-                     _Cell.Style.HorizontalContentAlignment.Value = HorizontalContentAlignment.AsDefined OrElse
+                     _Cell.Style.HorizontalContentAlignment.Value = HorizontalContentAlignment.Left OrElse
                      _Cell.Style.HorizontalContentAlignment.Value = HorizontalContentAlignment.Justified Then
 
                     ' Indentation is 20 points per level, so level 2 gives 40. It applies only
@@ -1599,7 +1602,8 @@ Namespace Io
               ' Pixels become points, so 20 px gives 15 pt. Empty cells are shrunk only when the
               ' row has grown beyond that minimum.
               .MinimalHeight = ConvertPixelsToPoints(_Row.EvaluateHeightExpression)
-              If .Height > .MinimalHeight Then
+              ' Late bound (CObj): the stand-in's IRow lacks Height.
+              If CObj(_Table.Rows(_RowOffset + _RowIndex)).Height > .MinimalHeight Then
                 For Each _TableCell As ICell In .AsICellCollection
                   If IsEmptyTableCell(_TableCell) Then
                     ClearTableCell(_TableCell)

@@ -3145,7 +3145,7 @@ Namespace Io
       '
       ' Set the column widths according to the width type of the columns
       '
-      If Not pTable.Columns.First().WidthType = QuabeTor.Server.Data.DataTableColumnWidthType.Inherit Then
+      If Not pTable.Columns.First().WidthType = QuabeTor.Server.Data.DataTableColumnWidthType.DoNotSet Then
         ' The width type of the first column decides for the whole table. Inherit keeps the widths
         ' already there.
         Select Case pTable.Columns.First().WidthType

@@ -29,7 +29,7 @@ Namespace Io
 
     Friend Sub New(pFilePath As String)
       MyBase.New()
-      Me.XmlCode = New StringBuilder(IO.File.ReadAllText(pFilePath))
+      Me.XmlCode = New StringBuilder(System.IO.File.ReadAllText(pFilePath))
     End Sub
 
     ''' <summary>

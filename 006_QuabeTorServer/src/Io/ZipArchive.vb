@@ -93,7 +93,7 @@ Namespace Io
       End If
 
       Me.Archive.Save()
-      IO.File.WriteAllBytes(pFilePath, Me.Stream.ToArray())
+      System.IO.File.WriteAllBytes(pFilePath, Me.Stream.ToArray())
     End Sub
 
     ''' <summary>
@@ -120,12 +120,12 @@ Namespace Io
 
     Friend Sub AddEntry(pName As String, pContent As Byte())
       ' The stream is disposed on return, so it is only valid while AddFile runs.
-      Using contentStream As New IO.MemoryStream(pContent)
+      Using contentStream As New System.IO.MemoryStream(pContent)
         Me.AddEntry(pName, contentStream)
       End Using
     End Sub
 
-    Friend Sub AddEntry(pName As String, pStream As IO.Stream)
+    Friend Sub AddEntry(pName As String, pStream As System.IO.Stream)
       Me.Archive.AddFile(pStream, pName)
     End Sub
 

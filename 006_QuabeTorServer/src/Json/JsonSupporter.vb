@@ -33,7 +33,7 @@ Namespace Json
 
     ' Returns a string suitable for inclusion into JSON code by correctly escaping quotes and special characters
     Friend Shared Function GetStringLiteral(ByVal pValue As String) As String
-      Dim lResult As New Text.StringBuilder
+      Dim lResult As New System.Text.StringBuilder
       lResult.Append(""""c)
       ' Escapes only the quote, backslash, CR, LF and tab, each of which JsonParser reads back to
       ' the same character. Example: a"b becomes "a\"b". A Nothing argument throws when

@@ -69,7 +69,7 @@ Namespace Json
             End If
         End Function
 
-        Friend Overrides Sub ToJsonString(pJson As Text.StringBuilder)
+        Friend Overrides Sub ToJsonString(pJson As System.Text.StringBuilder)
             Select Case Value.GetType
                 Case GetType(Boolean)
                     If DirectCast(Value, Boolean) Then

@@ -20,6 +20,33 @@ Namespace Licensing
 #End Region
     Private Shared ReadOnly Property LogWriter As New RawLogWriter("")
 
+    ''' <summary>
+    ''' Reads the license that an activation code holds. The key that verifies a code is not part
+    ''' of this project, so no code can be verified: every code is refused and Nothing returned.
+    ''' </summary>
+    Friend Shared Function FromActivationCode(pActivationCode As String) As License
+      ' The licence is read every few seconds; the refusal is logged once per activation code.
+      Dim lCode As String = If(pActivationCode, String.Empty)
+      SyncLock _RefusalLogLock
+        If Not String.Equals(_LastRefusedActivationCode, lCode, StringComparison.Ordinal) Then
+          _LastRefusedActivationCode = lCode
+          LogWriter.WriteWarning("The activation code cannot be verified. No license is active.")
+        End If
+      End SyncLock
+      Return Nothing
+    End Function
+
+    Private Shared ReadOnly _RefusalLogLock As New Object
+    Private Shared _LastRefusedActivationCode As String = Nothing
+
+    ''' <summary>
+    ''' A license is valid on the computer it was issued for and until it expires.
+    ''' </summary>
+    Friend Function IsValid() As Boolean
+      If Not String.Equals(Me.ComputerName, Environment.MachineName, StringComparison.OrdinalIgnoreCase) Then Return False
+      Return Not Me.HasExpiration OrElse Date.UtcNow <= Me.ExpirationDateTimeUtc
+    End Function
+
   End Class
 
   Friend Partial Class LicensePackage
@@ -73,6 +100,17 @@ Namespace Licensing
       End Select
 
       Return LicensePackageStatus.NotInLicense
+    End Function
+
+    ''' <summary>
+    ''' Whether the license holds the named package and whether it has expired.
+    ''' </summary>
+    Friend Shared Function GetLicenseStatus(pLicense As License, pPackageName As String) As LicensePackageStatus
+      If pLicense Is Nothing OrElse pLicense.Packages Is Nothing Then Return LicensePackageStatus.NotInLicense
+      Dim lPackage As LicensePackage = pLicense.Packages.FirstOrDefault(Function(pPackage) pPackage.Name = pPackageName)
+      If lPackage Is Nothing Then Return LicensePackageStatus.NotInLicense
+      If lPackage.HasExpired() Then Return LicensePackageStatus.Expired
+      Return LicensePackageStatus.Licensed
     End Function
 
     Friend Shared Function IsLicenseableType(pType As Type) As Boolean

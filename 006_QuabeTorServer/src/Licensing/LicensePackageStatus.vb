@@ -6,5 +6,6 @@ Public Enum LicensePackageStatus
   Licensed = 0
   Unlicensed
   Expired
+  NotInLicense
 End Enum
 End Namespace

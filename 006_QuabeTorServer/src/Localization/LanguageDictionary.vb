@@ -25,7 +25,7 @@ Namespace Localization
         aTypes = System.Reflection.Assembly.GetExecutingAssembly().GetTypes()
       End If
       For Each aResource As String In Runtime.RuntimeContext.GetResources(Of String)(String.Concat(Text.RegularExpressionSupporter.Escape("Localization_Dictionary"), ".*?", Text.RegularExpressionSupporter.Escape(String.Concat(pCode, "_xml"))), aTypes)
-        Using aStringReader As New IO.StringReader(aResource)
+        Using aStringReader As New System.IO.StringReader(aResource)
           Using aXmlTextReader As New XmlTextReader(aStringReader)
             ' No external resources such as DTDs are fetched while reading.
             aXmlTextReader.XmlResolver = Nothing

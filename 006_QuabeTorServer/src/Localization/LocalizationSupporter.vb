@@ -83,7 +83,7 @@ Namespace Localization
     ''' Writes the phrase, then the parameter count, then each parameter recursively, depth first.
     ''' Deserialize reads in exactly this order, so the two must change together.
     ''' </summary>
-    Friend Sub Serialize(pWriter As IO.BinaryWriter)
+    Friend Sub Serialize(pWriter As System.IO.BinaryWriter)
       pWriter.Write(Me.Phrase)
       pWriter.Write(Me.Parameters.Count)
       For Each aParameter In Me.Parameters
@@ -91,7 +91,7 @@ Namespace Localization
       Next
     End Sub
 
-    Friend Shared Function Deserialize(pReader As IO.BinaryReader) As LocalizableString
+    Friend Shared Function Deserialize(pReader As System.IO.BinaryReader) As LocalizableString
       Dim aLocalizableString As LocalizableString = Nothing
       aLocalizableString = New LocalizableString(pReader.ReadString())
       ' The count is read once before the loop starts. Each parameter, with all of its nested

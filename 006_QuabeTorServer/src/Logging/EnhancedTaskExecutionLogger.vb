@@ -77,8 +77,8 @@ Namespace Logging
             Key .UtcTime = Date.UtcNow,
             Key .Type = pCategory,
             Key .Duration = tDurationMs,
-            Key .ThreadId = Threading.Thread.CurrentThread.ManagedThreadId,
-            Key .ThreadName = Threading.Thread.CurrentThread.Name,
+            Key .ThreadId = System.Threading.Thread.CurrentThread.ManagedThreadId,
+            Key .ThreadName = System.Threading.Thread.CurrentThread.Name,
             Key .UnixTimeMs = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(),
             Key .Data = tEntry,
             Key .TaskGuid = Persistency.Entities.Task.TaskGuid,
@@ -92,8 +92,8 @@ Namespace Logging
             Key .UtcTime = Date.UtcNow,
             Key .Type = pCategory,
             Key .Duration = tDurationMs,
-            Key .ThreadId = Threading.Thread.CurrentThread.ManagedThreadId,
-            Key .ThreadName = Threading.Thread.CurrentThread.Name,
+            Key .ThreadId = System.Threading.Thread.CurrentThread.ManagedThreadId,
+            Key .ThreadName = System.Threading.Thread.CurrentThread.Name,
             Key .UnixTimeMs = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(),
             Key .Data = tEntry,
             Key .TaskGuid = Persistency.Entities.Task.TaskGuid
@@ -110,8 +110,8 @@ Namespace Logging
           Dim tJson = JsonConvert.SerializeObject(New With {
             Key .UtcTime = Date.UtcNow,
             Key .Type = "Error",
-            Key .ThreadId = Threading.Thread.CurrentThread.ManagedThreadId,
-            Key .ThreadName = Threading.Thread.CurrentThread.Name,
+            Key .ThreadId = System.Threading.Thread.CurrentThread.ManagedThreadId,
+            Key .ThreadName = System.Threading.Thread.CurrentThread.Name,
             Key .UnixTimeMs = DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(),
             Key .Exception = ex.ToString(),
             Key .Queue = LogWriter.QueueSize

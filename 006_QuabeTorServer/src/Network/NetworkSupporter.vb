@@ -12,9 +12,9 @@ Namespace Network
 
       NetworkSupporter.DownloadFile(pUrl, lDataFilePath)
 
-      Dim lData As Byte() = IO.File.ReadAllBytes(lDataFilePath)
+      Dim lData As Byte() = System.IO.File.ReadAllBytes(lDataFilePath)
 
-      IO.File.Delete(lDataFilePath)
+      System.IO.File.Delete(lDataFilePath)
 
       Return lData
 
@@ -46,8 +46,8 @@ Namespace Network
 
         If pUrl.ToLower.EndsWith(".svg") = True Then
 
-          IO.File.Move(lFilePath, lFilePath + ".svg")
-          IO.File.Delete(lFilePath)
+          System.IO.File.Move(lFilePath, lFilePath + ".svg")
+          System.IO.File.Delete(lFilePath)
 
           lFilePath += ".svg"
 
@@ -55,7 +55,7 @@ Namespace Network
 
         Else
 
-          lImage = Data.ImageSupporter.ConvertToImage(IO.File.ReadAllBytes(lFilePath))
+          lImage = Data.ImageSupporter.ConvertToImage(System.IO.File.ReadAllBytes(lFilePath))
 
         End If
 
@@ -63,7 +63,7 @@ Namespace Network
 
       Finally
 
-        IO.File.Delete(lFilePath)
+        System.IO.File.Delete(lFilePath)
 
       End Try
 

@@ -454,7 +454,7 @@ Namespace Persistency
           ' Each component item must be referenced from the validated entity, as GetReferencePath
           ' returns Nothing otherwise.
           lPath = pResult.ValidatedEntity.GetReferencePath(lEntityItem.Entity)
-          lResult.Categories.Add(New NotificationCategory(lPath.GetCaption(EntityReferencePath.EntityReferencePathCaptionType.FromRootEntity, pResult.ValidatedEntity, If(lPath.Steps.Last.Type = EntityReferencePathStepType.ChildEntityList, lEntityItem.Entity, Nothing))))
+          lResult.Categories.Add(New NotificationCategory(lPath.GetCaption(EntityReferencePath.EntityReferencePathCaptionType.FullPath, pResult.ValidatedEntity, If(lPath.Steps.Last.Type = EntityReferencePathStepType.ChildEntityList, lEntityItem.Entity, Nothing))))
           For Each lItem In lEntityItem.Messages
             ' Items go into the category added just above.
             lResult.Categories.Last.Items.Add(New NotificationItem(lItem))

@@ -31,9 +31,9 @@ Namespace Persistency
       End Get
       Set(value As Object)
         If Me.Definition.RequiresValueConversion Then
-          Me.Definition.Setter(Me.Owner, ConvertToPropertyValue(value))
+          Me.Definition.Setter.Invoke(Me.Owner, ConvertToPropertyValue(value))
         Else
-          Me.Definition.Setter(Me.Owner, value)
+          Me.Definition.Setter.Invoke(Me.Owner, value)
         End If
       End Set
     End Property

@@ -1548,7 +1548,7 @@ Friend NotInheritable Class Repository
         Friend Shared Function Build(ByVal pEntity As RootEntity, ByVal pType As RootEntityPersistenceType) As RootEntityPersistenceInformation
             Dim lInformation As RootEntityPersistenceInformation = Nothing
             'Invoke, if defined, a protected, parameterless subroutine 'OnBeforePersist' to allow the root entity to perform certain actions before persisting
-            For Each lMethod In pEntity.GetType.GetMethods(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+            For Each lMethod In pEntity.GetType.GetMethods(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
                 If lMethod.Name <> "OnBeforePersist" Then Continue For
                 lMethod.Invoke(pEntity, Nothing)
                 Exit For
@@ -1678,36 +1678,36 @@ Friend NotInheritable Class Repository
         Friend Function CreateResult() As DeploymentResult
             Dim lResult As New DeploymentResult
             'Create result notification about deployment itself
-            lResult.Notifications.Add(New Notification(Notification.NotificationType.Standard, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.Name.Message@]", New LocalizableString() {Name}), String.Empty, String.Empty))
-            lResult.Notifications.Add(New Notification(Notification.NotificationType.Standard, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.Description.Message@]", New LocalizableString() {Description}), String.Empty, String.Empty))
+            lResult.Notifications.Add(New Notification(Notification.NotificationType.Information, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.Name.Message@]", New LocalizableString() {Name}), String.Empty, String.Empty))
+            lResult.Notifications.Add(New Notification(Notification.NotificationType.Information, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.Description.Message@]", New LocalizableString() {Description}), String.Empty, String.Empty))
             'Create result notifications about deployed entities
             If Me.HasErrors = True Then
                 'Standard result notifications if deployment was unsuccessful
-                lResult.Notifications.Add(New Notification(Notification.NotificationType.Standard, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.DeployedEntities.Message@]", New LocalizableString() {}), String.Empty, String.Empty))
+                lResult.Notifications.Add(New Notification(Notification.NotificationType.Information, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.DeployedEntities.Message@]", New LocalizableString() {}), String.Empty, String.Empty))
                 For Each lRemoteEntity In Me.DeployedRemoteEntities
-                    lResult.Notifications.Add(New Notification(Notification.NotificationType.Standard, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.DeployedEntity.Message@]", New LocalizableString() {lRemoteEntity.GetCaption}), String.Empty, String.Empty))
+                    lResult.Notifications.Add(New Notification(Notification.NotificationType.Information, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.DeployedEntity.Message@]", New LocalizableString() {lRemoteEntity.GetCaption}), String.Empty, String.Empty))
                 Next
             Else
                 'Extended result notifications if deployment was successful
-                lResult.Notifications.Add(New Notification(Notification.NotificationType.Standard, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.DeployedEntities.Message@]", New LocalizableString() {}), String.Empty, String.Empty))
+                lResult.Notifications.Add(New Notification(Notification.NotificationType.Information, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.DeployedEntities.Message@]", New LocalizableString() {}), String.Empty, String.Empty))
                 For Each lRemoteEntity In Me.DeployedRemoteEntities
-                    lResult.Notifications.Add(New Notification(Notification.NotificationType.Standard, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.DeployedEntityWithMapping.Message@]", New LocalizableString() {lRemoteEntity.GetCaption, Me.LocalEntitiesByRemoteEntityId(lRemoteEntity.Id).GetCaption}), String.Empty, String.Empty))
+                    lResult.Notifications.Add(New Notification(Notification.NotificationType.Information, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.DeployedEntityWithMapping.Message@]", New LocalizableString() {lRemoteEntity.GetCaption, Me.LocalEntitiesByRemoteEntityId(lRemoteEntity.Id).GetCaption}), String.Empty, String.Empty))
                 Next
                 If Me.DeployedRequiredRemoteEntities.Count > 0 Then
-                    lResult.Notifications.Add(New Notification(Notification.NotificationType.Standard, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.DeployedRequiredEntities.Message@]", New LocalizableString() {}), String.Empty, String.Empty))
+                    lResult.Notifications.Add(New Notification(Notification.NotificationType.Information, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.DeployedRequiredEntities.Message@]", New LocalizableString() {}), String.Empty, String.Empty))
                     For Each lRemoteEntity In Me.DeployedRequiredRemoteEntities
-                        lResult.Notifications.Add(New Notification(Notification.NotificationType.Standard, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.DeployedEntityWithMapping.Message@]", New LocalizableString() {lRemoteEntity.GetCaption, Me.LocalEntitiesByRemoteEntityId(lRemoteEntity.Id).GetCaption}), String.Empty, String.Empty))
+                        lResult.Notifications.Add(New Notification(Notification.NotificationType.Information, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Introduction.DeployedEntityWithMapping.Message@]", New LocalizableString() {lRemoteEntity.GetCaption, Me.LocalEntitiesByRemoteEntityId(lRemoteEntity.Id).GetCaption}), String.Empty, String.Empty))
                     Next
                 End If
             End If
             'Create warning notifications
             If WarningNotifications.Count > 0 Then
-                lResult.Notifications.Add(New Notification(Notification.NotificationType.Standard, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Warnings.Message@]", New LocalizableString() {}), String.Empty, String.Empty))
+                lResult.Notifications.Add(New Notification(Notification.NotificationType.Information, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Warnings.Message@]", New LocalizableString() {}), String.Empty, String.Empty))
                 lResult.Notifications.AddRange(Me.WarningNotifications)
             End If
             'Create error notifications
             If ErrorNotifications.Count > 0 Then
-                lResult.Notifications.Add(New Notification(Notification.NotificationType.Standard, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Errors.Message@]", New LocalizableString() {}), String.Empty, String.Empty))
+                lResult.Notifications.Add(New Notification(Notification.NotificationType.Information, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Errors.Message@]", New LocalizableString() {}), String.Empty, String.Empty))
                 lResult.Notifications.AddRange(Me.ErrorNotifications)
             End If
             Return lResult
@@ -2130,25 +2130,25 @@ Friend NotInheritable Class Repository
             Return lResult
         End Function
         Private Sub AddWorkspaceCouldNotBeFoundNotification(ByVal pRemoteWorkspace As Workspace)
-            Me.ErrorNotifications.Add(New Notification(Notification.NotificationType.Critical, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Errors.WorkspaceCouldNotBeFound.Message@]", New LocalizableString() {pRemoteWorkspace.Name}), String.Empty, String.Empty))
+            Me.ErrorNotifications.Add(New Notification(Notification.NotificationType.Exception, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Errors.WorkspaceCouldNotBeFound.Message@]", New LocalizableString() {pRemoteWorkspace.Name}), String.Empty, String.Empty))
         End Sub
         Private Sub AddDatasourceCouldNotBeFoundNotification(ByVal pRemoteDatasource As Datasource)
-            Me.ErrorNotifications.Add(New Notification(Notification.NotificationType.Critical, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Errors.DatasourceCouldNotBeFound.Message@]", New LocalizableString() {pRemoteDatasource.Name}), String.Empty, String.Empty))
+            Me.ErrorNotifications.Add(New Notification(Notification.NotificationType.Exception, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Errors.DatasourceCouldNotBeFound.Message@]", New LocalizableString() {pRemoteDatasource.Name}), String.Empty, String.Empty))
         End Sub
         Private Sub AddReportCouldNotBeFoundNotification(ByVal pRemoteReport As Report)
-            Me.ErrorNotifications.Add(New Notification(Notification.NotificationType.Critical, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Errors.ReportCouldNotBeFound.Message@]", New LocalizableString() {pRemoteReport.Name}), String.Empty, String.Empty))
+            Me.ErrorNotifications.Add(New Notification(Notification.NotificationType.Exception, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Errors.ReportCouldNotBeFound.Message@]", New LocalizableString() {pRemoteReport.Name}), String.Empty, String.Empty))
         End Sub
         Private Sub AddTaskCouldNotBeFoundNotification(ByVal pRemoteTask As Task)
-            Me.ErrorNotifications.Add(New Notification(Notification.NotificationType.Critical, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Errors.TaskCouldNotBeFound.Message@]", New LocalizableString() {pRemoteTask.Name}), String.Empty, String.Empty))
+            Me.ErrorNotifications.Add(New Notification(Notification.NotificationType.Exception, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Errors.TaskCouldNotBeFound.Message@]", New LocalizableString() {pRemoteTask.Name}), String.Empty, String.Empty))
         End Sub
         Private Sub AddUserCouldNotBeFoundNotification(ByVal pReference As EntityReference)
-            Me.WarningNotifications.Add(New Notification(Notification.NotificationType.[Optional], String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Warnings.UserCouldNotBeFound.Message@]", New LocalizableString() {pReference.ReferencedEntity.CastAs(Of User).Name, pReference.Path.GetCaption(EntityReferencePath.EntityReferencePathCaptionType.FullPath, Nothing, Nothing)}), String.Empty, String.Empty))
+            Me.WarningNotifications.Add(New Notification(Notification.NotificationType.Warning, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Warnings.UserCouldNotBeFound.Message@]", New LocalizableString() {pReference.ReferencedEntity.CastAs(Of User).Name, pReference.Path.GetCaption(EntityReferencePath.EntityReferencePathCaptionType.FullPath, Nothing, Nothing)}), String.Empty, String.Empty))
         End Sub
         Private Sub AddUserGroupCouldNotBeFoundNotification(ByVal pReference As EntityReference)
-            Me.WarningNotifications.Add(New Notification(Notification.NotificationType.[Optional], String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Warnings.UserGroupCouldNotBeFound.Message@]", New LocalizableString() {pReference.ReferencedEntity.CastAs(Of UserGroup).Name, pReference.Path.GetCaption(EntityReferencePath.EntityReferencePathCaptionType.FullPath, Nothing, Nothing)}), String.Empty, String.Empty))
+            Me.WarningNotifications.Add(New Notification(Notification.NotificationType.Warning, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Warnings.UserGroupCouldNotBeFound.Message@]", New LocalizableString() {pReference.ReferencedEntity.CastAs(Of UserGroup).Name, pReference.Path.GetCaption(EntityReferencePath.EntityReferencePathCaptionType.FullPath, Nothing, Nothing)}), String.Empty, String.Empty))
         End Sub
         Private Sub AddGlobalPageSizeCouldNotBeFoundNotification(ByVal pRemoteGlobalPageSize As GlobalPageSize)
-            Me.ErrorNotifications.Add(New Notification(Notification.NotificationType.Critical, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Errors.GlobalPageSizeCouldNotBeFound.Message@]", New LocalizableString() {pRemoteGlobalPageSize.Name}), String.Empty, String.Empty))
+            Me.ErrorNotifications.Add(New Notification(Notification.NotificationType.Exception, String.Empty, New LocalizableString("[@Core.Phrase.Deployment.Notification.Errors.GlobalPageSizeCouldNotBeFound.Message@]", New LocalizableString() {pRemoteGlobalPageSize.Name}), String.Empty, String.Empty))
         End Sub
     End Class
     

@@ -532,7 +532,7 @@ Namespace Persistency
       Me.ConnectionTokenCount += 1
 
       If Me.ConnectionTokenCount = 1 Then
-        Me.Connection = New SQLiteConnection($"Data Source={Me.FilePath};Version=3")
+        Me.Connection = New SQLiteConnection($"Data Source={RepositoryInitializer.GetNativePath(Me.FilePath)};Version=3")
         Me.Connection.Open()
 
         ' Makes SQLite wait on a locked database file instead of failing at once with a busy

@@ -108,17 +108,17 @@ Namespace Persistency
                     Return Nothing
                 Case RepositoryOperationResultType.EntityHasChanged
                     ' This message takes no arguments, hence the empty array.
-                    Return New Data.Notification(Data.Notification.NotificationType.Error, "Core.Notification.ItemHasChanged", New Localization.LocalizableString() {}, String.Empty, String.Empty)
+                    Return New Data.Notification(Data.Notification.NotificationType.Exception, "Core.Notification.ItemHasChanged", New Localization.LocalizableString() {}, String.Empty, String.Empty)
                 Case RepositoryOperationResultType.EntityValidationFailed
                     ' Relies on ValidationResult being set, which FromFailedEntityValidationResult
                     ' ensures.
                     Return ValidationResult.GetNotification()
                 Case RepositoryOperationResultType.EntityCannotBeDeletedDueToReference
-                    Return New Data.Notification(Data.Notification.NotificationType.Error, "Core.Notification.ItemReferencedByAnotherItem", New Localization.LocalizableString() {}, String.Empty, String.Empty)
+                    Return New Data.Notification(Data.Notification.NotificationType.Exception, "Core.Notification.ItemReferencedByAnotherItem", New Localization.LocalizableString() {}, String.Empty, String.Empty)
                 Case RepositoryOperationResultType.RequiredReferencedEntityDoesNotExist
                     ' The missing item's caption is the single argument of the localized message,
                     ' and MissingReferencedEntity must be set for this type.
-                    Return New Data.Notification(Data.Notification.NotificationType.Error, "Core.Notification.ItemRequiresAnotherItemThatDoesNotExist", New Localization.LocalizableString() {MissingReferencedEntity.GetCaption}, String.Empty, String.Empty)
+                    Return New Data.Notification(Data.Notification.NotificationType.Exception, "Core.Notification.ItemRequiresAnotherItemThatDoesNotExist", New Localization.LocalizableString() {MissingReferencedEntity.GetCaption}, String.Empty, String.Empty)
                 Case RepositoryOperationResultType.Exception
                     Return Data.Notification.CreateGeneralExceptionNotification(Exception)
                 ' Reached by a byte value cast to the enum outside 0 to 5, or by a new member

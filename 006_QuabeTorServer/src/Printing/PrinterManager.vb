@@ -95,7 +95,7 @@ Namespace Printing
         ' Only PDF is supported. Other types throw before runonce.ini is written, though the paths
         ' are already replaced.
         Select Case pFileType
-          Case FileType.Pdf
+          Case FileType.AdobePdfDocument
             .Replace("%%Device%%", "pdfwrite")
           Case Else
             Throw New Exception($"The printer does not support file type '{pFileType.ToString}'.")

@@ -59,7 +59,7 @@ Namespace Publishing
                         ' Only a reference whose entity still carries an old Id from this set is
                         ' switched. The entities in pEntities were renumbered above already, and
                         ' references to anything outside the set keep their Id.
-                        For Each lSourceEntityRef In lEntityToChange.GetReferences(EntityReferenceType.ParentToChildMasterLink)
+                        For Each lSourceEntityRef In lEntityToChange.GetReferences(EntityReferenceType.Root)
                             If lInitialEntitiesIds.ContainsKey(lSourceEntityRef.ReferencedEntity.Id) Then
                                 lSourceEntityRef.ReferencedEntity.Id = lInitialEntitiesIds(lSourceEntityRef.ReferencedEntity.Id)
                             End If
@@ -223,7 +223,7 @@ Namespace Publishing
                 ' Only remote deployments pull referenced value tables and e-mail servers along,
                 ' recursing through their own references. Other policies publish only pEntities
                 ' and leave UpdateReferences to find the rest in the target.
-                For Each lChildReference In pEntity.GetReferences(EntityReferenceType.ParentToChildMasterLink)
+                For Each lChildReference In pEntity.GetReferences(EntityReferenceType.Root)
 
                     'ValueTable
                     If TypeOf lChildReference.ReferencedEntity Is ValueTable Then
@@ -393,7 +393,7 @@ Namespace Publishing
         Private Shared Sub UpdateReferences(ByVal pEntity As RootEntity, ByVal pContext As PublisherContext)
 
             Dim lTargetEntity As RootEntity = Nothing
-            For Each lReference In pEntity.GetReferences(EntityReferenceType.ParentToChildMasterLink)
+            For Each lReference In pEntity.GetReferences(EntityReferenceType.Root)
                 ' This reset is needed for every reference. Otherwise the target found for the
                 ' previous reference would be attached to an unmatched one.
                 lTargetEntity = Nothing
@@ -527,7 +527,7 @@ Namespace Publishing
 
                 ' Each reference counts separately, so two references to the same entity give 2.
                 ' The caller only tests for zero.
-                For Each lReference In pEntity.GetReferences(EntityReferenceType.ParentToChildMasterLink)
+                For Each lReference In pEntity.GetReferences(EntityReferenceType.Root)
                     If lEntities.Contains(lReference.ReferencedEntity.Id) Then
                         lResult += 1
                     End If

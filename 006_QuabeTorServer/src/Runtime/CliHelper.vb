@@ -37,7 +37,7 @@ Namespace Runtime
 #Region "Input validation"
 
             ' Fails early with the path in the message, before any Repository is constructed.
-            If Not IO.File.Exists(pRepositoryPath) Then Throw New Exception(String.Format("Repository file '{0}' does not exist.", pRepositoryPath))
+            If Not System.IO.File.Exists(pRepositoryPath) Then Throw New Exception(String.Format("Repository file '{0}' does not exist.", pRepositoryPath))
 
 #End Region
 
@@ -98,7 +98,7 @@ Namespace Runtime
             End Get
         End Property
 
-        Public Shared Function ConvertDataTableToJson(pDataTable As DataTable, Optional pIndent As Boolean = False) As String
+        Public Shared Function ConvertDataTableToJson(pDataTable As System.Data.DataTable, Optional pIndent As Boolean = False) As String
 
 #Region "Input validation"
 
@@ -109,10 +109,10 @@ Namespace Runtime
 
             ' Each row becomes a dictionary from column name to cell value, so the JSON objects
             ' use column names as keys.
-            Dim _RowsAsDictionary = From row As DataRow In pDataTable.Rows
-                                    Select pDataTable.Columns.Cast(Of DataColumn) _
-                                    .ToDictionary(Function(col As DataColumn) col.ColumnName,
-                                                  Function(col As DataColumn) row(col))
+            Dim _RowsAsDictionary = From row As System.Data.DataRow In pDataTable.Rows
+                                    Select pDataTable.Columns.Cast(Of System.Data.DataColumn) _
+                                    .ToDictionary(Function(col As System.Data.DataColumn) col.ColumnName,
+                                                  Function(col As System.Data.DataColumn) row(col))
 
             If pIndent Then
                 Return Newtonsoft.Json.JsonConvert.SerializeObject(_RowsAsDictionary, formatting:=Formatting.Indented)
@@ -122,7 +122,7 @@ Namespace Runtime
 
         End Function
 
-        Public Shared Function ConvertDataTableToNdJson(pDataTable As DataTable) As String
+        Public Shared Function ConvertDataTableToNdJson(pDataTable As System.Data.DataTable) As String
 
 #Region "Input validation"
 
@@ -131,12 +131,12 @@ Namespace Runtime
 
 #End Region
 
-            Dim _RowsAsDictionary = From row As DataRow In pDataTable.Rows
-                                    Select pDataTable.Columns.Cast(Of DataColumn) _
-                                    .ToDictionary(Function(pCol As DataColumn) pCol.ColumnName,
-                                                 Function(pCol As DataColumn) row(pCol))
+            Dim _RowsAsDictionary = From row As System.Data.DataRow In pDataTable.Rows
+                                    Select pDataTable.Columns.Cast(Of System.Data.DataColumn) _
+                                    .ToDictionary(Function(pCol As System.Data.DataColumn) pCol.ColumnName,
+                                                 Function(pCol As System.Data.DataColumn) row(pCol))
 
-            Dim _Builder As New Text.StringBuilder
+            Dim _Builder As New System.Text.StringBuilder
 
             For Each _Item In _RowsAsDictionary
                 Dim _JItem = Newtonsoft.Json.JsonConvert.SerializeObject(_Item)
@@ -153,7 +153,7 @@ Namespace Runtime
         ''' Changes the table in place. An empty include list keeps every column; an empty exclude
         ''' list removes nothing.
         ''' </summary>
-        Public Shared Sub FilterColumns(pDataTable As DataTable, pColumnsToInclude As String, pColumnsToExclude As String, pFormat As String)
+        Public Shared Sub FilterColumns(pDataTable As System.Data.DataTable, pColumnsToInclude As String, pColumnsToExclude As String, pFormat As String)
 
             Dim _ColumnsToInclude As IEnumerable(Of String) = Nothing
             Dim _ColumnsToExclude As IEnumerable(Of String) = New List(Of String)
@@ -170,7 +170,7 @@ Namespace Runtime
 
                 ' Columns are collected first and removed in a second loop. Removing from Columns
                 ' while it is being enumerated would throw.
-                For Each _Column As DataColumn In pDataTable.Columns
+                For Each _Column As System.Data.DataColumn In pDataTable.Columns
                     ' Include matching ignores case: both sides are lowered.
                     If Not _ColumnsToInclude.Contains(_Column.ColumnName.ToLower) Then _ColumnsToRemove.Add(_Column.ColumnName)
                 Next
@@ -193,15 +193,15 @@ Namespace Runtime
         ''' Builds one table from the daily process and restarter logs in pLogFolder. Throws if the
         ''' folder does not exist.
         ''' </summary>
-        Public Shared Function GetLogEntries(pMaxAgeInDays As Integer, pLogFolder As String, pIncludeDebugLogs As Boolean) As DataTable
+        Public Shared Function GetLogEntries(pMaxAgeInDays As Integer, pLogFolder As String, pIncludeDebugLogs As Boolean) As System.Data.DataTable
 
 #Region "Input validation"
 
-            If Not IO.Directory.Exists(pLogFolder) Then Throw New Exception(String.Format("'{0}' is not a valid directory.", pLogFolder))
+            If Not System.IO.Directory.Exists(pLogFolder) Then Throw New Exception(String.Format("'{0}' is not a valid directory.", pLogFolder))
 
 #End Region
 
-            Dim _Result As New DataTable()
+            Dim _Result As New System.Data.DataTable()
             _Result.Columns.Add("Timestamp", GetType(DateTime))
             _Result.Columns.Add("TimestampUnix", GetType(Long))
             _Result.Columns.Add("Filename", GetType(String))
@@ -224,12 +224,12 @@ Namespace Runtime
                 ' file. A missing file is skipped without error.
                 Dim _ProcessLogFilename As String = _DateToRead.ToString("yyyy-MM-dd")
 
-                Dim _ProcessLogRelativePath As String = IO.Path.Combine(pLogFolder, String.Format("{0}.txt", _ProcessLogFilename))
-                Dim _ProcessLogAbsolutePath As String = IO.Path.Combine(pLogFolder, _ProcessLogRelativePath)
+                Dim _ProcessLogRelativePath As String = System.IO.Path.Combine(pLogFolder, String.Format("{0}.txt", _ProcessLogFilename))
+                Dim _ProcessLogAbsolutePath As String = System.IO.Path.Combine(pLogFolder, _ProcessLogRelativePath)
 
-                If IO.File.Exists(_ProcessLogAbsolutePath) Then
+                If System.IO.File.Exists(_ProcessLogAbsolutePath) Then
 
-                    For Each _LineText In IO.File.ReadAllLines(_ProcessLogAbsolutePath)
+                    For Each _LineText In System.IO.File.ReadAllLines(_ProcessLogAbsolutePath)
 
                         Dim _LineParts As String() = _LineText.Split(ControlChars.Tab)
 
@@ -258,12 +258,12 @@ Namespace Runtime
 
                 End If
 
-                _ProcessLogRelativePath = IO.Path.Combine(pLogFolder, String.Format("Restarter-{0}.txt", _ProcessLogFilename))
-                _ProcessLogAbsolutePath = IO.Path.Combine(pLogFolder, _ProcessLogRelativePath)
+                _ProcessLogRelativePath = System.IO.Path.Combine(pLogFolder, String.Format("Restarter-{0}.txt", _ProcessLogFilename))
+                _ProcessLogAbsolutePath = System.IO.Path.Combine(pLogFolder, _ProcessLogRelativePath)
 
-                If IO.File.Exists(_ProcessLogAbsolutePath) Then
+                If System.IO.File.Exists(_ProcessLogAbsolutePath) Then
 
-                    For Each _LineText In IO.File.ReadAllLines(_ProcessLogAbsolutePath)
+                    For Each _LineText In System.IO.File.ReadAllLines(_ProcessLogAbsolutePath)
 
                         Dim _LineParts As String() = _LineText.Split(ControlChars.Tab)
 
@@ -300,7 +300,7 @@ Namespace Runtime
 
         End Function
 
-        Public Function GetRepositorySummary() As DataTable
+        Public Function GetRepositorySummary() As System.Data.DataTable
 
             Dim _EntityCount_PastTaskExecution As Integer = m_Repository.CountEntities(Of PastTaskExecution)()
             Dim _EntityCount_EMailServer As Integer = m_Repository.CountEntities(Of EMailServer)()
@@ -324,7 +324,7 @@ Namespace Runtime
                 _LicenseExpiryDate = _License.ExpirationDateTimeUtc
             End If
 
-            Dim _Result As New DataTable
+            Dim _Result As New System.Data.DataTable
             _Result.Columns.Add("SizeOnDisk", GetType(Long))
             _Result.Columns.Add("PastTaskExecutionCount", GetType(Integer))
             _Result.Columns.Add("EMailServerCount", GetType(Integer))
@@ -358,7 +358,7 @@ Namespace Runtime
 
             ' The argument order must follow the column order above. For example, the workspace
             ' count comes before the report count in both.
-            _Result.Rows.Add(New IO.FileInfo(m_RepositoryPath).Length,
+            _Result.Rows.Add(New System.IO.FileInfo(m_RepositoryPath).Length,
                              _EntityCount_PastTaskExecution,
                              _EntityCount_EMailServer,
                              _EntityCount_Workspace,
@@ -802,7 +802,7 @@ Namespace Runtime
 
         End Sub
 
-        Public Function GetExecutionLogEntries(pMaxAgeInDays As Integer, pMaxNumberOfLogLines As Integer, pFormat As String) As DataTable
+        Public Function GetExecutionLogEntries(pMaxAgeInDays As Integer, pMaxNumberOfLogLines As Integer, pFormat As String) As System.Data.DataTable
 
             Dim l_PastTaskExecutionConditions As New List(Of EntityQueryComponent)
             l_PastTaskExecutionConditions.Add(New EntityPropertyQueryOrderBy("StartDateTimeUtc", EntityQuerySortOrder.Descending))
@@ -819,7 +819,7 @@ Namespace Runtime
             End If
 
             Dim l_Entities As EntityList(Of PastTaskExecution) = m_Repository.QueryEntities(Of PastTaskExecution)(l_PastTaskExecutionConditions.ToArray)
-            Dim l_TaskExecutions As New DataTable
+            Dim l_TaskExecutions As New System.Data.DataTable
             l_TaskExecutions.Columns.Add("Type", GetType(String))
             l_TaskExecutions.Columns.Add("Id", GetType(String))
             l_TaskExecutions.Columns.Add("Result", GetType(String))
@@ -1061,10 +1061,10 @@ Namespace Runtime
 
         End Sub
 
-        Public Function GetUsers() As DataTable
+        Public Function GetUsers() As System.Data.DataTable
 
             Dim l_Entities As EntityList(Of User) = m_Repository.QueryEntities(Of User)()
-            Dim l_Result As New DataTable
+            Dim l_Result As New System.Data.DataTable
             l_Result.Columns.Add("CustomUsername", GetType(String))
             l_Result.Columns.Add("Name", GetType(String))
             l_Result.Columns.Add("Type", GetType(String))
@@ -1146,10 +1146,10 @@ Namespace Runtime
 
         End Sub
 
-        Public Function GetUserDirectories() As DataTable
+        Public Function GetUserDirectories() As System.Data.DataTable
 
             Dim l_Entities As EntityList(Of UserDirectory) = m_Repository.QueryEntities(Of UserDirectory)()
-            Dim l_Result As New DataTable
+            Dim l_Result As New System.Data.DataTable
             l_Result.Columns.Add("Id", GetType(String))
             l_Result.Columns.Add("Name", GetType(String))
             l_Result.Columns.Add("TypeName", GetType(String))
@@ -1168,10 +1168,10 @@ Namespace Runtime
 
         End Function
 
-        Public Function GetEndpoints() As DataTable
+        Public Function GetEndpoints() As System.Data.DataTable
 
             Dim l_ServerConfiguration As ServerConfiguration = m_Repository.QueryEntities(Of ServerConfiguration).First()
-            Dim l_Result As New DataTable
+            Dim l_Result As New System.Data.DataTable
             l_Result.Columns.Add("AuthenticationMethod", GetType(String))
             l_Result.Columns.Add("UrlFolder", GetType(String))
             l_Result.Columns.Add("ServiceTypeName", GetType(String))
@@ -1217,10 +1217,10 @@ Namespace Runtime
 
         End Function
 
-        Public Function GetIdentityProviders() As DataTable
+        Public Function GetIdentityProviders() As System.Data.DataTable
 
             Dim l_Entities As EntityList(Of IdentityProvider) = m_Repository.QueryEntities(Of IdentityProvider)()
-            Dim l_Result As New DataTable
+            Dim l_Result As New System.Data.DataTable
             l_Result.Columns.Add("Id", GetType(String))
             l_Result.Columns.Add("Name", GetType(String))
             l_Result.Columns.Add("Type", GetType(String))
@@ -1236,9 +1236,9 @@ Namespace Runtime
 
         End Function
 
-        Public Function GetTasks() As DataTable
+        Public Function GetTasks() As System.Data.DataTable
 
-            Dim l_Result As New DataTable
+            Dim l_Result As New System.Data.DataTable
             l_Result.Columns.Add("WorkspaceName", GetType(String))
             l_Result.Columns.Add("WorkspaceId", GetType(String))
             l_Result.Columns.Add("TaskName", GetType(String))
@@ -1292,9 +1292,9 @@ Namespace Runtime
 
         End Function
 
-        Public Function GetExecutionPlans() As DataTable
+        Public Function GetExecutionPlans() As System.Data.DataTable
 
-            Dim l_Result As New DataTable
+            Dim l_Result As New System.Data.DataTable
             l_Result.Columns.Add("WorkspaceName", GetType(String))
             l_Result.Columns.Add("WorkspaceId", GetType(String))
             l_Result.Columns.Add("TaskName", GetType(String))
@@ -1326,10 +1326,10 @@ Namespace Runtime
 
         End Function
 
-        Public Function GetDatasources() As DataTable
+        Public Function GetDatasources() As System.Data.DataTable
 
             Dim l_Entities As EntityList(Of Datasource) = m_Repository.QueryEntities(Of Datasource)()
-            Dim l_Result As New DataTable
+            Dim l_Result As New System.Data.DataTable
             l_Result.Columns.Add("Id", GetType(String))
             l_Result.Columns.Add("TypeName", GetType(String))
             l_Result.Columns.Add("WorkspaceName", GetType(String))
@@ -1344,9 +1344,9 @@ Namespace Runtime
 
         End Function
 
-        Public Function GetEmailServers() As DataTable
+        Public Function GetEmailServers() As System.Data.DataTable
 
-            Dim l_Result As New DataTable
+            Dim l_Result As New System.Data.DataTable
             l_Result.Columns.Add("Type", GetType(String))
             l_Result.Columns.Add("HasSenderEMailAddress", GetType(Boolean))
             l_Result.Columns.Add("HasReplyToEMailAddress", GetType(Boolean))
@@ -1363,9 +1363,9 @@ Namespace Runtime
 
         End Function
 
-        Public Function GetReports() As DataTable
+        Public Function GetReports() As System.Data.DataTable
 
-            Dim l_Result As New DataTable
+            Dim l_Result As New System.Data.DataTable
             l_Result.Columns.Add("Id", GetType(String))
             l_Result.Columns.Add("TypeName", GetType(String))
             l_Result.Columns.Add("WorkspaceName", GetType(String))
@@ -1381,9 +1381,9 @@ Namespace Runtime
 
         End Function
 
-        Public Function GetLibraryReportDocuments() As DataTable
+        Public Function GetLibraryReportDocuments() As System.Data.DataTable
 
-            Dim l_Result As New DataTable
+            Dim l_Result As New System.Data.DataTable
             l_Result.Columns.Add("Id", GetType(String))
             l_Result.Columns.Add("WorkspaceName", GetType(String))
             l_Result.Columns.Add("FileType", GetType(String))
@@ -1419,9 +1419,9 @@ Namespace Runtime
         ''' <summary>
         ''' Reads the Application and System event logs back to pMaxAgeInDays days before now.
         ''' </summary>
-        Public Shared Function GetWindowsEventLogs(pMaxAgeInDays As Integer) As DataTable
+        Public Shared Function GetWindowsEventLogs(pMaxAgeInDays As Integer) As System.Data.DataTable
 
-            Dim l_Result As New DataTable
+            Dim l_Result As New System.Data.DataTable
             l_Result.Columns.Add("LogName", GetType(String))
             l_Result.Columns.Add("Source", GetType(String))
             l_Result.Columns.Add("Timestamp", GetType(DateTime))
@@ -1470,7 +1470,7 @@ Namespace Runtime
 
         Friend Class JsonArrayColumn
 
-            Inherits DataColumn
+            Inherits System.Data.DataColumn
 
             Friend Sub New(pColumnName As String)
 

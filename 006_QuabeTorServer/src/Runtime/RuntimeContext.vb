@@ -50,11 +50,11 @@ Namespace Runtime
 		Private Shared ReadOnly Property ServiceEndpointConfigurations As QuabeTor.Server.Collections.ConcurrentList(Of QuabeTor.Server.Http.HttpServiceEndpointConfiguration) = New QuabeTor.Server.Collections.ConcurrentList(Of HttpServiceEndpointConfiguration)
 		Private Shared m_PluginAssembly As System.Reflection.Assembly = Nothing
 
-		Friend Shared Property Type As QuabeTor.Server.RuntimeType
+		Friend Shared Property Type As QuabeTor.Server.Runtime.RuntimeType
 			Get
 				Return m_Type
 			End Get
-			Private Set(value As QuabeTor.Server.RuntimeType)
+			Private Set(value As QuabeTor.Server.Runtime.RuntimeType)
 				m_Type = value
 			End Set
 		End Property
@@ -227,7 +227,7 @@ Namespace Runtime
 			End Get
 		End Property
 
-		Friend Shared Sub Initialize(pType As QuabeTor.Server.RuntimeType, pRootDirectoryPath As String)
+		Friend Shared Sub Initialize(pType As QuabeTor.Server.Runtime.RuntimeType, pRootDirectoryPath As String)
 			Dim lLicenseData() As Byte = Nothing
 			Dim lLicense As Aspose.Cells.License = Nothing
 			Dim lSlidesLicense As Aspose.Slides.License = Nothing
@@ -262,37 +262,44 @@ Namespace Runtime
 				EffectiveStyleModel.Initialize()
 
 				lLicenseData = My.Resources.BaseResources.License_AsposeTotal_lic
-				lLicense = New Aspose.Cells.License
-				' Each library gets a fresh stream over the same bytes rather than sharing one
-				' whose position an earlier SetLicense may have moved.
-				Using lMemoryStream As New System.IO.MemoryStream(lLicenseData)
-					lLicense.SetLicense(lMemoryStream)
+				' The document library's licence file is not part of this project (no key is made
+				' for it); without it the libraries run unlicensed.
+				If lLicenseData IsNot Nothing Then
+					lLicense = New Aspose.Cells.License
+					' Each library gets a fresh stream over the same bytes rather than sharing one
+					' whose position an earlier SetLicense may have moved.
+					Using lMemoryStream As New System.IO.MemoryStream(lLicenseData)
+						lLicense.SetLicense(lMemoryStream)
 
-				End Using
+					End Using
 
-				lSlidesLicense = New Aspose.Slides.License
-				Using lMemoryStream As New System.IO.MemoryStream(lLicenseData)
-					lSlidesLicense.SetLicense(lMemoryStream)
-				End Using
+					lSlidesLicense = New Aspose.Slides.License
+					Using lMemoryStream As New System.IO.MemoryStream(lLicenseData)
+						lSlidesLicense.SetLicense(lMemoryStream)
+					End Using
 
-				lWordsLicense = New Aspose.Words.License
-				Using lMemoryStream As New System.IO.MemoryStream(lLicenseData)
-					lWordsLicense.SetLicense(lMemoryStream)
-				End Using
+					lWordsLicense = New Aspose.Words.License
+					Using lMemoryStream As New System.IO.MemoryStream(lLicenseData)
+						lWordsLicense.SetLicense(lMemoryStream)
+					End Using
 
-				lPdfLicense = New Aspose.Pdf.License
-				Using lMemoryStream As New System.IO.MemoryStream(lLicenseData)
-					lPdfLicense.SetLicense(lMemoryStream)
-				End Using
+					lPdfLicense = New Aspose.Pdf.License
+					Using lMemoryStream As New System.IO.MemoryStream(lLicenseData)
+						lPdfLicense.SetLicense(lMemoryStream)
+					End Using
 
-				lHtmlLicense = New Aspose.Html.License
-				Using lMemoryStream As New System.IO.MemoryStream(lLicenseData)
-					lHtmlLicense.SetLicense(lMemoryStream)
-				End Using
+					lHtmlLicense = New Aspose.Html.License
+					Using lMemoryStream As New System.IO.MemoryStream(lLicenseData)
+						lHtmlLicense.SetLicense(lMemoryStream)
+					End Using
+				End If
 
 				Rebex.Licensing.Keys.Add("<REBEX_LICENSE_KEY_1>")
 				Rebex.Licensing.Keys.Add("<REBEX_LICENSE_KEY_2>")
 
+
+				' A root folder without a repository gets a fresh one at the current version.
+				QuabeTor.Server.Persistency.RepositoryInitializer.CreateIfMissing(RepositoryPath, VersionNumber)
 
 				m_Repository = New QuabeTor.Server.Persistency.Repository(RepositoryPath)
 
@@ -328,6 +335,9 @@ Namespace Runtime
 																		 GetType(QuabeTor.Server.Persistency.Entities.GlobalPageSize),
 																		 GetType(QuabeTor.Server.Persistency.Entities.Authorization),
 																    GetType(QuabeTor.Server.Persistency.Entities.ServerConfiguration))
+
+				' The singletons and root entities the start reads are created when missing.
+				QuabeTor.Server.Persistency.RepositoryInitializer.EnsureRootEntities(m_Repository)
 
 				'Execute changes (if any)
 				If System.IO.File.Exists(RootDirectoryPath & "\execute.txt") Then
@@ -725,14 +735,14 @@ Namespace Runtime
 
 		End Function
 
-		Friend Shared Sub StartRuntime(pType As QuabeTor.Server.RuntimeType, pRootDirectoryPath As String)
+		Friend Shared Sub StartRuntime(pType As QuabeTor.Server.Runtime.RuntimeType, pRootDirectoryPath As String)
 			Initialize(pType, pRootDirectoryPath)
 			RuntimeContext.BackupEngine.StartEngine()
 			RuntimeContext.ExecutionEngine.StartEngine()
 			StartServices()
 		End Sub
 
-		Friend Shared Function StartRuntimeAsync(pType As QuabeTor.Server.RuntimeType, pRootDirectoryPath As String) As System.Threading.Thread
+		Friend Shared Function StartRuntimeAsync(pType As QuabeTor.Server.Runtime.RuntimeType, pRootDirectoryPath As String) As System.Threading.Thread
 			Dim lThread As System.Threading.Thread = Nothing
 
 			' An exception from StartRuntime on this thread is neither caught here nor passed back
@@ -756,7 +766,7 @@ Namespace Runtime
 				Start(pProcessInfo)
 			End If
 			Select Case RuntimeContext.Type
-				Case QuabeTor.Server.RuntimeType.Service, QuabeTor.Server.RuntimeType.Application
+				Case QuabeTor.Server.Runtime.RuntimeType.Service, QuabeTor.Server.Runtime.RuntimeType.Application
 					System.Environment.Exit(0)
 			End Select
 		End Sub
@@ -805,16 +815,16 @@ Namespace Runtime
 			If lInstanceConfiguration.EnableHttps Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Https, lInstanceConfiguration.HttpsPort, "TextOutput", lServiceByTypeName("TextOutputService"), HttpAuthenticationMethod.None, Nothing, Nothing))
 
 			lServiceByTypeName.Add("DeploymentService", ServiceModel.CreateService(GetType(DeploymentService)))
-			If lInstanceConfiguration.EnableHttp Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Http, lInstanceConfiguration.HttpPort, "Deployment", lServiceByTypeName("DeploymentService"), HttpAuthenticationMethod.Anonymous, Nothing, Nothing))
-			If lInstanceConfiguration.EnableHttps Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Https, lInstanceConfiguration.HttpsPort, "Deployment", lServiceByTypeName("DeploymentService"), HttpAuthenticationMethod.Anonymous, Nothing, Nothing))
+			If lInstanceConfiguration.EnableHttp Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Http, lInstanceConfiguration.HttpPort, "Deployment", lServiceByTypeName("DeploymentService"), HttpAuthenticationMethod.None, Nothing, Nothing))
+			If lInstanceConfiguration.EnableHttps Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Https, lInstanceConfiguration.HttpsPort, "Deployment", lServiceByTypeName("DeploymentService"), HttpAuthenticationMethod.None, Nothing, Nothing))
 
 			' Edition comes from the InstanceConfiguration cached in Initialize, not from the
 			' ServerConfiguration read above.
 			If InstanceConfiguration.Edition = QuabeTor.Server.Data.Edition.Saas Then
 
 				lServiceByTypeName.Add("ManagementService", ServiceModel.CreateService(GetType(ManagementService)))
-				If lInstanceConfiguration.EnableHttp Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Http, lInstanceConfiguration.HttpPort, "SaasAdmin", lServiceByTypeName("ManagementService"), HttpAuthenticationMethod.Saas, Nothing, Nothing))
-				If lInstanceConfiguration.EnableHttps Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Https, lInstanceConfiguration.HttpsPort, "SaasAdmin", lServiceByTypeName("ManagementService"), HttpAuthenticationMethod.Saas, Nothing, Nothing))
+				If lInstanceConfiguration.EnableHttp Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Http, lInstanceConfiguration.HttpPort, "SaasAdmin", lServiceByTypeName("ManagementService"), HttpAuthenticationMethod.CustomSaasEditionAdmin, Nothing, Nothing))
+				If lInstanceConfiguration.EnableHttps Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Https, lInstanceConfiguration.HttpsPort, "SaasAdmin", lServiceByTypeName("ManagementService"), HttpAuthenticationMethod.CustomSaasEditionAdmin, Nothing, Nothing))
 
 
 			End If
@@ -979,7 +989,7 @@ Namespace Runtime
 			' becomes an empty string.
 			pThumbprint = System.Text.RegularExpressions.Regex.Replace(If(pThumbprint, String.Empty), "[^0-9A-Fa-f]", String.Empty)
 
-			If WindowsSupporter.GetVersion >= WindowsVersion.Windows8 Then
+			If WindowsSupporter.GetVersion >= WindowsVersion.Windows8OrServer2012 Then
 
 				lProcess = New System.Diagnostics.ProcessStartInfo()
 				lProcess.FileName = "netsh"
@@ -1009,7 +1019,7 @@ Namespace Runtime
 
 			pThumbprint = System.Text.RegularExpressions.Regex.Replace(If(pThumbprint, String.Empty), "[^0-9A-Fa-f]", String.Empty)
 
-			If WindowsSupporter.GetVersion >= WindowsVersion.Windows8 Then
+			If WindowsSupporter.GetVersion >= WindowsVersion.Windows8OrServer2012 Then
 
 				lProcess = New System.Diagnostics.ProcessStartInfo()
 				lProcess.FileName = "netsh"

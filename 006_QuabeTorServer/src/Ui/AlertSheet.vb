@@ -170,7 +170,7 @@ Friend Class AlertSheet
             ' Management: every data source in the workspace that has the Alerts feature, whatever
             ' the user's authorizations.
             For Each lDatasource In (From qDatasource In Data.WorkspaceContext.GetDatasources()
-                                     Where qDatasource.HasFeatures(Persistency.Entities.DatasourceFeature.Alerts)
+                                     Where qDatasource.HasFeatures(Persistency.Entities.DatasourceFeature.Expressions)
                                      Select qDatasource
                                      Order By qDatasource.Name Ascending)
               .Add(New DropDownInput.DropDownItem(lDatasource.Id.ToString(), lDatasource.Name, lDatasource))

@@ -35,27 +35,27 @@ Namespace Ui
 
 #Region "Methods"
 
-    Protected Overrides Function CreateTableColumns() As IEnumerable(Of Web.Table.TableColumn)
+    Protected Overrides Function CreateTableColumns() As IEnumerable(Of QuabeTor.Server.Ui.Table.TableColumn)
       ' The order here must match the cell order built in ReloadEntitiesTable. The three untitled
       ' 20-pixel columns hold the edit, copy and delete buttons; the titled columns add up to 100
       ' percent.
-      Return {New Web.Table.TableColumn("[@Core.Ui.AlertsSheet.ListPage.AlertsTable.NameColumn.Title@]", Web.ComponentLength.FromPercentage(20), Web.ControlHorizontalAlignment.Left, True),
-              New Web.Table.TableColumn("[@Core.Ui.AlertsSheet.ListPage.AlertsTable.UserColumn.Title@]", Web.ComponentLength.FromPercentage(20), Web.ControlHorizontalAlignment.Left, True),
-              New Web.Table.TableColumn("[@Core.Ui.AlertsSheet.ListPage.AlertsTable.DatasourceColumn.Title@]", Web.ComponentLength.FromPercentage(20), Web.ControlHorizontalAlignment.Left, True),
-              New Web.Table.TableColumn("[@Core.Ui.AlertsSheet.ListPage.AlertsTable.ActiveColumn.Title@]", Web.ComponentLength.FromPercentage(10), Web.ControlHorizontalAlignment.Center, True),
-              New Web.Table.TableColumn("[@Core.Ui.AlertsSheet.ListPage.AlertsTable.LastExecutionColumn.Title@]", Web.ComponentLength.FromPercentage(15), Web.ControlHorizontalAlignment.Center, True),
-              New Web.Table.TableColumn("[@Core.Ui.AlertsSheet.ListPage.AlertsTable.NextExecutionColumn.Title@]", Web.ComponentLength.FromPercentage(15), Web.ControlHorizontalAlignment.Center, True),
-              New Web.Table.TableColumn(String.Empty, Web.ComponentLength.FromAbsolute(20), Web.ControlHorizontalAlignment.Center),
-              New Web.Table.TableColumn(String.Empty, Web.ComponentLength.FromAbsolute(20), Web.ControlHorizontalAlignment.Center),
-              New Web.Table.TableColumn(String.Empty, Web.ComponentLength.FromAbsolute(20), Web.ControlHorizontalAlignment.Center)}
+      Return {New QuabeTor.Server.Ui.Table.TableColumn("[@Core.Ui.AlertsSheet.ListPage.AlertsTable.NameColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left, True),
+              New QuabeTor.Server.Ui.Table.TableColumn("[@Core.Ui.AlertsSheet.ListPage.AlertsTable.UserColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left, True),
+              New QuabeTor.Server.Ui.Table.TableColumn("[@Core.Ui.AlertsSheet.ListPage.AlertsTable.DatasourceColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left, True),
+              New QuabeTor.Server.Ui.Table.TableColumn("[@Core.Ui.AlertsSheet.ListPage.AlertsTable.ActiveColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(10), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center, True),
+              New QuabeTor.Server.Ui.Table.TableColumn("[@Core.Ui.AlertsSheet.ListPage.AlertsTable.LastExecutionColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(15), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center, True),
+              New QuabeTor.Server.Ui.Table.TableColumn("[@Core.Ui.AlertsSheet.ListPage.AlertsTable.NextExecutionColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(15), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center, True),
+              New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center),
+              New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center),
+              New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center)}
 
     End Function
 
-    Protected Overrides Function CreateButtons() As IEnumerable(Of Web.Button)
-      Dim qCreateButton As Web.Button = Nothing
-      Dim qButtons As New List(Of Web.Button)
+    Protected Overrides Function CreateButtons() As IEnumerable(Of QuabeTor.Server.Ui.Button)
+      Dim qCreateButton As QuabeTor.Server.Ui.Button = Nothing
+      Dim qButtons As New List(Of QuabeTor.Server.Ui.Button)
 
-      qCreateButton = New Web.Button(Symbol.Create, "[@Core.Ui.AlertsSheet.ListPage.CreateButton.Caption@]", "[@Core.Ui.AlertsSheet.ListPage.CreateButton.Tooltip@]")
+      qCreateButton = New QuabeTor.Server.Ui.Button(Symbol.Create, "[@Core.Ui.AlertsSheet.ListPage.CreateButton.Caption@]", "[@Core.Ui.AlertsSheet.ListPage.CreateButton.Tooltip@]")
       qButtons.Add(qCreateButton)
       AddHandler qCreateButton.Clicked, AddressOf Me.ListPage_CreateButton_Clicked
 
@@ -74,15 +74,15 @@ Namespace Ui
 
           ' Alerts without a user show "-". Both execution times are converted from UTC to the
           ' current user's local time.
-          .AddItem(New Web.Table.TableRow(qAlert)).Cells.AddItems({New Web.Table.TableTextCell(qAlert.Name),
-                                                                   New Web.Table.TableTextCell(If(qAlert.User Is Nothing, "-", qAlert.User.Name)),
-                                                                   New Web.Table.TableTextCell(qAlert.Datasource.Name),
-                                                                   New Web.Table.TableTextCell(Localization.LocalizationSupporter.GetLocalizedBooleanValue(qAlert.ExecutionPlan.IsActive)),
-                                                                   New Web.Table.TableTextCell(Services.ServiceRequestContext.User.FormatShortDateTime(Services.ServiceRequestContext.User.ConvertUtcToLclDateTime(qAlert.LastExecutionDateTimeUtc), " "), Services.ServiceRequestContext.User.ConvertUtcToLclDateTime(qAlert.LastExecutionDateTimeUtc)),
-                                                                   New Web.Table.TableTextCell(Services.ServiceRequestContext.User.FormatShortDateTime(Services.ServiceRequestContext.User.ConvertUtcToLclDateTime(qAlert.GetNextPlannedExecutionDateTimeUtc()), " "), Services.ServiceRequestContext.User.ConvertUtcToLclDateTime(qAlert.GetNextPlannedExecutionDateTimeUtc())),
-                                                                   New Web.Table.TableButtonCell("Edit", Symbol.Edit, "[@Core.Ui.AlertsSheet.ListPage.AlertsTable.EditButton.Tooltip@]"),
-                                                                   New Web.Table.TableButtonCell("CreateCopy", Symbol.Clone, "[@Core.Ui.AlertsSheet.ListPage.AlertsTable.CreateCopyButton.Tooltip@]"),
-                                                                   New Web.Table.TableButtonCell("Delete", Symbol.Delete, "[@Core.Ui.AlertsSheet.ListPage.AlertsTable.DeleteButton.Tooltip@]")})
+          .AddItem(New QuabeTor.Server.Ui.Table.TableRow(qAlert)).Cells.AddItems({New QuabeTor.Server.Ui.Table.TableTextCell(qAlert.Name),
+                                                                   New QuabeTor.Server.Ui.Table.TableTextCell(If(qAlert.User Is Nothing, "-", qAlert.User.Name)),
+                                                                   New QuabeTor.Server.Ui.Table.TableTextCell(qAlert.Datasource.Name),
+                                                                   New QuabeTor.Server.Ui.Table.TableTextCell(Localization.LocalizationSupporter.GetLocalizedBooleanValue(qAlert.ExecutionPlan.IsActive)),
+                                                                   New QuabeTor.Server.Ui.Table.TableTextCell(Services.ServiceRequestContext.User.FormatShortDateTime(Services.ServiceRequestContext.User.ConvertUtcToLclDateTime(qAlert.LastExecutionDateTimeUtc), " "), Services.ServiceRequestContext.User.ConvertUtcToLclDateTime(qAlert.LastExecutionDateTimeUtc)),
+                                                                   New QuabeTor.Server.Ui.Table.TableTextCell(Services.ServiceRequestContext.User.FormatShortDateTime(Services.ServiceRequestContext.User.ConvertUtcToLclDateTime(qAlert.GetNextPlannedExecutionDateTimeUtc()), " "), Services.ServiceRequestContext.User.ConvertUtcToLclDateTime(qAlert.GetNextPlannedExecutionDateTimeUtc())),
+                                                                   New QuabeTor.Server.Ui.Table.TableButtonCell("Edit", Symbol.Edit, "[@Core.Ui.AlertsSheet.ListPage.AlertsTable.EditButton.Tooltip@]"),
+                                                                   New QuabeTor.Server.Ui.Table.TableButtonCell("CreateCopy", Symbol.Clone, "[@Core.Ui.AlertsSheet.ListPage.AlertsTable.CreateCopyButton.Tooltip@]"),
+                                                                   New QuabeTor.Server.Ui.Table.TableButtonCell("Delete", Symbol.Delete, "[@Core.Ui.AlertsSheet.ListPage.AlertsTable.DeleteButton.Tooltip@]")})
 
         Next
       End With

@@ -29,7 +29,7 @@ Class Block
 
 #Region "HTML"
 
-  Friend Overrides Sub AppendInnerHtmlCode(ByVal pCodeBuilder As Text.StringBuilder)
+  Friend Overrides Sub AppendInnerHtmlCode(ByVal pCodeBuilder As System.Text.StringBuilder)
   End Sub
 
 #End Region

@@ -640,7 +640,7 @@ Namespace Ui
 
     Private Sub BrowsePage_ColorEditor_ModeChanged(ByVal pMode As ColorEditor.ColorEditorMode)
       Select Case pMode
-        Case ColorEditor.ColorEditorMode.Eyedropper
+        Case ColorEditor.ColorEditorMode.Pick
           ' Okay is hidden while the editor is in eyedropper mode and shown in every other mode.
           Me.HeaderButtons.First.Visible = False
         Case Else

@@ -111,7 +111,7 @@ Class Button
       m_HorizontalAlignment.Value = pAlignment
     End Set
   End Property
-  Private ReadOnly m_HorizontalAlignment As New ComponentScalarProperty(Of ControlHorizontalAlignment)(Me, ControlHorizontalAlignment.Auto)
+  Private ReadOnly m_HorizontalAlignment As New ComponentScalarProperty(Of ControlHorizontalAlignment)(Me, ControlHorizontalAlignment.Left)
 
   Friend Property Caption As String
     Get

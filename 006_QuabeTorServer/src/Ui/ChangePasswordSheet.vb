@@ -102,7 +102,7 @@ Friend Class ChangePasswordSheet
   End Function
 
   Private Shared Function CreateCurrentPasswordNotCorrectNotification() As Data.Notification
-    Return New Data.Notification(Data.Notification.NotificationType.Error,
+    Return New Data.Notification(Data.Notification.NotificationType.Exception,
                                  "Core.Ui.ChangePasswordSheet.Notification.CurrentPasswordNotCorrect",
                                  {},
                                  String.Empty,
@@ -110,7 +110,7 @@ Friend Class ChangePasswordSheet
   End Function
 
   Private Shared Function CreateNewPasswordsDoNotMatchNotification() As Data.Notification
-    Return New Data.Notification(Data.Notification.NotificationType.Error,
+    Return New Data.Notification(Data.Notification.NotificationType.Exception,
                                  "Core.Ui.ChangePasswordSheet.Notification.NewPasswordsDoNotMatch",
                                  {},
                                  String.Empty,
@@ -118,7 +118,7 @@ Friend Class ChangePasswordSheet
   End Function
 
   Private Shared Function CreateNewPasswordCannotBeEmptyNotification() As Data.Notification
-    Return New Data.Notification(Data.Notification.NotificationType.Error,
+    Return New Data.Notification(Data.Notification.NotificationType.Exception,
                                  "Core.Ui.ChangePasswordSheet.Notification.NewPasswordCannotBeEmpty",
                                  {},
                                  String.Empty,
@@ -126,7 +126,7 @@ Friend Class ChangePasswordSheet
   End Function
 
   Private Shared Function CreatePasswordSuccessfullyChangedNotification() As Data.Notification
-    Return New Data.Notification(Data.Notification.NotificationType.Info,
+    Return New Data.Notification(Data.Notification.NotificationType.Information,
                                  "Core.Ui.ChangePasswordSheet.Notification.PasswordSuccessfullyChanged",
                                  {},
                                  String.Empty,

@@ -123,7 +123,7 @@ Namespace Ui
     ''' field makes this do nothing.
     ''' </summary>
     Protected Shared Sub SetParent(ByVal pComponent As Component, ByVal pParent As Control)
-      For Each lField In GetType(Component).GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+      For Each lField In GetType(Component).GetFields(System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance)
         If lField.Name = "m_Parent" Then lField.SetValue(pComponent, pParent)
       Next
     End Sub
@@ -134,14 +134,14 @@ Namespace Ui
     ''' </summary>
     Friend Sub HandleEvent(ByVal pName As String, ByVal pSender As String, ByVal pParameter As String)
       Dim lComponentClass As Type = Nothing
-      Dim lEventField As Reflection.FieldInfo = Nothing
-      Dim lEvent As Reflection.EventInfo = Nothing
+      Dim lEventField As System.Reflection.FieldInfo = Nothing
+      Dim lEvent As System.Reflection.EventInfo = Nothing
       Dim lEventDelegate As MulticastDelegate = Nothing
       Dim lSearchClass As Type = Nothing
       Dim lParameters As List(Of Object) = New List(Of Object)
 
       lComponentClass = Me.GetType
-      lEvent = lComponentClass.GetEvent(pName, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+      lEvent = lComponentClass.GetEvent(pName, System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
 
       If lEvent IsNot Nothing Then
         lSearchClass = lComponentClass

@@ -14,7 +14,7 @@ Namespace Ui
 		''' top-left alignment, and scrollbars only as needed.
 		''' </summary>
 		Private ReadOnly m_Position As New ComponentScalarProperty(Of ControlPosition)(
-			Me, ControlPosition.Static
+			Me, ControlPosition.Normal
 		)
 		Private ReadOnly m_X As New ComponentScalarProperty(Of ComponentLength)(
 			Me, ComponentLength.FromAutomatic()
@@ -37,10 +37,10 @@ Namespace Ui
 		)
 
 		Private ReadOnly m_HorizontalScrollingType As New ComponentScalarProperty(Of ControlScrollingType)(
-			Me, ControlScrollingType.AsNeeded
+			Me, ControlScrollingType.Automatic
 		)
 		Private ReadOnly m_VerticalScrollingType As New ComponentScalarProperty(Of ControlScrollingType)(
-			Me, ControlScrollingType.AsNeeded
+			Me, ControlScrollingType.Automatic
 		)
 
 		''' <summary>

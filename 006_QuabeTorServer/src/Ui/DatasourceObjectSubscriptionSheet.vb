@@ -51,8 +51,8 @@ Namespace Ui
           ' The specification editor is handed the file type editor from the additional settings
           ' page, so both pages work on one instance.
           .FileTypeSettingsEditor = Me.AdditionalSettingsPage_FileTypeSettingsGroup_FileTypeSettingsEditor
-          .VerticalScrollingType = Web.ControlScrollingType.Never
-          .Width = Web.ComponentLength.FromPercentage(100)
+          .VerticalScrollingType = QuabeTor.Server.Ui.ControlScrollingType.Never
+          .Width = QuabeTor.Server.Ui.ComponentLength.FromPercentage(100)
         End With
         .Add(Me.GeneralPage_SpecificationEditor)
 
@@ -64,28 +64,28 @@ Namespace Ui
       End With
       With Me.Pages.AddItem(New Sheet.SheetPage("[@Core.Ui.DatasourceObjectSubscriptionSheet.FiltersPage.Title@]")).Components.AddItem(New Group).CastAs(Of Group).Components
         With Me.FiltersPage_FiltersEditor
-          .Width = Web.ComponentLength.FromPercentage(100)
-          .Height = Web.ComponentLength.FromPercentage(100)
+          .Width = QuabeTor.Server.Ui.ComponentLength.FromPercentage(100)
+          .Height = QuabeTor.Server.Ui.ComponentLength.FromPercentage(100)
         End With
         .Add(Me.FiltersPage_FiltersEditor)
       End With
       With Me.Pages.AddItem(New Sheet.SheetPage("[@Core.Ui.DatasourceObjectSubscriptionSheet.ExecutionPlanPage.Title@]")).Components.AddItem(New Group).CastAs(Of Group).Components
-        Me.ExecutionPlanPage_ExecutionPlanEditor.Width = Web.ComponentLength.FromPercentage(100)
+        Me.ExecutionPlanPage_ExecutionPlanEditor.Width = QuabeTor.Server.Ui.ComponentLength.FromPercentage(100)
         .Add(Me.ExecutionPlanPage_ExecutionPlanEditor)
       End With
       With Me.Pages.AddItem(New Sheet.SheetPage("[@Core.Ui.DatasourceObjectSubscriptionSheet.AdditionalSettingsPage.Title@]")).Components.AddItem(New Group("[@Core.Ui.DatasourceObjectSubscriptionSheet.AdditionalSettingsPage.FileTypeSettingsGroup.Title@]")).CastAs(Of Group).Components
-        Me.AdditionalSettingsPage_FileTypeSettingsGroup_FileTypeSettingsEditor.FileType = Io.FileType.Configuration
+        Me.AdditionalSettingsPage_FileTypeSettingsGroup_FileTypeSettingsEditor.FileType = Io.FileType.Unknown
         .Add(Me.AdditionalSettingsPage_FileTypeSettingsGroup_FileTypeSettingsEditor)
       End With
 
     End Sub
 
-    Friend Overrides Function GetWindowWidth() As Web.ComponentLength
-      Return Web.ComponentLength.FromAbsolute(700)
+    Friend Overrides Function GetWindowWidth() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(700)
     End Function
 
-    Friend Overrides Function GetWindowHeight() As Web.ComponentLength
-      Return Web.ComponentLength.FromAbsolute(490)
+    Friend Overrides Function GetWindowHeight() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(490)
     End Function
 
     Protected Overrides Sub LoadEntityIntoUserInterface()

@@ -177,7 +177,7 @@ Namespace Ui
 
             Me.Day = pDay
 
-            Me.TitleLabel.Text = String.Concat(GetLocalizedDayOfWeekName(Me.Day.DayOfWeek),
+            Me.TitleLabel.Text = String.Concat(Localization.LocalizationSupporter.GetLocalizedDayOfWeekName(Me.Day.DayOfWeek),
                                                ", ",
                                                ServiceRequestContext.User.FormatShortDate(Me.Day))
             mExtentsByItem = LayoutCalculator.BuildLayout(pDay, pItems, CalculateStartOfDayY(), CalculateEndOfDayY)

@@ -139,9 +139,9 @@ Namespace Ui
                         Exit Sub
                     End If
                 Next
-            ElseIf TypeOf pTag Is Text.Encoding Then
+            ElseIf TypeOf pTag Is System.Text.Encoding Then
                 For Each lItem As DropDownItem In Me.Items
-                    If DirectCast(lItem.Tag, Text.Encoding).CodePage = DirectCast(pTag, Text.Encoding).CodePage Then
+                    If DirectCast(lItem.Tag, System.Text.Encoding).CodePage = DirectCast(pTag, System.Text.Encoding).CodePage Then
                         Me.SelectedItem = lItem
                         Exit Sub
                     End If
@@ -173,9 +173,9 @@ Namespace Ui
                             End If
                         Next
 
-                    Case GetType(Text.Encoding)
+                    Case GetType(System.Text.Encoding)
                         For Each lItem As DropDownItem In Me.Items
-                            If DirectCast(lItem.Tag, Text.Encoding) Is DirectCast(pTag, Text.Encoding) Then
+                            If DirectCast(lItem.Tag, System.Text.Encoding) Is DirectCast(pTag, System.Text.Encoding) Then
                                 Me.SelectedItem = lItem
                                 Exit Sub
                             End If

@@ -113,7 +113,7 @@ Namespace Ui
 
       End Function
 
-      Protected Sub WriteEntityFromUserInterface(pEntity As T)
+      Protected Overloads Sub WriteEntityFromUserInterface(pEntity As T)
 
          Dim CurrentEntity As Persistency.Entity = Me.Entity
 

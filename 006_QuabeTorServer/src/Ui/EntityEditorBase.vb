@@ -33,7 +33,7 @@ Namespace Ui
       Protected Sub New()
 
          ' Scrolling defaults to both directions.
-         Me.m_VerticalScrollingType = New ComponentScalarProperty(Of ControlScrollingType)(Me, ControlScrollingType.Both)
+         Me.m_VerticalScrollingType = New ComponentScalarProperty(Of ControlScrollingType)(Me, ControlScrollingType.Automatic)
 
       End Sub
 

@@ -301,9 +301,9 @@ Friend Class ExecutionCalendar
         Dim lDays As New Dictionary(Of Long, PastTaskExecution.PastTaskExecutionResult)
         Dim lQuery As ExecutionCalendarFilterQuery = Nothing
 
-        lMonthViews.Add(MonthViewGroup_MonthView1.Month.Id, MonthViewGroup_MonthView1)
-        lMonthViews.Add(MonthViewGroup_MonthView2.Month.Id, MonthViewGroup_MonthView2)
-        lMonthViews.Add(MonthViewGroup_MonthView3.Month.Id, MonthViewGroup_MonthView3)
+        lMonthViews.Add(MonthViewGroup_MonthView1.Month.Month, MonthViewGroup_MonthView1)
+        lMonthViews.Add(MonthViewGroup_MonthView2.Month.Month, MonthViewGroup_MonthView2)
+        lMonthViews.Add(MonthViewGroup_MonthView3.Month.Month, MonthViewGroup_MonthView3)
         lFirstDay = MonthViewGroup_MonthView1.Month.GetFirstDay
         lLastDay = MonthViewGroup_MonthView3.Month.GetLastDay
         For Each lMonthView In lMonthViews.Values

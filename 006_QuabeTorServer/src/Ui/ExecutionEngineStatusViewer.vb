@@ -17,28 +17,28 @@ Friend Class ExecutionEngineStatusViewer
     _DisplayScope = pDisplayScope
     ' The order matters: RefreshTimer, ExecutionsGroup and LogGroup are read back by position (0,
     ' 1, 2), so inserting a component here shifts every accessor.
-    Me.ChildComponents.AddItems(New Components.Timer(TimeSpan.FromSeconds(1)),
-                                New Components.Group,
-                                New Components.Group)
+    Me.ChildComponents.AddItems(New Ui.Timer(TimeSpan.FromSeconds(1)),
+                                New Ui.Group,
+                                New Ui.Group)
 
     ' The table must stay first and the abort-all button second, because the ExecutionsGroup
     ' accessors read them by position. Column 6 (running time) is rewritten in place on every
     ' reload.
-    Me.ExecutionsGroup.Components.AddItems(New Components.Table(
-                                                 New Components.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.WorkspaceColumn.Title@]", ComponentLength.FromPercentage(15), ControlHorizontalAlignment.Left),
-                                                 New Components.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.CaptionColumn.Title@]", ComponentLength.FromPercentage(20), ControlHorizontalAlignment.Left),
-                                                 New Components.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.TypeColumn.Title@]", ComponentLength.FromPercentage(10), ControlHorizontalAlignment.Left),
-                                                 New Components.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.JobNumberColumn.Title@]", ComponentLength.FromPercentage(10), ControlHorizontalAlignment.Left),
-                                                 New Components.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.UserColumn.Title@]", ComponentLength.FromPercentage(15), ControlHorizontalAlignment.Left),
-                                                 New Components.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.TriggerColumn.Title@]", ComponentLength.FromPercentage(20), ControlHorizontalAlignment.Left),
-                                                 New Components.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.RunningTimeColumn.Title@]", ComponentLength.FromPercentage(10), ControlHorizontalAlignment.Left),
-                                                 New Components.Table.TableColumn(String.Empty, ComponentLength.FromAbsolute(20), ControlHorizontalAlignment.Right),
-                                                 New Components.Table.TableColumn(String.Empty, ComponentLength.FromAbsolute(20), ControlHorizontalAlignment.Right)),
-                                               New Components.Button(Ui.Symbol.Abort,
+    Me.ExecutionsGroup.Components.AddItems(New Ui.Table(
+                                                 New Ui.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.WorkspaceColumn.Title@]", ComponentLength.FromPercentage(15), ControlHorizontalAlignment.Left),
+                                                 New Ui.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.CaptionColumn.Title@]", ComponentLength.FromPercentage(20), ControlHorizontalAlignment.Left),
+                                                 New Ui.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.TypeColumn.Title@]", ComponentLength.FromPercentage(10), ControlHorizontalAlignment.Left),
+                                                 New Ui.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.JobNumberColumn.Title@]", ComponentLength.FromPercentage(10), ControlHorizontalAlignment.Left),
+                                                 New Ui.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.UserColumn.Title@]", ComponentLength.FromPercentage(15), ControlHorizontalAlignment.Left),
+                                                 New Ui.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.TriggerColumn.Title@]", ComponentLength.FromPercentage(20), ControlHorizontalAlignment.Left),
+                                                 New Ui.Table.TableColumn("[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.RunningTimeColumn.Title@]", ComponentLength.FromPercentage(10), ControlHorizontalAlignment.Left),
+                                                 New Ui.Table.TableColumn(String.Empty, ComponentLength.FromAbsolute(20), ControlHorizontalAlignment.Right),
+                                                 New Ui.Table.TableColumn(String.Empty, ComponentLength.FromAbsolute(20), ControlHorizontalAlignment.Right)),
+                                               New Ui.Button(Ui.Symbol.Abort,
                                                                     "[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.AbortAllButton.Caption@]",
                                                                     "[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.AbortAllButton.Tooltip@]"))
 
-    Me.LogGroup.Components.Add(New Components.ExecutionLogViewer)
+    Me.LogGroup.Components.Add(New Ui.ExecutionLogViewer)
 
     Me.RefreshTimer.Enabled = True
     ' Executions take 30% of the height and the log takes the remaining 70%.
@@ -114,11 +114,11 @@ Friend Class ExecutionEngineStatusViewer
     Next
 
     For Each lTableRow In Me.ExecutionsGroup_CurrentExecutionsTable.Rows.ToList
-      Dim lRunningTimeCell As Components.Table.TableTextCell
+      Dim lRunningTimeCell As Ui.Table.TableTextCell
 
       ' Index 6 is the running time cell. It matches the seventh column declared in the
       ' constructor and the seventh cell added in CreateDutyStatusTableRow.
-      lRunningTimeCell = lTableRow.Cells(6).CastAs(Of Components.Table.TableTextCell)
+      lRunningTimeCell = lTableRow.Cells(6).CastAs(Of Ui.Table.TableTextCell)
       ' hh is only the hours part of the TimeSpan, with days not shown: a run of 1 day, 2 h, 3 min
       ' and 4 s displays 02:03:04.
       lRunningTimeCell.Text = (DateTime.UtcNow - lOriginalInfos(lTableRow.Tag).StartDateTimeUtc).ToString("hh\:mm\:ss")
@@ -171,28 +171,28 @@ Friend Class ExecutionEngineStatusViewer
   ''' Cell order must match the table columns. The button keys "ViewLog" and "Abort" are the sender
   ''' values handled in CellButtonClicked.
   ''' </summary>
-  Private Function CreateDutyStatusTableRow(pDutyStatus As Server.Execution.ExecutionDutyStatus) As Components.Table.TableRow
-    Dim lRowCells As New ObservableList(Of Components.Table.TableCell)
+  Private Function CreateDutyStatusTableRow(pDutyStatus As Server.Execution.ExecutionDutyStatus) As Ui.Table.TableRow
+    Dim lRowCells As New ObservableList(Of Ui.Table.TableCell)
     Dim lUser As Server.Persistency.Entities.User
     Dim lDuty As Server.Execution.ExecutionDuty
-    Dim lRow As Components.Table.TableRow
+    Dim lRow As Ui.Table.TableRow
 
     lUser = pDutyStatus.Duty.GetAssociatedUser
     lDuty = pDutyStatus.Duty
-    lRowCells.AddItems(New Components.Table.TableTextCell(lDuty.Task.Workspace.Name),
-                       New Components.Table.TableTextCell(lDuty.Task.Name),
-                       New Components.Table.TableTextCell(LocalizationSupporter.GetExecutionType(pDutyStatus.Duty).GetLocalizedText),
-                       New Components.Table.TableTextCell(If(pDutyStatus.Duty.HasJobNumber, pDutyStatus.Duty.JobNumber.ToString, "-")),
-                       New Components.Table.TableTextCell(If(lUser Is Nothing, "-", lUser.Name)),
-                       New Components.Table.TableTextCell(LocalizationSupporter.GetExecutionTrigger(pDutyStatus.Duty).GetLocalizedText))
-    lRowCells.AddItems(New Components.Table.TableTextCell((DateTime.UtcNow - pDutyStatus.StartDateTimeUtc).ToString("hh\:mm\:ss")),
-                       New Components.Table.TableButtonCell("ViewLog", Ui.Symbol.View, "[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.ViewLogButton.Tooltip@]"),
-                       New Components.Table.TableButtonCell("Abort", Ui.Symbol.Abort, "[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.AbortButton.Tooltip@]"))
+    lRowCells.AddItems(New Ui.Table.TableTextCell(lDuty.Task.Workspace.Name),
+                       New Ui.Table.TableTextCell(lDuty.Task.Name),
+                       New Ui.Table.TableTextCell(LocalizationSupporter.GetExecutionType(pDutyStatus.Duty).GetLocalizedText),
+                       New Ui.Table.TableTextCell(If(pDutyStatus.Duty.HasJobNumber, pDutyStatus.Duty.JobNumber.ToString, "-")),
+                       New Ui.Table.TableTextCell(If(lUser Is Nothing, "-", lUser.Name)),
+                       New Ui.Table.TableTextCell(LocalizationSupporter.GetExecutionTrigger(pDutyStatus.Duty).GetLocalizedText))
+    lRowCells.AddItems(New Ui.Table.TableTextCell((DateTime.UtcNow - pDutyStatus.StartDateTimeUtc).ToString("hh\:mm\:ss")),
+                       New Ui.Table.TableButtonCell("ViewLog", Ui.Symbol.View, "[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.ViewLogButton.Tooltip@]"),
+                       New Ui.Table.TableButtonCell("Abort", Ui.Symbol.Abort, "[@Core.Ui.ExecutionEngineStatusViewer.ExecutionsGroup.Table.AbortButton.Tooltip@]"))
     lDuty = Nothing
 
     ' Both Key and Tag are the duty Id string. ReloadData matches rows by Tag and compares Key
     ' with LogViewerDutyId.
-    lRow = New Components.Table.TableRow(pDutyStatus.Duty.Id.ToString, pDutyStatus.Duty.Id.ToString)
+    lRow = New Ui.Table.TableRow(pDutyStatus.Duty.Id.ToString, pDutyStatus.Duty.Id.ToString)
     lRow.Cells.AddItems(lRowCells.ToArray)
 
     Return lRow
@@ -221,7 +221,7 @@ Friend Class ExecutionEngineStatusViewer
 
     ' Yesno lets the callback tell confirmation from cancellation through HasBeenCancelled. The
     ' Info notifications only confirm that something was done.
-    lNotification = New Data.Notification(Data.Notification.NotificationType.Yesno,
+    lNotification = New Data.Notification(Data.Notification.NotificationType.Question,
                                           "Core.Ui.ExecutionEngineStatusViewer.Notification.ReallyAbortExecution",
                                           New LocalizableString() {},
                                           String.Empty,
@@ -233,7 +233,7 @@ Friend Class ExecutionEngineStatusViewer
   Private Function CreateExecutionAbortedUiNotification() As Data.Notification
     Dim lNotification As Data.Notification
 
-    lNotification = New Data.Notification(Data.Notification.NotificationType.Info,
+    lNotification = New Data.Notification(Data.Notification.NotificationType.Information,
                                           "Core.Ui.ExecutionEngineStatusViewer.Notification.ExecutionAborted",
                                           New LocalizableString() {},
                                           String.Empty,
@@ -245,7 +245,7 @@ Friend Class ExecutionEngineStatusViewer
   Private Function CreateReallyAbortAllExecutionsUiNotification() As Data.Notification
     Dim lNotification As Data.Notification
 
-    lNotification = New Data.Notification(Data.Notification.NotificationType.Yesno,
+    lNotification = New Data.Notification(Data.Notification.NotificationType.Question,
                                           "Core.Ui.ExecutionEngineStatusViewer.Notification.ReallyAbortAllExecutions",
                                           New LocalizableString() {},
                                           String.Empty,
@@ -257,7 +257,7 @@ Friend Class ExecutionEngineStatusViewer
   Private Function CreateAllExecutionsAbortedUiNotification() As Data.Notification
     Dim lNotification As Data.Notification
 
-    lNotification = New Data.Notification(Data.Notification.NotificationType.Info,
+    lNotification = New Data.Notification(Data.Notification.NotificationType.Information,
                                           "Core.Ui.ExecutionEngineStatusViewer.Notification.AllExecutionsAborted",
                                           New LocalizableString() {},
                                           String.Empty,
@@ -347,15 +347,15 @@ Friend Class ExecutionEngineStatusViewer
 
 #Region "ExecutionsGroup"
 
-  Private ReadOnly Property ExecutionsGroup_CurrentExecutionsTable As Components.Table
+  Private ReadOnly Property ExecutionsGroup_CurrentExecutionsTable As Ui.Table
     Get
-      Return Me.ExecutionsGroup.Components.First.CastAs(Of Components.Table)
+      Return Me.ExecutionsGroup.Components.First.CastAs(Of Ui.Table)
     End Get
   End Property
 
-  Private ReadOnly Property ExecutionsGroup_AbortAllButton As Components.Button
+  Private ReadOnly Property ExecutionsGroup_AbortAllButton As Ui.Button
     Get
-      Return Me.ExecutionsGroup.Components(1).CastAs(Of Components.Button)
+      Return Me.ExecutionsGroup.Components(1).CastAs(Of Ui.Button)
     End Get
   End Property
 
@@ -366,27 +366,27 @@ Friend Class ExecutionEngineStatusViewer
 
 #Region "Components"
 
-  Private ReadOnly Property RefreshTimer As Components.Timer
+  Private ReadOnly Property RefreshTimer As Ui.Timer
     Get
-      Return Me.ChildComponents.First.CastAs(Of Components.Timer)
+      Return Me.ChildComponents.First.CastAs(Of Ui.Timer)
     End Get
   End Property
 
-  Private ReadOnly Property ExecutionsGroup As Components.Group
+  Private ReadOnly Property ExecutionsGroup As Ui.Group
     Get
-      Return Me.ChildComponents(1).CastAs(Of Components.Group)
+      Return Me.ChildComponents(1).CastAs(Of Ui.Group)
     End Get
   End Property
 
-  Private ReadOnly Property LogGroup As Components.Group
+  Private ReadOnly Property LogGroup As Ui.Group
     Get
-      Return Me.ChildComponents(2).CastAs(Of Components.Group)
+      Return Me.ChildComponents(2).CastAs(Of Ui.Group)
     End Get
   End Property
 
-  Private ReadOnly Property LogGroup_LogViewer As Components.ExecutionLogViewer
+  Private ReadOnly Property LogGroup_LogViewer As Ui.ExecutionLogViewer
     Get
-      Return Me.LogGroup.Components.First.CastAs(Of Components.ExecutionLogViewer)
+      Return Me.LogGroup.Components.First.CastAs(Of Ui.ExecutionLogViewer)
     End Get
   End Property
 

@@ -14,7 +14,7 @@ Namespace Ui
             MyBase.New(Ui.Symbol.Expression, "[@Core.Ui.ExpressionEditorSheet.Title@]")
 
             'Components
-      With Me.Pages.AddItem(New Sheet.SheetPage("[@Core.Ui.ExpressionEditorSheet.EditorPage.Title@]")).Components.AddItem(New Components.Group).CastAs(Of Components.Group)
+      With Me.Pages.AddItem(New Sheet.SheetPage("[@Core.Ui.ExpressionEditorSheet.EditorPage.Title@]")).Components.AddItem(New Ui.Group).CastAs(Of Ui.Group)
         .StackSpacing = 5
 
         With .Components
@@ -36,14 +36,14 @@ Namespace Ui
       Me.SelectedPage = Me.Pages.First
 
             'Buttons
-            Me.HeaderButtons.Add(New Components.Button(Ui.Symbol.SaveAndClose,
+            Me.HeaderButtons.Add(New Ui.Button(Ui.Symbol.SaveAndClose,
                                                                   "[@Core.Ui.ExpressionEditorSheet.HeaderButton.SaveAndClose.Tooltip@]"))
             ' Both buttons share one handler. These keys must match the Select Case strings in
             ' ExpressionEditorSheet_HeaderButtonClicked.
             Me.HeaderButtons.Last.Key = "SaveAndClose"
             AddHandler Me.HeaderButtons.Last.Clicked, AddressOf Me.ExpressionEditorSheet_HeaderButtonClicked
 
-            Me.HeaderButtons.Add(New Components.Button(Ui.Symbol.Cancel,
+            Me.HeaderButtons.Add(New Ui.Button(Ui.Symbol.Cancel,
                                                                   "[@Core.Ui.ExpressionEditorSheet.HeaderButton.Close.Tooltip@]"))
             Me.HeaderButtons.Last.Key = "Close"
             AddHandler Me.HeaderButtons.Last.Clicked, AddressOf Me.ExpressionEditorSheet_HeaderButtonClicked

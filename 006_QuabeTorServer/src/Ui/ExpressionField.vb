@@ -452,7 +452,7 @@ Namespace Ui
             End If
 
             If Me.Type = ExpressionType.DefaultDynamic Then
-                If Me.HasReportDocumentInformations(FileType.Html) Then
+                If Me.HasReportDocumentInformations(FileType.HtmlDocument) Then
                     lResult.Add(GetType(ReportDocumentHtmlBodyExpressionPortion))
                 End If
             End If
@@ -636,7 +636,7 @@ Namespace Ui
                 Case GetType(ReportDocumentHtmlBodyExpressionPortion)
                     lItems = New List(Of BrowserSheet.TextItem)
                     lItems.Clear()
-                    For Each lElement In Me.GetReportDocumentInformations(FileType.Html)
+                    For Each lElement In Me.GetReportDocumentInformations(FileType.HtmlDocument)
                         lItems.Add(New BrowserSheet.TextItem(lElement.Name, lElement.Name, lElement.Name))
                     Next lElement
 

@@ -34,12 +34,12 @@ Namespace Ui
 
     End Sub
 
-    Friend Overrides Function GetWindowWidth() As Web.ComponentLength
-      Return Web.ComponentLength.FromAbsolute(500)
+    Friend Overrides Function GetWindowWidth() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(500)
     End Function
 
-    Friend Overrides Function GetWindowHeight() As Web.ComponentLength
-      Return Web.ComponentLength.FromAbsolute(180)
+    Friend Overrides Function GetWindowHeight() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(180)
     End Function
 
     Protected Overrides Sub LoadEntityIntoUserInterface()

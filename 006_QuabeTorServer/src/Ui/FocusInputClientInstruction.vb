@@ -24,7 +24,7 @@ Namespace Ui
 		Friend Overrides Function ToXmlElement() As Xml.XmlElement
 			' The element belongs to a new XmlDocument, so a caller must import it before
 			' appending it to another document.
-			Dim Result As Xml.XmlElement = New Xml.XmlDocument().CreateElement("ClientInstruction")
+			Dim Result As Xml.XmlElement = New Xml.XmlElement("ClientInstruction")
 
 			Result.SetAttribute("Type", "FocusInput")
 			' Guid.ToString gives 32 hex digits separated by hyphens.

@@ -22,7 +22,7 @@ Friend MustInherit Class Input
     ''' <summary>
     ''' No wrapper element: subclasses produce the whole markup in AppendInnerHtmlCode.
     ''' </summary>
-    Friend Overrides Sub AppendOuterHtmlCode(pCodeBuilder As Text.StringBuilder)
+    Friend Overrides Sub AppendOuterHtmlCode(pCodeBuilder As System.Text.StringBuilder)
         Me.AppendInnerHtmlCode(pCodeBuilder)
     End Sub
 

@@ -207,6 +207,7 @@ Namespace Ui
       End Set
     End Property
 
+    Private _Weeks As ComponentCollection(Of MonthViewWeek) = Nothing
     Private ReadOnly Property Weeks As ComponentCollection(Of MonthViewWeek)
       Get
         Weeks = _Weeks
@@ -284,7 +285,7 @@ Namespace Ui
       Dim lLastDayOfMonth As Date = Date.MinValue
 
       ' Title is the localized month name plus the four-digit year.
-      Header.Title = Localization.LocalizationSupporter.GetLocalizedMonthName(Month.MonthNumber) & Space(1) & Month.Year.ToString("0000")
+      Header.Title = Localization.LocalizationSupporter.GetLocalizedMonthName(Month.Month) & Space(1) & Month.Year.ToString("0000")
 
       Dim lFirstDayOfMonth As Date = Month.GetFirstDay()
       lLastDayOfMonth = Month.GetLastDay()
@@ -318,7 +319,7 @@ Namespace Ui
 
         ' Only days of this month can be clicked. Key is the day number, which DayButton_Clicked
         ' parses as the sender.
-        If lCurrentDayOfWeeksDate.Month = Month.MonthNumber Then
+        If lCurrentDayOfWeeksDate.Month = Month.Month Then
           If lCurrentDayOfWeeksDate = SelectedDay Then lDayButton.CustomCssClassName = "Base_MonthView_Styles_DayButton_Selected"
           lDayButton.Key = lCurrentDayOfWeeksDate.Day.ToString(System.Globalization.CultureInfo.InvariantCulture)
           lDayButton.Tag = lCurrentDayOfWeeksDate

@@ -109,7 +109,7 @@ Namespace Ui
     End Property
 
 
-    Friend Sub New(ByVal pNotification As Data.Notification, ByVal pEntity As Persistency.Entity, ByVal pTag As Object, ByVal pClosedEventHandler As ClosedEventHandler)
+    Friend Sub New(ByVal pNotification As Data.Notification, Optional ByVal pEntity As Persistency.Entity = Nothing, Optional ByVal pTag As Object = Nothing, Optional ByVal pClosedEventHandler As ClosedEventHandler = Nothing)
       Dim lLocalizedNotification As Data.LocalizedNotification = Nothing
       Dim lContentBuilder As System.Text.StringBuilder = Nothing
 

@@ -102,12 +102,12 @@ Friend MustInherit Class Page
    ''' are not applied to body content. Replacements after that, such as the menu width, also hit
    ''' the body.
    ''' </summary>
-   Friend NotOverridable Overrides Sub AppendOuterHtmlCode(pCodeBuilder As Text.StringBuilder)
+   Friend NotOverridable Overrides Sub AppendOuterHtmlCode(pCodeBuilder As System.Text.StringBuilder)
       Dim lServerConfiguration As ServerConfiguration = ServerConfiguration.Read()
       Dim lTheme As Theme
-      Dim lCssIncludesCodeBuilder As Text.StringBuilder = Nothing
-      Dim lJsIncludesCodeBuilder As Text.StringBuilder = Nothing
-      Dim lBodyContentCodeBuilder As Text.StringBuilder = Nothing
+      Dim lCssIncludesCodeBuilder As System.Text.StringBuilder = Nothing
+      Dim lJsIncludesCodeBuilder As System.Text.StringBuilder = Nothing
+      Dim lBodyContentCodeBuilder As System.Text.StringBuilder = Nothing
 
       ' Requests without a user get the "Default" theme.
       If (ServiceRequestContext.User Is Nothing) Then
@@ -120,7 +120,7 @@ Friend MustInherit Class Page
       pCodeBuilder.Replace("@@PageTemplate.SessionId@@", UiServiceRequestContext.Session.Id)
       pCodeBuilder.Replace("@@PageTemplate.Title@@", Me.Title)
 
-      lCssIncludesCodeBuilder = New Text.StringBuilder()
+      lCssIncludesCodeBuilder = New System.Text.StringBuilder()
       With lCssIncludesCodeBuilder
          For Each iCssInclude As String In Me.GetCssIncludes()
             ' CSS goes through the theme, but JavaScript includes do not.
@@ -130,7 +130,7 @@ Friend MustInherit Class Page
       ' Debug mode emits the concatenated CSS unminified; otherwise it is minified as a whole.
       pCodeBuilder.Replace("/*PageTemplate.ImportedCss*/", If(lServerConfiguration.EnableDebugMode, lCssIncludesCodeBuilder.ToString(), CssSupporter.Minify(lCssIncludesCodeBuilder.ToString())))
 
-      lJsIncludesCodeBuilder = New Text.StringBuilder()
+      lJsIncludesCodeBuilder = New System.Text.StringBuilder()
       With lJsIncludesCodeBuilder
          For Each iJsInclude As String In Me.GetJsIncludes()
             .Append(iJsInclude)
@@ -138,7 +138,7 @@ Friend MustInherit Class Page
       End With
       pCodeBuilder.Replace("/*PageTemplate.ImportedJs*/", If(lServerConfiguration.EnableDebugMode, lJsIncludesCodeBuilder.ToString(), JavaScriptSupporter.Minify(lJsIncludesCodeBuilder.ToString())))
 
-      lBodyContentCodeBuilder = New Text.StringBuilder()
+      lBodyContentCodeBuilder = New System.Text.StringBuilder()
       With lBodyContentCodeBuilder
          ' The page element carries its Id and concrete type name, and lays out its children as a
          ' full-size flex row.
@@ -154,7 +154,7 @@ Friend MustInherit Class Page
    ''' The content container comes first, then windows in display order, then the dialog. Each
    ''' overlay reserves a strip matching the menu width beside the sheet area.
    ''' </summary>
-   Friend NotOverridable Overrides Sub AppendInnerHtmlCode(pCodeBuilder As Text.StringBuilder)
+   Friend NotOverridable Overrides Sub AppendInnerHtmlCode(pCodeBuilder As System.Text.StringBuilder)
       With pCodeBuilder
          .Append(Me.ContentContainer.ToOuterHtmlCode())
 

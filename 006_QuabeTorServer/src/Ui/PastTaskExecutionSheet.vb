@@ -22,6 +22,27 @@ Namespace Ui
 
 #End Region
 
+        ''' <summary>
+        ''' Shows the result, task, user and duration of a past execution.
+        ''' </summary>
+        Friend Sub New(pExecution As QuabeTor.Server.Persistency.Entities.PastTaskExecution)
+            MyBase.New(Symbol.Task, "[@Core.Ui.PastTaskExecutionSheet.Title@]")
+            Me.Execution = pExecution
+            Me.GeneralPage_ResultField = New TextField("[@Core.Ui.PastTaskExecutionSheet.GeneralPage.ResultField.Title@]") With {.Text = pExecution.Result.ToString, .IsReadOnly = True}
+            Me.GeneralPage_NameField = New TextField("[@Core.Ui.PastTaskExecutionSheet.GeneralPage.NameField.Title@]") With {.Text = If(pExecution.Task Is Nothing, String.Empty, pExecution.Task.Name), .IsReadOnly = True}
+            Me.GeneralPage_UserField = New TextField("[@Core.Ui.PastTaskExecutionSheet.GeneralPage.UserField.Title@]") With {.Text = If(pExecution.User Is Nothing, String.Empty, pExecution.User.Name), .IsReadOnly = True}
+            Me.GeneralPage_DurationField = New TextField("[@Core.Ui.PastTaskExecutionSheet.GeneralPage.DurationField.Title@]") With {.Text = (pExecution.EndDateTimeUtc - pExecution.StartDateTimeUtc).ToString, .IsReadOnly = True}
+            With Me.Pages.AddItem(New SheetPage("[@Core.Ui.PastTaskExecutionSheet.GeneralPage.Title@]")).Components.AddItem(New Group).CastAs(Of Group).Components
+                .Add(Me.GeneralPage_ResultField)
+                .Add(Me.GeneralPage_NameField)
+                .Add(Me.GeneralPage_UserField)
+                .Add(Me.GeneralPage_DurationField)
+            End With
+            Me.HeaderButtons.Add(New Button(Symbol.Cancel, "[@Core.Ui.EntitySheet.HeaderButton.Close.Tooltip@]"))
+            Me.HeaderButtons.Last().Key = "Close"
+            AddHandler Me.HeaderButtonClicked, AddressOf Me.PastTaskExecutionSheet_HeaderButtonClicked
+        End Sub
+
         Friend Overrides Function GetWindowWidth() As ComponentLength
             Return ComponentLength.FromAbsolute(1000)
         End Function

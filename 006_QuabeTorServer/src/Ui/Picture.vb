@@ -59,7 +59,7 @@ Class Picture
     Me.New(Nothing)
   End Sub
 
-  Friend Overrides Sub AppendInnerHtmlCode(ByVal pCodeBuilder As Text.StringBuilder)
+  Friend Overrides Sub AppendInnerHtmlCode(ByVal pCodeBuilder As System.Text.StringBuilder)
     ' A hidden picture is still written, with display none, so its element and id stay in the
     ' page.
     Dim lStyles As New CssStylePropertyCollection From {If(Visible, CssStyleDisplayProperty.FromInlineBlock, CssStyleDisplayProperty.FromNone())}

@@ -14,7 +14,7 @@ MustInherit Class Primitive
 
 #Region "HTML"
 
-  Friend Overrides Sub AppendOuterHtmlCode(ByVal pCodeBuilder As Text.StringBuilder)
+  Friend Overrides Sub AppendOuterHtmlCode(ByVal pCodeBuilder As System.Text.StringBuilder)
     AppendInnerHtmlCode(pCodeBuilder)
   End Sub
 

@@ -47,7 +47,7 @@ Class TextInput
       m_HorizontalAlignment.Value = pHorizontalAlignment
     End Set
   End Property
-  Private ReadOnly m_HorizontalAlignment As New ComponentScalarProperty(Of HorizontalTextAlignment)(Me, HorizontalTextAlignment.Standard)
+  Private ReadOnly m_HorizontalAlignment As New ComponentScalarProperty(Of HorizontalTextAlignment)(Me, HorizontalTextAlignment.Left)
 
   Friend Property Text As String
     Get

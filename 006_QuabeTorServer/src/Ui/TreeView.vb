@@ -350,7 +350,7 @@ Namespace Ui
         If Me.IsSelectable Then
           ' Only selectable nodes get a click handler. It posts the node key to the tree view's
           ' NodeClicked event.
-          lReturnValue.Add(New HtmlAttribute("onclick", Page.CreateEventHandlingRequestCall(Of String)(Me.GetParent(Of TreeView), NameOf(TreeView.NodeClicked), Me.Key, String.Empty, True)))
+          lReturnValue.Add(New HtmlAttribute("onclick", Page.CreateEventHandlingRequestCall(Me.GetParent(Of TreeView), NameOf(TreeView.NodeClicked), Me.Key, String.Empty, True)))
         End If
 
         Return lReturnValue

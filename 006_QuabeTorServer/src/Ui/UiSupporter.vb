@@ -28,7 +28,7 @@ Friend Class UiSupporter
     ' Only non-public instance constructors are searched, so a sheet type with only public
     ' constructors fails with MissingMethodException. A type that is not a Sheet fails the
     ' DirectCast.
-    Return DirectCast(Activator.CreateInstance(pType, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, pParameters, Globalization.CultureInfo.CurrentCulture), Sheet)
+    Return DirectCast(Activator.CreateInstance(pType, System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance, Nothing, pParameters, Globalization.CultureInfo.CurrentCulture), Sheet)
   End Function
 
   ''' <summary>
@@ -238,7 +238,7 @@ Friend Class UiSupporter
   ''' <param name="pEntity">The entity to delete.</param>
   ''' <param name="pCallback">The callback to call after deleting the entity.</param>
   ''' <exception cref="ArgumentException">An error occurred while deleting the specified entity.</exception>
-  Friend Shared Sub DeleteEntity(pEntity As Entity, pCallback As Action)
+  Friend Shared Sub DeleteEntity(pEntity As Entity, pCallback As System.Action)
     Dim lNotification As Notification = Nothing
 
     ' Named entities get a confirmation that shows the item's name.
@@ -300,7 +300,7 @@ Friend Class UiSupporter
     Else
       ' Unlike PersistEntity, the entity itself is passed to the dialog along with the
       ' notification.
-      UiServiceRequestContext.Page.DisplayNotificationDialog(New NotificationDialog(lResult.GetNotification(), pEntity))
+      UiServiceRequestContext.Page.DisplayNotificationDialog(New NotificationDialog(lResult.GetNotification(), pEntity, Nothing))
       Return False
     End If
   End Function

@@ -118,14 +118,14 @@ Namespace Ui
 					' Entity is the one removed.
 					Me.Page.DisplayNotificationDialog(
 						New NotificationDialog(
-							Notification.CreateReallyRemoveThisItemUiNotification(),
+							Data.Notification.CreateReallyRemoveThisItemUiNotification(),
 							Me.UserContainersTable.GetRow(pData).Tag,
 							Nothing,
 							Sub(pResult As NotificationDialog.NotificationDialogResult)
-								Dim NewUserContainers As EntityList(Of UserContainer) = Nothing
+								Dim NewUserContainers As Persistency.EntityList(Of UserContainer) = Nothing
 
 								If Not pResult.HasBeenCancelled Then
-									NewUserContainers = New EntityList(Of UserContainer)
+									NewUserContainers = New Persistency.EntityList(Of UserContainer)
 									NewUserContainers.AddRange(Me.UserContainers)
 									NewUserContainers.Remove(pResult.Entity)
 
@@ -167,12 +167,12 @@ Namespace Ui
 
 		Private Sub BrowserWindow_Closed(pResult As Window.WindowResult)
 			Dim NewUserContainer As UserContainer = Nothing
-			Dim NewUserContainers As New EntityList(Of UserContainer)
+			Dim NewUserContainers As New Persistency.EntityList(Of UserContainer)
 
 			If Not pResult.HasBeenCancelled Then
 				NewUserContainer = DirectCast(pResult.Tag, UserContainer)
 
-				NewUserContainers = New EntityList(Of UserContainer)
+				NewUserContainers = New Persistency.EntityList(Of UserContainer)
 				NewUserContainers.AddRange(Me.UserContainers)
 				' An entry already in the list is ignored, leaving both the array and the table
 				' unchanged.

@@ -130,7 +130,7 @@ Partial Friend Class Window
 
 #Region "Constructors"
 
-		Friend Sub New(pWindow As Window, pEntity As Persistency.Entity, pTag As Object, pHasDataBeenChanged As Boolean, pHasBeenCancelled As Boolean)
+		Friend Sub New(pWindow As Window, Optional pEntity As Persistency.Entity = Nothing, Optional pTag As Object = Nothing, Optional pHasDataBeenChanged As Boolean = False, Optional pHasBeenCancelled As Boolean = False)
 
 			Window = pWindow
 

@@ -39,7 +39,7 @@ Namespace Update
 
         My.Computer.Network.DownloadFile("https://www.vendor.example/wp-content/downloads/R3/saas/autoupdate/Ruleset.txt", lInstallationExecutableDownloadFilePath)
 
-        For Each lAutoUpdateRuleItem As String In IO.File.ReadAllLines(lInstallationExecutableDownloadFilePath)
+        For Each lAutoUpdateRuleItem As String In System.IO.File.ReadAllLines(lInstallationExecutableDownloadFilePath)
 
           If lAutoUpdateRuleItem.Trim.Length = 0 OrElse lAutoUpdateRuleItem.Trim.StartsWith("//") = True Then Continue For
 

@@ -295,7 +295,7 @@ Namespace Web
         ''' </summary>
         Friend Function ToCssCode() As String
 
-            Dim css As New Text.StringBuilder
+            Dim css As New System.Text.StringBuilder
 
             ' No separator is added between entries, so whatever delimits declarations comes from
             ' ToCssDeclaration.
@@ -331,11 +331,11 @@ Namespace Web
         ''' include only non-public instance members, so this finds the Friend properties. A Public
         ''' property added later would be skipped by patching.
         ''' </summary>
-        Private Function GetCssStylePropertyInfos() As Reflection.PropertyInfo()
+        Private Function GetCssStylePropertyInfos() As System.Reflection.PropertyInfo()
 
-            Dim pInfos As New List(Of Reflection.PropertyInfo)
+            Dim pInfos As New List(Of System.Reflection.PropertyInfo)
 
-            For Each pInfo As Reflection.PropertyInfo In Me.GetType.GetProperties(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+            For Each pInfo As System.Reflection.PropertyInfo In Me.GetType.GetProperties(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
                 If GetType(CssStyleProperty).IsAssignableFrom(pInfo.PropertyType) Then
                     pInfos.Add(pInfo)
                 End If
@@ -353,8 +353,8 @@ Namespace Web
         Friend Sub PatchEmptyProperties(pPatchStyle As CssStyle)
 
             ' pPatchStyle contains relevant default settings
-            Dim myInfos As Reflection.PropertyInfo() = Nothing
-            Dim patchInfos As Reflection.PropertyInfo() = Nothing
+            Dim myInfos As System.Reflection.PropertyInfo() = Nothing
+            Dim patchInfos As System.Reflection.PropertyInfo() = Nothing
 
             myInfos = Me.GetCssStylePropertyInfos()
             ' The two arrays are paired by index, which lines up only because both come from the

@@ -176,9 +176,9 @@ Namespace Web
       With lBrowser
         .Size = New Size(Convert.ToUInt32(pWidth * pZoomFactor), Convert.ToUInt32(pHeight * pZoomFactor))
         If (pInjectedJavaScriptCode <> String.Empty) Then
-          .InjectJsHandler = New Handler(Of InjectJsParameters)(Sub(pArguments) CType(pArguments.Frame.ExecuteJavaScript(pInjectedJavaScriptCode, False), Task).Wait())
+          .InjectJsHandler = New Handler(Of InjectJsParameters)(Sub(pArguments) CType(pArguments.Frame.ExecuteJavaScript(pInjectedJavaScriptCode, False), System.Threading.Tasks.Task).Wait())
         Else
-          .InjectJsHandler = New Handler(Of InjectJsParameters)(Sub(pArguments) CType(pArguments.Frame.ExecuteJavaScript("window.quabeTorPrinting = true;", False), Task).Wait())
+          .InjectJsHandler = New Handler(Of InjectJsParameters)(Sub(pArguments) CType(pArguments.Frame.ExecuteJavaScript("window.quabeTorPrinting = true;", False), System.Threading.Tasks.Task).Wait())
         End If
       End With
       lBrowser.Settings.ImagesEnabled = True

@@ -5,9 +5,9 @@ Imports System.Security.Claims
 Imports System.Text.Encodings.Web
 Imports System.Text.Json
 Imports System.Text.Json.Serialization
-Imports QuabeTor.Org.BouncyCastle.Crypto.Parameters
-Imports QuabeTor.Org.BouncyCastle.OpenSsl
-Imports QuabeTor.Org.BouncyCastle.Security
+Imports Org.BouncyCastle.Crypto.Parameters
+Imports Org.BouncyCastle.OpenSsl
+Imports Org.BouncyCastle.Security
 Imports QuabeTor.Server.Threading
 Imports Microsoft.IdentityModel.Tokens
 Imports System.IdentityModel.Tokens.Jwt

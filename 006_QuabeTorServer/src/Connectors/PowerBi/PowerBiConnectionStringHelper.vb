@@ -181,11 +181,11 @@ Namespace Connectors.PowerBi
 			If pLogLevel > 0 And pLogFileLocation Is Nothing = False Then
 
 				' One log file per local day, named from the current date in yyyy-MM-dd form.
-				Dim tLogFilePath = IO.Path.Combine(pLogFileLocation, $"{DateTime.Now.ToString("yyyy-MM-dd")}.txt")
+				Dim tLogFilePath = System.IO.Path.Combine(pLogFileLocation, $"{DateTime.Now.ToString("yyyy-MM-dd")}.txt")
 
 				' Creates the log folder if it is missing, so the driver has somewhere to write.
-				If IO.Directory.Exists(pLogFileLocation) = False Then
-					IO.Directory.CreateDirectory(pLogFileLocation)
+				If System.IO.Directory.Exists(pLogFileLocation) = False Then
+					System.IO.Directory.CreateDirectory(pLogFileLocation)
 				End If
 
 				tReturn.Add($"LogFile={tLogFilePath}")

@@ -305,7 +305,7 @@ Namespace Connectors.QlikSense
         Try
           lQsObjectIdentifierParentContainers.Add(lQsGenericObjectIdentifier, "master_visualizations_folder")
         Catch lEx As Exception
-          Me.LogWriter.WriteError(New Exception("The master visualizations folder object ID '" & lQsGenericObjectIdentifier.Id & "' was found twice. One of the duplicate instances will be removed prior to further processing.", lEx), String.Empty)
+          Me.LogWriter.WriteException(New Exception("The master visualizations folder object ID '" & lQsGenericObjectIdentifier.Id & "' was found twice. One of the duplicate instances will be removed prior to further processing.", lEx), String.Empty)
         End Try
       Next
 
@@ -317,7 +317,7 @@ Namespace Connectors.QlikSense
           Try
             lQsObjectIdentifierParentContainers.Add(lQsGenericObjectIdentifierBySheet, lObjectIdentifiersBySheet.Key)
           Catch lEx As Exception
-            Me.LogWriter.WriteError(New Exception("The sheet object ID '" & lQsGenericObjectIdentifierBySheet.Id & "' was found twice. One of the duplicate instances will be removed prior to further processing.", lEx), String.Empty)
+            Me.LogWriter.WriteException(New Exception("The sheet object ID '" & lQsGenericObjectIdentifierBySheet.Id & "' was found twice. One of the duplicate instances will be removed prior to further processing.", lEx), String.Empty)
           End Try
         Next
       Next
@@ -659,7 +659,7 @@ Namespace Connectors.QlikSense
       End If
 
       Dim lThemeUrl = lSenseProtocolAndHost & "/extensions/" & pThemeId & "/theme.json"
-      Dim lWebBrowserContentExtractionOptions As Web.WebBrowserContentExtractionOptions = New Web.WebBrowserContentExtractionOptions(lThemeUrl, 100, 100, 0, 1D, TimeSpan.FromMinutes(2), String.Empty, String.Empty)
+      Dim lWebBrowserContentExtractionOptions As QuabeTor.Server.Web.WebBrowserContentExtractionOptions = New QuabeTor.Server.Web.WebBrowserContentExtractionOptions(lThemeUrl, 100, 100, 0, 1D, TimeSpan.FromMinutes(2), String.Empty, String.Empty)
 
       Dim lThemeContent As String = Me.App.WebBrowser.GetContent(lWebBrowserContentExtractionOptions, New ThemeExtractor(), Nothing).HtmlCode
 
@@ -678,7 +678,7 @@ Namespace Connectors.QlikSense
 
       Dim lThemeUrl2 = lSenseProtocolAndHost & "/resources/assets/external/sense-themes-default/" & pThemeId & "/theme.json"
 
-      Return Me.App.WebBrowser.GetContent(New Web.WebBrowserContentExtractionOptions(lThemeUrl2, 100, 100, 0, 1D, TimeSpan.FromMinutes(2), String.Empty, String.Empty), New ThemeExtractor(), Nothing).HtmlCode
+      Return Me.App.WebBrowser.GetContent(New QuabeTor.Server.Web.WebBrowserContentExtractionOptions(lThemeUrl2, 100, 100, 0, 1D, TimeSpan.FromMinutes(2), String.Empty, String.Empty), New ThemeExtractor(), Nothing).HtmlCode
     End Function
     ''' <summary>
     ''' Reads the theme from the fixed local address of the desktop app.
@@ -844,7 +844,7 @@ Namespace Connectors.QlikSense
         ' The title is changed only for non-sheet objects whose type supports a hideable title,
         ' and only when the mode asks to show or hide it. The previous state is kept so it can be
         ' put back after extraction.
-        If (pTitleExtractionMode <> DatasourceObjectGraphicExtractor.DatasourceObjectTitleExtractionMode.Keep) Then
+        If (pTitleExtractionMode <> DatasourceObjectGraphicExtractor.DatasourceObjectTitleExtractionMode.KeepOriginal) Then
           If (lDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.HasHideableTitle) = True) Then
             If (lDatasourceObject.ContainerType <> DatasourceObject.DatasourceObjectContainerType.Sheet) Then
               lPreviousShowTiteState = lQsVisualization.ShowTitle
@@ -1514,7 +1514,7 @@ Namespace Connectors.QlikSense
     End Class
 
     Private Class ThemeExtractor
-      Inherits Web.WebBrowserContentExtractor
+      Inherits QuabeTor.Server.Web.WebBrowserContentExtractor
 
       ''' <summary>
       ''' Only loads the URL. The base extractor supplies the page content.

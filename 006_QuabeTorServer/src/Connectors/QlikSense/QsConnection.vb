@@ -191,8 +191,8 @@ Namespace Connectors.QlikSense
                   ' On desktop the doc id is a file path. Apps directly in the default Apps folder
                   ' get an empty stream, and any other app gets its parent folder's name, e.g. a
                   ' file in ...\Apps\Sales\ gives "Sales".
-                  If IO.Path.GetDirectoryName(lAppId).ToLower <> lDesktopAppsFolder Then
-                    lAppStream = IO.Path.GetDirectoryName(lAppId)
+                  If System.IO.Path.GetDirectoryName(lAppId).ToLower <> lDesktopAppsFolder Then
+                    lAppStream = System.IO.Path.GetDirectoryName(lAppId)
                     lAppStream = lAppStream.Substring(lAppStream.LastIndexOf("\") + 1)
                   End If
                 Case QsInstanceType.QsOnPremise

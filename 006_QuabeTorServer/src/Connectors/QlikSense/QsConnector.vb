@@ -43,7 +43,7 @@ Namespace Connectors.QlikSense
       Dim lAppInfoList As New List(Of QsAppIdentifier)
       Dim lDefaultAppLocation As String = String.Empty
 
-      lDefaultAppLocation = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Qlik\Sense\Apps").ToLower
+      lDefaultAppLocation = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), "Qlik\Sense\Apps").ToLower
 
       Using lRpcClient As JsonRpcConnection = EstablishRpcConnection()
         For Each lApp As Json.JsonObject In lRpcClient _
@@ -55,8 +55,8 @@ Namespace Connectors.QlikSense
           ' Apps directly in the default Apps folder get no subfolder. Otherwise only the last
           ' directory name is kept, so "...\Qlik\Sense\Apps\Sales\a.qvf" yields "Sales". The
           ' comparison ignores case.
-          If IO.Path.GetDirectoryName(lId).ToLower <> lDefaultAppLocation Then
-            lSubFolder = IO.Path.GetDirectoryName(lId)
+          If System.IO.Path.GetDirectoryName(lId).ToLower <> lDefaultAppLocation Then
+            lSubFolder = System.IO.Path.GetDirectoryName(lId)
             lSubFolder = lSubFolder.Substring(lSubFolder.LastIndexOf("\") + 1)
           Else
             ' The reset is required because lSubFolder is reused across iterations and would

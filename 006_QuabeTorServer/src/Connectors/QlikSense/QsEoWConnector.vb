@@ -8,8 +8,8 @@ Imports System.Web
 Imports JWT
 Imports JWT.Algorithms
 Imports JWT.Serializers
-Imports QuabeTor.Org.BouncyCastle.Security
-Imports QuabeTor.Org.BouncyCastle.OpenSsl
+Imports Org.BouncyCastle.Security
+Imports Org.BouncyCastle.OpenSsl
 Imports QuabeTor.Server.Cryptography
 Imports QuabeTor.Server.Json
 Imports QuabeTor.Server.Json.Rpc
@@ -225,7 +225,7 @@ Namespace Connectors.QlikSense
 
             ' Unlike the app templates, this always includes the port. The trailing "/app/" lets
             ' an app id be appended directly.
-            Return $"{WebSocketSchema}://{Host}:{Port.ToString(Globalization.CultureInfo.InvariantCulture)}{If(VirtualProxyPath = String.Empty, String.Empty, $"/{VirtualProxyPath}")}/app/"
+            Return $"{WebSocketSchema}://{Host}:{Port.ToString(System.Globalization.CultureInfo.InvariantCulture)}{If(VirtualProxyPath = String.Empty, String.Empty, $"/{VirtualProxyPath}")}/app/"
 
         End Function
 
@@ -236,7 +236,7 @@ Namespace Connectors.QlikSense
         ''' <remarks></remarks>
         Private Function GetCsrfTokenUrl() As String
 
-            Return $"{HttpSchema}://{Host}:{Port.ToString(Globalization.CultureInfo.InvariantCulture)}{If(VirtualProxyPath = String.Empty, String.Empty, $"/{VirtualProxyPath}")}/qps/csrftoken?Xrfkey={XsrfKey}"
+            Return $"{HttpSchema}://{Host}:{Port.ToString(System.Globalization.CultureInfo.InvariantCulture)}{If(VirtualProxyPath = String.Empty, String.Empty, $"/{VirtualProxyPath}")}/qps/csrftoken?Xrfkey={XsrfKey}"
 
         End Function
 
@@ -247,7 +247,7 @@ Namespace Connectors.QlikSense
         ''' <remarks></remarks>
         Private Function GetQrsAboutUrl() As String
 
-            Return $"{HttpSchema}://{Host}:{Port.ToString(Globalization.CultureInfo.InvariantCulture)}{If(VirtualProxyPath = String.Empty, String.Empty, $"/{VirtualProxyPath}")}/qrs/about?Xrfkey={XsrfKey}"
+            Return $"{HttpSchema}://{Host}:{Port.ToString(System.Globalization.CultureInfo.InvariantCulture)}{If(VirtualProxyPath = String.Empty, String.Empty, $"/{VirtualProxyPath}")}/qrs/about?Xrfkey={XsrfKey}"
 
         End Function
 
@@ -788,7 +788,7 @@ Namespace Connectors.QlikSense
 
 #End Region
 
-            Using lBufferReader = New IO.MemoryStream(lCertificatePrivateKey)
+            Using lBufferReader = New System.IO.MemoryStream(lCertificatePrivateKey)
 
                 Using lPrivateKeyReader = New StreamReader(lBufferReader)
 

@@ -1,7 +1,7 @@
 Imports System.Net.Http
 Imports System.Net.Http.Headers
 Imports JWT
-Imports QuabeTor.Org.BouncyCastle.OpenSsl
+Imports Org.BouncyCastle.OpenSsl
 Imports QuabeTor.Server.Connectors.QlikSense.Model
 Imports QuabeTor.Server.Connectors.QlikSense.Rpc
 Imports QuabeTor.Server.Json
@@ -218,6 +218,13 @@ Namespace Connectors.QlikSense
 		End Function
 
 		''' <summary>
+		''' Opens a web socket connection to the tenant's engine without an app.
+		''' </summary>
+		Protected Overrides Function EstablishRpcConnection() As JsonRpcConnection
+			Return EstablishRpcConnection(New Uri("wss" & TenantUrl.Substring(5) & "/app"), {}, {})
+		End Function
+
+		''' <summary>
 		'''    Establishes a separate web socket connection to the Qlik engine associated with App <paramref name="pAppId"/>.
 		''' </summary>
 		''' <returns></returns>
@@ -360,7 +367,7 @@ Namespace Connectors.QlikSense
 			Using aStream = New System.IO.MemoryStream(aPrivateKeyClear)
 				Using aStreamReader As New System.IO.StreamReader(aStream)
 					Dim aPemReader As New PemReader(aStreamReader)
-					aPrivateKeyObject = QuabeTor.Org.BouncyCastle.Security.DotNetUtilities.ToRSAParameters(aPemReader.ReadObject())
+					aPrivateKeyObject = Org.BouncyCastle.Security.DotNetUtilities.ToRSAParameters(aPemReader.ReadObject())
 				End Using
 			End Using
 			aCryptoProvider.ImportParameters(If(aPrivateKeyObject Is Nothing, Nothing, CType(aPrivateKeyObject, System.Security.Cryptography.RSAParameters)))

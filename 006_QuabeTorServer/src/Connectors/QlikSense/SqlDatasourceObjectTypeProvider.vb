@@ -20,7 +20,7 @@ Namespace Connectors.QlikSense
 				.Pattern = "^table$"
 				.ExtractionFacilities.Add(New Persistency.Entities.DatasourceObjectTypeExtractionFacility("DataTable", "SqlDataTableExtractor", New String() {}))
 				.VisualizationReportElementTypeNames = {"TableReportElement"}
-				.Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+				.Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
 			End With
 
 			' The view entry differs from the table entry only in Key, Name and Pattern, so it is
@@ -32,7 +32,7 @@ Namespace Connectors.QlikSense
 				.Pattern = "^view$"
 				.ExtractionFacilities.Add(New Persistency.Entities.DatasourceObjectTypeExtractionFacility("DataTable", "SqlDataTableExtractor", New String() {}))
 				.VisualizationReportElementTypeNames = {"TableReportElement"}
-				.Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+				.Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
 			End With
 
 			Return objectTypes

@@ -49,7 +49,7 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             'Start a new DatasourceObjectType
@@ -74,7 +74,7 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             'Start a new DatasourceObjectType
@@ -101,12 +101,12 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement", "TableReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.ColumnVisibility))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.ProvidesColumnWidths))
                 ' ColumnVisibility and Downsampling appear only on the three table kinds. None of
                 ' the graphic-only kinds lists them.
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Downsampling))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSimpleGraphicExtraction))
             End With
 
             'Start a new DatasourceObjectType
@@ -127,14 +127,14 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement", "TableReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
                 ' Pivot Table lists Pivoting and ExpandCollapse. It is the only kind here that
                 ' offers ExpandCollapse.
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Pivoting))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.ExpandCollapse))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.ColumnVisibility))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Downsampling))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.AcceptsDataTablePivotSettings))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.AcceptsDataTablePivotExpansionSettings))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.ProvidesColumnWidths))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSimpleGraphicExtraction))
             End With
 
             'Start a new DatasourceObjectType
@@ -155,12 +155,12 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement", "TableReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
                 ' Straight Table lists Pivoting but not ExpandCollapse. Table Box lists neither.
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Pivoting))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.ColumnVisibility))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Downsampling))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.AcceptsDataTablePivotSettings))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.ProvidesColumnWidths))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSimpleGraphicExtraction))
             End With
 
             'Start a new DatasourceObjectType
@@ -184,10 +184,10 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
                 ' Sorting is listed before Filtering in each chart block. The features of an entry
                 ' are kept in the order they are added.
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             'Start a new DatasourceObjectType
@@ -207,8 +207,8 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             'Start a new DatasourceObjectType
@@ -228,8 +228,8 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             'Start a new DatasourceObjectType
@@ -249,8 +249,8 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             'Start a new DatasourceObjectType
@@ -270,8 +270,8 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             'Start a new DatasourceObjectType
@@ -291,8 +291,8 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             'Start a new DatasourceObjectType
@@ -312,8 +312,8 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             'Start a new DatasourceObjectType
@@ -333,8 +333,8 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             'Start a new DatasourceObjectType
@@ -354,8 +354,8 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             'Start a new DatasourceObjectType
@@ -375,8 +375,8 @@ Namespace Connectors.QlikView
                 .VisualizationReportElementTypeNames = New String() {"ChartReportElement"}
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Sorting))
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.Filtering))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsSorting))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             'Start a new DatasourceObjectType
@@ -393,7 +393,7 @@ Namespace Connectors.QlikView
                 .ObjectType = 5
 
                 'Define the features
-                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.PerCommand))
+                .Features.Add(New Persistency.Entities.DatasourceObjectTypeFeature(Persistency.Entities.DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.SupportsClicking))
             End With
 
             ' The list is typed as the QlikView-specific entity, so the QlikView-only property

@@ -1024,7 +1024,7 @@ Namespace Connectors.QlikView
             Using PrinterManager.CreatePrinterLock
                 
                 Select Case pFileType
-                    Case FileType.PdfFile
+                    Case FileType.AdobePdfDocument
                         lvValue = 192
                         PrinterManager.CreatePrinterRunOnceFile(pFileType, lvValue)
                 End Select
@@ -1843,7 +1843,7 @@ Namespace Connectors.QlikView
                     ' Add the columns
                     For Each lvCell In lvDataTable.Rows.First.Cells
                         ' The column count follows the first row's cell count.
-                        lvDataTable.Columns.Add(New DataTableColumn(DataTableColumnWidthType.AutomaticWidth))
+                        lvDataTable.Columns.Add(New DataTableColumn(DataTableColumnWidthType.Automatic))
                     Next
 
                 End If
@@ -1892,7 +1892,7 @@ Namespace Connectors.QlikView
                 ' any such row, the values are LineType.None, Color.Empty and Integer.MinValue.
                 For Each lvRow In lvDataTable.Rows
                     
-                    If lvRow.ContainsOnlyCells(DataTableCellType.ExplicitBorderOnly) Then
+                    If lvRow.ContainsOnlyCells(DataTableCellType.Filler) Then
                         ' Replace the explicitly set border by the current active one defined by the previous row containing data cells only
                         lvRow.Cells.First.Style.LeftBorderLineType.Value = lvCurrentLineType
                         lvRow.Cells.First.Style.LeftBorderColor.Value = lvCurrentBorderColor
@@ -1911,7 +1911,7 @@ Namespace Connectors.QlikView
                 For Each lvRow In lvDataTable.Rows
                     For Each lvCell In lvRow.Cells
                         Select Case lvCell.Type
-                            Case DataTableCellType.DataLeftHeader, DataTableCellType.DataTopHeader, DataTableCellType.ExplicitBorderOnly
+                            Case DataTableCellType.DataLeftHeader, DataTableCellType.DataTopHeader, DataTableCellType.Filler
                                 lvCell.Style.WrapText.SetValue(lvHeaderMultiLine)
                             Case DataTableCellType.Data, DataTableCellType.Total, DataTableCellType.TotalsLeftHeader, DataTableCellType.TotalsTopHeader, DataTableCellType.SubTotal, DataTableCellType.SubTotalsLeftHeader, DataTableCellType.SubTotalsTopHeader
                                 lvCell.Style.WrapText.SetValue(lvMultiLine)

@@ -22,10 +22,10 @@ Namespace Connectors.QlikView
                     copyTargets.Add("C:\Windows\System32\config\systemprofile\AppData\Roaming\QlikTech\QlikView\lef.txt")
                     copyTargets.Add("C:\Windows\SysWOW64\config\systemprofile\AppData\Local\QlikTech\QlikView\lef.txt")
                     copyTargets.Add("C:\Windows\SysWOW64\config\systemprofile\AppData\Roaming\QlikTech\QlikView\lef.txt")
-                    If (IO.File.Exists(windowsUserProfileFilePath) = True) Then
+                    If (System.IO.File.Exists(windowsUserProfileFilePath) = True) Then
                         For Each destinationFilePath As String In copyTargets
                             Try
-                                IO.File.Copy(windowsUserProfileFilePath, destinationFilePath, True)
+                                System.IO.File.Copy(windowsUserProfileFilePath, destinationFilePath, True)
                             Catch ex As Exception
                             End Try
                         Next
@@ -45,7 +45,7 @@ Namespace Connectors.QlikView
                     settingsTargets.Add("C:\Windows\SysWOW64\config\systemprofile\AppData\Roaming\QlikTech\QlikView\Settings.ini")
                     For i As Integer = 1 To (settingsTargets.Count - 1)
                         Try
-                            IO.File.Copy(settingsTargets.First, settingsTargets(i), True)
+                            System.IO.File.Copy(settingsTargets.First, settingsTargets(i), True)
                         Catch ex As Exception
                         End Try
                     Next

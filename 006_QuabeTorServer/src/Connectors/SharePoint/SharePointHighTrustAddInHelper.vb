@@ -210,16 +210,16 @@ Namespace Connectors.SharePoint
         ''' <returns></returns>
         Friend Function GetRealm() As String
             If (CachedRealm = String.Empty) Then
-                Using httpClient As New Http.HttpClient()
+                Using httpClient As New System.Net.Http.HttpClient()
                     httpClient.DefaultRequestHeaders.UserAgent.ParseAdd($"quabetor-addin/1.0")
                     httpClient.DefaultRequestHeaders.Authorization = New Net.Http.Headers.AuthenticationHeaderValue("Bearer", "")
 
                     Dim sharepointUrl As String = String.Empty
                     If (SiteUrl.EndsWith("/") = False) Then sharepointUrl = "/"
 
-                    Dim response = httpClient.GetAsync($"{SiteUrl}{sharepointUrl}_vti_bin/client.svc").Await(Of Http.HttpResponseMessage)()
+                    Dim response = httpClient.GetAsync($"{SiteUrl}{sharepointUrl}_vti_bin/client.svc").Await()
                     Dim Realm As String = String.Empty
-                    Dim content = response.Content.ReadAsStringAsync().Await(Of String)()
+                    Dim content = response.Content.ReadAsStringAsync().Await()
                     Dim values = response.Headers.Where(Function(x) String.Compare(x.Key, "www-authenticate", True) = 0)
 
                     If (values.Count <> 1) Then Throw New Exception($"Expecting single www-authenticate header but found {values.Count}.")

@@ -396,7 +396,7 @@ Namespace Connectors.Sql
 			Monitoring.Instance.IncrementMadBuildDataTableRows(Datasource.GetType.Name, "EvaluateSqlDatasourceExpression", Table.Rows.Count)
 			Monitoring.Instance.IncrementMadBuildDataTables(Datasource.GetType.Name, "EvaluateSqlDatasourceExpression")
 
-			If ReturnValueType = EvaluateSqlDatasourceExpressionReturnValueType.SingleValue Then
+			If ReturnValueType = EvaluateSqlDatasourceExpressionReturnValueType.Scalar Then
 				If (Table.Rows.Count = 0) Then
 					Return Nothing
 				ElseIf (Table.Columns.Count = 0) Then
@@ -405,7 +405,7 @@ Namespace Connectors.Sql
 					' Return the first value of the first row
 					Return Table.Rows(0).Item(0)
 				End If
-			ElseIf pReturnValueType = EvaluateSqlDatasourceExpressionReturnValueType.DataRowList Then
+			ElseIf pReturnValueType = EvaluateSqlDatasourceExpressionReturnValueType.ListOfSimpleRows Then
 				' We expect to have as many return values as input rows. Each value
 				' represent the individual calculations for each input value
 				Dim Result As New List(Of Object)
@@ -415,7 +415,7 @@ Namespace Connectors.Sql
 				Next
 
 				Return Result
-			ElseIf pReturnValueType = EvaluateSqlDatasourceExpressionReturnValueType.SingleColumnValueList Then
+			ElseIf pReturnValueType = EvaluateSqlDatasourceExpressionReturnValueType.ListFromSingleColumn Then
 				' We are returning a single column, but we cannot expect to return multiple values if
 				' single value return is true
 				If Table.Columns.Count <> 1 Then
@@ -567,7 +567,7 @@ Namespace Connectors.Sql
 			For Each Column As Object In pInputTable.Columns
 				' One auto-width column is added per input column, matching the cell count of
 				' every row.
-				Table.Columns.Add(New DataTableColumn(DataTableColumnWidthType.Auto))
+				Table.Columns.Add(New DataTableColumn(DataTableColumnWidthType.Automatic))
 			Next
 
 			' Setup style for output table
@@ -582,7 +582,7 @@ Namespace Connectors.Sql
 
 			' Bold headers
 			For Each Row As DataTableRow In Table.Rows
-				If Row.GetRowArea = DataTableRowArea.Header Then
+				If Row.GetRowArea = DataTableArea.Header Then
 					For Each Cell As DataTableCell In Row.Cells
 						Cell.Style.FontBold.SetValue(True)
 					Next

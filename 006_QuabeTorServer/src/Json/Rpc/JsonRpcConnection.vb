@@ -104,7 +104,7 @@ Namespace Json.Rpc
                     Select Case lJsonRpcMessage.GetType
                         Case GetType(JsonRpcRequest)
                             lJsonRpcRequestForHandler = DirectCast(lJsonRpcMessage, JsonRpcRequest)
-                            If RequestHandler IsNot Nothing Then RequestHandler(lJsonRpcRequestForHandler)
+                            If RequestHandler IsNot Nothing Then RequestHandler.Invoke(lJsonRpcRequestForHandler)
                         Case Else
                             Exit Do
                     End Select
@@ -155,7 +155,7 @@ Namespace Json.Rpc
             Try
                 Do
                     lPartialBuffer = New Byte(1023) {}
-                    Dim lJsonResponse = Client.ReceiveAsync(New ArraySegment(Of Byte)(lPartialBuffer), CancellationToken.None).Await(Of WebSocketReceiveResult)(pTimeout)
+                    Dim lJsonResponse = Client.ReceiveAsync(New ArraySegment(Of Byte)(lPartialBuffer), CancellationToken.None).Await(pTimeout)
 
                     ' Zero bytes are dropped, which also discards the unfilled tail of each
                     ' 1024-byte buffer.
@@ -224,7 +224,7 @@ Namespace Json.Rpc
             End If
 
             ' The handler only sees messages that parsed and had no error.
-            If RawMessageHandler IsNot Nothing Then RawMessageHandler(lJsonObject)
+            If RawMessageHandler IsNot Nothing Then RawMessageHandler.Invoke(lJsonObject)
 
             Monitoring.Instance.IncrementQixCallsTotal(pMethod, "OK")
             Return JsonRpcMessage.FromJsonObject(lJsonObject)

@@ -75,7 +75,7 @@ Namespace Json.Rpc
         End Function
 
         Friend Function ToByteArray() As Byte()
-            Return Text.Encoding.UTF8.GetBytes(ToJsonObject().ToJsonString())
+            Return System.Text.Encoding.UTF8.GetBytes(ToJsonObject().ToJsonString())
         End Function
 
 #End Region

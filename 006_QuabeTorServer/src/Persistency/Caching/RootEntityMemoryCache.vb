@@ -107,7 +107,7 @@ Namespace Persistency.Caching
 
       '   Update the references.
       For Each lCachedEntity As RootEntity In Entities
-        For Each lEntityRef As EntityReference In lCachedEntity.GetReferences(EntityReferenceType.All)
+        For Each lEntityRef As EntityReference In lCachedEntity.GetReferences(EntityReferenceType.Root)
           ' Clones still point at the source objects, so each reference is repointed to the cached
           ' copy with the same Id. Every referenced entity must be in pEntities, or the lookup
           ' throws KeyNotFoundException.
@@ -126,7 +126,7 @@ Namespace Persistency.Caching
 
       '   Update the references.
       For Each lCachedEntity As RootEntity In TransactionEntities
-        For Each lEntityRef As EntityReference In lCachedEntity.GetReferences(EntityReferenceType.All)
+        For Each lEntityRef As EntityReference In lCachedEntity.GetReferences(EntityReferenceType.Root)
           Call lEntityRef.ReplaceReferencedEntity(TransactionEntitiesById(lEntityRef.ReferencedEntity.Id))
         Next
       Next
@@ -169,7 +169,7 @@ Namespace Persistency.Caching
 
       ' References are repointed into the target set, so any entity referenced here must already
       ' be cached there, or the lookup throws KeyNotFoundException.
-      For Each lEntityRef As EntityReference In lEntity.GetReferences(EntityReferenceType.All)
+      For Each lEntityRef As EntityReference In lEntity.GetReferences(EntityReferenceType.Root)
         Call lEntityRef.ReplaceReferencedEntity(pTargetDictionary(lEntityRef.ReferencedEntity.Id))
       Next
     End Sub

@@ -94,7 +94,7 @@ Namespace Persistency.Entities
     ''' </summary>
     ''' <returns>Start execution log entry.</returns>
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ScopeBeginning, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ActivatingCulture.Message@]", {})
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ActivatingCulture.Message@]", {})
     End Function
 
     ''' <summary>
@@ -103,7 +103,7 @@ Namespace Persistency.Entities
     ''' <returns>Finished execution log entry.</returns>
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
       ' Reads the text cached in ExecuteAction through the same execution context key.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ScopeEnd, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedActivatingCulture.Message@]", {}, Me.CachedExecutionLogEntryAdditionalInformation)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedActivatingCulture.Message@]", {}, Me.CachedExecutionLogEntryAdditionalInformation)
     End Function
 #End Region
   End Class

@@ -19,10 +19,10 @@ Namespace Persistency.Entities
     ''' </summary>
     Private Property CachedExecutionLogEntryAdditionalInformation As String
       Get
-        Return TaskExecutionContext.Current.Item("CachedExecutionLogEntryAdditionalInformation")
+        Return TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation")
       End Get
       Set(value As String)
-        TaskExecutionContext.Current.Item("CachedExecutionLogEntryAdditionalInformation") = value
+        TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation") = value
       End Set
     End Property
 #End Region
@@ -81,12 +81,12 @@ Namespace Persistency.Entities
     End Function
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionIndent, Notification.NotificationType.Information, $"[@{Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ActivatingBookmarkInDatasource.Message@]", New Localization.LocalizableString() {Me.Datasource.Name}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Notification.NotificationType.Information, $"[@{Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ActivatingBookmarkInDatasource.Message@]", New Localization.LocalizableString() {Me.Datasource.Name}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
       ' Passes no format arguments; the bookmark name appears only as additional information.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionFinishedIndent, Notification.NotificationType.Information, $"[@{Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedActivatingBookmarkInDatasource.Message@]", New Localization.LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Notification.NotificationType.Information, $"[@{Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedActivatingBookmarkInDatasource.Message@]", New Localization.LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
     End Function
 #End Region
 

@@ -78,13 +78,13 @@ Namespace Persistency.Entities
     End Function
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.StepStart, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ActivatingImpersonationInDatasource.Message@]", New LocalizableString() {Datasource.Name}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ActivatingImpersonationInDatasource.Message@]", New LocalizableString() {Datasource.Name}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
       ' Reads the text cached by ExecuteAction, so this entry must be created after the action has
       ' run.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.StepEnd, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedActivatingImpersonationInDatasource.Message@]", New LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedActivatingImpersonationInDatasource.Message@]", New LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
     End Function
 
 

@@ -61,7 +61,7 @@ Namespace Persistency.Entities
             ' first attempt uses the default context options.
             mContext = New PrincipalContext(ContextType.Domain, Me.Host & ":" & Me.Port.ToString(), Me.Container, mCredentials.Username, mCredentials.Password.PlainText)
             mSearcher = New PrincipalSearcher(New GroupPrincipal(mContext))
-          Catch ex As Threading.ThreadAbortException
+          Catch ex As System.Threading.ThreadAbortException
             Throw
           Catch ex As Exception
             mException = ex
@@ -104,7 +104,7 @@ Namespace Persistency.Entities
                 End If
                 ' Only the part of preferredLanguage before the first hyphen is used, for example
                 ' "de" from "de-CH". It is resolved with the group query's default language.
-                mUser.Language = If(mDirectoryEntry.Properties("preferredLanguage").Value Is Nothing, mUserGroupQuery.DefaultLanguage, QuabeTor.Server.Localization.Language.FromCode(mDirectoryEntry.Properties("preferredLanguage").Value.ToString().Split("-"c).First(), mUserGroupQuery.DefaultLanguage))
+                mUser.Language = If(mDirectoryEntry.Properties("preferredLanguage").Value Is Nothing, mUserGroupQuery.DefaultLanguage, Language.FromCode(mDirectoryEntry.Properties("preferredLanguage").Value.ToString().Split("-"c).First(), mUserGroupQuery.DefaultLanguage))
                 mUser.Culture = mUserGroupQuery.Culture
                 mUser.TimeZone = mUserGroupQuery.TimeZone
                 mUser.HasWindowsAccount = True

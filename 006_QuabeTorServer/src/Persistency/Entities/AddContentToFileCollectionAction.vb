@@ -41,7 +41,7 @@ Namespace Persistency.Entities
                 Return CType(TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation"), String)
             End Get
             Set(value As String)
-                TaskExecutionContext.Current.Item("CachedExecutionLogEntryAdditionalInformation") = value
+                TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation") = value
             End Set
         End Property
 #End Region
@@ -127,11 +127,11 @@ Namespace Persistency.Entities
         End Function
 
         Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ChildIndent, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.AddingContentToFileCollection.Message@]", New Localization.LocalizableString() {Me.FileCollectionName}, String.Empty, String.Empty)
+            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.AddingContentToFileCollection.Message@]", New Localization.LocalizableString() {Me.FileCollectionName}, String.Empty, String.Empty)
         End Function
 
         Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ParentIndent, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedAddingContentToFileCollection.Message@]", New Localization.LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
+            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedAddingContentToFileCollection.Message@]", New Localization.LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
         End Function
 #End Region
 

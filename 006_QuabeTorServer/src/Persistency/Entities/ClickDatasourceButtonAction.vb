@@ -6,7 +6,7 @@ Imports QuabeTor.Server.Persistency.Validation
 Namespace Persistency.Entities
 #Region "Entity class"
 
-<QuabeTor.Server.Execution.Action(ActionHierarchyType.FullActionHierarchy, ActionHierarchyType.PreparationActionHierarchy)>
+<Execution.Action(ActionHierarchyType.FullActionHierarchy, ActionHierarchyType.PreparationActionHierarchy)>
 Partial Friend Class ClickDatasourceButtonAction
   Inherits Action
 
@@ -69,11 +69,11 @@ Partial Friend Class ClickDatasourceButtonAction
   ''' stay paired to keep nested actions aligned.
   ''' </summary>
   Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-    CreateStartExecutionLogEntry = New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Increase, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ClickingButtonInDatasource.Message@]", New LocalizableString() {Me.Button.ObjectId, Me.Button.Datasource.Name}, String.Empty, String.Empty)
+    CreateStartExecutionLogEntry = New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ClickingButtonInDatasource.Message@]", New LocalizableString() {Me.Button.ObjectId, Me.Button.Datasource.Name}, String.Empty, String.Empty)
   End Function
 
   Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-    CreateFinishedExecutionLogEntry = New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Decrease, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedClickingButtonInDatasource.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+    CreateFinishedExecutionLogEntry = New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedClickingButtonInDatasource.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
   End Function
 #End Region
 

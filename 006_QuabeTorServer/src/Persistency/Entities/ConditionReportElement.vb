@@ -72,7 +72,7 @@ Namespace Persistency.Entities
               Throw
             End Try
 
-          Catch ex As Threading.ThreadAbortException
+          Catch ex As System.Threading.ThreadAbortException
             Throw
           Catch ex As FilterDatasourceFieldAction.CouldNotSetDatasourceFieldFilterException
             ' Unless FailOnFilterException is True, a filter that cannot be set skips the element.
@@ -109,7 +109,7 @@ Namespace Persistency.Entities
     Protected Function CreateConditionNotFulfilledExecutionLogEntry() As ExecutionLogEntry
 
       ' Previous returns the indentation to the level before the processing entry.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Previous, Data.Notification.NotificationType.Warning, $"[@{Localization.LocalizationSupporter.GetEntityTypeRootNamespace(GetType(ConditionReportElement))}.Notification.ConditionNotFulfilled.Message@]", {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.KeepCurrent, Data.Notification.NotificationType.Warning, $"[@{Localization.LocalizationSupporter.GetEntityTypeRootNamespace(GetType(ConditionReportElement))}.Notification.ConditionNotFulfilled.Message@]", {}, String.Empty, String.Empty)
 
     End Function
 

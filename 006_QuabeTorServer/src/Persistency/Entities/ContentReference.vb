@@ -146,7 +146,7 @@ Namespace Persistency.Entities
             Next
 
             ' The archive content is taken inside the Using block, before the archive is disposed.
-            lResult.Add(New MemoryFile(IoSupporter.GetExtension(FileType.Zip), lZipArchive.GetContent()))
+            lResult.Add(New MemoryFile(IoSupporter.GetExtension(FileType.ZipFile), lZipArchive.GetContent()))
           End Using
           Return lResult
         Case Else : Throw New Exception($"The content type '{ContentType.ToString()}' is unknown.")

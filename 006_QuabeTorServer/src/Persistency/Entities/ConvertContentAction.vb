@@ -34,7 +34,7 @@ Namespace Persistency.Entities
       If NewReportDocumentName = String.Empty Then pResult.AddValidationMessage(CreatePropertyCannotBeEmptyValidationMessage("NewReportDocumentName"))
 
       'Make sure that there actually is a new report document title specified.
-      If ContentReference.ContentType <> ContentReference.ContentValueType.SingleFile Then
+      If ContentReference.ContentType <> ContentReference.ContentReferenceContentType.ReportDocument Then
         If NewReportDocumentTitle Is Nothing Then pResult.AddValidationMessage(CreatePropertyCannotBeEmptyValidationMessage("NewReportDocumentTitle"))
       End If
     End Sub
@@ -62,7 +62,7 @@ Namespace Persistency.Entities
 
       ' An origin document exists only for SingleFile content. Otherwise the origin fields fall
       ' back to ConversionOperation, Guid.Empty, an empty name and the configured expiration.
-      If ContentReference.ContentType = ContentReference.ContentValueType.SingleFile Then
+      If ContentReference.ContentType = ContentReference.ContentReferenceContentType.ReportDocument Then
         'Get the single report document using the given name
         lHasReportDocument = True
         lOriginReportDocument = TaskExecutionContext.Current.GetReportDocument(ContentReference.ContentName)
@@ -152,7 +152,7 @@ Namespace Persistency.Entities
                                                 If(NewReportDocumentTitle Is Nothing, lOriginReportDocument.Title, NewReportDocumentTitle.EvaluateScalar(Of String)()),
                                                 TargetFileType,
                                                 lContent,
-                                                If(lHasReportDocument, lOriginReportDocument.ParameterValues, {}),
+                                                If(lHasReportDocument, lOriginReportDocument.ParameterValues, New EntityList(Of EvaluatedParameterValue)),
                                                 If(lHasReportDocument, lOriginReportDocument.ExpirationDateTimeUtc, ServerConfiguration.Read().GetEffectiveReportDocumentExpirationDateTimeUtc))
 
         'Set the file type settings
@@ -167,10 +167,10 @@ Namespace Persistency.Entities
     End Function
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.StepStart, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ConvertingReportDocument.Message@]", {NewReportDocumentName, LocalizationSupporter.GetEnumValueCaption(TargetFileType)}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ConvertingReportDocument.Message@]", {NewReportDocumentName, LocalizationSupporter.GetEnumValueCaption(TargetFileType)}, String.Empty, String.Empty)
     End Function
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.StepEnd, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedConvertingReportDocument.Message@]", {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedConvertingReportDocument.Message@]", {}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function GetReportDocumentCreationMetaInformation() As ReportDocumentCreationMetaInformation

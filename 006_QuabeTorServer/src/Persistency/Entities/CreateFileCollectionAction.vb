@@ -47,11 +47,11 @@ Namespace Persistency.Entities
         ''' The start entry opens a child indent that the finished entry closes.
         ''' </summary>
         Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ChildIndent, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.CreatingFileCollection.Message@]", New Localization.LocalizableString() {Me.Name}, String.Empty, String.Empty)
+            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.CreatingFileCollection.Message@]", New Localization.LocalizableString() {Me.Name}, String.Empty, String.Empty)
         End Function
 
         Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ParentIndent, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedCreatingFileCollection.Message@]", New Localization.LocalizableString() {}, String.Empty, String.Empty)
+            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedCreatingFileCollection.Message@]", New Localization.LocalizableString() {}, String.Empty, String.Empty)
         End Function
 #End Region
 

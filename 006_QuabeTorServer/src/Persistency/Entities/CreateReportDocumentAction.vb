@@ -130,7 +130,7 @@ Namespace Persistency.Entities
 
       ' The message key comes from the specification's root namespace, so each specification type
       ' supplies its own start message and parameters.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Indent, Data.Notification.NotificationType.Information,
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information,
                                    $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me.Specification)}.Notification.CreatingReportDocument.Message@]", Me.Specification.GetStartExecutionLogEntryParameters(Me.ReportDocumentName), String.Empty, String.Empty)
 
     End Function
@@ -145,7 +145,7 @@ Namespace Persistency.Entities
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
 
       ' The finished message uses this action's own namespace, unlike the start entry.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Unindent, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedCreatingReportDocument.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedCreatingReportDocument.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
 
     End Function
 

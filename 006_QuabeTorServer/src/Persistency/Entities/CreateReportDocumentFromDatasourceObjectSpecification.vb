@@ -111,7 +111,7 @@ Namespace Persistency.Entities
             ' No parameter values are passed, because the built report declares none. The origin
             ' object is recorded only on success, so failed results carry no datasource link.
             lReportDocumentCreationResult = BuildReport().CreateReportDocument(FileType, {}, CustomPreparationActions.ToArray)
-            If lReportDocumentCreationResult.Type = Report.ReportDocumentCreationResult.ResultType.Success Then
+            If lReportDocumentCreationResult.Type = Report.ReportDocumentCreationResultType.Success Then
                 lReportDocumentCreationResult.ReportDocument.SetOriginDatasourceObject(DatasourceObject)
             End If
 

@@ -156,7 +156,7 @@ Namespace Persistency.Entities
 
                     If evaluatedParameterValues.Count <> 0 Then
 
-                      Dim parameters As New Text.StringBuilder
+                      Dim parameters As New System.Text.StringBuilder
                       For Each pair In evaluatedParameterValues
                         ' Each parameter becomes a bold name followed by its values joined with
                         ' <br>. For example, "Region" with values A and B gives
@@ -234,12 +234,12 @@ Namespace Persistency.Entities
         End With
 
         ' On success, a single group keyed by the request Id holds the built task with Continue.
-        Return {New ExecutionDutyGroup(Me.Id.ToString, {New RequestedTaskExecutionDuty(requestTask, Me, New EvaluatedParameterValue() {}, ExecutionDuty.ExecutionDutyContinuationType.Continue, Nothing)})}
+        Return {New ExecutionDutyGroup(Me.Id.ToString, {New RequestedTaskExecutionDuty(requestTask, Me, New EvaluatedParameterValue() {}, ExecutionDuty.ExecutionDutyContinuationType.Execute, Nothing)})}
 
       Catch ex As Exception
         ' Any exception inside the Try yields a group holding a fresh task for the workspace, Step
         ' continuation and the exception.
-        Return {New ExecutionDutyGroup(Me.Id.ToString, {New RequestedTaskExecutionDuty(Task.Create(Me.Specification.GetWorkspace), Me, New EvaluatedParameterValue() {}, ExecutionDuty.ExecutionDutyContinuationType.Step, ex)})}
+        Return {New ExecutionDutyGroup(Me.Id.ToString, {New RequestedTaskExecutionDuty(Task.Create(Me.Specification.GetWorkspace), Me, New EvaluatedParameterValue() {}, ExecutionDuty.ExecutionDutyContinuationType.Exception, ex)})}
       End Try
 
     End Function

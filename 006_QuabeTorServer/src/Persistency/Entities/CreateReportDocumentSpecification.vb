@@ -39,7 +39,7 @@ Friend MustInherit Class CreateReportDocumentSpecification
       Dim lResult As Report.ReportDocumentCreationResult = Nothing
 
       lResult = Me.PerformReportDocumentCreation()
-      If (lResult.Type = Report.ReportDocumentCreationResult.ReportDocumentCreationResultType.ReportDocumentCreationSucceeded AndAlso Me.FileTypeSettings IsNot Nothing) Then Me.FileTypeSettings.Apply(lResult.ReportDocument)
+      If (lResult.Type = Report.ReportDocumentCreationResultType.Success AndAlso Me.FileTypeSettings IsNot Nothing) Then Me.FileTypeSettings.Apply(lResult.ReportDocument)
 
       Return lResult
    End Function

@@ -265,12 +265,12 @@ Namespace Persistency.Entities
         ' The task is only continued when it succeeds.
         Return New ExecutionDutyGroup() {New ExecutionDutyGroup(Id.ToString,
                                       New ExecutionDuty() {New RequestedTaskExecutionDuty(lTask, Me, New EvaluatedParameterValue() {},
-                                                                                          ExecutionDuty.ExecutionDutyContinuationType.ContinueWithSuccessfulOutcome, Nothing)})}
+                                                                                          ExecutionDuty.ExecutionDutyContinuationType.Execute, Nothing)})}
       Catch ex As Exception
 
         Return New ExecutionDutyGroup() {New ExecutionDutyGroup(Id.ToString,
                                       New ExecutionDuty() {New RequestedTaskExecutionDuty(Task.Create(Specification.GetWorkspace), Me, New EvaluatedParameterValue() {},
-                                                                                          ExecutionDuty.ExecutionDutyContinuationType.ContinueWithAnyOutcome, ex)})}
+                                                                                          ExecutionDuty.ExecutionDutyContinuationType.Exception, ex)})}
       End Try
 
     End Function

@@ -23,7 +23,7 @@ Friend Class CsvReport
 
 #Region "Properties"
 
-  Friend Property CultureName As Expression
+  Friend Property CultureName As Expression Implements ICultureAwareReport.CultureName
   <EntityProperty()>
   Friend Property Separator As String = ";"
   <EntityProperty()>
@@ -134,7 +134,7 @@ Friend Class CsvReport
 
           ' Any other visualization type writes nothing, but the placeholder line is still
           ' consumed.
-          If lTableReportElementInstance.Type = VisualizationReportElement.VisualizationType.Table Then
+          If lTableReportElementInstance.Type = VisualizationReportElement.VisualizationReportElementCreationResultType.Success Then
 
             For Each lRow In DirectCast(lTableReportElementInstance.Visualization, DataTable).Rows
 

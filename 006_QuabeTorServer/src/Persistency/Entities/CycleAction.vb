@@ -245,7 +245,7 @@ Namespace Persistency.Entities
                   Throw
                 End Try
 
-              Catch ex As Threading.ThreadAbortException
+              Catch ex As System.Threading.ThreadAbortException
                 ' Thread aborts and StopTaskExecutionException always propagate, whatever
                 ' ExceptionBehavior is set to.
                 Throw
@@ -315,11 +315,11 @@ Namespace Persistency.Entities
 
       Select Case Me.Source
         Case CycleActionSource.DatasourceField
-          Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Indent, Data.Notification.NotificationType.Information,
+          Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information,
                                        $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.CycleOverFieldInDatasource.Message@]",
                                        New LocalizableString() {Me.DatasourceField.FieldName, Me.DatasourceField.Datasource.Name}, String.Empty, String.Empty)
         Case CycleActionSource.Expression
-          Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Indent, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.CycleOverValues.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+          Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.CycleOverValues.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
         Case Else
           Throw New Exception($"The cycle action source '{Me.Source.ToString()}' is not supported.")
       End Select
@@ -336,7 +336,7 @@ Namespace Persistency.Entities
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
 
       ' This Unindent pairs with the Indent of the start entry.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Unindent, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedCycle.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedCycle.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
 
     End Function
 
@@ -352,7 +352,7 @@ Namespace Persistency.Entities
     Private Function CreateProcessingCycleValueLogEntry(pValue As Object) As ExecutionLogEntry
 
       ' This Indent pairs with the Unindent in CreateFinishedProcessingCycleValueLogEntry.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Indent, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ProcessingCycleValue.Message@]", New LocalizableString() {pValue.ToString()}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ProcessingCycleValue.Message@]", New LocalizableString() {pValue.ToString()}, String.Empty, String.Empty)
 
     End Function
 
@@ -365,7 +365,7 @@ Namespace Persistency.Entities
     ''' -------------------------------------------------------------------------------------------------
     Private Function CreateFinishedProcessingCycleValueLogEntry() As ExecutionLogEntry
 
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Unindent, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedProcessingCycleValue.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedProcessingCycleValue.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
 
     End Function
 
@@ -384,7 +384,7 @@ Namespace Persistency.Entities
     Private Function CreateContinuingWithNextCycleValueDueToExceptionLogEntry(pIndent As Short, pException As Exception) As ExecutionLogEntry
 
       ' The indent type is Same, with the explicit indent supplied by the caller.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Same, pIndent, Data.Notification.NotificationType.Warning, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ContinuingWithNextCycleValueDueToException.Message@]", New LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.KeepCurrent, pIndent, Data.Notification.NotificationType.Warning, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ContinuingWithNextCycleValueDueToException.Message@]", New LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
 
     End Function
 
@@ -402,7 +402,7 @@ Namespace Persistency.Entities
     ''' -------------------------------------------------------------------------------------------------
     Private Function CreateContinuingWithNextCycleActionDueToExceptionLogEntry(pIndent As Short, pException As Exception) As ExecutionLogEntry
 
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Same, pIndent, Data.Notification.NotificationType.Warning, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ContinuingWithNextCycleActionDueToException.Message@]", New LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.KeepCurrent, pIndent, Data.Notification.NotificationType.Warning, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ContinuingWithNextCycleActionDueToException.Message@]", New LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
 
     End Function
 
@@ -418,7 +418,7 @@ Namespace Persistency.Entities
     ''' -------------------------------------------------------------------------------------------------
     Private Function CreateCycleCancelledDueToExceptionLogEntry(pIndent As Short, pException As Exception) As ExecutionLogEntry
 
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Same, pIndent, Data.Notification.NotificationType.Warning, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.CycleCancelledDueToException.Message@]", New LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.KeepCurrent, pIndent, Data.Notification.NotificationType.Warning, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.CycleCancelledDueToException.Message@]", New LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
 
     End Function
 

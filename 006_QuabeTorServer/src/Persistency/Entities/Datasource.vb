@@ -209,7 +209,7 @@ Friend MustInherit Class Datasource
     ' Only CredentialsOfDesignatedUser is accepted, and it leaves the identity unchanged. Every
     ' other type throws.
     Select Case pIdentityType
-      Case DatasourceIdentityType.CredentialsOfDesignatedUser
+      Case DatasourceIdentityType.SubjectOrAccountIdentifier
       Case Else
         Throw New Exception($"Datasources of type '{Me.GetType.Name}' do not support impersonation using '{pIdentityType.ToString}'.")
     End Select

@@ -52,11 +52,11 @@ Namespace Persistency.Entities
     End Function
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionStart, Data.Notification.NotificationType.Info, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.InitializingDatasourceObject.Message@]", New Localization.LocalizableString() {DatasourceObject.ObjectId, DatasourceObject.Datasource.Name}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.InitializingDatasourceObject.Message@]", New Localization.LocalizableString() {DatasourceObject.ObjectId, DatasourceObject.Datasource.Name}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionEnd, Data.Notification.NotificationType.Info, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedInitializingDatasourceObject.Message@]", New Localization.LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedInitializingDatasourceObject.Message@]", New Localization.LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
 #End Region
@@ -144,13 +144,13 @@ Namespace Persistency.Entities
     End Function
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionStart, Data.Notification.NotificationType.Info, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ActivatingThemeInDatasource.Message@]", New Localization.LocalizableString() {Datasource.Name}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ActivatingThemeInDatasource.Message@]", New Localization.LocalizableString() {Datasource.Name}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
       ' This shows whatever the context holds under the key, normally the id cached by
       ' ExecuteAction.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionEnd, Data.Notification.NotificationType.Info, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedActivatingThemeInDatasource.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedActivatingThemeInDatasource.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
     End Function
 
 #End Region

@@ -68,15 +68,15 @@ Namespace Persistency.Entities
     End Function
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.IntermediateEntry, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.DistributingReportDocumentToLibrary.Message@]", New LocalizableString() {Me.ReportDocumentName}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.DistributingReportDocumentToLibrary.Message@]", New LocalizableString() {Me.ReportDocumentName}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.FinishingEntry, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedDistributingReportDocumentToLibrary.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedDistributingReportDocumentToLibrary.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     Private Function CreateDistributingToLibraryOfUserLogEntry(pUser As User) As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ContinuingEntry, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.DistributingToLibraryOfUser.Message@]", New LocalizableString() {pUser.Name}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.KeepCurrent, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.DistributingToLibraryOfUser.Message@]", New LocalizableString() {pUser.Name}, String.Empty, String.Empty)
     End Function
 
   End Class

@@ -74,7 +74,7 @@ Namespace Persistency.Entities
           ' With MaximumNumberOfRetries = 2 there are up to 3 attempts; the last exception is
           ' rethrown. Sleep blocks the calling thread between attempts.
           If (lNumberOfRetries > MaximumNumberOfRetries) Then Throw
-          Threading.Thread.Sleep(DelayBetweenRetries)
+          System.Threading.Thread.Sleep(DelayBetweenRetries)
         End Try
       Loop
     End Sub

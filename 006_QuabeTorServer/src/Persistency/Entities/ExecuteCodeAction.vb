@@ -34,8 +34,8 @@ Friend Class ExecuteCodeAction
     End Function
 
     Protected Overrides Function CreateStartExecutionLogEntry() As Execution.ExecutionLogEntry
-        Return New Execution.ExecutionLogEntry(Server.Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.ActionStart,
-                                             Server.Data.Notification.NotificationType.Info,
+        Return New Execution.ExecutionLogEntry(Server.Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup,
+                                             Server.Data.Notification.NotificationType.Information,
                                              "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ExecutingCode.Message@]",
                                              New Localization.LocalizableString() {},
                                              String.Empty,
@@ -43,8 +43,8 @@ Friend Class ExecuteCodeAction
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As Execution.ExecutionLogEntry
-        Return New Execution.ExecutionLogEntry(Server.Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.ActionStartEnd,
-                                             Server.Data.Notification.NotificationType.Info,
+        Return New Execution.ExecutionLogEntry(Server.Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
+                                             Server.Data.Notification.NotificationType.Information,
                                              "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedExecutingCode.Message@]",
                                              New Localization.LocalizableString() {},
                                              "EXECUTED CODE:" & Environment.NewLine & Me.Code.ToCode(),

@@ -117,7 +117,7 @@ Namespace Persistency.Entities
         If lWaiting Then
           ' Polls every 2 seconds on the calling thread. The loop ends only when every duty has a
           ' result or one of them fails.
-          Threading.Thread.Sleep(2000)
+          System.Threading.Thread.Sleep(2000)
         End If
 
       Loop While lWaiting
@@ -133,7 +133,7 @@ Namespace Persistency.Entities
     ''' <returns>Start execution log entry.</returns>
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
       ' The task name is the only argument for the message placeholder.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ScopeBeginning, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.InitiatingTaskExecution.Message@]", {Task.Name}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.InitiatingTaskExecution.Message@]", {Task.Name}, String.Empty, String.Empty)
     End Function
 
     ''' <summary>
@@ -141,7 +141,7 @@ Namespace Persistency.Entities
     ''' </summary>
     ''' <returns>Finished execution log entry.</returns>
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ScopeEnd, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedInitiatingTaskExecution.Message@]", {})
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedInitiatingTaskExecution.Message@]", {})
     End Function
 #End Region
   End Class

@@ -47,7 +47,7 @@ Namespace Persistency.Entities
         'This execution duty will then cause that an error task report for this task will be created with a proper error description.
         Return {New ExecutionDutyGroup(Id.ToString(),
                     {
-                      New RequestedTaskExecutionDuty(Task, Me, New EvaluatedParameterValue() {}, ExecutionDuty.ExecutionDutyContinuationType.Failed, lEx)
+                      New RequestedTaskExecutionDuty(Task, Me, New EvaluatedParameterValue() {}, ExecutionDuty.ExecutionDutyContinuationType.Exception, lEx)
                     })}
       End Try
     End Function

@@ -235,7 +235,7 @@ Namespace Persistency.Entities
 
               ' A candidate flagged next to a transition is moved one minute later and validated
               ' again.
-              Case Data.DateTimeValidity.BeforeTransition, Data.DateTimeValidity.AfterTransition
+              Case Data.DateTimeValidity.Ambigious, Data.DateTimeValidity.Invalid
                 lNextScheduledDateTimeLcl = lNextScheduledDateTimeLcl.AddMinutes(1)
 
               Case Else

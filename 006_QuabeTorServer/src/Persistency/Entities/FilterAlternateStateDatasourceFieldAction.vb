@@ -136,8 +136,8 @@ Namespace Persistency.Entities
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
 
       Return New ExecutionLogEntry(
-        ExecutionLogEntry.ExecutionLogEntryIndentType.Increase,
-        Notification.NotificationType.Normal,
+        ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup,
+        Notification.NotificationType.Information,
         "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FilteringFieldInDatasource.Message@]",
         {Me.DatasourceField.FieldName, Me.DatasourceField.Datasource.Name, Me.AlternateStateName}, String.Empty, String.Empty)
 
@@ -150,8 +150,8 @@ Namespace Persistency.Entities
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
 
       Return New ExecutionLogEntry(
-        ExecutionLogEntry.ExecutionLogEntryIndentType.Decrease,
-        Notification.NotificationType.Normal,
+        ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
+        Notification.NotificationType.Information,
         "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedFilteringFieldInDatasource.Message@]",
         {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
 
@@ -160,7 +160,7 @@ Namespace Persistency.Entities
     Private Function CreateFailedToFilterFieldExecutionLogEntry() As ExecutionLogEntry
 
       Return New ExecutionLogEntry(
-        ExecutionLogEntry.ExecutionLogEntryIndentType.Decrease,
+        ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
         Notification.NotificationType.Warning,
         "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FailedToFilterField.Message@]",
         {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
@@ -171,7 +171,7 @@ Namespace Persistency.Entities
 
       Return New ExecutionLogEntry(
         ExecutionLogEntry.ExecutionLogEntryIndentType.None,
-        Notification.NotificationType.Normal,
+        Notification.NotificationType.Information,
         "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.RemovingFilterFromFieldDueToEmptyValueList.Message@]",
         {}, String.Empty, String.Empty)
 

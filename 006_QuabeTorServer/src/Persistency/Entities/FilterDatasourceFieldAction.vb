@@ -108,21 +108,21 @@ Namespace Persistency.Entities
     End Function
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenAction, Data.Notification.NotificationType.Info, "[@" + LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.FilteringFieldInDatasource.Message@]", New LocalizableString() {CType(Me.DatasourceField.FieldName, LocalizableString), CType(Me.DatasourceField.Datasource.Name, LocalizableString)}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" + LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.FilteringFieldInDatasource.Message@]", New LocalizableString() {CType(Me.DatasourceField.FieldName, LocalizableString), CType(Me.DatasourceField.Datasource.Name, LocalizableString)}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseAction, Data.Notification.NotificationType.Info, "[@" + LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.FinishedFilteringFieldInDatasource.Message@]", New LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" + LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.FinishedFilteringFieldInDatasource.Message@]", New LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
     End Function
 
     Private Function CreateFailedToFilterFieldExecutionLogEntry() As ExecutionLogEntry
       ' Uses CloseAction so it closes the block opened by the start entry before the exception is
       ' thrown.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseAction, Data.Notification.NotificationType.Error, "[@" + LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.FailedToFilterField.Message@]", New LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Exception, "[@" + LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.FailedToFilterField.Message@]", New LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
     End Function
 
     Private Function CreateRemovingFilterDueToEmptyValueListExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.SeparateNode, Data.Notification.NotificationType.Info, "[@" + LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.RemovingFilterFromFieldDueToEmptyValueList.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.KeepCurrent, Data.Notification.NotificationType.Information, "[@" + LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.RemovingFilterFromFieldDueToEmptyValueList.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 #End Region
 #Region "Exceptions"

@@ -214,8 +214,8 @@ Namespace Persistency.Entities
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
 
       Return New ExecutionLogEntry(
-        ExecutionLogEntry.ExecutionLogEntryIndentType.Increase,
-        Notification.NotificationType.Normal,
+        ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup,
+        Notification.NotificationType.Information,
         "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.DynamicallyFilteringFieldsInDatasource.Message@]",
         {Me.TargetDatasource.Name}, String.Empty, String.Empty)
 
@@ -228,8 +228,8 @@ Namespace Persistency.Entities
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
 
       Return New ExecutionLogEntry(
-        ExecutionLogEntry.ExecutionLogEntryIndentType.Decrease,
-        Notification.NotificationType.Normal,
+        ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
+        Notification.NotificationType.Information,
         "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedDynamicallyFilteringFieldsInDatasource.Message@]",
         {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
 
@@ -238,7 +238,7 @@ Namespace Persistency.Entities
     Private Function CreateFailedToFilterFieldExecutionLogEntry() As ExecutionLogEntry
 
       Return New ExecutionLogEntry(
-        ExecutionLogEntry.ExecutionLogEntryIndentType.Decrease,
+        ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
         Notification.NotificationType.Warning,
         "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FailedToFilterField.Message@]",
         {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)

@@ -6,7 +6,7 @@ Namespace Persistency.Entities
   ''' </summary>
   Friend Class GlobalModule
     Inherits RootEntity
-    Implements IModule
+    Implements QuabeTor.Interop.IModule
     Implements IHaveAName
 
     ''' <summary>
@@ -19,9 +19,9 @@ Namespace Persistency.Entities
     End Property
 
     <EntityProperty>
-    Friend Property Name As String = String.Empty Implements IModule.Name
+    Friend Property Name As String = String.Empty Implements QuabeTor.Interop.IModule.Name
 
     <EntityProperty>
-    Friend Property Code As String = String.Empty Implements IModule.Code
+    Friend Property Code As String = String.Empty Implements QuabeTor.Interop.IModule.Code
   End Class
 End Namespace

@@ -115,23 +115,23 @@ Namespace Persistency.Entities
     End Function
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.IntermediateEntry, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ExecutingGroup.Message@]", New LocalizableString() {Me.Name}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ExecutingGroup.Message@]", New LocalizableString() {Me.Name}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.FinishingEntry, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedExecutingGroup.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedExecutingGroup.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     Private Function CreateGroupSkippedDueToUnfulfilledConditionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.FinishingEntry, NotificationType.Warning, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.SkippedGroupDueToUnfulfilledCondition.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.KeepCurrent, NotificationType.Warning, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.SkippedGroupDueToUnfulfilledCondition.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     Private Function CreateContinuingWithNextGroupActionDueToExceptionLogEntry(pIndent As Short, pException As Exception) As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.StandaloneEntry, pIndent, NotificationType.Warning, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ContinuingWithNextGroupActionDueToException.Message@]", New LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.KeepCurrent, pIndent, NotificationType.Warning, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ContinuingWithNextGroupActionDueToException.Message@]", New LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
     End Function
 
     Private Function CreateGroupCancelledDueToExceptionLogEntry(pIndent As Short, pException As Exception) As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.StandaloneEntry, pIndent, NotificationType.Warning, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.GroupCancelledDueToException.Message@]", New LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.KeepCurrent, pIndent, NotificationType.Warning, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.GroupCancelledDueToException.Message@]", New LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
     End Function
 
     Friend Enum GroupActionExceptionBehavior As Byte

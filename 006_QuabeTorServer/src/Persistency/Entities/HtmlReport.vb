@@ -337,10 +337,10 @@ Namespace Persistency.Entities
     Friend Property CultureName As Expression = Nothing Implements ICultureAwareReport.CultureName
 
     <EntityProperty()>
-    Friend Property PageSize As PageSize = Nothing Implements ICultureAwareReport.PageSize
+    Friend Property PageSize As PageSize = Nothing
 
     <EntityProperty()>
-    Friend Property PageOrientation As PageOrientation = PageOrientation.Portrait Implements ICultureAwareReport.PageOrientation
+    Friend Property PageOrientation As PageOrientation = PageOrientation.Portrait
 #End Region
 
 #Region "Methods"
@@ -620,7 +620,7 @@ Namespace Persistency.Entities
             Next
 
             ' Reconstituting the code to replace the repeater's content.
-            Dim lStringBuilder As New Text.StringBuilder()
+            Dim lStringBuilder As New System.Text.StringBuilder()
 
             For Each lRepeatedContent In lRepeatedDocuments
               lStringBuilder.Append(lRepeatedContent.GetHtmlCode())
@@ -729,7 +729,7 @@ Namespace Persistency.Entities
 
       End If
 
-      If lVisualizationReportElementCreationResult.Type = VisualizationReportElement.VisualizationReportElementCreationResultType.Visualization Then
+      If lVisualizationReportElementCreationResult.Type = VisualizationReportElement.VisualizationReportElementCreationResultType.Success Then
 
         pDocument.SetContainerContent(pPhrase.Content.ContainerReference, lVisualizationReportElementCreationResult.Visualization)
 
@@ -745,7 +745,7 @@ Namespace Persistency.Entities
 
       ' Any other result type is handled through the exclusion settings. Either way the phrase's
       ' container is replaced or removed, so the phrase does not stay in the document.
-      If lVisualizationReportElementCreationResult.Type <> VisualizationReportElement.VisualizationReportElementCreationResultType.Visualization Then
+      If lVisualizationReportElementCreationResult.Type <> VisualizationReportElement.VisualizationReportElementCreationResultType.Success Then
 
         Select Case lExclusionSettings.ExclusionBehavior
 

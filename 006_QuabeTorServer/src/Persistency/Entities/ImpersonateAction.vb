@@ -112,7 +112,7 @@ Namespace Persistency.Entities
 
 			lDirectoryAndUserName &= lIdentity.UserId
 
-			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.StartStep,
+			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup,
 										 Data.Notification.NotificationType.Information,
 										 $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.Impersonate.Message@]",
 										 New LocalizableString() {lDirectoryAndUserName, Datasource.Name},
@@ -121,7 +121,7 @@ Namespace Persistency.Entities
 		End Function
 
 		Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.FinishedStep,
+			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
 										 Data.Notification.NotificationType.Information,
 										 $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedImpersonation.Message@]",
 										 New LocalizableString() {},

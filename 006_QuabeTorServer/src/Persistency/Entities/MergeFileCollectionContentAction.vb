@@ -139,8 +139,8 @@ Namespace Persistency.Entities
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
 
       Return New ExecutionLogEntry(
-        ExecutionLogEntry.ExecutionLogEntryIndentType.Increase,
-        Notification.NotificationType.Normal,
+        ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup,
+        Notification.NotificationType.Information,
         "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.MergingFileCollectionContent.Message@]",
         {Me.FileCollectionName}, String.Empty, String.Empty)
 
@@ -153,8 +153,8 @@ Namespace Persistency.Entities
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
 
       Return New ExecutionLogEntry(
-        ExecutionLogEntry.ExecutionLogEntryIndentType.Decrease,
-        Notification.NotificationType.Normal,
+        ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
+        Notification.NotificationType.Information,
         "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedMergingFileCollectionContent.Message@]",
         {}, String.Empty, String.Empty)
 

@@ -27,7 +27,7 @@ Namespace Persistency.Entities
       ' kept.
       lFeatures.AddRange(MyBase.GetFeatures)
 
-      lFeatures.Add(DatasourceFeature.MicrosoftSqlServerDatabase)
+      lFeatures.Add(DatasourceFeature.SqlQueries)
 
       Return lFeatures.ToArray
     End Function

@@ -35,6 +35,12 @@ Namespace Persistency.Entities
 
       Friend MustOverride Sub Validate(pReport As TemplateBasedReport)
 
+      Friend ReadOnly Property Content As Io.MicrosoftWordDocument.DocumentContent
+        Get
+          Return Me._Content
+        End Get
+      End Property
+
       Friend ReadOnly Property Phrase As String
         Get
           Return Me._Phrase
@@ -91,6 +97,10 @@ Namespace Persistency.Entities
                    TemplateBasedReport.GetVisualizationReportElementCode(pPhrase),
                    TemplateBasedReport.GetVisualizationReportElementParameters(pPhrase))
       End Sub
+
+      Friend Overrides Sub Validate(pReport As TemplateBasedReport)
+        If pReport.GetElementByCode(Of VisualizationReportElement)(Code) Is Nothing Then Throw New Exception("A visualization report element with code '" & Code & "' does not exist.")
+      End Sub
     End Class
 
     Private Class RepeaterReportElementPhrase
@@ -112,6 +122,10 @@ Namespace Persistency.Entities
         ' depend on this flag to pair openings with closings.
         Me._IsClosingPhrase = TemplateBasedReport.IsRepeaterReportElementClosingPhrase(pPhrase)
       End Sub
+
+      Friend Overrides Sub Validate(pReport As TemplateBasedReport)
+        If pReport.GetElementByCode(Of RepeaterReportElement)(Code) Is Nothing Then Throw New Exception("A repeater report element with code '" & Code & "' does not exist.")
+      End Sub
     End Class
 
     ''' <summary>
@@ -122,6 +136,12 @@ Namespace Persistency.Entities
       Private _OpeningPhrase As RepeaterReportElementPhrase
       Private _ClosingPhrase As RepeaterReportElementPhrase
       Private _Range As Io.MicrosoftWordDocument.DocumentRunRange
+
+      Friend Sub New(pOpeningPhrase As RepeaterReportElementPhrase, pClosingPhrase As RepeaterReportElementPhrase)
+        Me._OpeningPhrase = pOpeningPhrase
+        Me._ClosingPhrase = pClosingPhrase
+        Me._Range = New Io.MicrosoftWordDocument.DocumentRunRange(DirectCast(pOpeningPhrase.Content, Io.MicrosoftWordDocument.DocumentRun), DirectCast(pClosingPhrase.Content, Io.MicrosoftWordDocument.DocumentRun))
+      End Sub
 
       Friend ReadOnly Property OpeningPhrase As RepeaterReportElementPhrase
         Get
@@ -159,6 +179,10 @@ Namespace Persistency.Entities
                    TemplateBasedReport.GetConditionReportElementParameters(pPhrase))
         Me._IsClosingPhrase = TemplateBasedReport.IsConditionReportElementClosingPhrase(pPhrase)
       End Sub
+
+      Friend Overrides Sub Validate(pReport As TemplateBasedReport)
+        If pReport.GetElementByCode(Of ConditionReportElement)(Code) Is Nothing Then Throw New Exception("A condition report element with code '" & Code & "' does not exist.")
+      End Sub
     End Class
 
     ''' <summary>
@@ -170,6 +194,12 @@ Namespace Persistency.Entities
       Private _OpeningPhrase As ConditionReportElementPhrase
       Private _ClosingPhrase As ConditionReportElementPhrase
       Private _Range As Io.MicrosoftWordDocument.DocumentRunRange
+
+      Friend Sub New(pOpeningPhrase As ConditionReportElementPhrase, pClosingPhrase As ConditionReportElementPhrase)
+        Me._OpeningPhrase = pOpeningPhrase
+        Me._ClosingPhrase = pClosingPhrase
+        Me._Range = New Io.MicrosoftWordDocument.DocumentRunRange(DirectCast(pOpeningPhrase.Content, Io.MicrosoftWordDocument.DocumentRun), DirectCast(pClosingPhrase.Content, Io.MicrosoftWordDocument.DocumentRun))
+      End Sub
 
       Friend ReadOnly Property OpeningPhrase As ConditionReportElementPhrase
         Get
@@ -193,7 +223,7 @@ Namespace Persistency.Entities
 
 #End Region
 
-    Friend Property CultureName As Expression = Nothing
+    Friend Property CultureName As Expression = Nothing Implements ICultureAwareReport.CultureName
 
     Friend Overrides Function GetDefaultFileType() As Io.FileType
       Return Io.FileType.MicrosoftWordDocument
@@ -416,7 +446,7 @@ Namespace Persistency.Entities
                                                      ' (True, False), index 1 (False, False) and index 2
                                                      ' (False, True). A single entry gets (True, True).
                                                      For lIndex = 0 To pCrossProducts.Count() - 1
-                                                       Using lRepeatedReportContext As RepeaterReportElement.RepeatedReportContext = pCrossProducts(lIndex).CreateActivatedContext(lIndex = 0, lIndex = pCrossProducts.Count() - 1)
+                                                       Using lRepeatedReportContext As RepeaterReportElement.RepeatedCrossProduct.ActivatedRepeatedCrossProductContext = pCrossProducts(lIndex).CreateActivatedContext(lIndex = 0, lIndex = pCrossProducts.Count() - 1)
                                                          ' Recursion is limited to this copy's runs. The
                                                          ' context is disposed before the next copy is
                                                          ' processed.
@@ -555,6 +585,61 @@ Namespace Persistency.Entities
       Else
         Return Nothing
       End If
+    End Function
+
+    ''' <summary>
+    ''' Places the visualization of the phrase's element where the phrase stands; an element without
+    ''' content is excluded as its exclusion settings say.
+    ''' </summary>
+    Private Sub ProcessVisualization(pDocument As Io.MicrosoftWordDocument, pPhrase As VisualizationReportElementPhrase)
+      Dim lReportElementInfo As ReportElementInformation = GetElementInfoByCode(pPhrase.Code)
+      Dim lVisualizationReportElement As VisualizationReportElement = lReportElementInfo.Element.CastAs(Of VisualizationReportElement)()
+      Dim lResult As VisualizationReportElement.VisualizationReportElementCreationResult = Nothing
+      Dim lReference As Io.MicrosoftWordDocument.DocumentContentContainerReference = pPhrase.Content.ContainerReference
+
+      If TypeOf lVisualizationReportElement Is GraphicVisualizationReportElement AndAlso TypeOf lReference Is Io.MicrosoftWordDocument.DocumentPictureReference Then
+        With DirectCast(lReference, Io.MicrosoftWordDocument.DocumentPictureReference)
+          lResult = lVisualizationReportElement.Create(lReportElementInfo.Group, Data.NamedValue.FromScalar("Width", .Width), Data.NamedValue.FromScalar("Height", .Height))
+        End With
+      Else
+        lResult = lVisualizationReportElement.Create(lReportElementInfo.Group)
+      End If
+
+      If lResult.Type = VisualizationReportElement.VisualizationReportElementCreationResultType.Success Then
+        pDocument.SetContainerContent(lReference, lResult.Visualization)
+        If TypeOf lReference Is Io.MicrosoftWordDocument.DocumentPictureReference Then pDocument.SetPictureTag(DirectCast(lReference, Io.MicrosoftWordDocument.DocumentPictureReference), String.Empty)
+        Return
+      End If
+
+      Select Case lVisualizationReportElement.ExclusionSettings.CastAs(Of MicrosoftWordReportVisualizationReportElementExclusionSettings)().ExclusionBehavior
+        Case MicrosoftWordReportVisualizationReportElementExclusionBehavior.ExcludeChart
+          pDocument.DeleteContainerChart(DirectCast(lReference, Io.MicrosoftWordDocument.DocumentChartReference), lResult.HasReplacementText, lResult.ReplacementText)
+        Case MicrosoftWordReportVisualizationReportElementExclusionBehavior.ExcludeParentTable
+          pDocument.DeleteContainerParentTable(DirectCast(lReference, Io.MicrosoftWordDocument.DocumentRunReference), lResult.HasReplacementText, lResult.ReplacementText)
+        Case Else
+          pDocument.DeleteContainer(lReference, lResult.HasReplacementText, lResult.ReplacementText)
+      End Select
+    End Sub
+
+    ''' <summary>
+    ''' The first area that opens with the phrase's code, up to the next phrase that closes it.
+    ''' </summary>
+    Private Shared Function GetNextRepeaterReportElementPhrasePair(pDocument As Io.MicrosoftWordDocument, pPhrase As RepeaterReportElementPhrase) As RepeaterReportElementPhrasePair
+      Dim lPhrases As List(Of RepeaterReportElementPhrase) = GetRepeaterReportElementPhrases(pDocument).ToList
+      Dim lOpening = lPhrases.FirstOrDefault(Function(p) Not p.IsClosingPhrase AndAlso p.Code = pPhrase.Code)
+      If lOpening Is Nothing Then Return Nothing
+      Dim lClosing = lPhrases.Skip(lPhrases.IndexOf(lOpening) + 1).FirstOrDefault(Function(p) p.IsClosingPhrase AndAlso p.Code = pPhrase.Code)
+      If lClosing Is Nothing Then Return Nothing
+      Return New RepeaterReportElementPhrasePair(lOpening, lClosing)
+    End Function
+
+    Private Shared Function GetNextConditionReportElementPhrasePair(pDocument As Io.MicrosoftWordDocument, pPhrase As ConditionReportElementPhrase) As ConditionReportElementPhrasePair
+      Dim lPhrases As List(Of ConditionReportElementPhrase) = GetConditionReportElementPhrases(pDocument).ToList
+      Dim lOpening = lPhrases.FirstOrDefault(Function(p) Not p.IsClosingPhrase AndAlso p.Code = pPhrase.Code)
+      If lOpening Is Nothing Then Return Nothing
+      Dim lClosing = lPhrases.Skip(lPhrases.IndexOf(lOpening) + 1).FirstOrDefault(Function(p) p.IsClosingPhrase AndAlso p.Code = pPhrase.Code)
+      If lClosing Is Nothing Then Return Nothing
+      Return New ConditionReportElementPhrasePair(lOpening, lClosing)
     End Function
 
     Private Shared Function GetRepeaterReportElementPhrases(pDocument As Io.MicrosoftWordDocument) As IEnumerable(Of RepeaterReportElementPhrase)

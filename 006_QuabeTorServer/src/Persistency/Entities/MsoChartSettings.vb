@@ -237,7 +237,7 @@ Friend Class MsoChartSettings
             ' columns already exist. For example, 4 categories need 5 columns, so 2 are added.
             Dim columnCount = categories.Count - 2
             For i = 1 To columnCount
-                pTable.Columns.Add(New DataTableColumn(DataTableColumnWidthType.Default))
+                pTable.Columns.Add(New DataTableColumn(DataTableColumnWidthType.DoNotSet))
             Next
 
             For Each row In pTable.Rows

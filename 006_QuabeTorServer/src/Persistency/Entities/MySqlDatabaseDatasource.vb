@@ -18,7 +18,7 @@ Namespace Persistency.Entities
       Dim lFeatures As New List(Of DatasourceFeature)
       lFeatures.AddRange(MyBase.GetFeatures())
       ' This adds the base features plus auto-increment column support.
-      lFeatures.Add(DatasourceFeature.AutoIncrementColumn)
+      lFeatures.Add(DatasourceFeature.SqlQueries)
       Return lFeatures.ToArray()
     End Function
     Friend NotOverridable Overrides Function CreateConnector(pIdentity As UserIdentity) As DatasourceConnector

@@ -46,7 +46,7 @@ Namespace Persistency.Entities
 			' Keeps the base features and adds virtual-field support; List.Add does not skip an
 			' entry that is already present.
 			Dim lFeatures As New List(Of DatasourceFeature)(MyBase.GetFeatures())
-			lFeatures.Add(DatasourceFeature.SupportsVirtualFields)
+			lFeatures.Add(DatasourceFeature.SqlQueries)
 
 			Return lFeatures.ToArray()
 		End Function

@@ -309,22 +309,22 @@ Friend Class OpenIdConnectIdentityProvider
               .MessageReceived = Function(pNotification)
                                    RuntimeContext.OidcLogWriter.WriteDebug("Generic - MessageReceived")
 
-                                   Return Task.FromResult(0)
+                                   Return System.Threading.Tasks.Task.FromResult(0)
                                  End Function,
               .SecurityTokenReceived = Function(pNotification)
                                          RuntimeContext.OidcLogWriter.WriteDebug("Generic - SecurityTokenReceived")
 
-                                         Return Task.FromResult(0)
+                                         Return System.Threading.Tasks.Task.FromResult(0)
                                        End Function,
               .TokenResponseReceived = Function(pNotification)
                                          RuntimeContext.OidcLogWriter.WriteDebug("Generic - TokenResponseReceived")
 
-                                         Return Task.FromResult(0)
+                                         Return System.Threading.Tasks.Task.FromResult(0)
                                        End Function,
               .AuthorizationCodeReceived = Function(pNotification)
                                              RuntimeContext.OidcLogWriter.WriteDebug("Generic - AuthorizationCodeReceived")
 
-                                             Return Task.FromResult(0)
+                                             Return System.Threading.Tasks.Task.FromResult(0)
                                            End Function,
               .SecurityTokenValidated = Function(pNotification)
                                           Try
@@ -342,7 +342,7 @@ Friend Class OpenIdConnectIdentityProvider
                                             RuntimeContext.OidcLogWriter.WriteDebug($"Generic - AccessToken Length={pNotification.ProtocolMessage.AccessToken?.Length}")
                                             RuntimeContext.OidcLogWriter.WriteDebug("Generic - SecurityTokenValidated")
 
-                                            Return Task.FromResult(0)
+                                            Return System.Threading.Tasks.Task.FromResult(0)
                                           Catch ex As Exception
                                             RuntimeContext.OidcLogWriter.WriteDebugException("Generic - SecurityTokenValidated", ex)
                                             Throw
@@ -358,7 +358,7 @@ Friend Class OpenIdConnectIdentityProvider
                                                   ' from turning it into a redirect to the provider.
                                                   If pNotification.Response.Headers.ContainsKey("IsFinalQuabeTorUnauthorized") Then
                                                     pNotification.HandleResponse()
-                                                    Return Task.FromResult(0)
+                                                    Return System.Threading.Tasks.Task.FromResult(0)
                                                   End If
                                                 End If
 
@@ -377,7 +377,7 @@ Friend Class OpenIdConnectIdentityProvider
 
                                                 RuntimeContext.OidcLogWriter.WriteDebug("Generic - RedirectToIdentityProvider")
 
-                                                Return Task.FromResult(0)
+                                                Return System.Threading.Tasks.Task.FromResult(0)
                                               Catch ex As Exception
                                                 RuntimeContext.OidcLogWriter.WriteDebugException("Generic - RedirectToIdentityProvider", ex)
                                                 Throw
@@ -400,7 +400,7 @@ Friend Class OpenIdConnectIdentityProvider
 
                                           RuntimeContext.OidcLogWriter.WriteDebug("Generic - AuthenticationFailed")
 
-                                          Return Task.FromResult(0)
+                                          Return System.Threading.Tasks.Task.FromResult(0)
                                         Catch ex As Exception
                                           RuntimeContext.OidcLogWriter.WriteDebugException("Generic - AuthenticationFailed", ex)
                                           Throw
@@ -441,22 +441,22 @@ Friend Class OpenIdConnectIdentityProvider
                 .MessageReceived = Function(pNotification)
                                      RuntimeContext.OidcLogWriter.WriteDebug("Keycloak - MessageReceived")
 
-                                     Return Task.FromResult(0)
+                                     Return System.Threading.Tasks.Task.FromResult(0)
                                    End Function,
                 .SecurityTokenReceived = Function(pNotification)
                                            RuntimeContext.OidcLogWriter.WriteDebug("Keycloak - SecurityTokenReceived")
 
-                                           Return Task.FromResult(0)
+                                           Return System.Threading.Tasks.Task.FromResult(0)
                                          End Function,
                 .TokenResponseReceived = Function(pNotification)
                                            RuntimeContext.OidcLogWriter.WriteDebug("Keycloak - TokenResponseReceived")
 
-                                           Return Task.FromResult(0)
+                                           Return System.Threading.Tasks.Task.FromResult(0)
                                          End Function,
                 .AuthorizationCodeReceived = Function(pNotification)
                                                RuntimeContext.OidcLogWriter.WriteDebug("Keycloak - AuthorizationCodeReceived")
 
-                                               Return Task.FromResult(0)
+                                               Return System.Threading.Tasks.Task.FromResult(0)
                                              End Function,
                 .SecurityTokenValidated = Function(pNotification)
                                             Try
@@ -498,7 +498,7 @@ Friend Class OpenIdConnectIdentityProvider
                                               RuntimeContext.OidcLogWriter.WriteDebug($"KeyCloak - AccessToken Length={pNotification.ProtocolMessage.AccessToken?.Length}")
                                               RuntimeContext.OidcLogWriter.WriteDebug("Keycloak - SecurityTokenValidated")
 
-                                              Return Task.FromResult(0)
+                                              Return System.Threading.Tasks.Task.FromResult(0)
                                             Catch ex As Exception
                                               RuntimeContext.OidcLogWriter.WriteDebugException("Keycloak - SecurityTokenValidated", ex)
                                               Throw
@@ -511,7 +511,7 @@ Friend Class OpenIdConnectIdentityProvider
                                                   If Not pNotification.Response Is Nothing Then
                                                     If pNotification.Response.Headers.ContainsKey("IsFinalQuabeTorUnauthorized") Then
                                                       pNotification.HandleResponse()
-                                                      Return Task.FromResult(0)
+                                                      Return System.Threading.Tasks.Task.FromResult(0)
                                                     End If
                                                   End If
 
@@ -521,7 +521,7 @@ Friend Class OpenIdConnectIdentityProvider
 
                                                   RuntimeContext.OidcLogWriter.WriteDebug("Keycloak - RedirectToIdentityProvider")
 
-                                                  Return Task.FromResult(0)
+                                                  Return System.Threading.Tasks.Task.FromResult(0)
                                                 Catch ex As Exception
                                                   RuntimeContext.OidcLogWriter.WriteDebugException("Keycloak - RedirectToIdentityProvider", ex)
                                                   Throw
@@ -540,7 +540,7 @@ Friend Class OpenIdConnectIdentityProvider
 
                                            RuntimeContext.OidcLogWriter.WriteDebug("Keycloak - AuthenticationFailed")
 
-                                           Return Task.FromResult(0)
+                                           Return System.Threading.Tasks.Task.FromResult(0)
                                          Catch ex As Exception
                                            RuntimeContext.OidcLogWriter.WriteDebugException("Keycloak - AuthenticationFailed", ex)
                                            Throw
@@ -573,22 +573,22 @@ Friend Class OpenIdConnectIdentityProvider
               .MessageReceived = Function(pNotification)
                                    RuntimeContext.OidcLogWriter.WriteDebug("Okta - MessageReceived")
 
-                                   Return Task.FromResult(0)
+                                   Return System.Threading.Tasks.Task.FromResult(0)
                                  End Function,
               .SecurityTokenReceived = Function(pNotification)
                                          RuntimeContext.OidcLogWriter.WriteDebug("Okta - SecurityTokenReceived")
 
-                                         Return Task.FromResult(0)
+                                         Return System.Threading.Tasks.Task.FromResult(0)
                                        End Function,
               .TokenResponseReceived = Function(pNotification)
                                          RuntimeContext.OidcLogWriter.WriteDebug("Okta - TokenResponseReceived")
 
-                                         Return Task.FromResult(0)
+                                         Return System.Threading.Tasks.Task.FromResult(0)
                                        End Function,
               .AuthorizationCodeReceived = Function(pNotification)
                                              RuntimeContext.OidcLogWriter.WriteDebug("Okta - AuthorizationCodeReceived")
 
-                                             Return Task.FromResult(0)
+                                             Return System.Threading.Tasks.Task.FromResult(0)
                                            End Function,
               .SecurityTokenValidated = Function(pNotification)
                                           Try
@@ -608,7 +608,7 @@ Friend Class OpenIdConnectIdentityProvider
                                             RuntimeContext.OidcLogWriter.WriteDebug($"Okta - AccessToken Length={pNotification.ProtocolMessage.AccessToken?.Length}")
                                             RuntimeContext.OidcLogWriter.WriteDebug("Okta - SecurityTokenValidated")
 
-                                            Return Task.FromResult(0)
+                                            Return System.Threading.Tasks.Task.FromResult(0)
                                           Catch ex As Exception
                                             RuntimeContext.OidcLogWriter.WriteDebugException("Okta - SecurityTokenValidated", ex)
                                             Throw
@@ -621,7 +621,7 @@ Friend Class OpenIdConnectIdentityProvider
                                                 If Not pNotification.Response Is Nothing Then
                                                   If pNotification.Response.Headers.ContainsKey("IsFinalQuabeTorUnauthorized") Then
                                                     pNotification.HandleResponse()
-                                                    Return Task.FromResult(0)
+                                                    Return System.Threading.Tasks.Task.FromResult(0)
                                                   End If
                                                 End If
 
@@ -631,7 +631,7 @@ Friend Class OpenIdConnectIdentityProvider
 
                                                 RuntimeContext.OidcLogWriter.WriteDebug("Okta - RedirectToIdentityProvider")
 
-                                                Return Task.FromResult(0)
+                                                Return System.Threading.Tasks.Task.FromResult(0)
                                               Catch ex As Exception
                                                 RuntimeContext.OidcLogWriter.WriteDebugException("Okta - RedirectToIdentityProvider", ex)
                                                 Throw
@@ -650,7 +650,7 @@ Friend Class OpenIdConnectIdentityProvider
 
                                           RuntimeContext.OidcLogWriter.WriteDebug("Okta - AuthenticationFailed")
 
-                                          Return Task.FromResult(0)
+                                          Return System.Threading.Tasks.Task.FromResult(0)
                                         Catch ex As Exception
                                           RuntimeContext.OidcLogWriter.WriteDebugException("Okta - AuthenticationFailed", ex)
                                           Throw

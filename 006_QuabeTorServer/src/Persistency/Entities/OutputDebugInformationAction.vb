@@ -42,12 +42,12 @@ Namespace Persistency.Entities
       Return True
     End Function
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.IndentStart, Data.Notification.NotificationType.Info, "[@" + Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.OutputtingDebugInformation.Message@]", {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" + Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.OutputtingDebugInformation.Message@]", {}, String.Empty, String.Empty)
     End Function
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
       ' Reads whatever the context holds under the key, so if ExecuteAction did not run, this is
       ' not this step's text.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.IndentEnd, Data.Notification.NotificationType.Info, "[@" + Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.FinishedOutputtingDebugInformation.Message@]", {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" + Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.FinishedOutputtingDebugInformation.Message@]", {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
     End Function
   End Class
 End Namespace

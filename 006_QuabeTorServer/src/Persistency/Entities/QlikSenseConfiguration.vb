@@ -39,7 +39,7 @@ Namespace Persistency.Entities
 
       ' Only the first stored configuration is used; this returns Nothing when none has been
       ' stored, so callers must check for Nothing.
-      Dim lRepository As IRuntimeRepository = RuntimeContext.Repository
+      Dim lRepository As Persistency.Repository = RuntimeContext.Repository
       Dim lConfiguration As QlikSenseConfiguration = lRepository.QueryEntities(Of QlikSenseConfiguration)().
         FirstOrDefault()
 

@@ -81,7 +81,7 @@ Namespace Persistency.Entities
 
             ' Only impersonation honours a per-user identity. In ApiKey mode the connector is
             ' created without one, so every query runs under the same key.
-            If Me.AuthenticationType = QlikSenseSaasAppDatasourceAuthenticationType.Impersonation Then x.Add(DatasourceFeature.IdentityScope)
+            If Me.AuthenticationType = QlikSenseSaasAppDatasourceAuthenticationType.Impersonation Then x.Add(DatasourceFeature.Impersonation)
 
             Return x.ToArray()
         End Function

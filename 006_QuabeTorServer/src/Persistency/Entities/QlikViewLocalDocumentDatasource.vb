@@ -33,10 +33,10 @@ Friend Class QlikViewLocalDocumentDatasource
       Dim lResults As Generic.List(Of DatasourceFeature) = New Generic.List(Of DatasourceFeature)
 
       lResults.AddRange(MyBase.GetFeatures())
-      lResults.Add(DatasourceFeature.Formulas)
-      lResults.Add(DatasourceFeature.FieldValueRestrictions)
-      lResults.Add(DatasourceFeature.OrderFields)
-      lResults.Add(DatasourceFeature.RemoveFieldFilterRestrictions)
+      lResults.Add(DatasourceFeature.Reloading)
+      lResults.Add(DatasourceFeature.Saving)
+      lResults.Add(DatasourceFeature.SavingToFileSystem)
+      lResults.Add(DatasourceFeature.SavingReducedToFileSystem)
 
       Return lResults.ToArray()
    End Function

@@ -58,11 +58,11 @@ Namespace Persistency.Entities
         Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
             ' IncreaseAfterEntry here pairs with DecreaseBeforeEntry in the finished entry, so log
             ' lines written during the rebuild are indented between them.
-            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.IncreaseAfterEntry, Data.Notification.NotificationType.Information, "[@" + Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.RebuildingDatasourceCache.Message@]", New Localization.LocalizableString() {CType(Me.Datasource.Name, Localization.LocalizableString)}, String.Empty, String.Empty)
+            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" + Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.RebuildingDatasourceCache.Message@]", New Localization.LocalizableString() {CType(Me.Datasource.Name, Localization.LocalizableString)}, String.Empty, String.Empty)
         End Function
 
         Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.DecreaseBeforeEntry, Data.Notification.NotificationType.Information, "[@" + Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.FinishedRebuildingDatasourceCache.Message@]", New Localization.LocalizableString() {}, String.Empty, String.Empty)
+            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" + Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.FinishedRebuildingDatasourceCache.Message@]", New Localization.LocalizableString() {}, String.Empty, String.Empty)
         End Function
     End Class
 

@@ -71,7 +71,7 @@ Friend Class ReloadDatasourceAction
         ' The start entry increases the parallelism indent and the finished entry decreases it, so
         ' the two must stay paired. The message key is resolved from the entity type's root
         ' namespace.
-        Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.IncreaseParallelism, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ReloadingDatasource.Message@]", New LocalizableString() {Datasource.Name}, String.Empty, String.Empty)
+        Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.ReloadingDatasource.Message@]", New LocalizableString() {Datasource.Name}, String.Empty, String.Empty)
     End Function
 
     ''' <summary>
@@ -80,7 +80,7 @@ Friend Class ReloadDatasourceAction
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
         ' The finished message takes no arguments, unlike the start message, which receives the
         ' datasource name.
-        Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.DecreaseParallelism, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedReloadingDatasource.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+        Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedReloadingDatasource.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 #End Region
 

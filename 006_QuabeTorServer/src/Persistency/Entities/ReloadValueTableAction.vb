@@ -48,7 +48,7 @@ Friend Class ReloadValueTableAction
    ''' output.
    ''' </summary>
    Protected Overrides Function CreateStartExecutionLogEntry() As Execution.ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.NormalIndent, Data.Notification.NotificationType.Information,
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information,
                                    "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ReloadingValueTable.Message@]",
                                    New Localization.LocalizableString() {Me.ValueTable.Name},
                                    String.Empty, String.Empty)
@@ -58,7 +58,7 @@ Friend Class ReloadValueTableAction
    ''' No parameters; the table is named only in the start entry.
    ''' </summary>
    Protected Overrides Function CreateFinishedExecutionLogEntry() As Execution.ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ReverseIndent, Data.Notification.NotificationType.Information,
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information,
                                    "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedReloadingValueTable.Message@]",
                                    New Localization.LocalizableString() {},
                                    String.Empty, String.Empty)

@@ -50,11 +50,11 @@ Namespace Persistency.Entities
         ''' this action's log output.
         ''' </summary>
         Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ChildIndent, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.RemovingAllContentFromFileCollection.Message@]", New Localization.LocalizableString() {Me.FileCollectionName}, String.Empty, String.Empty)
+            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.RemovingAllContentFromFileCollection.Message@]", New Localization.LocalizableString() {Me.FileCollectionName}, String.Empty, String.Empty)
         End Function
 
         Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ParentIndent, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedRemovingAllContentFromFileCollection.Message@]", New Localization.LocalizableString() {}, String.Empty, String.Empty)
+            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedRemovingAllContentFromFileCollection.Message@]", New Localization.LocalizableString() {}, String.Empty, String.Empty)
         End Function
 #End Region
 

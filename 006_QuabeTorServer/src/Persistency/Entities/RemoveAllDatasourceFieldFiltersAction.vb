@@ -68,7 +68,7 @@ Friend Class RemoveAllDatasourceFieldFiltersAction
         ' The start entry increases the parallelism indent and the finished entry decreases it, so
         ' the two must stay paired. The message key is resolved from the entity type's root
         ' namespace.
-        Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.IncreaseParallelism, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.RemovingAllFieldFiltersInDatasource.Message@]", New LocalizableString() {Datasource.Name}, String.Empty, String.Empty)
+        Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.RemovingAllFieldFiltersInDatasource.Message@]", New LocalizableString() {Datasource.Name}, String.Empty, String.Empty)
     End Function
 
     ''' <summary>
@@ -77,7 +77,7 @@ Friend Class RemoveAllDatasourceFieldFiltersAction
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
         ' The finished message takes no arguments, unlike the start message, which receives the
         ' datasource name.
-        Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.DecreaseParallelism, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedRemovingAllFieldFiltersInDatasource.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+        Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedRemovingAllFieldFiltersInDatasource.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 #End Region
 

@@ -75,13 +75,13 @@ Namespace Persistency.Entities
 
       ' NestedNext indents the entries that follow. The finished entry uses Previous to return to
       ' the outer level, so the two entries belong together.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.NestedNext, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.RemovingFilterFromFieldInDatasource.Message@]", New LocalizableString() {DatasourceField.FieldName, DatasourceField.Datasource.Name}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.RemovingFilterFromFieldInDatasource.Message@]", New LocalizableString() {DatasourceField.FieldName, DatasourceField.Datasource.Name}, String.Empty, String.Empty)
 
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
 
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Previous, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedRemovingFilterFromFieldInDatasource.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedRemovingFilterFromFieldInDatasource.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
 
     End Function
 

@@ -51,7 +51,7 @@ Friend Class RemoveDatasourceFieldFilterRestrictionsAction
    ''' them appear nested. Keep the two paired.
    ''' </summary>
    Protected Overrides Function CreateStartExecutionLogEntry() As Execution.ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.NormalIndent, Data.Notification.NotificationType.Information,
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information,
                                    "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.RemovingFilterRestrictionsFromFieldInDatasource.Message@]",
                                    New Localization.LocalizableString() {Me.DatasourceField.FieldName,
                                                                          Me.DatasourceField.Datasource.Name},
@@ -62,7 +62,7 @@ Friend Class RemoveDatasourceFieldFilterRestrictionsAction
    ''' Carries no parameters; the field and datasource are named only in the start entry.
    ''' </summary>
    Protected Overrides Function CreateFinishedExecutionLogEntry() As Execution.ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ReverseIndent, Data.Notification.NotificationType.Information,
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information,
                                    "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedRemovingFilterRestrictionsFromFieldInDatasource.Message@]",
                                    New Localization.LocalizableString() {},
                                    String.Empty, String.Empty)

@@ -51,11 +51,11 @@ Namespace Persistency.Entities
 		End Function
 
 		Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionStart, NotificationType.Info, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.RemovingFilterRestrictionsFromFieldInDatasource.Message@]", {Datasource.Name}, String.Empty, String.Empty)
+			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.RemovingFilterRestrictionsFromFieldInDatasource.Message@]", {Datasource.Name}, String.Empty, String.Empty)
 		End Function
 
 		Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionFinished, NotificationType.Info, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedRemovingFilterRestrictionsFromFieldInDatasource.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedRemovingFilterRestrictionsFromFieldInDatasource.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
 		End Function
 
 	End Class

@@ -65,7 +65,7 @@ Namespace Persistency.Entities
               Services.Metrics.Monitoring.Instance.IncrementActionTotal(lPreparationAction.TypeName, ex.GetType.Name)
               Throw
             End Try
-          Catch tae As Threading.ThreadAbortException ' Avoid processing this exception as handled exceptions by filters or any other reason
+          Catch tae As System.Threading.ThreadAbortException ' Avoid processing this exception as handled exceptions by filters or any other reason
             Throw
           Catch ex As FilterDatasourceFieldAction.CouldNotSetDatasourceFieldFilterException
             If Not Me.FailOnFilterException Then
@@ -229,7 +229,7 @@ Namespace Persistency.Entities
               ' Here the variable is only the separator, empty before the first value and ", "
               ' after it. Example: 1 and 2 give "'1', '2'".
               lFilterErrorMessage = ""
-              Dim lValuesAsString As New Text.StringBuilder
+              Dim lValuesAsString As New System.Text.StringBuilder
               For Each lValue In lObjectList
                 lValuesAsString.Append(lFilterErrorMessage)
                 lValuesAsString.Append("'" & lValue.ToString & "'")
@@ -281,7 +281,7 @@ Namespace Persistency.Entities
             pCrossProduct.Activate()
             TaskExecutionContext.Current.SetRepeatedCrossProductPositionIsFirst(Me.RepeaterElementCode, pIsFirst)
             TaskExecutionContext.Current.SetRepeatedCrossProductPositionIsLast(Me.RepeaterElementCode, pIsLast)
-          Catch tae As Threading.ThreadAbortException
+          Catch tae As System.Threading.ThreadAbortException
             Throw
           Catch ex As Exception
             ' A throwing constructor never hands the instance to the caller's Using, so it undoes

@@ -321,16 +321,17 @@ Friend MustInherit Class Report
   End Function
 
   Private Function CreateConditionNotFulfilledExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Indent1, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(GetType(Report))}.Notification.ConditionNotFulfilled.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.KeepCurrent, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(GetType(Report))}.Notification.ConditionNotFulfilled.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
   End Function
 
   Private Function CreateCancelledCreatingReportDocumentLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Indent1, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(GetType(Report))}.Notification.CancelledCreatingReportDocument.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.KeepCurrent, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(GetType(Report))}.Notification.CancelledCreatingReportDocument.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
   End Function
 
   Friend Enum ReportDocumentCreationResultType As Byte
     Success
     ConditionNotFulfilled
+    None
   End Enum
 
   Friend Class ReportDocumentCreationResult

@@ -77,7 +77,7 @@ Namespace Persistency.Entities
 
       ' Message keys are built from ReportElement's namespace, not the subclass, so all part types
       ' share one set of phrases.
-      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.EmbeddedStart,
+      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup,
                                              Data.Notification.NotificationType.Information,
                                              $"[@{Localization.LocalizationSupporter.GetEntityTypeRootNamespace(GetType(ReportElement))}.Notification.ProcessingReportElement.Message@]",
                                              New Localization.LocalizableString() {Me.Name})
@@ -86,7 +86,7 @@ Namespace Persistency.Entities
 
     Protected Function CreateFinishedProcessingReportElementExecutionLogEntry() As Execution.ExecutionLogEntry
 
-      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.Embedded,
+      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
                                              Data.Notification.NotificationType.Information,
                                              $"[@{Localization.LocalizationSupporter.GetEntityTypeRootNamespace(GetType(ReportElement))}.Notification.FinishedProcessingReportElement.Message@]",
                                              New Localization.LocalizableString() {})
@@ -95,7 +95,7 @@ Namespace Persistency.Entities
 
     Protected Function CreateExcludingReportElementDueToUnfulfilledConditionExecutionLogEntry() As Execution.ExecutionLogEntry
 
-      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.Embedded,
+      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
                                              Data.Notification.NotificationType.Warning,
                                              $"[@{Localization.LocalizationSupporter.GetEntityTypeRootNamespace(GetType(ReportElement))}.Notification.ExcludingReportElementDueToUnfilfilledCondition.Message@]",
                                              New Localization.LocalizableString() {})
@@ -104,7 +104,7 @@ Namespace Persistency.Entities
 
     Protected Function CreateExcludingReportElementDueToNoContentExecutionLogEntry() As Execution.ExecutionLogEntry
 
-      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.Embedded,
+      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
                                              Data.Notification.NotificationType.Warning,
                                              $"[@{Localization.LocalizationSupporter.GetEntityTypeRootNamespace(GetType(ReportElement))}.Notification.ExcludingReportElementDueToNoContent.Message@]",
                                              New Localization.LocalizableString() {})
@@ -113,7 +113,7 @@ Namespace Persistency.Entities
 
     Protected Function CreateExcludingReportElementDueToFailedFilterExecutionLogEntry() As Execution.ExecutionLogEntry
 
-      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.Embedded,
+      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
                                              Data.Notification.NotificationType.Warning,
                                              $"[@{Localization.LocalizationSupporter.GetEntityTypeRootNamespace(GetType(ReportElement))}.Notification.ExcludingReportElementDueToFailedFilter.Message@]",
                                              New Localization.LocalizableString() {})

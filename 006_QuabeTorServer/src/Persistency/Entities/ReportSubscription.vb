@@ -28,7 +28,8 @@ Namespace Persistency.Entities
     Protected Overrides Function CreateTask() As Task
       Dim mParamValuesString As String = String.Empty
       Dim mLanguageDictionary As New Localization.LanguageDictionary(Me.User.Language)
-      With New Task
+      Dim lTask As New Task
+      With lTask
         .Name = Me.Specification.Report.Name
         .Workspace = Me.Workspace
         .Actions.Add(New CreateReportDocumentAction)
@@ -116,7 +117,7 @@ Namespace Persistency.Entities
           End With
         End If
         ' Returns the task built by the enclosing With block.
-        Return .Self
+        Return lTask
       End With
     End Function
 

@@ -64,11 +64,11 @@ Namespace Persistency.Entities
         ''' </summary>
         Private Property CachedExecutionLogEntryAdditionalInformation As String
             Get
-                Return CStr(TaskExecutionContext.Current.Item("CachedExecutionLogEntryAdditionalInformation"))
+                Return CStr(TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation"))
             End Get
 
             Set(value As String)
-                TaskExecutionContext.Current.Item("CachedExecutionLogEntryAdditionalInformation") = value
+                TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation") = value
             End Set
         End Property
 
@@ -171,11 +171,11 @@ Namespace Persistency.Entities
         End Function
 
         Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-            Return New ExecutionLogEntry(ExecutionLogEntryIndentType.IncreaseAfterEntry, Data.Notification.NotificationType.Information, "[@" + LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.RunningApplication.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+            Return New ExecutionLogEntry(ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" + LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.RunningApplication.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
         End Function
 
         Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-            Return New ExecutionLogEntry(ExecutionLogEntryIndentType.DecreaseBeforeEntry, Data.Notification.NotificationType.Information, "[@" + LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.FinishedRunningApplication.Message@]", New LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
+            Return New ExecutionLogEntry(ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" + LocalizationSupporter.GetEntityTypeRootNamespace(Me) + ".Notification.FinishedRunningApplication.Message@]", New LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
         End Function
     End Class
 

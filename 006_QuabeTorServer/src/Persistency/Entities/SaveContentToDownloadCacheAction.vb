@@ -108,7 +108,7 @@ Namespace Persistency.Entities
 #Region "Logging"
 
 		Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.StartStep,
+			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup,
 										 Data.Notification.NotificationType.Information,
 										 $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.SavingContentToDownloadCache.Message@]",
 										 New LocalizableString() {ContentReference.ContentName},
@@ -117,7 +117,7 @@ Namespace Persistency.Entities
 		End Function
 
 		Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.FinishedStep,
+			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
 										 Data.Notification.NotificationType.Information,
 										 $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedSavingContentToDownloadCache.Message@]",
 										 New LocalizableString() {},

@@ -104,7 +104,7 @@ Namespace Persistency.Entities
     End Function
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.IncreaseAndDisplay,
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup,
                                    Notification.NotificationType.Information,
                                    "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SavingContentToFileSystem.Message@]",
                                    New LocalizableString() {ContentReference.ContentName},
@@ -112,7 +112,7 @@ Namespace Persistency.Entities
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.DecreaseAndDisplay,
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
                                    Notification.NotificationType.Information,
                                    "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSavingContentToFileSystem.Message@]",
                                    New LocalizableString() {},

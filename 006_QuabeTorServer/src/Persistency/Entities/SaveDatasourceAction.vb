@@ -50,14 +50,14 @@ Friend Class SaveDatasourceAction
    ''' Changing one without the other skews the log.
    ''' </summary>
    Protected Overrides Function CreateStartExecutionLogEntry() As Execution.ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.NormalIndent, Data.Notification.NotificationType.Information,
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information,
                                    "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SavingDatasource.Message@]",
                                    New Localization.LocalizableString() {Me.Datasource.Name},
                                    String.Empty, String.Empty)
    End Function
 
    Protected Overrides Function CreateFinishedExecutionLogEntry() As Execution.ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ReverseIndent, Data.Notification.NotificationType.Information,
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information,
                                    "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSavingDatasource.Message@]",
                                    New Localization.LocalizableString() {},
                                    String.Empty, String.Empty)

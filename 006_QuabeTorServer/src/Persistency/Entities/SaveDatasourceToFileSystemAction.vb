@@ -59,12 +59,12 @@ Friend Class SaveDatasourceToFileSystemAction
   End Function
 
   Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Major, Data.Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SavingDatasourceToFileSystem.Message@]", New Localization.LocalizableString() {CType(Datasource.Name, Localization.LocalizableString)}, String.Empty, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SavingDatasourceToFileSystem.Message@]", New Localization.LocalizableString() {CType(Datasource.Name, Localization.LocalizableString)}, String.Empty, String.Empty)
   End Function
 
   Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
     ' Shows the path cached by ExecuteAction. The message takes no arguments.
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.MajorEnd, Data.Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSavingDatasourceToFileSystem.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSavingDatasourceToFileSystem.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
   End Function
 End Class
 End Namespace

@@ -57,12 +57,12 @@ Friend Class SaveReducedDatasourceToFileSystemAction
   End Function
 
   Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Major, Data.Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SavingReducedDatasourceToFileSystem.Message@]", New Localization.LocalizableString() {CType(Datasource.Name, Localization.LocalizableString)}, String.Empty, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SavingReducedDatasourceToFileSystem.Message@]", New Localization.LocalizableString() {CType(Datasource.Name, Localization.LocalizableString)}, String.Empty, String.Empty)
   End Function
 
   Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
     ' The additional information is the path cached in ExecuteAction.
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.MajorEnd, Data.Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSavingReducedDatasourceToFileSystem.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSavingReducedDatasourceToFileSystem.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
   End Function
 End Class
 End Namespace

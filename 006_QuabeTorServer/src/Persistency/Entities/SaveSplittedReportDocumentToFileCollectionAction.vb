@@ -84,13 +84,13 @@ Namespace Persistency.Entities
 		End Function
 
 		Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionStart, NotificationType.Info, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.SavingSplittedReportDocumentToFileCollection.Message@]", {ReportDocumentName, FileCollectionName}, String.Empty, String.Empty)
+			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.SavingSplittedReportDocumentToFileCollection.Message@]", {ReportDocumentName, FileCollectionName}, String.Empty, String.Empty)
 		End Function
 
 		Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
 			' Reads the text written by ExecuteAction, so this entry must be created after that
 			' call to list the files.
-			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionFinished, NotificationType.Info, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedSavingSplittedReportDocumentToFileCollection.Message@]", New LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
+			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedSavingSplittedReportDocumentToFileCollection.Message@]", New LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
 		End Function
 
 	End Class

@@ -71,11 +71,11 @@ Friend Class SaveSplittedReportDocumentToFileSystemAction
   End Function
 
   Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Major, Data.Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SavingSplittedReportDocumentToFileSystem.Message@]", New Localization.LocalizableString() {CType(ReportDocumentName, Localization.LocalizableString)}, String.Empty, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SavingSplittedReportDocumentToFileSystem.Message@]", New Localization.LocalizableString() {CType(ReportDocumentName, Localization.LocalizableString)}, String.Empty, String.Empty)
   End Function
 
   Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.MajorEnd, Data.Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSavingSplittedReportDocumentToFileSystem.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSavingSplittedReportDocumentToFileSystem.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
   End Function
 
 #Region "Static Methods"

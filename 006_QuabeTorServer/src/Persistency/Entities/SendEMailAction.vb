@@ -329,7 +329,7 @@ Friend Class SendEMailAction
     For Each attachmentSpecification As EMailMessageAttachmentSpecification In Me.AttachmentSpecifications
       If (TaskExecutionContext.Current.EvaluateCondition(attachmentSpecification.Condition)) Then
         Select Case attachmentSpecification.ContentReference.ContentType
-          Case EMailMessageAttachmentContentReference.EMailMessageAttachmentContentType.ReportDocument
+          Case ContentReference.ContentReferenceContentType.ReportDocument
             bodyReportDocument = TaskExecutionContext.Current.GetReportDocument(attachmentSpecification.ContentReference.ContentName)
             For Each recipient As String In trackedEMailAddresses
               TaskExecutionContext.Current.TrackEMail(recipient, bodyReportDocument, TaskExecutionContext.Current.Task.Id, TaskExecutionContext.Current.Task.Workspace.Id, mailMessage.Subject)
@@ -356,15 +356,15 @@ Friend Class SendEMailAction
   End Function
 
   Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionExecution, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SendingEMail.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SendingEMail.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
   End Function
 
   Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Finished, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSendingEMail.Message@]", New LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSendingEMail.Message@]", New LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
   End Function
 
   Private Function CreateNoEMailWasSentBecauseThereAreNoAttachmentsExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Finished, Data.Notification.NotificationType.Warning, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.NoEMailWasSentBecauseThereAreNoAttachments.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.KeepCurrent, Data.Notification.NotificationType.Warning, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.NoEMailWasSentBecauseThereAreNoAttachments.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
   End Function
 
 #End Region

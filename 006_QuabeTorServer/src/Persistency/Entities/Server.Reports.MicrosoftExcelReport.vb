@@ -969,7 +969,7 @@ Namespace Persistency.Entities
       Next qPhrase
 
       For Each qVisualizationReportElementCreationResult In qVisualizationReportElementCreationResults
-        If qVisualizationReportElementCreationResult.Type = VisualizationReportElement.VisualizationReportElementCreationResultType.Visualization Then
+        If qVisualizationReportElementCreationResult.Type = VisualizationReportElement.VisualizationReportElementCreationResultType.Success Then
           qDataTableRowCount = DirectCast(qVisualizationReportElementCreationResult.Visualization, Data.DataTable).Rows.Count
           If qDataTableRowCount > qMaximalDataTableRowCount Then
             qMaximalDataTableRowCount = qDataTableRowCount
@@ -1326,7 +1326,7 @@ Namespace Persistency.Entities
       Select Case pResult.Type
 
         'if the visualization is not excluded, replace the current placeholders in the worksheet with the resulting values
-        Case VisualizationReportElement.VisualizationReportElementCreationResultType.Visualization
+        Case VisualizationReportElement.VisualizationReportElementCreationResultType.Success
 
           'set the content of the given container
           qWorkbookChanges = pWorkbook.SetContainerContent(pPhrase.Content.ContainerReference, pResult.Visualization)

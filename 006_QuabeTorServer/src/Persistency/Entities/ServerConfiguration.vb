@@ -322,14 +322,14 @@ Namespace Persistency.Entities
 			vList.AddRange(MyBase.GetFeatures)
 
 			If Me.AuthenticationType = QlikSenseServerAppDatasourceAuthenticationType.Impersonation Then
-				vList.Add(DatasourceFeature.UserIdentity_Impersonation)
+				vList.Add(DatasourceFeature.Impersonation)
 			End If
 
 			Return vList.ToArray
 		End Function
 
 		Friend Overrides Function GetSupportedIdentityTypes() As DatasourceIdentityType()
-			Return {DatasourceIdentityType.ClientCredentials}
+			Return {DatasourceIdentityType.SubjectOrAccountIdentifier}
 		End Function
 
 		Friend Overrides Function GetAppId() As String

@@ -64,7 +64,7 @@ Namespace Persistency.Entities
     ''' <returns>Start execution log entry.</returns>
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
       ' The datasource name is the only argument for the message placeholder.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ScopeBeginning, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SettingObjectStatesInDatasource.Message@]", {Me.Datasource.Name})
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SettingObjectStatesInDatasource.Message@]", {Me.Datasource.Name})
     End Function
 
     ''' <summary>
@@ -74,7 +74,7 @@ Namespace Persistency.Entities
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
       ' The finished entry carries no additional information. The object states that were set are
       ' not logged.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ScopeEnd, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSettingObjectStatesInDatasource.Message@]", {})
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSettingObjectStatesInDatasource.Message@]", {})
     End Function
 #End Region
   End Class

@@ -47,12 +47,12 @@ Friend Class SetDatasourceVariableAction
   End Function
 
   Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Major, NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SettingVariableValueInDatasource.Message@]", New Localization.LocalizableString() {CType(DatasourceVariable.VariableName, Localization.LocalizableString), CType(DatasourceVariable.Datasource.Name, Localization.LocalizableString)}, String.Empty, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SettingVariableValueInDatasource.Message@]", New Localization.LocalizableString() {CType(DatasourceVariable.VariableName, Localization.LocalizableString), CType(DatasourceVariable.Datasource.Name, Localization.LocalizableString)}, String.Empty, String.Empty)
   End Function
 
   Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
     ' Shows the value and type cached in ExecuteAction.
-    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.MajorEnd, NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSettingVariableValueInDatasource.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
+    Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSettingVariableValueInDatasource.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
   End Function
 End Class
 End Namespace

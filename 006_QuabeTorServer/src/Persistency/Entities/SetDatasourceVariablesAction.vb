@@ -105,7 +105,7 @@ Namespace Persistency.Entities
     ''' <returns>Start execution log entry.</returns>
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
       ' The datasource name is the only argument for the message placeholder.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ScopeBeginning, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SettingVariableValuesInDatasource.Message@]", {Me.Datasource.Name})
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SettingVariableValuesInDatasource.Message@]", {Me.Datasource.Name})
     End Function
 
     ''' <summary>
@@ -113,7 +113,7 @@ Namespace Persistency.Entities
     ''' </summary>
     ''' <returns>Finished execution log entry.</returns>
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ScopeEnd, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSettingVariableValuesInDatasource.Message@]", {}, Me.CachedExecutionLogEntryAdditionalInformation)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSettingVariableValuesInDatasource.Message@]", {}, Me.CachedExecutionLogEntryAdditionalInformation)
     End Function
 #End Region
   End Class

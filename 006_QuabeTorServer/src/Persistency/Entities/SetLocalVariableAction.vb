@@ -42,7 +42,7 @@ Namespace Persistency.Entities
     ''' finish entry takes no arguments.
     ''' </summary>
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.DeepIndentNext,
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup,
                                    Data.Notification.NotificationType.Information,
                                    "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SettingLocalVariable.Message@]",
                                    New Localization.LocalizableString() {Me.Name},
@@ -51,7 +51,7 @@ Namespace Persistency.Entities
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.BigIndentBefore,
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup,
                                    Data.Notification.NotificationType.Information,
                                    "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSettingLocalVariable.Message@]",
                                    New Localization.LocalizableString() {},

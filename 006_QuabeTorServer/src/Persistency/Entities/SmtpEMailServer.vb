@@ -71,7 +71,7 @@ Namespace Persistency.Entities
             Select Case Me.SecurityProtocol
                 Case NetworkSecurityProtocol.None
                   .EnableSsl = False
-                Case NetworkSecurityProtocol.SSL3, NetworkSecurityProtocol.TLS12, NetworkSecurityProtocol.TLS13
+                Case NetworkSecurityProtocol.Tls10, NetworkSecurityProtocol.TLS12, NetworkSecurityProtocol.Tls11
                   .EnableSsl = True
             End Select
 
@@ -119,7 +119,7 @@ Namespace Persistency.Entities
               ' plain-text body they are dropped.
               For Each lLinkedResource In pMessage.LinkedResources
 
-                lBodyAsHtmlView.LinkedResources.Add(New LinkedResource(New IO.MemoryStream(lLinkedResource.Content)))
+                lBodyAsHtmlView.LinkedResources.Add(New LinkedResource(New System.IO.MemoryStream(lLinkedResource.Content)))
 
                 With lBodyAsHtmlView.LinkedResources.Last()
 
@@ -139,7 +139,7 @@ Namespace Persistency.Entities
             For Each lAttachment In pMessage.Attachments
 
               ' Attachment streams are owned by the message and released when it is disposed.
-              Call .Attachments.Add(New Attachment(New IO.MemoryStream(lAttachment.Content), lAttachment.Name))
+              Call .Attachments.Add(New Attachment(New System.IO.MemoryStream(lAttachment.Content), lAttachment.Name))
 
             Next
 

@@ -129,7 +129,7 @@ Namespace Persistency.Entities
     ''' </summary>
     ''' <returns>Connection string.</returns>
     Friend Function GetConnectionString() As String
-      Dim lConnectionStringBuilder As New Text.StringBuilder
+      Dim lConnectionStringBuilder As New System.Text.StringBuilder
 
       ' Each setting is written as KEY=value; without quoting or escaping, e.g.
       ' ACCOUNT=a1;DB=D;SCHEMA=S;.
@@ -192,7 +192,7 @@ Namespace Persistency.Entities
       ' The base features come first, and ExternalSqlEngine is added after them.
       lFeatures.AddRange(MyBase.GetFeatures)
 
-      lFeatures.Add(DatasourceFeature.ExternalSqlEngine)
+      lFeatures.Add(DatasourceFeature.SqlQueries)
 
       Return lFeatures.ToArray
     End Function

@@ -49,12 +49,12 @@ Namespace Persistency.Entities
 		End Function
 
 		Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionStart, NotificationType.Info, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.SortingDatasourceObject.Message@]", {DatasourceObject.ObjectId, DatasourceObject.Datasource.Name}, String.Empty, String.Empty)
+			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.SortingDatasourceObject.Message@]", {DatasourceObject.ObjectId, DatasourceObject.Datasource.Name}, String.Empty, String.Empty)
 		End Function
 
 		Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
 			' Unlike the start entry, the finished entry carries no arguments.
-			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.ActionFinished, NotificationType.Info, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedSortingDatasourceObject.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedSortingDatasourceObject.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
 		End Function
 
 	End Class

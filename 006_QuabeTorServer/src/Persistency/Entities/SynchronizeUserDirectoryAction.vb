@@ -93,34 +93,34 @@ Namespace Persistency.Entities
     ''' Indents the log for the whole action; CreateFinishedExecutionLogEntry unindents it again.
     ''' </summary>
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Indent, Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SynchronizingUserDirectory.Message@]", New LocalizableString() {Me.UserDirectory.Name}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SynchronizingUserDirectory.Message@]", New LocalizableString() {Me.UserDirectory.Name}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.UnIndent, Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSynchronizingUserDirectory.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSynchronizingUserDirectory.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     Private Function CreateQueryingUserDirectoryExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Indent, Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.QueryingUserDirectory.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.QueryingUserDirectory.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     Private Function CreateFinishedQueryingUserDirectoryExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.UnIndent, Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedQueryingUserDirectory.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedQueryingUserDirectory.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     Private Function CreateSynchronizingDataExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Indent, Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SynchronizingData.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.SynchronizingData.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     ''' <summary>
     ''' pException must not be Nothing, since its Message is read.
     ''' </summary>
     Private Function CreateUserCouldNotBeDeletedExecutionLogEntry(pName As String, pException As Exception) As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.NoIndent, Notification.NotificationType.Warning, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.UserCouldNotBeDeleted.Message@]", New LocalizableString() {pName}, pException.Message, NotificationSupporter.GetStackTrace(pException))
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.None, Notification.NotificationType.Warning, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.UserCouldNotBeDeleted.Message@]", New LocalizableString() {pName}, pException.Message, NotificationSupporter.GetStackTrace(pException))
     End Function
 
     Private Function CreateFinishedSynchronizingDataExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.UnIndent, Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSynchronizingData.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedSynchronizingData.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     #End Region

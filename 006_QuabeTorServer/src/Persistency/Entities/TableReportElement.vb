@@ -471,7 +471,7 @@ Namespace Persistency.Entities
           ' Rows are removed from the bottom up so that RemoveAt does not shift rows not yet
           ' checked. The second test passes DataHeader and TotalsTopHeader as one combined flag
           ' value.
-          If vDataTable.Rows(vRowIndex).ContainsAnyCell(DataTableCellType.TotalsLeftHeader) OrElse vDataTable.Rows(vRowIndex).ContainsOnlyCells(DataTableCellType.DataHeader Or DataTableCellType.TotalsTopHeader) Then
+          If vDataTable.Rows(vRowIndex).ContainsAnyCell(DataTableCellType.TotalsLeftHeader) OrElse vDataTable.Rows(vRowIndex).ContainsOnlyCells(DataTableCellType.DataTopHeader Or DataTableCellType.TotalsTopHeader) Then
             vDataTable.Rows.RemoveAt(vRowIndex)
           End If
         Next
@@ -544,7 +544,7 @@ Namespace Persistency.Entities
         For Each vRow In vDataTable.Rows
           For Each vCell In vRow.Cells
             If vCell.Type = DataTableCellType.Data OrElse vCell.Type = DataTableCellType.SubTotal OrElse vCell.Type = DataTableCellType.Total Then
-              If vCell.ValueType = DataTableCellValueType.Text AndAlso vCell.Value Is Nothing Then
+              If vCell.ValueType = DataTableCellValueType.Raw AndAlso vCell.Value Is Nothing Then
                 vCell.Value = vNullValue
               End If
             End If
@@ -579,7 +579,7 @@ Namespace Persistency.Entities
             ' Evaluated first for column 1 to see whether the expression yields one value or a
             ' list.
             vColumnWidthsFromExpression = DataTableColumn.EvaluateWidthExpression(ColumnWidth, 1, vDataTable.Columns.Count)
-          Catch vThreadAbortException As Threading.ThreadAbortException
+          Catch vThreadAbortException As System.Threading.ThreadAbortException
             Throw
           Catch ex As Exception
             Throw New Exception("The column width expression '" & ColumnWidth.ToCode & "' could not be evaluated.", ex)
@@ -624,7 +624,7 @@ Namespace Persistency.Entities
 
           Try
             vRowHeightsFromExpression = DataTableRow.EvaluateHeightExpression(RowHeight, vDataTable, 1)
-          Catch vThreadAbortException As Threading.ThreadAbortException
+          Catch vThreadAbortException As System.Threading.ThreadAbortException
             Throw
           Catch ex As Exception
             Throw New Exception("The row height expression '" & RowHeight.ToCode & "' could not be evaluated.", ex)

@@ -97,7 +97,7 @@ Namespace Persistency.Entities
       lSettings.Selector = TableReportElementDataTableCellSettingsCellSelector.Fallback
       lSettings.CellValue = Nothing
       lSettings.StyleApplicationSettings = New DataTableCellStyleApplicationSettings
-      lSettings.StyleApplicationSettings.ApplicationMode = StyleApplicationSettings(Of DataTableCellStyle, GlobalDataTableCellStyle).StyleApplicationMode.KeepOriginal
+      lSettings.StyleApplicationSettings.ApplicationMode = Persistency.Entities.StyleApplicationSettings(Of DataTableCellStyle, GlobalDataTableCellStyle).StyleApplicationMode.KeepOriginal
 
       Return lSettings
     End Function

@@ -308,7 +308,7 @@ Friend Class Task
         ' Each missed execution window becomes its own voided duty, so skipped runs are recorded
         ' rather than dropped.
         For Each lSkippedExecutionDateTime In lNextPlannedExecutionDateTimeUtcResult.SkippedExecutionDateTimes
-          lTaskExecutionDutyGroups.Add(New ExecutionDutyGroup(lExecutionDutyGroupId, New ScheduledTaskExecutionDuty(Me, lExecutionPlan, lSkippedExecutionDateTime, ExecutionDuty.ExecutionDutyContinuationType.VoidedExecutionDueToMissedExecutionWindow, Nothing)))
+          lTaskExecutionDutyGroups.Add(New ExecutionDutyGroup(lExecutionDutyGroupId, New ScheduledTaskExecutionDuty(Me, lExecutionPlan, lSkippedExecutionDateTime, ExecutionDuty.ExecutionDutyContinuationType.Skipped, Nothing)))
         Next
 
         'If the task is ready to execute, create an execution duty
@@ -322,18 +322,18 @@ Friend Class Task
                 For Each lTaskParallelizationJobDetail In TaskParallelizationDetails.FromTask(Me, Nothing).JobDetails
                   ' CShort throws OverflowException above 32767 jobs, and that lands in the Catch
                   ' below like any other failure.
-                  lTaskExecutionDuties.Add(New ScheduledTaskExecutionDuty(Me, lExecutionPlan, lTaskParallelizationJobDetail.ParameterValues, CShort(lTaskParallelizationJobDetail.JobNumber), lNextPlannedExecutionDateTimeUtc, ExecutionDuty.ExecutionDutyContinuationType.None, Nothing))
+                  lTaskExecutionDuties.Add(New ScheduledTaskExecutionDuty(Me, lExecutionPlan, lTaskParallelizationJobDetail.ParameterValues, CShort(lTaskParallelizationJobDetail.JobNumber), lNextPlannedExecutionDateTimeUtc, ExecutionDuty.ExecutionDutyContinuationType.Execute, Nothing))
                 Next
                 lTaskExecutionDutyGroups.Add(New ExecutionDutyGroup(lExecutionDutyGroupId, lTaskExecutionDuties.ToArray))
               Else
-                lTaskExecutionDutyGroups.Add(New ExecutionDutyGroup(lExecutionDutyGroupId, New ScheduledTaskExecutionDuty(Me, lExecutionPlan, lNextPlannedExecutionDateTimeUtc, ExecutionDuty.ExecutionDutyContinuationType.None, Nothing)))
+                lTaskExecutionDutyGroups.Add(New ExecutionDutyGroup(lExecutionDutyGroupId, New ScheduledTaskExecutionDuty(Me, lExecutionPlan, lNextPlannedExecutionDateTimeUtc, ExecutionDuty.ExecutionDutyContinuationType.Execute, Nothing)))
               End If
             End With
           Catch ex As Exception
             ' A failure while building duties becomes a duty that carries the exception, with no
             ' parameter values and job number Short.MinValue, so the remaining plans are still
             ' processed.
-            lTaskExecutionDutyGroups.Add(New ExecutionDutyGroup(lExecutionDutyGroupId, New ScheduledTaskExecutionDuty(Me, lExecutionPlan, New EvaluatedParameterValue() {}, Short.MinValue, lNextPlannedExecutionDateTimeUtc, ExecutionDuty.ExecutionDutyContinuationType.ContinueWithException, ex)))
+            lTaskExecutionDutyGroups.Add(New ExecutionDutyGroup(lExecutionDutyGroupId, New ScheduledTaskExecutionDuty(Me, lExecutionPlan, New EvaluatedParameterValue() {}, Short.MinValue, lNextPlannedExecutionDateTimeUtc, ExecutionDuty.ExecutionDutyContinuationType.Exception, ex)))
           End Try
         End If
       End If
@@ -356,16 +356,16 @@ Friend Class Task
       'If the task is parallelized, create an execution duty for each job
       If Me.EnableParallelization AndAlso lParallelizedJobDetails.JobDetails.Count > 1 Then
         For Each lTaskParallelizationJobDetail In lParallelizedJobDetails.JobDetails
-          lTaskExecutionDuties.Add(New InitiatedTaskExecutionDuty(Me, lTaskParallelizationJobDetail.ParameterValues, CShort(lTaskParallelizationJobDetail.JobNumber), ExecutionDuty.ExecutionDutyContinuationType.None, Nothing))
+          lTaskExecutionDuties.Add(New InitiatedTaskExecutionDuty(Me, lTaskParallelizationJobDetail.ParameterValues, CShort(lTaskParallelizationJobDetail.JobNumber), ExecutionDuty.ExecutionDutyContinuationType.Execute, Nothing))
         Next
         Return New ExecutionDutyGroup(lExecutionDutyGroupId, lTaskExecutionDuties.ToArray)
       Else
-        Return New ExecutionDutyGroup(lExecutionDutyGroupId, New InitiatedTaskExecutionDuty(Me, pParameterValues.ToEvaluatedParameterValues, ExecutionDuty.ExecutionDutyContinuationType.None, Nothing))
+        Return New ExecutionDutyGroup(lExecutionDutyGroupId, New InitiatedTaskExecutionDuty(Me, pParameterValues.ToEvaluatedParameterValues, ExecutionDuty.ExecutionDutyContinuationType.Execute, Nothing))
       End If
     Catch ex As Exception
       ' A failure is returned as a single duty carrying the exception and the supplied values
       ' instead of being thrown.
-      Return New ExecutionDutyGroup(lExecutionDutyGroupId, New InitiatedTaskExecutionDuty(Me, pParameterValues.ToEvaluatedParameterValues, ExecutionDuty.ExecutionDutyContinuationType.ContinueWithException, ex))
+      Return New ExecutionDutyGroup(lExecutionDutyGroupId, New InitiatedTaskExecutionDuty(Me, pParameterValues.ToEvaluatedParameterValues, ExecutionDuty.ExecutionDutyContinuationType.Exception, ex))
     End Try
   End Function
 
@@ -405,8 +405,8 @@ Friend Class Task
   ''' DirectoryBoundaryEnd, and the failure entries use NotSet.
   ''' </summary>
   Private Shared Function CreateExecutingTaskExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.DirectoryBoundaryStart,
-                                 Notification.NotificationType.Notice,
+    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.OpenGroup,
+                                 Data.Notification.NotificationType.Information,
                                  "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(GetType(Task)) & ".Notification.ExecutingTask.Message@]",
                                  New LocalizableString() {},
                                  String.Empty,
@@ -414,8 +414,8 @@ Friend Class Task
   End Function
 
   Private Function CreateTaskExecutionCancelledExecutionLogEntry(pException As Exception) As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.NotSet,
-                                 Notification.NotificationType.Warning,
+    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.None,
+                                 Data.Notification.NotificationType.Warning,
                                  "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(CType(Me, Entity)) & ".Notification.TaskExecutionCancelled.Message@]",
                                  New LocalizableString() {},
                                  BuildAdditionalInformation(pException),
@@ -423,8 +423,8 @@ Friend Class Task
   End Function
 
   Friend Shared Function CreateTaskExecutionStoppedExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.NotSet,
-                                 Notification.NotificationType.Notice,
+    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.None,
+                                 Data.Notification.NotificationType.Information,
                                  "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(GetType(Task)) & ".Notification.TaskExecutionStopped.Message@]",
                                  New LocalizableString() {},
                                  String.Empty,
@@ -432,8 +432,8 @@ Friend Class Task
   End Function
 
   Friend Shared Function CreateTaskExecutionFailedExecutionLogEntry(pException As Exception) As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.NotSet,
-                                 Notification.NotificationType.Error,
+    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.None,
+                                 Data.Notification.NotificationType.Exception,
                                  "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(GetType(Task)) & ".Notification.TaskExecutionFailed.Message@]",
                                  New LocalizableString() {},
                                  BuildAdditionalInformation(pException),
@@ -441,8 +441,8 @@ Friend Class Task
   End Function
 
   Private Function CreateTaskExecutionAbortedExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.NotSet,
-                                 Notification.NotificationType.Error,
+    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.None,
+                                 Data.Notification.NotificationType.Exception,
                                  "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(CType(Me, Entity)) & ".Notification.TaskExecutionAborted.Message@]",
                                  New LocalizableString() {},
                                  String.Empty,
@@ -450,8 +450,8 @@ Friend Class Task
   End Function
 
   Private Function CreateTaskExecutionTimedOutExecutionLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.NotSet,
-                                 Notification.NotificationType.Error,
+    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.None,
+                                 Data.Notification.NotificationType.Exception,
                                  "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(CType(Me, Entity)) & ".Notification.TaskExecutionTimedOut.Message@]",
                                  New LocalizableString() {},
                                  String.Empty,
@@ -459,8 +459,8 @@ Friend Class Task
   End Function
 
   Private Function CreateFinishedExecutingTaskLogEntry() As ExecutionLogEntry
-    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.DirectoryBoundaryEnd,
-                                 Notification.NotificationType.Notice,
+    Return New ExecutionLogEntry(ExecutionLogEntryIndentType.CloseGroup,
+                                 Data.Notification.NotificationType.Information,
                                  "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(CType(Me, Entity)) & ".Notification.FinishedExecutingTask.Message@]",
                                  New LocalizableString() {},
                                  String.Empty,
@@ -569,7 +569,7 @@ Friend Class Task
       End If
       Try
         'Get the number of jobs
-        lNumberOfJobs = DirectCast(pTask.NumberOfParallelizedJobs.Evaluate, Integer)
+        lNumberOfJobs = pTask.NumberOfParallelizedJobs.EvaluateScalar(Of Integer)()
         If lNumberOfJobs <= 0 Then
           Throw New Exception("The 'Number Of Jobs' expression returned a value less than or equal to zero.")
         End If

@@ -196,13 +196,13 @@ Namespace Persistency.Entities
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
 
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.StartAction, Data.Notification.NotificationType.Information, $"[@{ LocalizationSupporter.GetEntityTypeRootNamespace(Me) }.Notification.UploadingContentToAmazonAWSS3.Message@]", {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, $"[@{ LocalizationSupporter.GetEntityTypeRootNamespace(Me) }.Notification.UploadingContentToAmazonAWSS3.Message@]", {}, String.Empty, String.Empty)
 
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
 
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.FinishAction, Data.Notification.NotificationType.Information, $"[@{ LocalizationSupporter.GetEntityTypeRootNamespace(Me) }.Notification.FinishedUploadingContentToAmazonAWSS3.Message@]", {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, $"[@{ LocalizationSupporter.GetEntityTypeRootNamespace(Me) }.Notification.FinishedUploadingContentToAmazonAWSS3.Message@]", {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
 
     End Function
 

@@ -110,11 +110,11 @@ Namespace Persistency.Entities
 
    '-- create the client that will access Box
 
-   BoxSettingsJson = New JsonObject(Nothing)
-   BoxSettingsJson("boxAppSettings") = New JsonObject(Nothing)
+   BoxSettingsJson = New JsonObject()
+   BoxSettingsJson("boxAppSettings") = New JsonObject()
    BoxSettingsJson("boxAppSettings")("clientID") = Me.ClientId
    BoxSettingsJson("boxAppSettings")("clientSecret") = Me.ClientSecret.PlainText
-   BoxSettingsJson("boxAppSettings")("appAuth") = New JsonObject(Nothing)
+   BoxSettingsJson("boxAppSettings")("appAuth") = New JsonObject()
    BoxSettingsJson("boxAppSettings")("appAuth")("publicKeyID") = Me.PublicKeyId
    BoxSettingsJson("boxAppSettings")("appAuth")("privateKey") = Me.PrivateKey.PlainText
    BoxSettingsJson("boxAppSettings")("appAuth")("passphrase") = Me.Passphrase.PlainText
@@ -177,11 +177,11 @@ Namespace Persistency.Entities
   End Sub
 
   Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-   Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Loop, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.UploadingContentToBox.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+   Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.UploadingContentToBox.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
   End Function
 
   Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-   Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.EndLoop, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedUploadingContentToBox.Message@]", New LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
+   Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedUploadingContentToBox.Message@]", New LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
   End Function
 
  End Class

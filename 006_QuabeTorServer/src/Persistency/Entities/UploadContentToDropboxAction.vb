@@ -109,11 +109,11 @@ Namespace Persistency.Entities
   End Function
 
   Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-   Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Loop, Data.Notification.NotificationType.Information, $"[@{GetEntityTypeRootNamespace(Me)}.Notification.UploadingContentToDropbox.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+   Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, $"[@{GetEntityTypeRootNamespace(Me)}.Notification.UploadingContentToDropbox.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
   End Function
 
   Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-   Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.EndLoop, Data.Notification.NotificationType.Information, $"[@{GetEntityTypeRootNamespace(Me)}.Notification.FinishedUploadingContentToDropbox.Message@]", New LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
+   Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, $"[@{GetEntityTypeRootNamespace(Me)}.Notification.FinishedUploadingContentToDropbox.Message@]", New LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
   End Function
 
  End Class

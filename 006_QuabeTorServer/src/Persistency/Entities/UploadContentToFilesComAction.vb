@@ -46,10 +46,10 @@ Namespace Persistency.Entities
     ''' </summary>
     Private Property CachedExecutionLogEntryAdditionalInformation As String
       Get
-        Return TaskExecutionContext.Current.Item("CachedExecutionLogEntryAdditionalInformation")
+        Return TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation")
       End Get
       Set(value As String)
-        TaskExecutionContext.Current.Item("CachedExecutionLogEntryAdditionalInformation") = value
+        TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation") = value
       End Set
     End Property
 
@@ -148,11 +148,11 @@ Namespace Persistency.Entities
     End Sub
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.EncapsulateExitIndent, Data.Notification.NotificationType.Info, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.UploadingContentToFilesCom.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.UploadingContentToFilesCom.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Exit, Data.Notification.NotificationType.Info, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedUploadingContentToFilesCom.Message@]", New LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedUploadingContentToFilesCom.Message@]", New LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
     End Function
 
 #End Region

@@ -127,7 +127,7 @@ Namespace Persistency.Entities
 					Case WebProtocol.SFtp
 						' Thanks to https://www.rebex.net/kb/securing-ftp/#reading-a-private-key-from-file-or-other-stream
 
-						Using vMemoryStream As New IO.MemoryStream(Encoding.UTF8.GetBytes(pPrivateKey))
+						Using vMemoryStream As New System.IO.MemoryStream(Encoding.UTF8.GetBytes(pPrivateKey))
 							' The key text is read as UTF-8 bytes. The account password and the
 							' key's own password are both passed on.
 							SftpClient.Login(pUsername, pPassword, New SshPrivateKey(vMemoryStream, pPrivateKeyPassword))
@@ -166,7 +166,7 @@ Namespace Persistency.Entities
 				EnsureDirectory(pRemoteDirectoryPath)
 
 				' Write the contents to the remote path.
-				Using vMemoryStream As New IO.MemoryStream(pFile.Content)
+				Using vMemoryStream As New System.IO.MemoryStream(pFile.Content)
 					Try
 						Select Case Protocol
 							Case WebProtocol.Ftp
@@ -357,11 +357,11 @@ Namespace Persistency.Entities
 		End Sub
 
 		Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.StartAction, Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.UploadingContentToFtp.Message@]", {Me.Host & ":" & Me.Port.ToString}, String.Empty, String.Empty)
+			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.UploadingContentToFtp.Message@]", {Me.Host & ":" & Me.Port.ToString}, String.Empty, String.Empty)
 		End Function
 
 		Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.FinishAction, Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedUploadingContentToFtp.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
+			Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Notification.NotificationType.Information, "[@" & Localization.LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedUploadingContentToFtp.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
 		End Function
 	End Class
 End Namespace

@@ -58,10 +58,10 @@ Namespace Persistency.Entities
     ''' </summary>
     Private Property CachedExecutionLogEntryAdditionalInformation As String
       Get
-        Return TaskExecutionContext.Current.Item("CachedExecutionLogEntryAdditionalInformation")
+        Return TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation")
       End Get
       Set(value As String)
-        TaskExecutionContext.Current.Item("CachedExecutionLogEntryAdditionalInformation") = value
+        TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation") = value
       End Set
     End Property
 
@@ -146,8 +146,6 @@ Namespace Persistency.Entities
       Dim folderId As String = String.Empty
       Dim existingGoogleFile As GoogleFile = Nothing
       Dim resultGoogleFile As GoogleFile = Nothing
-      ' All reads of the decrypted key and the connector setup happen inside this block.
-      Using PrivateKey.GetPropertyPlainText
         ' Turns literal backslash-n pairs into real line breaks. A key stored on one line with
         ' "\n" escapes thus regains its multi-line form before the connector reads it.
         privateKeyText = PrivateKey.PlainText.Replace("\n", Environment.NewLine)
@@ -180,19 +178,18 @@ Namespace Persistency.Entities
             End If
           End Using
         Next
-      End Using
       ' Set only after every file succeeds. An exception above leaves whatever value the context
       ' already held.
       CachedExecutionLogEntryAdditionalInformation = uploadPaths.ToString()
     End Sub
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.EncapsulateExitIndent, Data.Notification.NotificationType.Info, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.UploadingContentToGoogleDrive.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.UploadingContentToGoogleDrive.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
       ' The cached upload summary becomes the entry's additional information.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.Exit, Data.Notification.NotificationType.Info, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedUploadingContentToGoogleDrive.Message@]", New LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
+      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedUploadingContentToGoogleDrive.Message@]", New LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
     End Function
 
 #End Region

@@ -141,10 +141,10 @@ Friend Class UploadContentToSharePointAction
             ' by CreateFinishedExecutionLogEntry. The key is fixed, so every instance of this
             ' class in the same execution shares one slot. Each upload method writes it only after
             ' its whole loop finishes, so an exception part-way leaves it unset for this upload.
-            Return CStr(TaskExecutionContext.Current.Item("CachedExecutionLogEntryAdditionalInformation"))
+            Return CStr(TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation"))
         End Get
         Set(value As String)
-            TaskExecutionContext.Current.Item("CachedExecutionLogEntryAdditionalInformation") = value
+            TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation") = value
         End Set
     End Property
 
@@ -543,13 +543,13 @@ Friend Class UploadContentToSharePointAction
 #Region "Protected overridden methods"
 
     Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-        Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.IncreaseIndentAfterWrite, Notification.NotificationType.TaskExecutionInformation,
+        Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Notification.NotificationType.Information,
                                      "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.UploadingContentToSharePoint.Message@]",
                                      New LocalizableString() {Me.Url}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-        Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.DecreaseIndentBeforeWrite, Notification.NotificationType.TaskExecutionInformation,
+        Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Notification.NotificationType.Information,
                                      "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedUploadingContentToSharePoint.Message@]",
                                      New LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
     End Function

@@ -444,11 +444,11 @@ Namespace Persistency.Entities
     End Function
 
     Protected Overrides Function CreateStartExecutionLogEntry() As Execution.ExecutionLogEntry
-      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.ChildStart, QuabeTor.Server.Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.MergingReportDocument.Message@]", New LocalizableString() {Me.ReportDocumentName}, String.Empty, String.Empty)
+      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, QuabeTor.Server.Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.MergingReportDocument.Message@]", New LocalizableString() {Me.ReportDocumentName}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function CreateFinishedExecutionLogEntry() As Execution.ExecutionLogEntry
-      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.ChildFinish, QuabeTor.Server.Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedMergingReportDocument.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New Execution.ExecutionLogEntry(Execution.ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, QuabeTor.Server.Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedMergingReportDocument.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     Protected Overrides Function GetReportDocumentCreationMetaInformation() As ReportDocumentCreatingAction.ReportDocumentCreationMetaInformation

@@ -62,7 +62,7 @@ Namespace Persistency.Entities
                 Services.Metrics.Monitoring.Instance.IncrementActionTotal(lPreparationAction.TypeName, ex.GetType.Name)
                 Throw
               End Try
-            Catch tae As Threading.ThreadAbortException ' Avoid processing this exception as handled exceptions by filters or any other reason
+            Catch tae As System.Threading.ThreadAbortException ' Avoid processing this exception as handled exceptions by filters or any other reason
               Throw
             Catch ex As FilterDatasourceFieldAction.CouldNotSetDatasourceFieldFilterException
               If Not Me.FailOnFilterException() Then

@@ -145,15 +145,15 @@ Namespace Persistency.Entities
             ' CreateDirectory creates every missing folder on the path and does nothing if the
             ' folder already exists. Without it, writing to a new folder would fail with
             ' DirectoryNotFoundException.
-            IO.Directory.CreateDirectory(IoSupporter.GetDirectoryPath(vOutputPath))
+            System.IO.Directory.CreateDirectory(IoSupporter.GetDirectoryPath(vOutputPath))
 
             Select Case Me.Mode
                 Case WriteTextFileAction.WriteMode.OverwriteFile
                     ' WriteAllText creates the file or replaces its whole content. AppendAllText
                     ' creates a missing file and otherwise adds to its end.
-                    IO.File.WriteAllText(vOutputPath, vOutputContent, Me.Encoding)
+                    System.IO.File.WriteAllText(vOutputPath, vOutputContent, Me.Encoding)
                 Case WriteTextFileAction.WriteMode.AppendToFile
-                    IO.File.AppendAllText(vOutputPath, vOutputContent, Me.Encoding)
+                    System.IO.File.AppendAllText(vOutputPath, vOutputContent, Me.Encoding)
                 Case Else
             End Select
 
@@ -168,7 +168,7 @@ Namespace Persistency.Entities
         Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
             ' MoreIndent here pairs with LessIndent in the finished entry, so log lines written in
             ' between are nested.
-            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.MoreIndent, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.WritingTextFile.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
+            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.WritingTextFile.Message@]", New LocalizableString() {}, String.Empty, String.Empty)
         End Function
 
         ''' <summary>
@@ -176,7 +176,7 @@ Namespace Persistency.Entities
         ''' </summary>
         ''' <returns>An <see cref="ExecutionLogEntry"/> object.</returns>
         Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.LessIndent, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedWritingTextFile.Message@]", New LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
+            Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, NotificationType.Information, $"[@{LocalizationSupporter.GetEntityTypeRootNamespace(Me)}.Notification.FinishedWritingTextFile.Message@]", New LocalizableString() {}, Me.CachedExecutionLogEntryAdditionalInformation, String.Empty)
         End Function
 
 #End Region

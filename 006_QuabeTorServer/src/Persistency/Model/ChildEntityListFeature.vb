@@ -22,6 +22,11 @@ Public Enum ChildEntityListFeature As Byte
   ''' <remarks></remarks>
   CascadedDeletion
 
+  ''' <summary>
+  ''' The list is read only for the user.
+  ''' </summary>
+  [ReadOnly]
+
 #End Region
 
 End Enum

@@ -222,7 +222,7 @@ Namespace Persistency.Model
           If lConstructorInfo.GetParameters.Count = 0 Then
             ' The compiled delegate creates instances without reflection on each call. The type
             ' must derive from Entity, or Expression.Lambda throws.
-            lRefinementEntity = Expression.Lambda(Of Func(Of Persistency.Model.Entity))(Expression.[New](lConstructorInfo))
+            lRefinementEntity = Expression.Lambda(Of Func(Of Persistency.Entity))(Expression.[New](lConstructorInfo))
             Me._Constructor = lRefinementEntity.Compile
           End If
         Next lConstructorInfo

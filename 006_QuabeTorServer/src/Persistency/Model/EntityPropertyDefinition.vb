@@ -43,7 +43,7 @@ Namespace Persistency.Model
       End If
       ' Every property passed here must carry EntityPropertyAttribute; otherwise the lookup
       ' returns Nothing and reading Features fails.
-      With Reflection.CustomAttributeExtensions.GetCustomAttribute(Of EntityPropertyAttribute)(Me.PropertyInfo)
+      With System.Reflection.CustomAttributeExtensions.GetCustomAttribute(Of EntityPropertyAttribute)(Me.PropertyInfo)
         Me.Features = .Features
       End With
 

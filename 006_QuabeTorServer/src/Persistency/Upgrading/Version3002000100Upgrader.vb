@@ -53,7 +53,7 @@ Namespace Persistency.Upgrading
           ' Every upgraded repository gets a new InstanceConfiguration, with the Enterprise
           ' edition stored as its byte value.
           lInstanceConfiguration = New AbstractRootEntity("InstanceConfiguration")
-          lInstanceConfiguration.SetPropertyValue("Edition", Convert.ToByte(LicensingEdition.Enterprise))
+          lInstanceConfiguration.SetPropertyValue("Edition", Convert.ToByte(Data.Edition.OnPremise))
 
           lRepositoryEntityModel.Persist(lInstanceConfiguration, lRepository)
 
@@ -151,14 +151,14 @@ Namespace Persistency.Upgrading
             ' templates keep their bytes unchanged.
             For Each lTemplate In lWord.GetChildEntityList("Templates").Entities
 
-              Using lDocumentStream As New IO.MemoryStream(lTemplate.GetPropertyValueAs(Of Byte())("Content"))
+              Using lDocumentStream As New System.IO.MemoryStream(lTemplate.GetPropertyValueAs(Of Byte())("Content"))
                 Dim lDocument = New Document(lDocumentStream)
 
                 If lDocument.BuiltInDocumentProperties.Author = "template.author@vendor.example" Then
 
                   lDocument.BuiltInDocumentProperties.Author = String.Empty
 
-                  Using lOutStream As New IO.MemoryStream
+                  Using lOutStream As New System.IO.MemoryStream
                     ' Always written back as Docx.
                     lDocument.Save(lOutStream, Aspose.Words.SaveFormat.Docx)
 
@@ -185,7 +185,7 @@ Namespace Persistency.Upgrading
 
             For Each lTemplate In lExcel.GetChildEntityList("Templates").Entities
 
-              Using lDocumentStream As New IO.MemoryStream(lTemplate.GetPropertyValueAs(Of Byte())("Content"))
+              Using lDocumentStream As New System.IO.MemoryStream(lTemplate.GetPropertyValueAs(Of Byte())("Content"))
                 Dim lDocument = New Workbook(lDocumentStream)
 
                 ' Same author rule as for Word templates, using a workbook loaded from the stored
@@ -194,7 +194,7 @@ Namespace Persistency.Upgrading
 
                   lDocument.BuiltInDocumentProperties.Author = String.Empty
 
-                  Using lOutStream As New IO.MemoryStream
+                  Using lOutStream As New System.IO.MemoryStream
 
                     ' Save template
                     Select Case lDocument.FileFormat
@@ -227,8 +227,8 @@ Namespace Persistency.Upgrading
           ' the blob must read the pairs in this same order.
           For Each lValueTable In lRepository.QueryEntities("ValueTable")
 
-            Using lStream As New IO.MemoryStream
-              Using lWriter As New IO.BinaryWriter(lStream)
+            Using lStream As New System.IO.MemoryStream
+              Using lWriter As New System.IO.BinaryWriter(lStream)
 
                 ' Store object representations(serialized) in one blob
                 For Each lRow In lValueTable.GetChildEntityList("Rows").Entities

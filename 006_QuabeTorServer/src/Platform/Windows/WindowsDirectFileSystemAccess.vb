@@ -27,6 +27,8 @@ Namespace Platform.Windows
       ' be handed back on revert, so Dispose must run on the same thread.
       Dim lValue As IntPtr = Me.PreviousValue
 
+      ' Only Windows has the file system redirection (and the kernel32 entry point).
+      If System.IO.Path.DirectorySeparatorChar <> "\"c Then Return
       Win32Supporter.Wow64DisableWow64FsRedirection(lValue)
       Me.PreviousValue = lValue
     End Sub
@@ -36,6 +38,7 @@ Namespace Platform.Windows
     ''' </summary>
     Public Sub Dispose() Implements System.IDisposable.Dispose
       ' Restores the redirection state saved in the constructor.
+      If System.IO.Path.DirectorySeparatorChar <> "\"c Then Return
       Win32Supporter.Wow64RevertWow64FsRedirection(Me.PreviousValue)
     End Sub
 #End Region

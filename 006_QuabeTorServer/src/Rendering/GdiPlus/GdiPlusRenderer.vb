@@ -97,12 +97,12 @@ Friend Class GdiPlusRenderer
                     'you can only use a NULL screen device for computing pixel-accurate results if you pass NoPadding into MeasureText; 
                     'otherwise, the proper amount of padding (on all four sides of the string) must be taken into account, which we
                     'cannot do without a graphics device
-                    nSize = TextRenderer.MeasureText(pText, pFont, New Drawing.Size(Integer.MaxValue, Integer.MaxValue), TextFormatFlags.NoPrefix Or TextFormatFlags.NoPadding)
+                    nSize = System.Windows.Forms.TextRenderer.MeasureText(pText, pFont, New Drawing.Size(Integer.MaxValue, Integer.MaxValue), System.Windows.Forms.TextFormatFlags.NoPrefix Or System.Windows.Forms.TextFormatFlags.NoPadding)
 
                 Else
 
                     'measure the font against the passed device
-                    nSize = TextRenderer.MeasureText(pDevice, pText, pFont, New Drawing.Size(Integer.MaxValue, Integer.MaxValue), TextFormatFlags.NoPrefix Or TextFormatFlags.NoPadding)
+                    nSize = System.Windows.Forms.TextRenderer.MeasureText(pDevice, pText, pFont, New Drawing.Size(Integer.MaxValue, Integer.MaxValue), System.Windows.Forms.TextFormatFlags.NoPrefix Or System.Windows.Forms.TextFormatFlags.NoPadding)
 
                 End If
 
@@ -720,7 +720,7 @@ Friend Class GdiPlusRenderer
         Dim nColumn As Byte = 0
         Dim nDataBytes As New List(Of Byte)
         Dim nDataByteIndex As Integer = 0
-        Dim nFont As New Font("Arial", 30, FontStyle.Bold)
+        Dim nFont As New Font("Arial", 30, System.Drawing.FontStyle.Bold)
         Dim nPictureDataStringWidth As Integer = Integer.MinValue
 
         'only small amounts of data data can actually be encoded in our vertical bar; enforce a near-
@@ -784,7 +784,7 @@ Friend Class GdiPlusRenderer
                 ' reaches zero, the Font constructor throws.
                 nPictureDataStringWidth = MeasureText(nGraphics, pData, nFont).Width
                 If nPictureDataStringWidth <= 305 Then Exit Do
-                nFont = New Font(nFont.Name, nFont.Size - 1, FontStyle.Bold)
+                nFont = New Font(nFont.Name, nFont.Size - 1, System.Drawing.FontStyle.Bold)
             Loop
 
             'add the text to the picture
@@ -802,7 +802,7 @@ Friend Class GdiPlusRenderer
     ''' them, and DecodeImageData would then read different bytes.
     ''' </summary>
     Friend Overloads Shared Function EncodeImageDataAsByteArrary(ByVal pImage As Image, ByVal pData As String) As Byte()
-        Using nStream As New IO.MemoryStream()
+        Using nStream As New System.IO.MemoryStream()
             EncodeImageData(pImage, pData).Save(nStream, ImageFormat.Bmp)
             Return nStream.ToArray
         End Using

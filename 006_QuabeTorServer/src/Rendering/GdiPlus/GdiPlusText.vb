@@ -60,7 +60,7 @@ Namespace Rendering.GdiPlus
     ''' </summary>
     Friend Function ToPlainText() As String
 
-      Dim lBuilder As New Text.StringBuilder
+      Dim lBuilder As New System.Text.StringBuilder
 
       For Each lLine As GdiPlusTextLine In Me.Lines
         lBuilder.Append(lLine.ToPlainText)

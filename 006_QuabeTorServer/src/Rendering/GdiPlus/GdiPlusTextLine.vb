@@ -34,7 +34,7 @@ Namespace Rendering.GdiPlus
       Dim lItalicCount As Integer = 0
       Dim lStrLen As Integer = 0
 
-      Dim lText As New Text.StringBuilder(pText)
+      Dim lText As New System.Text.StringBuilder(pText)
 
       ' Breaks must already be split off by GdiPlusText.Parse.
       If pText.ToLower.Contains("<br>") Then
@@ -97,7 +97,7 @@ Namespace Rendering.GdiPlus
 
     Friend Function ToPlainText() As String
 
-      Dim lBuilder As New Text.StringBuilder
+      Dim lBuilder As New System.Text.StringBuilder
 
       For Each lPortion In Me.Portions
         lBuilder.Append(lPortion.Text)

@@ -63,16 +63,16 @@ Namespace Rendering.GdiPlus
     ''' <summary>
     ''' Flags are combined, so a portion that is both bold and italic yields Bold Or Italic.
     ''' </summary>
-    Friend ReadOnly Property Style As FontStyle
+    Friend ReadOnly Property Style As System.Drawing.FontStyle
       Get
-        Dim lFontStyle As FontStyle = FontStyle.Regular
+        Dim lFontStyle As System.Drawing.FontStyle = System.Drawing.FontStyle.Regular
 
         If Me.Bold Then
-          lFontStyle = lFontStyle Or FontStyle.Bold
+          lFontStyle = lFontStyle Or System.Drawing.FontStyle.Bold
         End If
 
         If Me.Italic Then
-          lFontStyle = lFontStyle Or FontStyle.Italic
+          lFontStyle = lFontStyle Or System.Drawing.FontStyle.Italic
         End If
 
         Return lFontStyle

@@ -39,20 +39,20 @@ Namespace Services.Api
 
         ''' <exclude/>
         Friend Overrides Sub Initialize()
-            Dim lAssemblies As New List(Of Reflection.Assembly)
+            Dim lAssemblies As New List(Of System.Reflection.Assembly)
 
             ' Collect the executing assembly and the plugin assembly, if any.
-            lAssemblies.Add(Reflection.Assembly.GetExecutingAssembly)
+            lAssemblies.Add(System.Reflection.Assembly.GetExecutingAssembly)
             ' Plugin types are scanned too, so a plugin can add API methods without registration.
             If (Runtime.RuntimeContext.HasPluginAssembly) Then lAssemblies.Add(Runtime.RuntimeContext.PluginAssembly)
 
             ' Build method map.
             Using MethodTypesByName.CreateLock
-                For Each lAssembly As Reflection.Assembly In lAssemblies
+                For Each lAssembly As System.Reflection.Assembly In lAssemblies
                     For Each lType As Type In lAssembly.GetTypes
                         ' Any concrete ApiMethod subclass becomes callable by its type name; there
                         ' is no further opt-in. Only abstract types are skipped.
-                        If (Not lType.IsAbstract AndAlso GetType(Services.Api.Methods.ApiMethod).IsAssignableFrom(lType)) Then
+                        If (Not lType.IsAbstract AndAlso GetType(Services.Api.ApiMethod).IsAssignableFrom(lType)) Then
                             ' Keys are plain class names, so a plugin type sharing a name with a
                             ' built-in method collides here.
                             MethodTypesByName.Add(lType.Name, lType)
@@ -66,12 +66,12 @@ Namespace Services.Api
         Friend Overrides Function PerformAuthorization(pUser As Persistency.Entities.User) As Boolean
             ' The comparison relies on the order of User.Types: Developer and every value above it
             ' pass.
-            Return (pUser.Type >= Persistency.Entities.User.Types.Developer)
+            Return (pUser.Type >= Security.UserType.ApiUser)
         End Function
 
         ''' <exclude/>
         Friend Overrides Function GetResponse(pRequest As Http.HttpRequest) As Http.HttpResponse
-            Dim lApiMethod As Methods.ApiMethod = Nothing
+            Dim lApiMethod As ApiMethod = Nothing
 
             Try
                 ' Check parameter.
@@ -81,7 +81,7 @@ Namespace Services.Api
                 If (Not MethodTypesByName.ContainsKey(pRequest.Parameters("Method"))) Then Throw New Exception($"The method '{pRequest.Parameters("Method")}' does not exist.")
 
                 ' Get method object.
-                lApiMethod = Activator.CreateInstance(MethodTypesByName(pRequest.Parameters("Method")), Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance, Nothing, {pRequest}, Nothing)
+                lApiMethod = Activator.CreateInstance(MethodTypesByName(pRequest.Parameters("Method")), System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance, Nothing, {pRequest}, Nothing)
                 ' The instance is created before the verb check, so a wrong HTTP method still runs
                 ' the constructor but never Execute.
                 If (pRequest.Method <> lApiMethod.RequiredHttpRequestMethod) Then Throw New Exception($"The API method '{pRequest.Parameters("Method")}' requires HTTP method '{lApiMethod.RequiredHttpRequestMethod}'.")

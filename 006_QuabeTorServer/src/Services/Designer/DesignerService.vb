@@ -123,7 +123,7 @@ Namespace Services.Designer
                   Next
                   Return Me.CreateResponse(lCollection)
                 Case "GetDatasourceFieldValues" : Return Me.GetGetDatasourceFieldValuesResponse(InteropContext.DeserializeStructure(Of DatasourceFieldReferenceStructure)(pRequest.Parameters("RequestData")))
-                Case "CreatePreviewCreationDuty" : Return Me.GetCreatePreviewCreationDutyResponse(InteropContext.DeserializeStructure(Of ReportStructure)(pRequest.Parameters("RequestData")), Convert.ToByte(pRequest.Parameters("FileType"), CultureInfo.InvariantCulture))
+                Case "CreatePreviewCreationDuty" : Return Me.GetCreatePreviewCreationDutyResponse(InteropContext.DeserializeStructure(Of ReportStructure)(pRequest.Parameters("RequestData")), Convert.ToByte(pRequest.Parameters("FileType"), CultureInfo.InvariantCulture), pRequest.User)
                 Case "GetPreviewCreationDutyStatus" : Return Me.GetPreviewCreationDutyStatusResponse(New Guid(pRequest.Parameters("Id")))
                 Case "AbortPreviewCreationDuty" : RuntimeContext.ExecutionEngine.AbortDuty(New Guid(pRequest.Parameters("Id"))) : Return Me.CreateSuccessResponse()
                 Case "GetUserThemeContent" : Return Me.CreateResponse(New StringStructure(UiSupporter.GetThemeContent(pRequest.User.ThemeName)))
@@ -191,7 +191,7 @@ Namespace Services.Designer
     Private Function GetGetDatasourceFieldValuesResponse(pDatasourceField As DatasourceFieldReferenceStructure) As HttpResponse
       Dim lResponse As New InteropStructureCollection(Of InteropStructure)
       Using lConnector As DatasourceConnector = RuntimeContext.Repository.QueryEntity(Of Datasource)(pDatasourceField.DatasourceId).CreateConnector(Nothing)
-        For Each lValue In lConnector.GetFieldValues(pDatasourceField.FieldName, DatasourceFieldValueSelector.All)
+        For Each lValue In lConnector.GetFieldValues(pDatasourceField.FieldName, Connectors.DatasourceFieldValueSelector.All)
           If TypeOf lValue Is String Then
             lResponse.Add(New StringStructure(DirectCast(lValue, String)))
           Else
@@ -200,6 +200,17 @@ Namespace Services.Designer
         Next
       End Using
       Return Me.CreateResponse(lResponse)
+    End Function
+
+    ''' <summary>
+    ''' Queues the preview of the sent report as a custom duty of the engine and answers its id,
+    ''' which the status and abort requests name.
+    ''' </summary>
+    Private Function GetCreatePreviewCreationDutyResponse(pReport As ReportStructure, pFileType As Byte, pUser As User) As HttpResponse
+      Dim lReport As Report = DirectCast(InteropConverter.ConvertFromInteropStructure(pReport), Report)
+      Dim lDuty As New ReportPreviewTaskExecutionDuty(lReport.CreatePreviewTask(CType(pFileType, Io.FileType)), pUser)
+      RuntimeContext.ExecutionEngine.AddCustomDutyGroup(New ExecutionDutyGroup(lDuty.Id.ToString, lDuty))
+      Return Me.CreateResponse(New GuidStructure(lDuty.Id))
     End Function
 
     Private Function GetPreviewCreationDutyStatusResponse(pId As Guid) As HttpResponse

@@ -49,7 +49,7 @@ Namespace Services.Designer
             If (Not pRequest.Parameters.ContainsKey("token")) Then Throw New Exception($"Bad Request.")
 
             ' Get report document.
-            lContent = Server.Services.Designer.HttpDownloadCache.GetAndRemoveContent(pRequest.Parameters("token"))
+            lContent = Server.HttpDownloadCache.GetAndRemoveContent(pRequest.Parameters("token"))
 
             ' GetAndRemoveContent removes the entry, so each token works once. A repeated or
             ' unknown token gets this HTML message instead of a file.

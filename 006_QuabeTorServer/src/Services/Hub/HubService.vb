@@ -66,7 +66,7 @@ Namespace Services.Hub
 
       ' A workspace is offered based on the same alerting, report, task and library permissions
       ' that drive the hub menu items.
-      Return pUser.PerformWorkspaceAuthorization({DatasourceAuthorization.DatasourcePermission.UseAlerting}, {ReportAuthorization.ReportPermission.Request, ReportAuthorization.ReportPermission.Subscribe}, {TaskAuthorization.TaskPermission.Execute_Clean}, {WorkspaceAuthorization.WorkspacePermission.ViewLibrary})
+      Return pUser.PerformWorkspaceAuthorization({DatasourceAuthorization.DatasourcePermission.UseAlerting}, {ReportAuthorization.ReportPermission.Request, ReportAuthorization.ReportPermission.Subscribe}, {TaskAuthorization.TaskPermission.Execute}, {WorkspaceAuthorization.WorkspacePermission.ViewLibrary})
 
     End Function
 

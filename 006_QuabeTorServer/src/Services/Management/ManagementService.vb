@@ -22,7 +22,7 @@ Namespace Services.Management
 
     Friend Shared ReadOnly Property Designer64BitDownloadId As Guid = New Guid("00000000-0000-0000-0000-000000000001")
 
-    Friend Shared ReadOnly Property EntityWindowManager As EntityWindowManager = New EntityWindowManager
+    Friend Shared ReadOnly Property EntityWindowManager As Ui.EntityWindowManager = New Ui.EntityWindowManager
 
     ''' <summary>
     ''' API users are always refused and administrators always admitted; anyone else needs at least

@@ -51,7 +51,7 @@ Friend Class PrometheusMetricsTrackingProvider
   Private ComputerInfo As Microsoft.VisualBasic.Devices.ComputerInfo = Nothing
 
   Private ReadOnly m_RepositoryFileInfoLock As New Object
-  Private RepositoryFileInfo As IO.FileInfo = Nothing
+  Private RepositoryFileInfo As System.IO.FileInfo = Nothing
   ''' <summary>
   ''' Captured when the provider is constructed, so the uptime gauge counts from then, not from
   ''' process start.
@@ -93,7 +93,7 @@ Friend Class PrometheusMetricsTrackingProvider
 
     ComputerInfo = New Microsoft.VisualBasic.Devices.ComputerInfo
 
-    RepositoryFileInfo = New IO.FileInfo(pRepositoryFilePath)
+    RepositoryFileInfo = New System.IO.FileInfo(pRepositoryFilePath)
 
     Counter_mad_qix_call_total = Prometheus.Metrics.CreateCounter("mad_qix_call_total", "Number of QIX API calls made.", {"method", "status"})
 
@@ -331,8 +331,8 @@ Friend Class PrometheusMetricsTrackingProvider
 
     ' Network drives are skipped. Each drive has its own Try, so one unreadable drive does not
     ' stop the others from being reported.
-    For Each lDrive As IO.DriveInfo In IO.DriveInfo.GetDrives
-      If Not lDrive.DriveType = IO.DriveType.Network Then
+    For Each lDrive As System.IO.DriveInfo In System.IO.DriveInfo.GetDrives
+      If Not lDrive.DriveType = System.IO.DriveType.Network Then
         Try ' gives error for .CD drive with no CD in it
           Gauge_mad_os_drive_bytes.WithLabels(lDrive.Name, lDrive.VolumeLabel, "AvailableFreeSpace").Set(lDrive.AvailableFreeSpace)
           Gauge_mad_os_drive_bytes.WithLabels(lDrive.Name, lDrive.VolumeLabel, "TotalSize").Set(lDrive.TotalSize)

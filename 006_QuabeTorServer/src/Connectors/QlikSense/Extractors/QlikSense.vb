@@ -196,7 +196,7 @@ Namespace Connectors.QlikSense.Extractors
                   QsDataTableCellType.SubTotal
                   ' Numbers and dates are right-aligned. Any other value, Nothing, or a value that
                   ' is not Normal is left-aligned.
-                  If pCell.Value IsNot Nothing AndAlso pCell.ValueType = DataTableCellValueType.Normal Then
+                  If pCell.Value IsNot Nothing AndAlso pCell.ValueType = DataTableCellValueType.Raw Then
                     If TypeSupporter.IsOfNumericType(pCell.Value) OrElse TypeOf (pCell.Value) Is Date Then
                       .HorizontalContentAlignment.SetValue(HorizontalContentAlignment.Right)
                     Else
@@ -547,7 +547,7 @@ Namespace Connectors.QlikSense.Extractors
           ' Only objects that have a custom extractor, other than the default one, are rendered
           ' again and drawn over the captured sheet. All other objects stay as they were captured.
           Dim vQueryResult = AppConnector.QueryExtractorTypeInformation(Cell.Name, GetType(Graphic), GetType(QlikSenseGraphicExtractor))
-          If vQueryResult.ResultType = DatasourceConnector.ExtractorTypeQueryResultType.Custom AndAlso
+          If vQueryResult.ResultType = DatasourceConnector.ExtractorTypeQueryResultType.Success AndAlso
             Not QlikSenseDefaultGraphicExtractor.IsDefaultExtractor(vQueryResult.TypeInformation) Then
             ' The size is divided by ZoomFactor because the zoom is passed separately. Each object
             ' is always extracted with its title shown and with no parameters.

@@ -74,7 +74,7 @@ Namespace Connectors.QlikSense.Extractors
         lContainerObjectWith,
         lContainerObjectHeight,
         ZoomFactor,
-        DatasourceObjectGraphicExtractor.DatasourceObjectTitleExtractionMode.Default,
+        DatasourceObjectGraphicExtractor.DatasourceObjectTitleExtractionMode.KeepOriginal,
         New Data.NamedValueCollection()
       )
 

@@ -225,7 +225,7 @@ Namespace Connectors.QlikSense.Extractors
                 ' no extra columns.
                 For Each dataTableCell As Data.DataTableCell In resultDataTable.Rows.First().Cells
 
-                    resultDataTable.Columns.Add(New Data.DataTableColumn(Data.DataTableColumnWidthType.Auto))
+                    resultDataTable.Columns.Add(New Data.DataTableColumn(Data.DataTableColumnWidthType.Automatic))
 
                 Next dataTableCell
 

@@ -169,7 +169,7 @@ Namespace Connectors.QlikSense.Extractors
                     Else
                         ' Columns are created only from the non-null cells of the first row. Each
                         ' column width is the cell's "width" (0 if absent), used as a weight.
-                        If lDataTable.Rows.Count = 1 Then lDataTable.Columns.Add(New DataTableColumn(DataTableColumnWidthType.Weighted,
+                        If lDataTable.Rows.Count = 1 Then lDataTable.Columns.Add(New DataTableColumn(DataTableColumnWidthType.PercentageFromExpression,
                                                                                                  Persistency.Entities.Expression.FromConstant(lCellNode.GetInt32("width", 0))))
                         ' The index passed on is the count of cells already in the row, filler
                         ' cells included. For example, the third entry gets index 2.

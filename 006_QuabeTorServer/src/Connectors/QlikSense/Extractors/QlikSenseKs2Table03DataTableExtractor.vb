@@ -60,7 +60,7 @@ Namespace Connectors.QlikSense.Extractors
                 lColumn.SetAutomaticWidth()
             Next
 
-            With pTable.First
+            With pTable.Rows.First
 
                 .Cells(2).Value = String.Empty
                 .Cells(3).Value = lCustomTitle1
@@ -98,7 +98,7 @@ Namespace Connectors.QlikSense.Extractors
                 ' Row 0 is the header, so the count excludes it. For example, 24 body rows with a
                 ' maximum of 20 drops the last 4. The calculations run first, so removed rows were
                 ' also computed.
-                pTable.Rows.Remove(pTable.Last)
+                pTable.Rows.Remove(pTable.Rows.Last)
             End While
 
 		End Sub
@@ -151,7 +151,7 @@ Namespace Connectors.QlikSense.Extractors
             For Each lRow In pTable.Rows
                 ' Compares the whole lower-cased display value of column 0 with "l", so "L"
                 ' matches but "list" does not.
-                If lRow.First.GetDisplayValue.ToLower = "l"c Then 'just the list lines
+                If lRow.Cells.First.GetDisplayValue.ToLower = "l"c Then 'just the list lines
                     For Each lDataTableCell In lRow.Cells
                         With lDataTableCell.Style
                             'the top border of legenda rows
@@ -178,7 +178,7 @@ Namespace Connectors.QlikSense.Extractors
 
             'now the total rows
             For Each lRow In pTable.Rows
-                If lRow.First.GetDisplayValue.ToLower = "t"c Then 'just the total row
+                If lRow.Cells.First.GetDisplayValue.ToLower = "t"c Then 'just the total row
                     For Each lDataTableCell In lRow.Cells
                         With lDataTableCell.Style
                             'the standard bolding
@@ -197,7 +197,7 @@ Namespace Connectors.QlikSense.Extractors
             Next
 
             'apply the title alignment
-            For Each lDataTableCell In pTable.First.Cells
+            For Each lDataTableCell In pTable.Rows.First.Cells
                 lDataTableCell.Style.HorizontalContentAlignment.SetValue(lTitleAlignment)
             Next
 
@@ -253,7 +253,7 @@ Namespace Connectors.QlikSense.Extractors
                 For Each lCell As Data.DataTableCell In pTable.Rows(i).Cells
                     ' Checks the types set during extraction. The type pass below runs later and
                     ' overwrites them for t and l rows.
-                    If lCell.Type = Data.DataTableCellType.LeftHeader Then
+                    If lCell.Type = Data.DataTableCellType.DataLeftHeader Then
                         lCell.Style.FontName.SetValue(lBodyFontName)
 
                         If i = 1 Then 'we do not want bolding and percentages to be overruled by the first title row
@@ -270,7 +270,7 @@ Namespace Connectors.QlikSense.Extractors
                 ' Each insert shifts later columns right, so stepping by 2 puts a 10-pixel spacer
                 ' after every column from 2 to 9. The ten columns become seventeen, with spacers
                 ' at 3, 5, ..., 15.
-                pTable.InsertColumn(i, New Data.DataTableColumn(Data.DataTableColumnWidthType.Pixels, Persistency.Entities.Expression.FromConstant(10)))
+                pTable.InsertColumn(i, New Data.DataTableColumn(Data.DataTableColumnWidthType.PixelsFromExpression, Persistency.Entities.Expression.FromConstant(10)))
 
                 '...and apply the separator style
                 For Each lRow As Data.DataTableRow In pTable.Rows
@@ -282,19 +282,19 @@ Namespace Connectors.QlikSense.Extractors
 
             'apply the types
             For Each lRow In pTable.Rows
-                Select Case lRow.First.GetDisplayValue.ToLower
+                Select Case lRow.Cells.First.GetDisplayValue.ToLower
                     Case "t"c 'total row
                         For Each lDataTableCell In lRow.Cells
                             lDataTableCell.Type = Data.DataTableCellType.SubTotal
                         Next
 
-                        lRow.First.Type = Data.DataTableCellType.SubTotalsLeftHeader
+                        lRow.Cells.First.Type = Data.DataTableCellType.SubTotalsLeftHeader
                     Case "l"c 'legenda/list row
                         For Each lDataTableCell In lRow.Cells
                             lDataTableCell.Type = Data.DataTableCellType.Data
                         Next
 
-                        lRow.First.Type = Data.DataTableCellType.DataLeftHeader
+                        lRow.Cells.First.Type = Data.DataTableCellType.DataLeftHeader
                     Case Else
                         'undefined
                 End Select
@@ -311,15 +311,15 @@ Namespace Connectors.QlikSense.Extractors
             ' The band row gets one cell per title cell so both rows have the same column count.
             ' Values and padding are cleared and the font size is set to 1, leaving a 5-pixel
             ' strip.
-            For i As Integer = 0 To pTable.First.Cells.Count - 1
+            For i As Integer = 0 To pTable.Rows.First.Cells.Count - 1
                 Dim lTopTitleRow As Data.DataTableRow = pTable.Rows(1)
 
-                lTopTitleRow.Cells.Add(pTable.First.Cells(i).GetCopy)
+                lTopTitleRow.Cells.Add(pTable.Rows.First.Cells(i).GetCopy)
 
                 lTopTitleRow.HeightType = Data.DataTableRowHeightType.PixelsFromExpression
                 lTopTitleRow.HeightExpression = Persistency.Entities.Expression.FromConstant(5)
 
-                With lTopTitleRow.Last
+                With lTopTitleRow.Cells.Last
                     .Type = Data.DataTableCellType.DataTopHeader
                     .Style.FontSize.SetValue(1)
                     .Style.TopPadding.SetValue(0)
@@ -390,17 +390,17 @@ Namespace Connectors.QlikSense.Extractors
             End With
 
             'merge the first row collumns and the second row columns
-            pTable.First.Cells(8).MergeHorizontally = True
-            pTable.First.Cells(8).MergedCellCount = 3
-            pTable.First.Cells(8).HorizontallyMergedCellsContentAlignment = lTitleAlignment
+            pTable.Rows.First.Cells(8).MergeHorizontally = True
+            pTable.Rows.First.Cells(8).MergedCellCount = 3
+            pTable.Rows.First.Cells(8).HorizontallyMergedCellsContentAlignment = lTitleAlignment
 
             pTable.Rows(1).Cells(8).MergeHorizontally = True
             pTable.Rows(1).Cells(8).MergedCellCount = 3
             pTable.Rows(1).Cells(8).HorizontallyMergedCellsContentAlignment = lTitleAlignment
 
-            pTable.First.Cells(12).MergeHorizontally = True
-            pTable.First.Cells(12).MergedCellCount = 3
-            pTable.First.Cells(12).HorizontallyMergedCellsContentAlignment = lTitleAlignment
+            pTable.Rows.First.Cells(12).MergeHorizontally = True
+            pTable.Rows.First.Cells(12).MergedCellCount = 3
+            pTable.Rows.First.Cells(12).HorizontallyMergedCellsContentAlignment = lTitleAlignment
 
             pTable.Rows(1).Cells(12).MergeHorizontally = True
             pTable.Rows(1).Cells(12).MergedCellCount = 3

@@ -35,7 +35,7 @@ Namespace Connectors.QlikSense.Extractors
       Dim lChildObjectY As Integer = Integer.MinValue
       Dim lChildObjectWidth As Integer = Integer.MinValue
       Dim lChildObjectHeight As Integer = Integer.MinValue
-      Dim lLayout As Model.QsContainerLayout = Visualization.Layout
+      Dim lLayout As Model.QsVisualizationLayout = Visualization.Layout
       Dim lPaddingTop As Integer = 0
       Dim lPaddingLeft As Integer = 0
       Dim lChildTabGraphic As Data.Graphic = Nothing
@@ -91,7 +91,7 @@ Namespace Connectors.QlikSense.Extractors
                        lChildObjectWidth,
                        lChildObjectHeight,
                        ZoomFactor,
-                       DatasourceObjectGraphicExtractor.DatasourceObjectTitleExtractionMode.Default,
+                       DatasourceObjectGraphicExtractor.DatasourceObjectTitleExtractionMode.KeepOriginal,
                        New Data.NamedValueCollection()
                      )
             ' Child positions are unzoomed page pixels, so they are scaled by ZoomFactor to fit

@@ -101,7 +101,7 @@ Namespace Connectors.QlikSense.Extractors
             cell.ValueType = DataTableCellValueType.Raw
           Else
             Select Case pQsCell.Dimension.UrlPosition
-              Case QsUrlPosition.CellValue
+              Case QsUrlPosition.Dimension
                 ' The label set on the dimension is shown, and the cell's own text becomes the
                 ' link target.
                 cell.Value = pQsCell.Dimension.HyperlinkLabel
@@ -637,7 +637,7 @@ Namespace Connectors.QlikSense.Extractors
       If rowHeight < 24 Then rowHeight = 24
       For Each row In pTable.GetBodyRows
         ' Rows with no cells, or only Empty cells, keep their default height.
-        If row.Cells.Count <> 0 AndAlso Not row.ContainsOnlyCells(DataTableCellType.Empty) Then
+        If row.Cells.Count <> 0 AndAlso Not row.ContainsOnlyCells(DataTableCellType.Filler) Then
           row.HeightType = DataTableRowHeightType.PixelsFromExpression
           row.HeightExpression = Persistency.Entities.Expression.FromConstant(rowHeight)
           For Each cell In row.Cells

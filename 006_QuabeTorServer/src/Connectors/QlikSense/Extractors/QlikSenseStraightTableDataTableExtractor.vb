@@ -82,7 +82,7 @@ Namespace Connectors.QlikSense.Extractors
                     lCellResult.ValueType = Data.DataTableCellValueType.Raw
                 Else
                     Select Case pQsCell.Dimension.UrlPosition
-                        Case QsUrlPosition.Data
+                        Case QsUrlPosition.Dimension
                             ' Here the cell text itself is the URL, and the dimension's
                             ' HyperlinkLabel is shown in its place.
                             lCellResult.Value = pQsCell.Dimension.HyperlinkLabel
@@ -511,7 +511,7 @@ Namespace Connectors.QlikSense.Extractors
             lExtractedRowHeight = 9 + Me.Visualization.Theme.RowHeight * (1.33D * Math.Max(Me.Visualization.Theme.MeasureFontSize, Me.Visualization.Theme.DimensionFontSize))
             For Each lDataRow In pTable.GetBodyRows
                 ' Rows with no cells, or with only empty cells, keep their default height.
-                If lDataRow.Cells.Count <> 0 AndAlso Not lDataRow.ContainsOnlyCells(Data.DataTableCellType.Empty) Then
+                If lDataRow.Cells.Count <> 0 AndAlso Not lDataRow.ContainsOnlyCells(Data.DataTableCellType.Filler) Then
                     lDataRow.HeightType = Data.DataTableRowHeightType.PixelsFromExpression
                     lDataRow.HeightExpression = Persistency.Entities.Expression.FromConstant(lExtractedRowHeight)
 

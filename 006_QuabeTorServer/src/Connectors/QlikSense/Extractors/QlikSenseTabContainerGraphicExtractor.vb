@@ -73,7 +73,7 @@ Namespace Connectors.QlikSense.Extractors
                                                                 lTabcontainerObjectWith,
                                                                 lTabcontainerObjectHeight,
                                                                 ZoomFactor,
-                                                                DatasourceObjectGraphicExtractor.DatasourceObjectTitleExtractionMode.Default,
+                                                                DatasourceObjectGraphicExtractor.DatasourceObjectTitleExtractionMode.KeepOriginal,
                                                                 New Data.NamedValueCollection()
                                                             )
 

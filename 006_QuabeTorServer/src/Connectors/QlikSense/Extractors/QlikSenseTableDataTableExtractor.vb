@@ -70,7 +70,7 @@ Namespace Connectors.QlikSense.Extractors
                     lDataTableCell.ValueType = DataTableCellValueType.Raw
                 Else
                     Select Case pQsCell.Dimension.UrlPosition
-                        Case QsUrlPosition.Label 'Qui pQsCell.Value.Text contiene l'url dell'hyperlink
+                        Case QsUrlPosition.Dimension 'Qui pQsCell.Value.Text contiene l'url dell'hyperlink
                             ' With an empty label, the url text from the base extraction stays as
                             ' the visible value.
                             If pQsCell.Dimension.HyperlinkLabel <> String.Empty Then
@@ -197,7 +197,7 @@ Namespace Connectors.QlikSense.Extractors
                         Case QsTextAlignment.Auto
                             ' Numeric and date raw values align right. Text, hyperlinks, images
                             ' and nulls align left.
-                            If pCell.Type <> DataTableCellType.Header Then
+                            If pCell.Type <> DataTableCellType.DataTopHeader Then
                                 If pCell.Value IsNot Nothing AndAlso pCell.ValueType = DataTableCellValueType.Raw Then
                                     If TypeSupporter.IsOfNumericType(pCell.Value) OrElse TypeOf pCell.Value Is Date Then
                                         .HorizontalContentAlignment.SetValue(HorizontalContentAlignment.Right)
@@ -223,7 +223,7 @@ Namespace Connectors.QlikSense.Extractors
                 End If
             End With
 
-            If pCell.Type = DataTableCellType.Header OrElse pCell.Type = DataTableCellType.Total Then
+            If pCell.Type = DataTableCellType.DataTopHeader OrElse pCell.Type = DataTableCellType.Total Then
                 pCell.Style.VerticalContentAlignment.SetValue(VerticalContentAlignment.Middle)
             Else
                 pCell.Style.VerticalContentAlignment.SetValue(VerticalContentAlignment.Top)
@@ -232,7 +232,7 @@ Namespace Connectors.QlikSense.Extractors
             'Eventuale acquisizione dello stile utente predefinito della grafica (estensione https://github.com/qlik-oss/sense-themes)
             With pCell.Style
                 Select Case pCell.Type
-                    Case DataTableCellType.Header
+                    Case DataTableCellType.DataTopHeader
                         If Visualization.Theme.HasHeaderFontSize = True Then
                             ' CByte needs a theme font size between 0 and 255; it rounds
                             ' fractions.
@@ -243,7 +243,7 @@ Namespace Connectors.QlikSense.Extractors
                             .TextColor.SetValue(Visualization.Theme.HeaderTextColor)
                         End If
 
-                    Case DataTableCellType.Data, DataTableCellType.DrillDown
+                    Case DataTableCellType.Data, DataTableCellType.Filler
                         If Visualization.Theme.HasDataFontSize = True Then
                             .FontSize.SetValue(CByte(Visualization.Theme.DataFontSize))
                         End If
@@ -258,7 +258,7 @@ Namespace Connectors.QlikSense.Extractors
 
             'Acquisizione della proprietà "A capo automatico"
             With pCell.Style
-                If pCell.Type = DataTableCellType.Header Then
+                If pCell.Type = DataTableCellType.DataTopHeader Then
                     .WrapText.SetValue(Visualization.WrapTextInHeaderCells)
                 Else
                     .WrapText.SetValue(Visualization.WrapTextInBodyCells)
@@ -444,7 +444,7 @@ Namespace Connectors.QlikSense.Extractors
 
             For Each lDetailRow As DataTableRow In pTable.GetBodyRows
                 ' Skipped rows keep their default height type, and their images are not rescaled.
-                If lDetailRow.Cells.Count = 0 OrElse lDetailRow.ContainsOnlyCells(DataTableCellType.DrillDown) = True Then
+                If lDetailRow.Cells.Count = 0 OrElse lDetailRow.ContainsOnlyCells(DataTableCellType.Filler) = True Then
                     Continue For 'Non vengono gestite righe vuote o righe che contengono solo cella per il drilldown
                 End If
 

@@ -128,7 +128,7 @@ Namespace Connectors.QlikSense.Extractors
       pCell.Style.VerticalContentAlignment.SetValue(Me.GetEffectiveVerticalContentAlignment(pQsCell))
 
       Select Case pQsCell.Type
-        Case QsCellType.HeaderSingleValue, QsCellType.HeaderValue1, QsCellType.HeaderValue2
+        Case QsCellType.TopHeader, QsCellType.DataTopHeader, QsCellType.TotalsTopHeader
           ' Header padding is fixed at 10 and ignores the body padding setting.
           pCell.Style.TopPadding.SetValue(10)
           pCell.Style.BottomPadding.SetValue(10)
@@ -365,7 +365,7 @@ Namespace Connectors.QlikSense.Extractors
       Dim vColor As Color = Color.Empty
 
       Select Case pCell.Type
-        Case QsCellType.HeaderSingleValue, QsCellType.HeaderValue1, QsCellType.HeaderValue2
+        Case QsCellType.TopHeader, QsCellType.DataTopHeader, QsCellType.TotalsTopHeader
           If pCell.Measure IsNot Nothing Then
             ' A measure's own header text color overrides the visualization default only when it
             ' is not empty.
@@ -374,7 +374,7 @@ Namespace Connectors.QlikSense.Extractors
           End If
           Return Me.Visualization.DefaultTopHeaderTextColor
 
-        Case QsCellType.Value, QsCellType.SubtotalValue, QsCellType.TotalValue
+        Case QsCellType.Data, QsCellType.SubTotal, QsCellType.Total
           ' Red for negative values takes priority over the attribute text color.
           If Not Double.IsNaN(pCell.Value.Number) AndAlso pCell.Value.Number < 0 AndAlso Me.GetMeasure(pCell).ApplyRedTextColorForNegativeValues Then
             Return Color.Red
@@ -398,9 +398,9 @@ Namespace Connectors.QlikSense.Extractors
       Dim vColor As Color = Color.Empty
 
       Select Case pCell.Type
-        Case QsCellType.HeaderSingleValue, QsCellType.HeaderValue1, QsCellType.HeaderValue2
+        Case QsCellType.TopHeader, QsCellType.DataTopHeader, QsCellType.TotalsTopHeader
           Return Me.Visualization.DefaultTopHeaderBackgroundColor
-        Case QsCellType.Value, QsCellType.SubtotalValue, QsCellType.TotalValue
+        Case QsCellType.Data, QsCellType.SubTotal, QsCellType.Total
           If pCell.Attributes.Count >= 1 Then
             vColor = QsAppConnector.ConvertToColor(pCell.Attributes.GetAttribute(0))
             If Not vColor.IsEmpty Then Return vColor
@@ -415,7 +415,7 @@ Namespace Connectors.QlikSense.Extractors
     Private Function GetEffectiveTextSize(pCell As QsCell) As Integer
 
       Select Case pCell.Type
-        Case QsCellType.HeaderSingleValue, QsCellType.HeaderValue1, QsCellType.HeaderValue2
+        Case QsCellType.TopHeader, QsCellType.DataTopHeader, QsCellType.TotalsTopHeader
           Return Me.Visualization.TopHeaderTextSize
 
         Case Else
@@ -426,10 +426,10 @@ Namespace Connectors.QlikSense.Extractors
     Private Function GetEffectiveHorizontalContentAlignment(pCell As QsCell) As HorizontalContentAlignment
 
       Select Case pCell.Type
-        Case QsCellType.HeaderSingleValue, QsCellType.HeaderValue1, QsCellType.HeaderValue2
+        Case QsCellType.TopHeader, QsCellType.DataTopHeader, QsCellType.TotalsTopHeader
           Return ConvertToHorizontalContentAlignment(Me.Visualization.TopHeaderTextAlignment)
 
-        Case QsCellType.Dimension1, QsCellType.Dimension2, QsCellType.DimensionHierarchy
+        Case QsCellType.DataLeftHeader, QsCellType.SubTotalsLeftHeader, QsCellType.TotalsLeftHeader
           Return HorizontalContentAlignment.Left
 
         Case Else
@@ -441,7 +441,7 @@ Namespace Connectors.QlikSense.Extractors
     Private Function GetEffectiveVerticalContentAlignment(pCell As QsCell) As VCA
 
       Select Case pCell.Type
-        Case QsCellType.HeaderSingleValue, QsCellType.HeaderValue1, QsCellType.HeaderValue2
+        Case QsCellType.TopHeader, QsCellType.DataTopHeader, QsCellType.TotalsTopHeader
           Return ConvertToVerticalContentAlignment(Me.Visualization.TopHeaderVerticalTextAlignment)
 
         Case Else

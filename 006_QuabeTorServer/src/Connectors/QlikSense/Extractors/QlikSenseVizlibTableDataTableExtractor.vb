@@ -140,14 +140,14 @@ Friend Class QlikSenseVizlibTableDataTableExtractor: Inherits QlikSenseDataTable
             For Each lRow As DataTableRow In pTable.GetBodyRows
                 ' Only rows made entirely of body text cells are sized here. Rows holding totals
                 ' are handled by the next step.
-                If lRow.ContainsOnlyCells(DataTableCellType.BodyText) Then
+                If lRow.ContainsOnlyCells(DataTableCellType.Data) Then
                     lRow.HeightType = DataTableRowHeightType.PixelsFromExpression
                     lRow.HeightExpression = Expression.FromConstant(lCustomRowHeight)
                 End If
             Next
         Else
             For Each lRow As DataTableRow In pTable.GetBodyRows
-                If lRow.ContainsOnlyCells(DataTableCellType.BodyText) Then
+                If lRow.ContainsOnlyCells(DataTableCellType.Data) Then
                     lRow.HeightType = DataTableRowHeightType.Automatic
                 End If
             Next

@@ -356,7 +356,7 @@ Friend Class QsApp
     For Each lParam In pConstructorParameters
       lConstructorParameterValues.Add(lParam)
     Next
-    lEngineObject = CType(lEngineObjectType.GetConstructor(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, lConstructorParameterTypes.ToArray, Nothing).Invoke(lConstructorParameterValues.ToArray), QsEngineObject)
+    lEngineObject = CType(lEngineObjectType.GetConstructor(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic, Nothing, lConstructorParameterTypes.ToArray, Nothing).Invoke(lConstructorParameterValues.ToArray), QsEngineObject)
 
     'Register, return
     EngineObjects.Add(lEngineObject)
@@ -622,7 +622,7 @@ Friend Class QsApp
         lRpcReconnectAttempt += 1
         Try
           LogWriter.WriteWarning($"Starting attempt {lRpcReconnectAttempt} to re-establish connection after {lDelaySeconds}s delay.")
-          Threading.Thread.Sleep(TimeSpan.FromSeconds(lDelaySeconds))
+          System.Threading.Thread.Sleep(TimeSpan.FromSeconds(lDelaySeconds))
           EstablishRpcConnection()
           ' The browser belongs to the old engine session, so it is replaced after the new
           ' connection is open.
@@ -672,7 +672,7 @@ Friend Class QsApp
       Try
         lResponse = RpcConnection.Send(pRequest, pTimeout)
         Exit Do
-      Catch ex As Threading.ThreadAbortException
+      Catch ex As System.Threading.ThreadAbortException
         ' Listed ahead of the other handler so thread aborts are never handled as connection
         ' errors.
         Throw
@@ -723,7 +723,7 @@ Friend Class QsApp
       RpcReconnectActionManager.Clear()
       RpcConnection.Dispose()
       WebBrowser.Dispose()
-    Catch ex As Threading.ThreadAbortException
+    Catch ex As System.Threading.ThreadAbortException
       Throw
     Catch lEx As Exception
       Diagnostics.Debugger.Break()

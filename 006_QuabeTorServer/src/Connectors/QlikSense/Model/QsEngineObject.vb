@@ -26,7 +26,7 @@ Namespace Connectors.QlikSense.Model
       End Get
     End Property
 
-    Friend ReadOnly Property TypeIdentifier As String
+    Friend ReadOnly Property TypeIdentifier As String Implements IQsEngineObject.TypeIdentifier
       Get
         Return _TypeIdentifier
       End Get

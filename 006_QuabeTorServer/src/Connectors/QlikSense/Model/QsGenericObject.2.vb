@@ -99,7 +99,7 @@ Namespace Connectors.QlikSense.Model
                                 ' FromJsonObject(QsApp, RpcMessage, JsonObject). Inherited static
                                 ' methods are not found with these flags, and then GetMethod
                                 ' returns Nothing.
-                                _Result = _Type.GetMethod("FromJsonObject", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, New Object() {pApp, pInstantiationMessage, pObject})
+                                _Result = _Type.GetMethod("FromJsonObject", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Static).Invoke(Nothing, New Object() {pApp, pInstantiationMessage, pObject})
                             End If
                             Return _Result
 

@@ -56,7 +56,7 @@ Friend MustInherit Class QsGenericObject(Of TLayout As IQsGenericObjectLayout)
         Dim lJsonObject = Me.App.SendRpcRequest(New Json.Rpc.JsonRpcRequest(Me.Handle, "GetLayout")).Result.GetObject("qLayout")
         ' Only non-public instance constructors are searched, so a public constructor on the
         ' layout type is never found.
-        Dim lConstructors = lLayoutType.GetConstructors(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Dim lConstructors = lLayoutType.GetConstructors(System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.NonPublic)
         For Each lConstructor In lConstructors
           Dim lParameters = lConstructor.GetParameters()
           ' A match takes exactly two parameters: the first checked with

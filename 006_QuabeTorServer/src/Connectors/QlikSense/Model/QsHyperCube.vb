@@ -482,11 +482,11 @@ Namespace Connectors.QlikSense.Model
 			''' Do not re-use this in the production code.</remarks>
 			Public Sub DUMPLEFTROWS(pPostfix As String)
 
-				Dim tSb As New Text.StringBuilder
-				Dim tColumn As Text.StringBuilder
+				Dim tSb As New System.Text.StringBuilder
+				Dim tColumn As System.Text.StringBuilder
 
 				For Each tHeaderRow In LeftHeaderRows
-					tColumn = New Text.StringBuilder
+					tColumn = New System.Text.StringBuilder
 					For Each tHeaderColumn In tHeaderRow
 						tColumn.Append((tHeaderColumn.Id & ": '" & tHeaderColumn.Text & "' #" & tHeaderColumn.Number.ToString & "# (" & tHeaderColumn.Type.ToString & ")").PadRight(70))
 					Next
@@ -504,14 +504,14 @@ Namespace Connectors.QlikSense.Model
 			''' <remarks>This method has been implemented for debugging the PivotStructure only.
 			''' Do not re-use this in the production code.</remarks>
 			Public Sub DUMPTOPCOLUMNS()
-				Dim tRow As Text.StringBuilder
+				Dim tRow As System.Text.StringBuilder
 
 				If TopHeaderColumns.Count = 0 Then
 					Exit Sub
 				End If
 
 				For tColumnCounter As Integer = 0 To TopHeaderColumns.First.Count - 1
-					tRow = New Text.StringBuilder
+					tRow = New System.Text.StringBuilder
 					For Each tColumn In TopHeaderColumns
 						tRow.Append((tColumn(tColumnCounter).Text & " (" & tColumn(tColumnCounter).Type.ToString & ")").PadRight(25))
 					Next

@@ -30,13 +30,13 @@ Namespace Connectors.QlikSense.Model
 
             'Add the Info block
             vDefinition("qInfo") = New JsonObject()
-            vDefinition.GetObject("qInfo").SetString("qId", Guid.NewGuid.ToString())
-            vDefinition.GetObject("qInfo").SetString("qType", "ListObject")
+            vDefinition.GetObject("qInfo").SetPropertyValue("qId", Guid.NewGuid.ToString())
+            vDefinition.GetObject("qInfo").SetPropertyValue("qType", "ListObject")
 
             'Add the qListObjectDef block
             vDefinition("qListObjectDef") = New JsonObject()
             ' "$" is the engine's default selection state.
-            vDefinition.GetObject("qListObjectDef").SetString("qStateName", "$")
+            vDefinition.GetObject("qListObjectDef").SetPropertyValue("qStateName", "$")
 
             vDefinition.GetObject("qListObjectDef")("qDef") = New JsonObject()
             vDefinition.GetObject("qListObjectDef").GetObject("qDef")("qFieldDefs") = New JsonArray()
@@ -122,7 +122,7 @@ Namespace Connectors.QlikSense.Model
         ''' </summary>
         Private Function GetData(pPages As IEnumerable(Of QsNxPage)) As IEnumerable(Of IEnumerable(Of QsNxCell))
             Dim vValues As New List(Of QsNxCell)
-            Dim vResultChunk As New List(Of Collections.ObjectModel.ReadOnlyCollection(Of QsNxCell))
+            Dim vResultChunk As New List(Of System.Collections.ObjectModel.ReadOnlyCollection(Of QsNxCell))
 
             'Handle the pages in chunks. Each chunk is as large as possible, but returns less than
             'the maximum amount of data allowed.
@@ -146,14 +146,14 @@ Namespace Connectors.QlikSense.Model
                         Next 'Every dimension value in a row
 
                         vResultChunk.Add(
-                            New Collections.ObjectModel.ReadOnlyCollection(Of QsNxCell)(vValues)
+                            New System.Collections.ObjectModel.ReadOnlyCollection(Of QsNxCell)(vValues)
                         )
                     Next 'Every row
                 Next 'Every page in chunk of pages
 
             Next '!!! Every chunk: We don't 'yield' a chunk directly, but accumulate data within a chunk to be returned altogether
 
-            Return New Collections.ObjectModel.ReadOnlyCollection(Of Collections.ObjectModel.ReadOnlyCollection(Of QsNxCell))(vResultChunk)
+            Return New System.Collections.ObjectModel.ReadOnlyCollection(Of System.Collections.ObjectModel.ReadOnlyCollection(Of QsNxCell))(vResultChunk)
 
         End Function
 

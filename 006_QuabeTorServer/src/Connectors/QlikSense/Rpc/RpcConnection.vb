@@ -279,7 +279,7 @@ Namespace Connectors.QlikSense.Rpc
                         Return New RpcConnectionResetResult(pRequestContinue:=False)
                     End If
 
-                    Threading.Thread.Sleep(Me.ResetSettings.TimeBeforeRetry)
+                    System.Threading.Thread.Sleep(Me.ResetSettings.TimeBeforeRetry)
                     Continue Do
                 End Try
 
@@ -314,9 +314,9 @@ Namespace Connectors.QlikSense.Rpc
         ''' </summary>
         Private Function PerformAuthentication(ByVal pUrl As String) As String
 
-            Dim parameters As Http.FormUrlEncodedContent = Nothing
+            Dim parameters As System.Net.Http.FormUrlEncodedContent = Nothing
 
-            parameters = New Http.FormUrlEncodedContent(New KeyValuePair(Of String, String)() {
+            parameters = New System.Net.Http.FormUrlEncodedContent(New KeyValuePair(Of String, String)() {
                                                         New KeyValuePair(Of String, String)("username", Me.Credentials.UserName),
                                                         New KeyValuePair(Of String, String)("pwd", Me.Credentials.Password)})
 
@@ -538,7 +538,7 @@ Namespace Connectors.QlikSense.Rpc
 
                 Try
                     Me.Socket.CloseAsync(WebSocketCloseStatus.NormalClosure, String.Empty, CancellationToken.None).Wait(TimeSpan.FromSeconds(5))
-                Catch ex As Threading.ThreadAbortException
+                Catch ex As System.Threading.ThreadAbortException
                     Throw
                 Catch ex As Exception
                 End Try

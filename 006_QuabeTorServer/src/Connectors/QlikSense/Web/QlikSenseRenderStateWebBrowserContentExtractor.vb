@@ -26,7 +26,7 @@ Namespace Connectors.QlikSense.Web
             ' through unchanged.
             Try
                 View.LoadUrl(Options.Url)
-            Catch ex As Threading.ThreadAbortException
+            Catch ex As System.Threading.ThreadAbortException
                 Throw
             Catch ex As TimeoutException
                 Throw New Global.QuabeTor.Server.Web.WebBrowserContentExtractionTimeoutException()
@@ -41,7 +41,7 @@ Namespace Connectors.QlikSense.Web
             ' Splits WaitTime into 100 ms sleeps, rounded with CInt: 1,234 ms gives 12 sleeps.
             ' Anything under 50 ms gives none.
             For i As Integer = 1 To CInt(WaitTime.TotalMilliseconds / 100)
-                Threading.Thread.Sleep(TimeSpan.FromMilliseconds(100))
+                System.Threading.Thread.Sleep(TimeSpan.FromMilliseconds(100))
             Next
 
             Debugging.DebuggingContext.DumpHtml("QlikSenseExtractor_PostWaitTime", View.GetHtmlCode())
@@ -74,7 +74,7 @@ Namespace Connectors.QlikSense.Web
                     End If
                 Next
 
-                Threading.Thread.Sleep(100)
+                System.Threading.Thread.Sleep(100)
             Loop
 
 RENDERED:

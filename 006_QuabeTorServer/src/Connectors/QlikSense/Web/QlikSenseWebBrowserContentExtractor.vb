@@ -65,7 +65,7 @@ Namespace Connectors.QlikSense.Web
             ' ThreadAbortException and all other exceptions propagate unchanged.
             Try
                 Me.View.LoadUrl(Me.Options.Url)
-            Catch ex As Threading.ThreadAbortException
+            Catch ex As System.Threading.ThreadAbortException
                 Throw
             Catch ex As TimeoutException
                 Throw New QuabeTor.Server.Web.WebBrowserContentExtractionTimeoutException(Me.Options.Url)
@@ -115,7 +115,7 @@ Namespace Connectors.QlikSense.Web
             ' ms gives CInt(12.5) = 12 sleeps (1200 ms), and 1350 ms gives 14. A zero or negative
             ' WaitTime does not sleep at all.
             For lIndex As Integer = 1 To CInt(Me.WaitTime.TotalMilliseconds / 100)
-                Threading.Thread.Sleep(TimeSpan.FromMilliseconds(100))
+                System.Threading.Thread.Sleep(TimeSpan.FromMilliseconds(100))
             Next
 
             Logging.EnhancedTaskExecutionLogger.Instance.Write(FeatureFlags.FeatureFlagService.Instance.EnhancedImageCaptureLogging,
@@ -157,11 +157,11 @@ Namespace Connectors.QlikSense.Web
                 ElseIf (lSpinnerElement.SourceNode.HasClass("ng-hide")) Then
                     Exit While
                 Else
-                    Threading.Thread.Sleep(100)
+                    System.Threading.Thread.Sleep(100)
                 End If
             End While
 
-            Threading.Thread.Sleep(100)
+            System.Threading.Thread.Sleep(100)
 
             If (Runtime.RuntimeContext.IsDebugModeEnabled) Then
                 QuabeTor.Server.Debugging.DebuggingContext.DumpHtml("QlikSenseExtractor_SpinnerDisappeared", Me.View.GetHtmlCode())
@@ -207,7 +207,7 @@ Namespace Connectors.QlikSense.Web
                 Next
 
                 lSw2.Stop()
-                Threading.Thread.Sleep(100)
+                System.Threading.Thread.Sleep(100)
             End While
 
             Logging.EnhancedTaskExecutionLogger.Instance.Write(FeatureFlags.FeatureFlagService.Instance.EnhancedImageCaptureLogging,
@@ -226,7 +226,7 @@ Namespace Connectors.QlikSense.Web
                 If (Me.WaitForRenderedEvaluator Is Nothing) OrElse (Me.WaitForRenderedEvaluator.Invoke(Me.View)) Then
                     Exit While
                 Else
-                    Threading.Thread.Sleep(100)
+                    System.Threading.Thread.Sleep(100)
                 End If
             End While
 
@@ -256,7 +256,7 @@ Namespace Connectors.QlikSense.Web
             lImage2 = Me.View.GetImage()
 
             While (True)
-                Threading.Thread.Sleep(500)
+                System.Threading.Thread.Sleep(500)
 
                 lImage1 = Me.View.GetImage()
 
@@ -347,7 +347,7 @@ Namespace Connectors.QlikSense.Web
                     Exit While
                 End If
 
-                Threading.Thread.Sleep(100)
+                System.Threading.Thread.Sleep(100)
             End While
 
             If (Runtime.RuntimeContext.IsDebugModeEnabled) Then

@@ -232,7 +232,7 @@ Friend Class PowerBiConnector
         Return ConvertToMadDataTable(myReturnValue)
     End Function
 
-    Friend Overrides Function EvaluateDaxOrDmvDatasourceExpression(pDaxOrDmvQuery As String, Optional pReturnValueType As Integer = EvaluateDaxOrDmvDatasourceExpressionReturnValueType.Single) As Object
+    Friend Overrides Function EvaluateDaxOrDmvDatasourceExpression(pDaxOrDmvQuery As String, Optional pReturnValueType As Integer = EvaluateDaxOrDmvDatasourceExpressionReturnValueType.Scalar) As Object
 
         Dim myReturnValueType As EvaluateDaxOrDmvDatasourceExpressionReturnValueType = pReturnValueType
         Dim myDataTable As DataTable = QueryDataTableInternal(False, pDaxOrDmvQuery)
@@ -242,7 +242,7 @@ Friend Class PowerBiConnector
 
         ' Single mode returns the first cell of the first row. With no rows or no columns it
         ' returns Nothing, not an exception.
-        If myReturnValueType = EvaluateDaxOrDmvDatasourceExpressionReturnValueType.Single Then
+        If myReturnValueType = EvaluateDaxOrDmvDatasourceExpressionReturnValueType.Scalar Then
 
             If myDataTable.Rows.Count = 0 Then
                 Return Nothing 'found no rows! return Nothing
@@ -252,7 +252,7 @@ Friend Class PowerBiConnector
 
             Return myDataTable.Rows(0).Item(0)
 
-        ElseIf pReturnValueType = EvaluateDaxOrDmvDatasourceExpressionReturnValueType.Row Then
+        ElseIf pReturnValueType = EvaluateDaxOrDmvDatasourceExpressionReturnValueType.ListOfSimpleRows Then
 
             Dim myReturnValues As New List(Of Object)
 
@@ -266,7 +266,7 @@ Friend Class PowerBiConnector
 
             Return myReturnValues
 
-        ElseIf pReturnValueType = EvaluateDaxOrDmvDatasourceExpressionReturnValueType.SingleColumn Then
+        ElseIf pReturnValueType = EvaluateDaxOrDmvDatasourceExpressionReturnValueType.ListFromSingleColumn Then
 
 
             ' SingleColumn mode requires exactly one column. Zero rows give an empty list.

@@ -30,7 +30,7 @@ Namespace Services.Api.Methods
         ''' Executes the API method.
         ''' </summary>
         ''' <returns>Returns the execution result.</returns>
-        Friend Overrides Function Execute() As Interop.IInteropObject
+        Friend Overrides Function Execute() As QuabeTor.Interop.IInteropObject
             Dim lSourceReport As Report = Nothing
             Dim lTargetReport As Report = Nothing
             Dim lTargetWorkspace As Workspace = Nothing

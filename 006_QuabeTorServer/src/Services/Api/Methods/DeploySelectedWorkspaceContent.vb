@@ -32,11 +32,11 @@ Namespace Services.Api.Methods
         ''' Executes the API method.
         ''' </summary>
         ''' <returns>Returns the execution result.</returns>
-        Friend Overrides Function Execute() As Interop.IInteropObject
+        Friend Overrides Function Execute() As QuabeTor.Interop.IInteropObject
             Dim lWorkspaceId As Guid = Guid.Empty
             Dim lEntityIds As New List(Of Guid)
             Dim lEntities As New List(Of WorkspaceEntity)
-            Dim lResult As New Interop.LocalizedDeploymentResultStructure
+            Dim lResult As New QuabeTor.Interop.LocalizedDeploymentResultStructure
             Dim lBmServerHost As String = String.Empty
             Dim lBmServerAccessKey As String = String.Empty
             Dim lBmServerPort As Short = Int16.MinValue

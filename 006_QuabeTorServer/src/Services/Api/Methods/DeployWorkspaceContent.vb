@@ -33,7 +33,7 @@ Namespace Services.Api.Methods
         ''' Executes the API method.
         ''' </summary>
         ''' <returns>Returns the execution result.</returns>
-        Friend Overrides Function Execute() As Interop.IInteropObject
+        Friend Overrides Function Execute() As QuabeTor.Interop.IInteropObject
             Dim lName As String = String.Empty
             Dim lDeploymentProfile As DeploymentProfile = Nothing
             Dim lDeploymentConfiguration As DeploymentConfiguration = Nothing
@@ -42,7 +42,7 @@ Namespace Services.Api.Methods
             Dim lWorkspace As Workspace = Nothing
             Dim lWorkspaceId As Guid = Guid.Empty
             Dim lEntities As New List(Of WorkspaceEntity)
-            Dim lResult As New Interop.LocalizedDeploymentResultStructure
+            Dim lResult As New QuabeTor.Interop.LocalizedDeploymentResultStructure
 
             '**************
             'Validate parameters

@@ -28,7 +28,7 @@ Namespace Services.Api.Methods
         ''' Executes the API method.
         ''' </summary>
         ''' <returns>Returns the execution result.</returns>
-        Friend Overrides Function Execute() As Interop.IInteropObject
+        Friend Overrides Function Execute() As QuabeTor.Interop.IInteropObject
             'Validate parameters
             ValidateParameters(Api.ApiMethod.ParameterValidationType.All, {"Id"})
 

@@ -30,8 +30,8 @@ Namespace Services.Api.Methods
         ''' Executes the API method.
         ''' </summary>
         ''' <returns>Returns the execution result.</returns>
-        Friend Overrides Function Execute() As Interop.IInteropObject
-            Dim lResult As Interop.IInteropObject
+        Friend Overrides Function Execute() As QuabeTor.Interop.IInteropObject
+            Dim lResult As QuabeTor.Interop.IInteropObject
             Dim lValue As Object = Nothing
 
             '**************
@@ -54,10 +54,10 @@ Namespace Services.Api.Methods
             'Convert result
             If TypeOf lValue Is String Then
                 'String
-                lResult = New Interop.StringStructure(lValue.ToString)
+                lResult = New QuabeTor.Interop.StringStructure(lValue.ToString)
             Else
                 'Number
-                lResult = New Interop.DoubleStructure(Convert.ToDouble(lValue))
+                lResult = New QuabeTor.Interop.DoubleStructure(Convert.ToDouble(lValue))
             End If
 
             Return lResult

@@ -64,11 +64,11 @@ Namespace Services.Api.Methods
       Do
         vRequest = CType(RuntimeContext.Repository.QueryEntity(Of Persistency.Entities.Request)(vRequest.Id), ExecuteTaskRequest)
         If vRequest.HasBeenProcessed = True Then Exit Do
-        Threading.Thread.Sleep(TimeSpan.FromSeconds(1))
+        System.Threading.Thread.Sleep(TimeSpan.FromSeconds(1))
       Loop
 
       Return InteropConverter.ConvertToInteropStructure(RuntimeContext.Repository.QueryEntities(Of PastRequestedTaskExecution)(
-        New EntityPropertyQueryCondition(NameOf(EntityContracts.PastRequestedTaskExecution.Request), EntityPropertyQueryOperator.Equals, vRequest)
+        New EntityPropertyQueryCondition(NameOf(Persistency.Entities.PastRequestedTaskExecution.Request), EntityPropertyQueryOperator.Equals, vRequest)
       ).First)
     End Function
 

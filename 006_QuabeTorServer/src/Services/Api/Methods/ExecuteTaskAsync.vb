@@ -58,7 +58,7 @@ Namespace Services.Api.Methods
 
 			lExecuteTaskRequest = New ExecuteTaskRequest()
 			lExecuteTaskRequest.Task = lTask
-			lExecuteTaskRequest.User = Me.ServiceRequestContext.User
+			lExecuteTaskRequest.User = ServiceRequestContext.User
 			lExecuteTaskRequest.Origin = Persistency.Entities.Request.RequestOrigin.ApiService
 			lExecuteTaskRequest.PlannedExecutionDateTimeUtc = CType(lPlannedExecutionDateTime, NeutralDateTime)
 			lExecuteTaskRequest.HasBeenProcessed = False
@@ -70,7 +70,7 @@ Namespace Services.Api.Methods
 			' On a failed persist the result structure is returned instead of a GuidStructure, so
 			' callers must check which one arrived.
 			If (Not lRepositoryOperationResult.Success) Then
-				Return InteropConverter.ConvertRepositoryOperationResultToInteropStructure(lRepositoryOperationResult)
+				Return Interop.InteropConverter.ConvertRepositoryOperationResultToInteropStructure(lRepositoryOperationResult)
 			End If
 
 			Return New GuidStructure(lExecuteTaskRequest.Id)

@@ -17,7 +17,7 @@ Namespace Services.Api.Methods
 		''' user.
 		''' </summary>
 		Friend Overrides Function Execute() As IInteropObject
-			Return InteropConverter.ConvertToInteropStructure(Me.ServiceRequestContext.User)
+			Return InteropConverter.ConvertToInteropStructure(ServiceRequestContext.User)
 		End Function
 
 		Friend Overrides ReadOnly Property RequiredHttpRequestMethod() As String

@@ -19,7 +19,7 @@ Namespace Services.Api.Methods
       Dim vQueryConditions As New List(Of EntityQueryCondition)
       Dim vAuthorizations As New InteropStructureCollection(Of AuthorizationStructure)
 
-      AddWorkspaceFilterCondition(vQueryConditions, NameOf(EntityContracts.Authorization.Workspace))
+      AddWorkspaceFilterCondition(vQueryConditions, NameOf(Persistency.Entities.Authorization.Workspace))
 
       For Each vAuthorization As Persistency.Entities.Authorization In RuntimeContext.Repository.QueryEntities(Of Persistency.Entities.Authorization)(vQueryConditions.ToArray)
         vAuthorizations.Add(InteropConverter.ConvertToInteropStructure(vAuthorization))

@@ -29,11 +29,11 @@ Namespace Services.Api.Methods
         ''' Executes the API method.
         ''' </summary>
         ''' <returns>Returns the execution result.</returns>
-        Friend Overrides Function Execute() As Interop.IInteropObject
+        Friend Overrides Function Execute() As QuabeTor.Interop.IInteropObject
             ' All conditions go into one query. The workspace filter and the optional name pattern
             ' must both match.
             Dim lQueryConditions As New List(Of EntityQueryCondition)
-            Dim lConnections As Interop.InteropStructureCollection(Of Interop.ConnectionStructure) = New Interop.InteropStructureCollection(Of Interop.ConnectionStructure)
+            Dim lConnections As QuabeTor.Interop.InteropStructureCollection(Of QuabeTor.Interop.ConnectionStructure) = New QuabeTor.Interop.InteropStructureCollection(Of QuabeTor.Interop.ConnectionStructure)
 
             '**************
             'Add general connections query conditions

@@ -52,7 +52,7 @@ Namespace Services.Api.Methods
 
           vResult.ReportDocument = New ReportDocumentStructure With {
             .Content = vZipArchive.GetContent,
-            .FileType = FileType.Zip,
+            .FileType = Io.FileType.ZipFile,
             .Title = vRequest.ZipFileName
           }
         End If

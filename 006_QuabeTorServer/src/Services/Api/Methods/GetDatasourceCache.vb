@@ -22,7 +22,7 @@ Namespace Services.Api.Methods
       ValidateParameters(ParameterValidationType.All, "DatasourceId")
 
       vDatasourceCaches = RuntimeContext.Repository.QueryEntities(Of DatasourceCache)(
-        New EntityPropertyQueryCondition(NameOf(EntityContracts.DatasourceCache.Datasource), EntityPropertyQueryOperator.Equals, New Guid(Request.Parameters("DatasourceId")))
+        New EntityPropertyQueryCondition(NameOf(Persistency.Entities.DatasourceCache.Datasource), EntityPropertyQueryOperator.Equals, New Guid(Request.Parameters("DatasourceId")))
       )
       If vDatasourceCaches.Count = 0 Then Throw New Exception($"A datasource cache for the datasource with ID '{Request.Parameters("DatasourceId")}' does not exist.")
 

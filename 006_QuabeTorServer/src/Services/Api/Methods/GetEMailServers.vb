@@ -20,7 +20,7 @@ Namespace Services.Api.Methods
       Dim vEMailServers As New InteropStructureCollection(Of EMailServerStructure)
 
       If Request.Parameters.ContainsKey("NamePattern") = True Then
-        vQueryConditions.Add(New EntityPropertyQueryCondition(NameOf(EntityContracts.EMailServer.Name), EntityPropertyQueryOperator.MatchRegularExpressionPattern, Request.Parameters("NamePattern")))
+        vQueryConditions.Add(New EntityPropertyQueryCondition(NameOf(Persistency.Entities.EMailServer.Name), EntityPropertyQueryOperator.MatchRegularExpressionPattern, Request.Parameters("NamePattern")))
       End If
 
       For Each vEMailServer As Persistency.Entities.EMailServer In RuntimeContext.Repository.QueryEntities(Of Persistency.Entities.EMailServer)(vQueryConditions.ToArray)

@@ -24,7 +24,7 @@ Namespace Services.Api.Methods
 
         For Each vReference As Persistency.EntityReference In vReport.GetReferences
           If TypeOf vReference.ReferencedEntity Is Datasource _
-             AndAlso vReference.ReferencedEntity.CastAs(Of Datasource).HasFeatures(DatasourceFeature.Impersonation) = True Then
+             AndAlso vReference.ReferencedEntity.CastAs(Of Datasource).HasFeatures(Persistency.Entities.DatasourceFeature.Impersonation) = True Then
             If vDatasourceIds.Contains(vReference.ReferencedEntity.Id.ToString) = False Then vDatasourceIds.Add(vReference.ReferencedEntity.Id.ToString)
           End If
         Next
@@ -33,7 +33,7 @@ Namespace Services.Api.Methods
 
       ElseIf Request.Parameters.ContainsKey("DatasourceId") = True Then
         vDatasource = RuntimeContext.Repository.QueryEntity(Of Datasource)(New Guid(Request.Parameters("DatasourceId")))
-        If vDatasource.HasFeatures(DatasourceFeature.Impersonation) = True Then
+        If vDatasource.HasFeatures(Persistency.Entities.DatasourceFeature.Impersonation) = True Then
           Return New StringStructure(vDatasource.Id.ToString)
         Else
           Return New StringStructure(String.Empty)

@@ -25,7 +25,7 @@ Namespace Services.Api.Methods
 
       Dim vDatasources As EntityList(Of Persistency.Entities.QlikSenseAppDatasource) =
         RuntimeContext.Repository.QueryEntities(Of Persistency.Entities.QlikSenseAppDatasource)(
-          New EntityPropertyQueryCondition(NameOf(EntityContracts.QlikSenseAppDatasource.Id), EntityPropertyQueryOperator.Equals, New Guid(Request.Parameters("DatasourceId")))
+          New EntityPropertyQueryCondition(NameOf(Persistency.Entities.QlikSenseAppDatasource.Id), EntityPropertyQueryOperator.Equals, New Guid(Request.Parameters("DatasourceId")))
         )
       If vDatasources.Count = 0 Then Throw New Exception($"A Qlik Sense datasource with ID '{Request.Parameters("DatasourceId")}' does not exist.")
       vDatasource = vDatasources.Item(0)

@@ -54,7 +54,7 @@ Namespace Services.Api.Methods
             RequestId = New Guid(Request.Parameters("RequestId"))
             ' Running duties are checked first. A request that is still executing therefore
             ' reports its live status rather than any stored record.
-            For Each ExecutionDutyStatus In ExecutionEngine.GetStatus.DutyStatuses
+            For Each ExecutionDutyStatus In RuntimeContext.ExecutionEngine.GetStatus.DutyStatuses
 
                 ' The type test must come before CastAs. AndAlso skips the cast for duties of any
                 ' other type.
@@ -68,7 +68,7 @@ Namespace Services.Api.Methods
 
             ' Stored history is searched only when no live duty matches the request.
             PastRequestedTaskExecution = RuntimeContext.Repository.QueryEntities(Of PastRequestedTaskExecution) _
-                (New EntityPropertyQueryCondition(NameOf(PastRequestedTaskExecution.Request), EntityPropertyQueryOperator.Equals, RequestId)).FirstOrDefault
+                (New EntityPropertyQueryCondition(NameOf(Persistency.Entities.PastRequestedTaskExecution.Request), EntityPropertyQueryOperator.Equals, RequestId)).FirstOrDefault
 
             If (PastRequestedTaskExecution IsNot Nothing) Then
 
@@ -78,7 +78,7 @@ Namespace Services.Api.Methods
 
                 ' An unknown RequestId yields status Undefined instead of an exception, unlike the
                 ' single-entity Get methods, which throw on a missing Id.
-                Return New ExecutionStatusStructure With {.Status = ExecutionStatus.Undefined}
+                Return New ExecutionStatusStructure With {.Status = ExecutionStatus.NotStarted}
 
             End If
 

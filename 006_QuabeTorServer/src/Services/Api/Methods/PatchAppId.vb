@@ -26,8 +26,8 @@ Namespace Services.Api.Methods
         ''' Executes the API method.
         ''' </summary>
         ''' <returns>Returns the execution result.</returns>
-        Friend Overrides Function Execute() As Interop.IInteropObject
-            Dim lResult As Interop.IInteropObject
+        Friend Overrides Function Execute() As QuabeTor.Interop.IInteropObject
+            Dim lResult As QuabeTor.Interop.IInteropObject
             Dim lDatasource As Persistency.Entities.Datasource = Nothing
 
             '**************
@@ -49,15 +49,15 @@ Namespace Services.Api.Methods
             If TypeOf lDatasource Is Persistency.Entities.QlikSenseDesktopAppDatasource Then
                 DirectCast(lDatasource, Persistency.Entities.QlikSenseDesktopAppDatasource).AppId = Request.Parameters("AppId")
                 Runtime.RuntimeContext.Repository.PersistEntity(lDatasource)
-                lResult = New Interop.SuccessStructure
+                lResult = New QuabeTor.Interop.SuccessStructure
             ElseIf TypeOf lDatasource Is Persistency.Entities.QlikSenseSaasAppDatasource Then
                 DirectCast(lDatasource, Persistency.Entities.QlikSenseSaasAppDatasource).AppId = Request.Parameters("AppId")
                 Runtime.RuntimeContext.Repository.PersistEntity(lDatasource)
-                lResult = New Interop.SuccessStructure
+                lResult = New QuabeTor.Interop.SuccessStructure
             ElseIf TypeOf lDatasource Is Persistency.Entities.QlikSenseServerAppDatasource Then
                 DirectCast(lDatasource, Persistency.Entities.QlikSenseServerAppDatasource).AppId = Request.Parameters("AppId")
                 Runtime.RuntimeContext.Repository.PersistEntity(lDatasource)
-                lResult = New Interop.SuccessStructure
+                lResult = New QuabeTor.Interop.SuccessStructure
             Else
                 ' No change is persisted for other datasource types.
                 Throw New Exception("An app ID can only be patched for Qlik Sense datasources.")

@@ -31,11 +31,11 @@ Namespace Services.Api.Methods
         ''' Executes the API method.
         ''' </summary>
         ''' <returns>Returns the execution result.</returns>
-        Friend Overrides Function Execute() As Interop.IInteropObject
+        Friend Overrides Function Execute() As QuabeTor.Interop.IInteropObject
             Dim lUser As User = Nothing
             Dim lValueTable As Persistency.Entities.ValueTable = Nothing
             Dim lQueryConditions As New List(Of EntityQueryCondition)
-            Dim lExpressions As Interop.InteropStructureCollection(Of Interop.ExpressionStructure) = New Interop.InteropStructureCollection(Of Interop.ExpressionStructure)
+            Dim lExpressions As QuabeTor.Interop.InteropStructureCollection(Of QuabeTor.Interop.ExpressionStructure) = New QuabeTor.Interop.InteropStructureCollection(Of QuabeTor.Interop.ExpressionStructure)
 
             '**************
             'Validate parameters

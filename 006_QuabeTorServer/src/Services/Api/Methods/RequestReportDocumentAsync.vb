@@ -93,10 +93,10 @@ Namespace Services.Api.Methods
                     .ExportAsTable = requestJsonData.GetBoolean("ExportAsTable", False)
                     .IndentRows = requestJsonData.GetBoolean("IndentRows", False)
                     .IncludeTotals = requestJsonData.GetBoolean("IncludeTotals", False)
-                    .FileType = CType(requestJsonData.GetInt32("FileType", Integer.MinValue), FileType)
-                    If .FileType = FileType.AdobePdfDocument Then .FileTypeSettings = New Entities.AdobePdfDocumentFileTypeSettings
+                    .FileType = CType(requestJsonData.GetInt32("FileType", Integer.MinValue), Io.FileType)
+                    If .FileType = Io.FileType.AdobePdfDocument Then .FileTypeSettings = New Entities.AdobePdfDocumentFileTypeSettings
                     .PageSize = globalPageSize
-                    .PageOrientation = CType(requestJsonData.GetInt32("PageOrientation", Integer.MinValue), PageOrientation)
+                    .PageOrientation = CType(requestJsonData.GetInt32("PageOrientation", Integer.MinValue), Data.PageOrientation)
                     If requestJsonData.GetString("DocumentTitle", "") = String.Empty Then
                         .ReportDocumentTitle = Expression.FromConstant("Export")
                     Else

@@ -84,8 +84,8 @@ Namespace Services.Api.Methods
                 End If
                 With .Specification
                     .Report = report
-                    .FileType = CType(requestJsonData.GetInt32("FileType", Integer.MinValue), FileType)
-                    If .FileType = FileType.AdobePdfDocument Then .FileTypeSettings = New Entities.AdobePdfDocumentFileTypeSettings
+                    .FileType = CType(requestJsonData.GetInt32("FileType", Integer.MinValue), Io.FileType)
+                    If .FileType = Io.FileType.AdobePdfDocument Then .FileTypeSettings = New Entities.AdobePdfDocumentFileTypeSettings
                     For Each parameterJsonData In requestJsonData.GetArray("ParameterValues/Items", Nothing)
                         If requestJsonData.GetBoolean("PerformCycle", False) AndAlso requestJsonData.GetBoolean("CycleFeedParameter", False) AndAlso requestJsonData.GetString("CycleParameterName", "") = parameterJsonData.GetString("ParameterName", "") Then Continue For
                         .ParameterValues.Add(New Entities.ParameterValue)

@@ -126,8 +126,8 @@ Namespace Services.Hub.Ui
               For I = 0 To Task.Parameters.Count - 1
                 .ParameterValues.Add(New ParameterValue)
                 With .ParameterValues.Last
-                  .ParameterName = vContainer.Components(I).CastAs(Of IParameterInputFieldContainer).Parameter.Name
-                  .Values.AddRange(vContainer.Components(I).CastAs(Of IParameterInputFieldContainer).GetValues)
+                  .ParameterName = DirectCast(vContainer.Components(I), IParameterInputFieldContainer).Parameter.Name
+                  .Values.AddRange(DirectCast(vContainer.Components(I), IParameterInputFieldContainer).GetValues)
                 End With
               Next
             End If

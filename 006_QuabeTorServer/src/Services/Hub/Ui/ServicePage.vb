@@ -86,7 +86,7 @@ Namespace Services.Hub.Ui
 
         Menu.GetItemByKey("MainMenu_Reports").Visible = ServiceRequestContext.User.HasReportAuthorization(UiServiceRequestContext.Session.CurrentWorkspace, ReportAuthorization.ReportPermission.Request, ReportAuthorization.ReportPermission.Subscribe)
 
-        Menu.GetItemByKey("MainMenu_Tasks").Visible = ServiceRequestContext.User.HasTaskAuthorization(UiServiceRequestContext.Session.CurrentWorkspace, TaskAuthorization.TaskPermission.Execute_Clean)
+        Menu.GetItemByKey("MainMenu_Tasks").Visible = ServiceRequestContext.User.HasTaskAuthorization(UiServiceRequestContext.Session.CurrentWorkspace, TaskAuthorization.TaskPermission.Execute)
 
         Menu.GetItemByKey("MainMenu_Subscriptions").Visible = ServiceRequestContext.User.HasReportAuthorization(UiServiceRequestContext.Session.CurrentWorkspace, ReportAuthorization.ReportPermission.Subscribe)
 

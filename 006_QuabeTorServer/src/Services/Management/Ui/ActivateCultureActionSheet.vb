@@ -15,7 +15,7 @@ Namespace Services.Management.Ui
 
       ' Initialize is called only after the base constructor has received the symbol and the
       ' action, so the setup it runs can rely on that state.
-      MyBase.New(Ui.Symbol.Culture, pActivateCultureAction)
+      MyBase.New(QuabeTor.Server.Ui.Symbol.Culture, pActivateCultureAction)
 
       Initialize()
 
@@ -43,7 +43,7 @@ Namespace Services.Management.Ui
 
       ' AddItem returns the item it added, which lets one chain build the page, its single group
       ' and the culture name field.
-      Pages.AddItem(New Ui.Sheet.SheetPage("[@ManagementService.Ui.ActivateCultureActionSheet.GeneralPage.Title@]")).Components.AddItem(New Ui.Group).CastAs(Of Ui.Group).Components.Add(GeneralPage_CultureNameField)
+      Pages.AddItem(New QuabeTor.Server.Ui.Sheet.SheetPage("[@ManagementService.Ui.ActivateCultureActionSheet.GeneralPage.Title@]")).Components.AddItem(New QuabeTor.Server.Ui.Group).CastAs(Of QuabeTor.Server.Ui.Group).Components.Add(GeneralPage_CultureNameField)
 
       ' The appearance page is added after the general page, so it comes second in page order.
       InitializeAppearancePage()
@@ -55,8 +55,8 @@ Namespace Services.Management.Ui
     ''' <returns>
     ''' The window width.
     ''' </returns>
-    Friend Overrides Function GetWindowWidth() As Ui.ComponentLength
-      Return Ui.ComponentLength.FromAbsolute(600)
+    Friend Overrides Function GetWindowWidth() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(600)
     End Function
 
     ''' <summary>
@@ -65,8 +65,8 @@ Namespace Services.Management.Ui
     ''' <returns>
     ''' The window height.
     ''' </returns>
-    Friend Overrides Function GetWindowHeight() As Ui.ComponentLength
-      Return Ui.ComponentLength.FromAbsolute(280)
+    Friend Overrides Function GetWindowHeight() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(280)
     End Function
 
 #Region "Entity"
@@ -103,7 +103,7 @@ Namespace Services.Management.Ui
 
 #Region "GeneralPage"
 
-    Private ReadOnly Property GeneralPage_CultureNameField As Ui.ExpressionField = New Ui.ExpressionField("[@ManagementService.Ui.ActivateCultureActionSheet.GeneralPage.CultureNameField.Title@]", Ui.ExpressionField.ExpressionType.DefaultDynamic)
+    Private ReadOnly Property GeneralPage_CultureNameField As QuabeTor.Server.Ui.ExpressionField = New QuabeTor.Server.Ui.ExpressionField("[@ManagementService.Ui.ActivateCultureActionSheet.GeneralPage.CultureNameField.Title@]", QuabeTor.Server.Ui.ExpressionField.ExpressionType.DefaultDynamic)
 
 #End Region 'GeneralPage
 

@@ -192,7 +192,7 @@ Namespace Services.Management.Ui
     ''' The dialog shows the exception's message and stack trace, so pException must not be Nothing.
     ''' </summary>
     Private Function CreateActiveDirectoryConnectionFailedUiNotification(pException As Exception) As Notification
-      Return New Notification(Notification.NotificationType.Error,
+      Return New Notification(Notification.NotificationType.Exception,
                               "ManagementService.Ui.ActiveDirectoryUserDirectorySheet.Notification.ActiveDirectoryConnectionFailed",
                               New LocalizableString() {},
                               pException.Message,

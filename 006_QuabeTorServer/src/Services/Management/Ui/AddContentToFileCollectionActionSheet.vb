@@ -7,16 +7,16 @@ Friend Class AddContentToFileCollectionActionSheet
     Inherits ActionSheet(Of Persistency.Entities.AddContentToFileCollectionAction)
 
 #Region "General Page"
-    Private WithEvents GeneralPage_FileCollectionNameField As New Ui.DropDownField("[@ManagementService.Ui.AddContentToFileCollectionActionSheet.GeneralPage.FileCollectionNameField.Title@]")
+    Private WithEvents GeneralPage_FileCollectionNameField As New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.AddContentToFileCollectionActionSheet.GeneralPage.FileCollectionNameField.Title@]")
 
     Private WithEvents GeneralPage_ContentReferenceEditor As New ContentReferenceEditor(ManagementServiceContext.GetCurrentActionHierarchy, ManagementServiceContext.GetCurrentParentAction)
-    Private WithEvents GeneralPage_FileNameField As New Ui.ExpressionField("[@ManagementService.Ui.AddContentToFileCollectionActionSheet.GeneralPage.FileNameField.Title@]", Ui.ExpressionField.ExpressionType.DefaultDynamic)
-    Private WithEvents GeneralPage_ReplaceExistingFilesWithTheSameNameField As New Ui.CheckboxField("[@ManagementService.Ui.AddContentToFileCollectionActionSheet.GeneralPage.ReplaceExistingFilesWithTheSameNameField.Title@]")
+    Private WithEvents GeneralPage_FileNameField As New QuabeTor.Server.Ui.ExpressionField("[@ManagementService.Ui.AddContentToFileCollectionActionSheet.GeneralPage.FileNameField.Title@]", QuabeTor.Server.Ui.ExpressionField.ExpressionType.DefaultDynamic)
+    Private WithEvents GeneralPage_ReplaceExistingFilesWithTheSameNameField As New QuabeTor.Server.Ui.CheckboxField("[@ManagementService.Ui.AddContentToFileCollectionActionSheet.GeneralPage.ReplaceExistingFilesWithTheSameNameField.Title@]")
 #End Region
 
 #Region "Constructors"
     Friend Sub New(pAddContentToFileCollectionAction As Persistency.Entities.AddContentToFileCollectionAction)
-        MyBase.New(Ui.Symbol.Folder, pAddContentToFileCollectionAction)
+        MyBase.New(QuabeTor.Server.Ui.Symbol.Folder, pAddContentToFileCollectionAction)
         Initialize()
     End Sub
 
@@ -31,12 +31,12 @@ Friend Class AddContentToFileCollectionActionSheet
     Protected Overrides Sub InitializeUi()
         MyBase.InitializeUi()
 
-        With Pages.AddItem(New Ui.Sheet.SheetPage("[@ManagementService.Ui.AddContentToFileCollectionActionSheet.GeneralPage.Title@]")).Components.AddItem(New Ui.Group).CastAs(Of Ui.Group).Components
+        With Pages.AddItem(New QuabeTor.Server.Ui.Sheet.SheetPage("[@ManagementService.Ui.AddContentToFileCollectionActionSheet.GeneralPage.Title@]")).Components.AddItem(New QuabeTor.Server.Ui.Group).CastAs(Of QuabeTor.Server.Ui.Group).Components
 
             .Add(GeneralPage_FileCollectionNameField)
 
             'Input
-            GeneralPage_ContentReferenceEditor.Width = Ui.ComponentLength.FromPercentage(100)
+            GeneralPage_ContentReferenceEditor.Width = QuabeTor.Server.Ui.ComponentLength.FromPercentage(100)
             .Add(GeneralPage_ContentReferenceEditor)
             ' The file name field's visibility depends on the editor's content structure, so the
             ' UI is refreshed whenever that structure changes.
@@ -50,12 +50,12 @@ Friend Class AddContentToFileCollectionActionSheet
         InitializeAppearancePage()
     End Sub
 
-    Friend Overrides Function GetWindowWidth() As Ui.ComponentLength
-        Return Ui.ComponentLength.FromAbsolute(600)
+    Friend Overrides Function GetWindowWidth() As QuabeTor.Server.Ui.ComponentLength
+        Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(600)
     End Function
 
-    Friend Overrides Function GetWindowHeight() As Ui.ComponentLength
-        Return Ui.ComponentLength.FromAbsolute(265 + 120)
+    Friend Overrides Function GetWindowHeight() As QuabeTor.Server.Ui.ComponentLength
+        Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(265 + 120)
     End Function
 #End Region
 
@@ -66,7 +66,7 @@ Friend Class AddContentToFileCollectionActionSheet
         With GeneralPage_FileCollectionNameField.Items
             .Clear()
             For Each lFileCollectionName As String In ManagementServiceContext.GetCurrentActionHierarchy.GetFileCollectionNames
-                .Add(New Ui.DropDownInput.DropDownItem(lFileCollectionName, lFileCollectionName, lFileCollectionName))
+                .Add(New QuabeTor.Server.Ui.DropDownInput.DropDownItem(lFileCollectionName, lFileCollectionName, lFileCollectionName))
             Next
         End With
 

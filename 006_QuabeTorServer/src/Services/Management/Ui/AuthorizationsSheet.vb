@@ -19,7 +19,7 @@ Namespace Services.Management.Ui
 #Region "Constructors"
 
         Friend Sub New()
-            MyBase.New(Ui.Symbol.Authorization, "[@ManagementService.Ui.AuthorizationsSheet.Title@]")
+            MyBase.New(QuabeTor.Server.Ui.Symbol.Authorization, "[@ManagementService.Ui.AuthorizationsSheet.Title@]", ManagementService.EntityWindowManager)
 
             ' The table is filled while the sheet is built, so it shows data before any explicit
             ' reload.
@@ -47,14 +47,14 @@ Namespace Services.Management.Ui
             Return tableColumns
         End Function
 
-        Protected Overrides Function CreateButtons() As IEnumerable(Of Ui.Button)
-            Dim lCreateButton As Ui.Button = Nothing
-            Dim lButtons As New List(Of Ui.Button)
+        Protected Overrides Function CreateButtons() As IEnumerable(Of QuabeTor.Server.Ui.Button)
+            Dim lCreateButton As QuabeTor.Server.Ui.Button = Nothing
+            Dim lButtons As New List(Of QuabeTor.Server.Ui.Button)
 
             ' Non-administrators get an empty list, so they can view authorizations but cannot
             ' start creating one.
             If (ServiceRequestContext.User.Type = Security.UserType.Administrator) Then
-                lCreateButton = New Ui.Button(Ui.Symbol.Create, "[@ManagementService.Ui.AuthorizationsSheet.ListPage.CreateButton.Caption@]", "[@ManagementService.Ui.AuthorizationsSheet.ListPage.CreateButton.Tooltip@]")
+                lCreateButton = New QuabeTor.Server.Ui.Button(QuabeTor.Server.Ui.Symbol.Create, "[@ManagementService.Ui.AuthorizationsSheet.ListPage.CreateButton.Caption@]", "[@ManagementService.Ui.AuthorizationsSheet.ListPage.CreateButton.Tooltip@]")
                 lButtons.Add(lCreateButton)
 
                 AddHandler lCreateButton.Clicked, AddressOf ListPage_CreateButton_Clicked
@@ -65,8 +65,8 @@ Namespace Services.Management.Ui
 
         Protected Overrides Sub ReloadEntitiesTable()
             Dim lPermissionNames As List(Of String) = Nothing
-            Dim lTableRow As Ui.Table.TableRow = Nothing
-            Dim lCells As ComponentCollection(Of Ui.Table.TableCell) = Nothing
+            Dim lTableRow As QuabeTor.Server.Ui.Table.TableRow = Nothing
+            Dim lCells As ComponentCollection(Of QuabeTor.Server.Ui.Table.TableCell) = Nothing
 
             With Me.ListPage_EntitiesTable.Rows
                 ' Rows are cleared first so a reload replaces the table instead of appending a
@@ -132,9 +132,9 @@ Namespace Services.Management.Ui
                     ' ("Edit", "CreateCopy", "Delete") come back as pSender when a row button is
                     ' clicked.
                     Call lCells.AddItems({
-                                         New TableButtonCell("Edit", Ui.Symbol.Edit, "[@ManagementService.Ui.AuthorizationsSheet.ListPage.AuthorizationsTable.EditButton.Tooltip@]"),
-                                         New TableButtonCell("CreateCopy", Ui.Symbol.Clone, "[@ManagementService.Ui.AuthorizationsSheet.ListPage.AuthorizationsTable.CreateCopyButton.Tooltip@]"),
-                                         New TableButtonCell("Delete", Ui.Symbol.Delete, "[@ManagementService.Ui.AuthorizationsSheet.ListPage.AuthorizationsTable.DeleteButton.Tooltip@]")
+                                         New TableButtonCell("Edit", QuabeTor.Server.Ui.Symbol.Edit, "[@ManagementService.Ui.AuthorizationsSheet.ListPage.AuthorizationsTable.EditButton.Tooltip@]"),
+                                         New TableButtonCell("CreateCopy", QuabeTor.Server.Ui.Symbol.Clone, "[@ManagementService.Ui.AuthorizationsSheet.ListPage.AuthorizationsTable.CreateCopyButton.Tooltip@]"),
+                                         New TableButtonCell("Delete", QuabeTor.Server.Ui.Symbol.Delete, "[@ManagementService.Ui.AuthorizationsSheet.ListPage.AuthorizationsTable.DeleteButton.Tooltip@]")
                                          })
                 Next
             End With
@@ -145,19 +145,19 @@ Namespace Services.Management.Ui
         ''' success notifications leave both empty.
         ''' </summary>
         Private Function CreateConnectionExceptionUiNotification(pException As Exception) As Data.Notification
-            Return New Data.Notification(Data.Notification.NotificationType.Fail, "ManagementService.Ui.DatasourcesSheet.Notification.ConnectionException", New LocalizableString() {}, pException.Message, Data.NotificationSupporter.GetStackTrace(pException))
+            Return New Data.Notification(Data.Notification.NotificationType.Exception, "ManagementService.Ui.DatasourcesSheet.Notification.ConnectionException", New LocalizableString() {}, pException.Message, Data.NotificationSupporter.GetStackTrace(pException))
         End Function
 
         Private Function CreateConnectionSuccessfulUiNotification() As Data.Notification
-            Return New Data.Notification(Data.Notification.NotificationType.Success, "ManagementService.Ui.DatasourcesSheet.Notification.ConnectionSuccessful", New LocalizableString() {}, String.Empty, String.Empty)
+            Return New Data.Notification(Data.Notification.NotificationType.Information, "ManagementService.Ui.DatasourcesSheet.Notification.ConnectionSuccessful", New LocalizableString() {}, String.Empty, String.Empty)
         End Function
 
         Private Function CreateRebuildingCacheFailedUiNotification(pException As Exception) As Data.Notification
-            Return New Data.Notification(Data.Notification.NotificationType.Fail, "ManagementService.Ui.DatasourcesSheet.Notification.RebuildingCacheFailed", New LocalizableString() {}, pException.Message, Data.NotificationSupporter.GetStackTrace(pException))
+            Return New Data.Notification(Data.Notification.NotificationType.Exception, "ManagementService.Ui.DatasourcesSheet.Notification.RebuildingCacheFailed", New LocalizableString() {}, pException.Message, Data.NotificationSupporter.GetStackTrace(pException))
         End Function
 
         Private Function CreateCacheSuccessfullyRebuiltUiNotification() As Data.Notification
-            Return New Data.Notification(Data.Notification.NotificationType.Success, "ManagementService.Ui.DatasourcesSheet.Notification.CacheSuccessfullyRebuilt", New LocalizableString() {}, String.Empty, String.Empty)
+            Return New Data.Notification(Data.Notification.NotificationType.Information, "ManagementService.Ui.DatasourcesSheet.Notification.CacheSuccessfullyRebuilt", New LocalizableString() {}, String.Empty, String.Empty)
         End Function
 
         ''' <summary>

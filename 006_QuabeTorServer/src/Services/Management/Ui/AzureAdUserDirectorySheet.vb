@@ -163,7 +163,7 @@ Namespace Services.Management.Ui
     ''' the exception message and stack trace as its details.
     ''' </summary>
     Private Function CreateAzureAdConnectionFailedUiNotification(pException As Exception) As Server.Data.Notification
-      Return New Server.Data.Notification(Server.Data.Notification.NotificationType.Error,
+      Return New Server.Data.Notification(Server.Data.Notification.NotificationType.Exception,
                                           "ManagementService.Ui.AzureAdUserDirectorySheet.Notification.AzureAdConnectionFailed",
                                           New Server.Localization.LocalizableString() {},
                                           pException.Message,
@@ -174,7 +174,7 @@ Namespace Services.Management.Ui
     ''' Success notification with empty detail text.
     ''' </summary>
     Private Function CreateAzureAdConnectionSuccessfulUiNotificatoin() As Server.Data.Notification
-      Return New Server.Data.Notification(Server.Data.Notification.NotificationType.Success,
+      Return New Server.Data.Notification(Server.Data.Notification.NotificationType.Information,
                                           "ManagementService.Ui.AzureAdUserDirectorySheet.Notification.AzureAdConnectionSuccessful",
                                           New Server.Localization.LocalizableString() {},
                                           String.Empty,

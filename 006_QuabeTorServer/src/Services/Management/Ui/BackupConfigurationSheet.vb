@@ -4,19 +4,19 @@ Namespace Services.Management.Ui
 ''' frequency, destination folder, number of backups to keep and zip compression.
 ''' </summary>
 Friend Class BackupConfigurationSheet
-    Inherits Ui.EntitySheet(Of Persistency.Entities.BackupConfiguration)
+    Inherits QuabeTor.Server.Ui.EntitySheet(Of Persistency.Entities.BackupConfiguration)
 
 #Region "General Page"
-    Private WithEvents GeneralPage_IsActiveField As New Ui.CheckboxField("[@ManagementService.Ui.BackupConfigurationSheet.GeneralPage.IsActiveField.Title@]")
-    Private WithEvents GeneralPage_FrequencyField As New Ui.DropDownField("[@ManagementService.Ui.BackupConfigurationSheet.GeneralPage.FrequencyField.Title@]")
-    Private WithEvents GeneralPage_DestinationDirectoryPathField As New Ui.TextField("[@ManagementService.Ui.BackupConfigurationSheet.GeneralPage.DestinationDirectoryPathField.Title@]")
-    Private WithEvents GeneralPage_NumberOfBackupsToKeepField As New Ui.NumberField("[@ManagementService.Ui.BackupConfigurationSheet.GeneralPage.NumberOfBackupsToKeepField.Title@]", 1, 1000)
-    Private WithEvents GeneralPage_CompressToZipFiles As New Ui.CheckboxField("[@ManagementService.Ui.BackupConfigurationSheet.GeneralPage.CompressToZipFilesField.Title@]")
+    Private WithEvents GeneralPage_IsActiveField As New QuabeTor.Server.Ui.CheckboxField("[@ManagementService.Ui.BackupConfigurationSheet.GeneralPage.IsActiveField.Title@]")
+    Private WithEvents GeneralPage_FrequencyField As New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.BackupConfigurationSheet.GeneralPage.FrequencyField.Title@]")
+    Private WithEvents GeneralPage_DestinationDirectoryPathField As New QuabeTor.Server.Ui.TextField("[@ManagementService.Ui.BackupConfigurationSheet.GeneralPage.DestinationDirectoryPathField.Title@]")
+    Private WithEvents GeneralPage_NumberOfBackupsToKeepField As New QuabeTor.Server.Ui.NumberField("[@ManagementService.Ui.BackupConfigurationSheet.GeneralPage.NumberOfBackupsToKeepField.Title@]", 1, 1000)
+    Private WithEvents GeneralPage_CompressToZipFiles As New QuabeTor.Server.Ui.CheckboxField("[@ManagementService.Ui.BackupConfigurationSheet.GeneralPage.CompressToZipFilesField.Title@]")
 #End Region
 
 #Region "Constructors"
     Friend Sub New()
-        MyBase.New(Ui.Symbol.Backup, Persistency.Entities.BackupConfiguration.Read)
+        MyBase.New(QuabeTor.Server.Ui.Symbol.Backup, Persistency.Entities.BackupConfiguration.Read)
         Initialize()
     End Sub
 #End Region
@@ -27,7 +27,7 @@ Friend Class BackupConfigurationSheet
     Protected Overrides Sub InitializeUi()
         MyBase.InitializeUi()
 
-        With Pages.AddItem(New Ui.Sheet.SheetPage("[@ManagementService.Ui.BackupConfigurationSheet.GeneralPage.Title@]")).Components.AddItem(New Ui.Group).CastAs(Of Ui.Group).Components
+        With Pages.AddItem(New QuabeTor.Server.Ui.Sheet.SheetPage("[@ManagementService.Ui.BackupConfigurationSheet.GeneralPage.Title@]")).Components.AddItem(New QuabeTor.Server.Ui.Group).CastAs(Of QuabeTor.Server.Ui.Group).Components
             .Add(GeneralPage_IsActiveField)
             ' Every other backup setting is enabled only while backups are active. The initial
             ' False values below match an unchecked box until the checked state changes.
@@ -50,12 +50,12 @@ Friend Class BackupConfigurationSheet
         SelectedPage = Pages.First
     End Sub
 
-    Friend Overrides Function GetWindowWidth() As Ui.ComponentLength
-        Return Ui.ComponentLength.FromAbsolute(750)
+    Friend Overrides Function GetWindowWidth() As QuabeTor.Server.Ui.ComponentLength
+        Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(750)
     End Function
 
-    Friend Overrides Function GetWindowHeight() As Ui.ComponentLength
-        Return Ui.ComponentLength.FromAbsolute(315)
+    Friend Overrides Function GetWindowHeight() As QuabeTor.Server.Ui.ComponentLength
+        Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(315)
     End Function
 #End Region
 

@@ -31,7 +31,7 @@ Namespace Services.Management.Ui
     Protected Overrides Sub InitializeUi()
       MyBase.InitializeUi()
 
-      With Me.Pages.AddItem(New Sheet.SheetPage("[@ManagementService.Ui.CalendarSheet.GeneralPage.Title@]")).Components.AddItem(New Group).Components
+      With Me.Pages.AddItem(New Sheet.SheetPage("[@ManagementService.Ui.CalendarSheet.GeneralPage.Title@]")).Components.AddItem(New Group).CastAs(Of Group).Components
         .Add(Me.GeneralPage_NameField)
         With Me.GeneralPage_DateTimesField
           .Multiline = True

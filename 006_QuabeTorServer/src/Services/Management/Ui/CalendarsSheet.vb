@@ -33,7 +33,7 @@ Namespace Services.Management.Ui
     Friend Sub New()
       MyBase.New(Symbol.Calendar, "[@ManagementService.Ui.CalendarsSheet.Title@]")
 
-      With Me.Pages.AddItem(New Sheet.SheetPage("List")).Components.AddItem(New Group).Components
+      With Me.Pages.AddItem(New Sheet.SheetPage("List")).Components.AddItem(New Group).CastAs(Of Group).Components
         .Add(Me.ListPage_CalendarsTable)
         AddHandler Me.ListPage_CalendarsTable.CellButtonClicked, AddressOf Me.ListPage_CalendarsTable_CellButtonClicked
         .Add(Me.ListPage_CreateButton)
@@ -105,7 +105,7 @@ Namespace Services.Management.Ui
 
         Case "Delete"
           ' ReloadCalendarsTable is passed as the callback so the list refreshes after the delete.
-          UiSupporter.DeleteEntity(Of Calendar)(RuntimeContext.Repository.QueryEntity(Of Calendar)(New Guid(pData)), AddressOf Me.ReloadCalendarsTable)
+          UiSupporter.DeleteEntity(RuntimeContext.Repository.QueryEntity(Of Calendar)(New Guid(pData)), AddressOf Me.ReloadCalendarsTable)
 
         Case "ViewDependencies"
           Me.Page.DisplayWindow(New Window(New DependenciesSheet(RuntimeContext.Repository.QueryEntity(Of Calendar)(New Guid(pData)))))

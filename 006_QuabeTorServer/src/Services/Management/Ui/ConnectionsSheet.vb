@@ -12,7 +12,7 @@ Friend Class ConnectionsSheet
   Inherits EntityListSheet(Of Connection)
 
   Friend Sub New()
-    MyBase.New(Symbol.Connection, "[@ManagementService.Ui.ConnectionsSheet.Title@]")
+    MyBase.New(Symbol.Connection, "[@ManagementService.Ui.ConnectionsSheet.Title@]", ManagementService.EntityWindowManager)
 
     ' Filled during construction so the table already has rows when the sheet first opens.
     ReloadEntitiesTable()

@@ -157,8 +157,8 @@ Namespace Services.Management.Ui
       ' type.
       ContentPathField.Visible = (ContentTypeField.GetSelectedTag(Of Server.Persistency.Entities.ContentReference.ContentReferenceContentType)(Server.Persistency.Entities.ContentReference.ContentReferenceContentType.ReportDocument) = Server.Persistency.Entities.ContentReference.ContentReferenceContentType.ExternalFile)
       ContentNameField.Visible = (ContentTypeField.GetSelectedTag(Of Server.Persistency.Entities.ContentReference.ContentReferenceContentType)(Server.Persistency.Entities.ContentReference.ContentReferenceContentType.ReportDocument) <> Server.Persistency.Entities.ContentReference.ContentReferenceContentType.ExternalFile)
-      PasswordField.Visible = ((AvailableContentTypes Is Nothing) OrElse AvailableContentTypes.Contains(Server.Persistency.Entities.ContentReference.ContentReferenceContentType.PasswordProtectedZipFile))
-      HasPasswordField.Visible = ((AvailableContentTypes Is Nothing) OrElse AvailableContentTypes.Contains(Server.Persistency.Entities.ContentReference.ContentReferenceContentType.PasswordProtectedZipFile))
+      PasswordField.Visible = ((AvailableContentTypes Is Nothing) OrElse AvailableContentTypes.Contains(Server.Persistency.Entities.ContentReference.ContentReferenceContentType.ZippedFileCollection))
+      HasPasswordField.Visible = ((AvailableContentTypes Is Nothing) OrElse AvailableContentTypes.Contains(Server.Persistency.Entities.ContentReference.ContentReferenceContentType.ZippedFileCollection))
 
       'fill content name field
       Dim currenContentName = ContentNameField.SelectedItem
@@ -184,8 +184,8 @@ Namespace Services.Management.Ui
             ContentNameField.SelectFirstOrNone()
           End If
 
-        Case Persistency.Entities.ContentReference.ContentReferenceContentType.PasswordProtectedZipFile,
-             Persistency.Entities.ContentReference.ContentReferenceContentType.EncryptedFile
+        Case Persistency.Entities.ContentReference.ContentReferenceContentType.ZippedFileCollection,
+             Persistency.Entities.ContentReference.ContentReferenceContentType.ZippedFileCollection
 
           With ContentNameField.Items
             .Clear()

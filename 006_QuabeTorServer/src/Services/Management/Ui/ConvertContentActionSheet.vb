@@ -13,7 +13,7 @@ Namespace Services.Management.Ui
     ''' <param name="pConvertReportDocumentAction">Convert report document action.</param>
     Friend Sub New(ByVal pConvertReportDocumentAction As Persistency.Entities.ConvertContentAction)
 
-      MyBase.New(Ui.Symbol.Convert, pConvertReportDocumentAction)
+      MyBase.New(QuabeTor.Server.Ui.Symbol.Convert, pConvertReportDocumentAction)
 
       Initialize()
 
@@ -37,9 +37,9 @@ Namespace Services.Management.Ui
 
       MyBase.InitializeUi()
 
-      With Pages.AddItem(New Ui.Sheet.SheetPage("[@ManagementService.Ui.ConvertContentActionSheet.GeneralPage.Title@]")).Components.AddItem(New Ui.Group).CastAs(Of Ui.Group).Components
+      With Pages.AddItem(New QuabeTor.Server.Ui.Sheet.SheetPage("[@ManagementService.Ui.ConvertContentActionSheet.GeneralPage.Title@]")).Components.AddItem(New QuabeTor.Server.Ui.Group).CastAs(Of QuabeTor.Server.Ui.Group).Components
 
-        GeneralPage_ContentReferenceEditor.Width = Ui.ComponentLength.FromPercentage(100)
+        GeneralPage_ContentReferenceEditor.Width = QuabeTor.Server.Ui.ComponentLength.FromPercentage(100)
 
         ' Only external files and report documents can be chosen as the content to convert.
         GeneralPage_ContentReferenceEditor.AvailableContentTypes = {Persistency.Entities.ContentReference.ContentReferenceContentType.ExternalFile, Persistency.Entities.ContentReference.ContentReferenceContentType.ReportDocument}
@@ -60,7 +60,7 @@ Namespace Services.Management.Ui
       End With
 
       ' The settings page holds only the file type settings editor, inside its own titled group.
-      Pages.AddItem(New Ui.Sheet.SheetPage("[@ManagementService.Ui.ConvertContentActionSheet.SettingsPage.Title@]")).Components.AddItem(New Ui.Group("[@ManagementService.Ui.ConvertContentActionSheet.SettingsPage.FileTypeSettingsGroup.Title@]")).CastAs(Of Ui.Group).Components.Add(SettingsPage_FileTypeSettingsGroup_FileTypeSettingsEditor)
+      Pages.AddItem(New QuabeTor.Server.Ui.Sheet.SheetPage("[@ManagementService.Ui.ConvertContentActionSheet.SettingsPage.Title@]")).Components.AddItem(New QuabeTor.Server.Ui.Group("[@ManagementService.Ui.ConvertContentActionSheet.SettingsPage.FileTypeSettingsGroup.Title@]")).CastAs(Of QuabeTor.Server.Ui.Group).Components.Add(SettingsPage_FileTypeSettingsGroup_FileTypeSettingsEditor)
 
       InitializeAppearancePage()
     End Sub
@@ -71,8 +71,8 @@ Namespace Services.Management.Ui
     ''' <returns>
     ''' The window width.
     ''' </returns>
-    Friend Overrides Function GetWindowWidth() As Ui.ComponentLength
-      Return Ui.ComponentLength.FromAbsolute(600)
+    Friend Overrides Function GetWindowWidth() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(600)
     End Function
 
     ''' <summary>
@@ -81,8 +81,8 @@ Namespace Services.Management.Ui
     ''' <returns>
     ''' The window height.
     ''' </returns>
-    Friend Overrides Function GetWindowHeight() As Ui.ComponentLength
-      Return Ui.ComponentLength.FromAbsolute(330)
+    Friend Overrides Function GetWindowHeight() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(330)
     End Function
 
     ''' <summary>
@@ -178,15 +178,15 @@ Namespace Services.Management.Ui
     ''' The report document name is plain text, not an expression like the title, because renames
     ''' are matched on this exact string.
     ''' </summary>
-    Private ReadOnly Property GeneralPage_NewReportDocumentNameField As New Ui.TextField("[@ManagementService.Ui.ConvertContentActionSheet.GeneralPage.NewReportDocumentNameField.Title@]")
-    Private ReadOnly Property GeneralPage_NewReportDocumentTitleField As New Ui.ExpressionField("[@ManagementService.Ui.ConvertContentActionSheet.GeneralPage.NewReportDocumentTitleField.Title@]", Ui.ExpressionField.ExpressionType.DefaultDynamic)
-    Private ReadOnly Property GeneralPage_TargetFileTypeField As New Ui.DropDownField("[@ManagementService.Ui.ConvertContentActionSheet.GeneralPage.TargetFileTypeField.Title@]")
+    Private ReadOnly Property GeneralPage_NewReportDocumentNameField As New QuabeTor.Server.Ui.TextField("[@ManagementService.Ui.ConvertContentActionSheet.GeneralPage.NewReportDocumentNameField.Title@]")
+    Private ReadOnly Property GeneralPage_NewReportDocumentTitleField As New QuabeTor.Server.Ui.ExpressionField("[@ManagementService.Ui.ConvertContentActionSheet.GeneralPage.NewReportDocumentTitleField.Title@]", QuabeTor.Server.Ui.ExpressionField.ExpressionType.DefaultDynamic)
+    Private ReadOnly Property GeneralPage_TargetFileTypeField As New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.ConvertContentActionSheet.GeneralPage.TargetFileTypeField.Title@]")
 
 #End Region 'GeneralPage
 
 #Region "SettingsPage"
 
-    Private ReadOnly Property SettingsPage_FileTypeSettingsGroup_FileTypeSettingsEditor As New Ui.FileTypeSettingsEditor()
+    Private ReadOnly Property SettingsPage_FileTypeSettingsGroup_FileTypeSettingsEditor As New QuabeTor.Server.Ui.FileTypeSettingsEditor()
 
 #End Region 'SettingsPage
 

@@ -25,7 +25,7 @@ Namespace Services.Management.Ui
       Me._SourceWorkspace = pSourceWorkspace
 
       With Me.Pages.AddItem(New SheetPage("[@ManagementService.Ui.CopyToWorkspaceSheet.GeneralPage.Title@]")).Components _
-        .AddItem(New Group).Components
+        .AddItem(New Group).CastAs(Of Group).Components
 
         .Add(Me.GeneralPage_TargetWorkspaceField)
         .Add(Me.GeneralPage_AllowOverwriteField)
@@ -97,7 +97,7 @@ Namespace Services.Management.Ui
     ''' can be diagnosed from the dialog.
     ''' </summary>
     Private Function CreateCopyingExceptionUiNotification(pException As Exception) As Notification
-      Return New Notification(Notification.NotificationType.Error,
+      Return New Notification(Notification.NotificationType.Exception,
                                                       "ManagementService.Ui.CopyToWorkspaceSheet.Notification.CopyException",
                                                       {},
                                                       pException.Message,
@@ -105,7 +105,7 @@ Namespace Services.Management.Ui
     End Function
 
     Private Function CreateCopyingSuccessfulUiNotification() As Notification
-      Return New Notification(Notification.NotificationType.Success,
+      Return New Notification(Notification.NotificationType.Information,
                                 "ManagementService.Ui.CopyToWorkspaceSheet.Notification.CopiedSuccessfully",
                                 {},
                                 String.Empty,
@@ -199,13 +199,13 @@ Namespace Services.Management.Ui
               ' The target is passed by name, not as an entity. With the checkbox set, Overwrite
               ' is used; otherwise Add is used, so entities that already exist are reported back
               ' in ExistingEntities instead of being replaced.
-              lPublishingResult = Publisher.Publish(Me.CopiedEntities, lTargetWorkspace.Name, If(Me.GeneralPage_AllowOverwriteField.Checked, PublisherPolicy.Overwrite, PublisherPolicy.Add), Nothing)
+              lPublishingResult = Publisher.Publish(Me.CopiedEntities, lTargetWorkspace.Name, If(Me.GeneralPage_AllowOverwriteField.Checked, PublisherPolicy.InternalCopyWithOverwrite, PublisherPolicy.InternalCopyWithoutOverwrite), Nothing)
 
               If lPublishingResult.Success Then
                 ' The window closes only on success, and only from the notification dialog's
                 ' callback, so the success message is shown before the sheet goes away.
                 Me.Page.DisplayNotificationDialog(New NotificationDialog(Me.CreateCopyingSuccessfulUiNotification, ,, Sub()
-                                                                                                                        Me.Window.Close(New WindowResult(Me.Window))
+                                                                                                                        Me.Window.Close(New Window.WindowResult(Me.Window))
                                                                                                                       End Sub))
               Else
                 ' Missing references take precedence, and only one of the two lists is ever shown.
@@ -227,7 +227,7 @@ Namespace Services.Management.Ui
           End If
 
         ' Closes without publishing anything.
-        Case "Cancel" : Me.Window.Close(New WindowResult(Me.Window, Nothing, Nothing, False, True))
+        Case "Cancel" : Me.Window.Close(New Window.WindowResult(Me.Window, Nothing, Nothing, False, True))
 
       End Select
     End Sub
@@ -238,11 +238,11 @@ Namespace Services.Management.Ui
     ''' not listed below is ignored.
     ''' </summary>
     Private Sub GeneralPage_AddEntityButton_Clicked(pSender As String)
-      Me.Page.DisplayWindow(BrowserSheet.CreateCopyToWorkspaceEntityTypeBrowserWindow(Sub(pResult As WindowResult)
+      Me.Page.DisplayWindow(BrowserSheet.CreateCopyToWorkspaceEntityTypeBrowserWindow(Sub(pResult As Window.WindowResult)
                                                                                         If Not pResult.HasBeenCancelled Then
                                                                                           Select Case pResult.Tag
                                                                                             Case GetType(Datasource)
-                                                                                              Me.Page.DisplayWindow(BrowserSheet.CreateDatasourceBrowserWindow({Me.SourceWorkspace}, Sub(pEntityResult As WindowResult)
+                                                                                              Me.Page.DisplayWindow(BrowserSheet.CreateDatasourceBrowserWindow({Me.SourceWorkspace}, Sub(pEntityResult As Window.WindowResult)
                                                                                                                                                                                        If Not pEntityResult.HasBeenCancelled Then
                                                                                                                                                                                          ' Each confirmed pick adds one entity, then the
                                                                                                                                                                                          ' table is redrawn so the new row and its Remove
@@ -252,21 +252,21 @@ Namespace Services.Management.Ui
                                                                                                                                                                                        End If
                                                                                                                                                                                      End Sub))
                                                                                             Case GetType(Report)
-                                                                                              Me.Page.DisplayWindow(BrowserSheet.CreateReportBrowserWindow({Me.SourceWorkspace}, Sub(pEntityResult As WindowResult)
+                                                                                              Me.Page.DisplayWindow(BrowserSheet.CreateReportBrowserWindow({Me.SourceWorkspace}, Sub(pEntityResult As Window.WindowResult)
                                                                                                                                                                                    If Not pEntityResult.HasBeenCancelled Then
                                                                                                                                                                                      Me.CopiedEntities.Add(pEntityResult.Tag)
                                                                                                                                                                                      Me.ReloadEntitiesTable()
                                                                                                                                                                                    End If
                                                                                                                                                                                  End Sub))
                                                                                             Case GetType([Task])
-                                                                                              Me.Page.DisplayWindow(BrowserSheet.CreateTaskBrowserWindow({Me.SourceWorkspace}, Sub(pEntityResult As WindowResult)
+                                                                                              Me.Page.DisplayWindow(BrowserSheet.CreateTaskBrowserWindow({Me.SourceWorkspace}, Sub(pEntityResult As Window.WindowResult)
                                                                                                                                                                                  If Not pEntityResult.HasBeenCancelled Then
                                                                                                                                                                                    Me.CopiedEntities.Add(pEntityResult.Tag)
                                                                                                                                                                                    Me.ReloadEntitiesTable()
                                                                                                                                                                                  End If
                                                                                                                                                                                End Sub))
                                                                                             Case GetType(ValueTable)
-                                                                                              Me.Page.DisplayWindow(BrowserSheet.CreateValueTableBrowserWindow({Me.SourceWorkspace}, Sub(pEntityResult As WindowResult)
+                                                                                              Me.Page.DisplayWindow(BrowserSheet.CreateValueTableBrowserWindow({Me.SourceWorkspace}, Sub(pEntityResult As Window.WindowResult)
                                                                                                                                                                                        If Not pEntityResult.HasBeenCancelled Then
                                                                                                                                                                                          Me.CopiedEntities.Add(pEntityResult.Tag)
                                                                                                                                                                                          Me.ReloadEntitiesTable()

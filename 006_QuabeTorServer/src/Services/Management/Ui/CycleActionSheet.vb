@@ -7,17 +7,17 @@ Namespace Services.Management.Ui
   Friend Class CycleActionSheet
     Inherits ActionSheet(Of Persistency.Entities.CycleAction)
 
-    Private ReadOnly Property GeneralPage_SourceField As Ui.DropDownField = New Ui.DropDownField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.SourceField.Title@]")
-    Private ReadOnly Property GeneralPage_DatasourceFieldField As Ui.DatasourceFieldField = New Ui.DatasourceFieldField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.DatasourceFieldField.Title@]", New Persistency.Entities.DatasourceFeature() {})
-    Private ReadOnly Property GeneralPage_SelectorField As Ui.DropDownField = New Ui.DropDownField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.SelectorField.Title@]")
-    Private ReadOnly Property GeneralPage_AutomaticallyFilterToCycleValueField As Ui.CheckboxField = New Ui.CheckboxField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.AutomaticallyFilterToCycleValueField.Title@]")
-    Private ReadOnly Property GeneralPage_ValuesField As Ui.ExpressionField = New Ui.ExpressionField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.ValuesField.Title@]", Ui.ExpressionField.ExpressionType.DefaultDynamic)
-    Private ReadOnly Property GeneralPage_SortOrderField As Ui.DropDownField = New Ui.DropDownField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.SortOrderField.Title@]")
-    Private ReadOnly Property GeneralPage_ValueNameField As Ui.TextField = New Ui.TextField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.ValueNameField.Title@]")
-    Private ReadOnly Property GeneralPage_ExceptionBehaviorField As Ui.DropDownField = New Ui.DropDownField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.ExceptionBehaviorField.Title@]")
+    Private ReadOnly Property GeneralPage_SourceField As QuabeTor.Server.Ui.DropDownField = New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.SourceField.Title@]")
+    Private ReadOnly Property GeneralPage_DatasourceFieldField As QuabeTor.Server.Ui.DatasourceFieldField = New QuabeTor.Server.Ui.DatasourceFieldField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.DatasourceFieldField.Title@]", New Persistency.Entities.DatasourceFeature() {})
+    Private ReadOnly Property GeneralPage_SelectorField As QuabeTor.Server.Ui.DropDownField = New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.SelectorField.Title@]")
+    Private ReadOnly Property GeneralPage_AutomaticallyFilterToCycleValueField As QuabeTor.Server.Ui.CheckboxField = New QuabeTor.Server.Ui.CheckboxField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.AutomaticallyFilterToCycleValueField.Title@]")
+    Private ReadOnly Property GeneralPage_ValuesField As QuabeTor.Server.Ui.ExpressionField = New QuabeTor.Server.Ui.ExpressionField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.ValuesField.Title@]", QuabeTor.Server.Ui.ExpressionField.ExpressionType.DefaultDynamic)
+    Private ReadOnly Property GeneralPage_SortOrderField As QuabeTor.Server.Ui.DropDownField = New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.SortOrderField.Title@]")
+    Private ReadOnly Property GeneralPage_ValueNameField As QuabeTor.Server.Ui.TextField = New QuabeTor.Server.Ui.TextField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.ValueNameField.Title@]")
+    Private ReadOnly Property GeneralPage_ExceptionBehaviorField As QuabeTor.Server.Ui.DropDownField = New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.CycleActionSheet.GeneralPage.ExceptionBehaviorField.Title@]")
 
     Friend Sub New(pCycleAction As Persistency.Entities.CycleAction)
-      MyBase.New(Ui.Symbol.Cycle, pCycleAction)
+      MyBase.New(QuabeTor.Server.Ui.Symbol.Cycle, pCycleAction)
       Me.Initialize()
     End Sub
 
@@ -28,7 +28,7 @@ Namespace Services.Management.Ui
     Protected Overrides Sub InitializeUi()
       MyBase.InitializeUi()
 
-      With Me.Pages.AddItem(New Ui.Sheet.SheetPage("[@ManagementService.Ui.CycleActionSheet.GeneralPage.Title@]")).Components.AddItem(New Ui.Group).CastAs(Of Ui.Group).Components
+      With Me.Pages.AddItem(New QuabeTor.Server.Ui.Sheet.SheetPage("[@ManagementService.Ui.CycleActionSheet.GeneralPage.Title@]")).Components.AddItem(New QuabeTor.Server.Ui.Group).CastAs(Of QuabeTor.Server.Ui.Group).Components
         .Add(Me.GeneralPage_SourceField)
         ' Shows only the fields for the chosen source. With no selection it behaves as
         ' DatasourceField, the same default the save uses. Any other source value leaves
@@ -60,11 +60,11 @@ Namespace Services.Management.Ui
       Me.InitializeAppearancePage()
     End Sub
 
-    Friend Overrides Function GetWindowWidth() As Ui.ComponentLength
-      Return Ui.ComponentLength.FromAbsolute(700)
+    Friend Overrides Function GetWindowWidth() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(700)
     End Function
-    Friend Overrides Function GetWindowHeight() As Ui.ComponentLength
-      Return Ui.ComponentLength.FromAbsolute(395)
+    Friend Overrides Function GetWindowHeight() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(395)
     End Function
 
     Protected Overrides Sub LoadSupportingData()

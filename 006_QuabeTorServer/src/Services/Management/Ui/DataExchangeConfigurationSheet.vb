@@ -107,7 +107,7 @@ Namespace Services.Management.Ui
       ' The target types on offer depend on the edition. LegacyAzure lists every enum value. Saas
       ' lists all of them except FileSystem. Any other edition adds no items here.
       Select Case RuntimeContext.InstanceConfiguration.Edition
-        Case Data.Edition.LegacyAzure
+        Case Data.Edition.Saas
           GeneralPage_DatabaseTypeField.PopulateEnumValues(Of DataExchangeConfiguration.DataExchangeDatabaseType)()
         Case Data.Edition.Saas
           GeneralPage_DatabaseTypeField.PopulateSelectedEnumValues(Of DataExchangeConfiguration.DataExchangeDatabaseType)(DataExchangeConfiguration.DataExchangeDatabaseType.None,

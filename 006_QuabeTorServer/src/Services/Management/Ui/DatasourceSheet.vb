@@ -189,7 +189,7 @@ Namespace Services.Management.Ui
                                                      .ConnectionConfiguration = GetEntity()
                                                    }
 
-                                                   Dim lDataSourceConnector As DatabaseDatasourceConnector(Of SnowflakeDatabaseDatasource) = lSnowflakeDatasource.CreateConnector(Nothing)
+                                                   Dim lDataSourceConnector As Connectors.DatasourceConnector = lSnowflakeDatasource.CreateConnector(Nothing)
 
                                                    ' A failure while closing lands in the same Catch
                                                    ' and is reported as a connection failure.

@@ -62,14 +62,14 @@ Namespace Services.Management.Ui
                                                     ,
                                                     New Tuple(Of Datasource, Datasource)(GeneralPage_ReplaceDatasourceField.GetSelectedTag(Of Datasource)(),
                                                                                           GeneralPage_ReplaceWithDatasourceField.GetSelectedTag(Of Datasource)()),
-                                                    Continue:=False))
+                                                    pHasDataBeenChanged:=False))
         ' Cancel closes the window with no value, so callers must check Cancel before reading the
         ' result.
         Case "Cancel" : Window.Close(New WindowResult(Window,
                                                       ,
                                                       ,
-                                                      Continue:=False,
-                                                      Cancel:=True))
+                                                      pHasDataBeenChanged:=False,
+                                                      pHasBeenCancelled:=True))
       End Select
     End Sub
 

@@ -7,7 +7,7 @@ Namespace Services.Management.Ui
 #Region "Construction"
 
     Friend Sub New()
-      MyBase.New(Ui.Symbol.Datasource, "[@ManagementService.Ui.DatasourcesSheet.Title@]")
+      MyBase.New(QuabeTor.Server.Ui.Symbol.Datasource, "[@ManagementService.Ui.DatasourcesSheet.Title@]", ManagementService.EntityWindowManager)
 
       ReloadEntitiesTable()
     End Sub
@@ -16,33 +16,33 @@ Namespace Services.Management.Ui
 
 #Region "Create Table Columns & Buttons"
 
-    Protected Overrides Function CreateTableColumns() As IEnumerable(Of Ui.Table.TableColumn)
-      Dim lTableColumns As New List(Of Ui.Table.TableColumn)
+    Protected Overrides Function CreateTableColumns() As IEnumerable(Of QuabeTor.Server.Ui.Table.TableColumn)
+      Dim lTableColumns As New List(Of QuabeTor.Server.Ui.Table.TableColumn)
 
-      lTableColumns.Add(New Ui.Table.TableColumn("[@ManagementService.Ui.DatasourcesSheet.ListPage.DatasourcesTable.NameColumn.Title@]", Ui.ComponentLength.FromPercentage(33), Ui.ControlHorizontalAlignment.Left, True))
-      lTableColumns.Add(New Ui.Table.TableColumn("[@ManagementService.Ui.DatasourcesSheet.ListPage.DatasourcesTable.TypeColumn.Title@]", Ui.ComponentLength.FromPercentage(33), Ui.ControlHorizontalAlignment.Left, True))
-      lTableColumns.Add(New Ui.Table.TableColumn("[@ManagementService.Ui.DatasourcesSheet.ListPage.DatasourcesTable.LastCacheRebuildColumn.Title@]", Ui.ComponentLength.FromPercentage(34), Ui.ControlHorizontalAlignment.Center, True))
-      lTableColumns.Add(New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center))
-      lTableColumns.Add(New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center))
-      lTableColumns.Add(New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center))
+      lTableColumns.Add(New QuabeTor.Server.Ui.Table.TableColumn("[@ManagementService.Ui.DatasourcesSheet.ListPage.DatasourcesTable.NameColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(33), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left, True))
+      lTableColumns.Add(New QuabeTor.Server.Ui.Table.TableColumn("[@ManagementService.Ui.DatasourcesSheet.ListPage.DatasourcesTable.TypeColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(33), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left, True))
+      lTableColumns.Add(New QuabeTor.Server.Ui.Table.TableColumn("[@ManagementService.Ui.DatasourcesSheet.ListPage.DatasourcesTable.LastCacheRebuildColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(34), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center, True))
+      lTableColumns.Add(New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center))
+      lTableColumns.Add(New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center))
+      lTableColumns.Add(New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center))
 
       If Security.SecuritySupporter.Authorizations.GetWorkspaceAuthorization(ServiceRequestContext.User, UiServiceRequestContext.Session.CurrentWorkspace) _
          .GrantsPermission(WorkspaceAuthorization.WorkspacePermission.ManageDatasources) Then
-        lTableColumns.Add(New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center))
-        lTableColumns.Add(New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center))
-        lTableColumns.Add(New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center))
+        lTableColumns.Add(New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center))
+        lTableColumns.Add(New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center))
+        lTableColumns.Add(New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center))
       End If
 
       Return lTableColumns.ToArray()
     End Function
 
-    Protected Overrides Function CreateButtons() As IEnumerable(Of Ui.Button)
-      Dim lButton As Ui.Button = Nothing
-      Dim lButtons As New List(Of Ui.Button)
+    Protected Overrides Function CreateButtons() As IEnumerable(Of QuabeTor.Server.Ui.Button)
+      Dim lButton As QuabeTor.Server.Ui.Button = Nothing
+      Dim lButtons As New List(Of QuabeTor.Server.Ui.Button)
 
       If Security.SecuritySupporter.Authorizations.GetWorkspaceAuthorization(ServiceRequestContext.User, UiServiceRequestContext.Session.CurrentWorkspace) _
          .GrantsPermission(WorkspaceAuthorization.WorkspacePermission.ManageDatasources) Then
-        lButton = New Ui.Button(Ui.Symbol.Create, "[@ManagementService.Ui.DatasourcesSheet.ListPage.CreateButton.Caption@]", "[@ManagementService.Ui.DatasourcesSheet.ListPage.CreateButton.Tooltip@]")
+        lButton = New QuabeTor.Server.Ui.Button(QuabeTor.Server.Ui.Symbol.Create, "[@ManagementService.Ui.DatasourcesSheet.ListPage.CreateButton.Caption@]", "[@ManagementService.Ui.DatasourcesSheet.ListPage.CreateButton.Tooltip@]")
         lButtons.Add(lButton)
         AddHandler lButton.Clicked, AddressOf ListPage_CreateButton_Clicked
       End If
@@ -60,60 +60,60 @@ Namespace Services.Management.Ui
 
         For Each lDatasource In From qDatasource In Data.WorkspaceContext.GetDatasources()
                                 Order By qDatasource.Name
-          With .AddItem(New Ui.Table.TableRow(lDatasource)).Cells
-            .Add(New Ui.Table.TableTextCell(lDatasource.Name, True))
+          With .AddItem(New QuabeTor.Server.Ui.Table.TableRow(lDatasource)).Cells
+            .Add(New QuabeTor.Server.Ui.Table.TableTextCell(lDatasource.Name, True))
 
             Select Case lDatasource.GetType()
               Case GetType(MicrosoftSqlServerDatabaseDatasource)
-                .Add(New Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.MicrosoftSqlServerDatabase@]"))
+                .Add(New QuabeTor.Server.Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.MicrosoftSqlServerDatabase@]"))
               Case GetType(MySqlDatabaseDatasource)
-                .Add(New Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.MySqlDatabase@]"))
+                .Add(New QuabeTor.Server.Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.MySqlDatabase@]"))
               Case GetType(OracleDatabaseDatasource)
-                .Add(New Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.OracleDatabase@]"))
+                .Add(New QuabeTor.Server.Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.OracleDatabase@]"))
               Case GetType(QlikViewLocalDocumentDatasource)
-                .Add(New Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.QlikViewLocalDocument@]"))
+                .Add(New QuabeTor.Server.Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.QlikViewLocalDocument@]"))
               Case GetType(QlikViewServerDocumentDatasource)
-                .Add(New Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.QlikViewServerDocument@]"))
+                .Add(New QuabeTor.Server.Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.QlikViewServerDocument@]"))
               Case GetType(QlikSenseSaasAppDatasource)
-                .Add(New Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.QlikSenseSaasApp@]"))
+                .Add(New QuabeTor.Server.Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.QlikSenseSaasApp@]"))
               Case GetType(QlikSenseDesktopAppDatasource)
-                .Add(New Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.QlikSenseDesktopApp@]"))
+                .Add(New QuabeTor.Server.Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.QlikSenseDesktopApp@]"))
               Case GetType(QlikSenseServerAppDatasource)
-                .Add(New Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.QlikSenseServerApp@]"))
+                .Add(New QuabeTor.Server.Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.QlikSenseServerApp@]"))
               Case GetType(SnowflakeDatabaseDatasource)
-                .Add(New Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.SnowflakeDatabase@]"))
+                .Add(New QuabeTor.Server.Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.SnowflakeDatabase@]"))
               Case GetType(BigQueryDatasource)
-                .Add(New Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.BigQuery@]"))
+                .Add(New QuabeTor.Server.Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.BigQuery@]"))
               Case GetType(OdbcDatasource)
-                .Add(New Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.OdbcSource@]"))
+                .Add(New QuabeTor.Server.Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.OdbcSource@]"))
               Case GetType(PowerBiDatasource)
-                .Add(New Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.PowerBiDataSource@]"))
+                .Add(New QuabeTor.Server.Ui.Table.TableTextCell("[@Core.Phrase.DatasourceType.PowerBiDataSource@]"))
             End Select
 
-            .Add(New Ui.Table.TableTextCell(ServiceRequestContext.User.FormatShortDateTime(ServiceRequestContext.User.ConvertUtcToLclDateTime(lDatasource.LastCacheRebuildDateTimeUtc), Chr(32)),
+            .Add(New QuabeTor.Server.Ui.Table.TableTextCell(ServiceRequestContext.User.FormatShortDateTime(ServiceRequestContext.User.ConvertUtcToLclDateTime(lDatasource.LastCacheRebuildDateTimeUtc), Chr(32)),
                                             ServiceRequestContext.User.ConvertUtcToLclDateTime(lDatasource.LastCacheRebuildDateTimeUtc)))
 
             If Security.SecuritySupporter.Authorizations.GetWorkspaceAuthorization(ServiceRequestContext.User, UiServiceRequestContext.Session.CurrentWorkspace) _
                .GrantsPermission(WorkspaceAuthorization.WorkspacePermission.ManageDatasources) Then
-              .AddItems({New Ui.Table.TableButtonCell("Edit",
-                                                      Ui.Symbol.Edit,
+              .AddItems({New QuabeTor.Server.Ui.Table.TableButtonCell("Edit",
+                                                      QuabeTor.Server.Ui.Symbol.Edit,
                                                       "[@ManagementService.Ui.DatasourcesSheet.ListPage.DatasourcesTable.EditButton.Tooltip@]"),
-                         New Ui.Table.TableButtonCell("ManageAuthorizations",
-                                                      Ui.Symbol.Authorization,
+                         New QuabeTor.Server.Ui.Table.TableButtonCell("ManageAuthorizations",
+                                                      QuabeTor.Server.Ui.Symbol.Authorization,
                                                       "[@ManagementService.Ui.DatasourcesSheet.ListPage.DatasourcesTable.ManageAuthorizationsButton.Tooltip@]"),
-                         New Ui.Table.TableButtonCell("Delete",
-                                            Ui.Symbol.Delete,
+                         New QuabeTor.Server.Ui.Table.TableButtonCell("Delete",
+                                            QuabeTor.Server.Ui.Symbol.Delete,
                                             "[@ManagementService.Ui.DatasourcesSheet.ListPage.DatasourcesTable.DeleteButton.Tooltip@]")})
             End If
 
-            .AddItems({New Ui.Table.TableButtonCell("TestConnection",
-                                                    Ui.Symbol.Test,
+            .AddItems({New QuabeTor.Server.Ui.Table.TableButtonCell("TestConnection",
+                                                    QuabeTor.Server.Ui.Symbol.Test,
                                                     "[@ManagementService.Ui.DatasourcesSheet.ListPage.DatasourcesTable.TestConnectionButton.Tooltip@]"),
-                       New Ui.Table.TableButtonCell("RebuildCache",
-                                                    Ui.Symbol.Refresh,
+                       New QuabeTor.Server.Ui.Table.TableButtonCell("RebuildCache",
+                                                    QuabeTor.Server.Ui.Symbol.Refresh,
                                                     "[@ManagementService.Ui.DatasourcesSheet.ListPage.DatasourcesTable.RebuildCacheButton.Tooltip@]"),
-                       New Ui.Table.TableButtonCell("ViewDependencies",
-                                                    Ui.Symbol.Dependencies,
+                       New QuabeTor.Server.Ui.Table.TableButtonCell("ViewDependencies",
+                                                    QuabeTor.Server.Ui.Symbol.Dependencies,
                                                     "[@ManagementService.Ui.DatasourcesSheet.ListPage.DatasourcesTable.ViewDependenciesButton.Tooltip@]")})
           End With
         Next lDatasource
@@ -125,22 +125,22 @@ Namespace Services.Management.Ui
 #Region "UI Notifications"
 
     Private Function CreateConnectionExceptionUiNotification(pException As Exception) As Data.Notification
-      Return New Data.Notification(Data.Notification.NotificationType.Error, "ManagementService.Ui.DatasourcesSheet.Notification.ConnectionException",
+      Return New Data.Notification(Data.Notification.NotificationType.Exception, "ManagementService.Ui.DatasourcesSheet.Notification.ConnectionException",
                                    {}, pException.Message, Data.NotificationSupporter.GetStackTrace(pException))
     End Function
 
     Private Function CreateConnectionSuccessfulUiNotification() As Data.Notification
-      Return New Data.Notification(Data.Notification.NotificationType.Success, "ManagementService.Ui.DatasourcesSheet.Notification.ConnectionSuccessful",
+      Return New Data.Notification(Data.Notification.NotificationType.Information, "ManagementService.Ui.DatasourcesSheet.Notification.ConnectionSuccessful",
                                    {}, String.Empty, String.Empty)
     End Function
 
     Private Function CreateRebuildingCacheFailedUiNotification(pException As Exception) As Data.Notification
-      Return New Data.Notification(Data.Notification.NotificationType.Error, "ManagementService.Ui.DatasourcesSheet.Notification.RebuildingCacheFailed",
+      Return New Data.Notification(Data.Notification.NotificationType.Exception, "ManagementService.Ui.DatasourcesSheet.Notification.RebuildingCacheFailed",
                                    {}, pException.Message, Data.NotificationSupporter.GetStackTrace(pException))
     End Function
 
     Private Function CreateCacheSuccessfullyRebuiltUiNotification() As Data.Notification
-      Return New Data.Notification(Data.Notification.NotificationType.Success, "ManagementService.Ui.DatasourcesSheet.Notification.CacheSuccessfullyRebuilt",
+      Return New Data.Notification(Data.Notification.NotificationType.Information, "ManagementService.Ui.DatasourcesSheet.Notification.CacheSuccessfullyRebuilt",
                                    {}, String.Empty, String.Empty)
     End Function
 
@@ -149,23 +149,23 @@ Namespace Services.Management.Ui
 #Region "Event Handling"
 
     Private Sub ListPage_CreateButton_Clicked(pSender As String)
-      Page.DisplayWindow(Ui.BrowserSheet.CreateDatasourceTypeBrowserWindow(AddressOf DatasourceTypeBrowserWindow_Closed))
+      Page.DisplayWindow(QuabeTor.Server.Ui.BrowserSheet.CreateDatasourceTypeBrowserWindow(AddressOf DatasourceTypeBrowserWindow_Closed))
     End Sub
 
     Protected Overrides Sub ListPage_EntitiesTable_CellButtonClicked(pSender As String, pData As String)
       Select Case pSender
         Case "ManageAuthorizations"
-          Page.DisplayWindow(New Ui.Window(New DatasourceAuthorizationsSheet(Runtime.RuntimeContext.Repository.QueryEntity(Of Persistency.Entities.Datasource)(New Guid(pData))), Nothing))
+          Page.DisplayWindow(New QuabeTor.Server.Ui.Window(New DatasourceAuthorizationsSheet(Runtime.RuntimeContext.Repository.QueryEntity(Of Persistency.Entities.Datasource)(New Guid(pData))), Nothing))
         Case "TestConnection"
           Try
             Runtime.RuntimeContext.Repository.QueryEntity(Of Persistency.Entities.Datasource)(New Guid(pData)) _
                                   .CreateConnector(Nothing) _
                                   .CloseConnection()
           Catch lException As Exception
-            Page.DisplayNotificationDialog(New Ui.NotificationDialog(CreateConnectionExceptionUiNotification(lException), Nothing, Nothing, Nothing))
+            Page.DisplayNotificationDialog(New QuabeTor.Server.Ui.NotificationDialog(CreateConnectionExceptionUiNotification(lException), Nothing, Nothing, Nothing))
             Return
           End Try
-          Page.DisplayNotificationDialog(New Ui.NotificationDialog(CreateConnectionSuccessfulUiNotification(), Nothing, Nothing, Nothing))
+          Page.DisplayNotificationDialog(New QuabeTor.Server.Ui.NotificationDialog(CreateConnectionSuccessfulUiNotification(), Nothing, Nothing, Nothing))
         Case "RebuildCache"
           Try
             Runtime.RuntimeContext.Repository.QueryEntity(Of Persistency.Entities.Datasource)(New Guid(pData)) _
@@ -173,16 +173,16 @@ Namespace Services.Management.Ui
 
             ReloadEntitiesTable()
           Catch lException As Exception
-            Page.DisplayNotificationDialog(New Ui.NotificationDialog(CreateRebuildingCacheFailedUiNotification(lException), Nothing, Nothing, Nothing))
+            Page.DisplayNotificationDialog(New QuabeTor.Server.Ui.NotificationDialog(CreateRebuildingCacheFailedUiNotification(lException), Nothing, Nothing, Nothing))
             Return
           End Try
-          Page.DisplayNotificationDialog(New Ui.NotificationDialog(CreateCacheSuccessfullyRebuiltUiNotification(), Nothing, Nothing, Nothing))
+          Page.DisplayNotificationDialog(New QuabeTor.Server.Ui.NotificationDialog(CreateCacheSuccessfullyRebuiltUiNotification(), Nothing, Nothing, Nothing))
         Case Else
           MyBase.ListPage_EntitiesTable_CellButtonClicked(pSender, pData)
       End Select
     End Sub
 
-    Private Sub DatasourceTypeBrowserWindow_Closed(pResult As Ui.Window.WindowResult)
+    Private Sub DatasourceTypeBrowserWindow_Closed(pResult As QuabeTor.Server.Ui.Window.WindowResult)
       If Not pResult.HasBeenCancelled Then DisplayCreateEntityWindow(DirectCast(pResult.Tag, Type))
     End Sub
 

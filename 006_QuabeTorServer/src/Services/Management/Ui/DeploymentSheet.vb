@@ -161,8 +161,8 @@ Friend Class DeploymentSheet
           Select Case qDeploymentResult.Type
             ' A Warning result counts as success. Only here does the window close. On Failed it
             ' stays open, so the user can change the list and try again.
-            Case DeploymentResultType.Okay, DeploymentResultType.Warning
-              Me.Page.DisplayNotificationDialog(New NotificationDialog(New Notification(Notification.NotificationType.Success,
+            Case DeploymentResultType.Success, DeploymentResultType.ContainsWarnings
+              Me.Page.DisplayNotificationDialog(New NotificationDialog(New Notification(Notification.NotificationType.Information,
                                                                                         New LocalizableString("[@ManagementService.Ui.DeploymentSheet.Notification.DeploymentCompleted.Title@]"),
                                                                                         New LocalizableString("[@ManagementService.Ui.DeploymentSheet.Notification.DeploymentCompleted.Message@]"))))
               Me.Window.Close(New Window.WindowResult(Me.Window))
@@ -170,7 +170,7 @@ Friend Class DeploymentSheet
               ' The failure report is exported as HTML in the user's language and offered as a
               ' download named after the deployment. For example, the name "Nightly" gives
               ' "Nightly" plus the HTML extension.
-              UiServiceRequestContext.InstructFileDownload(Http.HttpFileDownload.CreateFromFile(FileType.HtmlDocument, qDeploymentResult.Notifications.Export(FileType.HtmlDocument, Me.GeneralPage_NameField.Text, Me.ServiceRequestContext.User.Language), Me.GeneralPage_NameField.Text & IoSupporter.GetExtension(FileType.HtmlDocument)))
+              UiServiceRequestContext.InstructFileDownload(Http.HttpFileDownload.CreateFromFile(FileType.HtmlDocument, qDeploymentResult.Notifications.Export(FileType.HtmlDocument, Me.GeneralPage_NameField.Text, ServiceRequestContext.User.Language), Me.GeneralPage_NameField.Text & IoSupporter.GetExtension(FileType.HtmlDocument)))
               Me.Page.DisplayNotificationDialog(New NotificationDialog(New Notification(Notification.NotificationType.Warning,
                                                                                         New LocalizableString("[@ManagementService.Ui.DeploymentSheet.Notification.DeploymentFailed.Title@]"),
                                                                                         New LocalizableString("[@ManagementService.Ui.DeploymentSheet.Notification.DeploymentFailed.Message@]"))))

@@ -117,7 +117,7 @@ Namespace Services.Management.Ui
             .AddItems({New Table.TableTextCell(vPastDeployment.Name),
                        New Table.TableTextCell(vPastDeployment.Source),
                        New Table.TableTextCell(ServiceRequestContext.User.FormatShortDateTime(ServiceRequestContext.User.ConvertUtcToLclDateTime(vPastDeployment.DeploymentDateTimeUtc), " "), ServiceRequestContext.User.ConvertUtcToLclDateTime(vPastDeployment.DeploymentDateTimeUtc)),
-                       New Table.TableSymbolCell(If(vPastDeployment.Result = PastDeployment.PastDeploymentResult.Succeeded, Symbol.Test, Symbol.Warning), If(vPastDeployment.Result = PastDeployment.PastDeploymentResult.Succeeded, Drawing.Color.Green, Color.FromArgb(181, 158, 4))),
+                       New Table.TableSymbolCell(If(vPastDeployment.Result = PastDeployment.PastDeploymentResult.Success, Symbol.Test, Symbol.Warning), If(vPastDeployment.Result = PastDeployment.PastDeploymentResult.Success, Drawing.Color.Green, Color.FromArgb(181, 158, 4))),
                        New Table.TableButtonCell("DownloadLog", Symbol.Download, "[@ManagementService.Ui.DeploymentsSheet.ListPage.IncomingGroup.PastDeploymentsTable.DownloadLogButton.Tooltip@]")})
           End With
         Next
@@ -140,7 +140,7 @@ Namespace Services.Management.Ui
             .AddItems({New Table.TableTextCell(vPastDeployment.Name),
                        New Table.TableTextCell(vPastDeployment.Target),
                        New Table.TableTextCell(ServiceRequestContext.User.FormatShortDateTime(ServiceRequestContext.User.ConvertUtcToLclDateTime(vPastDeployment.DeploymentDateTimeUtc), " "), ServiceRequestContext.User.ConvertUtcToLclDateTime(vPastDeployment.DeploymentDateTimeUtc)),
-                       New Table.TableSymbolCell(If(vPastDeployment.Result = PastDeployment.PastDeploymentResult.Succeeded, Symbol.Test, Symbol.Warning), If(vPastDeployment.Result = PastDeployment.PastDeploymentResult.Succeeded, Drawing.Color.Green, Color.FromArgb(181, 158, 4))),
+                       New Table.TableSymbolCell(If(vPastDeployment.Result = PastDeployment.PastDeploymentResult.Success, Symbol.Test, Symbol.Warning), If(vPastDeployment.Result = PastDeployment.PastDeploymentResult.Success, Drawing.Color.Green, Color.FromArgb(181, 158, 4))),
                        New Table.TableButtonCell("DownloadLog", Symbol.Download, "[@ManagementService.Ui.DeploymentsSheet.ListPage.OutgoingGroup.PastDeploymentsTable.DownloadLogButton.Tooltip@]")})
           End With
         Next
@@ -157,7 +157,7 @@ Namespace Services.Management.Ui
           With CType(ListPage_IncomingGroup_PastDeploymentsTable.GetRow(pData).Tag, PastDeployment)
             ' The log is exported as an HTML document in the user's language and offered under the
             ' deployment name with the HTML extension appended.
-            InstructFileDownload(HttpFileDownload.CreateFromFile(FileType.HtmlDocument, .Notifications.Export(FileType.HtmlDocument, .Name, ServiceRequestContext.User.Language), .Name & GetExtension(FileType.HtmlDocument)))
+            UiServiceRequestContext.InstructFileDownload(HttpFileDownload.CreateFromFile(FileType.HtmlDocument, .Notifications.Export(FileType.HtmlDocument, .Name, ServiceRequestContext.User.Language), .Name & IoSupporter.GetExtension(FileType.HtmlDocument)))
           End With
       End Select
     End Sub
@@ -167,7 +167,7 @@ Namespace Services.Management.Ui
         Case "DownloadLog"
           With CType(ListPage_OutgoingGroup_PastDeploymentsTable.GetRow(pData).Tag, PastDeployment)
             ' Same export as for incoming deployments.
-            InstructFileDownload(HttpFileDownload.CreateFromFile(FileType.HtmlDocument, .Notifications.Export(FileType.HtmlDocument, .Name, ServiceRequestContext.User.Language), .Name & GetExtension(FileType.HtmlDocument)))
+            UiServiceRequestContext.InstructFileDownload(HttpFileDownload.CreateFromFile(FileType.HtmlDocument, .Notifications.Export(FileType.HtmlDocument, .Name, ServiceRequestContext.User.Language), .Name & IoSupporter.GetExtension(FileType.HtmlDocument)))
           End With
       End Select
     End Sub

@@ -11,7 +11,7 @@ Namespace Services.Management.Ui
   ''' <summary>
   ''' User interface used to edit a Dropbox connection.
   ''' </summary>
-  Friend Class DropboxConnectionEditor : Inherits Ui.Control
+  Friend Class DropboxConnectionEditor : Inherits QuabeTor.Server.Ui.Control
 
 #Region "Constructors"
 
@@ -115,7 +115,7 @@ Namespace Services.Management.Ui
                                                              ' On failure the code field stays visible and
                                                              ' m_CodeVerifier is unchanged, so the same code can
                                                              ' be confirmed again.
-                                                             Page.DisplayNotificationDialog(New Ui.NotificationDialog(Notification.CreateGeneralExceptionNotification(pException)))
+                                                             Page.DisplayNotificationDialog(New QuabeTor.Server.Ui.NotificationDialog(Notification.CreateGeneralExceptionNotification(pException)))
 
                                                            End Try
 
@@ -135,8 +135,8 @@ Namespace Services.Management.Ui
     ''' <returns>
     ''' Stack direction of the control box.
     ''' </returns>
-    Friend Overrides Function GetBoxStackDirection() As Ui.ControlStackDirection
-      Return Ui.ControlStackDirection.Vertical
+    Friend Overrides Function GetBoxStackDirection() As QuabeTor.Server.Ui.ControlStackDirection
+      Return QuabeTor.Server.Ui.ControlStackDirection.Vertical
     End Function
 
 
@@ -156,8 +156,8 @@ Namespace Services.Management.Ui
     ''' <returns>
     ''' Width of the control box.
     ''' </returns>
-    Friend Overrides Function GetBoxWidth() As Ui.ComponentLength
-      Return Ui.ComponentLength.FromPercentage(100)
+    Friend Overrides Function GetBoxWidth() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromPercentage(100)
     End Function
 
     ''' <summary>
@@ -166,8 +166,8 @@ Namespace Services.Management.Ui
     ''' <returns>
     ''' Height of the control box.
     ''' </returns>
-    Friend Overrides Function GetBoxHeight() As Ui.ComponentLength
-      Return Ui.ComponentLength.FromAbsolute(70)
+    Friend Overrides Function GetBoxHeight() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(70)
     End Function
 
     ''' <summary>
@@ -176,8 +176,8 @@ Namespace Services.Management.Ui
     ''' <returns>
     ''' Horizontal alignment of the control box.
     ''' </returns>
-    Protected Overrides Function GetBoxHorizontalAlignment() As Ui.ControlHorizontalAlignment
-      Return Ui.ControlHorizontalAlignment.Left
+    Protected Overrides Function GetBoxHorizontalAlignment() As QuabeTor.Server.Ui.ControlHorizontalAlignment
+      Return QuabeTor.Server.Ui.ControlHorizontalAlignment.Left
     End Function
 
     ''' <summary>
@@ -186,8 +186,8 @@ Namespace Services.Management.Ui
     ''' <returns>
     ''' Vertical alignment of the control box.
     ''' </returns>
-    Protected Overrides Function GetBoxVerticalAlignment() As Ui.ControlVerticalAlignment
-      Return Ui.ControlVerticalAlignment.Top
+    Protected Overrides Function GetBoxVerticalAlignment() As QuabeTor.Server.Ui.ControlVerticalAlignment
+      Return QuabeTor.Server.Ui.ControlVerticalAlignment.Top
     End Function
 
     ''' <summary>
@@ -264,10 +264,10 @@ Namespace Services.Management.Ui
     ''' </summary>
     Private m_CodeVerifier As String = String.Empty
 
-    Private ReadOnly Property AccountIdField As Ui.TextField = New Ui.TextField("[@ManagementService.Ui.DropboxConnectionEditor.AccountIdField.Title@]")
-    Private ReadOnly Property LinkDropboxAccountButton As Ui.Button = New Ui.Button(Ui.Symbol.Dropbox, "[@ManagementService.Ui.DropboxConnectionEditor.LinkDropboxAccountButton.Caption@]", "[@ManagementService.Ui.DropboxConnectionEditor.LinkDropboxAccountButton.Tooltip@]")
-    Private ReadOnly Property AuthorizationCodeField As Ui.TextField = New Ui.TextField("[@ManagementService.Ui.DropboxConnectionEditor.AuthorizationCodeField.Title@]")
-    Private ReadOnly Property ConfirmAuthorizationCodeButton As Ui.Button = New Ui.Button(Ui.Symbol.Okay, "[@ManagementService.Ui.DropboxConnectionEditor.ConfirmAuthorizationCodeButton.Caption@]", "[@ManagementService.Ui.DropboxConnectionEditor.ConfirmAuthorizationCodeButton.Tooltip@]")
+    Private ReadOnly Property AccountIdField As QuabeTor.Server.Ui.TextField = New QuabeTor.Server.Ui.TextField("[@ManagementService.Ui.DropboxConnectionEditor.AccountIdField.Title@]")
+    Private ReadOnly Property LinkDropboxAccountButton As QuabeTor.Server.Ui.Button = New QuabeTor.Server.Ui.Button(QuabeTor.Server.Ui.Symbol.Dropbox, "[@ManagementService.Ui.DropboxConnectionEditor.LinkDropboxAccountButton.Caption@]", "[@ManagementService.Ui.DropboxConnectionEditor.LinkDropboxAccountButton.Tooltip@]")
+    Private ReadOnly Property AuthorizationCodeField As QuabeTor.Server.Ui.TextField = New QuabeTor.Server.Ui.TextField("[@ManagementService.Ui.DropboxConnectionEditor.AuthorizationCodeField.Title@]")
+    Private ReadOnly Property ConfirmAuthorizationCodeButton As QuabeTor.Server.Ui.Button = New QuabeTor.Server.Ui.Button(QuabeTor.Server.Ui.Symbol.Okay, "[@ManagementService.Ui.DropboxConnectionEditor.ConfirmAuthorizationCodeButton.Caption@]", "[@ManagementService.Ui.DropboxConnectionEditor.ConfirmAuthorizationCodeButton.Tooltip@]")
 
     ''' <summary>
     ''' Gets the account id stored in the account id field.

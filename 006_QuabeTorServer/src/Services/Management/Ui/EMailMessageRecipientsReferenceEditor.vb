@@ -94,7 +94,7 @@ Namespace Services.Management.Ui
       ' and empty the user groups, all others clear the expression and take the selected groups,
       ' so the entity never carries both.
       Select Case Me.Entity.Selector
-        Case EMailMessageRecipientsReferenceSelector.ExpressionReturningEMailAddresses, EMailMessageRecipientsReferenceSelector.ExpressionReturningObjectWithEMailAddresses, EMailMessageRecipientsReferenceSelector.ExpressionReturningObjectsWithEMailAddresses, EMailMessageRecipientsReferenceSelector.QueryDefinitionSetOfEMailObjects
+        Case EMailMessageRecipientsReferenceSelector.ExpressionReturningEMailAddresses, EMailMessageRecipientsReferenceSelector.ExpressionReturningUserNames, EMailMessageRecipientsReferenceSelector.ExpressionReturningUserMatchCodes, EMailMessageRecipientsReferenceSelector.ExpressionReturningUserGroupNames
           Me.Entity.Expression = Me.ExpressionField.Expression
           Me.Entity.UserContainers.Clear()
         Case Else
@@ -109,7 +109,7 @@ Namespace Services.Management.Ui
       Select Case Me.SelectorField.GetSelectedTag(Of EMailMessageRecipientsReferenceSelector)(EMailMessageRecipientsReferenceSelector.ExpressionReturningEMailAddresses)
         ' This selector list must match the one in WriteEntityFromUserInterface, or the visible
         ' input would differ from what gets saved.
-        Case EMailMessageRecipientsReferenceSelector.ExpressionReturningEMailAddresses, EMailMessageRecipientsReferenceSelector.ExpressionReturningObjectWithEMailAddresses, EMailMessageRecipientsReferenceSelector.ExpressionReturningObjectsWithEMailAddresses, EMailMessageRecipientsReferenceSelector.QueryDefinitionSetOfEMailObjects
+        Case EMailMessageRecipientsReferenceSelector.ExpressionReturningEMailAddresses, EMailMessageRecipientsReferenceSelector.ExpressionReturningUserNames, EMailMessageRecipientsReferenceSelector.ExpressionReturningUserMatchCodes, EMailMessageRecipientsReferenceSelector.ExpressionReturningUserGroupNames
           Me.ExpressionField.Visible = True
           Me.UserContainersField.Visible = False
         Case Else

@@ -4,10 +4,10 @@ Namespace Services.Management.Ui
   ''' settings currently in the form.
   ''' </summary>
   Friend MustInherit Class EMailServerSheet(Of T As Persistency.Entities.EMailServer)
-    Inherits Ui.EntitySheet(Of T)
+    Inherits QuabeTor.Server.Ui.EntitySheet(Of T)
 
     Friend Sub New(pEMailServer As Persistency.Entities.EMailServer)
-      MyBase.New(Ui.Symbol.EMail, pEMailServer)
+      MyBase.New(QuabeTor.Server.Ui.Symbol.EMail, pEMailServer)
     End Sub
 
     Friend Sub New()
@@ -15,8 +15,8 @@ Namespace Services.Management.Ui
     End Sub
 
     Protected Sub SendTestEMail()
-      Me.Page.DisplayWindow(New Ui.Window(New EMailAddressSheet,
-        Sub(pResult As Ui.Window.WindowResult)
+      Me.Page.DisplayWindow(New QuabeTor.Server.Ui.Window(New EMailAddressSheet,
+        Sub(pResult As QuabeTor.Server.Ui.Window.WindowResult)
           ' The test uses a clone filled from the form, so unsaved edits are tried without being
           ' written into the entity being edited. Clone and write run even when the dialog was
           ' cancelled.
@@ -29,9 +29,9 @@ Namespace Services.Management.Ui
             ' Tag is the address text from EMailAddressSheet. On failure SendTestEMail returns
             ' False and hands the cause back in lSendException.
             If lClone.SendTestEMail(pResult.Tag.ToString, lSendException) Then
-              Me.Page.DisplayNotificationDialog(New Ui.NotificationDialog(Me.CreateTestEMailSuccessfullySentNotification))
+              Me.Page.DisplayNotificationDialog(New QuabeTor.Server.Ui.NotificationDialog(Me.CreateTestEMailSuccessfullySentNotification))
             Else
-              Me.Page.DisplayNotificationDialog(New Ui.NotificationDialog(Me.CreateSendingTestEMailFailedNotification(lSendException)))
+              Me.Page.DisplayNotificationDialog(New QuabeTor.Server.Ui.NotificationDialog(Me.CreateSendingTestEMailFailedNotification(lSendException)))
             End If
           End If
         End Sub))
@@ -50,7 +50,7 @@ Namespace Services.Management.Ui
     ''' arguments stay empty.
     ''' </summary>
     Private Function CreateSendingTestEMailFailedNotification(pException As Exception) As Data.Notification
-      Return New Data.Notification(Data.Notification.NotificationType.Error,
+      Return New Data.Notification(Data.Notification.NotificationType.Exception,
                                    "ManagementService.Ui.EMailServerSheet.Notification.SendingTestEMailFailed",
                                    New Localization.LocalizableString() {},
                                    String.Empty,

@@ -4,24 +4,24 @@ Namespace Services.Management.Ui
   ''' by first choosing a server type.
   ''' </summary>
   Friend Class EMailServersSheet
-    Inherits Ui.WindowSheet
+    Inherits QuabeTor.Server.Ui.WindowSheet
 
-    Private ReadOnly ListPage_EMailServersTable As Ui.Table
-    Private ReadOnly ListPage_CreateButton As Ui.Button
+    Private ReadOnly ListPage_EMailServersTable As QuabeTor.Server.Ui.Table
+    Private ReadOnly ListPage_CreateButton As QuabeTor.Server.Ui.Button
 
     Friend Sub New()
-      MyBase.New(Ui.Symbol.EMail, "[@ManagementService.Ui.EMailServersSheet.Title@]")
+      MyBase.New(QuabeTor.Server.Ui.Symbol.EMail, "[@ManagementService.Ui.EMailServersSheet.Title@]")
 
       ' Five columns: name and type share the free width 50/50, then three 20-pixel button
       ' columns. The cells added per row must keep this order.
-      Me.ListPage_EMailServersTable = New Ui.Table({New Ui.Table.TableColumn("[@ManagementService.Ui.EMailServersSheet.ListPage.EMailServersTable.NameColumn.Title@]", Ui.ComponentLength.FromPercentage(50), Ui.ControlHorizontalAlignment.Left),
-                                                    New Ui.Table.TableColumn("[@ManagementService.Ui.EMailServersSheet.ListPage.EMailServersTable.TypeColumn.Title@]", Ui.ComponentLength.FromPercentage(50), Ui.ControlHorizontalAlignment.Left),
-                                                    New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center),
-                                                    New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center),
-                                                    New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center)})
-      Me.ListPage_CreateButton = New Ui.Button(Ui.Symbol.Create, "[@ManagementService.Ui.EMailServersSheet.ListPage.CreateButton.Caption@]", "[@ManagementService.Ui.EMailServersSheet.ListPage.CreateButton.Tooltip@]")
+      Me.ListPage_EMailServersTable = New QuabeTor.Server.Ui.Table({New QuabeTor.Server.Ui.Table.TableColumn("[@ManagementService.Ui.EMailServersSheet.ListPage.EMailServersTable.NameColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(50), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left),
+                                                    New QuabeTor.Server.Ui.Table.TableColumn("[@ManagementService.Ui.EMailServersSheet.ListPage.EMailServersTable.TypeColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(50), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left),
+                                                    New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center),
+                                                    New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center),
+                                                    New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center)})
+      Me.ListPage_CreateButton = New QuabeTor.Server.Ui.Button(QuabeTor.Server.Ui.Symbol.Create, "[@ManagementService.Ui.EMailServersSheet.ListPage.CreateButton.Caption@]", "[@ManagementService.Ui.EMailServersSheet.ListPage.CreateButton.Tooltip@]")
 
-      With Me.Pages.AddItem(New Ui.Sheet.SheetPage("List")).Components.AddItem(New Ui.Group).CastAs(Of Ui.Group).Components
+      With Me.Pages.AddItem(New QuabeTor.Server.Ui.Sheet.SheetPage("List")).Components.AddItem(New QuabeTor.Server.Ui.Group).CastAs(Of QuabeTor.Server.Ui.Group).Components
         .Add(Me.ListPage_EMailServersTable)
         AddHandler Me.ListPage_EMailServersTable.CellButtonClicked, AddressOf Me.ListPage_EMailServersTable_CellButtonClicked
         .Add(Me.ListPage_CreateButton)
@@ -30,7 +30,7 @@ Namespace Services.Management.Ui
 
       Me.SelectedPage = Me.Pages.First
 
-      Me.HeaderButtons.Add(New Ui.Button(Ui.Symbol.Okay, "[@ManagementService.Ui.EMailServersSheet.HeaderButton.Close.Tooltip@]")) : Me.HeaderButtons.Last.Key = "Close"
+      Me.HeaderButtons.Add(New QuabeTor.Server.Ui.Button(QuabeTor.Server.Ui.Symbol.Okay, "[@ManagementService.Ui.EMailServersSheet.HeaderButton.Close.Tooltip@]")) : Me.HeaderButtons.Last.Key = "Close"
 
       AddHandler Me.HeaderButtonClicked, AddressOf Me.EMailServersSheet_HeaderButtonClicked
 
@@ -38,12 +38,12 @@ Namespace Services.Management.Ui
       Me.ReloadEMailServersTable()
     End Sub
 
-    Friend Overrides Function GetWindowWidth() As Ui.ComponentLength
-      Return Ui.ComponentLength.FromAbsolute(750)
+    Friend Overrides Function GetWindowWidth() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(750)
     End Function
 
-    Friend Overrides Function GetWindowHeight() As Ui.ComponentLength
-      Return Ui.ComponentLength.FromAbsolute(375)
+    Friend Overrides Function GetWindowHeight() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(375)
     End Function
 
     Private Sub ReloadEMailServersTable()
@@ -66,11 +66,11 @@ Namespace Services.Management.Ui
 
           ' The row Tag holds the entity, which Edit reads back. The cell keys must equal the Case
           ' labels in ListPage_EMailServersTable_CellButtonClicked.
-          .AddItem(New Ui.Table.TableRow(lEMailServer)).Cells.AddItems({New Ui.Table.TableTextCell(lEMailServer.Name, False),
-                                                                        New Ui.Table.TableTextCell(lEmailServerType, False),
-                                                                        New Ui.Table.TableButtonCell("Edit", Ui.Symbol.Edit, "[@ManagementService.Ui.EMailServersSheet.ListPage.EMailServersTable.EditButton.Tooltip@]"),
-                                                                        New Ui.Table.TableButtonCell("Delete", Ui.Symbol.Delete, "[@ManagementService.Ui.EMailServersSheet.ListPage.EMailServersTable.DeleteButton.Tooltip@]"),
-                                                                        New Ui.Table.TableButtonCell("ViewDependencies", Ui.Symbol.Dependencies, "[@ManagementService.Ui.EMailServersSheet.ListPage.EMailServersTable.ViewDependenciesButton.Tooltip@]")})
+          .AddItem(New QuabeTor.Server.Ui.Table.TableRow(lEMailServer)).Cells.AddItems({New QuabeTor.Server.Ui.Table.TableTextCell(lEMailServer.Name, False),
+                                                                        New QuabeTor.Server.Ui.Table.TableTextCell(lEmailServerType, False),
+                                                                        New QuabeTor.Server.Ui.Table.TableButtonCell("Edit", QuabeTor.Server.Ui.Symbol.Edit, "[@ManagementService.Ui.EMailServersSheet.ListPage.EMailServersTable.EditButton.Tooltip@]"),
+                                                                        New QuabeTor.Server.Ui.Table.TableButtonCell("Delete", QuabeTor.Server.Ui.Symbol.Delete, "[@ManagementService.Ui.EMailServersSheet.ListPage.EMailServersTable.DeleteButton.Tooltip@]"),
+                                                                        New QuabeTor.Server.Ui.Table.TableButtonCell("ViewDependencies", QuabeTor.Server.Ui.Symbol.Dependencies, "[@ManagementService.Ui.EMailServersSheet.ListPage.EMailServersTable.ViewDependenciesButton.Tooltip@]")})
         Next
       End With
     End Sub
@@ -78,7 +78,7 @@ Namespace Services.Management.Ui
     Private Sub EMailServersSheet_HeaderButtonClicked(pSender As String)
       Select Case pSender
         Case "Close"
-          Me.Window.Close(New Ui.Window.WindowResult(Me.Window, Nothing, Nothing, False, False))
+          Me.Window.Close(New QuabeTor.Server.Ui.Window.WindowResult(Me.Window, Nothing, Nothing, False, False))
       End Select
     End Sub
 
@@ -89,25 +89,25 @@ Namespace Services.Management.Ui
         Case "Delete"
           ' pData must parse as a Guid, or New Guid throws. The server is fetched again by id, and
           ' the table reloads through the callback.
-          Ui.UiSupporter.DeleteEntity(Runtime.RuntimeContext.Repository.QueryEntity(Of Persistency.Entities.EMailServer)(New Guid(pData)), AddressOf Me.ReloadEMailServersTable)
+          QuabeTor.Server.Ui.UiSupporter.DeleteEntity(Runtime.RuntimeContext.Repository.QueryEntity(Of Persistency.Entities.EMailServer)(New Guid(pData)), AddressOf Me.ReloadEMailServersTable)
         Case "ViewDependencies"
-          Me.Page.DisplayWindow(New Ui.Window(New DependenciesSheet(Runtime.RuntimeContext.Repository.QueryEntity(Of Persistency.Entities.EMailServer)(New Guid(pData)))))
+          Me.Page.DisplayWindow(New QuabeTor.Server.Ui.Window(New DependenciesSheet(Runtime.RuntimeContext.Repository.QueryEntity(Of Persistency.Entities.EMailServer)(New Guid(pData)))))
       End Select
     End Sub
 
     Private Sub ListPage_CreateButton_Clicked(pSender As String)
       ' Creating takes two steps: the browser returns a Type in its Tag, then the editor for that
       ' type opens.
-      Me.Page.DisplayWindow(Ui.BrowserSheet.CreateEMailServerTypeBrowserWindow(AddressOf Me.BrowseEMailServerTypeWindow_Closed))
+      Me.Page.DisplayWindow(QuabeTor.Server.Ui.BrowserSheet.CreateEMailServerTypeBrowserWindow(AddressOf Me.BrowseEMailServerTypeWindow_Closed))
     End Sub
 
-    Private Sub BrowseEMailServerTypeWindow_Closed(pResult As Ui.Window.WindowResult)
+    Private Sub BrowseEMailServerTypeWindow_Closed(pResult As QuabeTor.Server.Ui.Window.WindowResult)
       If Not pResult.HasBeenCancelled Then
         Me.Page.DisplayWindow(ManagementService.EntityWindowManager.CreateWindow(CType(pResult.Tag, Type), AddressOf Me.EMailServerWindow_Closed))
       End If
     End Sub
 
-    Private Sub EMailServerWindow_Closed(pResult As Ui.Window.WindowResult)
+    Private Sub EMailServerWindow_Closed(pResult As QuabeTor.Server.Ui.Window.WindowResult)
       ' The table is reloaded only when the editor reports changed data; a cancelled or unchanged
       ' editor leaves it as is.
       If pResult.HasDataBeenChanged Then

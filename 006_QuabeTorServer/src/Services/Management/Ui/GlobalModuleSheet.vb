@@ -267,7 +267,7 @@ Namespace Services.Management.Ui
 			End With
 			AddHandler Me.QueriesTable.CellButtonClicked, AddressOf Me.QueriesTable_CellButtonClicked
 			AddHandler Me.CreateButton.Clicked, Sub(pSender As String)
-				Me.Page.DisplayWindow(Services.ManagementService.EntityWindowManager.CreateWindow(GetType(Persistency.Entities.UserDirectoryUserGroupQuery), AddressOf Me.CreateQueryWindow_Closed))
+				Me.Page.DisplayWindow(Services.Management.ManagementService.EntityWindowManager.CreateWindow(GetType(Persistency.Entities.UserDirectoryUserGroupQuery), AddressOf Me.CreateQueryWindow_Closed))
 			End Sub
 		End Sub
 
@@ -311,7 +311,7 @@ Namespace Services.Management.Ui
 		Private Sub QueriesTable_CellButtonClicked(pSender As String, pData As String)
 			Select Case pSender
 				Case "Edit"
-					Me.Page.DisplayWindow(Services.ManagementService.EntityWindowManager.CreateWindow(Me.QueriesTable.GetRow(pData).Tag, AddressOf Me.QueriesWindow_Closed))
+					Me.Page.DisplayWindow(Services.Management.ManagementService.EntityWindowManager.CreateWindow(CType(Me.QueriesTable.GetRow(pData).Tag, Persistency.Entity), AddressOf Me.QueriesWindow_Closed))
 				Case "Delete"
 					Me.Page.DisplayNotificationDialog(New UiElements.NotificationDialog(Data.Notification.CreateReallyDeleteThisItemUiNotification, Me.QueriesTable.GetRow(pData).Tag, Nothing, AddressOf Me.DeleteQueryNotificationDialog_Closed))
 			End Select

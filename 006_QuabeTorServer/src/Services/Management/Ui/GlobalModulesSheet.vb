@@ -12,7 +12,7 @@ Namespace Services.Management.Ui
 #Region "Construction"
 
     Friend Sub New()
-      MyBase.New(Symbol.CodeModule, "[@ManagementService.Ui.GlobalModulesSheet.Title@]")
+      MyBase.New(Symbol.CodeModule, "[@ManagementService.Ui.GlobalModulesSheet.Title@]", ManagementService.EntityWindowManager)
 
       ' Loads the rows when the sheet is created.
       Me.ReloadEntitiesTable()

@@ -5,7 +5,7 @@ Namespace Services.Management.Ui
 #Region "Construction"
 
     Friend Sub New()
-      MyBase.New(Ui.Symbol.User, "[@ManagementService.Ui.GlobalVariablesSheet.Title@]")
+      MyBase.New(QuabeTor.Server.Ui.Symbol.User, "[@ManagementService.Ui.GlobalVariablesSheet.Title@]", ManagementService.EntityWindowManager)
 
       ReloadEntitiesTable()
     End Sub
@@ -14,19 +14,19 @@ Namespace Services.Management.Ui
 
 #Region "Create Table Columns & Buttons"
 
-    Protected Overrides Function CreateTableColumns() As IEnumerable(Of Ui.Table.TableColumn)
-      Return {New Ui.Table.TableColumn("[@ManagementService.Ui.GlobalVariablesSheet.ListPage.GlobalVariablesTable.NameColumn.Title@]", Ui.ComponentLength.FromPercentage(25), Ui.ControlHorizontalAlignment.Left, True),
-              New Ui.Table.TableColumn("[@ManagementService.Ui.GlobalVariablesSheet.ListPage.GlobalVariablesTable.ValueColumn.Title@]", Ui.ComponentLength.FromPercentage(75), Ui.ControlHorizontalAlignment.Left),
-              New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center),
-              New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center),
-              New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center)}
+    Protected Overrides Function CreateTableColumns() As IEnumerable(Of QuabeTor.Server.Ui.Table.TableColumn)
+      Return {New QuabeTor.Server.Ui.Table.TableColumn("[@ManagementService.Ui.GlobalVariablesSheet.ListPage.GlobalVariablesTable.NameColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(25), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left, True),
+              New QuabeTor.Server.Ui.Table.TableColumn("[@ManagementService.Ui.GlobalVariablesSheet.ListPage.GlobalVariablesTable.ValueColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(75), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left),
+              New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center),
+              New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center),
+              New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center)}
     End Function
 
-    Protected Overrides Function CreateButtons() As IEnumerable(Of Ui.Button)
-      Dim lButton As Ui.Button = Nothing
-      Dim lButtons As New List(Of Ui.Button)
+    Protected Overrides Function CreateButtons() As IEnumerable(Of QuabeTor.Server.Ui.Button)
+      Dim lButton As QuabeTor.Server.Ui.Button = Nothing
+      Dim lButtons As New List(Of QuabeTor.Server.Ui.Button)
 
-      lButton = New Ui.Button(Ui.Symbol.Create, "[@ManagementService.Ui.GlobalVariablesSheet.ListPage.CreateButton.Caption@]", "[@ManagementService.Ui.GlobalVariablesSheet.ListPage.CreateButton.Tooltip@]")
+      lButton = New QuabeTor.Server.Ui.Button(QuabeTor.Server.Ui.Symbol.Create, "[@ManagementService.Ui.GlobalVariablesSheet.ListPage.CreateButton.Caption@]", "[@ManagementService.Ui.GlobalVariablesSheet.ListPage.CreateButton.Tooltip@]")
       lButtons.Add(lButton)
       AddHandler lButton.Clicked, AddressOf ListPage_CreateButton_Clicked
 
@@ -43,18 +43,18 @@ Namespace Services.Management.Ui
 
         For Each lGlobalVariable In From qGlobalVariable In Runtime.RuntimeContext.Repository.QueryEntities(Of Persistency.Entities.GlobalVariable)()
                                     Order By qGlobalVariable.Name
-          With .AddItem(New Ui.Table.TableRow(lGlobalVariable))
+          With .AddItem(New QuabeTor.Server.Ui.Table.TableRow(lGlobalVariable))
             With .Cells
-              .Add(New Ui.Table.TableTextCell(lGlobalVariable.Name))
-              .Add(New Ui.Table.TableTextCell(lGlobalVariable.Value.ToCode()))
-              .AddItems({New Ui.Table.TableButtonCell("Edit",
-                                                      Ui.Symbol.Edit,
+              .Add(New QuabeTor.Server.Ui.Table.TableTextCell(lGlobalVariable.Name))
+              .Add(New QuabeTor.Server.Ui.Table.TableTextCell(lGlobalVariable.Value.ToCode()))
+              .AddItems({New QuabeTor.Server.Ui.Table.TableButtonCell("Edit",
+                                                      QuabeTor.Server.Ui.Symbol.Edit,
                                                       "[@ManagementService.Ui.GlobalVariablesSheet.ListPage.GlobalVariablesTable.EditButton.Tooltip@]"),
-                         New Ui.Table.TableButtonCell("Delete",
-                                                            Ui.Symbol.Delete,
+                         New QuabeTor.Server.Ui.Table.TableButtonCell("Delete",
+                                                            QuabeTor.Server.Ui.Symbol.Delete,
                                                             "[@ManagementService.Ui.GlobalVariablesSheet.ListPage.GlobalVariablesTable.DeleteButton.Tooltip@]"),
-                         New Ui.Table.TableButtonCell("ViewDependencies",
-                                                      Ui.Symbol.Dependencies,
+                         New QuabeTor.Server.Ui.Table.TableButtonCell("ViewDependencies",
+                                                      QuabeTor.Server.Ui.Symbol.Dependencies,
                                                       "[@ManagementService.Ui.GlobalVariablesSheet.ListPage.GlobalVariablesTable.ViewDependenciesButton.Tooltip@]")})
             End With
           End With

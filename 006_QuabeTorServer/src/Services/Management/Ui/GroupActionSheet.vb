@@ -14,17 +14,17 @@ Namespace Services.Management.Ui
 		''' <summary>
 		''' A field for setting the action name.
 		''' </summary>
-		Private ReadOnly Property GeneralPage_NameField As Ui.TextField = New Ui.TextField("[@ManagementService.Ui.GroupActionSheet.GeneralPage.NameField.Title@]")
+		Private ReadOnly Property GeneralPage_NameField As QuabeTor.Server.Ui.TextField = New QuabeTor.Server.Ui.TextField("[@ManagementService.Ui.GroupActionSheet.GeneralPage.NameField.Title@]")
 
 		''' <summary>
 		''' A field for setting the action condition.
 		''' </summary>
-		Protected ReadOnly Property GeneralPage_ConditionField As Ui.ExpressionField = New Ui.ExpressionField("[@ManagementService.Ui.GroupActionSheet.GeneralPage.ConditionField.Title@]", Ui.ExpressionField.ExpressionType.DefaultDynamic)
+		Protected ReadOnly Property GeneralPage_ConditionField As QuabeTor.Server.Ui.ExpressionField = New QuabeTor.Server.Ui.ExpressionField("[@ManagementService.Ui.GroupActionSheet.GeneralPage.ConditionField.Title@]", QuabeTor.Server.Ui.ExpressionField.ExpressionType.DefaultDynamic)
 
 		''' <summary>
 		''' A field for setting the behavior to take when encountering an exception.
 		''' </summary>
-		Private ReadOnly Property GeneralPage_ExceptionBehaviorField As Ui.DropDownField = New Ui.DropDownField("[@ManagementService.Ui.GroupActionSheet.GeneralPage.ExceptionBehaviorField.Title@]")
+		Private ReadOnly Property GeneralPage_ExceptionBehaviorField As QuabeTor.Server.Ui.DropDownField = New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.GroupActionSheet.GeneralPage.ExceptionBehaviorField.Title@]")
 
 #End Region
 #Region " Main "
@@ -34,7 +34,7 @@ Namespace Services.Management.Ui
 		''' </summary>
 		''' <param name="pGroupAction">The group action entity to be shown within this sheet.</param>
 		Friend Sub New(pGroupAction As GroupAction)
-			MyBase.New(Ui.Symbol.Group, pGroupAction)
+			MyBase.New(QuabeTor.Server.Ui.Symbol.Group, pGroupAction)
 
 			' Must follow MyBase.New: VB assigns the field property initialisers only after the
 			' base constructor returns, so the fields exist only from this point on.
@@ -63,8 +63,8 @@ Namespace Services.Management.Ui
 			' The general page holds a single group, and the fields appear in the order they are
 			' added.
 			Dim lGeneralPageGroupComponents = Me.Pages _
-				.AddItem(New Ui.Sheet.SheetPage("[@ManagementService.Ui.GroupActionSheet.GeneralPage.Title@]")).Components _
-				.AddItem(New Ui.Group()).CastAs(Of Ui.Group)().Components
+				.AddItem(New QuabeTor.Server.Ui.Sheet.SheetPage("[@ManagementService.Ui.GroupActionSheet.GeneralPage.Title@]")).Components _
+				.AddItem(New QuabeTor.Server.Ui.Group()).CastAs(Of QuabeTor.Server.Ui.Group)().Components
 			lGeneralPageGroupComponents.Add(GeneralPage_NameField)
 			lGeneralPageGroupComponents.Add(GeneralPage_ConditionField)
 			lGeneralPageGroupComponents.Add(GeneralPage_ExceptionBehaviorField)
@@ -77,16 +77,16 @@ Namespace Services.Management.Ui
 		''' Gets the window default width this instance's user interface.
 		''' </summary>
 		''' <returns>A <see cref="Ui.ComponentLength"/> instance.</returns>
-		Friend Overrides Function GetWindowWidth() As Ui.ComponentLength
-			Return Ui.ComponentLength.FromAbsolute(700)
+		Friend Overrides Function GetWindowWidth() As QuabeTor.Server.Ui.ComponentLength
+			Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(700)
 		End Function
 
 		''' <summary>
 		''' Gets the window default height this instance's user interface.
 		''' </summary>
 		''' <returns>A <see cref="Ui.ComponentLength"/> instance.</returns>
-		Friend Overrides Function GetWindowHeight() As Ui.ComponentLength
-			Return Ui.ComponentLength.FromAbsolute(280)
+		Friend Overrides Function GetWindowHeight() As QuabeTor.Server.Ui.ComponentLength
+			Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(280)
 		End Function
 
 		''' <summary>

@@ -76,7 +76,7 @@ Namespace Services.Management.Ui
       ' others do the reverse, so the entity never holds both. This Case list must match the one
       ' in UpdateUserInterface.
       Select Case Me.Entity.Selector
-        Case LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ScopeOwnerPersonalContainer, LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ScopeSubjectDatasourceObjectUsersContainer, LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.Expression, LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ScopeSharedFolder
+        Case LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ExpressionReturningUserNames, LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ExpressionReturningUserMatchCodes, LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ExpressionReturningUserEMailAddresses, LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ExpressionReturningUserGroupNames
           Me.Entity.Expression = Me.ExpressionField.Expression
           Me.Entity.UserContainers.Clear()
 
@@ -94,7 +94,7 @@ Namespace Services.Management.Ui
       ' Same selectors as in WriteEntityFromUserInterface, so what is visible is exactly what gets
       ' saved.
       Select Case Me.SelectorField.GetSelectedTag(Of LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector)(Nothing)
-        Case LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ScopeOwnerPersonalContainer, LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ScopeSubjectDatasourceObjectUsersContainer, LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.Expression, LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ScopeSharedFolder
+        Case LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ExpressionReturningUserNames, LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ExpressionReturningUserMatchCodes, LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ExpressionReturningUserEMailAddresses, LibraryReportDocumentRecipientsReference.LibraryReportDocumentRecipientsReferenceSelector.ExpressionReturningUserGroupNames
           Me.ExpressionField.Visible = True
           Me.UserContainersField.Visible = False
 

@@ -105,15 +105,15 @@ Namespace Services.Management.Ui
 
     Private Function CreateActivationCodeInvalidUiNotification() As Data.Notification
       ' Failure notification with a plain key and no arguments.
-      Return New Data.Notification(Data.Notification.NotificationType.Failure, "ManagementService.Ui.LicenseConfigurationSheet.Notification.ActivationCodeInvalid", New Localization.LocalizableString() {}, String.Empty, String.Empty)
+      Return New Data.Notification(Data.Notification.NotificationType.Exception, "ManagementService.Ui.LicenseConfigurationSheet.Notification.ActivationCodeInvalid", New Localization.LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     Private Function CreateLicenseInvalidOrExpiredUiNotification() As Data.Notification
-      Return New Data.Notification(Data.Notification.NotificationType.Failure, "ManagementService.Ui.LicenseConfigurationSheet.Notification.LicenseInvalidOrExpired", New Localization.LocalizableString() {}, String.Empty, String.Empty)
+      Return New Data.Notification(Data.Notification.NotificationType.Exception, "ManagementService.Ui.LicenseConfigurationSheet.Notification.LicenseInvalidOrExpired", New Localization.LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     Private Function CreateActivationSuccessfulUiNotification() As Data.Notification
-      Return New Data.Notification(Data.Notification.NotificationType.Success, "ManagementService.Ui.LicenseConfigurationSheet.Notification.ActivationSuccessful", New Localization.LocalizableString() {}, String.Empty, String.Empty)
+      Return New Data.Notification(Data.Notification.NotificationType.Information, "ManagementService.Ui.LicenseConfigurationSheet.Notification.ActivationSuccessful", New Localization.LocalizableString() {}, String.Empty, String.Empty)
     End Function
 #End Region
 

@@ -188,7 +188,7 @@ Namespace Services.Management.Ui
     End Sub
 
     Private Shared Function CreateExceptionWhenConnectingToQlikSenseDesktopNotification(pException As Exception) As Notification
-      Return New Notification(Notification.NotificationType.Error, "ManagementService.Ui.QlikSenseDesktopAppDatasourceSheet.Notification.ExceptionWhenConnectingToQlikSenseDesktop", {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
+      Return New Notification(Notification.NotificationType.Exception, "ManagementService.Ui.QlikSenseDesktopAppDatasourceSheet.Notification.ExceptionWhenConnectingToQlikSenseDesktop", {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
     End Function
 
     Protected Overrides Sub UpdateUserInterface()

@@ -34,7 +34,7 @@ Namespace Services.Management.Ui
       MyBase.InitializeUi()
 
       With Me.Pages.AddItem(New SheetPage("[@ManagementService.Ui.MergeFileCollectionContentActionSheet.GeneralPage.Title@]")).Components _
-        .AddItem(New Group).Components
+        .AddItem(New Group).CastAs(Of Group).Components
         .Add(Me.GeneralPage_FileCollectionNameField)
         .Add(Me.GeneralPage_FileTypeField)
         .Add(Me.GeneralPage_NewReportDocumentNameField)

@@ -7,22 +7,22 @@ Friend Class MergeReportDocumentActionSheet
     Inherits ActionSheet(Of Persistency.Entities.MergeReportDocumentAction)
 
 #Region "General Page"
-    Private WithEvents GeneralPage_ReportDocumentNameField As New Ui.DropDownField("[@ManagementService.Ui.MergeReportDocumentActionSheet.GeneralPage.ReportDocumentNameField.Title@]")
+    Private WithEvents GeneralPage_ReportDocumentNameField As New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.MergeReportDocumentActionSheet.GeneralPage.ReportDocumentNameField.Title@]")
 
     ''' <summary>
     ''' Field initializers run when the sheet is constructed, so the current action hierarchy and
     ''' parent action must already be set by then.
     ''' </summary>
     Private WithEvents GeneralPage_ContentReferenceEditor As New ContentReferenceEditor(ManagementServiceContext.GetCurrentActionHierarchy, ManagementServiceContext.GetCurrentParentAction)
-    Private WithEvents GeneralPage_MergeTypeField As New Ui.DropDownField("[@ManagementService.Ui.MergeReportDocumentActionSheet.GeneralPage.MergeTypeField.Title@]")
-    Private WithEvents GeneralPage_CreateNewReportDocumentField As New Ui.CheckboxField("[@ManagementService.Ui.MergeReportDocumentActionSheet.GeneralPage.CreateNewReportDocumentField.Title@]")
-    Private WithEvents GeneralPage_NewReportDocumentNameField As New Ui.TextField("[@ManagementService.Ui.MergeReportDocumentActionSheet.GeneralPage.NewReportDocumentNameField.Title@]")
-    Private WithEvents GeneralPage_NewReportDocumentTitleField As New Ui.ExpressionField("[@ManagementService.Ui.MergeReportDocumentActionSheet.GeneralPage.NewReportDocumentTitleField.Title@]", Ui.ExpressionField.ExpressionType.DefaultDynamic)
+    Private WithEvents GeneralPage_MergeTypeField As New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.MergeReportDocumentActionSheet.GeneralPage.MergeTypeField.Title@]")
+    Private WithEvents GeneralPage_CreateNewReportDocumentField As New QuabeTor.Server.Ui.CheckboxField("[@ManagementService.Ui.MergeReportDocumentActionSheet.GeneralPage.CreateNewReportDocumentField.Title@]")
+    Private WithEvents GeneralPage_NewReportDocumentNameField As New QuabeTor.Server.Ui.TextField("[@ManagementService.Ui.MergeReportDocumentActionSheet.GeneralPage.NewReportDocumentNameField.Title@]")
+    Private WithEvents GeneralPage_NewReportDocumentTitleField As New QuabeTor.Server.Ui.ExpressionField("[@ManagementService.Ui.MergeReportDocumentActionSheet.GeneralPage.NewReportDocumentTitleField.Title@]", QuabeTor.Server.Ui.ExpressionField.ExpressionType.DefaultDynamic)
 #End Region
 
 #Region "Constructors"
     Friend Sub New(pMergeReportDocumentAction As Persistency.Entities.MergeReportDocumentAction)
-        MyBase.New(Ui.Symbol.MergeDocuments, pMergeReportDocumentAction)
+        MyBase.New(QuabeTor.Server.Ui.Symbol.MergeDocuments, pMergeReportDocumentAction)
         Initialize()
     End Sub
 
@@ -37,12 +37,12 @@ Friend Class MergeReportDocumentActionSheet
     Protected Overrides Sub InitializeUi()
         MyBase.InitializeUi()
 
-        With Pages.AddItem(New Ui.Sheet.SheetPage("[@ManagementService.Ui.MergeReportDocumentActionSheet.GeneralPage.Title@]")).Components.AddItem(New Ui.Group).CastAs(Of Ui.Group).Components
+        With Pages.AddItem(New QuabeTor.Server.Ui.Sheet.SheetPage("[@ManagementService.Ui.MergeReportDocumentActionSheet.GeneralPage.Title@]")).Components.AddItem(New QuabeTor.Server.Ui.Group).CastAs(Of QuabeTor.Server.Ui.Group).Components
 
             .Add(GeneralPage_ReportDocumentNameField)
 
             With GeneralPage_ContentReferenceEditor
-                .Width = Ui.ComponentLength.FromPercentage(100)
+                .Width = QuabeTor.Server.Ui.ComponentLength.FromPercentage(100)
                 ' Only these three content types can be chosen as merge input.
                 .AvailableContentTypes = {Persistency.Entities.ContentReference.ContentReferenceContentType.ExternalFile,
                                           Persistency.Entities.ContentReference.ContentReferenceContentType.ReportDocument,
@@ -69,11 +69,11 @@ Friend Class MergeReportDocumentActionSheet
         InitializeAppearancePage()
     End Sub
 
-    Friend Overrides Function GetWindowWidth() As Ui.ComponentLength
-        Return Ui.ComponentLength.FromAbsolute(600)
+    Friend Overrides Function GetWindowWidth() As QuabeTor.Server.Ui.ComponentLength
+        Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(600)
     End Function
-    Friend Overrides Function GetWindowHeight() As Ui.ComponentLength
-        Return Ui.ComponentLength.FromAbsolute(305 + 90)
+    Friend Overrides Function GetWindowHeight() As QuabeTor.Server.Ui.ComponentLength
+        Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(305 + 90)
     End Function
 #End Region
 
@@ -86,7 +86,7 @@ Friend Class MergeReportDocumentActionSheet
             ' Each item uses the document name as its text, value and tag. SelectItemByTag and
             ' GetSelectedTag below match on that name.
             For Each lCreatedReportDocumentInformation As Persistency.Entities.ReportDocumentCreatingAction.CreatedReportDocumentInformation In ManagementServiceContext.GetCurrentActionHierarchy.GetCreatedReportDocumentInformations
-                .Add(New Ui.DropDownInput.DropDownItem(lCreatedReportDocumentInformation.Name, lCreatedReportDocumentInformation.Name, lCreatedReportDocumentInformation.Name))
+                .Add(New QuabeTor.Server.Ui.DropDownInput.DropDownItem(lCreatedReportDocumentInformation.Name, lCreatedReportDocumentInformation.Name, lCreatedReportDocumentInformation.Name))
             Next
         End With
 

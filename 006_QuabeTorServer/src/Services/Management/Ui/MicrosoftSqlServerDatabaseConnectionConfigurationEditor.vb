@@ -99,7 +99,7 @@ Namespace Services.Management.Ui
         Private Shared Function CreateExceptionWhenConnectingUiNotification(ByVal pException As Exception) As Notification
             ' Shared because the notification depends only on the exception. The stack trace goes
             ' into the notification as detail text.
-            Return New Notification(Notification.NotificationType.Error,
+            Return New Notification(Notification.NotificationType.Exception,
                              "ManagementService.Ui.MicrosoftSqlServerDatabaseConnectionConfigurationEditor.Notification.ExceptionWhenConnecting",
                              {},
                              pException.Message,
@@ -107,7 +107,7 @@ Namespace Services.Management.Ui
         End Function
 
         Private Function CreateConnectionSuccessfulUiNotification() As Notification
-            Return New Notification(Notification.NotificationType.Success,
+            Return New Notification(Notification.NotificationType.Information,
                              "ManagementService.Ui.MicrosoftSqlServerDatabaseConnectionConfigurationEditor.Notification.ConnectionSuccessful",
                              {},
                              String.Empty,

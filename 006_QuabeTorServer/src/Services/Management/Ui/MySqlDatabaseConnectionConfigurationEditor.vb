@@ -98,7 +98,7 @@ Namespace Services.Management.Ui
         Private Shared Function CreateExceptionWhenConnectingUiNotification(ByVal pException As Exception) As Notification
             ' Shared because it needs only the exception; the message and stack trace become the
             ' notification detail.
-            Return New Notification(Notification.NotificationType.Error,
+            Return New Notification(Notification.NotificationType.Exception,
                              "ManagementService.Ui.MySqlDatabaseConnectionConfigurationEditor.Notification.ExceptionWhenConnecting",
                              {},
                              pException.Message,
@@ -106,7 +106,7 @@ Namespace Services.Management.Ui
         End Function
 
         Private Function CreateConnectionSuccessfulUiNotification() As Notification
-            Return New Notification(Notification.NotificationType.Success,
+            Return New Notification(Notification.NotificationType.Information,
                              "ManagementService.Ui.MySqlDatabaseConnectionConfigurationEditor.Notification.ConnectionSuccessful",
                              {},
                              String.Empty,

@@ -59,11 +59,11 @@ Namespace Services.Management.Ui
     End Sub
 
     Private Function CreateExceptionWhenConnectingUiNotification(pException As Exception) As Notification
-      Return New Notification(Notification.NotificationType.Error, "ManagementService.Ui.OdbcDataExchangeConnectionConfigurationEditor.Notification.ExceptionWhenConnecting", New Localization.LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
+      Return New Notification(Notification.NotificationType.Exception, "ManagementService.Ui.OdbcDataExchangeConnectionConfigurationEditor.Notification.ExceptionWhenConnecting", New Localization.LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
     End Function
 
     Private Function CreateConnectionSuccessfulUiNotification() As Notification
-      Return New Notification(Notification.NotificationType.Positive, "ManagementService.Ui.OdbcDataExchangeConnectionConfigurationEditor.Notification.ConnectionSuccessful", New Localization.LocalizableString() {}, String.Empty, String.Empty)
+      Return New Notification(Notification.NotificationType.Information, "ManagementService.Ui.OdbcDataExchangeConnectionConfigurationEditor.Notification.ConnectionSuccessful", New Localization.LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
 #Region "UserInterface"

@@ -85,11 +85,11 @@ Namespace Services.Management.Ui
     ''' failed.
     ''' </summary>
     Private Shared Function CreateExceptionWhenConnectingUiNotification(pException As Exception) As Notification
-      Return New Notification(Notification.NotificationType.Error, "ManagementService.Ui.OdbcDatasourceSheet.Notification.ExceptionWhenConnecting", New Localization.LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
+      Return New Notification(Notification.NotificationType.Exception, "ManagementService.Ui.OdbcDatasourceSheet.Notification.ExceptionWhenConnecting", New Localization.LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
     End Function
 
     Private Shared Function CreateConnectionSuccessfulUiNotification() As Notification
-      Return New Notification(Notification.NotificationType.Positive, "ManagementService.Ui.OdbcDatasourceSheet.Notification.ConnectionSuccessful", New Localization.LocalizableString() {}, String.Empty, String.Empty)
+      Return New Notification(Notification.NotificationType.Information, "ManagementService.Ui.OdbcDatasourceSheet.Notification.ConnectionSuccessful", New Localization.LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
     Friend Overrides Function GetWindowWidth() As ComponentLength

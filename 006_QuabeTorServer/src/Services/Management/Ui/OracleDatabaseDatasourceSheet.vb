@@ -18,7 +18,7 @@ Namespace Services.Management.Ui
     ''' <summary>
     ''' Only the Default credentials type is offered for Oracle.
     ''' </summary>
-    Private _GeneralPage_CredentialsEditor As New CredentialsEditor({Credentials.CredentialsType.Default})
+    Private _GeneralPage_CredentialsEditor As New CredentialsEditor({Credentials.CredentialsType.Custom})
     Private _GeneralPage_ServiceNameField As New TextField("[@ManagementService.Ui.OracleDatabaseDatasourceSheet.GeneralPage.ServiceNameField.Title@]")
     Private _GeneralPage_TestConnectionButton As New Button(Symbol.Test, "[@ManagementService.Ui.OracleDatabaseDatasourceSheet.GeneralPage.TestConnectionButton.Caption@]", "[@ManagementService.Ui.OracleDatabaseDatasourceSheet.GeneralPage.TestConnectionButton.Tooltip@]")
 
@@ -123,7 +123,7 @@ Namespace Services.Management.Ui
       Return New Data.Notification(Data.Notification.NotificationType.Exception, "ManagementService.Ui.OracleDatabaseDatasourceSheet.Notification.ExceptionWhenConnecting", {}, pException.Message, Data.NotificationSupporter.GetStackTrace(pException))
     End Function
     Private Function CreateConnectionSuccessfulUiNotification() As Data.Notification
-      Return New Data.Notification(Data.Notification.NotificationType.Success, "ManagementService.Ui.OracleDatabaseDatasourceSheet.Notification.ConnectionSuccessful", {})
+      Return New Data.Notification(Data.Notification.NotificationType.Information, "ManagementService.Ui.OracleDatabaseDatasourceSheet.Notification.ConnectionSuccessful", {})
     End Function
   End Class
 End Namespace

@@ -116,7 +116,7 @@ Namespace Services.Management.Ui
         Case "Edit"
           ' AvailableParameters is passed along so the window can offer the parameters to choose
           ' from.
-          MyBase.Page.DisplayWindow(ManagementService.EntityWindowManager.CreateWindow(Me.ParameterValuesTable.GetRow(pData).Tag, AddressOf Me.ParameterWindow_Closed, New Object() {Me.AvailableParameters}))
+          MyBase.Page.DisplayWindow(ManagementService.EntityWindowManager.CreateWindow(CType(Me.ParameterValuesTable.GetRow(pData).Tag, Persistency.Entity), AddressOf Me.ParameterWindow_Closed, New Object() {Me.AvailableParameters}))
         Case "Delete"
           MyBase.Page.DisplayNotificationDialog(New NotificationDialog(Notification.CreateReallyDeleteThisItemUiNotification(), Me.ParameterValuesTable.GetRow(pData).Tag, Nothing, Sub(pResult As NotificationDialog.NotificationDialogResult)
                                                                                                                                                                                                          If (pResult.HasBeenCancelled = False) Then

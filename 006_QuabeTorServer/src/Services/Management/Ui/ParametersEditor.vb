@@ -110,7 +110,7 @@ Namespace Services.Management.Ui
       ' any other sender is ignored.
       Select Case pSender
         Case "Edit"
-          Page.DisplayWindow(ManagementService.EntityWindowManager.CreateWindow(ParametersTable.GetRow(pData).Tag, AddressOf ParameterWindow_Closed))
+          Page.DisplayWindow(ManagementService.EntityWindowManager.CreateWindow(CType(ParametersTable.GetRow(pData).Tag, Persistency.Entity), AddressOf ParameterWindow_Closed))
 
         Case "Delete"
           Page.DisplayNotificationDialog(New NotificationDialog(Notification.CreateReallyDeleteThisItemUiNotification(), ParametersTable.GetRow(pData).Tag,

@@ -269,10 +269,10 @@ Namespace Services.Management.Ui
     ''' The notification carries the exception message and its stack trace.
     ''' </summary>
     Private Function CreateExceptionWhenConnectingUiNotification(pException As Exception) As Notification
-      Return New Notification(Notification.NotificationType.Error, "ManagementService.Ui.PowerBiDatasourceSheet.Notification.ExceptionWhenConnecting", New LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
+      Return New Notification(Notification.NotificationType.Exception, "ManagementService.Ui.PowerBiDatasourceSheet.Notification.ExceptionWhenConnecting", New LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
     End Function
     Private Function CreateConnectionSuccessfulUiNotification() As Notification
-      Return New Notification(Notification.NotificationType.Info, "ManagementService.Ui.PowerBiDatasourceSheet.Notification.ConnectionSuccessful", New LocalizableString() {}, String.Empty, String.Empty)
+      Return New Notification(Notification.NotificationType.Information, "ManagementService.Ui.PowerBiDatasourceSheet.Notification.ConnectionSuccessful", New LocalizableString() {}, String.Empty, String.Empty)
     End Function
 
 #End Region

@@ -162,7 +162,7 @@ Namespace Services.Management.Ui
 				' Refresh tests what the user typed. API key mode passes no identity.
 				' Impersonation passes an identity made of an empty string and the default user
 				' subject.
-				For Each lApp In (New QsSaasConnector(GeneralPage_UrlField.Text, GeneralPage_ApiKeyField.Text, GeneralPage_AuthenticationTypeField.GetSelectedTag(Of QlikSenseSaasAppDatasource.QlikSenseSaasAppDatasourceAuthenticationType)(Nothing),
+				For Each lApp In (New QsSaasConnector(GeneralPage_UrlField.Text, GeneralPage_ApiKeyField.Text,
 													  If(GeneralPage_AuthenticationTypeField.GetSelectedTag(Of QlikSenseSaasAppDatasource.QlikSenseSaasAppDatasourceAuthenticationType)(Nothing) = QlikSenseSaasAppDatasource.QlikSenseSaasAppDatasourceAuthenticationType.ApiKey, Nothing, New UserIdentity(String.Empty, GeneralPage_DefaultUserSubjectField.Text)),
 													  GeneralPage_JwtKeyIdField.Text, GeneralPage_JwtIssuerField.Text, GeneralPage_JwtPrivateKeyPemField.Text).GetAppIdentifiers).OrderBy(Function(qApp As QsAppIdentifier) As String
 																																													Return qApp.FullName
@@ -264,7 +264,7 @@ Namespace Services.Management.Ui
 		''' as details.
 		''' </summary>
 		Private Shared Function CreateExceptionWhenConnectingToQlikSenseNotification(pException As Exception) As Notification
-			Return New Notification(Notification.NotificationType.Error, "ManagementService.Ui.QlikSenseSaasAppDatasourceSheet.Notification.ExceptionWhenConnectingToQlikSense", New Localization.LocalizableString() {},
+			Return New Notification(Notification.NotificationType.Exception, "ManagementService.Ui.QlikSenseSaasAppDatasourceSheet.Notification.ExceptionWhenConnectingToQlikSense", New Localization.LocalizableString() {},
 									pException.Message, NotificationSupporter.GetStackTrace(pException))
 		End Function
 

@@ -276,7 +276,7 @@ Namespace Services.Management.Ui
 		Private Shared Function CreateExceptionWhenConnectingToQlikSenseNotification(pException As Exception) As Data.Notification
 			' The error carries the exception message and stack trace so connection failures
 			' during refresh can be traced.
-			Return New Data.Notification(Data.Notification.NotificationType.Error, "ManagementService.Ui.QlikSenseServerAppDatasourceSheet.Notification.ExceptionWhenConnectingToQlikSense", {}, pException.Message, Data.NotificationSupporter.GetStackTrace(pException))
+			Return New Data.Notification(Data.Notification.NotificationType.Exception, "ManagementService.Ui.QlikSenseServerAppDatasourceSheet.Notification.ExceptionWhenConnectingToQlikSense", {}, pException.Message, Data.NotificationSupporter.GetStackTrace(pException))
 		End Function
 
 #Region "Update user interface"

@@ -62,7 +62,7 @@ Namespace Services.Management.Ui
       MyBase.LoadEntityIntoUserInterface()
 
       ' Matched by the Datasource tag, not by the Id string used as the item value.
-      Me.GeneralPage_DatasourceField.SelectItemByTag(Of Datasource)(MyBase.Entity.Datasource)
+      Me.GeneralPage_DatasourceField.SelectItemByTag(MyBase.Entity.Datasource)
     End Sub
 
     Protected Overrides Sub WriteEntityFromUserInterface()

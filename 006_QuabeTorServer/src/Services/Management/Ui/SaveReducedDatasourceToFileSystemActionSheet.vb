@@ -26,7 +26,7 @@ Namespace Services.Management.Ui
     Protected Overrides Sub InitializeUi()
       MyBase.InitializeUi()
 
-      With Me.Pages.AddItem(New Sheet.SheetPage("[@ManagementService.Ui.SaveReducedDatasourceToFileSystemActionSheet.GeneralPage.Title@]")).Components.AddItem(New Group).Components
+      With Me.Pages.AddItem(New Sheet.SheetPage("[@ManagementService.Ui.SaveReducedDatasourceToFileSystemActionSheet.GeneralPage.Title@]")).Components.AddItem(New Group).CastAs(Of Group).Components
         .Add(Me.GeneralPage_DatasourceField)
         .Add(Me.GeneralPage_FilePathField)
       End With

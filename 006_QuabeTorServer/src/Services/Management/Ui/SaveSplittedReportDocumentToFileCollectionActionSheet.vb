@@ -146,7 +146,7 @@ Namespace Services.Management.Ui
       ' DPI is enabled only for bitmap, JPEG and PNG targets. The PDF fallback disables it when
       ' nothing is selected.
       Select Case GeneralPage_TargetFileTypeField.GetSelectedTag(Of FileType)(FileType.AdobePdfDocument)
-        Case FileType.BitmapFile, FileType.JpegFile, FileType.PngFile
+        Case FileType.BmpImage, FileType.JpegImage, FileType.PngImage
           GeneralPage_DpiField.Enabled = True
         Case Else
           GeneralPage_DpiField.Enabled = False

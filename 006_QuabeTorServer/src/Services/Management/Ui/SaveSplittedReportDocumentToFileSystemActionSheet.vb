@@ -119,7 +119,7 @@ Namespace Services.Management.Ui
       Select Case GeneralPage_TargetFileTypeField.GetSelectedTag(Of FileType)(FileType.AdobePdfDocument)
         ' Resolution only matters for picture targets, so DPI is editable for these three types
         ' only.
-        Case FileType.WebPicture, FileType.PngPicture, FileType.TiffPicture
+        Case FileType.JpegImage, FileType.PngImage, FileType.BmpImage
           GeneralPage_DpiField.Enabled = True
         Case Else
           GeneralPage_DpiField.Enabled = False

@@ -561,11 +561,11 @@ Namespace Services.Management.Ui
     End Sub
 
     Private Shared Function CreateServiceAccountCredentialsInvalidUiNotification() As Notification
-      Return New Notification(Notification.NotificationType.Error, "ManagementService.Ui.ServerConfigurationSheet.Notification.ServiceAccountCredentialsInvalid")
+      Return New Notification(Notification.NotificationType.Exception, "ManagementService.Ui.ServerConfigurationSheet.Notification.ServiceAccountCredentialsInvalid")
     End Function
 
     Private Shared Function CreateServiceAccountNotLocalAdministratorUiNotification() As Notification
-      Return New Notification(Notification.NotificationType.Error, "ManagementService.Ui.ServerConfigurationSheet.Notification.ServiceAccountNotLocalAdministrator")
+      Return New Notification(Notification.NotificationType.Exception, "ManagementService.Ui.ServerConfigurationSheet.Notification.ServiceAccountNotLocalAdministrator")
     End Function
 
     Private Shared Function CreateServicesRestartRequiredNotification() As Notification

@@ -26,7 +26,7 @@ Namespace Services.Management.Ui
     Protected Overrides Sub InitializeUi()
       MyBase.InitializeUi()
 
-      With Me.Pages.AddItem(New Sheet.SheetPage("[@ManagementService.Ui.SetDatasourceVariableActionSheet.GeneralPage.Title@]")).Components.AddItem(New Group).Components
+      With Me.Pages.AddItem(New Sheet.SheetPage("[@ManagementService.Ui.SetDatasourceVariableActionSheet.GeneralPage.Title@]")).Components.AddItem(New Group).CastAs(Of Group).Components
         .Add(Me.GeneralPage_DatasourceVariableField)
         .Add(Me.GeneralPage_ValueField)
       End With

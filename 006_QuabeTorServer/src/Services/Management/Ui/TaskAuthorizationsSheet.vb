@@ -8,13 +8,13 @@ Namespace Services.Management.Ui
     ''' permissions, then the Edit and Delete buttons. The three text columns share 30/30/40
     ''' percent, and the button columns are a fixed 20 each.
     ''' </summary>
-    Private _ListPage_TaskAuthorizationsTable As New Ui.Table(New Ui.Table.TableColumn() {New Ui.Table.TableColumn("[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.TaskAuthorizationsTable.TypeColumn.Title@]", Ui.ComponentLength.FromPercentage(30), Ui.ControlHorizontalAlignment.Left),
-                                                                                                                      New Ui.Table.TableColumn("[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.TaskAuthorizationsTable.NameColumn.Title@]", Ui.ComponentLength.FromPercentage(30), Ui.ControlHorizontalAlignment.Left),
-                                                                                                                      New Ui.Table.TableColumn("[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.TaskAuthorizationsTable.PermissionsColumn.Title@]", Ui.ComponentLength.FromPercentage(40), Ui.ControlHorizontalAlignment.Left),
-                                                                                                                      New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center),
-                                                                                                                      New Ui.Table.TableColumn(String.Empty, Ui.ComponentLength.FromAbsolute(20), Ui.ControlHorizontalAlignment.Center)
+    Private _ListPage_TaskAuthorizationsTable As New QuabeTor.Server.Ui.Table(New QuabeTor.Server.Ui.Table.TableColumn() {New QuabeTor.Server.Ui.Table.TableColumn("[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.TaskAuthorizationsTable.TypeColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(30), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left),
+                                                                                                                      New QuabeTor.Server.Ui.Table.TableColumn("[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.TaskAuthorizationsTable.NameColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(30), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left),
+                                                                                                                      New QuabeTor.Server.Ui.Table.TableColumn("[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.TaskAuthorizationsTable.PermissionsColumn.Title@]", QuabeTor.Server.Ui.ComponentLength.FromPercentage(40), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left),
+                                                                                                                      New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center),
+                                                                                                                      New QuabeTor.Server.Ui.Table.TableColumn(String.Empty, QuabeTor.Server.Ui.ComponentLength.FromAbsolute(20), QuabeTor.Server.Ui.ControlHorizontalAlignment.Center)
                                                                                                                      })
-    Private ReadOnly ListPage_CreateButton As New Ui.Button(Ui.Symbol.Create, "[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.CreateButton.Caption@]", "[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.CreateButton.Tooltip@]")
+    Private ReadOnly ListPage_CreateButton As New QuabeTor.Server.Ui.Button(QuabeTor.Server.Ui.Symbol.Create, "[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.CreateButton.Caption@]", "[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.CreateButton.Tooltip@]")
 #End Region
 
 #Region "Attributes"
@@ -22,7 +22,7 @@ Namespace Services.Management.Ui
 #End Region
 
 #Region "Properties"
-    Private ReadOnly Property ListPage_TaskAuthorizationsTable As Ui.Table
+    Private ReadOnly Property ListPage_TaskAuthorizationsTable As QuabeTor.Server.Ui.Table
       Get
         Return _ListPage_TaskAuthorizationsTable
       End Get
@@ -38,14 +38,14 @@ Namespace Services.Management.Ui
 
 #Region "Constructors"
     Friend Sub New(pTask As Persistency.Entities.Task)
-      MyBase.New(Ui.Symbol.Authorization, "[@ManagementService.Ui.TaskAuthorizationsSheet.Title@]")
+      MyBase.New(QuabeTor.Server.Ui.Symbol.Authorization, "[@ManagementService.Ui.TaskAuthorizationsSheet.Title@]")
 
       ' This must be set before ReloadTaskAuthorizationsTable runs at the end of the constructor,
       ' because the query filters on Task.
       _Task = pTask
 
 #Region "List Page"
-      Dim qListPageComponents = Pages.AddItem(New Ui.Sheet.SheetPage("[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.Title@]")).Components.AddItem(New Ui.Group).CastAs(Of Ui.Group).Components
+      Dim qListPageComponents = Pages.AddItem(New QuabeTor.Server.Ui.Sheet.SheetPage("[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.Title@]")).Components.AddItem(New QuabeTor.Server.Ui.Group).CastAs(Of QuabeTor.Server.Ui.Group).Components
 
       qListPageComponents.Add(ListPage_TaskAuthorizationsTable)
       AddHandler ListPage_TaskAuthorizationsTable.CellButtonClicked, AddressOf ListPage_WorkspaceAuthorizationsTable_CellButtonClicked
@@ -56,7 +56,7 @@ Namespace Services.Management.Ui
 
       SelectedPage = Pages.First
 
-      HeaderButtons.Add(New Ui.Button(Ui.Symbol.Okay, "[@ManagementService.Ui.TaskAuthorizationsSheet.HeaderButton.Close.Tooltip@]"))
+      HeaderButtons.Add(New QuabeTor.Server.Ui.Button(QuabeTor.Server.Ui.Symbol.Okay, "[@ManagementService.Ui.TaskAuthorizationsSheet.HeaderButton.Close.Tooltip@]"))
       HeaderButtons.Last.Key = "Close"
       ' The handler takes no arguments and does not check the key, so any header button closes the
       ' window.
@@ -65,12 +65,12 @@ Namespace Services.Management.Ui
       ReloadTaskAuthorizationsTable()
     End Sub
 
-    Friend Overrides Function GetWindowWidth() As Ui.ComponentLength
-      Return Ui.ComponentLength.FromAbsolute(800)
+    Friend Overrides Function GetWindowWidth() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(800)
     End Function
 
-    Friend Overrides Function GetWindowHeight() As Ui.ComponentLength
-      Return Ui.ComponentLength.FromAbsolute(600)
+    Friend Overrides Function GetWindowHeight() As QuabeTor.Server.Ui.ComponentLength
+      Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(600)
     End Function
 #End Region
 
@@ -94,11 +94,11 @@ Namespace Services.Management.Ui
 
           ' The row carries the authorization as its tag, and the Edit handler reads that tag back
           ' to open the entity.
-          .AddItem(New Ui.Table.TableRow(qTaskAuthorization)).Cells.AddItems({New Ui.Table.TableTextCell(Localization.LocalizationSupporter.GetEntityTypeSingularName(qTaskAuthorization.UserContainer.GetType).GetLocalizedText, False),
-                                                                               New Ui.Table.TableTextCell(qTaskAuthorization.UserContainer.GetName, False),
-                                                                               New Ui.Table.TableTextCell(String.Join(", ", qPermissionNames), False),
-                                                                               New Ui.Table.TableButtonCell("Edit", Ui.Symbol.Edit, "[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.TaskAuthorizationsTable.EditButton.Tooltip@]"),
-                                                                               New Ui.Table.TableButtonCell("Delete", Ui.Symbol.Delete, "[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.TaskAuthorizationsTable.DeleteButton.Tooltip@]")
+          .AddItem(New QuabeTor.Server.Ui.Table.TableRow(qTaskAuthorization)).Cells.AddItems({New QuabeTor.Server.Ui.Table.TableTextCell(Localization.LocalizationSupporter.GetEntityTypeSingularName(qTaskAuthorization.UserContainer.GetType).GetLocalizedText, False),
+                                                                               New QuabeTor.Server.Ui.Table.TableTextCell(qTaskAuthorization.UserContainer.GetName, False),
+                                                                               New QuabeTor.Server.Ui.Table.TableTextCell(String.Join(", ", qPermissionNames), False),
+                                                                               New QuabeTor.Server.Ui.Table.TableButtonCell("Edit", QuabeTor.Server.Ui.Symbol.Edit, "[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.TaskAuthorizationsTable.EditButton.Tooltip@]"),
+                                                                               New QuabeTor.Server.Ui.Table.TableButtonCell("Delete", QuabeTor.Server.Ui.Symbol.Delete, "[@ManagementService.Ui.TaskAuthorizationsSheet.ListPage.TaskAuthorizationsTable.DeleteButton.Tooltip@]")
                                                                               })
         Next
       End With
@@ -137,7 +137,7 @@ Namespace Services.Management.Ui
     End Sub
 
     Private Sub Sheet_HeaderButtonClicked()
-      Window.Close(New Ui.Window.WindowResult(Window, Nothing, Nothing, False, False))
+      Window.Close(New QuabeTor.Server.Ui.Window.WindowResult(Window, Nothing, Nothing, False, False))
     End Sub
 #End Region
   End Class

@@ -22,7 +22,7 @@ Namespace Services.Management.Ui
 #Region "Constructors"
 
         Friend Sub New()
-            MyBase.New(Ui.Symbol.Task, "[@ManagementService.Ui.TasksSheet.Title@]")
+            MyBase.New(QuabeTor.Server.Ui.Symbol.Task, "[@ManagementService.Ui.TasksSheet.Title@]", ManagementService.EntityWindowManager)
             ReloadEntitiesTable()
         End Sub
 
@@ -57,7 +57,7 @@ Namespace Services.Management.Ui
 
             Dim vButtons = New List(Of Button)
 
-            vCreateButton = New Button(Ui.Symbol.Create, "[@ManagementService.Ui.TasksSheet.ListPage.CreateButton.Caption@]", "[@ManagementService.Ui.TasksSheet.ListPage.CreateButton.Tooltip@]")
+            vCreateButton = New Button(QuabeTor.Server.Ui.Symbol.Create, "[@ManagementService.Ui.TasksSheet.ListPage.CreateButton.Caption@]", "[@ManagementService.Ui.TasksSheet.ListPage.CreateButton.Tooltip@]")
             vButtons.Add(vCreateButton)
             AddHandler vCreateButton.Clicked, AddressOf ListPage_CreateButton_Clicked
 
@@ -78,19 +78,19 @@ Namespace Services.Management.Ui
                         New TableTextCell(vTask.Name, vTask.Name),
                         New TableTextCell(ServiceRequestContext.User.FormatShortDateTime(ServiceRequestContext.User.ConvertUtcToLclDateTime(vTask.LastExecutionDateTimeUtc), " "), ServiceRequestContext.User.ConvertUtcToLclDateTime(vTask.LastExecutionDateTimeUtc)),
                         New TableTextCell(ServiceRequestContext.User.FormatShortDateTime(ServiceRequestContext.User.ConvertUtcToLclDateTime(vTask.GetNextPlannedExecutionDateTimeUtc()), " "), ServiceRequestContext.User.ConvertUtcToLclDateTime(vTask.GetNextPlannedExecutionDateTimeUtc())),
-                        New TableButtonCell("Edit", Ui.Symbol.Edit, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.EditButton.Tooltip@]"),            ' Edit task
-                        New TableButtonCell("CreateCopy", Ui.Symbol.Clone, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.CreateCopyButton.Tooltip@]"),     ' Create a copy of the task
-                        New TableButtonCell("Start", Ui.Symbol.Start, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.StartButton.Tooltip@]"),         ' Start task
-                        New TableButtonCell("ReplaceDatasource", Ui.Symbol.Datasource, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.ReplaceDatasourceButton.Tooltip@]") ' Replace datasource
+                        New TableButtonCell("Edit", QuabeTor.Server.Ui.Symbol.Edit, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.EditButton.Tooltip@]"),            ' Edit task
+                        New TableButtonCell("CreateCopy", QuabeTor.Server.Ui.Symbol.Clone, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.CreateCopyButton.Tooltip@]"),     ' Create a copy of the task
+                        New TableButtonCell("Start", QuabeTor.Server.Ui.Symbol.Start, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.StartButton.Tooltip@]"),         ' Start task
+                        New TableButtonCell("ReplaceDatasource", QuabeTor.Server.Ui.Symbol.Datasource, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.ReplaceDatasourceButton.Tooltip@]") ' Replace datasource
                         }
                         )
                         If ServiceRequestContext.User.Type = UserType.Administrator Then
-                            .Add(New TableButtonCell("ManageAuthorizations", Ui.Symbol.Authorization, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.ManageAuthorizationsButton.Tooltip@]"))   ' Manage authorizations
+                            .Add(New TableButtonCell("ManageAuthorizations", QuabeTor.Server.Ui.Symbol.Authorization, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.ManageAuthorizationsButton.Tooltip@]"))   ' Manage authorizations
                         End If
                         .AddItems(
                         {
-                        New TableButtonCell("Delete", Ui.Symbol.Delete, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.DeleteButton.Tooltip@]"),      ' Delete object 
-                        New TableButtonCell("ViewDependencies", Ui.Symbol.Dependencies, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.ViewDependenciesButton.Tooltip@]")  ' View dependencies
+                        New TableButtonCell("Delete", QuabeTor.Server.Ui.Symbol.Delete, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.DeleteButton.Tooltip@]"),      ' Delete object 
+                        New TableButtonCell("ViewDependencies", QuabeTor.Server.Ui.Symbol.Dependencies, "[@ManagementService.Ui.TasksSheet.ListPage.TasksTable.ViewDependenciesButton.Tooltip@]")  ' View dependencies
                         }
                         )
                     End With
@@ -104,7 +104,7 @@ Namespace Services.Management.Ui
 #Region "Privates methods"
 
         Private Function CreateTaskExecutionRequestedUiNotification() As Notification
-            Return New Notification(Notification.NotificationType.Success,
+            Return New Notification(Notification.NotificationType.Information,
                                     "ManagementService.Ui.TasksSheet.Notification.TaskExecutionRequested",
                                     New LocalizableString() {})
         End Function
@@ -156,7 +156,7 @@ Namespace Services.Management.Ui
                                                           vTask.ReplaceReferences(vNewAndReplacedDatasources.Item1, vNewAndReplacedDatasources.Item2)
 
                                                           If UiSupporter.PersistEntity(vTask) Then
-                                                              Page.DisplayNotificationDialog(New NotificationDialog(New Notification(Notification.NotificationType.Success,
+                                                              Page.DisplayNotificationDialog(New NotificationDialog(New Notification(Notification.NotificationType.Information,
                                                                                                                                      "[@ManagementService.Ui.ReportsSheet.Notification.DatasourcesReplaced.Title@]",
                                                                                                                                      "[@ManagementService.Ui.ReportsSheet.Notification.DatasourcesReplaced.Message@]")))
                                                           End If

@@ -83,7 +83,7 @@ Friend Class UserDirectoriesSheet
     Next
   End Sub
   Private Function CreateUserDirectorySynchronizationFailedUiNotification(ByVal pException As Exception) As Notification
-    Return New Notification(Notification.NotificationType.Error, "ManagementService.Ui.UserDirectoriesSheet.Notification.UserDirectorySynchronizationFailed", New Localization.LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
+    Return New Notification(Notification.NotificationType.Exception, "ManagementService.Ui.UserDirectoriesSheet.Notification.UserDirectorySynchronizationFailed", New Localization.LocalizableString() {}, pException.Message, NotificationSupporter.GetStackTrace(pException))
   End Function
   Private Function CreateUserDirectorySynchronizationSuccessfulUiNotification() As Notification
     Return New Notification(Notification.NotificationType.Information, "ManagementService.Ui.UserDirectoriesSheet.Notification.UserDirectorySynchronizationSuccessful", New Localization.LocalizableString() {}, String.Empty, String.Empty)

@@ -21,7 +21,7 @@ Namespace Services.Management.Ui
 #Region "Ui"
 
 	Friend Sub New()
-		MyBase.New(Symbol.UserGroup, "[@ManagementService.Ui.UserGroupsSheet.Title@]")
+		MyBase.New(Symbol.UserGroup, "[@ManagementService.Ui.UserGroupsSheet.Title@]", ManagementService.EntityWindowManager)
 		' The table is loaded in the constructor, so the sheet opens already filled.
 		ReloadEntitiesTable()
   End Sub

@@ -260,7 +260,7 @@ Namespace Services.Management.Ui
 		' The access key is shown only when the selected type is PowerUser or higher and custom
 		' credentials are checked. This relies on the numeric order of UserType. The key is built
 		' from the unsaved field text, so it matches what saving would store.
-		If GeneralPage_TypeField.GetSelectedTag(Of UserType)(UserType.StandardUser) >= UserType.PowerUser AndAlso CredentialsPage_HasCustomCredentialsField.Checked Then
+		If GeneralPage_TypeField.GetSelectedTag(Of UserType)(UserType.StandardUser) >= UserType.ApiUser AndAlso CredentialsPage_HasCustomCredentialsField.Checked Then
 			lCredentials = New Credentials
 			lCredentials.Type = Credentials.CredentialsType.Custom
 			lCredentials.Username = CredentialsPage_CustomUsernameField.Text

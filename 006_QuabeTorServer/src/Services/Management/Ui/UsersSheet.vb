@@ -11,7 +11,7 @@ Namespace Services.Management.Ui
   ''' </summary>
   Friend Class UsersSheet : Inherits EntityListSheet(Of User)
     Friend Sub New()
-      MyBase.New(Symbol.User, "[@ManagementService.Ui.UsersSheet.Title@]")
+      MyBase.New(Symbol.User, "[@ManagementService.Ui.UsersSheet.Title@]", ManagementService.EntityWindowManager)
 
       ' Filled at construction, so the sheet shows the current users as soon as it exists.
       ReloadEntitiesTable()

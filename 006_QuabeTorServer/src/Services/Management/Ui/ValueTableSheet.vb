@@ -11,35 +11,35 @@ Namespace Services.Management.Ui
 	''' A sheet for the administrator user to update <see cref="ValueTable"/>s.
 	''' </summary>
 	Friend Class ValueTableSheet
-		Inherits Ui.EntitySheet(Of ValueTable)
+		Inherits QuabeTor.Server.Ui.EntitySheet(Of ValueTable)
 
 #Region " Ui - General Page "
 
 		''' <summary>
 		''' A field for setting the table name.
 		''' </summary>
-		Protected ReadOnly Property GeneralPage_NameField As Ui.TextField = New Ui.TextField("[@ManagementService.Ui.ValueTableSheet.GeneralPage.NameField.Title@]")
+		Protected ReadOnly Property GeneralPage_NameField As QuabeTor.Server.Ui.TextField = New QuabeTor.Server.Ui.TextField("[@ManagementService.Ui.ValueTableSheet.GeneralPage.NameField.Title@]")
 
 		''' <summary>
 		''' A field for setting the table datasource.
 		''' </summary>
-		Protected ReadOnly Property GeneralPage_DatasourceField As Ui.DropDownField = New Ui.DropDownField("[@ManagementService.Ui.ValueTableSheet.GeneralPage.DatasourceField.Title@]")
+		Protected ReadOnly Property GeneralPage_DatasourceField As QuabeTor.Server.Ui.DropDownField = New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.ValueTableSheet.GeneralPage.DatasourceField.Title@]")
 
 		''' <summary>
 		''' A field for setting the table's user matching mode.
 		''' </summary>
-		Protected ReadOnly Property GeneralPage_UserMatchingModeField As Ui.DropDownField = New Ui.DropDownField("[@ManagementService.Ui.ValueTableSheet.GeneralPage.UserMatchingModeField.Title@]")
+		Protected ReadOnly Property GeneralPage_UserMatchingModeField As QuabeTor.Server.Ui.DropDownField = New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.ValueTableSheet.GeneralPage.UserMatchingModeField.Title@]")
 
 		''' <summary>
 		''' A field for setting the name of the field that will be sourced from the user and used to create the value
 		''' token combination key.
 		''' </summary>
-		Protected ReadOnly Property GeneralPage_UserFieldNameField As Ui.DropDownField = New Ui.DropDownField("[@ManagementService.Ui.ValueTableSheet.GeneralPage.UserFieldNameField.Title@]")
+		Protected ReadOnly Property GeneralPage_UserFieldNameField As QuabeTor.Server.Ui.DropDownField = New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.ValueTableSheet.GeneralPage.UserFieldNameField.Title@]")
 
 		''' <summary>
 		''' A field for setting the field name which holds the value.
 		''' </summary>
-		Protected ReadOnly Property GeneralPage_ValueFieldNameField As Ui.DropDownField = New Ui.DropDownField("[@ManagementService.Ui.ValueTableSheet.GeneralPage.ValueFieldNameField.Title@]")
+		Protected ReadOnly Property GeneralPage_ValueFieldNameField As QuabeTor.Server.Ui.DropDownField = New QuabeTor.Server.Ui.DropDownField("[@ManagementService.Ui.ValueTableSheet.GeneralPage.ValueFieldNameField.Title@]")
 
 #End Region
 #Region " Ui - Content Page "
@@ -47,20 +47,20 @@ Namespace Services.Management.Ui
 		''' <summary>
 		''' A table rendering all the values in this table.
 		''' </summary>
-		Protected ReadOnly Property ContentPage_RowsTable As Ui.Table = New Ui.Table(
-			New Ui.Table.TableColumn("User Match", Ui.ComponentLength.FromPercentage(50), Ui.ControlHorizontalAlignment.Left),
-			New Ui.Table.TableColumn("Value", Ui.ComponentLength.FromPercentage(50), Ui.ControlHorizontalAlignment.Left)
+		Protected ReadOnly Property ContentPage_RowsTable As QuabeTor.Server.Ui.Table = New QuabeTor.Server.Ui.Table(
+			New QuabeTor.Server.Ui.Table.TableColumn("User Match", QuabeTor.Server.Ui.ComponentLength.FromPercentage(50), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left),
+			New QuabeTor.Server.Ui.Table.TableColumn("Value", QuabeTor.Server.Ui.ComponentLength.FromPercentage(50), QuabeTor.Server.Ui.ControlHorizontalAlignment.Left)
 		)
 
 		''' <summary>
 		''' A label informing the user that too many values were found to be rendered through the web UI.
 		''' </summary>
-		Protected ReadOnly Property ContentPage_TooManyValuesLabel As Ui.Label = New Ui.Label("[@ManagementService.Ui.ValueTableSheet.ContentPage.TooManyValuesLabel.Title@]")
+		Protected ReadOnly Property ContentPage_TooManyValuesLabel As QuabeTor.Server.Ui.Label = New QuabeTor.Server.Ui.Label("[@ManagementService.Ui.ValueTableSheet.ContentPage.TooManyValuesLabel.Title@]")
 
 		''' <summary>
 		''' A button which allows the user to download the values.
 		''' </summary>
-		Protected ReadOnly Property ContentPage_DownloadValuesButton As Ui.Button = New Ui.Button(Ui.Symbol.Download, "[@ManagementService.Ui.ValueTableSheet.ContentPage.DownloadValuesButton.Title@]", "[@ManagementService.Ui.ValueTableSheet.ContentPage.DownloadValuesButton.Tooltip@]")
+		Protected ReadOnly Property ContentPage_DownloadValuesButton As QuabeTor.Server.Ui.Button = New QuabeTor.Server.Ui.Button(QuabeTor.Server.Ui.Symbol.Download, "[@ManagementService.Ui.ValueTableSheet.ContentPage.DownloadValuesButton.Title@]", "[@ManagementService.Ui.ValueTableSheet.ContentPage.DownloadValuesButton.Tooltip@]")
 
 #End Region
 #Region " Main "
@@ -70,7 +70,7 @@ Namespace Services.Management.Ui
 		''' </summary>
 		''' <param name="pValueTable">The value table entity to be shown within this sheet.</param>
 		Friend Sub New(pValueTable As ValueTable)
-			MyBase.New(Ui.Symbol.Table, pValueTable)
+			MyBase.New(QuabeTor.Server.Ui.Symbol.Table, pValueTable)
 
 			' Must follow MyBase.New: VB assigns the field property initialisers only after the
 			' base constructor returns, so the fields exist only from this point on.
@@ -96,8 +96,8 @@ Namespace Services.Management.Ui
 		Protected Overrides Sub InitializeUi()
 			MyBase.InitializeUi()
 			Dim lGeneralPageGroupComponents = Me.Pages _
-			 .AddItem(New Ui.Sheet.SheetPage("[@ManagementService.Ui.ValueTableSheet.GeneralPage.Title@]")).Components _
-			 .AddItem(New Ui.Group()).CastAs(Of Ui.Group)().Components
+			 .AddItem(New QuabeTor.Server.Ui.Sheet.SheetPage("[@ManagementService.Ui.ValueTableSheet.GeneralPage.Title@]")).Components _
+			 .AddItem(New QuabeTor.Server.Ui.Group()).CastAs(Of QuabeTor.Server.Ui.Group)().Components
 			lGeneralPageGroupComponents.Add(GeneralPage_NameField)
 			lGeneralPageGroupComponents.Add(GeneralPage_DatasourceField)
 			AddHandler GeneralPage_DatasourceField.SelectionChanged, Sub()
@@ -119,8 +119,8 @@ Namespace Services.Management.Ui
 																				 For Each lFieldName In (From qFieldName In GeneralPage_DatasourceField.GetSelectedTag(Of Datasource)().GetOrCreateCache().FieldNames
 																										 Select qFieldName
 																										 Order By qFieldName)
-																					 GeneralPage_UserFieldNameField.Items.Add(New Ui.DropDownInput.DropDownItem(lFieldName, lFieldName, lFieldName))
-																					 GeneralPage_ValueFieldNameField.Items.Add(New Ui.DropDownInput.DropDownItem(lFieldName, lFieldName, lFieldName))
+																					 GeneralPage_UserFieldNameField.Items.Add(New QuabeTor.Server.Ui.DropDownInput.DropDownItem(lFieldName, lFieldName, lFieldName))
+																					 GeneralPage_ValueFieldNameField.Items.Add(New QuabeTor.Server.Ui.DropDownInput.DropDownItem(lFieldName, lFieldName, lFieldName))
 																				 Next
 																				 GeneralPage_UserFieldNameField.SelectItemByTag(lUserSwapFieldName)
 																				 GeneralPage_ValueFieldNameField.SelectItemByTag(lValueFieldName)
@@ -144,12 +144,12 @@ Namespace Services.Management.Ui
 			lGeneralPageGroupComponents.Add(GeneralPage_ValueFieldNameField)
 
 			Dim lContentPageGroupComponents = Me.Pages _
-			 .AddItem(New Ui.Sheet.SheetPage("[@ManagementService.Ui.ValueTableSheet.ContentPage.Title@]")).Components _
-			 .AddItem(New Ui.Group()).CastAs(Of Ui.Group)().Components
+			 .AddItem(New QuabeTor.Server.Ui.Sheet.SheetPage("[@ManagementService.Ui.ValueTableSheet.ContentPage.Title@]")).Components _
+			 .AddItem(New QuabeTor.Server.Ui.Group()).CastAs(Of QuabeTor.Server.Ui.Group)().Components
 
 			With ContentPage_RowsTable
-				.Width = Ui.ComponentLength.FromPercentage(100)
-				.Height = Ui.ComponentLength.FromPercentage(100)
+				.Width = QuabeTor.Server.Ui.ComponentLength.FromPercentage(100)
+				.Height = QuabeTor.Server.Ui.ComponentLength.FromPercentage(100)
 			End With
 			lContentPageGroupComponents.Add(ContentPage_RowsTable)
 
@@ -172,16 +172,16 @@ Namespace Services.Management.Ui
 		''' Gets the window default width this instance's user interface.
 		''' </summary>
 		''' <returns>A <see cref="Ui.ComponentLength"/> instance.</returns>
-		Friend Overrides Function GetWindowWidth() As Ui.ComponentLength
-			Return Ui.ComponentLength.FromAbsolute(900)
+		Friend Overrides Function GetWindowWidth() As QuabeTor.Server.Ui.ComponentLength
+			Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(900)
 		End Function
 
 		''' <summary>
 		''' Gets the window default height this instance's user interface.
 		''' </summary>
 		''' <returns>A <see cref="Ui.ComponentLength"/> instance.</returns>
-		Friend Overrides Function GetWindowHeight() As Ui.ComponentLength
-			Return Ui.ComponentLength.FromAbsolute(750)
+		Friend Overrides Function GetWindowHeight() As QuabeTor.Server.Ui.ComponentLength
+			Return QuabeTor.Server.Ui.ComponentLength.FromAbsolute(750)
 		End Function
 
 		''' <summary>
@@ -198,7 +198,7 @@ Namespace Services.Management.Ui
 										 Order By qDatasource.Name)
 					' The tag is the datasource object itself, which is what the entity's
 					' Datasource is selected by and written back from.
-					.Items.Add(New Ui.DropDownInput.DropDownItem(lDatasource.Id.ToString(), lDatasource.Name, lDatasource))
+					.Items.Add(New QuabeTor.Server.Ui.DropDownInput.DropDownItem(lDatasource.Id.ToString(), lDatasource.Name, lDatasource))
 				Next
 
 				' Preselects the first datasource by name, or nothing when the workspace has none.
@@ -233,9 +233,9 @@ Namespace Services.Management.Ui
 			Else
 				For Each lRow In lValues
 					' Row ids are fresh GUIDs, unrelated to the entry keys.
-					Dim lRowObject = ContentPage_RowsTable.Rows.AddItem(New Ui.Table.TableRow(Guid.NewGuid.ToString(), False))
-					lRowObject.Cells.Add(New Ui.Table.TableTextCell(lRow.Key))
-					lRowObject.Cells.Add(New Ui.Table.TableTextCell(lRow.Value.ToCode))
+					Dim lRowObject = ContentPage_RowsTable.Rows.AddItem(New QuabeTor.Server.Ui.Table.TableRow(Guid.NewGuid.ToString(), False))
+					lRowObject.Cells.Add(New QuabeTor.Server.Ui.Table.TableTextCell(lRow.Key))
+					lRowObject.Cells.Add(New QuabeTor.Server.Ui.Table.TableTextCell(lRow.Value.ToCode))
 				Next
 				ContentPage_RowsTable.Visible = True
 				ContentPage_TooManyValuesLabel.Visible = False

@@ -15,7 +15,7 @@ Namespace Services.Management.Ui
 
     Friend Sub New()
       ' The table is filled here, once the base constructor has set up the list page.
-      MyBase.New(Server.Ui.Symbol.Table, "[@ManagementService.Ui.ValueTablesSheet.Title@]")
+      MyBase.New(Server.Ui.Symbol.Table, "[@ManagementService.Ui.ValueTablesSheet.Title@]", ManagementService.EntityWindowManager)
       ReloadEntitiesTable()
     End Sub
 

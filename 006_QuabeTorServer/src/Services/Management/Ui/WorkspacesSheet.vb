@@ -10,7 +10,7 @@ Namespace Services.Management.Ui
 #Region "Constructors"
 
     Friend Sub New()
-      MyBase.New(Symbol.Workspace, "[@ManagementService.Ui.WorkspacesSheet.Title@]")
+      MyBase.New(Symbol.Workspace, "[@ManagementService.Ui.WorkspacesSheet.Title@]", ManagementService.EntityWindowManager)
 
       ReloadEntitiesTable()
     End Sub

@@ -1,6 +1,6 @@
 Imports QuabeTor.Server.Persistency.EntityModel
 
-Namespace Persistency
+Namespace Persistency.Querying
 Friend Class EntityPropertyQueryOrderBy
    Inherits EntityQueryComponent
 
@@ -18,7 +18,7 @@ Friend Class EntityPropertyQueryOrderBy
    ''' and the entity type.
    ''' </summary>
    Friend Overrides Sub Validate(pReadEntityType As Type)
-      If Not EntityModel.GetPropertyField(pReadEntityType, PropertyName).Attribute.HasFeature(EntityPropertyFeature.Indexed) Then
+      If Not EntityModel.GetEntityDefinition(pReadEntityType)(PropertyName).Features.Contains(EntityPropertyFeature.Indexed) Then
          Throw New Exception("The property '" & PropertyName & "' of entity type '" & pReadEntityType.Name & "' cannot be ordered because it is not indexed.")
       End If
    End Sub

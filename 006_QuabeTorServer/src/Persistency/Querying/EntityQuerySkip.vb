@@ -1,5 +1,5 @@
-Namespace Persistency
-Friend Class EntityQueryLimit
+Namespace Persistency.Querying
+Friend Class EntityQuerySkip
    Inherits EntityQueryComponent
 
    Friend ReadOnly Property NumberOfEntities As Integer = Integer.MinValue

@@ -1,6 +1,6 @@
 Imports QuabeTor.Server.Data
 
-Namespace Persistency
+Namespace Persistency.Querying
 #Region "Query - Parent Components"
   ''' <summary>
   ''' Provides the base class of all query condition classes.
@@ -16,6 +16,11 @@ Namespace Persistency
       ' nothing to do
     End Sub
 #End Region
+
+    ''' <summary>
+    ''' Whether an entity in memory meets the condition (EntityList.QueryEntities).
+    ''' </summary>
+    Friend MustOverride Function Evaluate(pEntity As Entity) As Boolean
 
   End Class
 #End Region

@@ -1,5 +1,5 @@
-Namespace Persistency
-Friend Class EntityQuerySkip
+Namespace Persistency.Querying
+Friend Class EntityQueryLimit
    Inherits EntityQueryComponent
 
    Friend ReadOnly Property NumberOfEntities As Integer = Integer.MinValue
