@@ -123,7 +123,7 @@ Friend Class SetupProgram
 			End Select
 			' The language is matched against SetupState.ServiceName. If nothing matches, Language
 			' stays Nothing.
-			.Language = Enumerable.FirstOrDefault(Of Persistency.Entities.Language)(repository.QueryEntities(Of Persistency.Entities.Language)(New Persistency.Querying.EntityPropertyQueryCondition(ResourceStrings.GetEntry(13136), Persistency.Querying.EntityPropertyQueryOperator.Equal, SetupState.ServiceName)))
+			.Language = Enumerable.FirstOrDefault(Of Persistency.Entities.Language)(repository.QueryEntities(Of Persistency.Entities.Language)(New Persistency.Querying.EntityPropertyQueryCondition(ResourceStrings.GetEntry(13136), Persistency.Querying.EntityPropertyQueryOperator.Equals, SetupState.ServiceName)))
 		End With
 		repository.PersistEntity(administrator)
 		' The same precondition applies here: a missing ServerConfiguration makes the With block
@@ -141,7 +141,7 @@ Friend Class SetupProgram
 			' two must stay in step.
 			.HttpPort = SetupState.RetryCount
 			.Credentials = New Persistency.Entities.Credentials
-			.Credentials.Type = Persistency.Entities.Credentials.CredentialsType.Basic
+			.Credentials.Type = Persistency.Entities.Credentials.CredentialsType.Custom
 			.Credentials.Username = SetupState.AccountName
 			.Credentials.Password = EncryptedString.FromPlainText(SetupState.AccountPassword)
 			If SetupState.RootPath <> "Free" Then
@@ -215,7 +215,7 @@ Friend Class SetupProgram
 						' check always passes and the endpoint is re-created with Token
 						' authentication.
 						If Not .ServiceEndpoints.Any(Function(ep) ep.UrlFolder = "QuabeTor_portal.svc") Then
-							.ServiceEndpoints.Add(New Persistency.Entities.ServiceEndpoint() With {.UrlFolder = "QuabeTor_portal.svc", .AuthenticationMethod = HttpAuthenticationMethod.Token, .ServiceTypeName = "QuabeTor.Server.Service.IWcfPortalService"})
+							.ServiceEndpoints.Add(New Persistency.Entities.ServiceEndpoint() With {.UrlFolder = "QuabeTor_portal.svc", .AuthenticationMethod = HttpAuthenticationMethod.ServiceToken, .ServiceTypeName = "QuabeTor.Server.Service.IWcfPortalService"})
 						End If
 						For Each endpoint In .ServiceEndpoints.Where(Function(ep) ep.UrlFolder = "QuabeTor_deployResource.svc").ToList
 							.ServiceEndpoints.Remove(endpoint.Id)
@@ -223,7 +223,7 @@ Friend Class SetupProgram
 						' As with the portal endpoint, this always re-adds the deploy-resource
 						' endpoint and so always resets DefaultUrlFolder to it.
 						If Not .ServiceEndpoints.Any(Function(ep) ep.UrlFolder = "QuabeTor_deployResource.svc") Then
-							.ServiceEndpoints.Add(New Persistency.Entities.ServiceEndpoint() With {.UrlFolder = "QuabeTor_deployResource.svc", .AuthenticationMethod = HttpAuthenticationMethod.Token, .ServiceTypeName = "QuabeTor.Server.Service.IWcfDeployResourceService"})
+							.ServiceEndpoints.Add(New Persistency.Entities.ServiceEndpoint() With {.UrlFolder = "QuabeTor_deployResource.svc", .AuthenticationMethod = HttpAuthenticationMethod.ServiceToken, .ServiceTypeName = "QuabeTor.Server.Service.IWcfDeployResourceService"})
 							.DefaultUrlFolder = "QuabeTor_deployResource.svc"
 						End If
 						If Not .ServiceEndpoints.Any(Function(ep) ep.UrlFolder = "QuabeTor_bridge.svc") Then
@@ -238,7 +238,7 @@ Friend Class SetupProgram
 					backupConfiguration.IsActive = True
 					repository.PersistEntity(backupConfiguration)
 				Case "Free"
-					.Edition = Edition.Free
+					.Edition = Edition.OnPremise
 					' The Free edition stores an empty password. Upgrade regenerates an empty
 					' password only for the SaaS edition.
 					.SaasAdminPassword = EncryptedString.FromPlainText(String.Empty)

@@ -13,8 +13,8 @@ Module Program
         Dim silent As Boolean = False
 
         directory = Reflection.Assembly.GetExecutingAssembly().Location
-        ' Keeps only the folder of the executable by cutting at the last backslash.
-        directory = directory.Substring(0, directory.LastIndexOf("\"))
+        ' Keeps only the folder of the executable by cutting at the last directory separator.
+        directory = directory.Substring(0, directory.LastIndexOf(Path.DirectorySeparatorChar))
         ' Default values (File Path)
         parameters.Add("FilePath", Path.Combine(directory, "Error.ets"))
 
