@@ -577,11 +577,11 @@ Module Program
         lResult.Columns.Add("Version", GetType(String))
         lResult.Columns.Add("VersionCaption", GetType(String))
         If System.IO.Directory.Exists(pPath) Then
-            lAssemblyPath = IO.Path.Combine(pPath, "Library", "QuabeTor.Server.dll")
+            lAssemblyPath = System.IO.Path.Combine(pPath, "Library", "QuabeTor.Server.dll")
         Else
             lAssemblyPath = pPath
         End If
-        If Not IO.File.Exists(lAssemblyPath) Then
+        If Not System.IO.File.Exists(lAssemblyPath) Then
             lResult.Rows.Add($"Cannot find file '{lAssemblyPath}'", $"Cannot find file '{lAssemblyPath}'")
         Else
             Try
