@@ -98,9 +98,9 @@ Module Program
             Case "table"
                 WriteFormattedTable(lView)
             Case "json"
-                ConsoleMessage(CliHelper.ConvertDataTableToJson(pDataTable, False))
+                ConsoleMessage(CliHelper.ConvertDataTableToJson(lView.ToTable(), False))
             Case "ndjson"
-                ConsoleMessage(CliHelper.ConvertDataTableToNdJson(pDataTable))
+                ConsoleMessage(CliHelper.ConvertDataTableToNdJson(lView.ToTable()))
             ' Any other format, including an empty one, prints numbered text blocks.
             Case Else
                 WriteAsText(lView)
