@@ -430,6 +430,8 @@ Public Class ApiConnector
             ' Protocol is sent as the enum member name, not its number.
             .Add("Port", pPort.ToString)
             .Add("Protocol", pProtocol.ToString)
+            ' The target server is reached with this connector's own access key.
+            .Add("AccessKey", Me.AccessKey)
 
             For Each newEntity In pEntityIds
                 newEntitys.Add(newEntity.ToString)

@@ -25,7 +25,7 @@ Public Class CliRepository
     Dim lRepository = RuntimeContext.Repository
     Dim lWorkspace = lRepository.QueryEntities(Of Workspace)().First()
     Persist(New SmtpEMailServer With {.Name = "Mail", .Host = "localhost", .SenderEMailAddress = "reports@example.com", .ReplyToEMailAddress = "office@example.com"})
-    Dim lReport As New CsvReport With {.Workspace = lWorkspace, .Name = "Monthly Sales"}
+    Dim lReport As New XmlReport With {.Workspace = lWorkspace, .Name = "Monthly Sales"}
     Persist(lReport)
     Dim lTask As New Task With {.Workspace = lWorkspace, .Name = "Nightly"}
     lTask.ExecutionPlans.Add(New ExecutionPlan With {.IsActive = True})
@@ -45,10 +45,13 @@ Public Class CliRepository
       String.Join("; ", lResult.ValidationResult.ValidationMessages.Select(Function(q) q.Entity?.GetType().Name & " " & q.Content?.GetLocalizedText(RuntimeContext.GetLanguageDictionary("en"))))))
   End Sub
 
-  ''' <summary>Runs QuabeTor.Cli.exe with the arguments; returns its exit code, output and error output.</summary>
-  Public Shared Function Run(ParamArray pArguments As String()) As (ExitCode As Integer, Output As String, [Error] As String)
+  ''' <summary>
+  ''' Runs QuabeTor.Cli.exe in the root folder (where the server's log writer puts its Logs) with
+  ''' the arguments; returns its exit code, output and error output.
+  ''' </summary>
+  Public Function Run(ParamArray pArguments As String()) As (ExitCode As Integer, Output As String, [Error] As String)
     Dim lInfo As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "QuabeTor.Cli.exe") & """ " & String.Join(" ", pArguments.Select(Function(q) """" & q & """"))) With {
-      .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .RedirectStandardInput = True}
+      .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .RedirectStandardInput = True, .WorkingDirectory = Root}
     lInfo.EnvironmentVariables("MONO_IOMAP") = "all"
     Using lProcess = Process.Start(lInfo)
       lProcess.StandardInput.Close()
