@@ -25,6 +25,7 @@ Public Class CliRepository
     Dim lRepository = RuntimeContext.Repository
     Dim lWorkspace = lRepository.QueryEntities(Of Workspace)().First()
     Persist(New SmtpEMailServer With {.Name = "Mail", .Host = "localhost", .SenderEMailAddress = "reports@example.com", .ReplyToEMailAddress = "office@example.com"})
+    Persist(New OdbcDatasource With {.Workspace = lWorkspace, .Name = "Sales", .ConnectionString = QuabeTor.Server.Data.EncryptedString.FromPlainText("DSN=Sales")})
     Dim lReport As New XmlReport With {.Workspace = lWorkspace, .Name = "Monthly Sales"}
     Persist(lReport)
     Dim lTask As New Task With {.Workspace = lWorkspace, .Name = "Nightly"}
