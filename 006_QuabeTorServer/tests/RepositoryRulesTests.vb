@@ -1,0 +1,122 @@
+Imports System.IO
+Imports QuabeTor.Server.Persistency
+Imports QuabeTor.Server.Persistency.Entities
+Imports QuabeTor.Server.Persistency.Querying
+Imports QuabeTor.Server.Runtime
+Imports Xunit
+
+''' <summary>
+''' Initializes the runtime once in this process on a fresh root folder, as its start does before
+''' the services (no HTTP port is taken), so that the repository can be used directly.
+''' </summary>
+Public Class RuntimeFixture
+  Implements IDisposable
+
+  Public ReadOnly Property Root As String
+
+  Public Sub New()
+    Root = ServerProcess.CreateRoot()
+    RuntimeContext.Initialize(RuntimeType.HostApplication, Root)
+  End Sub
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    ServerProcess.DeleteRoot(Root)
+  End Sub
+End Class
+
+''' <summary>The rules the core rests on: reading back, querying, cascaded deletion, validation.</summary>
+<Collection("Server")>
+Public Class RepositoryRulesTests
+  Implements IClassFixture(Of RuntimeFixture)
+
+  Private ReadOnly _Fixture As RuntimeFixture
+
+  Public Sub New(pFixture As RuntimeFixture)
+    _Fixture = pFixture
+  End Sub
+
+  Private ReadOnly Property Repository As Repository
+    Get
+      Return RuntimeContext.Repository
+    End Get
+  End Property
+
+  <Fact>
+  Public Sub APersistedEntityIsReadBackByAnotherRepositoryOnTheSameFile()
+    Dim lName = "Variable " & Guid.NewGuid().ToString("N")
+    Dim lCalendar As New Calendar With {.Name = lName, .DateTimes = {New DateTime(2026, 12, 24)}}
+    Assert.True(Repository.PersistEntity(lCalendar).Success)
+
+    ' A second repository on the file reads from the database, as after a restart.
+    Dim lReopened As New Repository(RuntimeContext.RepositoryPath)
+    Dim lRead = lReopened.QueryEntity(Of Calendar)(lCalendar.Id)
+    Assert.NotNull(lRead)
+    Assert.Equal(lName, lRead.Name)
+    Assert.Equal({New DateTime(2026, 12, 24)}, lRead.DateTimes)
+  End Sub
+
+  <Fact>
+  Public Sub QueriesFilterOnIndexedProperties()
+    Dim lPrefix = Guid.NewGuid().ToString("N")
+    For Each lSuffix In {"A", "B", "C"}
+      Assert.True(Repository.PersistEntity(New Calendar With {.Name = lPrefix & lSuffix, .DateTimes = {}}).Success)
+    Next
+
+    Dim lFound = Repository.QueryEntities(Of Calendar)(New EntityPropertyQueryCondition("Name", EntityPropertyQueryOperator.Equals, lPrefix & "B"))
+    Assert.Single(lFound)
+    Assert.Equal(lPrefix & "B", lFound.First().Name)
+    Assert.Equal(3, Repository.QueryEntities(Of Calendar)().Where(Function(q) q.Name.StartsWith(lPrefix)).Count())
+  End Sub
+
+  <Fact>
+  Public Sub DeletingAWorkspaceDeletesItsEntities()
+    Dim lWorkspace As New Workspace With {.Name = "Workspace " & Guid.NewGuid().ToString("N")}
+    Assert.True(Repository.PersistEntity(lWorkspace).Success)
+    Dim lUser As New User With {.Name = "User " & Guid.NewGuid().ToString("N"), .Type = QuabeTor.Server.Security.UserType.StandardUser, .Language = Repository.QueryEntities(Of Language)().First()}
+    Assert.True(Repository.PersistEntity(lUser).Success)
+    Dim lAuthorization As New WorkspaceAuthorization With {.Workspace = lWorkspace, .UserContainer = lUser, .Permissions = {}}
+    Dim lResult = Repository.PersistEntity(lAuthorization)
+    Assert.True(lResult.Success, lResult.Type.ToString())
+
+    Assert.True(Repository.DeleteEntity(lWorkspace).Success)
+
+    ' The authorization belongs to the workspace and goes with it; the user stays.
+    Assert.Null(Repository.QueryEntity(Of WorkspaceAuthorization)(lAuthorization.Id))
+    Assert.Null(Repository.QueryEntity(Of Workspace)(lWorkspace.Id))
+    Assert.NotNull(Repository.QueryEntity(Of User)(lUser.Id))
+  End Sub
+
+  <Fact>
+  Public Sub AReferencedEntityIsNotDeleted()
+    Dim lLanguage As New Language With {.Code = "x" & Guid.NewGuid().ToString("N").Substring(0, 6), .Name = "Test"}
+    Assert.True(Repository.PersistEntity(lLanguage).Success)
+    Dim lUser As New User With {.Name = "User " & Guid.NewGuid().ToString("N"), .Type = QuabeTor.Server.Security.UserType.StandardUser, .Language = lLanguage}
+    Dim lResult = Repository.PersistEntity(lUser)
+    Assert.True(lResult.Success, lResult.Type.ToString())
+
+    Dim lDeletion = Repository.DeleteEntity(lLanguage)
+    Assert.False(lDeletion.Success)
+    Assert.Equal(RepositoryOperationResult.RepositoryOperationResultType.EntityCannotBeDeletedDueToReference, lDeletion.Type)
+    Assert.NotNull(Repository.QueryEntity(Of Language)(lLanguage.Id))
+  End Sub
+
+  <Fact>
+  Public Sub AnInvalidEntityIsNotStored()
+    Dim lCalendar As New Calendar With {.Name = String.Empty, .DateTimes = {}}
+    Dim lResult = Repository.PersistEntity(lCalendar)
+    Assert.False(lResult.Success)
+    Assert.Equal(RepositoryOperationResult.RepositoryOperationResultType.EntityValidationFailed, lResult.Type)
+    Assert.Null(Repository.QueryEntity(Of Calendar)(lCalendar.Id))
+  End Sub
+
+  <Fact>
+  Public Sub NoActivationCodeGivesALicence()
+    Assert.Null(QuabeTor.Server.Licensing.License.FromActivationCode("AAAA-BBBB-CCCC-DDDD"))
+    Assert.Null(QuabeTor.Server.Licensing.License.FromActivationCode(String.Empty))
+    Dim lConfiguration = Repository.QueryEntities(Of LicenseConfiguration)().Single()
+    lConfiguration.ActivationCode = "AAAA-BBBB-CCCC-DDDD"
+    Assert.True(Repository.PersistEntity(lConfiguration).Success)
+    Assert.Null(RuntimeContext.GetLicense())
+  End Sub
+
+End Class
