@@ -1,0 +1,73 @@
+Imports System.IO
+Imports QuabeTor.Server.Connectors
+Imports QuabeTor.Server.Persistency.Entities
+Imports QuabeTor.Server.Runtime
+Imports Xunit
+
+''' <summary>
+''' The runtime of this process on a fresh root folder: the repository with its datasource object
+''' types, as the server initializes them, without its engines and services.
+''' </summary>
+Public Class ConnectorRuntimeFixture
+  Public Sub New()
+    If RuntimeContext.Repository Is Nothing Then
+      Dim lRoot = Path.Combine(Path.GetTempPath(), "quabetor-connectors-" & Guid.NewGuid().ToString("N"))
+      Directory.CreateDirectory(lRoot)
+      RuntimeContext.Initialize(RuntimeType.HostApplication, lRoot)
+    End If
+  End Sub
+End Class
+
+''' <summary>
+''' Each datasource kind through the connector that its entity creates, as the engine and the
+''' designer's field value requests use it.
+''' </summary>
+<Collection("Server")>
+Public Class ConnectorTests
+  Implements IClassFixture(Of ConnectorRuntimeFixture)
+
+  Private Shared Function Persisted(Of T As Datasource)(pDatasource As T) As T
+    Dim lWorkspace As New Workspace With {.Name = "Connectors " & Guid.NewGuid().ToString("N")}
+    Assert.True(RuntimeContext.Repository.PersistEntity(lWorkspace).Success)
+    pDatasource.Name = "Datasource " & Guid.NewGuid().ToString("N")
+    pDatasource.Workspace = lWorkspace
+    Dim lResult = RuntimeContext.Repository.PersistEntity(pDatasource)
+    Assert.True(lResult.Success, lResult.Type.ToString())
+    pDatasource.RebuildCache()
+    Return pDatasource
+  End Function
+
+  ''' <summary>The rows of a table as "a,b|c,d".</summary>
+  Private Shared Function CellTexts(pTable As QuabeTor.Server.Data.DataTable) As String
+    Return String.Join("|", pTable.Rows.Select(Function(r) String.Join(",", r.Cells.Select(Function(c) Convert.ToString(c.Value)))))
+  End Function
+
+  Private Shared Function MySqlDatasource(pHost As String, pPassword As String) As MySqlDatabaseDatasource
+    Return New MySqlDatabaseDatasource With {.ConnectionConfiguration = New MySqlDatabaseConnectionConfiguration With {
+      .Host = pHost, .Database = "quabetor", .UseCredentials = True,
+      .Credentials = New Credentials With {.Username = "quabetor", .Password = QuabeTor.Server.Data.EncryptedString.FromPlainText(pPassword)}}}
+  End Function
+
+  Private Shared Sub ExecuteMySql(pSql As String)
+    Using lConnection As New MySqlConnector.MySqlConnection("Server=127.0.0.1;Database=quabetor;Uid=quabetor;Pwd=quabetor")
+      lConnection.Open()
+      Using lCommand As New MySqlConnector.MySqlCommand(pSql, lConnection)
+        lCommand.ExecuteNonQuery()
+      End Using
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub MySqlTableAndFieldValuesComeFromTheDatabase()
+    ExecuteMySql("DROP TABLE IF EXISTS people; CREATE TABLE people (name VARCHAR(20), city VARCHAR(20)); INSERT INTO people VALUES ('Ann','Bern'),('Bob','Chur'),('Cid','Bern')")
+    Dim lDatasource = Persisted(MySqlDatasource("127.0.0.1", "quabetor"))
+    Using lConnector = lDatasource.CreateConnector(Nothing)
+      Assert.Equal({"people"}, lDatasource.GetCache().Objects.Select(Function(o) o.ObjectId).ToArray())
+      Assert.Equal("name,city|Ann,Bern|Bob,Chur|Cid,Bern", CellTexts(lConnector.ExtractDataTable("people")))
+      Assert.Equal({"Bern", "Chur"}, lConnector.GetFieldValues("people.city", DatasourceFieldValueSelector.All).Cast(Of String)().OrderBy(Function(v) v).ToArray())
+      lConnector.FilterField("people.city", New QuabeTor.Server.Collections.ObjectList From {"Chur"}, False, False)
+      Assert.Equal("name,city|Bob,Chur", CellTexts(lConnector.ExtractDataTable("people")))
+    End Using
+  End Sub
+
+End Class
