@@ -70,4 +70,30 @@ Public Class ConnectorTests
     End Using
   End Sub
 
+  <Fact>
+  Public Sub OdbcTableAndFieldValuesComeFromTheDatabase()
+    Dim lDatabasePath = Path.Combine(Path.GetTempPath(), "quabetor-odbc-" & Guid.NewGuid().ToString("N") & ".db")
+    Try
+      Using lConnection As New System.Data.SQLite.SQLiteConnection("Data Source=" & lDatabasePath)
+        lConnection.Open()
+        Using lCommand As New System.Data.SQLite.SQLiteCommand("CREATE TABLE orders (item TEXT, amount INTEGER); INSERT INTO orders VALUES ('Pen', 3), ('Ink', 5), ('Pen', 7)", lConnection)
+          lCommand.ExecuteNonQuery()
+        End Using
+      End Using
+      Dim lDatasource = Persisted(New OdbcDatasource With {
+        .ConnectionString = QuabeTor.Server.Data.EncryptedString.FromPlainText("Driver=SQLite3;Database=" & lDatabasePath),
+        .TableQuery = "SELECT name AS TABLE_NAME FROM sqlite_master WHERE type = 'table'",
+        .FieldQuery = "SELECT m.name AS TABLE_NAME, p.name AS COLUMN_NAME FROM sqlite_master m JOIN pragma_table_info(m.name) p WHERE m.type = 'table'"})
+      Using lConnector = lDatasource.CreateConnector(Nothing)
+        Assert.Equal({"orders.item", "orders.amount"}, lConnector.GetFieldNames().ToArray())
+        Assert.Equal("item,amount|Pen,3|Ink,5|Pen,7", CellTexts(lConnector.ExtractDataTable("orders")))
+        Assert.Equal({"Ink", "Pen"}, lConnector.GetFieldValues("orders.item", DatasourceFieldValueSelector.All).Cast(Of String)().OrderBy(Function(v) v).ToArray())
+        lConnector.FilterField("orders.item", New QuabeTor.Server.Collections.ObjectList From {"Pen"}, False, False)
+        Assert.Equal("item,amount|Pen,3|Pen,7", CellTexts(lConnector.ExtractDataTable("orders")))
+      End Using
+    Finally
+      File.Delete(lDatabasePath)
+    End Try
+  End Sub
+
 End Class
