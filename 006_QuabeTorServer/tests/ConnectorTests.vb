@@ -14,6 +14,11 @@ Public Class ConnectorRuntimeFixture
       Dim lRoot = Path.Combine(Path.GetTempPath(), "quabetor-connectors-" & Guid.NewGuid().ToString("N"))
       Directory.CreateDirectory(lRoot)
       RuntimeContext.Initialize(RuntimeType.HostApplication, lRoot)
+      ' The account the server runs under, which setup stores; the Qlik Sense connectors' web
+      ' browser runs with it.
+      Dim lConfiguration = ServerConfiguration.Read()
+      lConfiguration.Credentials = New Credentials With {.Type = Credentials.CredentialsType.Windows, .Username = Environment.UserName}
+      Assert.True(RuntimeContext.Repository.PersistEntity(lConfiguration).Success)
     End If
   End Sub
 End Class
@@ -94,6 +99,30 @@ Public Class ConnectorTests
     Finally
       File.Delete(lDatabasePath)
     End Try
+  End Sub
+
+  <Fact>
+  Public Sub QlikSenseTableAndPivotTableComeFromTheEngine()
+    Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")})
+      lEngine.Start()
+      Dim lDatasource = Persisted(New QlikSenseDesktopAppDatasource With {.AppId = "Sales.qvf"})
+      Using lConnector = lDatasource.CreateConnector(Nothing)
+        ' Extraction reads the settings of the task that the engine runs.
+        QuabeTor.Server.Execution.TaskExecutionContext.Current = New QuabeTor.Server.Execution.TaskExecutionContext(New Task With {.Workspace = lDatasource.Workspace}, {})
+        Dim lObjectIds = lDatasource.GetCache().Objects.Select(Function(o) o.ObjectId).ToArray()
+        Assert.Contains("tbl-sales", lObjectIds)
+        Assert.Contains("pvt-sales", lObjectIds)
+        Assert.Equal({"North", "South", "West"}, lConnector.GetFieldValues("Region", DatasourceFieldValueSelector.All).Cast(Of String)().ToArray())
+        Try
+          Assert.Equal("Region,Product,Sales,Quantity|Totals,,9600.75,90|North,Apples,2700.5,22|North,Pears,800,8|North,Plums,300,3|South,Apples,3100,31|South,Pears,700,7|South,Plums,950.25,9|West,Pears,640,6|West,Plums,410,4", CellTexts(lConnector.ExtractDataTable("tbl-sales")))
+          Assert.Equal(",2023,2023,2024,2024|Region,Sales,Quantity,Sales,Quantity|North,2000.5,18,1800,15|South,2700,27,2050.25,20|West,410,4,640,6", CellTexts(lConnector.ExtractDataTable("pvt-sales")))
+          lConnector.FilterField("Region", New QuabeTor.Server.Collections.ObjectList From {"West"}, False, False)
+          Assert.Equal("Region,Product,Sales,Quantity|Totals,,1050,10|West,Pears,640,6|West,Plums,410,4", CellTexts(lConnector.ExtractDataTable("tbl-sales")))
+        Finally
+          QuabeTor.Server.Execution.TaskExecutionContext.Current = Nothing
+        End Try
+      End Using
+    End Using
   End Sub
 
 End Class

@@ -32,7 +32,7 @@ Namespace Json
       '/// <summary>
       '/// Gets the item with the specified index.
       '/// </summary>
-      Friend Property Item(pIndex As Integer) As JsonNode Implements IList(Of JsonNode).Item
+      Default Friend Overrides Property Item(pIndex As Integer) As JsonNode Implements IList(Of JsonNode).Item
          Get
             Return Me.Items(pIndex)
          End Get

@@ -34,8 +34,7 @@ Friend Class QsFieldProperties
   ''' </summary>
   Private Sub WriteProperties()
     Dim lFieldProperties As New Json.JsonObject
-    lFieldProperties("qProperties") = New Json.JsonObject
-    lFieldProperties("qProperties")("qOneAndOnlyOne") = Me.OneAndOnlyOne
+    lFieldProperties("qOneAndOnlyOne") = Me.OneAndOnlyOne
     Dim lRequest = New Json.Rpc.JsonRpcRequest(Me.Field.Handle, "SetNxProperties",
                                                New Json.Rpc.JsonRpcParameter("qProperties", lFieldProperties))
     Me.Field.App.SendRpcRequest(lRequest)

@@ -1205,7 +1205,7 @@ Namespace Connectors.QlikSense.Model
 			End Get
 			Set(value As Boolean)
 				' The setter patches the definition path while the getter reads the layout path.
-				Visualization.ApplySoftPatches(New QsNxPatch() {QsNxPatch.FromReplace(DefinitionPath & "/qAlwaysFullyExpanded", JsonValue.FromValue(value).ToJsonString)})
+				Visualization.ApplySoftPatches(New QsNxPatch() {QsNxPatch.FromReplace("/" & DefinitionPath & "/qAlwaysFullyExpanded", JsonValue.FromValue(value).ToJsonString)})
 			End Set
 		End Property
 
@@ -1217,7 +1217,7 @@ Namespace Connectors.QlikSense.Model
 				Return Visualization.Layout.GetBoolean(LayoutPath & "/qIndentMode", False)
 			End Get
 			Set(value As Boolean)
-				Visualization.ApplySoftPatches(New QsNxPatch() {QsNxPatch.FromReplace(DefinitionPath & "/qIndentMode", JsonValue.FromValue(value).ToJsonString)})
+				Visualization.ApplySoftPatches(New QsNxPatch() {QsNxPatch.FromReplace("/" & DefinitionPath & "/qIndentMode", JsonValue.FromValue(value).ToJsonString)})
 			End Set
 		End Property
 
@@ -2176,12 +2176,12 @@ Namespace Connectors.QlikSense.Model
 				' index in the patch path is its position in Dimensions or Measures, which follow
 				' layout order with hidden ones included.
 				If TypeOf OrderedValueProviders(tColumnOrder.Last - 1) Is QsDimension Then
-					tSortSpecifications.Add(QsNxPatch.FromReplace("/" & DefinitionPath & "/qDimensions/" & GetDimensionIndex(CType(OrderedValueProviders(tColumnOrder.Last - 1), QsDimension)) & "/qDef/autoSort", False))
+					tSortSpecifications.Add(QsNxPatch.FromReplace("/" & DefinitionPath & "/qDimensions/" & GetDimensionIndex(CType(OrderedValueProviders(tColumnOrder.Last - 1), QsDimension)) & "/qDef/autoSort", "false"))
 					tSortSpecifications.Add(QsNxPatch.FromReplace("/" & DefinitionPath & "/qDimensions/" & GetDimensionIndex(CType(OrderedValueProviders(tColumnOrder.Last - 1), QsDimension)) & "/qDef/qSortCriterias/0", tJsonObject.ToJsonString))
 				End If
 
 				If TypeOf OrderedValueProviders(tColumnOrder.Last - 1) Is QsMeasure Then
-					tSortSpecifications.Add(QsNxPatch.FromReplace("/" & DefinitionPath & "/qMeasures/" & GetMeasureIndex(CType(OrderedValueProviders(tColumnOrder.Last - 1), QsMeasure)) & "/qDef/autoSort", False))
+					tSortSpecifications.Add(QsNxPatch.FromReplace("/" & DefinitionPath & "/qMeasures/" & GetMeasureIndex(CType(OrderedValueProviders(tColumnOrder.Last - 1), QsMeasure)) & "/qDef/autoSort", "false"))
 					tSortSpecifications.Add(QsNxPatch.FromReplace("/" & DefinitionPath & "/qMeasures/" & GetMeasureIndex(CType(OrderedValueProviders(tColumnOrder.Last - 1), QsMeasure)) & "/qSortBy", tJsonObject.ToJsonString))
 				End If
 

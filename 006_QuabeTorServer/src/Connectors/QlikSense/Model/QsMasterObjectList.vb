@@ -27,16 +27,16 @@ Namespace Connectors.QlikSense.Model
       lProperties("qInfo")("qId") = System.Guid.NewGuid.ToString
       lProperties("qInfo")("qType") = "MasterObjectList"
 
-      lProperties("pAppObjectListDef") = New JsonObject()
-      lProperties("pAppObjectListDef")("qType") = "masterobject"
-      lProperties("pAppObjectListDef")("qData") = New JsonObject()
+      lProperties("qAppObjectListDef") = New JsonObject()
+      lProperties("qAppObjectListDef")("qType") = "masterobject"
+      lProperties("qAppObjectListDef")("qData") = New JsonObject()
       ' Each qData entry is a path into a master object's properties. The layout reads back
       ' qInfo/qId and qData/visualization, so keep those two in step with the constructor below.
-      lProperties("pAppObjectListDef")("qData")("id") = "/qInfo/qId"
-      lProperties("pAppObjectListDef")("qData")("name") = "/qMetaDef/title"
-      lProperties("pAppObjectListDef")("qData")("labelExpression") = "/labelExpression"
-      lProperties("pAppObjectListDef")("qData")("visualization") = "/visualization"
-      lProperties("pAppObjectListDef")("qData")("tags") = "/qMetaDef/tags"
+      lProperties("qAppObjectListDef")("qData")("id") = "/qInfo/qId"
+      lProperties("qAppObjectListDef")("qData")("name") = "/qMetaDef/title"
+      lProperties("qAppObjectListDef")("qData")("labelExpression") = "/labelExpression"
+      lProperties("qAppObjectListDef")("qData")("visualization") = "/visualization"
+      lProperties("qAppObjectListDef")("qData")("tags") = "/qMetaDef/tags"
 
       Return lProperties
     End Function

@@ -43,7 +43,7 @@ Namespace Connectors.QlikSense.Model
     Friend Sub SetDefinition(pDefinition As String)
       ' Replaces only the qDefinition property through a patch. Other variable properties are left
       ' unchanged.
-      ApplyPatches({QsNxPatch.FromReplace("/qDefinition", pDefinition)})
+      ApplyPatches({QsNxPatch.FromReplace("/qDefinition", Json.JsonValue.FromValue(pDefinition).ToJsonString)})
     End Sub
 
 #End Region
