@@ -31,14 +31,14 @@ End Class
 Public Class ConnectorTests
   Implements IClassFixture(Of ConnectorRuntimeFixture)
 
-  Private Shared Function Persisted(Of T As Datasource)(pDatasource As T) As T
+  Private Shared Function Persisted(Of T As Datasource)(pDatasource As T, Optional pRebuildCache As Boolean = True) As T
     Dim lWorkspace As New Workspace With {.Name = "Connectors " & Guid.NewGuid().ToString("N")}
     Assert.True(RuntimeContext.Repository.PersistEntity(lWorkspace).Success)
     pDatasource.Name = "Datasource " & Guid.NewGuid().ToString("N")
     pDatasource.Workspace = lWorkspace
     Dim lResult = RuntimeContext.Repository.PersistEntity(pDatasource)
     Assert.True(lResult.Success, lResult.Type.ToString())
-    pDatasource.RebuildCache()
+    If pRebuildCache Then pDatasource.RebuildCache()
     Return pDatasource
   End Function
 
@@ -123,6 +123,33 @@ Public Class ConnectorTests
         End Try
       End Using
     End Using
+  End Sub
+
+  <Fact>
+  Public Sub QlikViewTableComesFromTheDocument()
+    Dim lDatasource = Persisted(New QlikViewLocalDocumentDatasource With {.QvwPath = "C:" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sample.qvw").Replace("/", "\")})
+    Using lConnector = lDatasource.CreateConnector(Nothing)
+      Assert.Contains("CH01", lDatasource.GetCache().Objects.Select(Function(o) o.ObjectId))
+      Assert.Equal({"East", "North", "South"}, lConnector.GetFieldValues("Region", DatasourceFieldValueSelector.All).Cast(Of String)().OrderBy(Function(v) v).ToArray())
+      QuabeTor.Server.Execution.TaskExecutionContext.Current = New QuabeTor.Server.Execution.TaskExecutionContext(New Task With {.Workspace = lDatasource.Workspace}, {})
+      Try
+        Assert.Equal("Region,Total|Total,24.5|North,15|South,7|East,2.5", CellTexts(lConnector.ExtractDataTable("CH01")))
+        lConnector.FilterField("Region", New QuabeTor.Server.Collections.ObjectList From {"North"}, False, False)
+        Assert.Equal("Region,Total|Total,15|North,15", CellTexts(lConnector.ExtractDataTable("CH01")))
+      Finally
+        QuabeTor.Server.Execution.TaskExecutionContext.Current = Nothing
+      End Try
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub PowerBiIsRefusedWithoutTheProvidersLicenceKey()
+    Dim lDatasource = Persisted(New PowerBiDatasource With {
+      .AuthenticationType = PowerBiDatasource.PowerBiAuthenticationType.AzureServicePrincipal, .TenantId = "tenant", .ClientId = "client",
+      .ClientSecret = QuabeTor.Server.Data.EncryptedString.FromPlainText("secret"), .WorkspaceName = "Sales", .DatasetName = "Orders"}, False)
+    ' The provider's licence (OEM) key is not in the project, so no connector is made and no
+    ' query reaches a server.
+    Assert.ThrowsAny(Of FormatException)(Sub() lDatasource.CreateConnector(Nothing))
   End Sub
 
 End Class

@@ -47,6 +47,8 @@ Namespace QlikView.StandIn
 
     Public Function OpenDocEx(pPath As String, pMode As Integer, pReadOnly As Boolean, pUser As String, pPassword As String, pSerial As Object, pNoData As Boolean, pNoActivate As Boolean) As Document Implements Application.OpenDocEx
       CheckRunning()
+      ' A Windows path names this machine's root through its drive (C:\tmp\a.qvw is /tmp/a.qvw).
+      If pPath IsNot Nothing AndAlso pPath.Length > 2 AndAlso pPath(1) = ":"c Then pPath = pPath.Substring(2).Replace("\"c, "/"c)
       ' Documents on a QlikView Server cannot be reached; a local file that is missing, or whose
       ' section access refuses the user, opens no document either.
       If pPath Is Nothing OrElse pPath.StartsWith("qvp:", StringComparison.OrdinalIgnoreCase) OrElse Not File.Exists(pPath) Then Return Nothing

@@ -105,7 +105,7 @@ Namespace Connectors.QlikView
                 Try
                     ' This CLSID must match the one in SetDComIdentity, which configures the
                     ' identity of the same COM class.
-                    _Application = CType(Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(New Guid("0E4678AA-415E-11D1-934D-0040333C91CC"))), Application)
+                    _Application = CType(CreateObject("QlikTech.QlikView"), Application)
                     Application.RevokeClassObjects()
                     ' Seems like a jump start is needed in case the previous instance is being closed off
                     System.Threading.Thread.Sleep(2000)
