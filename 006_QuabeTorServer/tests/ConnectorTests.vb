@@ -152,4 +152,14 @@ Public Class ConnectorTests
     Assert.ThrowsAny(Of FormatException)(Sub() lDatasource.CreateConnector(Nothing))
   End Sub
 
+  <Fact>
+  Public Sub ConnectorsRaiseTheirErrorsOnAWrongHostOrCredentials()
+    Dim lAccessDenied = Assert.Throws(Of MySqlConnector.MySqlException)(Sub() MySqlDatasource("127.0.0.1", "wrong").CreateConnector(Nothing))
+    Assert.Contains("Access denied", lAccessDenied.Message)
+    Assert.Throws(Of MySqlConnector.MySqlException)(Sub() MySqlDatasource("no-such-host.invalid", "quabetor").CreateConnector(Nothing))
+    ' No Qlik Sense engine listens on this machine.
+    Assert.ThrowsAny(Of Net.WebSockets.WebSocketException)(Sub() Call New QlikSenseDesktopAppDatasource With {.AppId = "Sales.qvf"}.CreateConnector(Nothing))
+    Assert.Throws(Of Data.Odbc.OdbcException)(Sub() Call New OdbcDatasource With {.ConnectionString = QuabeTor.Server.Data.EncryptedString.FromPlainText("Driver=NoSuchDriver")}.CreateConnector(Nothing))
+  End Sub
+
 End Class
