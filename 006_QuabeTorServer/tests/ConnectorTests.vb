@@ -9,17 +9,25 @@ Imports Xunit
 ''' types, as the server initializes them, without its engines and services.
 ''' </summary>
 Public Class ConnectorRuntimeFixture
+  Implements IDisposable
+
+  Private ReadOnly _Root As String
+
   Public Sub New()
     If RuntimeContext.Repository Is Nothing Then
-      Dim lRoot = Path.Combine(Path.GetTempPath(), "quabetor-connectors-" & Guid.NewGuid().ToString("N"))
-      Directory.CreateDirectory(lRoot)
-      RuntimeContext.Initialize(RuntimeType.HostApplication, lRoot)
-      ' The account the server runs under, which setup stores; the Qlik Sense connectors' web
-      ' browser runs with it.
-      Dim lConfiguration = ServerConfiguration.Read()
-      lConfiguration.Credentials = New Credentials With {.Type = Credentials.CredentialsType.Windows, .Username = Environment.UserName}
-      Assert.True(RuntimeContext.Repository.PersistEntity(lConfiguration).Success)
+      _Root = Path.Combine(Path.GetTempPath(), "quabetor-connectors-" & Guid.NewGuid().ToString("N"))
+      Directory.CreateDirectory(_Root)
+      RuntimeContext.Initialize(RuntimeType.HostApplication, _Root)
     End If
+    ' The account the server runs under, which setup stores; the Qlik Sense connectors' web
+    ' browser runs with it.
+    Dim lConfiguration = ServerConfiguration.Read()
+    lConfiguration.Credentials = New Credentials With {.Type = Credentials.CredentialsType.Windows, .Username = Environment.UserName}
+    Assert.True(RuntimeContext.Repository.PersistEntity(lConfiguration).Success)
+  End Sub
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    If _Root IsNot Nothing Then Directory.Delete(_Root, True)
   End Sub
 End Class
 
