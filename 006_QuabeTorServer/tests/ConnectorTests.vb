@@ -170,4 +170,21 @@ Public Class ConnectorTests
     Assert.Throws(Of Data.Odbc.OdbcException)(Sub() Call New OdbcDatasource With {.ConnectionString = QuabeTor.Server.Data.EncryptedString.FromPlainText("Driver=NoSuchDriver")}.CreateConnector(Nothing))
   End Sub
 
+  <Fact>
+  Public Sub QlikSenseServerSignsInThroughTheProxysFormLogin()
+    Using lEngine As New QlikEngine.StandIn.EngineHost(4849, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")})
+      lEngine.Users("ann") = "secret"
+      lEngine.Start()
+      Dim lCreateDatasource = Function(pPassword As String) New QlikSenseServerAppDatasource With {
+        .Host = "localhost", .Port = 4849, .Protocol = QuabeTor.Server.Web.WebProtocol.Http, .AppId = "Sales.qvf",
+        .AuthenticationType = QlikSenseServerAppDatasource.QlikSenseServerAppDatasourceAuthenticationType.CustomWindowsAccount,
+        .Credentials = New Credentials With {.Username = "DOM\ann", .Password = QuabeTor.Server.Data.EncryptedString.FromPlainText(pPassword)}}
+      Using lConnector = lCreateDatasource("secret").CreateConnector(Nothing)
+        Assert.Equal({"North", "South", "West"}, lConnector.GetFieldValues("Region", DatasourceFieldValueSelector.All).Cast(Of String)().ToArray())
+      End Using
+      Dim lRefusal = Assert.ThrowsAny(Of Exception)(Sub() lCreateDatasource("wrong").CreateConnector(Nothing))
+      Assert.StartsWith("Ticket authentication has failed.", lRefusal.Message)
+    End Using
+  End Sub
+
 End Class
