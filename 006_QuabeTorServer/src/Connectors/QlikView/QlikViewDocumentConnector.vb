@@ -103,8 +103,7 @@ Namespace Connectors.QlikView
                 ' Create the Application object that will connect to the QlikView document.
             
                 Try
-                    ' This CLSID must match the one in SetDComIdentity, which configures the
-                    ' identity of the same COM class.
+                    ' The ProgId names the COM class whose identity SetDComIdentity configures.
                     _Application = CType(CreateObject("QlikTech.QlikView"), Application)
                     Application.RevokeClassObjects()
                     ' Seems like a jump start is needed in case the previous instance is being closed off
