@@ -1,0 +1,190 @@
+Imports System.IO
+Imports QuabeTor.Server.Connectors
+Imports QuabeTor.Server.Persistency.Entities
+Imports QuabeTor.Server.Runtime
+Imports Xunit
+
+''' <summary>
+''' The runtime of this process on a fresh root folder: the repository with its datasource object
+''' types, as the server initializes them, without its engines and services.
+''' </summary>
+Public Class ConnectorRuntimeFixture
+  Implements IDisposable
+
+  Private ReadOnly _Root As String
+
+  Public Sub New()
+    If RuntimeContext.Repository Is Nothing Then
+      _Root = Path.Combine(Path.GetTempPath(), "quabetor-connectors-" & Guid.NewGuid().ToString("N"))
+      Directory.CreateDirectory(_Root)
+      RuntimeContext.Initialize(RuntimeType.HostApplication, _Root)
+    End If
+    ' The account the server runs under, which setup stores; the Qlik Sense connectors' web
+    ' browser runs with it.
+    Dim lConfiguration = ServerConfiguration.Read()
+    lConfiguration.Credentials = New Credentials With {.Type = Credentials.CredentialsType.Windows, .Username = Environment.UserName}
+    Assert.True(RuntimeContext.Repository.PersistEntity(lConfiguration).Success)
+  End Sub
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    If _Root IsNot Nothing Then Directory.Delete(_Root, True)
+  End Sub
+End Class
+
+''' <summary>
+''' Each datasource kind through the connector that its entity creates, as the engine and the
+''' designer's field value requests use it.
+''' </summary>
+<Collection("Server")>
+Public Class ConnectorTests
+  Implements IClassFixture(Of ConnectorRuntimeFixture)
+
+  Private Shared Function Persisted(Of T As Datasource)(pDatasource As T, Optional pRebuildCache As Boolean = True) As T
+    Dim lWorkspace As New Workspace With {.Name = "Connectors " & Guid.NewGuid().ToString("N")}
+    Assert.True(RuntimeContext.Repository.PersistEntity(lWorkspace).Success)
+    pDatasource.Name = "Datasource " & Guid.NewGuid().ToString("N")
+    pDatasource.Workspace = lWorkspace
+    Dim lResult = RuntimeContext.Repository.PersistEntity(pDatasource)
+    Assert.True(lResult.Success, lResult.Type.ToString())
+    If pRebuildCache Then pDatasource.RebuildCache()
+    Return pDatasource
+  End Function
+
+  ''' <summary>The rows of a table as "a,b|c,d".</summary>
+  Private Shared Function CellTexts(pTable As QuabeTor.Server.Data.DataTable) As String
+    Return String.Join("|", pTable.Rows.Select(Function(r) String.Join(",", r.Cells.Select(Function(c) Convert.ToString(c.Value)))))
+  End Function
+
+  Private Shared Function MySqlDatasource(pHost As String, pPassword As String) As MySqlDatabaseDatasource
+    Return New MySqlDatabaseDatasource With {.ConnectionConfiguration = New MySqlDatabaseConnectionConfiguration With {
+      .Host = pHost, .Database = "quabetor", .UseCredentials = True,
+      .Credentials = New Credentials With {.Username = "quabetor", .Password = QuabeTor.Server.Data.EncryptedString.FromPlainText(pPassword)}}}
+  End Function
+
+  Private Shared Sub ExecuteMySql(pSql As String)
+    Using lConnection As New MySqlConnector.MySqlConnection("Server=127.0.0.1;Database=quabetor;Uid=quabetor;Pwd=quabetor")
+      lConnection.Open()
+      Using lCommand As New MySqlConnector.MySqlCommand(pSql, lConnection)
+        lCommand.ExecuteNonQuery()
+      End Using
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub MySqlTableAndFieldValuesComeFromTheDatabase()
+    ExecuteMySql("DROP TABLE IF EXISTS people; CREATE TABLE people (name VARCHAR(20), city VARCHAR(20)); INSERT INTO people VALUES ('Ann','Bern'),('Bob','Chur'),('Cid','Bern')")
+    Dim lDatasource = Persisted(MySqlDatasource("127.0.0.1", "quabetor"))
+    Using lConnector = lDatasource.CreateConnector(Nothing)
+      Assert.Equal({"people"}, lDatasource.GetCache().Objects.Select(Function(o) o.ObjectId).ToArray())
+      Assert.Equal("name,city|Ann,Bern|Bob,Chur|Cid,Bern", CellTexts(lConnector.ExtractDataTable("people")))
+      Assert.Equal({"Bern", "Chur"}, lConnector.GetFieldValues("people.city", DatasourceFieldValueSelector.All).Cast(Of String)().OrderBy(Function(v) v).ToArray())
+      lConnector.FilterField("people.city", New QuabeTor.Server.Collections.ObjectList From {"Chur"}, False, False)
+      Assert.Equal("name,city|Bob,Chur", CellTexts(lConnector.ExtractDataTable("people")))
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub OdbcTableAndFieldValuesComeFromTheDatabase()
+    Dim lDatabasePath = Path.Combine(Path.GetTempPath(), "quabetor-odbc-" & Guid.NewGuid().ToString("N") & ".db")
+    Try
+      Using lConnection As New System.Data.SQLite.SQLiteConnection("Data Source=" & lDatabasePath)
+        lConnection.Open()
+        Using lCommand As New System.Data.SQLite.SQLiteCommand("CREATE TABLE orders (item TEXT, amount INTEGER); INSERT INTO orders VALUES ('Pen', 3), ('Ink', 5), ('Pen', 7)", lConnection)
+          lCommand.ExecuteNonQuery()
+        End Using
+      End Using
+      Dim lDatasource = Persisted(New OdbcDatasource With {
+        .ConnectionString = QuabeTor.Server.Data.EncryptedString.FromPlainText("Driver=SQLite3;Database=" & lDatabasePath),
+        .TableQuery = "SELECT name AS TABLE_NAME FROM sqlite_master WHERE type = 'table'",
+        .FieldQuery = "SELECT m.name AS TABLE_NAME, p.name AS COLUMN_NAME FROM sqlite_master m JOIN pragma_table_info(m.name) p WHERE m.type = 'table'"})
+      Using lConnector = lDatasource.CreateConnector(Nothing)
+        Assert.Equal({"orders.item", "orders.amount"}, lConnector.GetFieldNames().ToArray())
+        Assert.Equal("item,amount|Pen,3|Ink,5|Pen,7", CellTexts(lConnector.ExtractDataTable("orders")))
+        Assert.Equal({"Ink", "Pen"}, lConnector.GetFieldValues("orders.item", DatasourceFieldValueSelector.All).Cast(Of String)().OrderBy(Function(v) v).ToArray())
+        lConnector.FilterField("orders.item", New QuabeTor.Server.Collections.ObjectList From {"Pen"}, False, False)
+        Assert.Equal("item,amount|Pen,3|Pen,7", CellTexts(lConnector.ExtractDataTable("orders")))
+      End Using
+    Finally
+      File.Delete(lDatabasePath)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub QlikSenseTableAndPivotTableComeFromTheEngine()
+    Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")})
+      lEngine.Start()
+      Dim lDatasource = Persisted(New QlikSenseDesktopAppDatasource With {.AppId = "Sales.qvf"})
+      Using lConnector = lDatasource.CreateConnector(Nothing)
+        ' Extraction reads the settings of the task that the engine runs.
+        QuabeTor.Server.Execution.TaskExecutionContext.Current = New QuabeTor.Server.Execution.TaskExecutionContext(New Task With {.Workspace = lDatasource.Workspace}, {})
+        Dim lObjectIds = lDatasource.GetCache().Objects.Select(Function(o) o.ObjectId).ToArray()
+        Assert.Contains("tbl-sales", lObjectIds)
+        Assert.Contains("pvt-sales", lObjectIds)
+        Assert.Equal({"North", "South", "West"}, lConnector.GetFieldValues("Region", DatasourceFieldValueSelector.All).Cast(Of String)().ToArray())
+        Try
+          Assert.Equal("Region,Product,Sales,Quantity|Totals,,9600.75,90|North,Apples,2700.5,22|North,Pears,800,8|North,Plums,300,3|South,Apples,3100,31|South,Pears,700,7|South,Plums,950.25,9|West,Pears,640,6|West,Plums,410,4", CellTexts(lConnector.ExtractDataTable("tbl-sales")))
+          Assert.Equal(",2023,2023,2024,2024|Region,Sales,Quantity,Sales,Quantity|North,2000.5,18,1800,15|South,2700,27,2050.25,20|West,410,4,640,6", CellTexts(lConnector.ExtractDataTable("pvt-sales")))
+          lConnector.FilterField("Region", New QuabeTor.Server.Collections.ObjectList From {"West"}, False, False)
+          Assert.Equal("Region,Product,Sales,Quantity|Totals,,1050,10|West,Pears,640,6|West,Plums,410,4", CellTexts(lConnector.ExtractDataTable("tbl-sales")))
+        Finally
+          QuabeTor.Server.Execution.TaskExecutionContext.Current = Nothing
+        End Try
+      End Using
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub QlikViewTableComesFromTheDocument()
+    Dim lDatasource = Persisted(New QlikViewLocalDocumentDatasource With {.QvwPath = "C:" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sample.qvw").Replace("/", "\")})
+    Using lConnector = lDatasource.CreateConnector(Nothing)
+      Assert.Contains("CH01", lDatasource.GetCache().Objects.Select(Function(o) o.ObjectId))
+      Assert.Equal({"East", "North", "South"}, lConnector.GetFieldValues("Region", DatasourceFieldValueSelector.All).Cast(Of String)().OrderBy(Function(v) v).ToArray())
+      QuabeTor.Server.Execution.TaskExecutionContext.Current = New QuabeTor.Server.Execution.TaskExecutionContext(New Task With {.Workspace = lDatasource.Workspace}, {})
+      Try
+        Assert.Equal("Region,Total|Total,24.5|North,15|South,7|East,2.5", CellTexts(lConnector.ExtractDataTable("CH01")))
+        lConnector.FilterField("Region", New QuabeTor.Server.Collections.ObjectList From {"North"}, False, False)
+        Assert.Equal("Region,Total|Total,15|North,15", CellTexts(lConnector.ExtractDataTable("CH01")))
+      Finally
+        QuabeTor.Server.Execution.TaskExecutionContext.Current = Nothing
+      End Try
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub PowerBiIsRefusedWithoutTheProvidersLicenceKey()
+    Dim lDatasource = Persisted(New PowerBiDatasource With {
+      .AuthenticationType = PowerBiDatasource.PowerBiAuthenticationType.AzureServicePrincipal, .TenantId = "tenant", .ClientId = "client",
+      .ClientSecret = QuabeTor.Server.Data.EncryptedString.FromPlainText("secret"), .WorkspaceName = "Sales", .DatasetName = "Orders"}, False)
+    ' The provider's licence (OEM) key is not in the project, so no connector is made and no
+    ' query reaches a server.
+    Assert.ThrowsAny(Of FormatException)(Sub() lDatasource.CreateConnector(Nothing))
+  End Sub
+
+  <Fact>
+  Public Sub ConnectorsRaiseTheirErrorsOnAWrongHostOrCredentials()
+    Dim lAccessDenied = Assert.Throws(Of MySqlConnector.MySqlException)(Sub() MySqlDatasource("127.0.0.1", "wrong").CreateConnector(Nothing))
+    Assert.Contains("Access denied", lAccessDenied.Message)
+    Assert.Throws(Of MySqlConnector.MySqlException)(Sub() MySqlDatasource("no-such-host.invalid", "quabetor").CreateConnector(Nothing))
+    ' No Qlik Sense engine listens on this machine.
+    Assert.ThrowsAny(Of Net.WebSockets.WebSocketException)(Sub() Call New QlikSenseDesktopAppDatasource With {.AppId = "Sales.qvf"}.CreateConnector(Nothing))
+    Assert.Throws(Of Data.Odbc.OdbcException)(Sub() Call New OdbcDatasource With {.ConnectionString = QuabeTor.Server.Data.EncryptedString.FromPlainText("Driver=NoSuchDriver")}.CreateConnector(Nothing))
+  End Sub
+
+  <Fact>
+  Public Sub QlikSenseServerSignsInThroughTheProxysFormLogin()
+    Using lEngine As New QlikEngine.StandIn.EngineHost(4849, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")})
+      lEngine.Users("ann") = "secret"
+      lEngine.Start()
+      Dim lCreateDatasource = Function(pPassword As String) New QlikSenseServerAppDatasource With {
+        .Host = "localhost", .Port = 4849, .Protocol = QuabeTor.Server.Web.WebProtocol.Http, .AppId = "Sales.qvf",
+        .AuthenticationType = QlikSenseServerAppDatasource.QlikSenseServerAppDatasourceAuthenticationType.CustomWindowsAccount,
+        .Credentials = New Credentials With {.Username = "DOM\ann", .Password = QuabeTor.Server.Data.EncryptedString.FromPlainText(pPassword)}}
+      Using lConnector = lCreateDatasource("secret").CreateConnector(Nothing)
+        Assert.Equal({"North", "South", "West"}, lConnector.GetFieldValues("Region", DatasourceFieldValueSelector.All).Cast(Of String)().ToArray())
+      End Using
+      Dim lRefusal = Assert.ThrowsAny(Of Exception)(Sub() lCreateDatasource("wrong").CreateConnector(Nothing))
+      Assert.StartsWith("Ticket authentication has failed.", lRefusal.Message)
+    End Using
+  End Sub
+
+End Class
