@@ -59,7 +59,7 @@ Namespace Compilers
           vCompilerParameters.ReferencedAssemblies.Add(vAssemblyName)
         Next
 
-        Dim vCompilerResults As CompilerResults = vCodeDomProvider.CompileAssemblyFromSource(vCompilerParameters, pCode)
+        Dim vCompilerResults As CompilerResults = CompileAssemblyFromSource(vCompilerParameters, pCode)
 
         ' Failed compilations are never cached, so failing code is compiled again on every call.
         ' The loop copies every entry of the collection, warnings included.
@@ -88,6 +88,32 @@ Namespace Compilers
 
       End Using
 
+    End Function
+
+    ''' <summary>
+    ''' Mono has no command-line compiler behind the CodeDom provider of Visual Basic, so the code is
+    ''' compiled in memory with the compiler library, with the provider's parameters and results.
+    ''' Plain assembly names are looked up in the framework folder and its facades.
+    ''' </summary>
+    Private Shared Function CompileAssemblyFromSource(pParameters As CompilerParameters, pCode As String) As CompilerResults
+      Dim vResults As New CompilerResults(New TempFileCollection)
+      Dim vReferences As New List(Of MetadataReference) From {MetadataReference.CreateFromFile(GetType(Object).Assembly.Location)}
+      Dim vFrameworkDirectory = System.Runtime.InteropServices.RuntimeEnvironment.GetRuntimeDirectory()
+      For Each vName As String In pParameters.ReferencedAssemblies
+        Dim vPath = vName.Replace("\"c, Path.DirectorySeparatorChar)
+        If Not File.Exists(vPath) Then vPath = {vFrameworkDirectory, Path.Combine(vFrameworkDirectory, "Facades")}.Where(Function(d) Directory.Exists(d)).SelectMany(Function(d) Directory.GetFiles(d)).FirstOrDefault(Function(f) String.Equals(Path.GetFileName(f), vName, StringComparison.OrdinalIgnoreCase))
+        If vPath IsNot Nothing Then vReferences.Add(MetadataReference.CreateFromFile(vPath))
+      Next
+      Dim vCompilation = VisualBasicCompilation.Create("Expression" & Guid.NewGuid.ToString("N"), {VisualBasicSyntaxTree.ParseText(pCode)}, vReferences, New VisualBasicCompilationOptions(OutputKind.DynamicallyLinkedLibrary, optionInfer:=True))
+      Using vStream As New MemoryStream
+        Dim vEmitResult = vCompilation.Emit(vStream)
+        For Each vDiagnostic In vEmitResult.Diagnostics.Where(Function(d) d.Severity = DiagnosticSeverity.Error)
+          Dim vPosition = vDiagnostic.Location.GetLineSpan.StartLinePosition
+          vResults.Errors.Add(New CompilerError(String.Empty, vPosition.Line + 1, vPosition.Character + 1, vDiagnostic.Id, vDiagnostic.GetMessage(CultureInfo.InvariantCulture)))
+        Next
+        If vEmitResult.Success Then vResults.CompiledAssembly = Assembly.Load(vStream.ToArray)
+      End Using
+      Return vResults
     End Function
 
     Friend Shared Sub GetReturnedLiteral(ByVal pCode As String, ByRef pMatch As Boolean, ByRef pLiteral As Object)

@@ -1,0 +1,76 @@
+Imports System.IO
+Imports System.Text
+Imports QuabeTor.Server.Execution
+Imports QuabeTor.Server.Io
+Imports QuabeTor.Server.Persistency.Entities
+Imports QuabeTor.Server.Runtime
+Imports Xunit
+
+''' <summary>
+''' Runs tasks as the engine's executor does once the licence check has let a duty through: a
+''' task execution context bound to the thread, then Task.Execute with its actions. The runtime is
+''' initialised once on a fresh root folder (no services, no engines).
+''' </summary>
+Public Class DocumentsFixture
+
+  Public Sub New()
+    If RuntimeContext.RootDirectoryPath = String.Empty Then
+      Dim lRoot = Path.Combine(Path.GetTempPath(), "quabetor-documents-" & Guid.NewGuid().ToString("N"))
+      Directory.CreateDirectory(lRoot)
+      RuntimeContext.Initialize(RuntimeType.HostApplication, lRoot)
+    End If
+  End Sub
+
+  ''' <summary>Runs the actions as one task and returns its context (documents, file collections, log).</summary>
+  Friend Shared Function Run(ParamArray pActions As Action()) As TaskExecutionContext
+    Dim lWorkspace As New Workspace With {.Name = "Tests"}
+    Dim lTask = Task.Create(lWorkspace)
+    lTask.Name = "Test task"
+    lTask.Actions.AddRange(pActions)
+    Dim lContext As New TaskExecutionContext(lTask, New EvaluatedParameterValue() {})
+    TaskExecutionContext.Current = lContext
+    Try
+      lTask.Execute(New EvaluatedParameterValue() {})
+    Finally
+      TaskExecutionContext.Current = Nothing
+      lContext.Shutdown()
+    End Try
+    Return lContext
+  End Function
+
+  Friend Shared Function CreateDocument(pName As String, pReport As Report, pFileType As FileType) As CreateReportDocumentAction
+    Return New CreateReportDocumentAction With {
+      .ReportDocumentName = pName,
+      .Specification = New CreateReportDocumentFromReportSpecification With {.Report = pReport, .FileType = pFileType}}
+  End Function
+
+  Friend Shared Function Template(pText As String) As ReportTemplate
+    Return New ReportTemplate With {.Name = "Template", .Content = Encoding.UTF8.GetBytes(pText)}
+  End Function
+End Class
+
+<CollectionDefinition("Documents")>
+Public Class DocumentsCollection
+  Implements ICollectionFixture(Of DocumentsFixture)
+End Class
+
+<Collection("Documents")>
+Public Class DocumentTests
+
+  Private Shared Function Create(pReport As Report, pFileType As FileType) As ReportDocument
+    Dim lContext = DocumentsFixture.Run(DocumentsFixture.CreateDocument("Document", pReport, pFileType))
+    Return lContext.GetReportDocument("Document")
+  End Function
+
+  <Fact>
+  Public Sub CsvReportKeepsTheLinesOfAFulfilledConditionOnly()
+    Dim lReport As New CsvReport With {.Name = "Csv"}
+    lReport.Templates.Add(DocumentsFixture.Template("Head" & vbLf & "[[Yes]]" & vbLf & "kept" & vbLf & "[[/Yes]]" & vbLf & "[[No]]" & vbLf & "dropped" & vbLf & "[[/No]]"))
+    lReport.Elements.Add(New ConditionReportElement With {.Code = "Yes", .Condition = Expression.FromCode("1 = 1")})
+    lReport.Elements.Add(New ConditionReportElement With {.Code = "No", .Condition = Expression.FromCode("1 = 2")})
+    Dim lDocument = Create(lReport, FileType.CsvFile)
+    Assert.Equal(FileType.CsvFile, lDocument.FileType)
+    Assert.Equal("Head" & Environment.NewLine & "kept" & Environment.NewLine, Encoding.UTF8.GetString(lDocument.Content))
+  End Sub
+
+End Class
