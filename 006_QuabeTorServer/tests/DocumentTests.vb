@@ -73,4 +73,68 @@ Public Class DocumentTests
     Assert.Equal("Head" & Environment.NewLine & "kept" & Environment.NewLine, Encoding.UTF8.GetString(lDocument.Content))
   End Sub
 
+  ''' <summary>The report with one template and its element "Total", as the designer saves them (with the exclusion settings of the report kind).</summary>
+  Private Shared Function Filled(pReport As TemplateBasedReport, pTemplate As Byte(), pExclusionSettings As VisualizationReportElementExclusionSettings) As TemplateBasedReport
+    pReport.Name = pReport.GetType().Name
+    pReport.Templates.Add(New ReportTemplate With {.Name = "Template", .Content = pTemplate})
+    pReport.Elements.Add(New ExpressionReportElement With {.Code = "Total", .Content = Expression.FromCode("""Total "" & (6 * 7).ToString()"), .ExclusionSettings = pExclusionSettings})
+    Return pReport
+  End Function
+
+  Private Shared Sub AssertText(pExpected As String, pDocument As ReportDocument)
+    Assert.Contains(pExpected, DocumentLooks.Text(pDocument))
+  End Sub
+
+  <Fact>
+  Public Sub XmlReportFillsItsTemplate()
+    Dim lReport = Filled(New XmlReport, Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""utf-8""?><Report><Value>%%Total%%</Value></Report>"), New XmlReportVisualizationReportElementExclusionSettings)
+    Dim lText = Encoding.UTF8.GetString(Create(lReport, FileType.XmlFile).Content)
+    Assert.Contains("<Value>Total 42</Value>", lText)
+  End Sub
+
+  <Theory>
+  <InlineData(CByte(FileType.HtmlDocument))>
+  <InlineData(CByte(FileType.AdobePdfDocument))>
+  Public Sub HtmlReportFillsItsTemplate(pFileTypeNumber As Byte)
+    Dim lFileType = CType(pFileTypeNumber, FileType)
+    Dim lReport = Filled(New HtmlReport, Encoding.UTF8.GetBytes("<html><head><title>T</title></head><body><h1>Sales</h1><p>%%Total%%</p></body></html>"), New HtmlReportVisualizationReportElementExclusionSettings)
+    AssertText("Total 42", Create(lReport, lFileType))
+  End Sub
+
+  <Theory>
+  <InlineData(CByte(FileType.MicrosoftWordDocument))>
+  <InlineData(CByte(FileType.AdobePdfDocument))>
+  <InlineData(CByte(FileType.HtmlDocument))>
+  Public Sub WordReportFillsItsTemplate(pFileTypeNumber As Byte)
+    Dim lFileType = CType(pFileTypeNumber, FileType)
+    Dim lReport = Filled(New MicrosoftWordReport, DocumentLooks.WordTemplate("%%Total%%"), New MicrosoftWordReportVisualizationReportElementExclusionSettings)
+    AssertText("Total 42", Create(lReport, lFileType))
+  End Sub
+
+  <Theory>
+  <InlineData(CByte(FileType.MicrosoftExcelWorkbook))>
+  <InlineData(CByte(FileType.MicrosoftExcelMacroEnabledWorkbook))>
+  <InlineData(CByte(FileType.AdobePdfDocument))>
+  <InlineData(CByte(FileType.HtmlDocument))>
+  <InlineData(CByte(FileType.PngImage))>
+  Public Sub ExcelReportFillsItsTemplate(pFileTypeNumber As Byte)
+    Dim lFileType = CType(pFileTypeNumber, FileType)
+    Dim lReport = Filled(New MicrosoftExcelReport, DocumentLooks.ExcelTemplate("%%Total%%"), New MicrosoftExcelReportVisualizationReportElementExclusionSettings)
+    Dim lDocument = Create(lReport, lFileType)
+    If lFileType = FileType.PngImage Then
+      DocumentLooks.AssertImage(lDocument.Content)
+    Else
+      AssertText("Total 42", lDocument)
+    End If
+  End Sub
+
+  <Theory>
+  <InlineData(CByte(FileType.MicrosoftPowerPointPresentation))>
+  <InlineData(CByte(FileType.AdobePdfDocument))>
+  Public Sub PowerPointReportFillsItsTemplate(pFileTypeNumber As Byte)
+    Dim lFileType = CType(pFileTypeNumber, FileType)
+    Dim lReport = Filled(New MicrosoftPowerPointReport, DocumentLooks.PowerPointTemplate("%%Total%%"), New MicrosoftPowerPointReportVisualizationReportElementExclusionSettings)
+    AssertText("Total 42", Create(lReport, lFileType))
+  End Sub
+
 End Class
