@@ -84,10 +84,18 @@ Friend Module DocumentLooks
   End Sub
 
   Friend Function PdfText(pContent As Byte()) As String
+    Return Poppler("pdftotext", pContent, " -")
+  End Function
+
+  Friend Function PdfInfo(pContent As Byte()) As String
+    Return Poppler("pdfinfo", pContent, String.Empty)
+  End Function
+
+  Private Function Poppler(pTool As String, pContent As Byte(), pArguments As String) As String
     Dim lPath = Path.GetTempFileName()
     Try
       File.WriteAllBytes(lPath, pContent)
-      Dim lInfo As New ProcessStartInfo("pdftotext", """" & lPath & """ -") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+      Dim lInfo As New ProcessStartInfo(pTool, """" & lPath & """" & pArguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}
       Using lProcess = Process.Start(lInfo)
         Dim lText = lProcess.StandardOutput.ReadToEnd()
         lProcess.WaitForExit()

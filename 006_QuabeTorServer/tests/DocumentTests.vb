@@ -85,6 +85,12 @@ Public Class DocumentTests
     Assert.Contains(pExpected, DocumentLooks.Text(pDocument))
   End Sub
 
+  Private Shared ReadOnly Property A4 As PageSize
+    Get
+      Return New PageSize With {.Width = 21D, .Height = 29.7D, .MarginTop = 1D, .MarginBottom = 1D, .MarginLeft = 1D, .MarginRight = 1D}
+    End Get
+  End Property
+
   <Fact>
   Public Sub XmlReportFillsItsTemplate()
     Dim lReport = Filled(New XmlReport, Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""utf-8""?><Report><Value>%%Total%%</Value></Report>"), New XmlReportVisualizationReportElementExclusionSettings)
@@ -98,6 +104,7 @@ Public Class DocumentTests
   Public Sub HtmlReportFillsItsTemplate(pFileTypeNumber As Byte)
     Dim lFileType = CType(pFileTypeNumber, FileType)
     Dim lReport = Filled(New HtmlReport, Encoding.UTF8.GetBytes("<html><head><title>T</title></head><body><h1>Sales</h1><p>%%Total%%</p></body></html>"), New HtmlReportVisualizationReportElementExclusionSettings)
+    DirectCast(lReport, HtmlReport).PageSize = A4
     AssertText("Total 42", Create(lReport, lFileType))
   End Sub
 
@@ -135,6 +142,15 @@ Public Class DocumentTests
     Dim lFileType = CType(pFileTypeNumber, FileType)
     Dim lReport = Filled(New MicrosoftPowerPointReport, DocumentLooks.PowerPointTemplate("%%Total%%"), New MicrosoftPowerPointReportVisualizationReportElementExclusionSettings)
     AssertText("Total 42", Create(lReport, lFileType))
+  End Sub
+
+  <Fact>
+  Public Sub AnHtmlReportInLandscapeGivesPdfPagesOfItsPageSize()
+    Dim lReport = Filled(New HtmlReport, Encoding.UTF8.GetBytes("<html><body><p>%%Total%%</p></body></html>"), New HtmlReportVisualizationReportElementExclusionSettings)
+    DirectCast(lReport, HtmlReport).PageSize = A4
+    DirectCast(lReport, HtmlReport).PageOrientation = QuabeTor.Server.Data.PageOrientation.Landscape
+    Dim lInfo = DocumentLooks.PdfInfo(Create(lReport, FileType.AdobePdfDocument).Content)
+    Assert.Matches("Page size:\s+841\.\d+ x 595\.\d+ pts", lInfo)
   End Sub
 
 End Class

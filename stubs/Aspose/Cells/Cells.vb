@@ -271,6 +271,8 @@ Namespace Aspose.Cells
     End Sub
 
     Private Shared Function ReadAll(pStream As Stream) As Byte()
+      ' A workbook is read from the start of a seekable stream, also one just written and left at its end.
+      If pStream.CanSeek Then pStream.Position = 0
       Using lBuffer As New MemoryStream
         pStream.CopyTo(lBuffer)
         Return lBuffer.ToArray
