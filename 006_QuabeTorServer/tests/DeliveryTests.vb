@@ -1,0 +1,168 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports QuabeTor.Server.Data
+Imports QuabeTor.Server.Io
+Imports QuabeTor.Server.Persistency.Entities
+Imports Xunit
+
+''' <summary>
+''' Delivery of a report document: each delivery action runs in a task after the action that
+''' creates the document, as the engine runs a task once the licence check lets it through.
+''' </summary>
+<Collection("Documents")>
+Public Class DeliveryTests
+  Implements IDisposable
+
+  Private ReadOnly _Folder As String = Path.Combine(Path.GetTempPath(), "quabetor-delivery-" & Guid.NewGuid().ToString("N"))
+
+  Public Sub New()
+    Directory.CreateDirectory(_Folder)
+  End Sub
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    Directory.Delete(_Folder, True)
+  End Sub
+
+  Private Const CsvText As String = "Region;Sales" & vbLf & "North;42"
+
+  ''' <summary>Creates the CSV document "Report".</summary>
+  Private Shared Function CreateReport() As CreateReportDocumentAction
+    Dim lReport As New CsvReport With {.Name = "Sales"}
+    lReport.Templates.Add(DocumentsFixture.Template(CsvText))
+    Return DocumentsFixture.CreateDocument("Report", lReport, FileType.CsvFile)
+  End Function
+
+  Private Shared Function TheReport() As ContentReference
+    Return New ContentReference With {.ContentType = ContentReference.ContentReferenceContentType.ReportDocument, .ContentName = "Report"}
+  End Function
+
+  Private Shared ReadOnly Property Expected As String
+    Get
+      Return "Region;Sales" & Environment.NewLine & "North;42" & Environment.NewLine
+    End Get
+  End Property
+
+  <Fact>
+  Public Sub SavesToTheFileSystem()
+    Dim lPath = Path.Combine(_Folder, "Out", "Sales")
+    DocumentsFixture.Run(CreateReport(), New SaveContentToFileSystemAction With {.ContentReference = TheReport(), .OutputPath = Expression.FromConstant(lPath)})
+    Assert.Equal(Expected, File.ReadAllText(lPath & ".csv"))
+  End Sub
+
+  <Fact>
+  Public Sub SavesToTheDownloadCache()
+    Dim lId = Guid.NewGuid().ToString("N")
+    DocumentsFixture.Run(CreateReport(), New SaveContentToDownloadCacheAction With {.ContentReference = TheReport(), .FileName = Expression.FromConstant("Sales.csv"), .DownloadId = Expression.FromConstant(lId)})
+    Dim lDownload = QuabeTor.Server.HttpDownloadCache.GetAndRemoveContent(lId)
+    Assert.Equal("Sales.csv", lDownload.Title)
+    Assert.Equal(Expected, Encoding.UTF8.GetString(lDownload.Content))
+  End Sub
+
+  <Fact>
+  Public Sub SendsAnEMailOverSmtp()
+    Using lSink As New SmtpSink
+      Dim lServer As New SmtpEMailServer With {.Name = "Local", .Host = "127.0.0.1", .Port = CShort(lSink.Port), .SenderEMailAddress = "reports@example.org", .ReplyToEMailAddress = "reports@example.org"}
+      Dim lSend As New SendEMailAction With {.EMailServer = lServer, .Subject = Expression.FromConstant("Sales"), .BodyType = SendEMailAction.SendEMailActionBodyType.Expression, .BodyExpression = Expression.FromConstant("<p>The sales</p>")}
+      lSend.RecipientsReferences.Add(New EMailMessageRecipientsReference With {.Expression = Expression.FromConstant("boss@example.org")})
+      lSend.AttachmentSpecifications.Add(New EMailMessageAttachmentSpecification With {.ContentReference = TheReport(), .Name = Expression.FromConstant("Sales")})
+      DocumentsFixture.Run(CreateReport(), lSend)
+      Dim lMessage = lSink.Messages.Single()
+      Assert.Contains("RCPT TO:<boss@example.org>", lMessage)
+      Assert.Contains("Subject: Sales", lMessage)
+      Assert.Contains("Sales.csv", lMessage)
+      Assert.Contains(Convert.ToBase64String(Encoding.UTF8.GetBytes(Expected)).Substring(0, 20), lMessage.Replace(vbCrLf, ""))
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub UploadsToDropbox()
+    Environment.SetEnvironmentVariable("DROPBOX_LOCAL_ROOT", _Folder)
+    DocumentsFixture.Run(CreateReport(), New UploadContentToDropboxAction With {.ContentReference = TheReport(), .AccountId = "account", .RefreshToken = EncryptedString.FromPlainText("token"), .RemotePath = Expression.FromConstant("/Reports/Sales")})
+    Assert.Equal(Expected, File.ReadAllText(Directory.GetFiles(_Folder, "Sales.csv", SearchOption.AllDirectories).Single()))
+  End Sub
+
+  <Fact>
+  Public Sub UploadsToBox()
+    Environment.SetEnvironmentVariable("BOX_LOCAL_ROOT", _Folder)
+    DocumentsFixture.Run(CreateReport(), New UploadContentToBoxAction With {.ContentReference = TheReport(), .ClientId = "client", .ClientSecret = EncryptedString.FromPlainText("secret"), .PublicKeyId = "key", .PrivateKey = EncryptedString.FromPlainText("private"), .Passphrase = EncryptedString.FromPlainText("pass"), .EnterpriseId = "enterprise", .RemotePath = Expression.FromConstant("Reports/Sales")})
+    Assert.Equal(Expected, File.ReadAllText(Directory.GetFiles(_Folder, "Sales.csv", SearchOption.AllDirectories).Single()))
+  End Sub
+
+  <Fact>
+  Public Sub UploadsToFilesCom()
+    Environment.SetEnvironmentVariable("FILESCOM_LOCAL_ROOT", _Folder)
+    DocumentsFixture.Run(CreateReport(), New UploadContentToFilesComAction With {.ContentReference = TheReport(), .ApiKey = EncryptedString.FromPlainText("key"), .RemotePath = Expression.FromConstant("Reports/Sales")})
+    Assert.Equal(Expected, File.ReadAllText(Directory.GetFiles(_Folder, "Sales.csv", SearchOption.AllDirectories).Single()))
+  End Sub
+
+End Class
+
+''' <summary>A minimal SMTP server on 127.0.0.1 that keeps each message's dialogue and data.</summary>
+Friend NotInheritable Class SmtpSink
+  Implements IDisposable
+
+  Private ReadOnly _Listener As TcpListener
+  Friend ReadOnly Property Messages As New Concurrent.ConcurrentQueue(Of String)
+
+  ''' <summary>Listens on a free port below 32768 (the e-mail server entity keeps its port in 16 bits).</summary>
+  Friend Sub New()
+    Dim lRandom As New Random
+    Do
+      _Listener = New TcpListener(IPAddress.Loopback, lRandom.Next(20000, 32000))
+      Try
+        _Listener.Start()
+        Exit Do
+      Catch lException As SocketException
+      End Try
+    Loop
+    Threading.Tasks.Task.Run(AddressOf Serve)
+  End Sub
+
+  Friend ReadOnly Property Port As Integer
+    Get
+      Return DirectCast(_Listener.LocalEndpoint, IPEndPoint).Port
+    End Get
+  End Property
+
+  Private Sub Serve()
+    Try
+      Do
+        Using lClient = _Listener.AcceptTcpClient(), lStream = lClient.GetStream(), lReader As New StreamReader(lStream, Encoding.ASCII), lWriter As New StreamWriter(lStream, Encoding.ASCII) With {.NewLine = vbCrLf, .AutoFlush = True}
+          Dim lMessage As New StringBuilder
+          lWriter.WriteLine("220 localhost")
+          Do
+            Dim lLine = lReader.ReadLine()
+            If lLine Is Nothing Then Exit Do
+            lMessage.AppendLine(lLine)
+            Dim lCommand = lLine.ToUpperInvariant()
+            If lCommand.StartsWith("EHLO") OrElse lCommand.StartsWith("HELO") Then
+              lWriter.WriteLine("250 localhost")
+            ElseIf lCommand = "DATA" Then
+              lWriter.WriteLine("354 go on")
+              Do
+                lLine = lReader.ReadLine()
+                If lLine Is Nothing OrElse lLine = "." Then Exit Do
+                lMessage.AppendLine(lLine)
+              Loop
+              lWriter.WriteLine("250 queued")
+            ElseIf lCommand = "QUIT" Then
+              lWriter.WriteLine("221 bye")
+              Exit Do
+            Else
+              lWriter.WriteLine("250 ok")
+            End If
+          Loop
+          Messages.Enqueue(lMessage.ToString())
+        End Using
+      Loop
+    Catch
+      ' The listener was stopped.
+    End Try
+  End Sub
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    _Listener.Stop()
+  End Sub
+End Class
