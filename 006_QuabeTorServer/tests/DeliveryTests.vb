@@ -97,6 +97,37 @@ Public Class DeliveryTests
     Assert.Equal(Expected, File.ReadAllText(Directory.GetFiles(_Folder, "Sales.csv", SearchOption.AllDirectories).Single()))
   End Sub
 
+  <Fact>
+  Public Sub UploadsToS3()
+    Using lServer = LocalServer.StartS3()
+      Environment.SetEnvironmentVariable("AWS_ENDPOINT_URL_S3", "http://127.0.0.1:" & lServer.Port)
+      Using lClient As New Amazon.S3.AmazonS3Client("testing", "testing", New Amazon.S3.AmazonS3Config With {.ServiceURL = "http://127.0.0.1:" & lServer.Port, .ForcePathStyle = True})
+        lClient.PutBucketAsync("reports").Wait()
+        DocumentsFixture.Run(CreateReport(), New UploadContentToAmazonAwsS3Action With {.ContentReference = TheReport(), .RegionEndpoint = "us-east-1", .AccessKeyId = "testing", .SecretAccessKey = EncryptedString.FromPlainText("testing"), .BucketName = Expression.FromConstant("reports"), .RemotePath = Expression.FromConstant("Monthly/Sales")})
+        Using lObject = lClient.GetObjectAsync("reports", "Monthly/Sales.csv").Result, lReader As New StreamReader(lObject.ResponseStream)
+          Assert.Equal(Expected, lReader.ReadToEnd())
+        End Using
+      End Using
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub UploadsToFtp()
+    Using lServer = LocalServer.StartFtp()
+      DocumentsFixture.Run(CreateReport(), New UploadContentToFtpAction With {.ContentReference = TheReport(), .Host = "127.0.0.1", .Port = CShort(lServer.Port), .Protocol = QuabeTor.Server.Web.WebProtocol.Ftp, .AuthenticationType = UploadContentToFtpAction.UploadContentToFtpActionAuthenticationType.Anonymous, .CodePage = 65001, .RemotePath = Expression.FromConstant("pub/Monthly/Sales")})
+      Assert.Equal(Expected, File.ReadAllText(Path.Combine(lServer.Folder, "ftp", "pub", "Monthly", "Sales.csv")))
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub UploadsToSftpWithAPrivateKey()
+    Using lServer = LocalServer.StartSsh()
+      Dim lTarget = Path.Combine(lServer.Folder, "upload")
+      DocumentsFixture.Run(CreateReport(), New UploadContentToFtpAction With {.ContentReference = TheReport(), .Host = "127.0.0.1", .Port = CShort(lServer.Port), .Protocol = QuabeTor.Server.Web.WebProtocol.SFtp, .AuthenticationType = UploadContentToFtpAction.UploadContentToFtpActionAuthenticationType.UsernamePassword, .Username = Environment.UserName, .Password = EncryptedString.FromPlainText(String.Empty), .UsePrivateKey = True, .PrivateKey = lServer.ClientKey, .PrivateKeyPassword = EncryptedString.FromPlainText(String.Empty), .CodePage = 65001, .RemotePath = Expression.FromConstant(lTarget.Replace("\"c, "/"c) & "/Sales")})
+      Assert.Equal(Expected, File.ReadAllText(Path.Combine(lTarget, "Sales.csv")))
+    End Using
+  End Sub
+
 End Class
 
 ''' <summary>A minimal SMTP server on 127.0.0.1 that keeps each message's dialogue and data.</summary>
