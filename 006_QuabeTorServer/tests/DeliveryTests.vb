@@ -197,3 +197,76 @@ Friend NotInheritable Class SmtpSink
     _Listener.Stop()
   End Sub
 End Class
+
+''' <summary>Merge, split, convert and file collections, on documents made by a Word report.</summary>
+<Collection("Documents")>
+Public Class FileCollectionTests
+  Implements IDisposable
+
+  Private ReadOnly _Folder As String = Path.Combine(Path.GetTempPath(), "quabetor-collections-" & Guid.NewGuid().ToString("N"))
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    If Directory.Exists(_Folder) Then Directory.Delete(_Folder, True)
+  End Sub
+
+  Private Shared Function WordDocument(pName As String, pText As String, pFileType As FileType) As CreateReportDocumentAction
+    Dim lReport As New MicrosoftWordReport With {.Name = pName}
+    lReport.Templates.Add(New ReportTemplate With {.Name = "Template", .Content = DocumentLooks.WordTemplate(pText)})
+    Return DocumentsFixture.CreateDocument(pName, lReport, pFileType)
+  End Function
+
+  Private Shared Function Document(pName As String) As ContentReference
+    Return New ContentReference With {.ContentType = ContentReference.ContentReferenceContentType.ReportDocument, .ContentName = pName}
+  End Function
+
+  Private Shared Function AddTo(pCollection As String, pDocument As String) As AddContentToFileCollectionAction
+    Return New AddContentToFileCollectionAction With {.FileCollectionName = pCollection, .ContentReference = Document(pDocument), .FileName = Expression.FromConstant(pDocument)}
+  End Function
+
+  <Fact>
+  Public Sub MergesAFileCollectionIntoOnePdf()
+    Dim lContext = DocumentsFixture.Run(WordDocument("First", "First part", FileType.AdobePdfDocument), WordDocument("Second", "Second part", FileType.AdobePdfDocument),
+                                        New CreateFileCollectionAction With {.Name = "Parts"}, AddTo("Parts", "First"), AddTo("Parts", "Second"),
+                                        New MergeFileCollectionContentAction With {.FileCollectionName = "Parts", .FileType = FileType.AdobePdfDocument, .NewReportDocumentName = "Merged", .NewReportDocumentTitle = Expression.FromConstant("Merged")})
+    Dim lMerged = lContext.GetReportDocument("Merged")
+    Assert.Matches("Pages:\s+2\n", DocumentLooks.PdfInfo(lMerged.Content))
+    Assert.Matches("(?s)First part.*Second part", DocumentLooks.PdfText(lMerged.Content))
+  End Sub
+
+  <Fact>
+  Public Sub AddingAFileOfTheSameNameTwiceFails()
+    Dim lException = Assert.ThrowsAny(Of Exception)(Sub() DocumentsFixture.Run(WordDocument("First", "First part", FileType.MicrosoftWordDocument), New CreateFileCollectionAction With {.Name = "Parts"}, AddTo("Parts", "First"), AddTo("Parts", "First")))
+    Assert.Contains("A file name 'First.docx' already exists in file collection 'Parts'.", lException.ToString())
+  End Sub
+
+  <Fact>
+  Public Sub SavesAZippedFileCollection()
+    Dim lPath = Path.Combine(_Folder, "Parts")
+    DocumentsFixture.Run(WordDocument("First", "First part", FileType.MicrosoftWordDocument), WordDocument("Second", "Second part", FileType.AdobePdfDocument),
+                         New CreateFileCollectionAction With {.Name = "Parts"}, AddTo("Parts", "First"), AddTo("Parts", "Second"),
+                         New SaveContentToFileSystemAction With {.ContentReference = New ContentReference With {.ContentType = ContentReference.ContentReferenceContentType.ZippedFileCollection, .ContentName = "Parts"}, .OutputPath = Expression.FromConstant(lPath)})
+    Using lZip = Compression.ZipFile.OpenRead(lPath & ".zip")
+      Assert.Equal({"First.docx", "Second.pdf"}, lZip.Entries.Select(Function(e) e.FullName).OrderBy(Function(n) n).ToArray())
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub ConvertsAWordDocumentToPdf()
+    Dim lContext = DocumentsFixture.Run(WordDocument("Letter", "Dear reader", FileType.MicrosoftWordDocument),
+                                        New ConvertContentAction With {.ContentReference = Document("Letter"), .NewReportDocumentName = "Pdf", .TargetFileType = FileType.AdobePdfDocument})
+    Dim lPdf = lContext.GetReportDocument("Pdf")
+    Assert.Equal(FileType.AdobePdfDocument, lPdf.FileType)
+    Assert.Contains("Dear reader", DocumentLooks.PdfText(lPdf.Content))
+  End Sub
+
+  <Fact>
+  Public Sub SplitsAPdfIntoOneImagePerPage()
+    DocumentsFixture.Run(WordDocument("First", "First part", FileType.AdobePdfDocument), WordDocument("Second", "Second part", FileType.AdobePdfDocument),
+                         New CreateFileCollectionAction With {.Name = "Parts"}, AddTo("Parts", "First"), AddTo("Parts", "Second"),
+                         New MergeFileCollectionContentAction With {.FileCollectionName = "Parts", .FileType = FileType.AdobePdfDocument, .NewReportDocumentName = "Merged", .NewReportDocumentTitle = Expression.FromConstant("Merged")},
+                         New SaveSplittedReportDocumentToFileSystemAction With {.ReportDocumentName = "Merged", .TargetFileType = FileType.PngImage, .Dpi = 50, .OutputPath = Expression.FromCode("""" & _Folder & "/Page"" & [PageNumber].ToString()")})
+    Assert.Equal({"Page1.png", "Page2.png"}, Directory.GetFiles(_Folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(n) n).ToArray())
+    DocumentLooks.AssertImage(File.ReadAllBytes(Path.Combine(_Folder, "Page2.png")))
+  End Sub
+
+End Class
