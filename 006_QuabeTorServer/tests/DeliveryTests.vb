@@ -61,6 +61,26 @@ Public Class DeliveryTests
   End Sub
 
   <Fact>
+  Public Sub DistributesToTheLibraryOfAUser()
+    Dim lRepository = QuabeTor.Server.Runtime.RuntimeContext.Repository
+    Dim lName = "reader-" & Guid.NewGuid().ToString("N")
+    Dim lUser As New User With {.Name = lName, .MatchCode = lName, .EMailAddress = lName & "@example.org", .Language = lRepository.QueryEntities(Of Language)().First()}
+    Dim lResult = lRepository.PersistEntity(lUser)
+    Assert.True(lResult.Success)
+    Dim lDistribute As New DistributeReportDocumentToLibraryAction With {.ReportDocumentName = "Report"}
+    lDistribute.RecipientsReferences.Add(New LibraryReportDocumentRecipientsReference With {.Expression = Expression.FromConstant(lName)})
+    DocumentsFixture.Run(CreateReport(), lDistribute)
+    Dim lDocument = lRepository.QueryEntities(Of LibraryReportDocument)().Single(Function(d) d.Users.Any(Function(u) u.Id = lUser.Id))
+    Assert.Equal(Expected, Encoding.UTF8.GetString(lDocument.Content))
+  End Sub
+
+  <Fact>
+  Public Sub ThisEditionDoesNotPrint()
+    Dim lException = Assert.ThrowsAny(Of Exception)(Sub() DocumentsFixture.Run(CreateReport(), New PrintContentAction With {.ContentReference = TheReport(), .PrinterName = Expression.FromConstant("Office")}))
+    Assert.Contains("The current edition does not support actions of type 'PrintContentAction'.", lException.ToString())
+  End Sub
+
+  <Fact>
   Public Sub SendsAnEMailOverSmtp()
     Using lSink As New SmtpSink
       Dim lServer As New SmtpEMailServer With {.Name = "Local", .Host = "127.0.0.1", .Port = CShort(lSink.Port), .SenderEMailAddress = "reports@example.org", .ReplyToEMailAddress = "reports@example.org"}

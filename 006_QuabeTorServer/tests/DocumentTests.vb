@@ -19,12 +19,18 @@ Public Class DocumentsFixture
       Directory.CreateDirectory(lRoot)
       RuntimeContext.Initialize(RuntimeType.HostApplication, lRoot)
     End If
+    If Workspace Is Nothing Then
+      Workspace = New Workspace With {.Name = "Tests " & Guid.NewGuid().ToString("N")}
+      Assert.True(RuntimeContext.Repository.PersistEntity(Workspace).Success)
+    End If
   End Sub
+
+  ' The tasks' workspace, stored in the repository (library documents refer to it).
+  Private Shared Workspace As Workspace
 
   ''' <summary>Runs the actions as one task and returns its context (documents, file collections, log).</summary>
   Friend Shared Function Run(ParamArray pActions As Action()) As TaskExecutionContext
-    Dim lWorkspace As New Workspace With {.Name = "Tests"}
-    Dim lTask = Task.Create(lWorkspace)
+    Dim lTask = Task.Create(Workspace)
     lTask.Name = "Test task"
     lTask.Actions.AddRange(pActions)
     Dim lContext As New TaskExecutionContext(lTask, New EvaluatedParameterValue() {})
@@ -39,6 +45,7 @@ Public Class DocumentsFixture
   End Function
 
   Friend Shared Function CreateDocument(pName As String, pReport As Report, pFileType As FileType) As CreateReportDocumentAction
+    pReport.Workspace = Workspace
     Return New CreateReportDocumentAction With {
       .ReportDocumentName = pName,
       .Specification = New CreateReportDocumentFromReportSpecification With {.Report = pReport, .FileType = pFileType}}
