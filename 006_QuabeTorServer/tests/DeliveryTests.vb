@@ -118,6 +118,13 @@ Public Class DeliveryTests
   End Sub
 
   <Fact>
+  Public Sub UploadsToSharePointOnPremise()
+    Environment.SetEnvironmentVariable("SHAREPOINT_LOCAL_ROOT", _Folder)
+    DocumentsFixture.Run(CreateReport(), New UploadContentToSharePointAction With {.ContentReference = TheReport(), .InstanceType = UploadContentToSharePointAction.SharePointInstanceType.OnPremise, .Url = "http://sharepoint.example.org/sites/sales", .Username = "reports", .Password = EncryptedString.FromPlainText("secret"), .RemotePath = Expression.FromConstant("Shared Documents/Monthly/Sales")})
+    Assert.Equal(Expected, File.ReadAllText(Directory.GetFiles(_Folder, "Sales.csv", SearchOption.AllDirectories).Single()))
+  End Sub
+
+  <Fact>
   Public Sub UploadsToS3()
     Using lServer = LocalServer.StartS3()
       Environment.SetEnvironmentVariable("AWS_ENDPOINT_URL_S3", "http://127.0.0.1:" & lServer.Port)
