@@ -7,7 +7,8 @@ Imports Xunit
 
 ''' <summary>
 ''' The rules the documents rest on: a table written into a workbook's placeholder cell as the Excel
-''' report writes it (cell styles and number formats), and an element that yields nothing (as an empty table does).
+''' report writes it (cell styles and number formats), an element that yields nothing (as an empty
+''' table does), and a report split by the values of a field through a cycle.
 ''' </summary>
 <Collection("Documents")>
 Public Class RulesTests
@@ -68,6 +69,24 @@ Public Class RulesTests
     Using lWorkbook As New ClosedXML.Excel.XLWorkbook(New MemoryStream(lDocument.Content))
       Assert.Equal("No sales", lWorkbook.Worksheet(1).Cell(2, 1).GetString())
     End Using
+  End Sub
+
+  <Fact>
+  Public Sub ACycleSplitsTheReportByTheValuesOfAField()
+    Dim lFolder = Path.Combine(Path.GetTempPath(), "quabetor-cycle-" & Guid.NewGuid().ToString("N"))
+    Try
+      Dim lReport As New XmlReport With {.Name = "Region"}
+      lReport.Templates.Add(New ReportTemplate With {.Name = "Template", .Content = System.Text.Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""utf-8""?><Report><Region>%%Region%%</Region></Report>")})
+      lReport.Elements.Add(New ExpressionReportElement With {.Code = "Region", .Content = Expression.FromCode("[CycleValue].[Region]"), .ExclusionSettings = New XmlReportVisualizationReportElementExclusionSettings})
+      Dim lCycle As New CycleAction With {.Source = CycleAction.CycleActionSource.Expression, .Values = Expression.FromCode("{""North"", ""South""}"), .ValueName = "Region"}
+      lCycle.Actions.Add(DocumentsFixture.CreateDocument("Document", lReport, FileType.XmlFile))
+      lCycle.Actions.Add(New SaveContentToFileSystemAction With {.ContentReference = New ContentReference With {.ContentName = "Document"}, .OutputPath = Expression.FromCode("""" & lFolder & "/"" & [CycleValue].[Region]")})
+      DocumentsFixture.Run(lCycle)
+      Assert.Equal({"North.xml", "South.xml"}, Directory.GetFiles(lFolder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(n) n).ToArray())
+      Assert.Contains("<Region>South</Region>", File.ReadAllText(Path.Combine(lFolder, "South.xml")))
+    Finally
+      If Directory.Exists(lFolder) Then Directory.Delete(lFolder, True)
+    End Try
   End Sub
 
 End Class
