@@ -11,8 +11,9 @@ Imports Xunit
 ''' Delivery of a report document: each delivery action runs in a task after the action that
 ''' creates the document, as the engine runs a task once the licence check lets it through.
 ''' </summary>
-<Collection("Documents")>
+<Collection("Server")>
 Public Class DeliveryTests
+  Implements IClassFixture(Of DocumentsFixture)
   Implements IDisposable
 
   Private ReadOnly _Folder As String = Path.Combine(Path.GetTempPath(), "quabetor-delivery-" & Guid.NewGuid().ToString("N"))
@@ -226,8 +227,9 @@ Friend NotInheritable Class SmtpSink
 End Class
 
 ''' <summary>Merge, split, convert and file collections, on documents made by a Word report.</summary>
-<Collection("Documents")>
+<Collection("Server")>
 Public Class FileCollectionTests
+  Implements IClassFixture(Of DocumentsFixture)
   Implements IDisposable
 
   Private ReadOnly _Folder As String = Path.Combine(Path.GetTempPath(), "quabetor-collections-" & Guid.NewGuid().ToString("N"))

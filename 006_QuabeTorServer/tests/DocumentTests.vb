@@ -9,17 +9,21 @@ Imports Xunit
 ''' <summary>
 ''' Runs tasks as the engine's executor does once the licence check has let a duty through: a
 ''' task execution context bound to the thread, then Task.Execute with its actions. The runtime is
-''' initialised once on a fresh root folder (no services, no engines).
+''' initialised once on a fresh root folder beside the tests (no services, no engines), emptied at
+''' the next run.
+''' The test classes share the collection "Server" with the other tests of the runtime, so that
+''' none of them runs beside another.
 ''' </summary>
 Public Class DocumentsFixture
 
   Public Sub New()
     If RuntimeContext.RootDirectoryPath = String.Empty Then
-      Dim lRoot = Path.Combine(Path.GetTempPath(), "quabetor-documents-" & Guid.NewGuid().ToString("N"))
+      Dim lRoot = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DocumentsRoot")
+      If Directory.Exists(lRoot) Then Directory.Delete(lRoot, True)
       Directory.CreateDirectory(lRoot)
       RuntimeContext.Initialize(RuntimeType.HostApplication, lRoot)
     End If
-    If Workspace Is Nothing Then
+    If Workspace Is Nothing OrElse RuntimeContext.Repository.QueryEntity(Of Workspace)(Workspace.Id) Is Nothing Then
       Workspace = New Workspace With {.Name = "Tests " & Guid.NewGuid().ToString("N")}
       Assert.True(RuntimeContext.Repository.PersistEntity(Workspace).Success)
     End If
@@ -56,13 +60,9 @@ Public Class DocumentsFixture
   End Function
 End Class
 
-<CollectionDefinition("Documents")>
-Public Class DocumentsCollection
-  Implements ICollectionFixture(Of DocumentsFixture)
-End Class
-
-<Collection("Documents")>
+<Collection("Server")>
 Public Class DocumentTests
+  Implements IClassFixture(Of DocumentsFixture)
 
   Private Shared Function Create(pReport As Report, pFileType As FileType) As ReportDocument
     Dim lContext = DocumentsFixture.Run(DocumentsFixture.CreateDocument("Document", pReport, pFileType))

@@ -10,8 +10,9 @@ Imports Xunit
 ''' report writes it (cell styles and number formats), an element that yields nothing (as an empty
 ''' table does), and a report split by the values of a field through a cycle.
 ''' </summary>
-<Collection("Documents")>
+<Collection("Server")>
 Public Class RulesTests
+  Implements IClassFixture(Of DocumentsFixture)
 
   Public Sub New(pFixture As DocumentsFixture)
   End Sub
