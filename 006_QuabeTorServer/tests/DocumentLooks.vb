@@ -34,6 +34,18 @@ Friend Module DocumentLooks
     End Using
   End Function
 
+  Friend Function MacroEnabledExcelTemplate(pText As String, pMacros As Byte()) As Byte()
+    Using lStream As New MemoryStream
+      Dim lContent = ExcelTemplate(pText)
+      lStream.Write(lContent, 0, lContent.Length)
+      Using lPackage = SpreadsheetDocument.Open(lStream, True)
+        lPackage.ChangeDocumentType(SpreadsheetDocumentType.MacroEnabledWorkbook)
+        lPackage.WorkbookPart.AddNewPart(Of VbaProjectPart)().FeedData(New MemoryStream(pMacros))
+      End Using
+      Return lStream.ToArray()
+    End Using
+  End Function
+
   Friend Function PowerPointTemplate(pText As String) As Byte()
     Using lPresentation As New Aspose.Slides.Presentation, lStream As New MemoryStream
       lPresentation.Slides(0).Shapes.AddAutoShape(Aspose.Slides.ShapeType.Rectangle, 50, 50, 400, 100).AddTextFrame(pText)

@@ -142,6 +142,19 @@ Public Class DocumentTests
     End If
   End Sub
 
+  <Fact>
+  Public Sub ExcelReportKeepsTheMacrosOfItsTemplate()
+    Dim lMacros = Encoding.ASCII.GetBytes("macros of the template")
+    Dim lReport = Filled(New MicrosoftExcelReport, DocumentLooks.MacroEnabledExcelTemplate("%%Total%%", lMacros), New MicrosoftExcelReportVisualizationReportElementExclusionSettings)
+    Dim lDocument = Create(lReport, FileType.MicrosoftExcelMacroEnabledWorkbook)
+    AssertText("Total 42", lDocument)
+    Using lPackage = DocumentFormat.OpenXml.Packaging.SpreadsheetDocument.Open(New MemoryStream(lDocument.Content), False), lMacrosRead As New MemoryStream
+      Assert.Equal(DocumentFormat.OpenXml.SpreadsheetDocumentType.MacroEnabledWorkbook, lPackage.DocumentType)
+      lPackage.WorkbookPart.VbaProjectPart.GetStream().CopyTo(lMacrosRead)
+      Assert.Equal(lMacros, lMacrosRead.ToArray())
+    End Using
+  End Sub
+
   <Theory>
   <InlineData(CByte(FileType.MicrosoftPowerPointPresentation))>
   <InlineData(CByte(FileType.AdobePdfDocument))>
