@@ -1,0 +1,176 @@
+Imports System.IO
+Imports System.Text
+Imports QuabeTor.Server.Execution
+Imports QuabeTor.Server.Io
+Imports QuabeTor.Server.Persistency.Entities
+Imports QuabeTor.Server.Runtime
+Imports Xunit
+
+''' <summary>
+''' Runs tasks as the engine's executor does once the licence check has let a duty through: a
+''' task execution context bound to the thread, then Task.Execute with its actions. The runtime is
+''' initialised once on a fresh root folder beside the tests (no services, no engines), emptied at
+''' the next run.
+''' The test classes share the collection "Server" with the other tests of the runtime, so that
+''' none of them runs beside another.
+''' </summary>
+Public Class DocumentsFixture
+
+  Public Sub New()
+    If RuntimeContext.RootDirectoryPath = String.Empty Then
+      Dim lRoot = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DocumentsRoot")
+      If Directory.Exists(lRoot) Then Directory.Delete(lRoot, True)
+      Directory.CreateDirectory(lRoot)
+      RuntimeContext.Initialize(RuntimeType.HostApplication, lRoot)
+    End If
+    If Workspace Is Nothing OrElse RuntimeContext.Repository.QueryEntity(Of Workspace)(Workspace.Id) Is Nothing Then
+      Workspace = New Workspace With {.Name = "Tests " & Guid.NewGuid().ToString("N")}
+      Assert.True(RuntimeContext.Repository.PersistEntity(Workspace).Success)
+    End If
+  End Sub
+
+  ' The tasks' workspace, stored in the repository (library documents refer to it).
+  Private Shared Workspace As Workspace
+
+  ''' <summary>Runs the actions as one task and returns its context (documents, file collections, log).</summary>
+  Friend Shared Function Run(ParamArray pActions As Action()) As TaskExecutionContext
+    Dim lTask = Task.Create(Workspace)
+    lTask.Name = "Test task"
+    lTask.Actions.AddRange(pActions)
+    Dim lContext As New TaskExecutionContext(lTask, New EvaluatedParameterValue() {})
+    TaskExecutionContext.Current = lContext
+    Try
+      lTask.Execute(New EvaluatedParameterValue() {})
+    Finally
+      TaskExecutionContext.Current = Nothing
+      lContext.Shutdown()
+    End Try
+    Return lContext
+  End Function
+
+  Friend Shared Function CreateDocument(pName As String, pReport As Report, pFileType As FileType) As CreateReportDocumentAction
+    pReport.Workspace = Workspace
+    Return New CreateReportDocumentAction With {
+      .ReportDocumentName = pName,
+      .Specification = New CreateReportDocumentFromReportSpecification With {.Report = pReport, .FileType = pFileType}}
+  End Function
+
+  Friend Shared Function Template(pText As String) As ReportTemplate
+    Return New ReportTemplate With {.Name = "Template", .Content = Encoding.UTF8.GetBytes(pText)}
+  End Function
+End Class
+
+<Collection("Server")>
+Public Class DocumentTests
+  Implements IClassFixture(Of DocumentsFixture)
+
+  Private Shared Function Create(pReport As Report, pFileType As FileType) As ReportDocument
+    Dim lContext = DocumentsFixture.Run(DocumentsFixture.CreateDocument("Document", pReport, pFileType))
+    Return lContext.GetReportDocument("Document")
+  End Function
+
+  <Fact>
+  Public Sub CsvReportKeepsTheLinesOfAFulfilledConditionOnly()
+    Dim lReport As New CsvReport With {.Name = "Csv"}
+    lReport.Templates.Add(DocumentsFixture.Template("Head" & vbLf & "[[Yes]]" & vbLf & "kept" & vbLf & "[[/Yes]]" & vbLf & "[[No]]" & vbLf & "dropped" & vbLf & "[[/No]]"))
+    lReport.Elements.Add(New ConditionReportElement With {.Code = "Yes", .Condition = Expression.FromCode("1 = 1")})
+    lReport.Elements.Add(New ConditionReportElement With {.Code = "No", .Condition = Expression.FromCode("1 = 2")})
+    Dim lDocument = Create(lReport, FileType.CsvFile)
+    Assert.Equal(FileType.CsvFile, lDocument.FileType)
+    Assert.Equal("Head" & Environment.NewLine & "kept" & Environment.NewLine, Encoding.UTF8.GetString(lDocument.Content))
+  End Sub
+
+  ''' <summary>The report with one template and its element "Total", as the designer saves them (with the exclusion settings of the report kind).</summary>
+  Private Shared Function Filled(pReport As TemplateBasedReport, pTemplate As Byte(), pExclusionSettings As VisualizationReportElementExclusionSettings) As TemplateBasedReport
+    pReport.Name = pReport.GetType().Name
+    pReport.Templates.Add(New ReportTemplate With {.Name = "Template", .Content = pTemplate})
+    pReport.Elements.Add(New ExpressionReportElement With {.Code = "Total", .Content = Expression.FromCode("""Total "" & (6 * 7).ToString()"), .ExclusionSettings = pExclusionSettings})
+    Return pReport
+  End Function
+
+  Private Shared Sub AssertText(pExpected As String, pDocument As ReportDocument)
+    Assert.Contains(pExpected, DocumentLooks.Text(pDocument))
+  End Sub
+
+  Private Shared ReadOnly Property A4 As PageSize
+    Get
+      Return New PageSize With {.Width = 21D, .Height = 29.7D, .MarginTop = 1D, .MarginBottom = 1D, .MarginLeft = 1D, .MarginRight = 1D}
+    End Get
+  End Property
+
+  <Fact>
+  Public Sub XmlReportFillsItsTemplate()
+    Dim lReport = Filled(New XmlReport, Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""utf-8""?><Report><Value>%%Total%%</Value></Report>"), New XmlReportVisualizationReportElementExclusionSettings)
+    Dim lText = Encoding.UTF8.GetString(Create(lReport, FileType.XmlFile).Content)
+    Assert.Contains("<Value>Total 42</Value>", lText)
+  End Sub
+
+  <Theory>
+  <InlineData(CByte(FileType.HtmlDocument))>
+  <InlineData(CByte(FileType.AdobePdfDocument))>
+  Public Sub HtmlReportFillsItsTemplate(pFileTypeNumber As Byte)
+    Dim lFileType = CType(pFileTypeNumber, FileType)
+    Dim lReport = Filled(New HtmlReport, Encoding.UTF8.GetBytes("<html><head><title>T</title></head><body><h1>Sales</h1><p>%%Total%%</p></body></html>"), New HtmlReportVisualizationReportElementExclusionSettings)
+    DirectCast(lReport, HtmlReport).PageSize = A4
+    AssertText("Total 42", Create(lReport, lFileType))
+  End Sub
+
+  <Theory>
+  <InlineData(CByte(FileType.MicrosoftWordDocument))>
+  <InlineData(CByte(FileType.AdobePdfDocument))>
+  <InlineData(CByte(FileType.HtmlDocument))>
+  Public Sub WordReportFillsItsTemplate(pFileTypeNumber As Byte)
+    Dim lFileType = CType(pFileTypeNumber, FileType)
+    Dim lReport = Filled(New MicrosoftWordReport, DocumentLooks.WordTemplate("%%Total%%"), New MicrosoftWordReportVisualizationReportElementExclusionSettings)
+    AssertText("Total 42", Create(lReport, lFileType))
+  End Sub
+
+  <Theory>
+  <InlineData(CByte(FileType.MicrosoftExcelWorkbook))>
+  <InlineData(CByte(FileType.MicrosoftExcelMacroEnabledWorkbook))>
+  <InlineData(CByte(FileType.AdobePdfDocument))>
+  <InlineData(CByte(FileType.HtmlDocument))>
+  <InlineData(CByte(FileType.PngImage))>
+  Public Sub ExcelReportFillsItsTemplate(pFileTypeNumber As Byte)
+    Dim lFileType = CType(pFileTypeNumber, FileType)
+    Dim lReport = Filled(New MicrosoftExcelReport, DocumentLooks.ExcelTemplate("%%Total%%"), New MicrosoftExcelReportVisualizationReportElementExclusionSettings)
+    Dim lDocument = Create(lReport, lFileType)
+    If lFileType = FileType.PngImage Then
+      DocumentLooks.AssertImage(lDocument.Content)
+    Else
+      AssertText("Total 42", lDocument)
+    End If
+  End Sub
+
+  <Fact>
+  Public Sub ExcelReportKeepsTheMacrosOfItsTemplate()
+    Dim lMacros = Encoding.ASCII.GetBytes("macros of the template")
+    Dim lReport = Filled(New MicrosoftExcelReport, DocumentLooks.MacroEnabledExcelTemplate("%%Total%%", lMacros), New MicrosoftExcelReportVisualizationReportElementExclusionSettings)
+    Dim lDocument = Create(lReport, FileType.MicrosoftExcelMacroEnabledWorkbook)
+    AssertText("Total 42", lDocument)
+    Using lPackage = DocumentFormat.OpenXml.Packaging.SpreadsheetDocument.Open(New MemoryStream(lDocument.Content), False), lMacrosRead As New MemoryStream
+      Assert.Equal(DocumentFormat.OpenXml.SpreadsheetDocumentType.MacroEnabledWorkbook, lPackage.DocumentType)
+      lPackage.WorkbookPart.VbaProjectPart.GetStream().CopyTo(lMacrosRead)
+      Assert.Equal(lMacros, lMacrosRead.ToArray())
+    End Using
+  End Sub
+
+  <Theory>
+  <InlineData(CByte(FileType.MicrosoftPowerPointPresentation))>
+  <InlineData(CByte(FileType.AdobePdfDocument))>
+  Public Sub PowerPointReportFillsItsTemplate(pFileTypeNumber As Byte)
+    Dim lFileType = CType(pFileTypeNumber, FileType)
+    Dim lReport = Filled(New MicrosoftPowerPointReport, DocumentLooks.PowerPointTemplate("%%Total%%"), New MicrosoftPowerPointReportVisualizationReportElementExclusionSettings)
+    AssertText("Total 42", Create(lReport, lFileType))
+  End Sub
+
+  <Fact>
+  Public Sub AnHtmlReportInLandscapeGivesPdfPagesOfItsPageSize()
+    Dim lReport = Filled(New HtmlReport, Encoding.UTF8.GetBytes("<html><body><p>%%Total%%</p></body></html>"), New HtmlReportVisualizationReportElementExclusionSettings)
+    DirectCast(lReport, HtmlReport).PageSize = A4
+    DirectCast(lReport, HtmlReport).PageOrientation = QuabeTor.Server.Data.PageOrientation.Landscape
+    Dim lInfo = DocumentLooks.PdfInfo(Create(lReport, FileType.AdobePdfDocument).Content)
+    Assert.Matches("Page size:\s+841\.\d+ x 595\.\d+ pts", lInfo)
+  End Sub
+
+End Class
