@@ -11,14 +11,8 @@ Imports Xunit
 Public Class ConnectorRuntimeFixture
   Implements IDisposable
 
-  Private ReadOnly _Root As String
-
   Public Sub New()
-    If RuntimeContext.Repository Is Nothing Then
-      _Root = Path.Combine(Path.GetTempPath(), "quabetor-connectors-" & Guid.NewGuid().ToString("N"))
-      Directory.CreateDirectory(_Root)
-      RuntimeContext.Initialize(RuntimeType.HostApplication, _Root)
-    End If
+    Dim lRuntime As New RuntimeFixture()
     ' The account the server runs under, which setup stores; the Qlik Sense connectors' web
     ' browser runs with it.
     Dim lConfiguration = ServerConfiguration.Read()
@@ -27,7 +21,6 @@ Public Class ConnectorRuntimeFixture
   End Sub
 
   Public Sub Dispose() Implements IDisposable.Dispose
-    If _Root IsNot Nothing Then Directory.Delete(_Root, True)
   End Sub
 End Class
 

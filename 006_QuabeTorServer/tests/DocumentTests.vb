@@ -17,12 +17,7 @@ Imports Xunit
 Public Class DocumentsFixture
 
   Public Sub New()
-    If RuntimeContext.RootDirectoryPath = String.Empty Then
-      Dim lRoot = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "DocumentsRoot")
-      If Directory.Exists(lRoot) Then Directory.Delete(lRoot, True)
-      Directory.CreateDirectory(lRoot)
-      RuntimeContext.Initialize(RuntimeType.HostApplication, lRoot)
-    End If
+    Dim lRuntime As New RuntimeFixture()
     If Workspace Is Nothing OrElse RuntimeContext.Repository.QueryEntity(Of Workspace)(Workspace.Id) Is Nothing Then
       Workspace = New Workspace With {.Name = "Tests " & Guid.NewGuid().ToString("N")}
       Assert.True(RuntimeContext.Repository.PersistEntity(Workspace).Success)

@@ -15,12 +15,16 @@ Public Class RuntimeFixture
   Public ReadOnly Property Root As String
 
   Public Sub New()
-    Root = ServerProcess.CreateRoot()
-    RuntimeContext.Initialize(RuntimeType.HostApplication, Root)
+    ' The runtime is static: every test class of the process shares one root, removed at exit.
+    If RuntimeContext.Repository Is Nothing Then
+      Dim lRoot = ServerProcess.CreateRoot()
+      RuntimeContext.Initialize(RuntimeType.HostApplication, lRoot)
+      AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() ServerProcess.DeleteRoot(lRoot)
+    End If
+    Root = RuntimeContext.RootDirectoryPath
   End Sub
 
   Public Sub Dispose() Implements IDisposable.Dispose
-    ServerProcess.DeleteRoot(Root)
   End Sub
 End Class
 
