@@ -36,19 +36,16 @@ Public Class RestarterTests
       WaitForHttp(401)
       Dim lFirstProcessId = CInt(File.ReadAllText(lLockFile).Trim())
 
-      ' The restarter's sequence.
+      ' The restarter (003) stops the service, waits for its program file and starts it again.
+      Dim lRestarter As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Restarter.exe") & """") With {.UseShellExecute = False}
+      lRestarter.EnvironmentVariables("MONO_IOMAP") = "all"
+      lRestarter.EnvironmentVariables("SERVICEHOST_DATA") = lServiceData
+      Using lProcess = Process.Start(lRestarter)
+        Assert.True(lProcess.WaitForExit(300000))
+        Assert.Equal(0, lProcess.ExitCode)
+      End Using
+
       lController.Refresh()
-      Assert.True(lController.CanStop)
-      lController.Stop()
-      lController.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromMinutes(5))
-      ' Nothing answers once the stopped service has ended.
-      WaitForHttp(0)
-
-      ' The program file the restarter waits for (its WMI query reads the same record).
-      Dim lProgramPath As String = ServiceHost.ServiceHostProcess.Find(lServiceName).ProgramPath
-      Assert.Equal(Path.GetFullPath(ServerProcess.ProgramPath), lProgramPath)
-
-      lController.Start()
       lController.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromMinutes(1))
       WaitForHttp(401)
       Assert.NotEqual(lFirstProcessId, CInt(File.ReadAllText(lLockFile).Trim()))
