@@ -65,5 +65,10 @@ Public Enum HttpAuthenticationMethod As Byte
   ''' <remarks></remarks>
   CustomSaasEditionAdmin
 
+  ''' <summary>
+  ''' The bridge endpoint that the setup registers.
+  ''' </summary>
+  Bridge
+
 End Enum
 End Namespace
