@@ -76,8 +76,10 @@ Namespace Microsoft.Owin.Hosting
       Dim lListener As New HttpListener()
       Dim lAppBuilder As New Global.Owin.AppBuilder()
 
+      ' The wildcard host "+" listens on the host that OWIN_LISTEN_HOST names: this machine only
+      ' (localhost) unless it is set, "+" for every address.
       For Each lUrl As String In pOptions.Urls
-        lListener.Prefixes.Add(If(lUrl.EndsWith("/"), lUrl, lUrl & "/"))
+        lListener.Prefixes.Add(If(lUrl.EndsWith("/"), lUrl, lUrl & "/").Replace("://+", "://" & If(Environment.GetEnvironmentVariable("OWIN_LISTEN_HOST"), "localhost")))
       Next
 
       lAppBuilder.Properties("System.Net.HttpListener") = lListener

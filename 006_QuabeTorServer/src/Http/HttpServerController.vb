@@ -160,5 +160,130 @@ Public Class HttpServerController
 
         Return False
     End Function
+
+    ''' <summary>
+    ''' The action of the catch-all route, for every HTTP verb. The first folder of the path names
+    ''' the endpoint; its authentication method finds the user, and its service answers the request
+    ''' with the query, form and body values as parameters (a body that is no form is RequestData).
+    ''' </summary>
+    <AcceptVerbs("GET", "POST", "PUT", "DELETE", "PATCH", "HEAD", "OPTIONS")>
+    Public Function ProcessRequest() As HttpResponseMessage
+        Dim vPath As String = Uri.UnescapeDataString(Me.Request.RequestUri.AbsolutePath).Trim("/"c)
+        Dim vUrlFolder As String = vPath.Split("/"c).First
+        Dim vConfiguration As HttpServiceEndpointConfiguration = HttpServer.GetEndpointConfiguration(vUrlFolder)
+        Dim vIdentity As System.Security.Principal.IIdentity = If(Me.User Is Nothing, Nothing, Me.User.Identity)
+        Dim vUser As User = Nothing
+        Dim vParameters As New List(Of KeyValuePair(Of String, String))(Me.Request.GetQueryNameValuePairs)
+        Dim vResponseMessage As HttpResponseMessage = Nothing
+
+        Try
+            If vConfiguration Is Nothing Then
+                ' After a sign-in the identity provider's callback redirects to the page that asked for it.
+                For Each vCandidate As HttpServiceEndpointConfiguration In HttpServer.Configuration.ServiceEndpointConfigurations
+                    If vCandidate.AuthenticationIdentityProvider IsNot Nothing AndAlso String.Compare(vCandidate.AuthenticationIdentityProvider.GetCallbackUrlFolder, vPath, True) = 0 AndAlso vIdentity IsNot Nothing AndAlso vIdentity.IsAuthenticated Then Return vCandidate.AuthenticationIdentityProvider.GetAuthenticationRedirectResponse(Me.Request, vIdentity)
+                Next
+
+                If IsAzureAdCallbackRequest(vUrlFolder) AndAlso TypeOf vIdentity Is System.Security.Claims.ClaimsIdentity Then
+                    Dim vClaim As System.Security.Claims.Claim = CType(vIdentity, System.Security.Claims.ClaimsIdentity).FindFirst(HttpServer.GetAzureAdOriginalServiceUrlClaimName)
+                    If vClaim IsNot Nothing Then vResponseMessage = New HttpResponseMessage(HttpStatusCode.Found) : vResponseMessage.Headers.Location = New Uri(vClaim.Value) : Return vResponseMessage
+                End If
+
+                ' The root goes to the default folder; any other folder has no service.
+                If vPath <> String.Empty Then Return New HttpResponseMessage(HttpStatusCode.NotFound)
+                vResponseMessage = New HttpResponseMessage(HttpStatusCode.Found)
+                vResponseMessage.Headers.Location = New Uri("/" & ServerConfiguration.Read.DefaultUrlFolder & "/", UriKind.Relative)
+                Return vResponseMessage
+            End If
+
+            Select Case vConfiguration.AuthenticationMethod
+                Case HttpAuthenticationMethod.AccessKey
+                    ' The key made from a user's credentials (the API client and the deployment send it under two
+                    ' names), or the credentials themselves ("Authentication: Basic ...").
+                    ' A key or header that cannot be read finds no user.
+                    Try
+                        Dim vKeyHeader As String = {"QuabeTorAccessKey", "AccessKey"}.FirstOrDefault(Function(pName) Me.Request.Headers.Contains(pName))
+                        If vKeyHeader IsNot Nothing Then
+                            With Credentials.FromAccessKey(Me.Request.Headers.GetValues(vKeyHeader).First)
+                                vUser = If(.Type = Credentials.CredentialsType.Windows, QuabeTor.Server.Security.SecuritySupporter.AuthenticateWindowsAccount(.Username), QuabeTor.Server.Security.SecuritySupporter.AuthenticateCustomCredentials(.Username, .Password.PlainText))
+                            End With
+                        ElseIf Me.Request.Headers.Contains("Authentication") Then
+                            Dim vCredentials As String() = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(Me.Request.Headers.GetValues("Authentication").First.Split(" "c).Last)).Split(New Char() {":"c}, 2)
+                            vUser = QuabeTor.Server.Security.SecuritySupporter.AuthenticateCustomCredentials(vCredentials.First, vCredentials.Last)
+                        End If
+                    Catch
+                    End Try
+                    If vUser Is Nothing Then Return CreateFinalUnauthorizedResponse()
+
+                Case HttpAuthenticationMethod.ServiceToken, HttpAuthenticationMethod.Windows
+                    If TypeOf vIdentity Is System.Security.Principal.WindowsIdentity AndAlso vIdentity.IsAuthenticated Then vUser = QuabeTor.Server.Security.SecuritySupporter.AuthenticateWindowsAccount(vIdentity.Name)
+                    If vUser Is Nothing AndAlso Me.Request.Headers.Contains("QuabeTorServiceToken") Then
+                        vConfiguration.Service.UpdateServiceTokens()
+                        Dim vToken As Services.ServiceToken = vConfiguration.Service.GetServiceToken(Me.Request.Headers.GetValues("QuabeTorServiceToken").First)
+                        If vToken Is Nothing Then Return CreateFinalUnauthorizedResponse()
+                        vUser = vToken.User
+                    End If
+                    ' Windows sign-in is not to be had under every host; the designer's own requests come without it.
+                    If vUser Is Nothing AndAlso vConfiguration.AuthenticationMethod = HttpAuthenticationMethod.ServiceToken Then Return CreateFinalUnauthorizedResponse()
+
+                Case HttpAuthenticationMethod.Custom, HttpAuthenticationMethod.CustomSaasEditionAdmin, HttpAuthenticationMethod.CustomWithLoginPage
+                    If TypeOf vIdentity Is HttpListenerBasicIdentity Then
+                        With CType(vIdentity, HttpListenerBasicIdentity)
+                            vUser = If(vConfiguration.AuthenticationMethod = HttpAuthenticationMethod.CustomSaasEditionAdmin, EditionSupporter.AuthenticateSaasEditionAdminUser(.Name, .Password), QuabeTor.Server.Security.SecuritySupporter.AuthenticateCustomCredentials(.Name, .Password))
+                        End With
+                    End If
+                    ' The login page of a tenant is the service's own; elsewhere the browser asks again.
+                    If vUser Is Nothing AndAlso vConfiguration.AuthenticationMethod <> HttpAuthenticationMethod.CustomWithLoginPage Then
+                        vResponseMessage = New HttpResponseMessage(HttpStatusCode.Unauthorized)
+                        vResponseMessage.Headers.WwwAuthenticate.Add(New Headers.AuthenticationHeaderValue("Basic", "realm=""" & vUrlFolder & """"))
+                        Return vResponseMessage
+                    End If
+
+                Case HttpAuthenticationMethod.AzureAd
+                    If TypeOf vIdentity Is System.Security.Claims.ClaimsIdentity AndAlso vIdentity.IsAuthenticated Then vUser = CType(vConfiguration.AuthenticationUserDirectory, AzureAdUserDirectory).GetUser(CType(vIdentity, System.Security.Claims.ClaimsIdentity))
+                    If vUser Is Nothing Then
+                        CType(Me.Request.Properties("MS_OwinContext"), Microsoft.Owin.IOwinContext).Authentication.Challenge(New Microsoft.Owin.Security.AuthenticationProperties(), "OpenIdConnect")
+                        Return New HttpResponseMessage(HttpStatusCode.Unauthorized)
+                    End If
+
+                Case HttpAuthenticationMethod.IdentityProvider
+                    If vIdentity IsNot Nothing AndAlso vIdentity.IsAuthenticated Then vUser = vConfiguration.AuthenticationIdentityProvider.PerformJustInTimeProvisioning(Me.User)
+                    If vUser Is Nothing Then Return vConfiguration.AuthenticationIdentityProvider.GetAuthenticationResponse(Me.Request)
+            End Select
+
+            If vUser IsNot Nothing AndAlso Not vConfiguration.Service.PerformAuthorization(vUser) Then Return CreateFinalForbiddenResponse()
+
+            If Me.Request.Content IsNot Nothing Then
+                With New HttpRequestContent(Me.Request)
+                    If .Type = HttpRequestContentType.FormData Then
+                        For Each vKey As String In .FormData.AllKeys
+                            vParameters.Add(New KeyValuePair(Of String, String)(vKey, .FormData(vKey)))
+                        Next
+                    ElseIf .StringData <> String.Empty Then
+                        vParameters.Add(New KeyValuePair(Of String, String)("RequestData", .StringData))
+                    End If
+                End With
+            End If
+
+            Dim vHeaders = Me.Request.Headers.Concat(If(Me.Request.Content IsNot Nothing, Me.Request.Content.Headers.AsEnumerable, Enumerable.Empty(Of KeyValuePair(Of String, IEnumerable(Of String)))))
+            Dim vRequest As New HttpRequest(New Url(Me.Request.RequestUri.Scheme, Me.Request.RequestUri.Host, CShort(Me.Request.RequestUri.Port), vConfiguration.UrlFolder), Me.Request.Method.Method, vParameters, vHeaders, vUser)
+            Dim vResponse As HttpResponse = vConfiguration.Service.ProcessRequest(vRequest)
+
+            If vResponse Is Nothing Then Return New HttpResponseMessage(HttpStatusCode.NotFound)
+            vResponseMessage = CreateResponse(vResponse)
+        Catch vException As HttpException
+            Return If(vException.Reason = HttpExceptionReason.SessionExpired, CreateReloadResponse(), CreateFinalUnauthorizedResponse())
+        Catch vException As Exception
+            HttpServer.LogWriter.WriteException(vException, "")
+            vResponseMessage = New HttpResponseMessage(HttpStatusCode.InternalServerError) With {.Content = New StringContent(vException.Message)}
+        End Try
+
+        Dim vSecureHeaders As New Dictionary(Of String, String)
+        AddDefaultSecureHeaders(Me.Request.RequestUri.Scheme = Uri.UriSchemeHttps, vSecureHeaders)
+        For Each vSecureHeader As KeyValuePair(Of String, String) In vSecureHeaders
+            vResponseMessage.Headers.TryAddWithoutValidation(vSecureHeader.Key, vSecureHeader.Value)
+        Next
+
+        Return vResponseMessage
+    End Function
 End Class
 End Namespace

@@ -80,6 +80,7 @@ Namespace Persistency
         }
         lServerConfiguration.ServiceEndpoints.Add(New ServiceEndpoint With {.UrlFolder = "Management", .ServiceTypeName = "ManagementService", .AuthenticationMethod = Http.HttpAuthenticationMethod.Custom})
         lServerConfiguration.ServiceEndpoints.Add(New ServiceEndpoint With {.UrlFolder = "Hub", .ServiceTypeName = "HubService", .AuthenticationMethod = Http.HttpAuthenticationMethod.Custom})
+        lServerConfiguration.ServiceEndpoints.Add(New ServiceEndpoint With {.UrlFolder = "Api", .ServiceTypeName = "ApiService", .AuthenticationMethod = Http.HttpAuthenticationMethod.AccessKey})
         ThrowOnFailure(pRepository.PersistEntity(lServerConfiguration), "ServerConfiguration")
       End If
 

@@ -806,7 +806,8 @@ Namespace Runtime
 			'Add built-in service endpoints
 			lServiceByTypeName.Add("DesignerService", ServiceModel.CreateService(GetType(DesignerService)))
 			' Built-in endpoints follow the server-wide HTTP and HTTPS switches. Designer uses
-			' Windows authentication, TextOutput none, and Deployment anonymous.
+			' Windows authentication, TextOutput none, and Deployment the access key that an
+			' anonymous request carries.
 			If lInstanceConfiguration.EnableHttp Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Http, lInstanceConfiguration.HttpPort, "Designer", lServiceByTypeName("DesignerService"), HttpAuthenticationMethod.Windows, Nothing, Nothing))
 			If lInstanceConfiguration.EnableHttps Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Https, lInstanceConfiguration.HttpsPort, "Designer", lServiceByTypeName("DesignerService"), HttpAuthenticationMethod.Windows, Nothing, Nothing))
 
@@ -815,8 +816,8 @@ Namespace Runtime
 			If lInstanceConfiguration.EnableHttps Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Https, lInstanceConfiguration.HttpsPort, "TextOutput", lServiceByTypeName("TextOutputService"), HttpAuthenticationMethod.None, Nothing, Nothing))
 
 			lServiceByTypeName.Add("DeploymentService", ServiceModel.CreateService(GetType(DeploymentService)))
-			If lInstanceConfiguration.EnableHttp Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Http, lInstanceConfiguration.HttpPort, "Deployment", lServiceByTypeName("DeploymentService"), HttpAuthenticationMethod.None, Nothing, Nothing))
-			If lInstanceConfiguration.EnableHttps Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Https, lInstanceConfiguration.HttpsPort, "Deployment", lServiceByTypeName("DeploymentService"), HttpAuthenticationMethod.None, Nothing, Nothing))
+			If lInstanceConfiguration.EnableHttp Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Http, lInstanceConfiguration.HttpPort, "Deployment", lServiceByTypeName("DeploymentService"), HttpAuthenticationMethod.AccessKey, Nothing, Nothing))
+			If lInstanceConfiguration.EnableHttps Then lServiceEndpointConfigurations.Add(New HttpServiceEndpointConfiguration(WebProtocol.Https, lInstanceConfiguration.HttpsPort, "Deployment", lServiceByTypeName("DeploymentService"), HttpAuthenticationMethod.AccessKey, Nothing, Nothing))
 
 			' Edition comes from the InstanceConfiguration cached in Initialize, not from the
 			' ServerConfiguration read above.

@@ -67,7 +67,7 @@ Namespace Services.Designer
           Case "IsAlive"
             Return Me.CreateSuccessResponse()
           Case "HasValidLicense"
-            Return HttpResponse.FromXmlCode(New BooleanStructure(LicenseConfiguration.GetLicense.IsValid).Serialize)
+            Return HttpResponse.FromXmlCode(New BooleanStructure(If(LicenseConfiguration.GetLicense?.IsValid, False)).Serialize)
           Case "DownloadDesignerPackage"
             Return HttpResponse.FromData(File.ReadAllBytes($"{RuntimeContext.DataDirectoryPath}\Designer\Designer.zip"))
           Case Else
