@@ -1,0 +1,51 @@
+Imports QuabeTor.Api.Client
+Imports QuabeTor.Interop
+Imports Xunit
+
+''' <summary>
+''' The API client (007) against the started server's Api endpoint. It lives here because every
+''' started server listens on the one port, so all of them run in this project's "Server" collection.
+''' </summary>
+<Collection("Server")>
+Public Class ApiClientTests
+  Implements IClassFixture(Of OnPremiseServer)
+
+  Private ReadOnly Client As New ApiConnector(WebServer.Url & "Api", WebServer.AccessKey)
+
+  Public Sub New(pServer As OnPremiseServer)
+  End Sub
+
+  <Fact>
+  Public Sub TheClientReadsTheRepositoryAndPersistsAndDeletesAnEntity()
+    Assert.Equal("___mdsystem", Client.GetAuthenticatedUser().Name)
+    Assert.Equal(2, Client.GetLanguages().Count)
+    Dim lWorkspace = Client.GetWorkspaces().Single()
+    Assert.Equal(lWorkspace.Name, Client.GetWorkspace(lWorkspace.Id).Name)
+    Assert.Empty(Client.GetReports(pWorkspace:=lWorkspace))
+
+    Dim lCalendar As New CalendarStructure With {.Id = Guid.NewGuid(), .Name = "Holidays", .DateTimes = {New Date(2026, 12, 24)}}
+    Client.Persist(lCalendar)
+    Client.Delete(lCalendar.Id)
+    Dim lException = Assert.Throws(Of ApiException)(Sub() Client.Delete(lCalendar.Id))
+    Assert.Contains("does not exist", lException.Response.Exception.Message)
+  End Sub
+
+  <Fact>
+  Public Sub ATaskThatIsRequestedStopsAtTheLicenceCheck()
+    Dim lTask As New TaskStructure With {.Id = Guid.NewGuid(), .Name = "Task 1", .Workspace = Client.GetWorkspaces().Single(), .Timeout = TimeSpan.FromMinutes(5)}
+    Client.Persist(lTask)
+    Assert.Equal("Task 1", Client.GetTasks().Single().Name)
+
+    Dim lRequestId = Client.ExecuteTaskAsync(lTask.Id)
+    Threading.Thread.Sleep(3000)
+    Assert.False(Client.GetRequest(lRequestId).HasBeenProcessed)
+  End Sub
+
+  <Fact>
+  Public Sub TheClientSignsInWithUsernameAndPasswordAndIsRefusedWithAWrongOne()
+    Assert.Equal("___mdsystem", New ApiConnector(WebServer.Url & "Api", "mdsystem", "<MDSYSTEM_PASSWORD>").GetAuthenticatedUser().Name)
+    Dim lException = Assert.ThrowsAny(Of Exception)(Sub() Call New ApiConnector(WebServer.Url & "Api", "mdsystem", "wrong").GetLanguages())
+    Assert.Contains("authorization failed", lException.Message)
+  End Sub
+
+End Class
