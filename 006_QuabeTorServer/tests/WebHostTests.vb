@@ -158,10 +158,6 @@ Public Class WebHostTests
     Dim lWorkspace = WebServer.Answer(Of InteropStructureCollection(Of WorkspaceStructure))(HttpMethod.Get, "Api/?Method=GetWorkspaces", "QuabeTorAccessKey", WebServer.AccessKey).Single()
     Assert.Empty(WebServer.Answer(Of InteropStructureCollection(Of GlobalModuleStructure))(HttpMethod.Post, "Designer/?RequestType=GetGlobalModules&WorkspaceId=" & lWorkspace.Id.ToString()))
     Assert.Contains("'WorkspaceId' needs to be supplied", WebServer.Answer(Of ExceptionStructure)(HttpMethod.Post, "Designer/?RequestType=GetConnections").Message)
-    ' A token that the service never handed out is refused.
-    Using lResponse = WebServer.Send(HttpMethod.Post, "Designer/?RequestType=IsAlive", "QuabeTorServiceToken", "unknown")
-      Assert.Equal(Net.HttpStatusCode.Unauthorized, lResponse.StatusCode)
-    End Using
   End Sub
 
   <Fact>

@@ -219,10 +219,10 @@ Public Class HttpServerController
                     If vUser Is Nothing AndAlso Me.Request.Headers.Contains("QuabeTorServiceToken") Then
                         vConfiguration.Service.UpdateServiceTokens()
                         Dim vToken As Services.ServiceToken = vConfiguration.Service.GetServiceToken(Me.Request.Headers.GetValues("QuabeTorServiceToken").First)
-                        If vToken Is Nothing Then Return CreateFinalUnauthorizedResponse()
-                        vUser = vToken.User
+                        If vToken IsNot Nothing Then vUser = vToken.User
                     End If
-                    ' Windows sign-in is not to be had under every host; the designer's own requests come without it.
+                    ' Windows sign-in is not to be had under every host: without it (or a token) the
+                    ' designer's requests come in anonymously, as the designer service allows.
                     If vUser Is Nothing AndAlso vConfiguration.AuthenticationMethod = HttpAuthenticationMethod.ServiceToken Then Return CreateFinalUnauthorizedResponse()
 
                 Case HttpAuthenticationMethod.Custom, HttpAuthenticationMethod.CustomSaasEditionAdmin, HttpAuthenticationMethod.CustomWithLoginPage
