@@ -168,6 +168,12 @@ Public Class WebHostTests
     Using lResponse = WebServer.Send(HttpMethod.Get, "Deployment/?Method=GetVersion")
       Assert.Equal(Net.HttpStatusCode.Unauthorized, lResponse.StatusCode)
     End Using
+
+    ' A deployment through the API asks the target for its runtime first: here it is this server.
+    Dim lWorkspace = WebServer.Answer(Of InteropStructureCollection(Of WorkspaceStructure))(HttpMethod.Get, "Api/?Method=GetWorkspaces", "QuabeTorAccessKey", WebServer.AccessKey).Single()
+    Dim lDeployment = "Api/?Method=DeploySelectedWorkspaceContent&Host=localhost&Port=14999&Protocol=Http&WorkspaceId=" & lWorkspace.Id.ToString() & "&EntityIds=" & Guid.NewGuid().ToString() & "&AccessKey="
+    Assert.Equal("CannotDeployToSameInstanceException", WebServer.Answer(Of ExceptionStructure)(HttpMethod.Post, lDeployment & Uri.EscapeDataString(WebServer.AccessKey), "QuabeTorAccessKey", WebServer.AccessKey).Type)
+    Assert.Contains("Unauthorized", WebServer.Answer(Of ExceptionStructure)(HttpMethod.Post, lDeployment & "wrong", "QuabeTorAccessKey", WebServer.AccessKey).Message)
   End Sub
 
   <Fact>
