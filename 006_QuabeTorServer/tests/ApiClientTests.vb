@@ -1,3 +1,4 @@
+Imports System.Windows.Forms
 Imports QuabeTor.Api.Client
 Imports QuabeTor.Interop
 Imports Xunit
@@ -46,6 +47,31 @@ Public Class ApiClientTests
     Assert.Equal("___mdsystem", New ApiConnector(WebServer.Url & "Api", "mdsystem", "<MDSYSTEM_PASSWORD>").GetAuthenticatedUser().Name)
     Dim lException = Assert.ThrowsAny(Of Exception)(Sub() Call New ApiConnector(WebServer.Url & "Api", "mdsystem", "wrong").GetLanguages())
     Assert.Contains("authorization failed", lException.Message)
+  End Sub
+
+  ''' <summary>The sandbox (004) as a user drives it; its form is found by name, as its own start does.</summary>
+  <Fact>
+  Public Sub TheSandboxSendsAMethodToTheServerAndShowsThePrettyAnswer()
+    Dim lPreviousDirectory = Environment.CurrentDirectory
+    Environment.CurrentDirectory = IO.Path.GetTempPath()
+    Try
+      Using lForm = DirectCast(Activator.CreateInstance(Type.GetType("QuabeTor.Api.Sandbox.Ui.MainForm, QuabeTorApiSandbox"), True), Form)
+        lForm.Show()
+        Dim lFind = Function(pName As String) lForm.Controls.Find(pName, True).Single()
+        lFind("CreateRequestGrp_ServiceUrlFld").Text = WebServer.Url & "Api"
+        lFind("CreateRequestGrp_AccessKeyFld").Text = WebServer.AccessKey
+        With DirectCast(lFind("CreateRequestGrp_MethodFld"), ComboBox)
+          .SelectedItem = .Items.Cast(Of Object).Single(Function(pMethod) pMethod.ToString() = "GetLanguages")
+        End With
+        DirectCast(lFind("CreateRequestGrp_SendRequestBtn"), Button).PerformClick()
+
+        Assert.Equal("Image.016.Success", DirectCast(lFind("RequestHistoryGrp_RequestsLvw"), ListView).Items.Cast(Of ListViewItem).Single().ImageKey)
+        Assert.Contains("""Name"": ""English""", lFind("RequestHistoryGrp_ResultFld").Text)
+      End Using
+    Finally
+      IO.File.Delete("settings.cfg")
+      Environment.CurrentDirectory = lPreviousDirectory
+    End Try
   End Sub
 
 End Class
