@@ -160,5 +160,65 @@ Public Class HttpServerController
 
         Return False
     End Function
+    ''' <summary>
+    ''' The action of the catch-all route: finds the endpoint by the first folder of the URL, signs the
+    ''' user in by the endpoint's authentication method and hands the request to its service.
+    ''' </summary>
+    <AcceptVerbs("GET", "POST")>
+    Public Function ProcessRequest() As HttpResponseMessage
+        Dim vUri As Uri = Me.Request.RequestUri
+        Dim vFolder As String = vUri.AbsolutePath.Trim("/"c).Split("/"c).First
+        Dim vConfiguration As HttpServiceEndpointConfiguration = HttpServer.GetEndpointConfiguration(vFolder)
+        Dim vParameters As New List(Of KeyValuePair(Of String, String))(Me.Request.GetQueryNameValuePairs)
+        Dim vUser As User = Nothing
+
+        If vConfiguration Is Nothing Then Return New HttpResponseMessage(HttpStatusCode.NotFound)
+
+        With New HttpRequestContent(Me.Request)
+            If .Type = HttpRequestContentType.FormData Then
+                For Each vKey As String In .FormData.AllKeys
+                    vParameters.Add(New KeyValuePair(Of String, String)(vKey, .FormData(vKey)))
+                Next
+            End If
+        End With
+
+        Select Case vConfiguration.AuthenticationMethod
+            Case HttpAuthenticationMethod.Custom
+                Dim vIdentity As HttpListenerBasicIdentity = TryCast(Me.User?.Identity, HttpListenerBasicIdentity)
+                If vIdentity IsNot Nothing AndAlso vIdentity.Name <> String.Empty AndAlso vIdentity.Password <> String.Empty Then vUser = Security.SecuritySupporter.AuthenticateCustomCredentials(vIdentity.Name, vIdentity.Password)
+                If vUser Is Nothing Then
+                    Dim vChallenge As New HttpResponseMessage(HttpStatusCode.Unauthorized)
+                    vChallenge.Headers.WwwAuthenticate.Add(New Headers.AuthenticationHeaderValue("Basic", "realm=""" & vFolder & """"))
+                    Return vChallenge
+                End If
+            Case HttpAuthenticationMethod.ServiceToken
+                Dim vToken As Services.ServiceToken = Nothing
+                If Me.Request.Headers.Contains("_hp_service_token") Then vToken = vConfiguration.Service.GetServiceToken(Me.Request.Headers.GetValues("_hp_service_token").First)
+                If vToken Is Nothing Then Return Me.CreateFinalUnauthorizedResponse()
+                vUser = vToken.User
+        End Select
+
+        If vUser IsNot Nothing AndAlso Not vConfiguration.Service.PerformAuthorization(vUser) Then Return Me.CreateFinalForbiddenResponse()
+
+        Try
+            Dim vResponse As HttpResponse = vConfiguration.Service.ProcessRequest(New HttpRequest(New Data.Url(vUri.Scheme, vUri.Host, CShort(vUri.Port), vFolder), Me.Request.Method.Method, vParameters, Me.Request.Headers, vUser))
+            If vResponse Is Nothing Then Return New HttpResponseMessage(HttpStatusCode.NotFound)
+
+            Dim vResponseMessage As HttpResponseMessage = Me.CreateResponse(vResponse)
+            Dim vHeaders As New Dictionary(Of String, String)
+            Me.AddDefaultSecureHeaders(vUri.Scheme = "https", vHeaders)
+            For Each vHeader As KeyValuePair(Of String, String) In vHeaders
+                vResponseMessage.Headers.TryAddWithoutValidation(vHeader.Key, vHeader.Value)
+            Next
+            Return vResponseMessage
+        Catch vException As HttpException When vException.Reason = HttpExceptionReason.SessionExpired
+            Return Me.CreateReloadResponse()
+        Catch vException As HttpException
+            Return Me.CreateFinalUnauthorizedResponse()
+        Catch vException As Exception
+            HttpServer.LogWriter.WriteException(vException, vUri.ToString)
+            Throw
+        End Try
+    End Function
 End Class
 End Namespace
