@@ -193,7 +193,7 @@ Public Class HttpServerController
                 End If
             Case HttpAuthenticationMethod.ServiceToken
                 Dim vToken As Services.ServiceToken = Nothing
-                If Me.Request.Headers.Contains("_hp_service_token") Then vToken = vConfiguration.Service.GetServiceToken(Me.Request.Headers.GetValues("_hp_service_token").First)
+                If Me.Request.Headers.Contains("QuabeTorServiceToken") Then vToken = vConfiguration.Service.GetServiceToken(Me.Request.Headers.GetValues("QuabeTorServiceToken").First)
                 If vToken Is Nothing Then Return Me.CreateFinalUnauthorizedResponse()
                 vUser = vToken.User
         End Select

@@ -31,6 +31,8 @@ Namespace Services.Management.Ui
         Protected ReadOnly Property GeneralPage_GeneralDataGroup_IdField As TextField
 
         Protected ReadOnly Property GeneralPage_ParametersGroup_ParametersEditor As ParametersEditor
+
+        Protected ReadOnly Property GeneralPage_GeneralDataGroup_DesignerLaunchArgumentField As TextField
 #End Region
 
 #Region "Constructors"
@@ -47,6 +49,7 @@ Namespace Services.Management.Ui
             ' The ID label is a plain literal, not a resource key like the other titles.
             _GeneralPage_GeneralDataGroup_IdField = New TextField("ID")
             _GeneralPage_ParametersGroup_ParametersEditor = New ParametersEditor
+            _GeneralPage_GeneralDataGroup_DesignerLaunchArgumentField = New TextField("[@ManagementService.Ui.ReportSheet.GeneralPage.GeneralDataGroup.DesignerLaunchArgumentField.Title@]")
         End Sub
 
         ''' <summary>
@@ -76,6 +79,8 @@ Namespace Services.Management.Ui
                     ' Read-only so the ID can be viewed and copied but not edited.
                     GeneralPage_GeneralDataGroup_IdField.IsReadOnly = True
                     .Add(GeneralPage_GeneralDataGroup_IdField)
+                    GeneralPage_GeneralDataGroup_DesignerLaunchArgumentField.IsReadOnly = True
+                    .Add(GeneralPage_GeneralDataGroup_DesignerLaunchArgumentField)
                 End With
 
                 Dim documentSettingsGroup As Group = .AddItem(New Group("[@ManagementService.Ui.ReportSheet.GeneralPage.DocumentSettingsGroup.Title@]")).CastAs(Of Group)
@@ -133,6 +138,7 @@ Namespace Services.Management.Ui
             GeneralPage_GeneralDataGroup_ConditionField.Expression = Entity.Condition
             ' The ID is shown only; WriteEntityFromUserInterface never writes it back.
             GeneralPage_GeneralDataGroup_IdField.Text = Entity.Id.ToString
+            GeneralPage_GeneralDataGroup_DesignerLaunchArgumentField.Text = CreateDesignerLaunchArgument()
 
             GeneralPage_DocumentSettingsGroup_DocumentTitleField.Expression = Entity.DocumentTitle
             GeneralPage_DocumentSettingsGroup_ActivateLibraryReportDocumentsExpirationField.Checked = Entity.ActivateTimeBasedLibraryReportDocumentExpiration
@@ -170,6 +176,33 @@ Namespace Services.Management.Ui
         ''' Clear comes before AddRange, so each refresh replaces the parameter list instead of
         ''' appending duplicates. The list is read from Entity.Parameters, not from the editor.
         ''' </summary>
+        ''' <summary>
+        ''' The argument the designer starts with (read-only, to be copied): the report, its workspace, the
+        ''' user's language, the designer service's root URL and a service token registered there for the
+        ''' signed-in user, as XML encrypted with the designer's key and vector (all zero bytes).
+        ''' </summary>
+        Private Function CreateDesignerLaunchArgument() As String
+            Dim lDesignerService As Designer.DesignerService = Runtime.RuntimeContext.GetService(Of Designer.DesignerService)()
+            If lDesignerService Is Nothing Then Return String.Empty
+
+            Dim lToken As New ServiceToken(ServiceRequestContext.User)
+            lDesignerService.AddServiceToken(lToken)
+
+            Dim lElement As New Xml.XmlElement("Designer")
+            lElement.SetAttribute("ReportId", Entity.Id.ToString)
+            lElement.SetAttribute("WorkspaceId", Persistency.Entities.Workspace.Current.Id.ToString)
+            lElement.SetAttribute("LanguageCode", ServiceRequestContext.User.Language.Code)
+            lElement.SetAttribute("RootUrl", ServiceRequestContext.Url.Scheme & "://" & ServiceRequestContext.Url.Host & ":" & ServiceRequestContext.Url.Port.ToString & "/Designer")
+            lElement.SetAttribute("ServiceToken", lToken.Value)
+
+            Using lRijndael As New System.Security.Cryptography.RijndaelManaged With {.Key = New Byte(31) {}, .IV = New Byte(15) {}}
+                Using lEncryptor As System.Security.Cryptography.ICryptoTransform = lRijndael.CreateEncryptor
+                    Dim lData As Byte() = System.Text.Encoding.UTF8.GetBytes(lElement.GetXmlCode)
+                    Return Convert.ToBase64String(lEncryptor.TransformFinalBlock(lData, 0, lData.Length))
+                End Using
+            End Using
+        End Function
+
         Private Sub RefreshExpressionFieldContext()
             With ExpressionField.GetContext
                 .ReportParameters.Clear()
