@@ -1,0 +1,155 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Net
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+''' <summary>
+''' The management and hub pages of the started server, over HTTP as the page's client script talks
+''' to them: a page load, then events with the view state of their sheet.
+''' </summary>
+<Collection("Server")>
+Public Class PagesTests
+
+  ''' <summary>The server program on a fresh root folder, with the default theme the pages read.</summary>
+  Private NotInheritable Class PagesServer
+    Implements IDisposable
+
+    Private ReadOnly _Process As Process
+    Private ReadOnly _Started As New Threading.ManualResetEventSlim(False)
+    Friend ReadOnly Property Root As String = Path.Combine(Path.GetTempPath(), "quabetor-pages-" & Guid.NewGuid().ToString("N"))
+
+    Friend Sub New()
+      Dim lProgramDirectory = AppDomain.CurrentDomain.BaseDirectory
+      Directory.CreateDirectory(Path.Combine(Root, "Data", "Ui", "Themes"))
+      File.Copy(Path.Combine(lProgramDirectory, "Data", "Ui", "Themes", "Default.xml"), Path.Combine(Root, "Data", "Ui", "Themes", "Default.xml"))
+      Dim lInfo As New ProcessStartInfo("mono", """" & Path.Combine(lProgramDirectory, "QuabeTor.Server.exe") & """ """ & Root & """") With {
+        .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .WorkingDirectory = lProgramDirectory}
+      lInfo.EnvironmentVariables("MONO_IOMAP") = "all"
+      _Process = Process.Start(lInfo)
+      AddHandler _Process.OutputDataReceived, Sub(pSender, pArgs) If pArgs.Data IsNot Nothing AndAlso pArgs.Data.StartsWith("The server runs on") Then _Started.Set()
+      _Process.BeginOutputReadLine()
+      If Not _Started.Wait(TimeSpan.FromMinutes(3)) Then Throw New Exception("The server did not start.")
+    End Sub
+
+    ''' <summary>The setup's administrator: the file holds the username, then the password.</summary>
+    Friend ReadOnly Property AdministratorPassword As String
+      Get
+        Return File.ReadAllLines(Path.Combine(Root, "Data", "AdministratorPassword.txt"))(1).Trim()
+      End Get
+    End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+      _Process.StandardInput.WriteLine("stop")
+      If Not _Process.WaitForExit(60000) Then _Process.Kill()
+      _Process.Dispose()
+      Directory.Delete(Root, True)
+    End Sub
+  End Class
+
+  ''' <summary>One browser session of a page: its id, and the HTML of the page as the answers change it.</summary>
+  Private NotInheritable Class PageSession
+    Private ReadOnly _Url As String
+    Private ReadOnly _Authorization As String
+    Private ReadOnly _SessionId As String
+    Friend Property Html As String
+
+    Friend Sub New(pUrl As String, pUsername As String, pPassword As String)
+      _Url = pUrl
+      _Authorization = "Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(pUsername & ":" & pPassword))
+      Using lClient As New WebClient
+        lClient.Headers(HttpRequestHeader.Authorization) = _Authorization
+        Html = lClient.DownloadString(pUrl)
+      End Using
+      _SessionId = Regex.Match(Html, "var SessionId = ""(\w+)""").Groups(1).Value
+    End Sub
+
+    ''' <summary>Finds the clickable element by its caption or tooltip: its id, sender and view state context.</summary>
+    Friend Function FindButton(pText As String) As Match
+      Dim lText = Regex.Escape(WebUtility.HtmlEncode(pText).Replace("'", "&#39;"))
+      Dim lMatch = Regex.Match(Html, "Tooltip_Show\(this, &#39;" & lText & "&#39;\)""[^>]*RequestEventHandling\(&#39;([0-9a-f-]{36})&#39;, &#39;Clicked&#39;,&#39;(\w*)&#39;,&#39;&#39;,&#39;([0-9a-f-]*)&#39;")
+      If lMatch.Success Then Return lMatch
+      lMatch = Regex.Match(Html, "RequestEventHandling\(&#39;([0-9a-f-]{36})&#39;, &#39;Clicked&#39;,&#39;(\w*)&#39;,&#39;&#39;,&#39;([0-9a-f-]*)&#39;,true\);""><div[^>]*>[^<]*</div>(?:<div[^>]*></div>)?<div[^>]*>" & lText & "</div>")
+      Assert.True(lMatch.Success, "No button '" & pText & "' on the page.")
+      Return lMatch
+    End Function
+
+    ''' <summary>Clicks a button, sending the given input values as the view state, and applies the answer.</summary>
+    Friend Function Click(pText As String, Optional pInputValues As Dictionary(Of String, String) = Nothing) As String
+      Dim lButton = FindButton(pText)
+      Dim lViewState As New Text.StringBuilder("<ViewState>")
+      For Each lInput In If(pInputValues, New Dictionary(Of String, String))
+        lViewState.Append("<ViewStateProperty ComponentId=""" & lInput.Key & """ Value=""" & WebUtility.HtmlEncode(lInput.Value) & """ SelectionStartIndex=""0"" SelectionEndIndex=""0"" />")
+      Next
+      lViewState.Append("</ViewState>")
+      Using lClient As New WebClient
+        lClient.Headers(HttpRequestHeader.Authorization) = _Authorization
+        lClient.Headers("SessionId") = _SessionId
+        lClient.Headers(HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
+        Dim lAnswer = lClient.UploadString(_Url, "RequestType=HandleEvent&ComponentId=" & lButton.Groups(1).Value & "&EventName=Clicked&EventSender=" & lButton.Groups(2).Value & "&EventParameter=&IsBlockingEvent=true&RequestData=" &
+                                           Uri.EscapeDataString(WebUtility.HtmlEncode(lViewState.ToString())))
+        Dim lDocument = XDocument.Parse(lAnswer)
+        ' The answer replaces components; their new HTML is searched next.
+        Html = String.Join("", lDocument.Root.Elements("ClientInstruction").Where(Function(e) CStr(e.Attribute("Type")) = "SetComponentContent").Select(Function(e) CStr(e.Attribute("ContentHtmlCode")))) & Html
+        Return lAnswer
+      End Using
+    End Function
+
+    ''' <summary>The id of the first text input in the window on top.</summary>
+    Friend Function FindFirstWindowTextInput() As String
+      Dim lWindow = Html.IndexOf("Base_Page_WindowContainer'")
+      Return Regex.Match(Html.Substring(lWindow), "<input id='([0-9a-f-]{36})'\s+name='[^']*'\s+class='Base_TextInput'").Groups(1).Value
+    End Function
+  End Class
+
+  <Fact>
+  Public Sub TheManagementPageIsServedAndAnEventRoundTripCreatesAWorkspace()
+    Using lServer As New PagesServer
+      Dim lPage As New PageSession("http://localhost:14999/Management/", "admin", lServer.AdministratorPassword)
+      Assert.Contains("data-componenttype='ServicePage'", lPage.Html)
+      ' Without a licence the page opens with its notice.
+      Assert.Contains("No valid license", lPage.Html)
+
+      lPage.Click("Workspaces")
+      lPage.Click("Create")
+      Dim lNameInput = lPage.FindFirstWindowTextInput()
+      lPage.Click("Save And Close", New Dictionary(Of String, String) From {{lNameInput, "Sales & Marketing"}})
+
+      ' A new session lists the workspace from the repository.
+      Dim lNewPage As New PageSession("http://localhost:14999/Management/", "admin", lServer.AdministratorPassword)
+      lNewPage.Click("Workspaces")
+      Assert.Contains(">Sales &amp; Marketing</div>", lNewPage.Html)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub AnEmptyRequiredFieldShowsItsValidationMessage()
+    Using lServer As New PagesServer
+      Dim lPage As New PageSession("http://localhost:14999/Management/", "admin", lServer.AdministratorPassword)
+      lPage.Click("Workspaces")
+      lPage.Click("Create")
+      Dim lAnswer = lPage.Click("Save", New Dictionary(Of String, String) From {{lPage.FindFirstWindowTextInput(), ""}})
+      Assert.Contains("Entity validation failed", lAnswer)
+      Assert.Contains("Property Cannot Be Empty", lAnswer)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub WrongCredentialsAndUnknownSessionsAreRefused()
+    Using lServer As New PagesServer
+      Dim lRequest = DirectCast(WebRequest.Create("http://localhost:14999/Management/"), HttpWebRequest)
+      lRequest.Credentials = New NetworkCredential("admin", "wrong")
+      Dim lException = Assert.Throws(Of WebException)(Sub() lRequest.GetResponse().Dispose())
+      Assert.Equal(HttpStatusCode.Unauthorized, DirectCast(lException.Response, HttpWebResponse).StatusCode)
+
+      ' An event of a session the server does not know asks the page to reload (498).
+      Using lClient As New WebClient
+        lClient.Headers(HttpRequestHeader.Authorization) = "Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("admin:" & lServer.AdministratorPassword))
+        lClient.Headers("SessionId") = "unknown"
+        lException = Assert.Throws(Of WebException)(Sub() lClient.UploadString("http://localhost:14999/Management/", "RequestType=HandleEvent"))
+        Assert.Equal(498, CInt(DirectCast(lException.Response, HttpWebResponse).StatusCode))
+      End Using
+    End Using
+  End Sub
+
+End Class
