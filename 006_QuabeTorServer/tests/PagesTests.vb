@@ -29,7 +29,10 @@ Public Class PagesTests
       _Process = Process.Start(lInfo)
       AddHandler _Process.OutputDataReceived, Sub(pSender, pArgs) If pArgs.Data IsNot Nothing AndAlso pArgs.Data.StartsWith("The server runs on") Then _Started.Set()
       _Process.BeginOutputReadLine()
-      If Not _Started.Wait(TimeSpan.FromMinutes(3)) Then Throw New Exception("The server did not start.")
+      If Not _Started.Wait(TimeSpan.FromMinutes(3)) Then
+        Dispose()
+        Throw New Exception("The server did not start.")
+      End If
     End Sub
 
     ''' <summary>The setup's administrator: the file holds the username, then the password.</summary>
@@ -40,7 +43,7 @@ Public Class PagesTests
     End Property
 
     Public Sub Dispose() Implements IDisposable.Dispose
-      _Process.StandardInput.WriteLine("stop")
+      If Not _Process.HasExited Then _Process.StandardInput.WriteLine("stop")
       If Not _Process.WaitForExit(60000) Then _Process.Kill()
       _Process.Dispose()
       Directory.Delete(Root, True)
@@ -133,6 +136,22 @@ Public Class PagesTests
       Assert.Contains("Property Cannot Be Empty", lAnswer)
     End Using
   End Sub
+
+  <Fact>
+  Public Sub TheHubListsNoReportsToAUserWithoutReportAuthorization()
+    Using lServer As New PagesServer
+      Dim lPage As New PageSession("http://localhost:14999/Hub/", "admin", lServer.AdministratorPassword)
+      Assert.Contains(">Default</div>", lPage.Html)
+      lPage.Click("Activate")
+      ' The workspace is active: its library is offered, its reports are not.
+      Assert.Equal("inline-flex", MenuItemDisplay(lPage.Html, "Library"))
+      Assert.Equal("none", MenuItemDisplay(lPage.Html, "Reports"))
+    End Using
+  End Sub
+
+  Private Shared Function MenuItemDisplay(pHtml As String, pCaption As String) As String
+    Return Regex.Match(pHtml, "data-controltype='MainMenuItem'\s+style='display:([\w-]+);(?:(?!MainMenuItem).)*?>" & pCaption & "</div>").Groups(1).Value
+  End Function
 
   <Fact>
   Public Sub WrongCredentialsAndUnknownSessionsAreRefused()
