@@ -79,7 +79,16 @@ Public Class PagesTests
 
     ''' <summary>Clicks a button, sending the given input values as the view state, and applies the answer.</summary>
     Friend Function Click(pText As String, Optional pInputValues As Dictionary(Of String, String) = Nothing) As String
-      Dim lButton = FindButton(pText)
+      Return Send(FindButton(pText), "Clicked", pInputValues)
+    End Function
+
+    ''' <summary>Clicks the cell of a tile grid whose key is pSender.</summary>
+    Friend Function ClickTile(pSender As String) As String
+      Return Send(Regex.Match(Html, "RequestEventHandling\(&#39;([0-9a-f-]{36})&#39;, &#39;CellClicked&#39;,&#39;(" & pSender & ")&#39;,&#39;&#39;,&#39;([0-9a-f-]*)&#39;"), "CellClicked", Nothing)
+    End Function
+
+    Private Function Send(pButton As Match, pEventName As String, pInputValues As Dictionary(Of String, String)) As String
+      Dim lButton = pButton
       Dim lViewState As New Text.StringBuilder("<ViewState>")
       For Each lInput In If(pInputValues, New Dictionary(Of String, String))
         lViewState.Append("<ViewStateProperty ComponentId=""" & lInput.Key & """ Value=""" & WebUtility.HtmlEncode(lInput.Value) & """ SelectionStartIndex=""0"" SelectionEndIndex=""0"" />")
@@ -89,7 +98,7 @@ Public Class PagesTests
         lClient.Headers(HttpRequestHeader.Authorization) = _Authorization
         lClient.Headers("SessionId") = _SessionId
         lClient.Headers(HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
-        Dim lAnswer = lClient.UploadString(_Url, "RequestType=HandleEvent&ComponentId=" & lButton.Groups(1).Value & "&EventName=Clicked&EventSender=" & lButton.Groups(2).Value & "&EventParameter=&IsBlockingEvent=true&RequestData=" &
+        Dim lAnswer = lClient.UploadString(_Url, "RequestType=HandleEvent&ComponentId=" & lButton.Groups(1).Value & "&EventName=" & pEventName & "&EventSender=" & lButton.Groups(2).Value & "&EventParameter=&IsBlockingEvent=true&RequestData=" &
                                            Uri.EscapeDataString(WebUtility.HtmlEncode(lViewState.ToString())))
         Dim lDocument = XDocument.Parse(lAnswer)
         ' The answer replaces components; their new HTML is searched next.
@@ -134,6 +143,18 @@ Public Class PagesTests
       Dim lAnswer = lPage.Click("Save", New Dictionary(Of String, String) From {{lPage.FindFirstWindowTextInput(), ""}})
       Assert.Contains("Entity validation failed", lAnswer)
       Assert.Contains("Property Cannot Be Empty", lAnswer)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub TheServerConfigurationOpensWithoutALicence()
+    Using lServer As New PagesServer
+      Dim lPage As New PageSession("http://localhost:14999/Management/", "admin", lServer.AdministratorPassword)
+      lPage.Click("Settings")
+      ' The sheet bounds the parallel executions by the licence, which is missing here.
+      Dim lAnswer = lPage.ClickTile("Server")
+      Assert.Contains("Server Configuration", lAnswer)
+      Assert.Contains("Http Port", lAnswer)
     End Using
   End Sub
 

@@ -216,7 +216,7 @@ Public Class HttpServerController
         Catch vException As HttpException
             Return Me.CreateFinalUnauthorizedResponse()
         Catch vException As Exception
-            HttpServer.LogWriter.WriteException(vException, vUri.ToString)
+            HttpServer.LogWriter.WriteException(If(TryCast(vException, System.Reflection.TargetInvocationException)?.InnerException, vException), vUri.ToString)
             Throw
         End Try
     End Function

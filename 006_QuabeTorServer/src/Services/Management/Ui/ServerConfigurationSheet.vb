@@ -82,7 +82,7 @@ Namespace Services.Management.Ui
     ''' opened sheet.
     ''' </summary>
     Private ReadOnly Property AdditionalSettingsPage_ExecutionEngineGroup_ParallelExecutionsField As NumberField =
-      New NumberField("[@ManagementService.Ui.ServerConfigurationSheet.AdditionalSettingsPage.ExecutionEngineGroup.ParallelExecutionsField.Title@]", 1, LicenseConfiguration.GetLicense().ParallelExecutions)
+      New NumberField("[@ManagementService.Ui.ServerConfigurationSheet.AdditionalSettingsPage.ExecutionEngineGroup.ParallelExecutionsField.Title@]", 1, If(LicenseConfiguration.GetLicense()?.ParallelExecutions, 1))
     Private ReadOnly Property AdditionalSettingsPage_LibraryGroup_ActivateDefaultTimeBasedLibraryReportDocumentExpirationField As CheckboxField =
       New CheckboxField("[@ManagementService.Ui.ServerConfigurationSheet.AdditionalSettingsPage.LibraryGroup.ActivateDefaultTimeBasedLibraryReportDocumentExpirationField.Title@]")
     Private ReadOnly Property AdditionalSettingsPage_LibraryGroup_DefaultMaximumLibraryReportDocumentAgeField As TimeSpanField =
