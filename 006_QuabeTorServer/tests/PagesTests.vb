@@ -159,14 +159,26 @@ Public Class PagesTests
   End Sub
 
   <Fact>
-  Public Sub TheHubListsNoReportsToAUserWithoutReportAuthorization()
+  Public Sub TheHubOffersReportsOnlyWhereTheUserHoldsAReportAuthorization()
     Using lServer As New PagesServer
-      Dim lPage As New PageSession("http://localhost:14999/Hub/", "admin", lServer.AdministratorPassword)
-      Assert.Contains(">Default</div>", lPage.Html)
-      lPage.Click("Activate")
-      ' The workspace is active: its library is offered, its reports are not.
-      Assert.Equal("inline-flex", MenuItemDisplay(lPage.Html, "Library"))
-      Assert.Equal("none", MenuItemDisplay(lPage.Html, "Reports"))
+      Dim lHub As New PageSession("http://localhost:14999/Hub/", "admin", lServer.AdministratorPassword)
+      Assert.Contains(">Default</div>", lHub.Html)
+      lHub.Click("Activate")
+      ' The workspace is active: its library is offered, but no report grants a permission yet.
+      Assert.Equal("inline-flex", MenuItemDisplay(lHub.Html, "Library"))
+      Assert.Equal("none", MenuItemDisplay(lHub.Html, "Reports"))
+
+      ' A report created on the management page: the administrator holds every permission on it.
+      Dim lManagement As New PageSession("http://localhost:14999/Management/", "admin", lServer.AdministratorPassword)
+      lManagement.Click("Reports")
+      lManagement.Click("HTML Report")
+      lManagement.Click("Save And Close", New Dictionary(Of String, String) From {{lManagement.FindFirstWindowTextInput(), "Monthly"}})
+
+      lHub = New PageSession("http://localhost:14999/Hub/", "admin", lServer.AdministratorPassword)
+      lHub.Click("Activate")
+      Assert.Equal("inline-flex", MenuItemDisplay(lHub.Html, "Reports"))
+      lHub.Click("Reports")
+      Assert.Contains("Monthly", lHub.Html)
     End Using
   End Sub
 
