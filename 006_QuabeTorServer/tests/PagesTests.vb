@@ -87,6 +87,11 @@ Public Class PagesTests
       Return Send(Regex.Match(Html, "RequestEventHandling\(&#39;([0-9a-f-]{36})&#39;, &#39;CellClicked&#39;,&#39;(" & pSender & ")&#39;,&#39;&#39;,&#39;([0-9a-f-]*)&#39;"), "CellClicked", Nothing)
     End Function
 
+    ''' <summary>Clicks the first button of the notification dialog (Yes of a question).</summary>
+    Friend Function ClickFirstDialogButton() As String
+      Return Send(Regex.Match(Html.Substring(Html.IndexOf("Base_NotificationDialog_Footer")), "RequestEventHandling\(&#39;([0-9a-f-]{36})&#39;, &#39;Clicked&#39;,&#39;(\w*)&#39;,&#39;&#39;,&#39;([0-9a-f-]*)&#39;"), "Clicked", Nothing)
+    End Function
+
     Private Function Send(pButton As Match, pEventName As String, pInputValues As Dictionary(Of String, String)) As String
       Dim lButton = pButton
       Dim lViewState As New Text.StringBuilder("<ViewState>")
@@ -115,7 +120,7 @@ Public Class PagesTests
   End Class
 
   <Fact>
-  Public Sub TheManagementPageIsServedAndAnEventRoundTripCreatesAWorkspace()
+  Public Sub TheManagementPageIsServedAndEventRoundTripsCreateAndDeleteWorkspaces()
     Using lServer As New PagesServer
       Dim lPage As New PageSession("http://localhost:14999/Management/", "admin", lServer.AdministratorPassword)
       Assert.Contains("data-componenttype='ServicePage'", lPage.Html)
@@ -130,6 +135,14 @@ Public Class PagesTests
       ' A new session lists the workspace from the repository.
       Dim lNewPage As New PageSession("http://localhost:14999/Management/", "admin", lServer.AdministratorPassword)
       lNewPage.Click("Workspaces")
+      Assert.Contains(">Sales &amp; Marketing</div>", lNewPage.Html)
+
+      ' Deleted after the question is answered with yes: the first row is the workspace Default.
+      lNewPage.Click("Delete")
+      lNewPage.ClickFirstDialogButton()
+      lNewPage = New PageSession("http://localhost:14999/Management/", "admin", lServer.AdministratorPassword)
+      lNewPage.Click("Workspaces")
+      Assert.DoesNotContain(">Default</div>", lNewPage.Html)
       Assert.Contains(">Sales &amp; Marketing</div>", lNewPage.Html)
     End Using
   End Sub
