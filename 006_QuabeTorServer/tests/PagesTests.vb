@@ -172,24 +172,30 @@ Public Class PagesTests
   End Sub
 
   <Fact>
-  Public Sub TheHubOffersReportsOnlyWhereTheUserHoldsAReportAuthorization()
+  Public Sub TheHubOffersReportsAndTasksOnlyWhereTheUserHoldsTheirAuthorization()
     Using lServer As New PagesServer
       Dim lHub As New PageSession("http://localhost:14999/Hub/", "admin", lServer.AdministratorPassword)
       Assert.Contains(">Default</div>", lHub.Html)
       lHub.Click("Activate")
-      ' The workspace is active: its library is offered, but no report grants a permission yet.
+      ' The workspace is active: its library is offered, but no report or task grants a permission yet.
       Assert.Equal("inline-flex", MenuItemDisplay(lHub.Html, "Library"))
       Assert.Equal("none", MenuItemDisplay(lHub.Html, "Reports"))
+      Assert.Equal("none", MenuItemDisplay(lHub.Html, "Tasks"))
 
       ' A report created on the management page: the administrator holds every permission on it.
       Dim lManagement As New PageSession("http://localhost:14999/Management/", "admin", lServer.AdministratorPassword)
       lManagement.Click("Reports")
       lManagement.Click("HTML Report")
       lManagement.Click("Save And Close", New Dictionary(Of String, String) From {{lManagement.FindFirstWindowTextInput(), "Monthly"}})
+      ' A task as well: its row in the refreshed list has a column for each of its buttons.
+      lManagement.Click("Tasks")
+      lManagement.Click("Create")
+      lManagement.Click("Save And Close", New Dictionary(Of String, String) From {{lManagement.FindFirstWindowTextInput(), "Nightly"}})
 
       lHub = New PageSession("http://localhost:14999/Hub/", "admin", lServer.AdministratorPassword)
       lHub.Click("Activate")
       Assert.Equal("inline-flex", MenuItemDisplay(lHub.Html, "Reports"))
+      Assert.Equal("inline-flex", MenuItemDisplay(lHub.Html, "Tasks"))
       lHub.Click("Reports")
       Assert.Contains("Monthly", lHub.Html)
     End Using

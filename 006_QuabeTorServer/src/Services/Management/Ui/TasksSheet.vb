@@ -45,6 +45,7 @@ Namespace Services.Management.Ui
                 If ServiceRequestContext.User.Type = UserType.Administrator Then
                     .Add(New TableColumn(String.Empty, ComponentLength.FromAbsolute(20), ControlHorizontalAlignment.Right))   ' Manage authorizations
                 End If
+                .Add(New TableColumn(String.Empty, ComponentLength.FromAbsolute(20), ControlHorizontalAlignment.Right))   ' View dependencies
             End With
 
             Return vTableColumns.ToArray()
