@@ -6,7 +6,8 @@ Namespace Persistency
 
   ''' <summary>
   ''' Creates a repository that does not exist yet: the SQLite file with the tables the repository
-  ''' code reads and writes (Meta, Entity, Content, Index, Reference) at the current version, and
+  ''' code reads and writes (Meta, Entity, Content, Index, Reference), the view the execution
+  ''' calendar reads its past task executions from, at the current version, and
   ''' then the singletons and root entities that the start reads.
   ''' </summary>
   Friend NotInheritable Class RepositoryInitializer
@@ -37,7 +38,11 @@ Namespace Persistency
       "CREATE INDEX IF NOT EXISTS [IX_Index_Container_Value] ON [Index] ([Container], [Value])",
       "CREATE TABLE IF NOT EXISTS [Reference] ([ReferencingRootEntityId] TEXT NOT NULL, [ReferencingRootEntityType] TEXT NOT NULL, [ReferencingEntityId] TEXT, [ReferencingEntityType] TEXT, [ReferenceContainer] TEXT, [ReferencedEntityId] TEXT NOT NULL, [ReferencedEntityType] TEXT, [CascadedDeletion] BOOLEAN NOT NULL DEFAULT 0, [CascadedRemoval] BOOLEAN NOT NULL DEFAULT 0)",
       "CREATE INDEX IF NOT EXISTS [IX_Reference_Referencing] ON [Reference] ([ReferencingRootEntityId])",
-      "CREATE INDEX IF NOT EXISTS [IX_Reference_Referenced] ON [Reference] ([ReferencedEntityId])"
+      "CREATE INDEX IF NOT EXISTS [IX_Reference_Referenced] ON [Reference] ([ReferencedEntityId])",
+      "CREATE VIEW IF NOT EXISTS [ExecutionCalendar_PastTaskExecutions] AS SELECT [Entity].[Id] AS [Id], [Entity].[Type] AS [Type], [Content].[Content] AS [Content], CAST([Start].[Value] AS INTEGER) AS [StartDateTimeUtc], CAST([End].[Value] AS INTEGER) AS [EndDateTimeUtc], CAST([Result].[Value] AS INTEGER) AS [Result], [User].[Value] AS [User], [Workspace].[Value] AS [Workspace], [Report].[Value] AS [Report], [Task].[Value] AS [Task] FROM [Entity] LEFT JOIN [Content] ON [Content].[EntityId]=[Entity].[Id]" &
+        " LEFT JOIN [Index] AS [Start] ON [Start].[EntityId]=[Entity].[Id] AND [Start].[Container]='StartDateTimeUtc' LEFT JOIN [Index] AS [End] ON [End].[EntityId]=[Entity].[Id] AND [End].[Container]='EndDateTimeUtc' LEFT JOIN [Index] AS [Result] ON [Result].[EntityId]=[Entity].[Id] AND [Result].[Container]='Result'" &
+        " LEFT JOIN [Index] AS [User] ON [User].[EntityId]=[Entity].[Id] AND [User].[Container]='User' LEFT JOIN [Index] AS [Workspace] ON [Workspace].[EntityId]=[Entity].[Id] AND [Workspace].[Container]='Workspace' LEFT JOIN [Index] AS [Report] ON [Report].[EntityId]=[Entity].[Id] AND [Report].[Container]='Report' LEFT JOIN [Index] AS [Task] ON [Task].[EntityId]=[Entity].[Id] AND [Task].[Container]='Task'" &
+        " WHERE [Entity].[Type] IN ('PastScheduledTaskExecution', 'PastInitiatedTaskExecution', 'PastRequestedTaskExecution', 'PastScheduledAlertTaskExecution', 'PastScheduledSubscriptionTaskExecution')"
     }
 
     ''' <summary>
