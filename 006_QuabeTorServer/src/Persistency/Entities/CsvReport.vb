@@ -23,6 +23,7 @@ Friend Class CsvReport
 
 #Region "Properties"
 
+  <EntityProperty()>
   Friend Property CultureName As Expression Implements ICultureAwareReport.CultureName
   <EntityProperty()>
   Friend Property Separator As String = ";"

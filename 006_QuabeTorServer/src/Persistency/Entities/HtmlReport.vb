@@ -334,6 +334,7 @@ Namespace Persistency.Entities
 #End Region
 
 #Region "Properties"
+    <EntityProperty()>
     Friend Property CultureName As Expression = Nothing Implements ICultureAwareReport.CultureName
 
     <EntityProperty()>

@@ -916,6 +916,7 @@ Namespace Persistency.Entities
 
 #Region "Instance Properties"
 
+        <EntityProperty()>
         Friend Property CultureName As Expression Implements ICultureAwareReport.CultureName
 
 #End Region

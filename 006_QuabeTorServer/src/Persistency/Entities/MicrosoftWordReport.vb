@@ -223,6 +223,7 @@ Namespace Persistency.Entities
 
 #End Region
 
+    <EntityProperty()>
     Friend Property CultureName As Expression = Nothing Implements ICultureAwareReport.CultureName
 
     Friend Overrides Function GetDefaultFileType() As Io.FileType

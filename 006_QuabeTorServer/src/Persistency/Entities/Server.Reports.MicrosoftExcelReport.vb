@@ -465,6 +465,7 @@ Namespace Persistency.Entities
     ''' <summary>
     ''' Gets or sets the expression yielding the name of the culture to be used by the current report.
     ''' </summary>
+    <EntityProperty()>
     Friend Property CultureName As Expression = Nothing Implements ICultureAwareReport.CultureName
 
     Friend Overrides Function GetDefaultFileType() As FileType
