@@ -958,10 +958,8 @@ Namespace Io
             .AlternativeText = String.Empty
             ' Pixels become points: 400 px gives 300 pt, the reverse of the conversion in
             ' FindContent.
-            ' Late bound (CObj): the document library's stand-in (stubs/Aspose) still declares
-            ' Width and Height read-only; the library itself sets them.
-            CObj(_PictureFrame).Width = Convert.ToSingle(CType(pValue, Graphic).IntendedWidth * 0.75D)
-            CObj(_PictureFrame).Height = Convert.ToSingle(CType(pValue, Graphic).IntendedHeight * 0.75D)
+            .Width = Convert.ToSingle(CType(pValue, Graphic).IntendedWidth * 0.75D)
+            .Height = Convert.ToSingle(CType(pValue, Graphic).IntendedHeight * 0.75D)
             .PictureFrameLock.AspectRatioLocked = _AspectRatioLocked
           End With
           _PresentationShapePictureReference = Nothing
@@ -1386,9 +1384,8 @@ Namespace Io
       If _MsoSettings.InsertionMode = MicrosoftPowerPointPresentationDataTableInsertionMode.WriteIntoExistingTable Then
         With CType(pReference, PresentationShapeTableCellReference).Cell
           _Table = CType(.Table, Aspose.Slides.Table)
-          ' Late bound (CObj): the stand-in's Cell lacks FirstRowIndex and FirstColumnIndex.
-          _RowOffset = CObj(CType(pReference, PresentationShapeTableCellReference).Cell).FirstRowIndex
-          _ColumnOffset = CObj(CType(pReference, PresentationShapeTableCellReference).Cell).FirstColumnIndex
+          _RowOffset = .FirstRowIndex
+          _ColumnOffset = .FirstColumnIndex
           Select Case _MsoSettings.ExistingTableInsertionMode
             Case MicrosoftPowerPointPresentationDataTableExistingTableInsertionMode.Overwrite
 
@@ -1602,8 +1599,7 @@ Namespace Io
               ' Pixels become points, so 20 px gives 15 pt. Empty cells are shrunk only when the
               ' row has grown beyond that minimum.
               .MinimalHeight = ConvertPixelsToPoints(_Row.EvaluateHeightExpression)
-              ' Late bound (CObj): the stand-in's IRow lacks Height.
-              If CObj(_Table.Rows(_RowOffset + _RowIndex)).Height > .MinimalHeight Then
+              If .Height > .MinimalHeight Then
                 For Each _TableCell As ICell In .AsICellCollection
                   If IsEmptyTableCell(_TableCell) Then
                     ClearTableCell(_TableCell)

@@ -241,6 +241,11 @@ Namespace Aspose.Slides
       Dim lExtents As OpenXmlElement = Me.Extents
       If lExtents IsNot Nothing Then lExtents.SetAttribute(New OpenXmlAttribute("cx", String.Empty, CLng(pWidth * 12700).ToString))
     End Sub
+
+    Friend Sub SetHeight(pHeight As Single)
+      Dim lExtents As OpenXmlElement = Me.Extents
+      If lExtents IsNot Nothing Then lExtents.SetAttribute(New OpenXmlAttribute("cy", String.Empty, CLng(pHeight * 12700).ToString))
+    End Sub
   End Class
 
   Public Class GroupShape
@@ -344,6 +349,25 @@ Namespace Aspose.Slides
     Friend Sub New(pSlide As BaseSlide, pElement As OpenXmlElement)
       MyBase.New(pSlide, pElement)
     End Sub
+
+    ''' <summary>Size in points; a picture frame is resized by its caller.</summary>
+    Public Shadows Property Width As Single
+      Get
+        Return MyBase.Width
+      End Get
+      Set(value As Single)
+        Me.SetWidth(value)
+      End Set
+    End Property
+
+    Public Shadows Property Height As Single
+      Get
+        Return MyBase.Height
+      End Get
+      Set(value As Single)
+        Me.SetHeight(value)
+      End Set
+    End Property
 
     Public ReadOnly Property PictureFrameLock As PictureFrameLock
       Get
@@ -1276,6 +1300,7 @@ Namespace Aspose.Slides
     ReadOnly Property AsICellCollection As ICellCollection
     ReadOnly Property Count As Integer
     Property MinimalHeight As Double
+    ReadOnly Property Height As Double
   End Interface
 
   Public Class LineFormat
@@ -1402,6 +1427,19 @@ Namespace Aspose.Slides
       End Get
     End Property
 
+    ''' <summary>The index of the cell's row in its table and of the cell in its row.</summary>
+    Public ReadOnly Property FirstRowIndex As Integer
+      Get
+        Return Me.El.Parent.Parent.Elements(Of A.TableRow).ToList.IndexOf(CType(Me.El.Parent, A.TableRow))
+      End Get
+    End Property
+
+    Public ReadOnly Property FirstColumnIndex As Integer
+      Get
+        Return Me.El.Parent.Elements(Of A.TableCell).ToList.IndexOf(Me.El)
+      End Get
+    End Property
+
     Public ReadOnly Property TextFrame As ITextFrame Implements ICell.TextFrame
       Get
         If Me.El.TextBody Is Nothing Then Me.El.PrependChild(New A.TextBody(New A.BodyProperties, New A.ListStyle, New A.Paragraph))
@@ -1512,6 +1550,13 @@ Namespace Aspose.Slides
       Set(value As Double)
         Me.El.Height = CLng(value * 12700)
       End Set
+    End Property
+
+    ''' <summary>Row height in points: the height stored in the file, as nothing lays the table out here.</summary>
+    Public ReadOnly Property Height As Double Implements IRow.Height
+      Get
+        Return Me.MinimalHeight
+      End Get
     End Property
 
     Public Function GetEnumerator() As IEnumerator(Of ICell) Implements IEnumerable(Of ICell).GetEnumerator
