@@ -30,6 +30,25 @@ Public Class MicrosoftSqlServerDatabaseConnectionConfigurationStructure
 
 End Class
 
+Public Class MySqlDatabaseConnectionConfigurationStructure
+    Inherits EntityStructure
+
+    <InteropStructureProperty(False)> Public Property Host As String = String.Empty
+    <InteropStructureProperty(False)> Public Property UseCustomPort As Boolean = False
+    <InteropStructureProperty(False)> Public Property Port As Short = 3306
+    <InteropStructureProperty(False)> Public Property UseCredentials As Boolean = False
+    <InteropStructureProperty(False)> Public Property Credentials As CredentialsStructure = Nothing
+    <InteropStructureProperty(False)> Public Property Database As String = String.Empty
+
+End Class
+
+Public Class OdbcDataExchangeConnectionConfigurationStructure
+    Inherits EntityStructure
+
+    <InteropStructureProperty(False)> Public Property ConnectionString As String = String.Empty
+
+End Class
+
 Public Class DatasourceVariableValueCollectionStructure
     Inherits EntityStructure
 

@@ -71,3 +71,42 @@ Public Class MicrosoftSqlServerDatabaseDatasourceStructure
     End Function
 #End Region
 End Class
+
+Public Class MySqlDatabaseDatasourceStructure
+    Inherits SqlDatasourceStructure
+
+    <InteropStructurePropertyAttribute(False)>
+    Public Property ConnectionConfiguration As MySqlDatabaseConnectionConfigurationStructure = Nothing
+End Class
+
+''' <summary>
+''' Each AuthenticationType reads its own properties: ConnectionString, or TenantId, ClientId,
+''' ClientSecret, WorkspaceName and DatasetName.
+''' </summary>
+Public Class PowerBiDatasourceStructure
+    Inherits SqlDatasourceStructure
+
+    <InteropStructurePropertyAttribute(False)>
+    Public Property ConnectionString As String = String.Empty
+    <InteropStructurePropertyAttribute(False)>
+    Public Property TenantId As String = String.Empty
+    <InteropStructurePropertyAttribute(False)>
+    Public Property ClientId As String = String.Empty
+    <InteropStructurePropertyAttribute(False)>
+    Public Property ClientSecret As String = String.Empty
+    <InteropStructurePropertyAttribute(False)>
+    Public Property WorkspaceName As String = String.Empty
+    <InteropStructurePropertyAttribute(False)>
+    Public Property DatasetName As String = String.Empty
+    <InteropStructurePropertyAttribute(False)>
+    Public Property AuthenticationType As PowerBiAuthenticationType = PowerBiAuthenticationType.ConnectionString
+
+    Public Overrides Function GetFeatures() As DatasourceFeature()
+        Return {DatasourceFeature.SqlQueries, DatasourceFeature.DaxOrDmvQueries}
+    End Function
+
+    Public Enum PowerBiAuthenticationType As Byte
+        ConnectionString = 0
+        AzureServicePrincipal = 2
+    End Enum
+End Class
