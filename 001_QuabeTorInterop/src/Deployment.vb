@@ -1,16 +1,30 @@
 ''' <summary>
-''' Holds where the remote deployment web service is reached, as Protocol, Host and Port. Port is a
-''' Short, so only values up to 32767 fit; the default of 14999 is within that range.
+''' Holds the deployment profiles, one for each remote deployment web service.
 ''' </summary>
 Public Class DeploymentConfigurationStructure
     Inherits RootEntityStructure
 #Region "Properties"
     ''' <summary>
-    ''' Flag that indicates if the deployment configuration is enabled.
+    ''' The deployment profiles.
+    ''' </summary>
+    <InteropStructurePropertyAttribute(False)>
+    Public ReadOnly Property Profiles As New InteropStructureCollection(Of DeploymentProfileStructure)
+#End Region
+End Class
+
+''' <summary>
+''' Holds where the remote deployment web service is reached, as Protocol, Host and Port. Port is a
+''' Short, so only values up to 32767 fit; the default of 14999 is within that range.
+''' </summary>
+Public Class DeploymentProfileStructure
+    Inherits EntityStructure
+#Region "Properties"
+    ''' <summary>
+    ''' The name of the deployment profile.
     ''' </summary>
     ''' <value></value>
     <InteropStructurePropertyAttribute(False)>
-    Public Property IsActive As Boolean = False
+    Public Property Name As String = String.Empty
     ''' <summary>
     ''' The communication protocol of the remote deployment web service.
     ''' </summary>
