@@ -63,6 +63,19 @@ Public Class RemoveDatasourceFieldFilterRestrictionsActionStructure
 End Class
 
 ''' <summary>
+''' Removes the filter restrictions of the fields of a datasource that FieldSelector names; "*"
+''' names every field.
+''' </summary>
+Public Class RemoveMultipleDatasourceFieldFilterRestrictionsActionStructure
+    Inherits ActionStructure
+
+    <InteropStructurePropertyAttribute(False)>
+    Public Property Datasource As DatasourceStructure = Nothing
+    <InteropStructurePropertyAttribute(False)>
+    Public Property FieldSelector As String = String.Empty
+End Class
+
+''' <summary>
 ''' TargetFileType defaults to an Adobe PDF document. Dpi applies to pages rendered as images and is
 ''' a Short, so it holds at most 32767. OutputPath is an expression rather than a fixed path string.
 ''' </summary>

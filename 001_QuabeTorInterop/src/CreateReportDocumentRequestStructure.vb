@@ -47,3 +47,56 @@ Public Class CreateReportDocumentRequestStructure
   Public Property CustomActions As InteropStructureCollection(Of ActionStructure) = New InteropStructureCollection(Of ActionStructure)
 
 End Class
+
+''' <summary>
+''' Creates one document from a report, or one per value of CycleField when PerformCycle is set.
+''' </summary>
+Public Class CreateReportDocumentsRequestStructure
+  Inherits RequestStructure
+
+  <InteropStructureProperty(False)>
+  Public Property Language As LanguageStructure = Nothing
+
+  <InteropStructureProperty(False)>
+  Public Property Specification As CreateReportDocumentFromReportSpecificationStructure = Nothing
+
+  <InteropStructureProperty(False)>
+  Public Property PerformCycle As Boolean = False
+
+  <InteropStructureProperty(False)>
+  Public Property CycleField As DatasourceFieldReferenceStructure = Nothing
+
+  <InteropStructureProperty(False)>
+  Public Property FeedParameterWithCycleValue As Boolean = False
+
+  <InteropStructureProperty(False)>
+  Public Property CycleParameterName As String = String.Empty
+
+  <InteropStructureProperty(False)>
+  Public Property ZipFileName As String = String.Empty
+
+  <InteropStructureProperty(False)>
+  Public Property SendByEMail As Boolean = False
+
+  <InteropStructureProperty(False)>
+  Public Property EMailAddresses As String() = New String() {}
+
+  <InteropStructureProperty(False)>
+  Public Property CustomEMailMessageSubject As ExpressionStructure = Nothing
+
+  <InteropStructureProperty(False)>
+  Public Property CustomEMailMessageBody As ExpressionStructure = Nothing
+
+  <InteropStructureProperty(False)>
+  Public Property CustomFilters As DatasourceFilterCollectionStructure = Nothing
+
+  <InteropStructureProperty(False)>
+  Public Property CustomVariableValues As DatasourceVariableValueCollectionStructure = Nothing
+
+  <InteropStructureProperty(False)>
+  Public ReadOnly Property CustomActions As New InteropStructureCollection(Of ActionStructure)
+
+  <InteropStructureProperty(False)>
+  Public ReadOnly Property ReportDocuments As New InteropStructureCollection(Of ReportDocumentStructure)
+
+End Class
