@@ -72,6 +72,7 @@ Namespace Data
                 New ApiMethodInformation("GetRequest", "GET", "Gets a request.", "Id"),
                 New ApiMethodInformation("GetRequestExecutionStatus", "GET", "Gets the status of a request execution.", "RequestId"),
                 New ApiMethodInformation("GetRequiredDatasources", "GET", "Gets the IDs of the datasources an entity references.", "Id"),
+                New ApiMethodInformation("GetSelfServiceReports", "GET", "Gets the reports of a workspace that a user may request.", "UserId", "WorkspaceId"),
                 New ApiMethodInformation("GetSubscription", "GET", "Gets a subscription.", "Id"),
                 New ApiMethodInformation("GetSubscriptions", "GET", "Gets subscriptions.", "NamePattern", "UserId", "WorkspaceId"),
                 New ApiMethodInformation("GetTask", "GET", "Gets a task.", "Id"),
