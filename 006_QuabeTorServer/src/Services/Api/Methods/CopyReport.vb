@@ -67,16 +67,16 @@ Namespace Services.Api.Methods
             '**************
             'Get the old datasources
             '**************
-            For Each lId In Request.Parameters("OldDatasourceIds").Split(","c)
+            For Each lId In Request.Parameters("OldDatasourceIds").Split({","c}, StringSplitOptions.RemoveEmptyEntries)
                 ' Every ID must parse as a GUID. A malformed one fails the request before any
-                ' report is changed.
+                ' report is changed; an empty list maps nothing.
                 lOldDatasources.Add(Runtime.RuntimeContext.Repository.QueryEntity(Of Datasource)(New Guid(lId))) 'repository
             Next
 
             '**************
             'Get the new datasources
             '**************
-            For Each lId In Request.Parameters("NewDatasourceIds").Split(","c)
+            For Each lId In Request.Parameters("NewDatasourceIds").Split({","c}, StringSplitOptions.RemoveEmptyEntries)
                 lNewDatasources.Add(Runtime.RuntimeContext.Repository.QueryEntity(Of Datasource)(New Guid(lId))) 'repository
             Next
 

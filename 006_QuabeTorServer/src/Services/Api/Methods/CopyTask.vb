@@ -73,12 +73,12 @@ Namespace Services.Api.Methods
                                              New EntityPropertyQueryCondition(NameOf(Task.Name), EntityPropertyQueryOperator.Equals, Request.Parameters("TargetTaskName"))}).FirstOrDefault()
 
             OldDatasources = New List(Of Datasource)
-            ' An empty entry, as in "a,,b", reaches New Guid as an empty string and throws.
-            For Each OldDatasourceId In Request.Parameters("OldDatasourceIds").Split(","c)
+            ' Empty entries are skipped, so an empty list maps nothing.
+            For Each OldDatasourceId In Request.Parameters("OldDatasourceIds").Split({","c}, StringSplitOptions.RemoveEmptyEntries)
                 OldDatasources.Add(RuntimeContext.Repository.QueryEntity(Of Datasource)(New Guid(OldDatasourceId)))
             Next
             NewDatasources = New List(Of Datasource)
-            For Each NewDatasourceId In Request.Parameters("NewDatasourceIds").Split(","c)
+            For Each NewDatasourceId In Request.Parameters("NewDatasourceIds").Split({","c}, StringSplitOptions.RemoveEmptyEntries)
                 NewDatasources.Add(RuntimeContext.Repository.QueryEntity(Of Datasource)(New Guid(NewDatasourceId)))
             Next
 
