@@ -49,6 +49,85 @@ Public Class ApiClientTests
     Assert.Contains("authorization failed", lException.Message)
   End Sub
 
+  <Fact>
+  Public Sub TheClientListsAMySqlAndAPowerBiDatasource()
+    Dim lWorkspace = Client.GetWorkspaces().Single()
+    Dim lMySql As New MySqlDatabaseDatasourceStructure With {.Name = "Sales MySQL", .Workspace = lWorkspace,
+      .ConnectionConfiguration = New MySqlDatabaseConnectionConfigurationStructure With {.Host = "127.0.0.1", .Database = "quabetor"}}
+    Dim lPowerBi As New PowerBiDatasourceStructure With {.Name = "Sales Power BI", .Workspace = lWorkspace, .TenantId = "tenant",
+      .AuthenticationType = PowerBiDatasourceStructure.PowerBiAuthenticationType.AzureServicePrincipal}
+    Client.Persist(lMySql)
+    Client.Persist(lPowerBi)
+    Try
+      Dim lDatasources = Client.GetDatasources(pWorkspace:=lWorkspace)
+      Assert.Equal("quabetor", lDatasources.OfType(Of MySqlDatabaseDatasourceStructure).Single().ConnectionConfiguration.Database)
+      Assert.Equal("tenant", lDatasources.OfType(Of PowerBiDatasourceStructure).Single().TenantId)
+    Finally
+      Client.Delete(lMySql.Id)
+      Client.Delete(lPowerBi.Id)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub TheClientReadsTheDeploymentConfigurationWithItsProfiles()
+    Dim lConfiguration = Client.GetDeploymentConfiguration()
+    lConfiguration.Profiles.Add(New DeploymentProfileStructure With {.Name = "Production", .Protocol = WebProtocol.Https, .Host = "production.example"})
+    Client.Persist(lConfiguration)
+    Dim lProfile = Client.GetDeploymentConfiguration().Profiles.Single()
+    Assert.Equal("production.example", lProfile.Host)
+    Assert.Equal(WebProtocol.Https, lProfile.Protocol)
+  End Sub
+
+  <Fact>
+  Public Sub TheClientReadsTheDataExchangeConfiguration()
+    Assert.Equal(DataExchangeConfigurationStructure.DataExchangeDatabaseType.None, Client.GetDataExchangeConfiguration().DatabaseType)
+  End Sub
+
+  <Fact>
+  Public Sub TheClientListsTheReportsThatAUserMayRequest()
+    Dim lWorkspace = Client.GetWorkspaces().Single()
+    Dim lUser As New UserStructure With {.Name = "Reader", .Language = Client.GetLanguages().First(), .TimeZone = "UTC"}
+    Dim lOpenReport As New HtmlReportStructure With {.Name = "Open", .Workspace = lWorkspace}
+    Dim lEntities As RootEntityStructure() = {lUser, lOpenReport, New HtmlReportStructure With {.Name = "Closed", .Workspace = lWorkspace},
+      New ReportAuthorizationStructure With {.Workspace = lWorkspace, .UserContainer = lUser, .Report = lOpenReport, .Permissions = {ReportAuthorizationStructure.ReportPermission.Request}}}
+    For Each lEntity In lEntities
+      Client.Persist(lEntity)
+    Next
+    Try
+      Assert.Equal("Open", Client.GetSelfServiceReports(lUser.Id, lWorkspace.Id).Single().Name)
+    Finally
+      For Each lEntity In lEntities.Reverse()
+        Client.Delete(lEntity.Id)
+      Next
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub AReportWithoutDatasourcesIsCopied()
+    Dim lWorkspace = Client.GetWorkspaces().Single()
+    Dim lReport As New HtmlReportStructure With {.Name = "Monthly", .Workspace = lWorkspace}
+    Client.Persist(lReport)
+    Try
+      Client.CopyReport(lReport.Id, lWorkspace.Id, "Monthly copy", {}, {})
+      Client.Delete(Client.GetReports("^Monthly copy$").Single().Id)
+    Finally
+      Client.Delete(lReport.Id)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub ATaskWithoutDatasourcesIsCopied()
+    Dim lWorkspace = Client.GetWorkspaces().Single()
+    Dim lTask As New TaskStructure With {.Name = "Nightly", .Workspace = lWorkspace, .Timeout = TimeSpan.FromMinutes(5)}
+    Client.Persist(lTask)
+    Try
+      Client.CopyTask(lTask.Id, lWorkspace.Id, "Nightly copy", {}, {}, False)
+      Client.Delete(Client.GetTasks("^Nightly copy$").Single().Id)
+    Finally
+      Client.Delete(lTask.Id)
+    End Try
+  End Sub
+
   ''' <summary>The sandbox (004) as a user drives it; its form is found by name, as its own start does.</summary>
   <Fact>
   Public Sub TheSandboxSendsAMethodToTheServerAndShowsThePrettyAnswer()
