@@ -571,8 +571,14 @@ Namespace Aspose.Cells
       Me.Workbook.Worksheets.Reload()
     End Sub
 
+    ''' <summary>Fits the rows to their fonts; a row with a custom height (other than the sheet's default) keeps it when pOnlyAuto.
+    ''' A row that needs no more than the default stays without a set height, so the rendering gives it the height of its wrapped lines.</summary>
     Public Sub AutoFitRows(pOnlyAuto As Boolean)
-      Me.Xl.Rows().AdjustToContents()
+      For Each lRow As IXLRow In Me.Xl.Rows()
+        If pOnlyAuto AndAlso lRow.Height <> Me.Xl.RowHeight Then Continue For
+        lRow.AdjustToContents()
+        If lRow.Height <= Me.Xl.RowHeight Then lRow.ClearHeight()
+      Next
     End Sub
 
     Public Sub AutoFitRow(pRow As Integer)
@@ -593,7 +599,8 @@ Namespace Aspose.Cells
 
     ''' <summary>Lays the used range out as table rows over pages (PDF) or one page (image).</summary>
     Friend Function Layout(pOnePage As Boolean) As List(Of Aspose.Internal.LayoutPage)
-      Dim lTable As Aspose.Internal.LayoutTable = Me.ToLayoutTable()
+      Dim lLandscape As Boolean = Me.Xl.PageSetup.PageOrientation = XLPageOrientation.Landscape
+      Dim lTable As Aspose.Internal.LayoutTable = Me.ToLayoutTable(If(pOnePage, Double.MaxValue, If(lLandscape, 841.9, 595.3) - 72))
       If pOnePage Then
         Dim lWidths As List(Of Double) = lTable.ColumnWidths
         Dim lPage As New Aspose.Internal.LayoutPage With {.Width = Math.Max(50, lWidths.Sum + 20), .Height = 20}
@@ -610,20 +617,24 @@ Namespace Aspose.Cells
         Return New List(Of Aspose.Internal.LayoutPage) From {lPage}
       End If
       Dim lDocument As New Aspose.Internal.LayoutDocument With {.MarginLeft = 36, .MarginRight = 36, .MarginTop = 36, .MarginBottom = 36}
-      If Me.Xl.PageSetup.PageOrientation = XLPageOrientation.Landscape Then lDocument.PageWidth = 841.9 : lDocument.PageHeight = 595.3
+      If lLandscape Then lDocument.PageWidth = 841.9 : lDocument.PageHeight = 595.3
       lDocument.Blocks.Add(lTable)
       Return lDocument.Paginate()
     End Function
 
-    Friend Function ToLayoutTable() As Aspose.Internal.LayoutTable
+    ''' <summary>The used range as a table; a row without a set height gets the height of its wrapped cells' lines,
+    ''' measured at the column widths the rendering uses (scaled down to pAvailableWidth, as the pages do).</summary>
+    Friend Function ToLayoutTable(pAvailableWidth As Double) As Aspose.Internal.LayoutTable
       Dim lTable As New Aspose.Internal.LayoutTable
       Dim lLastRow As Integer = Me.Cells.MaxRow
       Dim lLastColumn As Integer = Me.Cells.MaxColumn
       For lColumn As Integer = 0 To lLastColumn
         lTable.ColumnWidths.Add(If(Me.Xl.Column(lColumn + 1).IsHidden, 0, Me.Cells.GetColumnWidthPixel(lColumn) * 0.75))
       Next
+      Dim lScale As Double = Math.Min(1, pAvailableWidth / Math.Max(1, lTable.ColumnWidths.Sum))
       For lRow As Integer = 0 To lLastRow
         Dim lCells As New List(Of Aspose.Internal.LayoutTableCell)
+        Dim lLinesHeight As Double = 0
         For lColumn As Integer = 0 To lLastColumn
           Dim lXlCell As IXLCell = Me.Xl.Cell(lRow + 1, lColumn + 1)
           Dim lStyle As IXLStyle = lXlCell.Style
@@ -631,12 +642,15 @@ Namespace Aspose.Cells
           If lStyle.Fill.PatternType <> XLFillPatternValues.None Then lFill = ColorOf(lStyle.Fill.BackgroundColor, Color.Empty)
           lCells.Add(New Aspose.Internal.LayoutTableCell With {.Text = lXlCell.GetFormattedString, .Bold = lStyle.Font.Bold, .FontSize = Math.Max(6, lStyle.Font.FontSize * 0.9), .Fill = lFill, .Border = lStyle.Border.TopBorder <> XLBorderStyleValues.None OrElse lStyle.Border.BottomBorder <> XLBorderStyleValues.None OrElse lStyle.Border.LeftBorder <> XLBorderStyleValues.None OrElse lStyle.Border.RightBorder <> XLBorderStyleValues.None,
                     .Alignment = If(lStyle.Alignment.Horizontal = XLAlignmentHorizontalValues.Right OrElse (lStyle.Alignment.Horizontal = XLAlignmentHorizontalValues.General AndAlso lXlCell.DataType = XLDataType.Number), StringAlignment.Far, If(lStyle.Alignment.Horizontal = XLAlignmentHorizontalValues.Center, StringAlignment.Center, StringAlignment.Near))})
+          If lStyle.Alignment.WrapText AndAlso lTable.ColumnWidths(lColumn) > 0 Then lLinesHeight = Math.Max(lLinesHeight, Aspose.Internal.LayoutDocument.CellHeight(lCells(lColumn), lTable.ColumnWidths(lColumn) * lScale))
         Next
         For Each lPicture As Aspose.Cells.Drawing.Picture In Me.Pictures
           If lPicture.UpperLeftRow = lRow AndAlso lPicture.UpperLeftColumn <= lLastColumn Then lCells(lPicture.UpperLeftColumn).Image = lPicture.Data
         Next
         lTable.Rows.Add(lCells)
-        lTable.RowHeights.Add(If(Me.Xl.Row(lRow + 1).IsHidden, 0.01, Math.Max(Me.Xl.Row(lRow + 1).Height, Me.Pictures.Where(Function(p) p.UpperLeftRow = lRow).Select(Function(p) p.Height * 0.75).DefaultIfEmpty(0).Max)))
+        Dim lXlRow As IXLRow = Me.Xl.Row(lRow + 1)
+        Dim lHeight As Double = If(lXlRow.Height = Me.Xl.RowHeight, Math.Max(lXlRow.Height, lLinesHeight), lXlRow.Height)
+        lTable.RowHeights.Add(If(lXlRow.IsHidden, 0.01, Math.Max(lHeight, Me.Pictures.Where(Function(p) p.UpperLeftRow = lRow).Select(Function(p) p.Height * 0.75).DefaultIfEmpty(0).Max)))
       Next
       Return lTable
     End Function

@@ -149,11 +149,15 @@ Namespace Aspose.Internal
       Dim lHeight As Double = 0
       Dim lRow As List(Of LayoutTableCell) = pTable.Rows(pRowIndex)
       For lIndex As Integer = 0 To lRow.Count - 1
-        Dim lCell As LayoutTableCell = lRow(lIndex)
-        Dim lLines As Integer = TextMeasure.Wrap(lCell.Text, "Arial", lCell.FontSize, lCell.Bold, Math.Max(10, pWidths(lIndex) - 4)).Count
-        lHeight = Math.Max(lHeight, Math.Max(1, lLines) * lCell.FontSize * 1.25 + 4)
+        lHeight = Math.Max(lHeight, CellHeight(lRow(lIndex), pWidths(lIndex)))
       Next
       Return lHeight
+    End Function
+
+    ''' <summary>The height a cell's text takes, wrapped to the column width as it is drawn.</summary>
+    Friend Shared Function CellHeight(pCell As LayoutTableCell, pWidth As Double) As Double
+      Dim lLines As Integer = TextMeasure.Wrap(pCell.Text, "Arial", pCell.FontSize, pCell.Bold, Math.Max(10, pWidth - 4)).Count
+      Return Math.Max(1, lLines) * pCell.FontSize * 1.25 + 4
     End Function
 
     ''' <summary>Writes the laid out pages as a PDF document.</summary>
@@ -302,9 +306,16 @@ Namespace Aspose.Internal
             Using lPen As New Pen(Color.Black, 0.5F) : pGraphics.DrawRectangle(lPen, lRect.X, lRect.Y, lRect.Width, lRect.Height) : End Using
           End If
           If lCell.Image IsNot Nothing Then DrawGdi(pGraphics, New LayoutPlaced With {.X = lX + 1, .Y = pItem.Y + 1, .Width = lWidth - 2, .Height = pItem.Height - 2, .Image = lCell.Image})
-          Using lFont As New Font(FontFamily.GenericSansSerif, CSng(Math.Max(1, lCell.FontSize)), If(lCell.Bold, FontStyle.Bold, FontStyle.Regular), GraphicsUnit.Pixel), lFormat As New StringFormat With {.Alignment = lCell.Alignment}
-            pGraphics.DrawString(lCell.Text, lFont, Brushes.Black, New RectangleF(lRect.X + 2, lRect.Y + 2, Math.Max(1, lRect.Width - 4), Math.Max(1, lRect.Height - 2)), lFormat)
+          ' The lines are broken as in the PDF and as the row heights are measured, not by GDI+; they may run on to the right, not below the row.
+          pGraphics.SetClip(New RectangleF(lRect.X, lRect.Y, CSng(pItem.X + pItem.Width) - lRect.X, lRect.Height))
+          Using lFont As New Font(FontFamily.GenericSansSerif, CSng(Math.Max(1, lCell.FontSize)), If(lCell.Bold, FontStyle.Bold, FontStyle.Regular), GraphicsUnit.Pixel), lFormat As New StringFormat(StringFormatFlags.NoWrap Or StringFormatFlags.NoClip) With {.Alignment = lCell.Alignment}
+            Dim lY As Double = pItem.Y + 2
+            For Each lLine As String In TextMeasure.Wrap(lCell.Text, "Arial", lCell.FontSize, lCell.Bold, Math.Max(10, lWidth - 4))
+              pGraphics.DrawString(lLine, lFont, Brushes.Black, New RectangleF(lRect.X + 2, CSng(lY), Math.Max(1, lRect.Width - 4), CSng(lCell.FontSize * 1.25)), lFormat)
+              lY += lCell.FontSize * 1.25
+            Next
           End Using
+          pGraphics.ResetClip()
           lX += lWidth
         Next
       ElseIf pItem.Text IsNot Nothing Then
