@@ -138,6 +138,25 @@ Public Class DocumentTests
   End Sub
 
   <Fact>
+  Public Sub ExcelReportAsPdfGivesAWrappedCellTheRowsOfItsLines()
+    Const lLongValue = "alpha beta gamma delta epsilon zeta eta theta iota kappa lambda"
+    Using lWorkbook As New ClosedXML.Excel.XLWorkbook, lStream As New MemoryStream
+      With lWorkbook.AddWorksheet("Sales")
+        .Column(1).Width = 12
+        .Cell(1, 1).Value = lLongValue
+        .Cell(1, 1).Style.Alignment.WrapText = True
+        .Cell(2, 1).Value = "%%Total%%"
+      End With
+      lWorkbook.SaveAs(lStream)
+      Dim lReport = Filled(New MicrosoftExcelReport, lStream.ToArray(), New MicrosoftExcelReportVisualizationReportElementExclusionSettings)
+      Dim lLines = DocumentLooks.PdfText(Create(lReport, FileType.AdobePdfDocument).Content).Split(ChrW(10)).Select(Function(l) l.Trim()).Where(Function(l) l.Length > 0).ToList()
+      Assert.True(lLines.Count > 3, String.Join("|", lLines))
+      Assert.Equal(lLongValue, String.Join(" ", lLines.Take(lLines.Count - 1)))
+      Assert.Equal("Total 42", lLines.Last())
+    End Using
+  End Sub
+
+  <Fact>
   Public Sub ExcelReportKeepsTheMacrosOfItsTemplate()
     Dim lMacros = Encoding.ASCII.GetBytes("macros of the template")
     Dim lReport = Filled(New MicrosoftExcelReport, DocumentLooks.MacroEnabledExcelTemplate("%%Total%%", lMacros), New MicrosoftExcelReportVisualizationReportElementExclusionSettings)
