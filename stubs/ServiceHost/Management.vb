@@ -1,6 +1,8 @@
-' Stand-in for the part of System.Management (WMI) that the restarter reads: the Win32_Service
+' Stand-in for the parts of System.Management (WMI) that the programs read: the Win32_Service
 ' objects of the query "SELECT * FROM Win32_Service WHERE Name = '...'", with the property
-' PathName, the service's program file (see ServiceHostProcess.vb).
+' PathName, the service's program file (see ServiceHostProcess.vb), for the restarter; and the
+' instances of the class Win32_Process (ProcessId, Name, CommandLine), this machine's processes as
+' /proc lists them, for the server's web browser.
 Imports System.Text.RegularExpressions
 Imports ServiceHost
 
@@ -70,6 +72,38 @@ Namespace System.Management
 
     Private Function GetEnumerator1() As Collections.IEnumerator Implements Collections.IEnumerable.GetEnumerator
       Return _Items.GetEnumerator()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+    End Sub
+  End Class
+
+  ''' <summary>The class Win32_Process: its instances are the processes running now.</summary>
+  Public Class ManagementClass
+    Implements IDisposable
+
+    Public Sub New(path As String)
+      If Not String.Equals(path, "Win32_Process", StringComparison.OrdinalIgnoreCase) Then Throw New ManagementException("Invalid class")
+    End Sub
+
+    ''' <summary>A process whose name or command line can't be read (ended, or a kernel thread) has Nothing there.</summary>
+    Public Function GetInstances() As ManagementObjectCollection
+      Dim lItems As New List(Of ManagementBaseObject)
+      For Each lProcess In Diagnostics.Process.GetProcesses()
+        Dim lName As String = Nothing
+        Dim lCommandLine As String = Nothing
+        Try
+          lName = lProcess.ProcessName
+          lCommandLine = File.ReadAllText("/proc/" & lProcess.Id & "/cmdline").TrimEnd(ChrW(0)).Replace(ChrW(0), " "c)
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is InvalidOperationException
+        End Try
+        lItems.Add(New ManagementObject(New Dictionary(Of String, Object) From {
+          {"ProcessId", CUInt(lProcess.Id)},
+          {"Name", lName},
+          {"CommandLine", If(lCommandLine = String.Empty, Nothing, lCommandLine)}
+        }))
+      Next
+      Return New ManagementObjectCollection(lItems)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
