@@ -1,6 +1,6 @@
 ' Stand-in for the browser, frame, navigation and network members of the embedded Chromium
-' library (see Engine.vb): a browser keeps its size, zoom and settings and hands each load and
-' picture on to one headless Chromium run of its engine.
+' library (see Engine.vb): a browser keeps its size, zoom and settings (images are always loaded)
+' and is one page of its engine's Chromium, which loads, runs the scripts and takes the pictures.
 Imports System.Drawing.Imaging
 Imports DotNetBrowser.Browser
 Imports DotNetBrowser.Browser.Handlers
@@ -12,6 +12,7 @@ Imports DotNetBrowser.Handlers
 Imports DotNetBrowser.Navigation
 Imports DotNetBrowser.Net
 Imports DotNetBrowser.Net.Handlers
+Imports Newtonsoft.Json.Linq
 
 Namespace DotNetBrowser.Geometry
 
@@ -209,7 +210,7 @@ Namespace DotNetBrowser.Navigation
       Browser = pBrowser
     End Sub
 
-    ''' <summary>Loads the page; it is Completed when Chromium rendered a document for it.</summary>
+    ''' <summary>Loads the page; it is Completed once its document has loaded, Failed when it could not be loaded.</summary>
     Public Function LoadUrl(pUrl As String, pTimeout As TimeSpan) As Task(Of NavigationResult)
       Return Task.Run(Function() New NavigationResult With {.LoadResult = If(Browser.Load(pUrl, pTimeout), LoadResult.Completed, LoadResult.Failed)})
     End Function
@@ -228,19 +229,23 @@ Namespace DotNetBrowser.Frames
       Browser = pBrowser
     End Sub
 
-    ''' <summary>The document as Chromium left it after the last load.</summary>
+    ''' <summary>The document as it stands in the page now.</summary>
     Public ReadOnly Property Html As String
       Get
-        Return Browser.Html
+        Return If(CStr(Browser.Evaluate("document.documentElement ? document.documentElement.outerHTML : ''", False)), String.Empty)
       End Get
     End Property
 
+    ''' <summary>Runs the script in the page; a script that throws is written to the log.</summary>
     Public Function ExecuteJavaScript(pScript As String, Optional pUserGesture As Boolean = False) As Task
-      Throw New NotSupportedException("Running JavaScript in a loaded page is not available through the command-line Chromium.")
+      Browser.Evaluate(pScript, pUserGesture)
+      Return Task.FromResult(True)
     End Function
 
+    ''' <summary>The script's value in T; Nothing (the default of T) for undefined, null or a script that throws.</summary>
     Public Function ExecuteJavaScript(Of T)(pScript As String) As Task(Of T)
-      Throw New NotSupportedException("Running JavaScript in a loaded page is not available through the command-line Chromium.")
+      Dim lValue As JToken = Browser.Evaluate(pScript, False)
+      Return Task.FromResult(If(lValue Is Nothing OrElse lValue.Type = JTokenType.Null, Nothing, lValue.ToObject(Of T)()))
     End Function
 
   End Class
@@ -278,8 +283,8 @@ Namespace DotNetBrowser.Browser
     Implements IBrowser
 
     Private ReadOnly Engine As ChromiumEngine
-    Private Url As String = Nothing
-    Private Timeout As TimeSpan = TimeSpan.FromMinutes(1)
+    Private Page As DevToolsPage = Nothing
+    Private Metrics As String = Nothing
 
     Friend Sub New(pEngine As ChromiumEngine)
       Engine = pEngine
@@ -293,56 +298,69 @@ Namespace DotNetBrowser.Browser
     Public ReadOnly Property Navigation As Navigation.Navigation Implements IBrowser.Navigation
     Public ReadOnly Property Zoom As New Zoom.Zoom Implements IBrowser.Zoom
     Public ReadOnly Property MainFrame As Frame Implements IBrowser.MainFrame
-    Friend Property Html As String = String.Empty
 
-    ''' <summary>The switches that give the browser's size, zoom and settings.</summary>
-    Private Function GetSwitches() As List(Of String)
-      Dim lFactor As Double = If(Zoom.Level.Factor > 0, Zoom.Level.Factor, 1)
-      Dim lSwitches As New List(Of String) From {
-        "--window-size=" & CInt(Size.Width / lFactor) & "," & CInt(Size.Height / lFactor),
-        "--force-device-scale-factor=" & lFactor.ToString(Globalization.CultureInfo.InvariantCulture)}
-      If Not Settings.ImagesEnabled OrElse Not Settings.AllowLoadingImagesAutomatically Then lSwitches.Add("--blink-settings=imagesEnabled=false")
-      If Settings.AllowRunningInsecureContent Then lSwitches.Add("--allow-running-insecure-content")
-      Return lSwitches
+    ''' <summary>The page, opened on first use, shown at the browser's size and zoom.</summary>
+    Private Function GetPage() As DevToolsPage
+      SyncLock Me
+        If Page Is Nothing Then Page = Engine.OpenPage()
+        Dim lFactor As Double = If(Zoom.Level.Factor > 0, Zoom.Level.Factor, 1)
+        Dim lMetrics As New JObject From {{"width", CInt(Size.Width / lFactor)}, {"height", CInt(Size.Height / lFactor)}, {"deviceScaleFactor", lFactor}, {"mobile", False}}
+        If lMetrics.ToString() <> Metrics Then
+          Page.Send("Emulation.setDeviceMetricsOverride", lMetrics, TimeSpan.FromMinutes(1))
+          Metrics = lMetrics.ToString()
+        End If
+        Return Page
+      End SyncLock
     End Function
 
+    Friend Function Evaluate(pScript As String, pUserGesture As Boolean) As JToken
+      Dim lError As String = Nothing
+      Dim lValue As JToken = GetPage().Evaluate(pScript, pUserGesture, lError)
+      If lError IsNot Nothing Then Logging.LoggerProvider.Instance.Write("Script error: " & lError)
+      Return lValue
+    End Function
+
+    ''' <summary>
+    ''' Loads the URL with the engine's cookies; False when it could not be loaded (an HTTP error
+    ''' page is loaded). Past the timeout it throws TimeoutException.
+    ''' </summary>
     Friend Function Load(pUrl As String, pTimeout As TimeSpan) As Boolean
       Dim lRequest As New UrlRequest With {.Url = pUrl}
       Dim lNetwork As Network = Engine.Profiles.Default.Network
       If Not lNetwork.SendRequest(lRequest) Then Return False
       Try
-        Dim lSwitches As List(Of String) = GetSwitches()
-        lSwitches.Add("--dump-dom")
-        Html = Engine.Run(pUrl, lSwitches, pTimeout)
+        Dim lDeadline As DateTime = DateTime.UtcNow + pTimeout
+        For Each lCookie In Engine.Profiles.Default.CookieStore.GetAllCookies().Result
+          GetPage().Send("Network.setCookie", New JObject From {{"name", lCookie.Name}, {"value", lCookie.Value}, {If(lCookie.DomainName.Contains("://"), "url", "domain"), lCookie.DomainName}, {"path", lCookie.Path}, {"secure", lCookie.Secure}, {"httpOnly", lCookie.HttpOnly}}, pTimeout)
+        Next
+        If GetPage().Send("Page.navigate", New JObject From {{"url", pUrl}}, pTimeout)("errorText") IsNot Nothing Then Return False
+        Do Until CStr(Evaluate("document.readyState", False)) = "complete"
+          If DateTime.UtcNow > lDeadline Then Throw New TimeoutException("Chromium did not load '" & pUrl & "' within " & pTimeout.ToString() & ".")
+          Threading.Thread.Sleep(50)
+        Loop
+        Return True
       Finally
         lNetwork.EndRequest(lRequest)
       End Try
-      Url = pUrl
-      Timeout = pTimeout
-      Return Html.Trim() <> String.Empty
     End Function
 
-    ''' <summary>A picture of the last loaded page at the browser's size.</summary>
+    ''' <summary>A picture of the page at the browser's size.</summary>
     Public Function TakeImage() As Ui.Bitmap Implements IBrowser.TakeImage
-      If Url Is Nothing Then Throw New InvalidOperationException("No page has been loaded.")
-      Dim lFilePath As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".png")
-      Try
-        Dim lSwitches As List(Of String) = GetSwitches()
-        lSwitches.Add("--screenshot=" & lFilePath)
-        Engine.Run(Url, lSwitches, Timeout)
-        Using lImage As New System.Drawing.Bitmap(lFilePath)
-          Dim lData As BitmapData = lImage.LockBits(New System.Drawing.Rectangle(0, 0, lImage.Width, lImage.Height), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
-          Dim lPixels(lData.Stride * lImage.Height - 1) As Byte
-          Runtime.InteropServices.Marshal.Copy(lData.Scan0, lPixels, 0, lPixels.Length)
-          lImage.UnlockBits(lData)
-          Return New Ui.Bitmap With {.Size = New Size(CUInt(lImage.Width), CUInt(lImage.Height)), .Pixels = lPixels}
-        End Using
-      Finally
-        If File.Exists(lFilePath) Then File.Delete(lFilePath)
-      End Try
+      Dim lPng As Byte() = Convert.FromBase64String(CStr(GetPage().Send("Page.captureScreenshot", New JObject From {{"format", "png"}}, TimeSpan.FromMinutes(1))("data")))
+      Using lImage As New System.Drawing.Bitmap(New MemoryStream(lPng))
+        Dim lData As BitmapData = lImage.LockBits(New System.Drawing.Rectangle(0, 0, lImage.Width, lImage.Height), ImageLockMode.ReadOnly, PixelFormat.Format32bppArgb)
+        Dim lPixels(lData.Stride * lImage.Height - 1) As Byte
+        Runtime.InteropServices.Marshal.Copy(lData.Scan0, lPixels, 0, lPixels.Length)
+        lImage.UnlockBits(lData)
+        Return New Ui.Bitmap With {.Size = New Size(CUInt(lImage.Width), CUInt(lImage.Height)), .Pixels = lPixels}
+      End Using
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+      SyncLock Me
+        If Page IsNot Nothing Then Page.Dispose()
+        Page = Nothing
+      End SyncLock
     End Sub
 
   End Class

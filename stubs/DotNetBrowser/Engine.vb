@@ -1,11 +1,11 @@
 ' Stand-in for the embedded Chromium library that the server's web content extraction calls (not
 ' served). The work is handed on to this machine's Chromium (Debian package chromium, run as
-' "chromium --headless" from the PATH): loading a page reads its DOM with --dump-dom, a picture is
-' taken with --screenshot. Each call is one run of Chromium with the engine's options (user data
-' folder, proxy, accepted language, switches); the licence key is kept and not checked. What a
-' one-shot run cannot do is not done: running JavaScript in a loaded page throws
-' NotSupportedException, the injected-script, authentication, certificate and header handlers are
-' kept but not called, and cookies are kept in the engine's store but not sent.
+' "chromium --headless" from the PATH): an engine starts one Chromium with the engine's options
+' (user data folder, proxy, accepted language, switches) and a remote-debugging port when its
+' first browser needs it, and ends it on Dispose; each browser is a page of it, commanded over the
+' remote-debugging protocol (see DevTools.vb): loading with the engine's cookies, reading the
+' document, running scripts, pictures. The licence key is kept and not checked; the
+' injected-script, authentication, certificate and header handlers are kept but not called.
 Imports DotNetBrowser.Browser
 Imports DotNetBrowser.Cookies
 Imports DotNetBrowser.Net
@@ -99,11 +99,14 @@ Namespace DotNetBrowser.Engine
     Public ReadOnly Property Proxy As New Proxy
   End Class
 
-  ''' <summary>Runs this machine's Chromium once per call with the engine's options.</summary>
+  ''' <summary>Runs this machine's Chromium with the engine's options, once for all its browsers.</summary>
   Friend Class ChromiumEngine
     Implements IEngine
 
     Private ReadOnly Options As EngineOptions
+    Private Chromium As Diagnostics.Process = Nothing
+    Private DataDirectory As String = Nothing
+    Private Port As Integer = 0
 
     Friend Sub New(pOptions As EngineOptions)
       Options = pOptions
@@ -115,15 +118,28 @@ Namespace DotNetBrowser.Engine
       Return New ChromiumBrowser(Me)
     End Function
 
+    ''' <summary>A new page of the engine's Chromium, which is started on the first call.</summary>
+    Friend Function OpenPage() As DevToolsPage
+      SyncLock Me
+        If Chromium Is Nothing Then Start()
+      End SyncLock
+      Return New DevToolsPage(Port)
+    End Function
+
     ''' <summary>
-    ''' Runs Chromium headless on the URL with the given extra switches and returns what it wrote to
-    ''' its output; a run past the timeout is ended and throws TimeoutException.
+    ''' Starts Chromium headless on a blank page with a fresh user data folder and waits until it
+    ''' names its remote-debugging port in the file DevToolsActivePort of that folder.
     ''' </summary>
-    Friend Function Run(pUrl As String, pSwitches As IEnumerable(Of String), pTimeout As TimeSpan) As String
-      ' Chromium refuses to start as root (as under CI) unless its sandbox is off.
-      Dim lSwitches As New List(Of String) From {"--headless", "--no-sandbox", "--hide-scrollbars"}
+    Private Sub Start()
       ' The server passes Windows-style paths; they name the same folders that MONO_IOMAP maps.
-      If Not String.IsNullOrEmpty(Options.UserDataDirectory) Then lSwitches.Add("--user-data-dir=" & Options.UserDataDirectory.Replace("\"c, "/"c))
+      DataDirectory = If(String.IsNullOrEmpty(Options.UserDataDirectory), Path.Combine(Path.GetTempPath(), "chromium_" & Guid.NewGuid().ToString("N")), Options.UserDataDirectory.Replace("\"c, "/"c))
+      Directory.CreateDirectory(DataDirectory)
+      Dim lPortFile As String = Path.Combine(DataDirectory, "DevToolsActivePort")
+      File.Delete(lPortFile)
+      ' Chromium refuses to start as root (as under CI) unless its sandbox is off; the network may
+      ' be closed, so it fetches nothing of its own.
+      Dim lSwitches As New List(Of String) From {"--headless", "--no-sandbox", "--hide-scrollbars", "--disable-background-networking", "--disable-component-update", "--disable-sync", "--no-first-run",
+        "--remote-debugging-port=0", "--user-data-dir=" & DataDirectory}
       If Options.GpuDisabled Then lSwitches.Add("--disable-gpu")
       If Options.WebSecurityDisabled Then lSwitches.Add("--disable-web-security")
       With Profiles.Default
@@ -134,26 +150,33 @@ Namespace DotNetBrowser.Engine
         End If
       End With
       lSwitches.AddRange(Options.ChromiumSwitches)
-      lSwitches.AddRange(pSwitches)
-      lSwitches.Add(pUrl)
+      lSwitches.Add("about:blank")
 
       Dim lStartInfo As New Diagnostics.ProcessStartInfo("chromium", String.Join(" ", lSwitches.Select(Function(s) """" & s.Replace("""", "\""") & """"))) With {
         .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .CreateNoWindow = True}
       Logging.LoggerProvider.Instance.Write("chromium " & lStartInfo.Arguments)
-      Using lProcess As Diagnostics.Process = Diagnostics.Process.Start(lStartInfo)
-        Dim lOutput As Task(Of String) = lProcess.StandardOutput.ReadToEndAsync()
-        Dim lError As Task(Of String) = lProcess.StandardError.ReadToEndAsync()
-        If Not lProcess.WaitForExit(CInt(Math.Min(pTimeout.TotalMilliseconds, Integer.MaxValue))) Then
-          lProcess.Kill()
-          Throw New TimeoutException("Chromium did not finish '" & pUrl & "' within " & pTimeout.ToString() & ".")
-        End If
-        lProcess.WaitForExit()
-        Logging.LoggerProvider.Instance.Write(lError.Result)
-        Return lOutput.Result
-      End Using
-    End Function
+      Chromium = Diagnostics.Process.Start(lStartInfo)
+      AddHandler Chromium.OutputDataReceived, Sub(pSender, pArguments) Logging.LoggerProvider.Instance.Write(pArguments.Data)
+      AddHandler Chromium.ErrorDataReceived, Sub(pSender, pArguments) Logging.LoggerProvider.Instance.Write(pArguments.Data)
+      Chromium.BeginOutputReadLine()
+      Chromium.BeginErrorReadLine()
+      Dim lDeadline As DateTime = DateTime.UtcNow.AddSeconds(30)
+      Do Until File.Exists(lPortFile) AndAlso Integer.TryParse(File.ReadAllLines(lPortFile).FirstOrDefault(), Port) AndAlso Port > 0
+        If Chromium.HasExited OrElse DateTime.UtcNow > lDeadline Then Throw New InvalidOperationException("Chromium did not open its remote-debugging port.")
+        Threading.Thread.Sleep(50)
+      Loop
+    End Sub
 
+    ''' <summary>Ends Chromium with all its pages; a user data folder of its own is deleted.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+      SyncLock Me
+        If Chromium Is Nothing Then Return
+        If Not Chromium.HasExited Then Chromium.Kill()
+        Chromium.WaitForExit(10000)
+        Chromium.Dispose()
+        Chromium = Nothing
+        If String.IsNullOrEmpty(Options.UserDataDirectory) Then Directory.Delete(DataDirectory, True)
+      End SyncLock
     End Sub
 
   End Class
