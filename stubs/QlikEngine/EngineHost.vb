@@ -9,11 +9,15 @@
 '                                                     X-Qlik-Session cookie, or 401
 '   GET  [/virtualproxy]/qps/csrftoken                the qlik-csrf-token header
 '   GET  .../sense-themes-default/<id>/theme.json and .../extensions/<id>/theme.json   app themes
+'   GET  [/virtualproxy]/single/?appid=<appId>&obj=<id>[&identity=<id>]   the object drawn as a
+'                                                     plain page (see SingleObjectPage), 404 for
+'                                                     an unknown app or object
 ' Mono's HttpListener has no web sockets (AcceptWebSocketAsync is not implemented), so HTTP and
 ' the web socket handshake and frames (RFC 6455) are served here over a TcpListener.
-' With users set, web sockets without a valid session cookie or Bearer token are refused (401).
+' With users set, web sockets and pages without a valid session cookie or Bearer token are refused
+' (401). A page with the identity of an open web socket shows the object in that socket's session.
 ' Not served: TLS (https/wss, which the SaaS connector always uses), the SaaS REST API, and the
-' rendered sheets and charts of the client (/sense/app/..., /single/...).
+' rendered sheets of the client (/sense/app/..., /single/?...&sheet=...).
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Security.Cryptography
@@ -54,6 +58,7 @@ Namespace QlikEngine.StandIn
 
     Private ReadOnly Listeners As New List(Of TcpListener)
     Private ReadOnly Tickets As New HashSet(Of String)
+    Private ReadOnly SessionsByIdentity As New Dictionary(Of String, EngineSession)
     Private ReadOnly CsrfToken As String = Guid.NewGuid.ToString("N")
     Private Stopped As Boolean
 
@@ -121,6 +126,8 @@ Namespace QlikEngine.StandIn
             Answer(lStream, 200, "application/json", "{}", "qlik-csrf-token: " & CsrfToken)
           ElseIf lRequest.Path.EndsWith("/theme.json") Then
             ServeTheme(lStream, lRequest.Path)
+          ElseIf lRequest.Path.EndsWith("/single/") Then
+            ServeSingleObject(lStream, lRequest)
           Else
             Answer(lStream, 404, "text/plain", "Not found")
           End If
@@ -253,19 +260,65 @@ Namespace QlikEngine.StandIn
       Dim lHandshake As Byte() = Encoding.ASCII.GetBytes("HTTP/1.1 101 Switching Protocols" & vbCrLf & "Upgrade: websocket" & vbCrLf & "Connection: Upgrade" & vbCrLf & "Sec-WebSocket-Accept: " & lAccept & vbCrLf & vbCrLf)
       pStream.Write(lHandshake, 0, lHandshake.Length)
       Dim lSession As New EngineSession(Me)
+      Dim lIdentityAt As Integer = pRequest.Path.IndexOf("/identity/")
+      Dim lIdentity As String = If(lIdentityAt < 0, Nothing, pRequest.Path.Substring(lIdentityAt + "/identity/".Length))
+      SyncLock SessionsByIdentity
+        If lIdentity IsNot Nothing Then SessionsByIdentity(lIdentity) = lSession
+      End SyncLock
       SendFrame(pStream, 1, Encoding.UTF8.GetBytes("{""jsonrpc"":""2.0"",""method"":""OnConnected"",""params"":{""qSessionState"":""SESSION_CREATED""}}"))
-      Do
-        Dim lMessage As String = ReceiveMessage(pStream)
-        If lMessage Is Nothing Then Exit Do
-        Write("  <- " & If(lMessage.Length > 300, lMessage.Substring(0, 300) & "...", lMessage))
-        Dim lReply As String
-        Try
-          lReply = lSession.HandleMessage(lMessage)
-        Catch ex As Exception
-          lReply = New JObject From {{"jsonrpc", "2.0"}, {"id", Nothing}, {"error", New JObject From {{"code", -32700}, {"parameter", ""}, {"message", ex.Message}}}}.ToString(Newtonsoft.Json.Formatting.None)
-        End Try
-        If lReply IsNot Nothing Then SendFrame(pStream, 1, Encoding.UTF8.GetBytes(lReply))
-      Loop
+      Try
+        Do
+          Dim lMessage As String = ReceiveMessage(pStream)
+          If lMessage Is Nothing Then Exit Do
+          Write("  <- " & If(lMessage.Length > 300, lMessage.Substring(0, 300) & "...", lMessage))
+          Dim lReply As String
+          Try
+            SyncLock lSession
+              lReply = lSession.HandleMessage(lMessage)
+            End SyncLock
+          Catch ex As Exception
+            lReply = New JObject From {{"jsonrpc", "2.0"}, {"id", Nothing}, {"error", New JObject From {{"code", -32700}, {"parameter", ""}, {"message", ex.Message}}}}.ToString(Newtonsoft.Json.Formatting.None)
+          End Try
+          If lReply IsNot Nothing Then SendFrame(pStream, 1, Encoding.UTF8.GetBytes(lReply))
+        Loop
+      Finally
+        SyncLock SessionsByIdentity
+          If lIdentity IsNot Nothing AndAlso SessionsByIdentity.ContainsKey(lIdentity) AndAlso SessionsByIdentity(lIdentity) Is lSession Then SessionsByIdentity.Remove(lIdentity)
+        End SyncLock
+      End Try
+    End Sub
+
+    ''' <summary>The single-object page, drawn in the session of its identity or in a new session of the app.</summary>
+    Private Sub ServeSingleObject(pStream As Stream, pRequest As Request)
+      If Users.Count > 0 AndAlso Not HasSession(pRequest) Then
+        Answer(pStream, 401, "text/plain", "Unauthorized")
+        Return
+      End If
+      Dim lQuery As New Dictionary(Of String, String)
+      For Each lPair In pRequest.Query.TrimStart("?"c).Split("&"c)
+        Dim lParts As String() = lPair.Split({"="c}, 2)
+        If lParts.Length = 2 Then lQuery(lParts(0)) = Uri.UnescapeDataString(lParts(1).Replace("+", " "))
+      Next
+      Dim lApp As EngineApp = Apps.FirstOrDefault(Function(a) lQuery.ContainsKey("appid") AndAlso a.Id = lQuery("appid"))
+      Dim lSession As EngineSession = Nothing
+      SyncLock SessionsByIdentity
+        If lQuery.ContainsKey("identity") Then SessionsByIdentity.TryGetValue(lQuery("identity"), lSession)
+      End SyncLock
+      Dim lPage As String = Nothing
+      If lApp IsNot Nothing AndAlso lQuery.ContainsKey("obj") Then
+        If lSession Is Nothing OrElse lSession.App IsNot lApp Then
+          lSession = New EngineSession(Me)
+          lSession.HandleMessage(New JObject From {{"jsonrpc", "2.0"}, {"id", 1}, {"handle", -1}, {"method", "OpenDoc"}, {"params", New JObject From {{"qDocName", lApp.Id}}}}.ToString)
+        End If
+        SyncLock lSession
+          lPage = SingleObjectPage.Render(lSession, lQuery("obj"))
+        End SyncLock
+      End If
+      If lPage Is Nothing Then
+        Answer(pStream, 404, "text/plain", "Not found")
+      Else
+        Answer(pStream, 200, "text/html; charset=utf-8", lPage)
+      End If
     End Sub
 
     Private Shared Sub SendFrame(pStream As Stream, pOpcode As Integer, pPayload As Byte())

@@ -277,6 +277,19 @@ Namespace QlikEngine.StandIn
       Return lEffective
     End Function
 
+    ''' <summary>The layout of an object for the single-object page: its hypercube, if any, read straight with every row.</summary>
+    Friend Function GetPageLayout(pId As String) As JObject
+      If GetObjectProperties(pId) Is Nothing Then Return Nothing
+      Dim lProperties As JObject = CType(GetEffectiveProperties(pId).DeepClone, JObject)
+      Dim lCube As JObject = TryCast(lProperties("qHyperCubeDef"), JObject)
+      If lCube IsNot Nothing Then
+        lCube("qMode") = "S"
+        lCube("qInterColumnSortOrder") = New JArray(If(lCube("qInterColumnSortOrder"), New JArray).Where(Function(c) CInt(c) >= 0))
+        lCube("qInitialDataFetch") = New JArray(New JObject From {{"qTop", 0}, {"qLeft", 0}, {"qWidth", 100}, {"qHeight", 10000}})
+      End If
+      Return CType(ComputeLayout(lProperties, pId, String.Empty), JObject)
+    End Function
+
     Private Function ChildIds(pProperties As JObject) As List(Of String)
       Dim lIds As New List(Of String)
       For Each lCell As JToken In If(TryCast(pProperties("cells"), JArray), New JArray)
