@@ -127,6 +127,33 @@ Public Class ConnectorTests
   End Sub
 
   <Fact>
+  Public Sub QlikSensePictureAndTextInATaskComeFromTheObjectsPageInTheBrowser()
+    Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")})
+      lEngine.Start()
+      Dim lDatasource = Persisted(New QlikSenseDesktopAppDatasource With {.AppId = "Sales.qvf"})
+      Dim lPicture As New ImageReport With {.Name = "Picture", .DatasourceObject = New DatasourceObjectReference(lDatasource, "mo-products"), .Width = 400, .Height = 200}
+      Dim lText As New XmlReport With {.Name = "Text"}
+      lText.Templates.Add(DocumentsFixture.Template("<Report>%%Note%%</Report>"))
+      lText.Elements.Add(New ExpressionReportElement With {.Code = "Note", .Content = Expression.FromCode("QuabeTor.Server.Compilers.ExpressionCompilerCodeProvider.GetQlikSenseTextImageContent(""" & lDatasource.Name & """, ""txt-note"")"), .ExclusionSettings = New XmlReportVisualizationReportElementExclusionSettings})
+      Dim lActions = {DocumentsFixture.CreateDocument("Picture", lPicture, QuabeTor.Server.Io.FileType.PngImage), DocumentsFixture.CreateDocument("Text", lText, QuabeTor.Server.Io.FileType.XmlFile)}
+      lPicture.Workspace = lDatasource.Workspace
+      lText.Workspace = lDatasource.Workspace
+      Dim lContext = DocumentsFixture.RunIn(lDatasource.Workspace, {lDatasource}, lActions)
+      ' The bars of "Sales by product" (Apples 5800.5, Pears 2140, Plums 1660.25) as the page draws them: 200 pixels for the largest.
+      Using lImage As New Drawing.Bitmap(New MemoryStream(lContext.GetReportDocument("Picture").Content))
+        Dim lBarWidths As New List(Of Integer)
+        For lY = 0 To lImage.Height - 1
+          Dim lRow = lY
+          Dim lWidth = Enumerable.Range(0, lImage.Width).Count(Function(x) lImage.GetPixel(x, lRow).ToArgb() = Drawing.Color.FromArgb(&H44, &H77, &HAA).ToArgb())
+          If lWidth > 0 AndAlso Not lBarWidths.Contains(lWidth) Then lBarWidths.Add(lWidth)
+        Next
+        Assert.Equal({200, 74, 57}, lBarWidths.ToArray())
+      End Using
+      Assert.Contains("<Report>Sales of all regions: 9600.75</Report>", System.Text.Encoding.UTF8.GetString(lContext.GetReportDocument("Text").Content))
+    End Using
+  End Sub
+
+  <Fact>
   Public Sub QlikViewTableComesFromTheDocument()
     Dim lDatasource = Persisted(New QlikViewLocalDocumentDatasource With {.QvwPath = "C:" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sample.qvw").Replace("/", "\")})
     Using lConnector = lDatasource.CreateConnector(Nothing)

@@ -29,12 +29,24 @@ Public Class DocumentsFixture
 
   ''' <summary>Runs the actions as one task and returns its context (documents, file collections, log).</summary>
   Friend Shared Function Run(ParamArray pActions As Action()) As TaskExecutionContext
-    Dim lTask = Task.Create(Workspace)
+    Return RunIn(Workspace, {}, pActions)
+  End Function
+
+  ''' <summary>
+  ''' Runs the actions as one task of the workspace, with the connectors of the datasources in its
+  ''' context as the context creates them once its licence check has let them through.
+  ''' </summary>
+  Friend Shared Function RunIn(pWorkspace As Workspace, pDatasources As Datasource(), ParamArray pActions As Action()) As TaskExecutionContext
+    Dim lTask = Task.Create(pWorkspace)
     lTask.Name = "Test task"
     lTask.Actions.AddRange(pActions)
     Dim lContext As New TaskExecutionContext(lTask, New EvaluatedParameterValue() {})
     TaskExecutionContext.Current = lContext
     Try
+      Dim lConnectors = CType(GetType(TaskExecutionContext).GetProperty("DatasourceConnectorsByName", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(lContext), Dictionary(Of String, Stack(Of QuabeTor.Server.Connectors.DatasourceConnector)))
+      For Each lDatasource In pDatasources
+        lConnectors(lDatasource.Name) = New Stack(Of QuabeTor.Server.Connectors.DatasourceConnector)({lDatasource.CreateConnector(Nothing)})
+      Next
       lTask.Execute(New EvaluatedParameterValue() {})
     Finally
       TaskExecutionContext.Current = Nothing
