@@ -13,11 +13,6 @@ Public Class ConnectorRuntimeFixture
 
   Public Sub New()
     Dim lRuntime As New RuntimeFixture()
-    ' The account the server runs under, which setup stores; the Qlik Sense connectors' web
-    ' browser runs with it.
-    Dim lConfiguration = ServerConfiguration.Read()
-    lConfiguration.Credentials = New Credentials With {.Type = Credentials.CredentialsType.Windows, .Username = Environment.UserName}
-    Assert.True(RuntimeContext.Repository.PersistEntity(lConfiguration).Success)
   End Sub
 
   Public Sub Dispose() Implements IDisposable.Dispose

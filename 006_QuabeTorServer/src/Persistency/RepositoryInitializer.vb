@@ -72,8 +72,9 @@ Namespace Persistency
 
     ''' <summary>
     ''' Persists each singleton and root entity the start reads that the repository lacks: the
-    ''' server, instance and licence configurations, the languages English and German, a workspace
-    ''' and an administrator. The administrator's generated password is written once to
+    ''' server configuration (its service account is the account the server runs as, which setup
+    ''' stores on Windows), the instance and licence configurations, the languages English and
+    ''' German, a workspace and an administrator. The administrator's generated password is written once to
     ''' Data\AdministratorPassword.txt.
     ''' </summary>
     Friend Shared Sub EnsureRootEntities(pRepository As Repository)
@@ -81,7 +82,8 @@ Namespace Persistency
         Dim lServerConfiguration As New ServerConfiguration With {
           .EnableHttp = True,
           .FullyQualifiedDomainName = System.Net.Dns.GetHostName(),
-          .DefaultUrlFolder = "Management"
+          .DefaultUrlFolder = "Management",
+          .Credentials = New Credentials With {.Type = Credentials.CredentialsType.Windows, .Username = My.Computer.Name & "\" & Environment.UserName}
         }
         lServerConfiguration.ServiceEndpoints.Add(New ServiceEndpoint With {.UrlFolder = "Management", .ServiceTypeName = "ManagementService", .AuthenticationMethod = Http.HttpAuthenticationMethod.Custom})
         lServerConfiguration.ServiceEndpoints.Add(New ServiceEndpoint With {.UrlFolder = "Hub", .ServiceTypeName = "HubService", .AuthenticationMethod = Http.HttpAuthenticationMethod.Custom})
