@@ -24,6 +24,12 @@ Partial Public Class PagesTests
       Dim lReport = lConnector.GetReport(New Guid(CStr(lLaunch.Attribute("ReportId"))))
       Assert.IsType(Of QuabeTor.Interop.HtmlReportStructure)(lReport)
       Assert.Equal("Monthly", lReport.Name)
+
+      ' The service answers the token's requests.
+      Assert.IsType(Of QuabeTor.Interop.SuccessStructure)(WebServer.Answer(Of Object)(Net.Http.HttpMethod.Post, "Designer/?RequestType=IsAlive", "QuabeTorServiceToken", CStr(lLaunch.Attribute("ServiceToken"))))
+      Assert.False(lConnector.HasValidLicense())
+      Assert.Empty(lConnector.GetGlobalModules())
+      Assert.Contains("'WorkspaceId' needs to be supplied", WebServer.Answer(Of QuabeTor.Interop.ExceptionStructure)(Net.Http.HttpMethod.Post, "Designer/?RequestType=GetConnections", "QuabeTorServiceToken", CStr(lLaunch.Attribute("ServiceToken"))).Message)
     End Using
   End Sub
 

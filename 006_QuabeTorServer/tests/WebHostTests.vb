@@ -151,13 +151,13 @@ Public Class WebHostTests
   End Sub
 
   <Fact>
-  Public Sub TheDesignerServiceAnswersItsRequestsAndReportsNoValidLicence()
-    Assert.IsType(Of SuccessStructure)(WebServer.Answer(Of Object)(HttpMethod.Post, "Designer/?RequestType=IsAlive"))
-    Assert.False(WebServer.Answer(Of BooleanStructure)(HttpMethod.Post, "Designer/?RequestType=HasValidLicense").Value)
-
-    Dim lWorkspace = WebServer.Answer(Of InteropStructureCollection(Of WorkspaceStructure))(HttpMethod.Get, "Api/?Method=GetWorkspaces", "QuabeTorAccessKey", WebServer.AccessKey).Single()
-    Assert.Empty(WebServer.Answer(Of InteropStructureCollection(Of GlobalModuleStructure))(HttpMethod.Post, "Designer/?RequestType=GetGlobalModules&WorkspaceId=" & lWorkspace.Id.ToString()))
-    Assert.Contains("'WorkspaceId' needs to be supplied", WebServer.Answer(Of ExceptionStructure)(HttpMethod.Post, "Designer/?RequestType=GetConnections").Message)
+  Public Sub TheDesignerServiceRefusesARequestWithoutAServiceTokenItKnows()
+    ' Without Windows sign-in only a token that a report's page handed out lets a request in.
+    For Each lHeaders In New String()() {New String() {}, New String() {"QuabeTorServiceToken", "unknown"}}
+      Using lResponse = WebServer.Send(HttpMethod.Post, "Designer/?RequestType=IsAlive", lHeaders)
+        Assert.Equal(Net.HttpStatusCode.Unauthorized, lResponse.StatusCode)
+      End Using
+    Next
   End Sub
 
   <Fact>

@@ -221,9 +221,9 @@ Public Class HttpServerController
                         Dim vToken As Services.ServiceToken = vConfiguration.Service.GetServiceToken(Me.Request.Headers.GetValues("QuabeTorServiceToken").First)
                         If vToken IsNot Nothing Then vUser = vToken.User
                     End If
-                    ' Windows sign-in is not to be had under every host: without it (or a token) the
-                    ' designer's requests come in anonymously, as the designer service allows.
-                    If vUser Is Nothing AndAlso vConfiguration.AuthenticationMethod = HttpAuthenticationMethod.ServiceToken Then Return CreateFinalUnauthorizedResponse()
+                    ' Windows sign-in is not to be had under every host: without it, a token the service knows
+                    ' stands in for it; a request with neither is refused as the endpoint's sign-in would.
+                    If vUser Is Nothing Then Return CreateFinalUnauthorizedResponse()
 
                 Case HttpAuthenticationMethod.Custom, HttpAuthenticationMethod.CustomSaasEditionAdmin, HttpAuthenticationMethod.CustomWithLoginPage
                     If TypeOf vIdentity Is HttpListenerBasicIdentity Then
