@@ -155,7 +155,7 @@ Public Class PagesTests
       lPage.Click("Create")
       Dim lAnswer = lPage.Click("Save", New Dictionary(Of String, String) From {{lPage.FindFirstWindowTextInput(), ""}})
       Assert.Contains("Entity validation failed", lAnswer)
-      Assert.Contains("Property Cannot Be Empty", lAnswer)
+      Assert.Contains("Name Cannot Be Empty", lAnswer)
     End Using
   End Sub
 
