@@ -256,7 +256,7 @@ Friend MustInherit Class Page
               My.Resources.BaseResources.Ui_Page_css,
               My.Resources.BaseResources.Ui_Paginator_css,
               My.Resources.BaseResources.Ui_Sheet_css,
-              My.Resources.BaseResources.Ui_Symbol_css,
+              My.Resources.BaseResources.Ui_Symbol_css.Replace("/*Ui_Symbol_Solid_woff2*/", Convert.ToBase64String(Runtime.RuntimeContext.GetResource(Of Byte())("Ui_Symbol_Solid_woff2"))).Replace("/*Ui_Symbol_Brands_woff2*/", Convert.ToBase64String(Runtime.RuntimeContext.GetResource(Of Byte())("Ui_Symbol_Brands_woff2"))),
               My.Resources.BaseResources.Ui_Table_css,
               My.Resources.BaseResources.Ui_TextInput_css,
               My.Resources.BaseResources.Ui_TextLiteral_css,
