@@ -67,19 +67,26 @@ Public Class PagesTests
       _SessionId = Regex.Match(Html, "var SessionId = ""(\w+)""").Groups(1).Value
     End Sub
 
-    ''' <summary>Finds the clickable element by its caption or tooltip: its id, sender and view state context.</summary>
-    Friend Function FindButton(pText As String) As Match
+    ''' <summary>Finds the clickable element by its caption or tooltip (the first after pAfter): its id, sender and view state context.</summary>
+    Friend Function FindButton(pText As String, Optional pAfter As String = Nothing) As Match
       Dim lText = Regex.Escape(WebUtility.HtmlEncode(pText).Replace("'", "&#39;"))
-      Dim lMatch = Regex.Match(Html, "Tooltip_Show\(this, &#39;" & lText & "&#39;\)""[^>]*RequestEventHandling\(&#39;([0-9a-f-]{36})&#39;, &#39;Clicked&#39;,&#39;(\w*)&#39;,&#39;&#39;,&#39;([0-9a-f-]*)&#39;")
+      Dim lHtml = If(pAfter Is Nothing, Html, Html.Substring(Html.IndexOf(pAfter)))
+      Dim lMatch = Regex.Match(lHtml, "Tooltip_Show\(this, &#39;" & lText & "&#39;\)""[^>]*RequestEventHandling\(&#39;([0-9a-f-]{36})&#39;, &#39;Clicked&#39;,&#39;([\w-]*)&#39;,&#39;&#39;,&#39;([0-9a-f-]*)&#39;")
       If lMatch.Success Then Return lMatch
-      lMatch = Regex.Match(Html, "RequestEventHandling\(&#39;([0-9a-f-]{36})&#39;, &#39;Clicked&#39;,&#39;(\w*)&#39;,&#39;&#39;,&#39;([0-9a-f-]*)&#39;,true\);""><div[^>]*>[^<]*</div>(?:<div[^>]*></div>)?<div[^>]*>" & lText & "</div>")
+      lMatch = Regex.Match(lHtml, "RequestEventHandling\(&#39;([0-9a-f-]{36})&#39;, &#39;Clicked&#39;,&#39;([\w-]*)&#39;,&#39;&#39;,&#39;([0-9a-f-]*)&#39;,true\);""><div[^>]*>[^<]*</div>(?:<div[^>]*></div>)?<div[^>]*>" & lText & "</div>")
       Assert.True(lMatch.Success, "No button '" & pText & "' on the page.")
       Return lMatch
     End Function
 
     ''' <summary>Clicks a button, sending the given input values as the view state, and applies the answer.</summary>
-    Friend Function Click(pText As String, Optional pInputValues As Dictionary(Of String, String) = Nothing) As String
-      Return Send(FindButton(pText), "Clicked", pInputValues)
+    Friend Function Click(pText As String, Optional pInputValues As Dictionary(Of String, String) = Nothing, Optional pAfter As String = Nothing) As String
+      Return Send(FindButton(pText, pAfter), "Clicked", pInputValues)
+    End Function
+
+    ''' <summary>Clicks the table row that shows the text (an item of a browser window).</summary>
+    Friend Function ClickRow(pText As String) As String
+      Dim lRow = Html.LastIndexOf("&#39;RowClicked&#39;", Html.IndexOf(">" & WebUtility.HtmlEncode(pText) & "<"))
+      Return Send(Regex.Match(Html.Substring(lRow - 100), "RequestEventHandling\(&#39;([0-9a-f-]{36})&#39;, &#39;RowClicked&#39;,&#39;([\w-]*)&#39;,&#39;&#39;,&#39;([0-9a-f-]*)&#39;"), "RowClicked", Nothing)
     End Function
 
     ''' <summary>Clicks the cell of a tile grid whose key is pSender.</summary>
@@ -110,6 +117,11 @@ Public Class PagesTests
         Html = String.Join("", lDocument.Root.Elements("ClientInstruction").Where(Function(e) CStr(e.Attribute("Type")) = "SetComponentContent").Select(Function(e) CStr(e.Attribute("ContentHtmlCode")))) & Html
         Return lAnswer
       End Using
+    End Function
+
+    ''' <summary>The id of the first input or drop-down after pAfter.</summary>
+    Friend Function FindInput(pAfter As String) As String
+      Return Regex.Match(Html.Substring(Html.IndexOf(pAfter)), "<(?:input|select) id='([0-9a-f-]{36})'").Groups(1).Value
     End Function
 
     ''' <summary>The id of the first text input in the window on top.</summary>
