@@ -206,7 +206,7 @@ Public Class SaasWebHostTests
   Public Sub HeartbeatAndMetricsAnswer()
     Using lResponse = WebServer.Send(HttpMethod.Get, "Heartbeat-do-not-delete/")
       Assert.Equal(Net.HttpStatusCode.OK, lResponse.StatusCode)
-      Assert.StartsWith("3.6.9.100", lResponse.Headers.GetValues("mad-version").Single())
+      Assert.Equal("3.6.9", lResponse.Headers.GetValues("mad-version").Single())
       Assert.Contains("State: Running", lResponse.Content.ReadAsStringAsync().Result)
     End Using
 
