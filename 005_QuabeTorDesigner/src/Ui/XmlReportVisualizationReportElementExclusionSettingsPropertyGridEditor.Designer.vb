@@ -1,4 +1,5 @@
 Namespace Ui
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class XmlReportVisualizationReportElementExclusionSettingsPropertyGridEditor
     Inherits StackedPropertyGridEditor
 
