@@ -1,4 +1,6 @@
+Imports System.Drawing
 Imports System.Reflection
+Imports System.Text
 Imports QuabeTor.Designer.Connectors
 Imports QuabeTor.Designer.Data
 Imports QuabeTor.Designer.Runtime
@@ -15,20 +17,21 @@ Public Class ReportSessionTests
     Implements IDisposable
 
     Private ReadOnly Server As New DesignerServiceListener()
-    Private ReadOnly Host As New BaseForm()
-    Private ReadOnly Explorer As New ContentExplorer()
-    Private ReadOnly Editors As New ContentEditorHost()
+    Private ReadOnly Host As New BaseForm() With {.StartPosition = System.Windows.Forms.FormStartPosition.Manual, .Bounds = New Rectangle(0, 0, 1000, 700)}
+    Private Explorer As ContentExplorer
+    Private Editors As ContentEditorHost
 
     Public Sub New()
         Dim lReport As New HtmlReportStructure With {.Name = "Sales"}
         Dim lGroup As New ReportElementGroupStructure With {.Name = "Group"}
         lReport.Elements.Add(New ExpressionReportElementStructure With {.Code = "Total", .Name = "Total"})
+        lReport.Elements.Add(New ImageReportElementStructure With {.Code = "Logo", .Name = "Logo"})
+        lReport.Templates.Add(New ReportTemplateStructure With {.Name = "Page", .Content = Encoding.UTF8.GetBytes("<html><body><p>Sales: </p></body></html>")})
         lGroup.Elements.Add(New ExpressionReportElementStructure With {.Code = "Inner", .Name = "Inner"})
         lReport.ElementGroups.Add(lGroup)
         lReport.Parameters.Add(New ParameterStructure With {.Name = "Year"})
         lReport.Modules.Add(New LocalModuleStructure With {.Name = "Helpers"})
 
-        Me.Server.Answer("GetReport", Function(pBody) lReport)
         Me.Server.Answer("GetConnections", Function(pBody) New InteropStructureCollection(Of ConnectionStructure))
         Dim lDatasources As New InteropStructureCollection(Of DatasourceStructure)
         lDatasources.Add(New QlikViewLocalDocumentDatasourceStructure With {.Name = "Legacy document"})
@@ -40,10 +43,21 @@ Public Class ReportSessionTests
         Me.Server.Answer("GetGlobalVariables", Function(pBody) New InteropStructureCollection(Of GlobalVariableStructure))
         Me.Server.Answer("GetValueTables", Function(pBody) New InteropStructureCollection(Of ValueTableStructure))
 
-        RuntimeContext.ReportId = lReport.Id
+        Me.Open(lReport)
+    End Sub
+
+    ''' <summary>
+    ''' Opens the report from the service as the designer's start does, in a new content tree beside
+    ''' a new editor host.
+    ''' </summary>
+    Private Sub Open(ByVal pReport As ReportStructure)
+        Me.Server.Answer("GetReport", Function(pBody) pReport)
+        RuntimeContext.ReportId = pReport.Id
         RuntimeContext.ServerConnector = New ServerConnector(Me.Server.Url, "service token")
         DataContext.Initialize()
 
+        Me.Explorer = New ContentExplorer() With {.Bounds = New Rectangle(0, 0, 350, 650)}
+        Me.Editors = New ContentEditorHost() With {.Bounds = New Rectangle(350, 0, 600, 650)}
         Me.Host.Controls.Add(Me.Explorer)
         Me.Host.Controls.Add(Me.Editors)
         Me.Explorer.Initialize(Me.Editors)
@@ -77,6 +91,24 @@ Public Class ReportSessionTests
         Assert.NotNull(lHandlers)
         lHandlers.DynamicInvoke(pArguments)
         Return pArguments
+    End Function
+
+    ''' <summary>
+    ''' Drags the node with the pointer onto a point of the target control, the form shown and the
+    ''' node scrolled into the middle of the tree.
+    ''' </summary>
+    Private Sub DragNode(ByVal pNode As TreeNode, ByVal pTarget As System.Windows.Forms.Control, ByVal pTargetPoint As Func(Of Point))
+        Me.Host.Show()
+        Me.Tree.ExpandToNode(pNode)
+        Me.Tree.ContentCvs.Refresh()
+        Me.Tree.ContentCvs.Focus()
+        Me.Tree.AutoScrollPosition = New Point(0, pNode.CachedSelectionRectangle.Y - Me.Tree.ClientSize.Height \ 2)
+        System.Windows.Forms.Application.DoEvents()
+        PointerDrag.Drag(Me.Tree.ContentCvs, Me.PointOf(pNode), pTarget, pTargetPoint())
+    End Sub
+
+    Private Function PointOf(ByVal pNode As TreeNode) As Point
+        Return New Point(pNode.CachedSelectionRectangle.X + 5, pNode.CachedSelectionRectangle.Y + pNode.CachedSelectionRectangle.Height \ 2)
     End Function
 
     Private Function AllowsDrag(ByVal pNode As TreeNode) As Boolean
@@ -126,7 +158,7 @@ Public Class ReportSessionTests
         Dim lVersion As Guid = Guid.NewGuid()
         Me.Server.Answer("Persist", Function(pBody) New GuidStructure With {.Value = lVersion})
 
-        Me.RaiseTreeEvent("NodeDropped", Me.NodeOf(Me.Element("Total")), Me.NodeOf(lGroup))
+        Me.DragNode(Me.NodeOf(Me.Element("Total")), Me.Tree.ContentCvs, Function() Me.PointOf(Me.NodeOf(lGroup)))
 
         Assert.DoesNotContain(Me.Element("Total"), DataContext.TemplateBasedReport.Elements)
         Assert.Contains(Me.Element("Total"), lGroup.Elements)
@@ -135,9 +167,44 @@ Public Class ReportSessionTests
         RuntimeContext.ServerConnector.Persist(DataContext.Report)
 
         Dim lSaved As HtmlReportStructure = InteropContext.DeserializeStructure(Of HtmlReportStructure)(Me.Server.PostedBodies("Persist"))
-        Assert.Empty(lSaved.Elements)
+        Assert.Equal({"Logo"}, lSaved.Elements.Select(Function(q) q.Code))
         Assert.Equal({"Inner", "Total"}, lSaved.ElementGroups.Single().Elements.Select(Function(q) q.Code).OrderBy(Function(q) q))
         Assert.Equal(lVersion, DataContext.Report.Version)
+    End Sub
+
+    <Fact>
+    Public Sub DraggingElementsIntoTheHtmlBodyEditor_InsertsTheirPlaceholderTextAndImageHtmlAtTheCaret()
+        Me.RaiseTreeEvent("NodeDoubleClicked", Me.NodeOf(DataContext.TemplateBasedReport.Templates.Single()))
+        Dim lEditor As HtmlTemplateContentEditor = Me.Editors.EditorsTab.SelectedTab.Controls.OfType(Of HtmlTemplateContentEditor)().Single()
+        Dim lBody As System.Windows.Forms.TextBox = CType(lEditor.HtmlEdt.Controls(0).Controls(1), System.Windows.Forms.TextBox)
+        lBody.SelectionStart = lBody.Text.IndexOf("</p>")
+
+        Me.DragNode(Me.NodeOf(Me.Element("Total")), lBody, Function() New Point(20, 20))
+        Assert.Contains("<p>Sales: %%Total%%</p>", lEditor.HtmlEdt.DocumentHTML)
+
+        Me.DragNode(Me.NodeOf(Me.Element("Logo")), lBody, Function() New Point(20, 20))
+        Assert.Matches("<p>Sales: %%Total%%<img src='file:///[^']+\.png' /></p>", lEditor.HtmlEdt.DocumentHTML)
+    End Sub
+
+    <Fact>
+    Public Sub NewExpressionElement_IsSelectedWithItsPropertyGrid()
+        Me.Explorer.MainTab_ReportTpg_ElementsCmn_NewExpressionElementItm.PerformClick()
+
+        Dim lNew As ReportElementStructure = DataContext.TemplateBasedReport.Elements.Last()
+        Assert.IsType(Of ExpressionReportElementStructure)(lNew)
+        Assert.Same(lNew, Me.Tree.SelectedNode.Tag)
+    End Sub
+
+    <Fact>
+    Public Sub DoubleClickingAnXmlReportsTemplate_OpensItInTheXmlEditor()
+        Dim lReport As New XmlReportStructure With {.Name = "Export"}
+        lReport.Templates.Add(New ReportTemplateStructure With {.Name = "Export", .Content = Encoding.UTF8.GetBytes("<Sales>%%Total%%</Sales>")})
+        Me.Open(lReport)
+
+        Me.RaiseTreeEvent("NodeDoubleClicked", Me.NodeOf(DataContext.TemplateBasedReport.Templates.Single()))
+
+        Dim lEditor As XmlTemplateContentEditor = Me.Editors.EditorsTab.SelectedTab.Controls.OfType(Of XmlTemplateContentEditor)().Single()
+        Assert.Equal("<Sales>%%Total%%</Sales>", lEditor.XmlEdt.Content)
     End Sub
 
     <Fact>

@@ -1,7 +1,8 @@
 ' Stand-in for the commercial HTML editor control that the designer's HTML template editor
 ' embeds (not to be had here). It holds the members the designer calls: a toolstrip with a
 ' button that switches between the design view and the code view, and one text area in which
-' the body HTML is edited as text. Its settings are kept and have no further effect.
+' the body HTML is edited as text and which takes dropped text and HTML at the caret. Its settings
+' are kept and have no further effect.
 Namespace Zoople
 
     Public Class AfterChangeEditingViewsEventArgs
@@ -28,7 +29,7 @@ Namespace Zoople
         Private WithEvents ContainerPnl As New Panel With {.Dock = DockStyle.Fill}
         Private WithEvents MainTsp As New ToolStrip With {.GripStyle = ToolStripGripStyle.Hidden}
         Private WithEvents CodeViewItm As New ToolStripButton("HTML") With {.CheckOnClick = True}
-        Private WithEvents EditTxt As New TextBox With {.Multiline = True, .ScrollBars = ScrollBars.Both, .AcceptsTab = True}
+        Private WithEvents EditTxt As New TextBox With {.Multiline = True, .ScrollBars = ScrollBars.Both, .AcceptsTab = True, .AllowDrop = True}
 
         Public Sub New()
             Me.MainTsp.Items.Add(Me.CodeViewItm)
@@ -88,6 +89,28 @@ Namespace Zoople
 
         Private Sub CodeViewItm_CheckedChanged(sender As Object, e As EventArgs) Handles CodeViewItm.CheckedChanged
             RaiseEvent AfterChangeEditingViews(Me, New AfterChangeEditingViewsEventArgs(Me.CodeViewItm.Checked))
+        End Sub
+
+        Private Sub EditTxt_DragOver(sender As Object, e As DragEventArgs) Handles EditTxt.DragEnter, EditTxt.DragOver
+            e.Effect = If(e.Data.GetDataPresent(DataFormats.Html) OrElse e.Data.GetDataPresent(DataFormats.Text), DragDropEffects.Copy, DragDropEffects.None)
+        End Sub
+
+        ''' <summary>
+        ''' Inserts dropped HTML (the fragment of the clipboard's HTML format, which StartFragment
+        ''' and EndFragment point at) or else dropped text at the caret, and leaves the caret after it.
+        ''' </summary>
+        Private Sub EditTxt_DragDrop(sender As Object, e As DragEventArgs) Handles EditTxt.DragDrop
+            Dim lText As String = TryCast(e.Data.GetData(DataFormats.Html), String)
+            If lText Is Nothing Then
+                lText = CStr(e.Data.GetData(DataFormats.Text))
+            Else
+                Dim lStart As Integer = Integer.Parse(System.Text.RegularExpressions.Regex.Match(lText, "StartFragment:(\d+)").Groups(1).Value)
+                Dim lEnd As Integer = Integer.Parse(System.Text.RegularExpressions.Regex.Match(lText, "EndFragment:(\d+)").Groups(1).Value)
+                lText = lText.Substring(lStart, lEnd - lStart)
+            End If
+            Dim lCaret As Integer = Me.EditTxt.SelectionStart
+            Me.EditTxt.SelectedText = lText
+            Me.EditTxt.SelectionStart = lCaret + lText.Length
         End Sub
 
         Private Sub ContainerPnl_Resize(sender As Object, e As EventArgs) Handles ContainerPnl.Resize

@@ -397,7 +397,8 @@ Friend Partial Class TreeView
          e.Effect = DragDropEffects.None
 
       ElseIf (xAllowDrop = xAllowDragAndDrop) Then
-         e.Effect = DragDropEffects.Move
+         ' NodeDragged offers its drags as Copy, for the template editors and this tree alike.
+         e.Effect = DragDropEffects.Copy
          ' Selecting each allowed target gives feedback while hovering.
          Me.SelectedNode = xNode
 
