@@ -330,10 +330,11 @@ Namespace DotNetBrowser.Browser
       If Not lNetwork.SendRequest(lRequest) Then Return False
       Try
         Dim lDeadline As DateTime = DateTime.UtcNow + pTimeout
+        Dim lPage As DevToolsPage = GetPage()
         For Each lCookie In Engine.Profiles.Default.CookieStore.GetAllCookies().Result
-          GetPage().Send("Network.setCookie", New JObject From {{"name", lCookie.Name}, {"value", lCookie.Value}, {If(lCookie.DomainName.Contains("://"), "url", "domain"), lCookie.DomainName}, {"path", lCookie.Path}, {"secure", lCookie.Secure}, {"httpOnly", lCookie.HttpOnly}}, pTimeout)
+          lPage.Send("Network.setCookie", New JObject From {{"name", lCookie.Name}, {"value", lCookie.Value}, {If(lCookie.DomainName.Contains("://"), "url", "domain"), lCookie.DomainName}, {"path", lCookie.Path}, {"secure", lCookie.Secure}, {"httpOnly", lCookie.HttpOnly}}, pTimeout)
         Next
-        If GetPage().Send("Page.navigate", New JObject From {{"url", pUrl}}, pTimeout)("errorText") IsNot Nothing Then Return False
+        If lPage.Send("Page.navigate", New JObject From {{"url", pUrl}}, pTimeout)("errorText") IsNot Nothing Then Return False
         Do Until CStr(Evaluate("document.readyState", False)) = "complete"
           If DateTime.UtcNow > lDeadline Then Throw New TimeoutException("Chromium did not load '" & pUrl & "' within " & pTimeout.ToString() & ".")
           Threading.Thread.Sleep(50)

@@ -212,12 +212,18 @@ Namespace QlikEngine.StandIn
       End If
     End Sub
 
-    Private Sub ServeLogin(pStream As Stream, pRequest As Request)
-      Dim lForm As New Dictionary(Of String, String)
-      For Each lPair In Encoding.UTF8.GetString(pRequest.Body).Split("&"c)
+    ''' <summary>The names and values of a form body or query string (name=value pairs joined by &amp;).</summary>
+    Private Shared Function ParseUrlEncoded(pText As String) As Dictionary(Of String, String)
+      Dim lValues As New Dictionary(Of String, String)
+      For Each lPair In pText.Split("&"c)
         Dim lParts As String() = lPair.Split({"="c}, 2)
-        If lParts.Length = 2 Then lForm(Uri.UnescapeDataString(lParts(0).Replace("+", " "))) = Uri.UnescapeDataString(lParts(1).Replace("+", " "))
+        If lParts.Length = 2 Then lValues(Uri.UnescapeDataString(lParts(0).Replace("+", " "))) = Uri.UnescapeDataString(lParts(1).Replace("+", " "))
       Next
+      Return lValues
+    End Function
+
+    Private Sub ServeLogin(pStream As Stream, pRequest As Request)
+      Dim lForm As Dictionary(Of String, String) = ParseUrlEncoded(Encoding.UTF8.GetString(pRequest.Body))
       Dim lName As String = If(lForm.ContainsKey("username"), lForm("username"), String.Empty)
       lName = lName.Substring(lName.LastIndexOf("\"c) + 1)
       Dim lPassword As String = Nothing
@@ -294,11 +300,7 @@ Namespace QlikEngine.StandIn
         Answer(pStream, 401, "text/plain", "Unauthorized")
         Return
       End If
-      Dim lQuery As New Dictionary(Of String, String)
-      For Each lPair In pRequest.Query.TrimStart("?"c).Split("&"c)
-        Dim lParts As String() = lPair.Split({"="c}, 2)
-        If lParts.Length = 2 Then lQuery(lParts(0)) = Uri.UnescapeDataString(lParts(1).Replace("+", " "))
-      Next
+      Dim lQuery As Dictionary(Of String, String) = ParseUrlEncoded(pRequest.Query.TrimStart("?"c))
       Dim lApp As EngineApp = Apps.FirstOrDefault(Function(a) lQuery.ContainsKey("appid") AndAlso a.Id = lQuery("appid"))
       Dim lSession As EngineSession = Nothing
       SyncLock SessionsByIdentity

@@ -599,8 +599,9 @@ Namespace Aspose.Cells
 
     ''' <summary>Lays the used range out as table rows over pages (PDF) or one page (image).</summary>
     Friend Function Layout(pOnePage As Boolean) As List(Of Aspose.Internal.LayoutPage)
-      Dim lLandscape As Boolean = Me.Xl.PageSetup.PageOrientation = XLPageOrientation.Landscape
-      Dim lTable As Aspose.Internal.LayoutTable = Me.ToLayoutTable(If(pOnePage, Double.MaxValue, If(lLandscape, 841.9, 595.3) - 72))
+      Dim lDocument As New Aspose.Internal.LayoutDocument With {.MarginLeft = 36, .MarginRight = 36, .MarginTop = 36, .MarginBottom = 36}
+      If Me.Xl.PageSetup.PageOrientation = XLPageOrientation.Landscape Then lDocument.PageWidth = 841.9 : lDocument.PageHeight = 595.3
+      Dim lTable As Aspose.Internal.LayoutTable = Me.ToLayoutTable(If(pOnePage, Double.MaxValue, lDocument.PageWidth - lDocument.MarginLeft - lDocument.MarginRight))
       If pOnePage Then
         Dim lWidths As List(Of Double) = lTable.ColumnWidths
         Dim lPage As New Aspose.Internal.LayoutPage With {.Width = Math.Max(50, lWidths.Sum + 20), .Height = 20}
@@ -616,8 +617,6 @@ Namespace Aspose.Cells
         lPage.Height = Math.Max(20, lY + 10)
         Return New List(Of Aspose.Internal.LayoutPage) From {lPage}
       End If
-      Dim lDocument As New Aspose.Internal.LayoutDocument With {.MarginLeft = 36, .MarginRight = 36, .MarginTop = 36, .MarginBottom = 36}
-      If lLandscape Then lDocument.PageWidth = 841.9 : lDocument.PageHeight = 595.3
       lDocument.Blocks.Add(lTable)
       Return lDocument.Paginate()
     End Function
