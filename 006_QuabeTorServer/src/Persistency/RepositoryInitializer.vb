@@ -74,8 +74,8 @@ Namespace Persistency
     ''' Persists each singleton and root entity the start reads that the repository lacks: the
     ''' server configuration (its service account is the account the server runs as, which setup
     ''' stores on Windows), the instance and licence configurations, the languages English and
-    ''' German, a workspace and an administrator. The administrator's generated password is written once to
-    ''' Data\AdministratorPassword.txt.
+    ''' German, a workspace and an administrator. The administrator's generated password is
+    ''' written once to Data\AdministratorPassword.txt.
     ''' </summary>
     Friend Shared Sub EnsureRootEntities(pRepository As Repository)
       If pRepository.QueryEntities(Of ServerConfiguration)().FirstOrDefault() Is Nothing Then
