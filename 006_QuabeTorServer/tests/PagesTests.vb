@@ -119,6 +119,12 @@ Public Class PagesTests
       End Using
     End Function
 
+    ''' <summary>Chooses the option of the first drop-down after pAfter, as the browser's change event sends it.</summary>
+    Friend Function SelectOption(pAfter As String, pValue As String) As String
+      Dim lSelect = Regex.Match(Html.Substring(Html.IndexOf(pAfter)), "<select id='([0-9a-f-]{36})'[^>]*RequestEventHandling\(&#39;[0-9a-f-]{36}&#39;, &#39;SelectionChanged&#39;,&#39;()&#39;,&#39;&#39;,&#39;([0-9a-f-]*)&#39;")
+      Return Send(lSelect, "SelectionChanged", New Dictionary(Of String, String) From {{lSelect.Groups(1).Value, pValue}})
+    End Function
+
     ''' <summary>The id of the first input or drop-down after pAfter.</summary>
     Friend Function FindInput(pAfter As String) As String
       Return Regex.Match(Html.Substring(Html.IndexOf(pAfter)), "<(?:input|select) id='([0-9a-f-]{36})'").Groups(1).Value
@@ -180,6 +186,28 @@ Public Class PagesTests
       Dim lAnswer = lPage.ClickTile("Server")
       Assert.Contains("Server Configuration", lAnswer)
       Assert.Contains("Http Port", lAnswer)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub TheDataExchangeTargetIsChosenFromEveryTypeOnAnOnPremiseServer()
+    Using lServer As New PagesServer
+      Dim lPage As New PageSession("http://localhost:14999/Management/", "admin", lServer.AdministratorPassword)
+      lPage.Click("Settings")
+      lPage.ClickTile("DataExchange")
+      Dim lTypes = Regex.Match(lPage.Html, "Database Type.*?</select>", RegexOptions.Singleline).Value
+      Assert.Equal({"0", "1", "2", "3", "4", "5"}, Regex.Matches(lTypes, "<option value='(\d+)'").Cast(Of Match)().Select(Function(m) m.Groups(1).Value))
+      ' MySQL shows its connection fields, and is saved with them.
+      Assert.Contains("data-controltype='MySqlDatabaseConnectionConfigurationEditor'   style='display:inline", lPage.SelectOption("Database Type", "3"))
+      Dim lEditor = lPage.Html.Substring(lPage.Html.IndexOf("data-controltype='MySqlDatabaseConnectionConfigurationEditor'"))
+      Dim lInputs = Regex.Matches(lEditor.Substring(0, lEditor.IndexOf("Test Connection")), "<input id='([0-9a-f-]{36})'\s+name='[^']*'\s+class='Base_TextInput'")
+      lPage.Click("Save And Close", New Dictionary(Of String, String) From {{lInputs(0).Groups(1).Value, "db.example.test"}, {lInputs(lInputs.Count - 1).Groups(1).Value, "exchange"}})
+
+      lPage = New PageSession("http://localhost:14999/Management/", "admin", lServer.AdministratorPassword)
+      lPage.Click("Settings")
+      lPage.ClickTile("DataExchange")
+      Assert.Matches("<option value='3'[^>]*selected", lPage.Html)
+      Assert.Contains("db.example.test", lPage.Html)
     End Using
   End Sub
 

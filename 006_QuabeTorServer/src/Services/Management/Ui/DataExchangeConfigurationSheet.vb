@@ -104,10 +104,10 @@ Namespace Services.Management.Ui
         .SelectFirstOrNone()
       End With
 
-      ' The target types on offer depend on the edition. LegacyAzure lists every enum value. Saas
-      ' lists all of them except FileSystem. Any other edition adds no items here.
+      ' The target types on offer depend on the edition. OnPremise lists every enum value. Saas
+      ' lists all of them except FileSystem.
       Select Case RuntimeContext.InstanceConfiguration.Edition
-        Case Data.Edition.Saas
+        Case Data.Edition.OnPremise
           GeneralPage_DatabaseTypeField.PopulateEnumValues(Of DataExchangeConfiguration.DataExchangeDatabaseType)()
         Case Data.Edition.Saas
           GeneralPage_DatabaseTypeField.PopulateSelectedEnumValues(Of DataExchangeConfiguration.DataExchangeDatabaseType)(DataExchangeConfiguration.DataExchangeDatabaseType.None,
