@@ -121,6 +121,34 @@ Public Class ConnectorTests
     End Using
   End Sub
 
+  ''' <summary>The rows of "tbl-sales" in a CSV report of a task that first filters Region to North and West.</summary>
+  Private Shared Function QlikSenseReportRowsAfterARegionFilter(pInvert As Boolean) As String
+    Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")})
+      lEngine.Start()
+      Dim lDatasource = Persisted(New QlikSenseDesktopAppDatasource With {.AppId = "Sales.qvf"})
+      Dim lFilter As New FilterDatasourceFieldAction With {.DatasourceField = New DatasourceFieldReference(lDatasource, "Region"), .InvertFilter = pInvert}
+      lFilter.Values.Add(Expression.FromCode("{""North"", ""West""}"))
+      Dim lReport As New CsvReport With {.Name = "Csv", .Separator = ","}
+      lReport.Templates.Add(DocumentsFixture.Template("%%Table%%"))
+      Dim lTable As New TableReportElement With {.Code = "Table", .DatasourceObject = New DatasourceObjectReference(lDatasource, "tbl-sales")}
+      lTable.CellSettings.Add(TableReportElementDataTableCellSettings.FromDefaultFallbackSettings())
+      lReport.Elements.Add(lTable)
+      Dim lActions As Action() = {lFilter, DocumentsFixture.CreateDocument("Csv", lReport, QuabeTor.Server.Io.FileType.CsvFile)}
+      lReport.Workspace = lDatasource.Workspace
+      Return System.Text.Encoding.UTF8.GetString(DocumentsFixture.RunIn(lDatasource.Workspace, {lDatasource}, lActions).GetReportDocument("Csv").Content).Replace(Environment.NewLine, "|")
+    End Using
+  End Function
+
+  <Fact>
+  Public Sub QlikSenseFilterOfATaskLeavesTheReportOnlyTheSelectedRows()
+    Assert.Equal("Region,Product,Sales,Quantity|Totals,,4850.5,43|North,Apples,2700.5,22|North,Pears,800,8|North,Plums,300,3|West,Pears,640,6|West,Plums,410,4|", QlikSenseReportRowsAfterARegionFilter(False))
+  End Sub
+
+  <Fact>
+  Public Sub QlikSenseInvertedFilterOfATaskLeavesTheReportTheOtherRows()
+    Assert.Equal("Region,Product,Sales,Quantity|Totals,,4750.25,47|South,Apples,3100,31|South,Pears,700,7|South,Plums,950.25,9|", QlikSenseReportRowsAfterARegionFilter(True))
+  End Sub
+
   <Fact>
   Public Sub QlikSensePictureAndTextInATaskComeFromTheObjectsPageInTheBrowser()
     Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")})

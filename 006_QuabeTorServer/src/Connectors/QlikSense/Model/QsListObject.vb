@@ -81,10 +81,10 @@ Namespace Connectors.QlikSense.Model
             'Add pages starting at the highest precedence
             vDimensionOffset = 0
             Select Case pSelector
-                Case DatasourceFieldValueSelector.All
+                Case DatasourceFieldValueSelector.All, DatasourceFieldValueSelector.AllValues
                     vPages.Add(New QsNxPage(0, 0, Me.Layout.Size.Columns, Me.Layout.Size.Rows))
 
-                Case DatasourceFieldValueSelector.Applicable, DatasourceFieldValueSelector.Selected
+                Case DatasourceFieldValueSelector.Applicable, DatasourceFieldValueSelector.Selected, DatasourceFieldValueSelector.Filtered, DatasourceFieldValueSelector.AllSelectedValues
                     vPages.Add(New QsNxPage(0, 0, Me.Layout.Size.Columns, Me.Layout.LockedValueCount))
                     ' Each offset depends on the page before it, so the order locked, then
                     ' selected, then optional must stay in step with the sort criteria in
