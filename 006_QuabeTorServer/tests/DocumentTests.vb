@@ -149,21 +149,23 @@ Public Class DocumentTests
     End If
   End Sub
 
-  <Fact>
-  Public Sub ExcelReportAsPdfGivesAWrappedCellTheRowsOfItsLines()
-    Const lLongValue = "alpha beta gamma delta epsilon zeta eta theta iota kappa lambda"
+  <Theory>
+  <InlineData(True)>
+  <InlineData(False)>
+  Public Sub ExcelReportAsPdfGivesACellTheRowsOfItsLines(pWrapText As Boolean)
+    Const lLongValue = "alpha beta gamma" & vbLf & "delta epsilon zeta eta theta iota kappa lambda"
     Using lWorkbook As New ClosedXML.Excel.XLWorkbook, lStream As New MemoryStream
       With lWorkbook.AddWorksheet("Sales")
         .Column(1).Width = 12
-        .Cell(1, 1).Value = lLongValue
-        .Cell(1, 1).Style.Alignment.WrapText = True
+        .Cell(1, 1).Value = If(pWrapText, lLongValue, lLongValue.Replace(vbLf, " "))
+        .Cell(1, 1).Style.Alignment.WrapText = pWrapText
         .Cell(2, 1).Value = "%%Total%%"
       End With
       lWorkbook.SaveAs(lStream)
       Dim lReport = Filled(New MicrosoftExcelReport, lStream.ToArray(), New MicrosoftExcelReportVisualizationReportElementExclusionSettings)
       Dim lLines = DocumentLooks.PdfText(Create(lReport, FileType.AdobePdfDocument).Content).Split(ChrW(10)).Select(Function(l) l.Trim()).Where(Function(l) l.Length > 0).ToList()
-      Assert.True(lLines.Count > 3, String.Join("|", lLines))
-      Assert.Equal(lLongValue, String.Join(" ", lLines.Take(lLines.Count - 1)))
+      Assert.True(If(pWrapText, lLines.Count > 3, lLines.Count = 2), String.Join("|", lLines))
+      Assert.Equal(lLongValue.Replace(vbLf, " "), String.Join(" ", lLines.Take(lLines.Count - 1)))
       Assert.Equal("Total 42", lLines.Last())
     End Using
   End Sub

@@ -572,12 +572,12 @@ Namespace Aspose.Cells
     End Sub
 
     ''' <summary>Fits the rows to their fonts; a row with a custom height (other than the sheet's default) keeps it when pOnlyAuto.
-    ''' A row that needs no more than the default stays without a set height, so the rendering gives it the height of its wrapped lines.</summary>
+    ''' A row that needs no more than the default, or holds wrapped text, stays without a set height, so the rendering gives it the height of its wrapped lines.</summary>
     Public Sub AutoFitRows(pOnlyAuto As Boolean)
       For Each lRow As IXLRow In Me.Xl.Rows()
         If pOnlyAuto AndAlso lRow.Height <> Me.Xl.RowHeight Then Continue For
         lRow.AdjustToContents()
-        If lRow.Height <= Me.Xl.RowHeight Then lRow.ClearHeight()
+        If lRow.Height <= Me.Xl.RowHeight OrElse lRow.CellsUsed(Function(c) c.Style.Alignment.WrapText).Any Then lRow.ClearHeight()
       Next
     End Sub
 
@@ -604,14 +604,16 @@ Namespace Aspose.Cells
       Dim lTable As Aspose.Internal.LayoutTable = Me.ToLayoutTable(If(pOnePage, Double.MaxValue, lDocument.PageWidth - lDocument.MarginLeft - lDocument.MarginRight))
       If pOnePage Then
         Dim lWidths As List(Of Double) = lTable.ColumnWidths
-        Dim lPage As New Aspose.Internal.LayoutPage With {.Width = Math.Max(50, lWidths.Sum + 20), .Height = 20}
+        ' The text of a cell without wrap text runs on to the right, past the last column too, as the workbook shows it.
+        Dim lWidth As Double = lTable.Rows.SelectMany(Function(r) r.Select(Function(c, i) If(c.Wrap, 0, lWidths.Take(i).Sum + Aspose.Internal.TextMeasure.Width(c.Text, c.FontSize, c.Bold) + 4))).Concat({lWidths.Sum}).Max
+        Dim lPage As New Aspose.Internal.LayoutPage With {.Width = Math.Max(50, lWidth + 20), .Height = 20}
         Dim lY As Double = 10
         For lRowIndex As Integer = 0 To lTable.Rows.Count - 1
           Dim lRowTable As New Aspose.Internal.LayoutTable
           lRowTable.Rows.Add(lTable.Rows(lRowIndex))
           lRowTable.ColumnWidths.AddRange(lWidths)
           lRowTable.RowHeights.Add(lTable.RowHeights(lRowIndex))
-          lPage.Items.Add(New Aspose.Internal.LayoutPlaced With {.X = 10, .Y = lY, .Width = lWidths.Sum, .Height = lTable.RowHeights(lRowIndex), .Table = lRowTable})
+          lPage.Items.Add(New Aspose.Internal.LayoutPlaced With {.X = 10, .Y = lY, .Width = lWidth, .Height = lTable.RowHeights(lRowIndex), .Table = lRowTable})
           lY += lTable.RowHeights(lRowIndex)
         Next
         lPage.Height = Math.Max(20, lY + 10)
@@ -640,7 +642,7 @@ Namespace Aspose.Cells
           Dim lFill As Color = Color.Empty
           If lStyle.Fill.PatternType <> XLFillPatternValues.None Then lFill = ColorOf(lStyle.Fill.BackgroundColor, Color.Empty)
           lCells.Add(New Aspose.Internal.LayoutTableCell With {.Text = lXlCell.GetFormattedString, .Bold = lStyle.Font.Bold, .FontSize = Math.Max(6, lStyle.Font.FontSize * 0.9), .Fill = lFill, .Border = lStyle.Border.TopBorder <> XLBorderStyleValues.None OrElse lStyle.Border.BottomBorder <> XLBorderStyleValues.None OrElse lStyle.Border.LeftBorder <> XLBorderStyleValues.None OrElse lStyle.Border.RightBorder <> XLBorderStyleValues.None,
-                    .Alignment = If(lStyle.Alignment.Horizontal = XLAlignmentHorizontalValues.Right OrElse (lStyle.Alignment.Horizontal = XLAlignmentHorizontalValues.General AndAlso lXlCell.DataType = XLDataType.Number), StringAlignment.Far, If(lStyle.Alignment.Horizontal = XLAlignmentHorizontalValues.Center, StringAlignment.Center, StringAlignment.Near))})
+                    .Wrap = lStyle.Alignment.WrapText, .Alignment = If(lStyle.Alignment.Horizontal = XLAlignmentHorizontalValues.Right OrElse (lStyle.Alignment.Horizontal = XLAlignmentHorizontalValues.General AndAlso lXlCell.DataType = XLDataType.Number), StringAlignment.Far, If(lStyle.Alignment.Horizontal = XLAlignmentHorizontalValues.Center, StringAlignment.Center, StringAlignment.Near))})
           If lStyle.Alignment.WrapText AndAlso lTable.ColumnWidths(lColumn) > 0 Then lLinesHeight = Math.Max(lLinesHeight, Aspose.Internal.LayoutDocument.CellHeight(lCells(lColumn), lTable.ColumnWidths(lColumn) * lScale))
         Next
         For Each lPicture As Aspose.Cells.Drawing.Picture In Me.Pictures

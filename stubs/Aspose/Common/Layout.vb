@@ -33,6 +33,8 @@ Namespace Aspose.Internal
     Friend Border As Boolean = True
     Friend Alignment As StringAlignment = StringAlignment.Near
     Friend Image As Byte()
+    ''' <summary>False: the text stays on one line (a workbook cell without wrap text).</summary>
+    Friend Wrap As Boolean = True
   End Class
 
   Friend Class LayoutTable
@@ -156,8 +158,16 @@ Namespace Aspose.Internal
 
     ''' <summary>The height a cell's text takes, wrapped to the column width as it is drawn.</summary>
     Friend Shared Function CellHeight(pCell As LayoutTableCell, pWidth As Double) As Double
-      Dim lLines As Integer = TextMeasure.Wrap(pCell.Text, "Arial", pCell.FontSize, pCell.Bold, Math.Max(10, pWidth - 4)).Count
+      Dim lLines As Integer = CellLines(pCell, pWidth, Double.MaxValue).Count
       Return Math.Max(1, lLines) * pCell.FontSize * 1.25 + 4
+    End Function
+
+    ''' <summary>The lines of a cell's text as they are drawn: broken at the column width where the cell wraps, else one line;
+    ''' of these, the lines that fit into a row of the given height (the first always).</summary>
+    Friend Shared Function CellLines(pCell As LayoutTableCell, pWidth As Double, pHeight As Double) As List(Of String)
+      Dim lLines As List(Of String) = TextMeasure.Wrap(pCell.Text, "Arial", pCell.FontSize, pCell.Bold, If(pCell.Wrap, Math.Max(10, pWidth - 4), Double.MaxValue))
+      If Not pCell.Wrap Then lLines = New List(Of String) From {String.Join(" ", lLines)}
+      Return lLines.Where(Function(l, i) i = 0 OrElse (i + 1) * pCell.FontSize * 1.25 + 4 <= pHeight + 0.01).ToList
     End Function
 
     ''' <summary>Writes the laid out pages as a PDF document.</summary>
@@ -233,7 +243,7 @@ Namespace Aspose.Internal
           If lCell.Border Then pGraphics.DrawRectangle(New XPen(XColors.Black, 0.5), lX, pItem.Y, lWidth, pItem.Height)
           If lCell.Image IsNot Nothing Then DrawPdf(pGraphics, New LayoutPlaced With {.X = lX + 1, .Y = pItem.Y + 1, .Width = lWidth - 2, .Height = pItem.Height - 2, .Image = lCell.Image})
           Dim lY As Double = pItem.Y + 2
-          For Each lLine As String In TextMeasure.Wrap(lCell.Text, "Arial", lCell.FontSize, lCell.Bold, Math.Max(10, lWidth - 4))
+          For Each lLine As String In LayoutDocument.CellLines(lCell, lWidth, pItem.Height)
             pGraphics.DrawString(lLine, PdfFont(lCell.FontSize, lCell.Bold), XBrushes.Black, New XRect(lX + 2, lY, lWidth - 4, lCell.FontSize * 1.25), AlignmentOf(lCell.Alignment))
             lY += lCell.FontSize * 1.25
           Next
@@ -310,7 +320,7 @@ Namespace Aspose.Internal
           pGraphics.SetClip(New RectangleF(lRect.X, lRect.Y, CSng(pItem.X + pItem.Width) - lRect.X, lRect.Height))
           Using lFont As New Font(FontFamily.GenericSansSerif, CSng(Math.Max(1, lCell.FontSize)), If(lCell.Bold, FontStyle.Bold, FontStyle.Regular), GraphicsUnit.Pixel), lFormat As New StringFormat(StringFormatFlags.NoWrap Or StringFormatFlags.NoClip) With {.Alignment = lCell.Alignment}
             Dim lY As Double = pItem.Y + 2
-            For Each lLine As String In TextMeasure.Wrap(lCell.Text, "Arial", lCell.FontSize, lCell.Bold, Math.Max(10, lWidth - 4))
+            For Each lLine As String In LayoutDocument.CellLines(lCell, lWidth, pItem.Height)
               pGraphics.DrawString(lLine, lFont, Brushes.Black, New RectangleF(lRect.X + 2, CSng(lY), Math.Max(1, lRect.Width - 4), CSng(lCell.FontSize * 1.25)), lFormat)
               lY += lCell.FontSize * 1.25
             Next
