@@ -60,6 +60,8 @@ Public Class ReportSessionTests
         Me.Editors = New ContentEditorHost() With {.Bounds = New Rectangle(350, 0, 600, 650)}
         Me.Host.Controls.Add(Me.Explorer)
         Me.Host.Controls.Add(Me.Editors)
+        Me.Explorer.BringToFront()
+        Me.Editors.BringToFront()
         Me.Explorer.Initialize(Me.Editors)
     End Sub
 
@@ -196,15 +198,52 @@ Public Class ReportSessionTests
     End Sub
 
     <Fact>
-    Public Sub DoubleClickingAnXmlReportsTemplate_OpensItInTheXmlEditor()
+    Public Sub DoubleClickingAnXmlReportsTemplate_OpensItInTheXmlEditorWhichTakesADraggedElementAtTheCaret()
         Dim lReport As New XmlReportStructure With {.Name = "Export"}
-        lReport.Templates.Add(New ReportTemplateStructure With {.Name = "Export", .Content = Encoding.UTF8.GetBytes("<Sales>%%Total%%</Sales>")})
+        lReport.Elements.Add(New ExpressionReportElementStructure With {.Code = "Total", .Name = "Total"})
+        lReport.Templates.Add(New ReportTemplateStructure With {.Name = "Export", .Content = Encoding.UTF8.GetBytes("<Sales><Sum></Sum></Sales>")})
         Me.Open(lReport)
 
         Me.RaiseTreeEvent("NodeDoubleClicked", Me.NodeOf(DataContext.TemplateBasedReport.Templates.Single()))
 
         Dim lEditor As XmlTemplateContentEditor = Me.Editors.EditorsTab.SelectedTab.Controls.OfType(Of XmlTemplateContentEditor)().Single()
-        Assert.Equal("<Sales>%%Total%%</Sales>", lEditor.XmlEdt.Content)
+        Assert.Equal("<Sales><Sum></Sum></Sales>", lEditor.XmlEdt.Content)
+
+        lEditor.XmlEdt.CodeRtb.SelectionStart = "<Sales><Sum>".Length
+        Me.DragNode(Me.NodeOf(Me.Element("Total")), lEditor.XmlEdt.CodeRtb, Function() New Point(20, 20))
+        Assert.Equal("<Sales><Sum>%%Total%%</Sum></Sales>", lEditor.XmlEdt.Content)
+    End Sub
+
+    <Fact>
+    Public Sub ExclusionBehaviourOfAnXmlAndAnExcelExpressionElement_IsSavedAndShownAgainAfterReopening()
+        Me.ChooseExclusionSaveAndReopen(Of XmlReportStructure)(Function(pGrid) pGrid.ExclusionSettingsCtg_XmlReportVisualizationReportElementExclusionSettingsFld.ExclusionBehaviorFld, Nothing, XmlReportVisualizationReportElementExclusionBehavior.ExcludeParentXmlElement)
+        Me.ChooseExclusionSaveAndReopen(Of MicrosoftExcelReportStructure)(Function(pGrid) pGrid.ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.ExclusionBehaviorFld, Function(pGrid) pGrid.ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.ReplacementTextFld, MicrosoftExcelReportVisualizationReportElementExclusionBehavior.ExcludeChart)
+    End Sub
+
+    ''' <summary>
+    ''' Chooses the behaviour (and a replacement text, where given) in the property grid of a new
+    ''' report's expression element, saves the report to the service, opens what the service got
+    ''' and finds both shown again.
+    ''' </summary>
+    Private Sub ChooseExclusionSaveAndReopen(Of T As {TemplateBasedReportStructure, New})(ByVal pBehavior As Func(Of ExpressionReportElementPropertyGrid, DropDownPropertyGridEditor), ByVal pText As Func(Of ExpressionReportElementPropertyGrid, ExpressionPropertyGridEditor), ByVal pChoice As Object)
+        Dim lReport As New T With {.Name = "Export"}
+        lReport.Elements.Add(New ExpressionReportElementStructure With {.Code = "Total", .Name = "Total"})
+        Me.Server.Answer("Persist", Function(pBody) New GuidStructure With {.Value = Guid.NewGuid()})
+        For Each lRound As Integer In {1, 2}
+            Me.Open(lReport)
+            Me.Tree.SelectedNode = Me.NodeOf(Me.Element("Total"))
+            Dim lGrid As ExpressionReportElementPropertyGrid = Me.Explorer.MainTab_ReportTpg_ExpressionReportElementPropertyGrd
+            Dim lBehaviors As System.Windows.Forms.ComboBox = pBehavior(lGrid).DropDownFld
+            If lRound = 1 Then
+                lBehaviors.SelectedItem = lBehaviors.Items.Cast(Of DropDownItem)().Single(Function(q) q.Tag.Equals(pChoice))
+                If pText IsNot Nothing Then pText(lGrid).TextFld.Text = """Excluded"""
+                RuntimeContext.ServerConnector.Persist(DataContext.Report)
+                lReport = InteropContext.DeserializeStructure(Of T)(Me.Server.PostedBodies("Persist"))
+            Else
+                Assert.Equal(pChoice, CType(lBehaviors.SelectedItem, DropDownItem).Tag)
+                If pText IsNot Nothing Then Assert.Equal("""Excluded""", pText(lGrid).TextFld.Text)
+            End If
+        Next lRound
     End Sub
 
     <Fact>

@@ -14,7 +14,7 @@ Friend Class CodeEditor
     Public Sub New()
         MyBase.New()
 
-        Me.CodeRtb = New RichTextBox With {.Dock = DockStyle.Fill, .BorderStyle = BorderStyle.None, .WordWrap = False, .AcceptsTab = True, .DetectUrls = False, .Font = New Font(FontFamily.GenericMonospace, 10.0F)}
+        Me.CodeRtb = New RichTextBox With {.Dock = DockStyle.Fill, .BorderStyle = BorderStyle.None, .WordWrap = False, .AcceptsTab = True, .DetectUrls = False, .AllowDrop = True, .Font = New Font(FontFamily.GenericMonospace, 10.0F)}
         Me.Controls.Add(Me.CodeRtb)
     End Sub
 
@@ -66,6 +66,17 @@ Friend Class CodeEditor
         Me.CodeRtb.SelectedText = pCode
         Me.CodeRtb.SelectionStart = Math.Max(lStart, lStart + pCode.Length - pCaretOffset)
         Me.CodeRtb.SelectionLength = 0
+    End Sub
+
+    Private Sub CodeRtb_DragOver(sender As Object, e As DragEventArgs) Handles CodeRtb.DragEnter, CodeRtb.DragOver
+        e.Effect = If(e.Data.GetDataPresent(DataFormats.Text), DragDropEffects.Copy, DragDropEffects.None)
+    End Sub
+
+    ''' <summary>
+    ''' Inserts dropped text (an element's placeholder from the content tree) at the caret.
+    ''' </summary>
+    Private Sub CodeRtb_DragDrop(sender As Object, e As DragEventArgs) Handles CodeRtb.DragDrop
+        Me.Insert(CStr(e.Data.GetData(DataFormats.Text)))
     End Sub
 
     Private Sub LoadSyntax(ByVal pSyntax As String)

@@ -45,6 +45,13 @@ Namespace Ui
       End Set
     End Property
 
+    Friend Overrides Sub LoadSupportingData()
+
+      MyBase.LoadSupportingData()
+      SetAvailableBehaviors(InteropEnum.ExcludeElement, InteropEnum.ExcludeRows, InteropEnum.ExcludeChart, InteropEnum.ExcludeWorksheet)
+
+    End Sub
+
     Friend Sub SetAvailableBehaviors(ByVal ParamArray pBehaviors() As InteropEnum)
 
       ' Sets the available report element exclusion behavior

@@ -26,6 +26,11 @@ Namespace Ui
             End Set
         End Property
 
+        Friend Overrides Sub LoadSupportingData()
+            MyBase.LoadSupportingData()
+            Me.SetAvailableBehaviors(MicrosoftPowerPointReportVisualizationReportElementExclusionBehavior.ExcludeElement, MicrosoftPowerPointReportVisualizationReportElementExclusionBehavior.ExcludeSlide, MicrosoftPowerPointReportVisualizationReportElementExclusionBehavior.ExcludeChart, MicrosoftPowerPointReportVisualizationReportElementExclusionBehavior.ExcludeParentTable)
+        End Sub
+
         Friend Sub SetAvailableBehaviors(ParamArray pBehaviors As MicrosoftPowerPointReportVisualizationReportElementExclusionBehavior())
             Using Me.Grid.CreateDataLoadingContext()
                 With Me.ExclusionBehaviorFld

@@ -42,6 +42,13 @@ Namespace Ui
 
 #Region "Methods"
 
+        Friend Overrides Sub LoadSupportingData()
+
+            MyBase.LoadSupportingData()
+            SetAvailableBehaviors(MicrosoftWordReportVisualizationReportElementExclusionBehavior.ExcludeElement, MicrosoftWordReportVisualizationReportElementExclusionBehavior.ExcludeChart, MicrosoftWordReportVisualizationReportElementExclusionBehavior.ExcludeParentTable)
+
+        End Sub
+
         Friend Sub SetAvailableBehaviors(ParamArray pBehaviors() As MicrosoftWordReportVisualizationReportElementExclusionBehavior)
 
             Using Grid.CreateDataLoadingContext

@@ -33,6 +33,11 @@ Friend Class XmlReportVisualizationReportElementExclusionSettingsPropertyGridEdi
         End Set
     End Property
 
+    Friend Overrides Sub LoadSupportingData()
+        MyBase.LoadSupportingData()
+        Me.SetAvailableBehaviors(QuabeTor.Interop.XmlReportVisualizationReportElementExclusionBehavior.ExcludeElement, QuabeTor.Interop.XmlReportVisualizationReportElementExclusionBehavior.ExcludeParentXmlElement)
+    End Sub
+
     Friend Sub SetAvailableBehaviors(ParamArray pBehaviors As QuabeTor.Interop.XmlReportVisualizationReportElementExclusionBehavior())
         Using Grid.CreateDataLoadingContext()
             With Me.ExclusionBehaviorFld
