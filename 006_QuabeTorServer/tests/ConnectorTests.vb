@@ -121,8 +121,8 @@ Public Class ConnectorTests
     End Using
   End Sub
 
-  ''' <summary>The rows of "tbl-sales" in a CSV report of a task that first filters Region to North and West.</summary>
-  Private Shared Function QlikSenseReportRowsAfterARegionFilter(pInvert As Boolean) As String
+  ''' <summary>The rows of "tbl-sales" in a CSV report of a task that first filters Region to North and West, then runs the actions of pThen.</summary>
+  Private Shared Function QlikSenseReportRowsAfterARegionFilter(pInvert As Boolean, Optional pThen As Func(Of Datasource, Action()) = Nothing) As String
     Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")})
       lEngine.Start()
       Dim lDatasource = Persisted(New QlikSenseDesktopAppDatasource With {.AppId = "Sales.qvf"})
@@ -133,9 +133,11 @@ Public Class ConnectorTests
       Dim lTable As New TableReportElement With {.Code = "Table", .DatasourceObject = New DatasourceObjectReference(lDatasource, "tbl-sales")}
       lTable.CellSettings.Add(TableReportElementDataTableCellSettings.FromDefaultFallbackSettings())
       lReport.Elements.Add(lTable)
-      Dim lActions As Action() = {lFilter, DocumentsFixture.CreateDocument("Csv", lReport, QuabeTor.Server.Io.FileType.CsvFile)}
+      Dim lActions As New List(Of Action) From {lFilter}
+      If pThen IsNot Nothing Then lActions.AddRange(pThen(lDatasource))
+      lActions.Add(DocumentsFixture.CreateDocument("Csv", lReport, QuabeTor.Server.Io.FileType.CsvFile))
       lReport.Workspace = lDatasource.Workspace
-      Return System.Text.Encoding.UTF8.GetString(DocumentsFixture.RunIn(lDatasource.Workspace, {lDatasource}, lActions).GetReportDocument("Csv").Content).Replace(Environment.NewLine, "|")
+      Return System.Text.Encoding.UTF8.GetString(DocumentsFixture.RunIn(lDatasource.Workspace, {lDatasource}, lActions.ToArray()).GetReportDocument("Csv").Content).Replace(Environment.NewLine, "|")
     End Using
   End Function
 
@@ -147,6 +149,18 @@ Public Class ConnectorTests
   <Fact>
   Public Sub QlikSenseInvertedFilterOfATaskLeavesTheReportTheOtherRows()
     Assert.Equal("Region,Product,Sales,Quantity|Totals,,4750.25,47|South,Apples,3100,31|South,Pears,700,7|South,Plums,950.25,9|", QlikSenseReportRowsAfterARegionFilter(True))
+  End Sub
+
+  <Fact>
+  Public Sub QlikSenseCycleRestoresARegionValueThatTheCountryFilterExcludes()
+    ' Norway leaves West selected in Region but excluded, and the cycle's France does so to North.
+    Assert.Equal("Region,Product,Sales,Quantity|Totals,,4850.5,43|North,Apples,2700.5,22|North,Pears,800,8|North,Plums,300,3|West,Pears,640,6|West,Plums,410,4|", QlikSenseReportRowsAfterARegionFilter(False,
+      Function(pDatasource)
+        Dim lCountry As New FilterDatasourceFieldAction With {.DatasourceField = New DatasourceFieldReference(pDatasource, "Country")}
+        lCountry.Values.Add(Expression.FromCode("{""Norway""}"))
+        Dim lCycle As New CycleAction With {.Source = CycleAction.CycleActionSource.Expression, .Values = Expression.FromCode("{""France""}"), .DatasourceField = lCountry.DatasourceField, .AutomaticallyFilterToCycleValue = True}
+        Return {lCountry, lCycle, New RemoveDatasourceFieldFilterAction With {.DatasourceField = lCountry.DatasourceField}}
+      End Function))
   End Sub
 
   <Fact>

@@ -96,6 +96,11 @@ Namespace Connectors.QlikSense.Model
                     If pSelector = DatasourceFieldValueSelector.Applicable Then
                         vPages.Add(New QsNxPage(vDimensionOffset, 0, Me.Layout.Size.Columns, Me.Layout.OptionalValueCount))
                         vDimensionOffset += Me.Layout.OptionalValueCount
+                    ElseIf pSelector <> DatasourceFieldValueSelector.Selected Then
+                        ' Selected and locked values that another field's selection excludes sort
+                        ' last, after the optional, deselected, alternative and excluded values.
+                        vDimensionOffset += Me.Layout.OptionalValueCount + Me.Layout.DeselectedValueCount + Me.Layout.AlternativeValueCount + Me.Layout.ExcludedValueCount
+                        vPages.Add(New QsNxPage(vDimensionOffset, 0, Me.Layout.Size.Columns, Me.Layout.SelectedExcludedValueCount + Me.Layout.LockedExcludedValueCount))
                     End If
 
                 Case Else
