@@ -71,9 +71,9 @@ End Class
 Public Class DocumentTests
   Implements IClassFixture(Of DocumentsFixture)
 
-  Private Shared Function Create(pReport As Report, pFileType As FileType) As ReportDocument
-    Dim lContext = DocumentsFixture.Run(DocumentsFixture.CreateDocument("Document", pReport, pFileType))
-    Return lContext.GetReportDocument("Document")
+  Private Shared Function Create(pReport As Report, pFileType As FileType, ParamArray pDatasources As Datasource()) As ReportDocument
+    Dim lAction = DocumentsFixture.CreateDocument("Document", pReport, pFileType)
+    Return DocumentsFixture.RunIn(pReport.Workspace, pDatasources, lAction).GetReportDocument("Document")
   End Function
 
   <Fact>
@@ -149,24 +149,53 @@ Public Class DocumentTests
     End If
   End Sub
 
+  ''' <summary>The value stands in a cell, in a table element's row of automatic height (ODBC) and in a row fitted by the row height tag.</summary>
   <Theory>
   <InlineData(True)>
   <InlineData(False)>
   Public Sub ExcelReportAsPdfGivesACellTheRowsOfItsLines(pWrapText As Boolean)
-    Const lLongValue = "alpha beta gamma" & vbLf & "delta epsilon zeta eta theta iota kappa lambda"
+    Dim lValue = If(pWrapText, "alpha beta gamma" & vbLf & "delta epsilon zeta eta theta iota kappa lambda", "alpha beta gamma delta epsilon zeta eta theta iota kappa lambda")
+    Dim lDatasource As New OdbcDatasource With {.Name = "Odbc", .ConnectionString = QuabeTor.Server.Data.EncryptedString.FromPlainText("Driver=SQLite3;Database=:memory:")}
+    Dim lTable As New TableReportElement With {.Code = "Table", .Source = TableReportElement.TableReportElementSource.SqlQuery, .SqlQueryDatasource = lDatasource, .IncludeHeader = False,
+      .SqlQuery = Expression.FromConstant("SELECT '" & lValue.Replace(vbLf, "' || char(10) || '") & "'"), .RowHeightType = TableReportElement.TableReportElementRowHeightType.Automatic,
+      .ExclusionSettings = New MicrosoftExcelReportVisualizationReportElementExclusionSettings, .ExportSettings = New MicrosoftExcelDataTableExportSettings}
+    lTable.CellSettings.Add(TableReportElementDataTableCellSettings.FromDefaultFallbackSettings())
     Using lWorkbook As New ClosedXML.Excel.XLWorkbook, lStream As New MemoryStream
       With lWorkbook.AddWorksheet("Sales")
         .Column(1).Width = 12
-        .Cell(1, 1).Value = If(pWrapText, lLongValue, lLongValue.Replace(vbLf, " "))
-        .Cell(1, 1).Style.Alignment.WrapText = pWrapText
+        .Column(1).Style.Alignment.WrapText = pWrapText
+        .Cell(1, 1).Value = lValue
         .Cell(2, 1).Value = "%%Total%%"
+        .Cell(3, 1).Value = "%%Table%%"
+        .Cell(4, 1).Value = lValue
+        .Cell(4, 2).Value = "<<MdAdjustRowHeight>>"
       End With
       lWorkbook.SaveAs(lStream)
       Dim lReport = Filled(New MicrosoftExcelReport, lStream.ToArray(), New MicrosoftExcelReportVisualizationReportElementExclusionSettings)
-      Dim lLines = DocumentLooks.PdfText(Create(lReport, FileType.AdobePdfDocument).Content).Split(ChrW(10)).Select(Function(l) l.Trim()).Where(Function(l) l.Length > 0).ToList()
-      Assert.True(If(pWrapText, lLines.Count > 3, lLines.Count = 2), String.Join("|", lLines))
-      Assert.Equal(lLongValue.Replace(vbLf, " "), String.Join(" ", lLines.Take(lLines.Count - 1)))
-      Assert.Equal("Total 42", lLines.Last())
+      lReport.Elements.Add(lTable)
+      Dim lLines = DocumentLooks.PdfText(Create(lReport, FileType.AdobePdfDocument, lDatasource).Content).Split(ChrW(10)).Select(Function(l) l.Trim()).Where(Function(l) l.Length > 0).ToList()
+      Assert.True(If(pWrapText, lLines.Count > 10, lLines.Count = 4), String.Join("|", lLines))
+      Dim lText = lValue.Replace(vbLf, " ")
+      Assert.Equal(String.Join(" ", {lText, "Total 42", lText, lText}), String.Join(" ", lLines))
+    End Using
+  End Sub
+
+  ''' <summary>A value without wrap text runs on across empty cells and is cut at a filled one: to the right, to the left where right-aligned.</summary>
+  <Fact>
+  Public Sub ExcelReportAsPdfCutsAValueWithoutWrapTextAtAFilledCell()
+    Using lWorkbook As New ClosedXML.Excel.XLWorkbook, lStream As New MemoryStream
+      With lWorkbook.AddWorksheet("Sales")
+        .Cell(1, 1).Value = "alpha beta gamma delta epsilon zeta eta theta iota kappa"
+        .Cell(1, 3).Value = "Quay 7"
+        .Cell(2, 1).Value = "%%Total%%"
+        .Cell(2, 3).Value = "first second third fourth fifth sixth seventh eighth ninth tenth"
+        .Cell(2, 3).Style.Alignment.Horizontal = ClosedXML.Excel.XLAlignmentHorizontalValues.Right
+      End With
+      lWorkbook.SaveAs(lStream)
+      Dim lReport = Filled(New MicrosoftExcelReport, lStream.ToArray(), New MicrosoftExcelReportVisualizationReportElementExclusionSettings)
+      Dim lText = DocumentLooks.PdfText(Create(lReport, FileType.AdobePdfDocument).Content)
+      For Each lShown In {"alpha beta gamma", "Quay 7", "Total 42", "ninth tenth"} : Assert.Contains(lShown, lText) : Next
+      For Each lCut In {"kappa", "first"} : Assert.DoesNotContain(lCut, lText) : Next
     End Using
   End Sub
 

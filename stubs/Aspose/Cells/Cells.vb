@@ -571,22 +571,26 @@ Namespace Aspose.Cells
       Me.Workbook.Worksheets.Reload()
     End Sub
 
-    ''' <summary>Fits the rows to their fonts; a row with a custom height (other than the sheet's default) keeps it when pOnlyAuto.
-    ''' A row that needs no more than the default, or holds wrapped text, stays without a set height, so the rendering gives it the height of its wrapped lines.</summary>
+    ''' <summary>Fits the rows to their fonts; a row with a custom height (other than the sheet's default) keeps it when pOnlyAuto.</summary>
     Public Sub AutoFitRows(pOnlyAuto As Boolean)
       For Each lRow As IXLRow In Me.Xl.Rows()
         If pOnlyAuto AndAlso lRow.Height <> Me.Xl.RowHeight Then Continue For
-        lRow.AdjustToContents()
-        If lRow.Height <= Me.Xl.RowHeight OrElse lRow.CellsUsed(Function(c) c.Style.Alignment.WrapText).Any Then lRow.ClearHeight()
+        Me.Fitted(lRow.AdjustToContents())
       Next
     End Sub
 
     Public Sub AutoFitRow(pRow As Integer)
-      Me.Xl.Row(pRow + 1).AdjustToContents()
+      Me.Fitted(Me.Xl.Row(pRow + 1).AdjustToContents())
     End Sub
 
     Public Sub AutoFitRow(pRow As Integer, pFirstColumn As Integer, pLastColumn As Integer)
-      Me.Xl.Row(pRow + 1).AdjustToContents(pFirstColumn + 1, pLastColumn + 1)
+      Me.Fitted(Me.Xl.Row(pRow + 1).AdjustToContents(pFirstColumn + 1, pLastColumn + 1))
+    End Sub
+
+    ''' <summary>A fitted row that needs no more than the default, or holds wrapped text, stays without a set height, so the
+    ''' rendering gives it the height of its wrapped lines (the fitting counts only line breaks).</summary>
+    Private Sub Fitted(pRow As IXLRow)
+      If pRow.Height <= Me.Xl.RowHeight OrElse pRow.CellsUsed(Function(c) c.Style.Alignment.WrapText).Any Then pRow.ClearHeight()
     End Sub
 
     Public Sub AutoFitColumn(pColumn As Integer)

@@ -170,6 +170,22 @@ Namespace Aspose.Internal
       Return lLines.Where(Function(l, i) i = 0 OrElse (i + 1) * pCell.FontSize * 1.25 + 4 <= pHeight + 0.01).ToList
     End Function
 
+    ''' <summary>The left and right end of where a row's cell may draw its text: the lines of a wrapped cell from its left border on
+    ''' to the right; the one line of a cell without wrap text across empty neighbours (to the left where right-aligned, both ways where
+    ''' centred), cut at the first filled one or at the row's start, and on past the row's end.</summary>
+    Friend Shared Function TextSpan(pRow As List(Of LayoutTableCell), pWidths As List(Of Double), pIndex As Integer, pX As Double) As Double()
+      Dim lSpan As Double() = {pX + pWidths.Take(pIndex).Sum, pX + pWidths.Take(pIndex + 1).Sum}
+      Dim lFirst As Integer = pIndex, lLast As Integer = pIndex
+      Do While Not pRow(pIndex).Wrap AndAlso pRow(pIndex).Alignment <> StringAlignment.Near AndAlso lFirst > 0 AndAlso pRow(lFirst - 1).Text.Length = 0
+        lFirst -= 1 : lSpan(0) -= pWidths(lFirst)
+      Loop
+      Do While Not pRow(pIndex).Wrap AndAlso pRow(pIndex).Alignment <> StringAlignment.Far AndAlso lLast < pRow.Count - 1 AndAlso pRow(lLast + 1).Text.Length = 0
+        lLast += 1 : lSpan(1) += pWidths(lLast)
+      Loop
+      If pRow(pIndex).Wrap OrElse lLast = pRow.Count - 1 Then lSpan(1) = 100000
+      Return lSpan
+    End Function
+
     ''' <summary>Writes the laid out pages as a PDF document.</summary>
     Friend Function ToPdf() As Byte()
       Return LayoutWriter.ToPdf(Me.Paginate(), Me.Title)
@@ -243,8 +259,9 @@ Namespace Aspose.Internal
           If lCell.Border Then pGraphics.DrawRectangle(New XPen(XColors.Black, 0.5), lX, pItem.Y, lWidth, pItem.Height)
           If lCell.Image IsNot Nothing Then DrawPdf(pGraphics, New LayoutPlaced With {.X = lX + 1, .Y = pItem.Y + 1, .Width = lWidth - 2, .Height = pItem.Height - 2, .Image = lCell.Image})
           Dim lY As Double = pItem.Y + 2
+          Dim lSpan As Double() = LayoutDocument.TextSpan(lRow, pItem.Table.ColumnWidths, lIndex, pItem.X)
           For Each lLine As String In LayoutDocument.CellLines(lCell, lWidth, pItem.Height)
-            pGraphics.DrawString(lLine, PdfFont(lCell.FontSize, lCell.Bold), XBrushes.Black, New XRect(lX + 2, lY, lWidth - 4, lCell.FontSize * 1.25), AlignmentOf(lCell.Alignment))
+            DrawPdfLine(pGraphics, lLine, PdfFont(lCell.FontSize, lCell.Bold), lX + 2, lWidth - 4, lY, lCell.Alignment, lSpan)
             lY += lCell.FontSize * 1.25
           Next
           lX += lWidth
@@ -258,13 +275,15 @@ Namespace Aspose.Internal
       End If
     End Sub
 
-    Private Shared Function AlignmentOf(pAlignment As StringAlignment) As XStringFormat
-      Select Case pAlignment
-        Case StringAlignment.Center : Return XStringFormats.TopCenter
-        Case StringAlignment.Far : Return XStringFormats.TopRight
-        Case Else : Return XStringFormats.TopLeft
-      End Select
-    End Function
+    ''' <summary>Draws a line aligned in the given width, with only the characters that lie within the span: PDF text is read past a clip.</summary>
+    Private Shared Sub DrawPdfLine(pGraphics As XGraphics, pLine As String, pFont As XFont, pX As Double, pWidth As Double, pY As Double, pAlignment As StringAlignment, pSpan As Double())
+      Dim lWidthOf As Func(Of Integer, Double) = Function(c) pGraphics.MeasureString(pLine.Substring(0, c), pFont).Width
+      Dim lLeft As Double = pX + If(pAlignment = StringAlignment.Near, 0, (pWidth - lWidthOf(pLine.Length)) / If(pAlignment = StringAlignment.Far, 1, 2))
+      Dim lFirst As Integer = 0, lEnd As Integer = pLine.Length
+      Do While lFirst < lEnd AndAlso lLeft + lWidthOf(lFirst) < pSpan(0) : lFirst += 1 : Loop
+      Do While lEnd > lFirst AndAlso lLeft + lWidthOf(lEnd) > pSpan(1) : lEnd -= 1 : Loop
+      pGraphics.DrawString(pLine.Substring(lFirst, lEnd - lFirst), pFont, XBrushes.Black, New XRect(lLeft + lWidthOf(lFirst), pY, pWidth, pFont.Size * 1.25), XStringFormats.TopLeft)
+    End Sub
 
     ''' <summary>Turns any image GDI+ can read into PNG bytes.</summary>
     Friend Shared Function PngOf(pData As Byte()) As Byte()
@@ -316,8 +335,9 @@ Namespace Aspose.Internal
             Using lPen As New Pen(Color.Black, 0.5F) : pGraphics.DrawRectangle(lPen, lRect.X, lRect.Y, lRect.Width, lRect.Height) : End Using
           End If
           If lCell.Image IsNot Nothing Then DrawGdi(pGraphics, New LayoutPlaced With {.X = lX + 1, .Y = pItem.Y + 1, .Width = lWidth - 2, .Height = pItem.Height - 2, .Image = lCell.Image})
-          ' The lines are broken as in the PDF and as the row heights are measured, not by GDI+; they may run on to the right, not below the row.
-          pGraphics.SetClip(New RectangleF(lRect.X, lRect.Y, CSng(pItem.X + pItem.Width) - lRect.X, lRect.Height))
+          ' The lines are broken as in the PDF and as the row heights are measured, not by GDI+; they are drawn within the row and the cell's text span.
+          Dim lSpan As Double() = LayoutDocument.TextSpan(lRow, pItem.Table.ColumnWidths, lIndex, pItem.X)
+          pGraphics.SetClip(New RectangleF(CSng(lSpan(0)), lRect.Y, CSng(lSpan(1) - lSpan(0)), lRect.Height))
           Using lFont As New Font(FontFamily.GenericSansSerif, CSng(Math.Max(1, lCell.FontSize)), If(lCell.Bold, FontStyle.Bold, FontStyle.Regular), GraphicsUnit.Pixel), lFormat As New StringFormat(StringFormatFlags.NoWrap Or StringFormatFlags.NoClip) With {.Alignment = lCell.Alignment}
             Dim lY As Double = pItem.Y + 2
             For Each lLine As String In LayoutDocument.CellLines(lCell, lWidth, pItem.Height)
