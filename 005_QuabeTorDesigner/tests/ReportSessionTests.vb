@@ -215,34 +215,37 @@ Public Class ReportSessionTests
     End Sub
 
     <Fact>
-    Public Sub ExclusionBehaviourOfAnXmlAndAnExcelExpressionElement_IsSavedAndShownAgainAfterReopening()
-        Me.ChooseExclusionSaveAndReopen(Of XmlReportStructure)(Function(pGrid) pGrid.ExclusionSettingsCtg_XmlReportVisualizationReportElementExclusionSettingsFld.ExclusionBehaviorFld, Nothing, XmlReportVisualizationReportElementExclusionBehavior.ExcludeParentXmlElement)
-        Me.ChooseExclusionSaveAndReopen(Of MicrosoftExcelReportStructure)(Function(pGrid) pGrid.ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.ExclusionBehaviorFld, Function(pGrid) pGrid.ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.ReplacementTextFld, MicrosoftExcelReportVisualizationReportElementExclusionBehavior.ExcludeChart)
+    Public Sub ExclusionBehaviourOfAnXmlAndAnExcelExpressionElementAndAnHtmlHyperlinkElement_IsSavedAndShownAgainAfterReopening()
+        Me.ChooseExclusionSaveAndReopen(Of XmlReportStructure)(New ExpressionReportElementStructure, Function(pExplorer) pExplorer.MainTab_ReportTpg_ExpressionReportElementPropertyGrd.ExclusionSettingsCtg_XmlReportVisualizationReportElementExclusionSettingsFld.ExclusionBehaviorFld, Nothing, XmlReportVisualizationReportElementExclusionBehavior.ExcludeParentXmlElement)
+        Me.ChooseExclusionSaveAndReopen(Of MicrosoftExcelReportStructure)(New ExpressionReportElementStructure, Function(pExplorer) pExplorer.MainTab_ReportTpg_ExpressionReportElementPropertyGrd.ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.ExclusionBehaviorFld, Function(pExplorer) pExplorer.MainTab_ReportTpg_ExpressionReportElementPropertyGrd.ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.ReplacementTextFld, MicrosoftExcelReportVisualizationReportElementExclusionBehavior.ExcludeChart)
+        Me.ChooseExclusionSaveAndReopen(Of HtmlReportStructure)(New HyperlinkReportElementStructure, Function(pExplorer) pExplorer.MainTab_ReportTpg_HyperlinkReportElementPropertyGrd.ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.ExclusionBehaviorFld, Function(pExplorer) pExplorer.MainTab_ReportTpg_HyperlinkReportElementPropertyGrd.ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.ReplacementTextFld, HtmlReportVisualizationReportElementExclusionBehavior.ExcludeElement)
     End Sub
 
     ''' <summary>
     ''' Chooses the behaviour (and a replacement text, where given) in the property grid of a new
-    ''' report's expression element, saves the report to the service, opens what the service got
-    ''' and finds both shown again.
+    ''' report's element, saves the report to the service as the designer's Save does, opens what
+    ''' the service got and finds both shown again, twice: the second save makes no edit.
     ''' </summary>
-    Private Sub ChooseExclusionSaveAndReopen(Of T As {TemplateBasedReportStructure, New})(ByVal pBehavior As Func(Of ExpressionReportElementPropertyGrid, DropDownPropertyGridEditor), ByVal pText As Func(Of ExpressionReportElementPropertyGrid, ExpressionPropertyGridEditor), ByVal pChoice As Object)
+    Private Sub ChooseExclusionSaveAndReopen(Of T As {TemplateBasedReportStructure, New})(ByVal pElement As ReportElementStructure, ByVal pBehavior As Func(Of ContentExplorer, DropDownPropertyGridEditor), ByVal pText As Func(Of ContentExplorer, ExpressionPropertyGridEditor), ByVal pChoice As Object)
         Dim lReport As New T With {.Name = "Export"}
-        lReport.Elements.Add(New ExpressionReportElementStructure With {.Code = "Total", .Name = "Total"})
+        pElement.Code = "Total"
+        pElement.Name = "Total"
+        lReport.Elements.Add(pElement)
         Me.Server.Answer("Persist", Function(pBody) New GuidStructure With {.Value = Guid.NewGuid()})
-        For Each lRound As Integer In {1, 2}
+        For Each lRound As Integer In {1, 2, 3}
             Me.Open(lReport)
             Me.Tree.SelectedNode = Me.NodeOf(Me.Element("Total"))
-            Dim lGrid As ExpressionReportElementPropertyGrid = Me.Explorer.MainTab_ReportTpg_ExpressionReportElementPropertyGrd
-            Dim lBehaviors As System.Windows.Forms.ComboBox = pBehavior(lGrid).DropDownFld
+            Dim lBehaviors As System.Windows.Forms.ComboBox = pBehavior(Me.Explorer).DropDownFld
             If lRound = 1 Then
                 lBehaviors.SelectedItem = lBehaviors.Items.Cast(Of DropDownItem)().Single(Function(q) q.Tag.Equals(pChoice))
-                If pText IsNot Nothing Then pText(lGrid).TextFld.Text = """Excluded"""
-                RuntimeContext.ServerConnector.Persist(DataContext.Report)
-                lReport = InteropContext.DeserializeStructure(Of T)(Me.Server.PostedBodies("Persist"))
+                If pText IsNot Nothing Then pText(Me.Explorer).TextFld.Text = """Excluded"""
             Else
                 Assert.Equal(pChoice, CType(lBehaviors.SelectedItem, DropDownItem).Tag)
-                If pText IsNot Nothing Then Assert.Equal("""Excluded""", pText(lGrid).TextFld.Text)
+                If pText IsNot Nothing Then Assert.Equal("""Excluded""", pText(Me.Explorer).TextFld.Text)
             End If
+            Assert.True(Me.Explorer.SaveReport())
+            RuntimeContext.ServerConnector.Persist(DataContext.Report)
+            lReport = InteropContext.DeserializeStructure(Of T)(Me.Server.PostedBodies("Persist"))
         Next lRound
     End Sub
 

@@ -40,6 +40,7 @@ Partial Class HyperlinkReportElementPropertyGrid
             Case GetType(HtmlReportStructure)
                 Me.ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.SetAvailableBehaviors(New HtmlReportVisualizationReportElementExclusionBehavior() {
                                                                                                                        HtmlReportVisualizationReportElementExclusionBehavior.ExcludeElement})
+                Me.ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.Value = CType(Me.HyperlinkElement.ExclusionSettings, HtmlReportVisualizationReportElementExclusionSettingsStructure)
             Case GetType(MicrosoftExcelReportStructure)
                 ' CType on these reference types throws InvalidCastException if the element's
                 ' ExclusionSettings is not of this format's settings type. A Nothing value passes
