@@ -7,6 +7,9 @@ Imports QuabeTor.Designer.Runtime
 Imports QuabeTor.Designer.Ui
 Imports QuabeTor.Interop
 
+' One window thread at a time: Mono's WinForms driver is not safe for forms on parallel threads.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Opens a report from the (loopback) DesignerService the way the designer's start does, and works
 ''' on it through the content tree (its events as ContentExplorer joins them, its context menus),
