@@ -164,6 +164,18 @@ Public Class ConnectorTests
   End Sub
 
   <Fact>
+  Public Sub QlikSenseFilterOnValuesThatTheRegionFilterExcludesEndsInTheFilterError()
+    ' Spain lies in the South, which the locked Region filter leaves out.
+    Dim lException = Assert.Throws(Of FilterDatasourceFieldAction.CouldNotSetDatasourceFieldFilterException)(Function() QlikSenseReportRowsAfterARegionFilter(False,
+      Function(pDatasource)
+        Dim lCountry As New FilterDatasourceFieldAction With {.DatasourceField = New DatasourceFieldReference(pDatasource, "Country")}
+        lCountry.Values.Add(Expression.FromCode("{""Spain""}"))
+        Return {lCountry}
+      End Function))
+    Assert.Contains("Country", lException.Message)
+  End Sub
+
+  <Fact>
   Public Sub QlikSensePictureAndTextInATaskComeFromTheObjectsPageInTheBrowser()
     Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")})
       lEngine.Start()

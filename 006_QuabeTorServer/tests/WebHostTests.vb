@@ -185,11 +185,13 @@ Public Class WebHostTests
     Using lResponse = WebServer.Send(HttpMethod.Get, "NoSuchFolder/")
       Assert.Equal(Net.HttpStatusCode.NotFound, lResponse.StatusCode)
     End Using
-    ' The management pages ask the browser for a login.
-    Using lResponse = WebServer.Send(HttpMethod.Get, "Management/")
-      Assert.Equal(Net.HttpStatusCode.Unauthorized, lResponse.StatusCode)
-      Assert.Equal("Basic", lResponse.Headers.WwwAuthenticate.Single().Scheme)
-    End Using
+    ' The management pages ask the browser for a login, again after an empty password.
+    For Each lHeaders In New String()() {New String() {}, New String() {"Authorization", "Basic " & Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes("admin:"))}}
+      Using lResponse = WebServer.Send(HttpMethod.Get, "Management/", lHeaders)
+        Assert.Equal(Net.HttpStatusCode.Unauthorized, lResponse.StatusCode)
+        Assert.Equal("Basic", lResponse.Headers.WwwAuthenticate.Single().Scheme)
+      End Using
+    Next
   End Sub
 
 End Class

@@ -694,7 +694,14 @@ Namespace QlikEngine.StandIn
         If pToggle AndAlso lNew.Contains(lValue) Then lNew.Remove(lValue) Else lNew.Add(lValue)
       Next
       If OneAndOnlyOne.Contains(pField) AndAlso lNew.Count <> 1 Then Return False
+      Dim lOld As HashSet(Of Integer) = Nothing
+      Selected.TryGetValue(pField, lOld)
       If lNew.Count = 0 Then Selected.Remove(pField) Else Selected(pField) = lNew
+      ' A selection that leaves a locked field of another none of its selected values possible fails and changes nothing.
+      If Locked.Any(Function(f) f <> pField AndAlso Not GetValueStates(f).Contains("L")) Then
+        If lOld Is Nothing Then Selected.Remove(pField) Else Selected(pField) = lOld
+        Return False
+      End If
       Changed = True
       Return True
     End Function

@@ -226,10 +226,14 @@ Public Class HttpServerController
                     If vUser Is Nothing Then Return CreateFinalUnauthorizedResponse()
 
                 Case HttpAuthenticationMethod.Custom, HttpAuthenticationMethod.CustomSaasEditionAdmin, HttpAuthenticationMethod.CustomWithLoginPage
+                    ' Credentials that cannot be checked, such as an empty user name or password, find no user.
                     If TypeOf vIdentity Is HttpListenerBasicIdentity Then
-                        With CType(vIdentity, HttpListenerBasicIdentity)
-                            vUser = If(vConfiguration.AuthenticationMethod = HttpAuthenticationMethod.CustomSaasEditionAdmin, EditionSupporter.AuthenticateSaasEditionAdminUser(.Name, .Password), QuabeTor.Server.Security.SecuritySupporter.AuthenticateCustomCredentials(.Name, .Password))
-                        End With
+                        Try
+                            With CType(vIdentity, HttpListenerBasicIdentity)
+                                vUser = If(vConfiguration.AuthenticationMethod = HttpAuthenticationMethod.CustomSaasEditionAdmin, EditionSupporter.AuthenticateSaasEditionAdminUser(.Name, .Password), QuabeTor.Server.Security.SecuritySupporter.AuthenticateCustomCredentials(.Name, .Password))
+                            End With
+                        Catch
+                        End Try
                     End If
                     ' The login page of a tenant is the service's own; elsewhere the browser asks again.
                     If vUser Is Nothing AndAlso vConfiguration.AuthenticationMethod <> HttpAuthenticationMethod.CustomWithLoginPage Then
