@@ -689,17 +689,15 @@ Namespace QlikEngine.StandIn
       If Locked.Contains(pField) AndAlso Not pSoftLock Then Return False
       Dim lCurrent As HashSet(Of Integer) = Nothing
       Dim lNew As New HashSet(Of Integer)
-      If pToggle AndAlso Selected.TryGetValue(pField, lCurrent) Then lNew.UnionWith(lCurrent)
+      If Selected.TryGetValue(pField, lCurrent) AndAlso pToggle Then lNew.UnionWith(lCurrent)
       For Each lValue In pValues
         If pToggle AndAlso lNew.Contains(lValue) Then lNew.Remove(lValue) Else lNew.Add(lValue)
       Next
       If OneAndOnlyOne.Contains(pField) AndAlso lNew.Count <> 1 Then Return False
-      Dim lOld As HashSet(Of Integer) = Nothing
-      Selected.TryGetValue(pField, lOld)
       If lNew.Count = 0 Then Selected.Remove(pField) Else Selected(pField) = lNew
       ' A selection that leaves a locked field of another none of its selected values possible fails and changes nothing.
       If Locked.Any(Function(f) f <> pField AndAlso Not GetValueStates(f).Contains("L")) Then
-        If lOld Is Nothing Then Selected.Remove(pField) Else Selected(pField) = lOld
+        If lCurrent Is Nothing Then Selected.Remove(pField) Else Selected(pField) = lCurrent
         Return False
       End If
       Changed = True
