@@ -682,7 +682,7 @@ namespace SqlNormalization
             // VARCHAR(36), so such values are passed on as their string form.
             if(9 == iType)
             {
-                o = v.ToString();
+                o = v == null ? null : v.ToString();
             }
             else
             {
@@ -715,7 +715,7 @@ namespace SqlNormalization
                         {
                             SqlTextBuilder sb = new SqlTextBuilder();
                             sb.Ug(_rebuildOptions.QuoteIdentifierWithDot(fk.SecondName));
-                            sb.Ug(_rebuildOptions.QuoteIdentifierWithDot(fk.ThirdName));
+                            sb.Ug(".").Ug(_rebuildOptions.QuoteIdentifierWithDot(fk.ThirdName));
                             sb.Ug(".").Ug(_rebuildOptions.QuoteIdentifierWithDot(fk.FourthName));
                             sb.Ug(".").Ug(_rebuildOptions.QuoteIdentifierWithDot(fk.FifthName));
                             remoteName = sb.ToString();
