@@ -114,7 +114,7 @@ namespace SqlNormalization {
 		public override void MergeTable(EvdeFen.Sql.SqlTable source, EvdeFen.Sql.SqlTable target, LoadOptions options) {
 			string name = NormalizeIdentifier(target.GetName());
 			EvdeFen.Sql.SqlTable normalizedTable = EvdeFen.Sql.SqlTable.CreateBuilder(NormalizeIdentifier(target.GetCatalog()), NormalizeIdentifier(target.GetSchema()), name).Build();
-			string targetTableName = BuildTableName(target);
+			string targetTableName = BuildTableName(normalizedTable);
 			EvdeFen.Sql.ColumnInfo[] columns = GetColumns(normalizedTable.GetCatalog(), normalizedTable.GetSchema(), normalizedTable.GetName(), null);
 			ItemCollection<string> columnNames = new ItemCollection<string>();
 			ItemCollection<int> keyIndexes = new ItemCollection<int>();
