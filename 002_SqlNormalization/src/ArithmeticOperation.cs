@@ -73,7 +73,7 @@ namespace SqlNormalization
                   case 2:
                     return (byte) EvaluateAsUnsignedLong(context, left_tmp, right_tmp, operationType);
                   case 14:
-                    return (byte) EvaluateAsLong(context, left_tmp, right_tmp, operationType);
+                    return (sbyte) EvaluateAsLong(context, left_tmp, right_tmp, operationType);
                   case 8:
                     return EvaluateAsDouble(context, left_tmp, right_tmp, operationType);
                   case 15:
