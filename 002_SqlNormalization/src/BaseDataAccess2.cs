@@ -729,7 +729,7 @@ protected internal IResultSet WrapResultSet(SQLQuery p0, int p1, IPageReader p2)
 				String cols;
 				// The comma list in the first row's "DELETEBY" becomes a bracketed select list.
 				// When it is absent, the table's cached columns are used instead.
-				if (columns.GetCount() > 0) {
+				if (columns != null && columns.GetCount() > 0) {
 					cols = columns.ItemAt(0).jl("DELETEBY");
 					if (!StringHelper.IsNullOrEmpty(cols)) {
 						string[] c1159 = StringHelper.IsKeyMatch(cols, true, ',');
