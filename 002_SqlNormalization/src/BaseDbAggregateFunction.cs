@@ -106,9 +106,9 @@ namespace SqlNormalization
         protected virtual IFunctionArg BuildResultArgument(IFunctionArg[] args)
         {
             ColumnInfo ci = args[0].GetDynamicBinding();
-            // Result takes the argument's data type and column size; with no column metadata, null
-            // makes Prepare fall back to the static value.
-            return (ci != null) ? new FunctionArgument(new MetaInfo(-1, "", "", "", "", GetName(), GetName(), ci.GetDataType(), 0, ci.GetColumnSize(), 0, 0, false, false, false, true, true, false, false, null, null, null), null) : null;
+            // Result takes the fixed binding type if one was given, else the argument's data type, and
+            // the argument's column size; with no column metadata, null makes Prepare fall back to the static value.
+            return (ci != null) ? new FunctionArgument(new MetaInfo(-1, "", "", "", "", GetName(), GetName(), GetReturnDataType(args) != -99 ? GetReturnDataType(args) : ci.GetDataType(), 0, ci.GetColumnSize(), 0, 0, false, false, false, true, true, false, false, null, null, null), null) : null;
         }
 
         public override bool IsSetFunction()
@@ -137,9 +137,8 @@ namespace SqlNormalization
 
         public override IFunctionArg Prepare(IFunctionArg[] args)
         {
-            // Only one argument is accepted whatever min and max counts were given to the base, so
-            // LAG's range of 1 to 3 is still held to one here.
-            if (args.Length != 1)
+            // The argument count must lie within the min and max counts given to the constructor.
+            if (args.Length < GetMinArgs() || args.Length > GetMaxArgs())
             {
                 throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Wrong list of parameters in the aggregate function " + GetName()));
             }
@@ -282,8 +281,7 @@ namespace SqlNormalization
     internal sealed class LagFunction2 : AggregateFunction
     {
         /// <summary>
-        /// Declared with one to three arguments, but Prepare in the base class still takes exactly
-        /// one.
+        /// Declared with one to three arguments.
         /// </summary>
         public LagFunction2() : base(LagName, 1, 3) { }
     }
