@@ -568,6 +568,15 @@ namespace SqlNormalization
                         // group's operations.
                         for (int j = 0; j < rowCount && operationIndex < operationCount; j++)
                         {
+                            while (operationIndex < operationCount && groupOperations.ItemAt(operationIndex).O() == 0)
+                            {
+                                groupOperations.ItemAt(operationIndex).A(0);
+                                operationIndex++;
+                            }
+                            if (operationIndex >= operationCount)
+                            {
+                                break;
+                            }
                             BatchOperation operation = groupOperations.ItemAt(operationIndex);
                             if (success)
                             {
@@ -1183,7 +1192,7 @@ namespace SqlNormalization
                     {
                         value = ((SqlFormulaColumn)criteria.GetRight()).Evaluate();
                     }
-                    // If a comparison names columns on both sides, only the right one is kept.
+                    // A comparison that pairs a column with no value is rejected.
                     if (!StringHelper.IsNullOrEmpty(columnName))
                     {
                         target.Add(new SqlGeneralColumn(columnName));
@@ -1191,6 +1200,10 @@ namespace SqlNormalization
                         if (parameter != null)
                         {
                             values.Add(parameter);
+                        }
+                        else if (value == null)
+                        {
+                            throw DriverExceptionFactory.CreateDriverException(ErrorSource.QUERY, "Unsupported criteria in the batch statement.", new object[0]);
                         }
                         else if (value.GetValueType() == SqlValueType.NULL)
                         {
