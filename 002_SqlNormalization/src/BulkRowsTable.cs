@@ -546,7 +546,7 @@ namespace SqlNormalization
 		}
 		private object ConvertValue(string value, int dataType, int scale)
 		{
-			if (dataType == 3)
+			if (dataType == 3 && value != null)
 			{
 				if (value.Equals("1") || StringSlicer.EqualsIgnoreCase(value, "y") || StringSlicer.EqualsIgnoreCase(value, "yes") || StringSlicer.EqualsIgnoreCase(value, "true") || StringSlicer.EqualsIgnoreCase(value, "T"))
 				{
