@@ -89,7 +89,10 @@ namespace SqlNormalization {
                 }
                 // otherwise we'll just pass it on to the delegate
                 else {
-                    // Here the inner evaluator must not be null, unlike the SELECT branch.
+                    // Without an inner evaluator this is handled as in CanExecuteCUD.
+                    if (this.inner == null) {
+                        return new QueryEvaluationResult(ResultInfo.Complete);
+                    }
                     return this.inner.CanExecute(dataStatement);
                 }
             }
@@ -160,8 +163,9 @@ namespace SqlNormalization {
         /// even if a check throws, which keeps the stack balanced for the outer level.
         /// </summary>
         private void VisitQuery(SqlQueryStatement query) {
-            // The field is overwritten by nested visits and not restored, so after a subquery it
-            // refers to the last visited query.
+            // The field is set for this level and restored when the visit ends, so after a
+            // subquery it refers to the outer query again.
+            SqlQueryStatement previous = this.statement;
             this.statement = query;
             tableColumns.Push(null);
 
@@ -169,6 +173,7 @@ namespace SqlNormalization {
                 this.CheckQuery(query);
             } finally {
                 tableColumns.Pop();
+                this.statement = previous;
             }
         }
 
@@ -189,11 +194,11 @@ namespace SqlNormalization {
                 }
             }
 
-            // With DISTINCT, a column that passes CheckColumn is the one recorded, the reverse of
-            // the other checks.
+            // With DISTINCT, a column that fails CheckColumn is the one recorded, as in the other
+            // checks.
             if (query.IsDistinct()) {
                 foreach (SqlColumn column in query.GetColumns()) {
-                    if (this.CheckColumn(column)) {
+                    if (this.CheckColumn(column) == false) {
                         this.result.SetResultInfo(ResultInfo.Partial);
                         this.AddUnsupportedOperation(column, OperationRank.SelectListItem);
                     }
@@ -330,9 +335,9 @@ namespace SqlNormalization {
                     this.VisitQuery(query);
                 }
 
-                // The nested join is tested, but the condition checked is the one from GetJoin.
+                // The nested join is tested, and its own condition is the one checked.
                 if (table.GetNestedJoin() != null) {
-                    SqlJoin join = table.GetJoin();
+                    SqlJoin join = table.GetNestedJoin().GetJoin();
                     SqlConditionNode condition = join.GetCondition();
                     return this.CheckCondition(condition);
                 }
