@@ -790,12 +790,12 @@ namespace SqlNormalization
             protected override SqlColumnDefinition Visit(SqlColumnDefinition v)
             {
                 SqlColumnDefinition result = base.Visit(v);
-                // When values are not stored case-sensitively, a clone of the original definition
+                // When values are not stored case-sensitively, a clone of the translated definition
                 // is given NOCASE collation. Any changes that base.Visit made to the result are
-                // discarded in that case.
+                // kept in that case.
                 if (!this.E.StoreValueAsCaseSensitive)
                 {
-                    result = (SqlColumnDefinition)v.Clone();
+                    result = (SqlColumnDefinition)result.Clone();
                     result.COLLATE = "NOCASE";
                 }
                 return result;
