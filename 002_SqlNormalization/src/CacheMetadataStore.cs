@@ -575,6 +575,10 @@ namespace SqlNormalization {
                 {
                     String str1 = this.GetStatus(realDbDataAccess, catalog, schema, null, "SCHEMA", p4[i]);
                     str = CacheMetadataStore.MergeStatus(str, str1);
+                    if (str == null)
+                    {
+                        break;
+                    }
                 }
                 // Without a schema-level marker, a lookup of one named table can still hit rows
                 // that SaveTableInfo stored on their own. An empty hit returns null, so the caller
@@ -1959,8 +1963,9 @@ namespace SqlNormalization {
                     {
                         sqlTable.Close();
                     }
-                    // p4 is dereferenced here without a null check, unlike the insert block above.
-                    if (p4.Length == 0)
+                    // Reset so the block below runs only when an insert was chosen.
+                    sqlTable = null;
+                    if (p4 != null && p4.Length == 0)
                     {
                         if (flag)
                         {
@@ -1971,8 +1976,7 @@ namespace SqlNormalization {
                             sqlTable = this.statusTable.InsertStatusQuery(str, str1, p3, "PROCEDURE", "PROCEDUREPARAMETERS", "E");
                         }
                     }
-                    // When the list is non-empty, sqlTable still refers to the delete query that
-                    // already ran above, and this block executes it again.
+                    // Runs only when the branch above chose an insert.
                     if (sqlTable != null)
                     {
                         try
@@ -2701,6 +2705,10 @@ namespace SqlNormalization {
             {
                 sqlTable = this.statusTable.GetStatusQuery(null, null, null, "SCHEMA", "PROCEDURE");
             }
+            else if (p2.Equals("Functions"))
+            {
+                sqlTable = this.statusTable.GetStatusQuery(null, null, null, "SCHEMA", "FUNCTION");
+            }
             else
             {
                 if (!p2.Equals("SPParameters"))
@@ -2959,8 +2967,9 @@ namespace SqlNormalization {
             {
                 sqlTable.Close();
             }
-            // p5 is dereferenced without a null check.
-            if (p5.Length == 0)
+            // Reset so the block below runs only when an insert was chosen.
+            sqlTable = null;
+            if (p5 != null && p5.Length == 0)
             {
                 if (fi)
                 {
@@ -2971,15 +2980,17 @@ namespace SqlNormalization {
                     sqlTable = this.statusTable.InsertStatusQuery(str, str1, p4, "FUNCTION", "FUNCTIONPARAMETERS", "E");
                 }
             }
-            // When the list is non-empty, sqlTable is still the delete query that already ran, and
-            // it runs again here.
-            try
+            // Runs only when one of the branches above chose an insert.
+            if (sqlTable != null)
             {
-                sqlTable.Execute(p1);
-            }
-            finally
-            {
-                sqlTable.Close();
+                try
+                {
+                    sqlTable.Execute(p1);
+                }
+                finally
+                {
+                    sqlTable.Close();
+                }
             }
         }
 
