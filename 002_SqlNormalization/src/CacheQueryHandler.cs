@@ -848,10 +848,17 @@ namespace SqlNormalization
 				resultSet = new uii(resultSet, CacheOptions);
 				int previousFlags = CacheOptions.F;
 				// Toggles bit 1 of F only for this transfer so the rows are applied as deletions;
-				// if TransferRows throws, the restore below is skipped and F stays toggled.
+				// the previous value is restored even if TransferRows throws.
 				CacheOptions.F ^= 1;
-				ResultBuffer buffer = transfer.TransferRows(resultSet, cache.GetTable(), CacheOptions);
-				CacheOptions.F = previousFlags;
+				ResultBuffer buffer;
+				try
+				{
+					buffer = transfer.TransferRows(resultSet, cache.GetTable(), CacheOptions);
+				}
+				finally
+				{
+					CacheOptions.F = previousFlags;
+				}
 				IResultSet result = CreateResultSet(buffer, base.Connection, ((uii) resultSet).I(), null);
 				return result;
 			}
