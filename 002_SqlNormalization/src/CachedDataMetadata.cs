@@ -12,6 +12,7 @@ namespace SqlNormalization {
     private string defaultSchema;
     private KeyedMap<string, ColumnCollection> columnCache = new KeyedMap<string, ColumnCollection>();
     private KeyedMap<string, TableCollection> tableCache = new KeyedMap<string, TableCollection>();
+    private KeyedMap<string, TableCollection> viewCache = new KeyedMap<string, TableCollection>();
 
     public CachedDataMetadata(IDataConnection conn) {
       this.connection = conn;
@@ -64,9 +65,9 @@ namespace SqlNormalization {
     public TableInfo[] GetViewMetadata(string catalog, string schema, string view) {
       string key = CacheKeyBuilder.BuildKey(catalog, schema, view);
 
-      // Views share tableCache with tables, so a view and a table with the same key return the
-      // same cached entry.
-      if (!tableCache.ContainsKey(key)) {
+      // Views are kept in viewCache, apart from tables, so a view and a table with the same key
+      // have separate cached entries.
+      if (!viewCache.ContainsKey(key)) {
         TableInfo[] views = new TableInfo[0];
 
         if (connection is DataConnection) {
@@ -84,9 +85,9 @@ namespace SqlNormalization {
           return views;
         }
 
-        tableCache.Put(key, new TableCollection(views));
+        viewCache.Put(key, new TableCollection(views));
       }
-      return tableCache.Get(key).ToArray();
+      return viewCache.Get(key).ToArray();
     }
 
     /// <summary>
@@ -119,6 +120,7 @@ namespace SqlNormalization {
     /// </summary>
     public void ClearCaches() {
       tableCache.Clear();
+      viewCache.Clear();
       columnCache.Clear();
 
       defaultCatalog = null;
