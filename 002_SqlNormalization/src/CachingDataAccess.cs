@@ -433,8 +433,8 @@ namespace SqlNormalization
             {
               // The live request can be wider than the caller's request. The table name is passed
               // on only when exact table filtering is supported or a pseudo-table provider is
-              // configured. With a wider request, the full result is stored, and the caller still
-              // gets its share through the table-type filter below.
+              // configured. With a wider request, the full result is stored, and the caller's share
+              // is read back from the store before the table-type filter below.
               string catalog2 = catalog;
               string schema2 = schema;
               string tableName = null;
@@ -479,6 +479,13 @@ namespace SqlNormalization
                   (array == null) ? "<NULL>" : array[0],
                   (array2 == null) ? 0 : array2.Length
                 }), new object[0]);
+              }
+              // A widened fetch holds other tables as well. The entry for the requested table is
+              // read back from the store under the caller's keys.
+              bool flag15 = tableName != table || catalog2 != catalog || schema2 != schema;
+              if (flag15)
+              {
+                array2 = store.Db(catalog, schema, table, array);
               }
               // The same reference rule applies as on a cache hit: unless the key is the caller's
               // array, the live rows may hold other types.
@@ -626,7 +633,7 @@ namespace SqlNormalization
               schema2 = null;
               memoryTable = null;
             }
-            array = this.source.GetColumns(catalog2, schema2, memoryTable, column);
+            array = this.source.GetColumns(catalog2, schema2, memoryTable, flag6 ? null : column);
             // A live result narrowed by a column name is not a full column list for the table. It
             // is returned without caching, so a later unfiltered lookup cannot be served a partial
             // list.
@@ -1668,6 +1675,9 @@ namespace SqlNormalization
           throw;
         }
         // Full metadata widens the refetch to every column, as in GetColumns.
+        string requestCatalog = catalog;
+        string requestSchema = schema;
+        string requestTable = table;
         bool flag3 = this.IsQueryFullMetadataFor("Columns");
         if (flag3)
         {
@@ -1678,7 +1688,7 @@ namespace SqlNormalization
         object syncRoot2 = store.Di("ROOT", null, null, null);
         lock (syncRoot2)
         {
-          ColumnInfo[] array2 = this.source.GetColumns(catalog, schema, table, columnFilter);
+          ColumnInfo[] array2 = this.source.GetColumns(catalog, schema, table, flag3 ? null : columnFilter);
           // A column-filtered live result is returned without caching, for the same reason as in
           // GetColumns.
           bool flag5 = flag3 || StringHelper.IsNullOrEmpty(columnFilter);
@@ -1693,7 +1703,12 @@ namespace SqlNormalization
             store.bN(catalog, schema, table, "TABLE", "COLUMNS");
             store.Dg(catalog, schema, table, array2);
           }
-          // The rows came from an all-table fetch. They are narrowed by name only, not by table.
+          // The rows came from an all-table fetch. The entry for the requested table is read back
+          // under the caller's keys, then narrowed by name.
+          if (flag3)
+          {
+            array2 = store.Dl(requestCatalog, requestSchema, requestTable);
+          }
           bool flag6 = flag3 && !StringHelper.IsNullOrEmpty(columnFilter);
           if (flag6)
           {
