@@ -920,6 +920,10 @@ internal class CachingMetadataReader:MetadataStoreBase,IMetadataCache,ITableVisi
             int index=parts[part].Length-1;
             while(index>=0)
             {
+                if(keyIndex<0)
+                {
+                    return true;
+                }
                 char current=lastTableKey[keyIndex];
                 if(current=='\0')
                 {
