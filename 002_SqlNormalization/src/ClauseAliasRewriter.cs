@@ -109,7 +109,7 @@ namespace SqlNormalization
                         // Only plain column references are compared; when the expression names a
                         // table, the table full names must match by key, otherwise the column name
                         // alone decides.
-                        if (!(column is SqlGeneralColumn) || ((generalColumn.GetTable() != null) && !StringHelper.IsKeyMatch(generalColumn.GetTable().GetFullName(), column.GetTable().GetFullName()))) {
+                        if (!(column is SqlGeneralColumn) || ((generalColumn.GetTable() != null) && ((column.GetTable() == null) || !StringHelper.IsKeyMatch(generalColumn.GetTable().GetFullName(), column.GetTable().GetFullName())))) {
                             continue;
                         }
                         if (column.GetColumnName().Equals(((SqlGeneralColumn)expression).GetColumnName())) {
