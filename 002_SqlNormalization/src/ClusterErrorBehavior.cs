@@ -419,9 +419,10 @@ namespace SqlNormalization {
 				if (flag) {
 					throw;
 				}
-				// No Connect is made before the retry, unlike the other methods. The retried
-				// TestConnection runs right after Disconnect.
+				// A Connect is made before the retry, as in the other methods. The retried
+				// TestConnection runs against the newly chosen server.
 				this.inner.Disconnect();
+				this.inner.Connect();
 				this.inner.TestConnection();
 				return;
 			}
@@ -479,7 +480,8 @@ namespace SqlNormalization {
 					throw;
 				}
 				this.inner.Disconnect();
-				// The retry calls Reset on the new server without an explicit Connect.
+				this.inner.Connect();
+				// The retry calls Reset on the new server after an explicit Connect.
 				this.inner.Reset();
 			}
         }
