@@ -35,6 +35,7 @@ namespace SqlNormalization
 		public void Sort()
 		{
 			items.SortWith(CompareItems);
+			keyIndex = null;
 		}
 
 		public void ApplyFilter(ItemCollection<MetaFilter> filters)
@@ -214,6 +215,7 @@ namespace SqlNormalization
 			if (index > -1 && index < items.GetCount())
 			{
 				items.SetAt(index, item);
+				keyIndex = null;
 			}
 			else
 			{
