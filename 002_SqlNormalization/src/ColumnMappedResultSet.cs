@@ -253,7 +253,7 @@ namespace SqlNormalization {
 			// A column with no inner position (-1) never reports a native value, even if the inner
 			// reader has one at that index.
 			if ((this.ColumnIndexes != null) && (this.ColumnIndexes[i] > -1)) {
-				if (((object)_innerRS is IByteReader) && ((IByteReader)((object)_innerRS)).HasNativeValue(i, j)) {
+				if (((object)_innerRS is IByteReader) && ((IByteReader)((object)_innerRS)).HasNativeValue(this.ColumnIndexes[i], j)) {
 					r = true;
 				}
 			}
@@ -262,7 +262,7 @@ namespace SqlNormalization {
 		public bool ReadBinaryChunk(int i, out byte[] buffer, out int offset, out int length, out Encoding encoding) {
 			// This cast throws when the inner result set does not implement IByteReader; callers
 			// are expected to check HasNativeValue first.
-			bool r = ((IByteReader)((object)_innerRS)).ReadBinaryChunk(i, out buffer, out offset, out length, out encoding);
+			bool r = ((IByteReader)((object)_innerRS)).ReadBinaryChunk(this.ColumnIndexes[i], out buffer, out offset, out length, out encoding);
 			return r;
 		}
 
