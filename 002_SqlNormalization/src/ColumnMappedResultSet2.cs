@@ -79,12 +79,18 @@ namespace SqlNormalization
 				else
 				{
 					columns = eventArgs.TransformedColumns;
-					// Transformed columns are matched back to the originals by name, and the first
-					// case-insensitive key match wins. For example, if the transformed column 0 is
+					// Transformed columns are matched back to the originals by name. A match at the
+					// same position is preferred; otherwise the first case-insensitive key match
+					// wins. For example, if the transformed column 0 is
 					// named "ID" and the original "id" sits at index 2, then ordinalMap[0] is 2.
 					for (int i = 0; i < eventArgs.TransformedColumns.Length; i++)
 					{
 						string name = eventArgs.TransformedColumns[i].GetColumnName();
+						if (i < eventArgs.Columns.Length && StringHelper.IsKeyMatch(name, eventArgs.Columns[i].GetColumnName()))
+						{
+							ordinalMap[i] = i;
+							continue;
+						}
 						for (int j = 0; j < eventArgs.Columns.Length; j++)
 						{
 							if (StringHelper.IsKeyMatch(name, eventArgs.Columns[j].GetColumnName()))
@@ -423,7 +429,7 @@ namespace SqlNormalization
 				}
 				// Output stops as soon as the built text reaches maxLength. For example, with
 				// {1,30}, a 40-character name yields 30 characters.
-				if (builder.P() >= maxLength)
+				if (maxLength >= 0 && builder.P() >= maxLength)
 				{
 					break;
 				}
@@ -651,7 +657,7 @@ namespace SqlNormalization
 						position++;
 					}
 				}
-				if (!noCache)
+				if (!noCache || synchronizeUpdate)
 				{
 					// For example, with 4 source columns and change tracking on, active sits at 4,
 					// start at 5, end at 6, operation at 7 and version at 8.
@@ -703,12 +709,8 @@ namespace SqlNormalization
 		
 		public object GetValue(int ordinal)
 		{
-			// The first ordinal past the wrapped columns answers false directly. All other
-			// ordinals go through the typed overload using the exposed column's type.
-			if (ordinal == inner.GetColumnCount())
-			{
-				return false;
-			}
+			// All ordinals, including the first one past the wrapped columns, go through the
+			// typed overload using the exposed column's type.
 			return GetValue(ordinal, columns[ordinal].GetDataType());
 		}
 		
