@@ -64,7 +64,7 @@ namespace SqlNormalization {
 			} else if (this.column is SqlOperationColumn) {
 				SqlOperationColumn operationColumn = (SqlOperationColumn)column;
 				if (alias != null) {
-					return new SqlOperationColumn(alias, (SqlOperationExpression)operationColumn.GetExpr(), operationColumn.HasAlias());
+					return new SqlOperationColumn(alias, (SqlOperationExpression)operationColumn.GetExpr(), aliasFlag);
 				} else if (!column.HasAlias()) {
 					return column;
 				} else {
