@@ -337,8 +337,8 @@ namespace SqlNormalization
 
           /// <summary>
           /// Decides whether an unqualified column should be qualified with a table alias. In the
-          /// select list and WHERE clause a name matching a select-list alias is left alone; in the
-          /// other clauses every unqualified column is qualified.
+          /// select list and WHERE clause every unqualified column is qualified; in the other
+          /// clauses a name matching a select-list alias is left alone.
           /// </summary>
           public bool MatchesSelectList(SqlExpression expression, SqlExpression parent)
           {
@@ -358,7 +358,7 @@ namespace SqlNormalization
                   return false;
               }
 
-              if(clause != CLAUSE_TYPE.COLUMNS && clause != CLAUSE_TYPE.CRITERIA)
+              if(clause == CLAUSE_TYPE.COLUMNS || clause == CLAUSE_TYPE.CRITERIA)
               {
                   return true;
               }
