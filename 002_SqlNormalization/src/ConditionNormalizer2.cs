@@ -155,9 +155,9 @@ namespace SqlNormalization
 							ret = new SqlConditionNot(cri);
 							break;
 						case ComparisonType.CUSTOM:
-							// The comparison is rebuilt with the operator returned by GetCustomOp
-							// and no negation is applied at this step.
-							ret = new SqlCriteria(cri.GetLeft(), cri.GetCustomOp(), cri.GetRight());
+							// A custom operator has no known complement, so the NOT is kept
+							// around the comparison.
+							ret = new SqlConditionNot(cri);
 							break;
 						default:
 							ret = new SqlConditionNot(cri);
