@@ -224,12 +224,26 @@ namespace SqlNormalization {
 		)
 		
 		{
-			// MemberwiseClone copies each ItemList field as a reference, so the clone and the
-			// original share the same ItemList objects. Calling a setter or ClearAll on one is
-			// therefore seen through the other; only authMechanism, an int, is copied
-			// independently.
-			object obj = MemberwiseClone();
+			// MemberwiseClone copies each ItemList field as a reference, so each one is replaced
+			// below with a new ItemList holding the same value. Calling a setter or ClearAll on
+			// one object is therefore not seen through the other.
+			ConnectionCredentials obj = (ConnectionCredentials)MemberwiseClone();
+			obj.userName = CopyList(userName);
+			obj.password = CopyList(password);
+			obj.authSource = CopyList(authSource);
+			obj.authMechanismProperties = CopyList(authMechanismProperties);
+			obj.databaseName = CopyList(databaseName);
+			obj.serviceName = CopyList(serviceName);
+			obj.hostName = CopyList(hostName);
+			obj.replicaSetName = CopyList(replicaSetName);
+			obj.applicationName = CopyList(applicationName);
 			return obj;
+		}
+		private static ItemList CopyList(ItemList source)
+		{
+			ItemList copy = new ItemList();
+			copy.m(source.u());
+			return copy;
 		}
 		private
 		ItemList
