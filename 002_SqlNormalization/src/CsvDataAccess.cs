@@ -256,9 +256,9 @@ namespace SqlNormalization
 		public IResultSet ExecuteQuery(IDataStatement queryStatement, QueryParameterCollection parameters, int maxRows)
 		{
 			SQLQuery query = queryStatement.GetQuery();
-			// A statement saved by PrepareQuery takes precedence over the one passed in, so an
-			// insert runs with the prepared text and these parameters.
-			SqlParser sqlparser = _prepared_stmt == null ? query.GetQuery() : _prepared_stmt.GetQuery().GetQuery();
+			// A statement saved by PrepareQuery is used only when that same statement is executed,
+			// so an insert runs with the prepared text and these parameters.
+			SqlParser sqlparser = _prepared_stmt != queryStatement ? query.GetQuery() : _prepared_stmt.GetQuery().GetQuery();
 
 			IResultSet ret;
 
@@ -350,11 +350,11 @@ namespace SqlNormalization
 		private void ExecuteCreateTable(SqlCreateTableStatement createTableStatement)
 		{
 			// If the file already exists it is never rewritten. An error is raised only when the
-			// statement carries the if-not-exists flag, and without that flag the create does
+			// statement lacks the if-not-exists flag, and with that flag the create does
 			// nothing.
 			if (StringHelper.W(_sql))
 			{
-				if (createTableStatement.GetCreateIfNotExists())
+				if (!createTableStatement.GetCreateIfNotExists())
 				{
 					throw DriverExceptionFactory.CreateDriverException(ErrorSource.QUERY_ENGINE, "csv", new object[] { "Table already exists" });
 				}
@@ -395,7 +395,7 @@ namespace SqlNormalization
 			linesSoFar.Add(insertList);
 
 			string tmpFormatLine = StringHelper.UU(linesSoFar, this._delimiter, false);
-			WriteString(tmpFormatLine, false);
+			WriteString(tmpFormatLine, true);
 
 			return 1;
 		}
