@@ -98,14 +98,13 @@ namespace SqlNormalization {
         }
 
         /// <summary>
-        /// Creation is lazy and attempted once per null state. On failure the error is only logged,
-        /// this returns null, and the next call tries again. Callers such as the transaction
-        /// methods then fail on the null access object.
+        /// Creation is lazy and attempted once per null state. On failure the error is logged and
+        /// thrown to the caller, and the next call tries again.
         /// </summary>
         public virtual EvdeFen.Sql.IDataAccess GetDataAccess2() {
             if (dataAccess == null) {
                 try { dataAccess = CreateDataAccess(); } 
-                catch (Exception e) { LogMessage(1, LogModule.InfoConnect, StringHelper.GetMessage(e)); }
+                catch (Exception e) { LogMessage(1, LogModule.InfoConnect, StringHelper.GetMessage(e)); throw DriverErrors.ToOmExceptionFromSource(e, EvdeFen.Sql.ErrorSource.CORE); }
             }
             return dataAccess;
         }
