@@ -922,7 +922,7 @@ namespace SqlNormalization
 				return;
 			}
 			LogFile file = new LogFile(path);
-			check = StringHelper.IsNullInput(file);
+			check = StringHelper.PathExists(path);
 			if (!check)
 			{
 				int source = 12;
