@@ -307,7 +307,7 @@ namespace SqlNormalization {
                 }
                 // An existing file must open for read and write. Otherwise it must be creatable.
                 // Any failure ends in the not-writable exception naming the location.
-                if (StringHelper.IsNullInput(statFile))
+                if (File.Exists(statFile.GetPath()))
                 {
                     try
                     {
@@ -341,7 +341,7 @@ namespace SqlNormalization {
                     });
                 }
             }
-            return statFile.GetPath();
+            return statFile == null ? null : statFile.GetPath();
         }
 
         private void InitializeContext()
