@@ -601,16 +601,16 @@ namespace SqlNormalization
 				if (oInfoHandler != null)
 				{
 					// Appended API-call columns take the catalog, schema and table of the last
-					// listed column. Their ordinals start at that column's ordinal and are
+					// listed column. Their ordinals start right after that column's ordinal and are
 					// post-incremented for each column added.
 					ColumnInfo oColInfo = oColsArl.ColumnAt(oColsArl.GetCount() - 1);
-					int iOrdinal = oColInfo.GetOrdinal();
+					int iOrdinal = oColInfo.GetOrdinal() + 1;
 					for (int i = 0; i < oInfoHandler.GetCount(); i++)
 					{
 						ColumnInfo oCol = oInfoHandler.ColumnAt(i);
 						// An API-call column is added when it has no table name, or when its
-						// column name key-matches the requested table.
-						if (StringHelper.IsNullOrEmpty(oCol.GetTableName()) || (!StringHelper.IsNullOrEmpty(sTable) && StringHelper.IsKeyMatch(sTable, oCol.GetColumnName())))
+						// table name key-matches the requested table.
+						if (StringHelper.IsNullOrEmpty(oCol.GetTableName()) || (!StringHelper.IsNullOrEmpty(sTable) && StringHelper.IsKeyMatch(sTable, oCol.GetTableName())))
 						{
 							oColsArl.AddItem(
 								EvdeFen.Sql.ColumnInfo.CreateFrom(
