@@ -566,9 +566,9 @@ namespace SqlNormalization {
                         }
                     }
                 }
-                // Filters are applied only when no schema was resolved. A resolved schema already
-                // narrowed the list while it was being built.
-                if (am == null) {
+                // Filters are applied only when the catalog or the schema was not resolved. A
+                // resolved catalog and schema already narrowed the list while it was being built.
+                if (al == null || am == null) {
                     ItemCollection<MetaFilter> bx = new ItemCollection<MetaFilter>();
                     if (af.Q != 0) {
                         bx.Add(af);
