@@ -140,11 +140,10 @@ namespace SqlNormalization {
 					EvdeFen.Sql.ColumnInfo[] columns = GetNext().GetColumns(catalog, schema, table, column);
 					ConnectionSettings2 settings = owner.GetExtensionInfo();
 					// Ordinals are renumbered only when the QueryFullMetadata option lists
-					// "Columns". Unlike the other lookups, this one has no null check on the
-					// result, so a null column array from the next layer throws here and is logged
-					// as an error.
+					// "Columns". As in the other lookups, a null column array from the next
+					// layer is passed through as null.
 					bool renumber = DataConnection.IndexOfValue((string[])owner.GetDbOption(EvdeFen.Sql.DbOptions.QueryFullMetadata), "Columns") > -1;
-					if (settings.UpperCaseIdentifiers || !settings.ReturnCatalog || !settings.ReturnSchema || renumber) {
+					if (columns != null && (settings.UpperCaseIdentifiers || !settings.ReturnCatalog || !settings.ReturnSchema || renumber)) {
 						int nextOrdinal = 0;
 						for (int i = 0; i < columns.Length; i++) {
 							EvdeFen.Sql.ColumnInfo info = columns[i];
