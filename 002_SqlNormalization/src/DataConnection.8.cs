@@ -382,8 +382,9 @@ namespace SqlNormalization
 	            }
 	            bool flag25 = false;
 	            // With ReturnViewsAsTables, a request that includes "TABLE", or asks for every
-	            // type, also gets the views. They are fetched by calling this method again with
-	            // the view types, and that call relabels them "TABLE".
+	            // type while only a Tables list is in force, also gets the views. They are fetched
+	            // by calling this method again with the view types, and that call relabels them
+	            // "TABLE".
 	            bool flag26 = settings.ReturnViewsAsTables;
 	            if (flag26)
 	            {
@@ -394,7 +395,7 @@ namespace SqlNormalization
 	                }
 	                else
 	                {
-	                    flag25 = true;
+	                    flag25 = flag4 && StringHelper.IsNullOrEmpty(text2);
 	                }
 	            }
 	            bool flag28 = flag25;
@@ -1146,8 +1147,9 @@ namespace SqlNormalization
 	            for (int i = 0; i < names.A(); i++)
 	            {
 	                string text = (string)names.K(i);
-	                // A key that matches an entry in excludedKeys is written here, before the
-	                // option filters below, and the filters can write it again.
+	                // A key that matches an entry in excludedKeys is not written, whatever the
+	                // option filters below would allow.
+	                bool excluded = false;
 	                bool flag2 = this.excludedKeys != null;
 	                if (flag2)
 	                {
@@ -1160,7 +1162,7 @@ namespace SqlNormalization
 		                        bool flag3 = StringHelper.IsKeyMatch(v, text);
 		                        if (flag3)
 		                        {
-		                            this.AppendProperty(writer, text);
+		                            excluded = true;
 		                        }
 		                    }
 	                    }
@@ -1172,7 +1174,7 @@ namespace SqlNormalization
 	                // Bits 256, 512, 1024, 2048 and 4096 each drop one kind of property: public,
 	                // cache-key, license, sensitive and hidden. A key matching any set bit's check
 	                // is not written.
-	                bool flag4 = (this.optionFlags & 256) > 0 && this.owner.IsPublicProperty(text);
+	                bool flag4 = excluded || ((this.optionFlags & 256) > 0 && this.owner.IsPublicProperty(text));
 	                if (!flag4)
 	                {
 	                    bool flag5 = (this.optionFlags & 512) > 0 && this.owner.IsCacheKeyProperty(text);
