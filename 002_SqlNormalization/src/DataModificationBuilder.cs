@@ -53,6 +53,7 @@ namespace SqlNormalization {
 
     private SqlStatement BuildUpdate() {
       SqlTable table;
+      int skipped = 0;
       SqlCollection<SqlColumn> columns = new SqlCollection<SqlColumn>();
       using (ItemEnumerator<ColumnMapping3> values = this.ValueColumns.GetItemEnumerator()) {
         while (values.MoveNext()) {
@@ -65,7 +66,7 @@ namespace SqlNormalization {
               if (key.ColumnName.Equals(column.ColumnName)) {
                 string keyValue = key.ValueName;
                 // A value column whose source matches its key column's source is dropped from the
-                // SET list, so a key column that did not change is never reassigned.
+                // SET list, so a key column that did not change is reassigned only when all match.
                 if (keyValue.Equals(value))
                   unchanged = true;
 
@@ -74,8 +75,8 @@ namespace SqlNormalization {
             }
           }
 
-          // If every value column matches its key, the UPDATE is built with an empty SET list.
-          if (unchanged)
+          // If every value column matches its key, the last one is kept so the SET list is not empty.
+          if (unchanged && ++skipped < this.ValueColumns.GetCount())
             continue;
           // The index is taken from the current size of Parameters, which keeps placeholder names
           // and parameter rows in step. For example, with two values already added, the next pair
