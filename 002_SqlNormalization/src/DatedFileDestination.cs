@@ -98,9 +98,14 @@ namespace SqlNormalization
 		private void ArchiveCurrentFile()
 		{
 			var fileInfo = new LogFile(bdh);
+			int attempt = 0;
 			while (true)
 			{
 				string completed = period.CompletedPeriod();
+				if (attempt > 0)
+				{
+					completed = completed + "_" + attempt;
+				}
 				string text = fileInfo.H();
 				string text2 = "";
 				int num = text.IndexOf(".");
@@ -122,6 +127,7 @@ namespace SqlNormalization
 					fileInfo.f(parent);
 					break;
 				}
+				attempt++;
 			}
 		}
 		
