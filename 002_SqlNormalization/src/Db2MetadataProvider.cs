@@ -115,7 +115,7 @@ namespace SqlNormalization {
             base.WriteLog(StringHelper.FormatString("Invoking getColumns({0}, {1}, {2})", new object[3] { catalog, schema, tableName }), RealDbDataAccess.WarningLogLevel);
             QueryParameterCollection parameters = new QueryParameterCollection();
 
-            SqlTextBuilder queryBuilder = new SqlTextBuilder("SELECT TABSCHEMA AS ").Append("TABLE_SCHEMA");
+            SqlTextBuilder queryBuilder = new SqlTextBuilder("SELECT TABSCHEMA AS ").Append("TABSCHEMA");
             queryBuilder.Append(", TABNAME, COLNAME, TYPENAME, KEYSEQ, LENGTH, COLNO, SCALE, NULLS, IDENTITY FROM SYSCAT.COLUMNS WHERE ");
             // The schema filter is optional. The table name is always bound as a parameter. Rows
             // are ordered by COLNO so that column order matches the table definition.
