@@ -260,6 +260,10 @@ namespace SqlNormalization
 			{
 				result = this.CompareScalarToSubQuery(first, second, notDistinct);
 			}
+			else if (first is SqlSubQueryExpression && !(second is SqlSubQueryExpression) && !(second is SqlExpressionList))
+			{
+				result = this.CompareScalarToSubQuery(second, first, notDistinct);
+			}
 			else
 			{
 				result = null;
@@ -320,7 +324,7 @@ namespace SqlNormalization
 					sqlConditionNode = this.BuildComparison(first.GetExprList()[0], second.GetExprList()[0], notDistinct);
 					for (int num2 = 1; num2 < first.GetExprList().Length; num2++)
 					{
-						sqlConditionNode = new SqlCondition(sqlConditionNode, SqlLogicalOperator.And, this.BuildComparison(first.GetExprList()[num2], second.GetExprList()[num2], notDistinct));
+						sqlConditionNode = new SqlCondition(sqlConditionNode, notDistinct ? SqlLogicalOperator.And : SqlLogicalOperator.Or, this.BuildComparison(first.GetExprList()[num2], second.GetExprList()[num2], notDistinct));
 					}
 				}
 			}
@@ -435,7 +439,7 @@ namespace SqlNormalization
 			sqlSubQueryExpression2.GetQuery().SetColumns(sqlCollection);
 			sqlSubQueryExpression.GetQuery().SetColumns(sqlCollection2);
 			sqlSubQueryExpression.GetQuery().SetTable(build);
-			SqlCondition sqlCondition = null;
+			SqlConditionNode sqlCondition = null;
 			SqlLogicalOperator sqlLogicalOperator = SqlLogicalOperator.And;
 			for (int num2 = 0; num2 < sqlCollection.Size(); num2++)
 			{
@@ -453,9 +457,9 @@ namespace SqlNormalization
 				}
 				if (sqlCondition == null)
 				{
-					// This cast assumes the rewrite produced a SqlCondition, which holds because
-					// the right side is a column rather than a NULL literal.
-					sqlCondition = (SqlCondition)node;
+					// The first node is kept as it is: a NULL literal value rewrites to a
+					// single criterion rather than a SqlCondition.
+					sqlCondition = node;
 				}
 				else
 				{
