@@ -2,7 +2,7 @@ namespace SqlNormalization
 {
     /// <summary>
     /// Sealed layout is salt (16 bytes), then the encrypted ephemeral key, then the encrypted
-    /// payload; Open reads it back at fixed offsets 0, 16 and 48.
+    /// payload; Open reads the salt at offset 0, the wrapped key at 16, and the payload after it.
     /// </summary>
     internal class EnvelopeCipher {
 
@@ -25,11 +25,12 @@ namespace SqlNormalization
         {
             byte[] iv = new byte[16];
             byte[] salt = SubArray(data, 0, 16);
-            // Assumes the wrapped key is exactly 32 bytes, the ephemeral key length, with nothing
-            // appended.
-            byte[] encKey = SubArray(data, 16, 32);
-            // Length is the total minus 48, so input shorter than 48 bytes fails here.
-            byte[] encData = SubArray(data, 48, data.Length - 16 - 32);
+            // The wrapped key is as long as the cipher output for a 32-byte ephemeral key,
+            // authentication tag included.
+            int encKeyLength = EncryptAESGCM(key, salt, new byte[32]).Length;
+            byte[] encKey = SubArray(data, 16, encKeyLength);
+            // Length is the total minus the salt and wrapped key, so shorter input fails here.
+            byte[] encData = SubArray(data, 16 + encKeyLength, data.Length - 16 - encKeyLength);
             byte[] sharedKey = DecryptAESGCM(key, salt, encKey);
             byte[] decryptedData = DecryptAESGCM(sharedKey, iv, encData);
             return decryptedData;
@@ -61,7 +62,7 @@ namespace SqlNormalization
 
         private byte[] EncryptAESGCM(byte[] key, byte[] iv, byte[] plainText) {
             // Empty input gives empty output without running the cipher; for the payload this
-            // yields a 48-byte sealed result with no payload part.
+            // yields a sealed result of only the salt and the wrapped key.
             if (plainText == null || plainText.Length == 0)
                 return new byte[0];
 
