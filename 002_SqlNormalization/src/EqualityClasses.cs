@@ -59,9 +59,10 @@ namespace SqlNormalization
 			}
 			else
 			{
-				// add a new set holding the source
+				// add a new set holding the source and the target
 				HashSet<ColumnRef> hashSet = new HashSet<ColumnRef>();
 				hashSet.Add(source);
+				hashSet.Add(target);
 				Add(hashSet);
 			}
 		}
