@@ -589,8 +589,8 @@ namespace SqlNormalization {
             base.Columns[IsReadOnlyColumn] = this.CreateBitColumn(IsReadOnlyColumn, "IsReadOnly");
             base.Columns[IsKeyColumn] = this.CreateBitColumn(IsKeyColumn, "IsKey");
             base.Columns[NumericPrecisionColumn] = this.CreateIntegerColumn(NumericPrecisionColumn, "NumericPrecision");
-            base.Columns[IsHiddenColumn] = this.CreateBitColumn(IsKeyColumn, "IsHidden");
-            base.Columns[IsArrayColumn] = this.CreateBitColumn(IsKeyColumn, "IsArray");
+            base.Columns[IsHiddenColumn] = this.CreateBitColumn(IsHiddenColumn, "IsHidden");
+            base.Columns[IsArrayColumn] = this.CreateBitColumn(IsArrayColumn, "IsArray");
             // IsPseudoColumn and IsOdbcTypeCode are created with options; BuildRows reads both as
             // query filters.
             base.Columns[IsPseudoColumnColumn] = this.CreateBitColumnWithOptions(IsPseudoColumnColumn, "IsPseudoColumn", true);
