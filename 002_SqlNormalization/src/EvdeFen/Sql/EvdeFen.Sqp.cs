@@ -76,11 +76,10 @@ namespace EvdeFen.Sql {
       return result;
     }
 		/// <summary>
-		/// The hash is based on object identity, not the name, so two instances that compare equal
-		/// can hash differently in hashed collections.
+		/// The hash is based on the catalog name, ignoring case, to match Equals.
 		/// </summary>
 		public override int GetHashCode() {
-      int result = base.GetHashCode();
+      int result = _catalogName == null ? 0 : System.StringComparer.OrdinalIgnoreCase.GetHashCode(_catalogName);
       return result;
     }
   }
