@@ -97,9 +97,8 @@ public class EvdeFenJavaHashtable<Tk, Tv> : Hashtable {
 	}
 	public override
 	object Clone() {
-		// The copy is built with the default comparer, so a comparer given to the source's
-		// constructor is not carried over.
-		var c = new EvdeFenJavaHashtable<Tk, Tv>();
+		// The copy is built with the source's comparer, so key equality matches the original.
+		var c = new EvdeFenJavaHashtable<Tk, Tv>(EqualityComparer);
 		IDictionaryEnumerator reader = GetEnumerator();
 		while (reader.MoveNext()) {
 			// Add is used rather than Put, so the copy is filled without going through the
