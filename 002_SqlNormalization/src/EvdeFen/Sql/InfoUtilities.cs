@@ -80,10 +80,10 @@ namespace EvdeFen.Sql {
     public static string[] ListExtraInfoNames(IList<string> extraInfo) {
       String[] names = null;
       if (extraInfo != null) {
-        // An odd count drops the trailing name: a list of 5 gives 2 slots, and the loop writes
-        // index 4 to slot 2.
+        // An odd count drops the trailing name: a list of 5 gives 2 slots, and the loop stops
+        // before index 4.
         String[] tmpNames = new String[extraInfo.Count / 2];
-        for (Int32 i = 0; i < extraInfo.Count; i += 2) {
+        for (Int32 i = 0; i + 1 < extraInfo.Count; i += 2) {
           tmpNames[i / 2] = extraInfo[i];
         }
         names = tmpNames;
