@@ -22,7 +22,7 @@ namespace EvdeFen.Sql
 		/// <summary>
 		/// Defaults the mode to 1, then falls through the chain below.
 		/// </summary>
-		public PreparedParameterInfo( string name, int type ) : this( name, type, 1 )
+		public PreparedParameterInfo( string name, int type ) : this( name, 1, type )
 		{
 		}
 		
