@@ -157,9 +157,9 @@ namespace EvdeFen.Sql
     }
 
     /// <summary>
-    /// The clone loses the stream length and the source formats, and it shares the value object.
+    /// The clone loses the source formats, and it shares the value object.
     /// </summary>
-    public object Clone() => new QueryParameter(_name, _dataType, _direction, _value,_sign);
+    public object Clone() => new QueryParameter(_name, _dataType, _direction, _value,_sign) { _length = _length };
 
     private static int ReadValue(ByteStream stream, byte[] buff, int offset, int length) => stream.H(buff, offset, length);
 
@@ -204,9 +204,9 @@ namespace EvdeFen.Sql
       }
       if (obj is DateTimeValue)
       {
-        // DateTimeValue is rendered with the date format, not the date-time format.
-        if (sourceDataTimeFormats != null && !StringHelper.nx(sourceDataTimeFormats.DateFormat))
-          return ((DateTimeValue)obj).S(sourceDataTimeFormats.DateFormat);
+        // DateTimeValue is rendered with the query-parameter date-time format.
+        if (sourceDataTimeFormats != null && !StringHelper.nx(sourceDataTimeFormats.DateTimeFormatForQueryParameter))
+          return ((DateTimeValue)obj).S(sourceDataTimeFormats.DateTimeFormatForQueryParameter);
         return ((DateTimeValue)obj).S(DEFAULT_DATE_FORMAT);
       }
       else if (obj is TimeSpanValue)
@@ -255,6 +255,20 @@ namespace EvdeFen.Sql
         }
         else
         {
+          // Unsigned rendering reinterprets a negative value as its unsigned bit pattern. Example:
+          // a short of -1 becomes 65535.
+          if (!sign)
+          {
+            // These branches run before the formattable check, so integers are converted first.
+            if (obj is sbyte && (sbyte)obj < 0)
+              obj = (sbyte)obj & 0xff;
+            else if(obj is short && (short)obj < 0)
+                obj = (short)obj & 0xffff;
+            else if(obj is int && (int)obj < 0)
+                obj = (int)obj & 0xffffffffL;
+            else if(obj is long && (long)obj < 0)
+                obj = (ulong)(long)obj;
+          }
           // Numbers and other formattable values are rendered with the culture, so the invariant
           // culture keeps the decimal separator as '.'.
           if (obj is IFormattable)
@@ -273,21 +287,6 @@ namespace EvdeFen.Sql
           }
           if (obj is byte[])
             return BytesToHex((byte[])obj);
-          // Unsigned rendering reinterprets a negative value as its unsigned bit pattern. Example:
-          // a short of -1 becomes 65535.
-          if (!sign)
-          {
-            // Formattable types are already returned above, so these branches are reached only by
-            // non-formattable values.
-            if (obj is sbyte && (sbyte)obj < 0)
-              obj = (sbyte)obj & 0xff;
-            else if(obj is short && (short)obj < 0)
-                obj = (short)obj & 0xffff;
-            else if(obj is int && (int)obj < 0)
-                obj = (int)obj & 0xffffffffL;
-            else if(obj is long && (long)obj < 0)
-                obj = (ulong)(long)obj;
-          }
           return obj.ToString();
         }
       }
