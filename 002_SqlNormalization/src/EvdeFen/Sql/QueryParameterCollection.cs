@@ -41,13 +41,13 @@ namespace EvdeFen.Sql
     }
 
     /// <summary>
-    /// Deep copy that clones each parameter; a null entry would throw here.
+    /// Deep copy that clones each parameter; a null entry is copied as null.
     /// </summary>
     public override object Clone()
     {
       QueryParameterCollection parameterCollection = new QueryParameterCollection(Size());
       foreach (QueryParameter queryParameter in this)
-        parameterCollection.Add((QueryParameter)queryParameter.Clone());
+        parameterCollection.Add(queryParameter == null ? null : (QueryParameter)queryParameter.Clone());
       return parameterCollection;
     }
   }
