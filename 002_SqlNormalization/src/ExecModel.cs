@@ -528,6 +528,8 @@ namespace SqlNormalization
                 IDataAccess executor = CreateExecutor();
 
                 IResultSet rows = executor.ExecuteQuery(selectStatement, bindings, 0);
+                try
+                {
 
                 var updateText = new SqlTextBuilder("UPDATE ");
 
@@ -616,6 +618,11 @@ namespace SqlNormalization
                 }
 
                 return new RowsAffectedResultSet(rowsAffected);
+                }
+                finally
+                {
+                    rows.Close();
+                }
             }
         }
 
@@ -645,6 +652,8 @@ namespace SqlNormalization
                 IDataAccess executor = CreateExecutor();
                 IResultSet result = executor.ExecuteQuery(
                     CreateStatement(new SQLQuery(new SqlParser(select), 1)), bindings, 0);
+                try
+                {
 
                 // Moves before the first row so that the following Next() reads row one.
                 result.Absolute(-1);
@@ -665,6 +674,11 @@ namespace SqlNormalization
                 }
 
                 columns.Set(i, column);
+                }
+                finally
+                {
+                    result.Close();
+                }
             }
 
             return columns;
