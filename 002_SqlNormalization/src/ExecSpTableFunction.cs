@@ -88,13 +88,13 @@ namespace SqlNormalization {
               }
             }
           } else {
-            string selectedColNameVariable = selectedColName.GetAlias();
+            string selectedColNameVariable = selectedColName.GetColumnName();
             string aliasName = selectedColName.GetAlias();
             bool isValidColumnFound = false;
 
             for (int k = 0; k < inputParams.GetCount(); k++) {
               SpParameterInfo tempSpParamInfo = ((ColumnCollectionBase<SpParameterInfo>)inputParams).GetItemAt(k);
-              // A named column needs a type 3 parameter whose name matches its alias, and it keeps
+              // A named column needs a type 3 parameter whose name matches its name, and it keeps
               // that parameter's index as its ordinal; no match is an error.
               if (tempSpParamInfo.GetParamType() == 3 && StringHelper.IsKeyMatch(tempSpParamInfo.GetParameterName(), selectedColNameVariable)) {
                 resultSpParamsAdapter.AddItem(new MetaInfo(k, tempSpParamInfo.GetCatalogName(), tempSpParamInfo.GetSchemaName(), tempSpParamInfo.GetProcedureName(), tempSpParamInfo.GetProcedureName(), selectedColNameVariable, aliasName, tempSpParamInfo.GetDataType(), 0, tempSpParamInfo.GetColumnSize(), tempSpParamInfo.GetPrecision(), tempSpParamInfo.GetScale(), false, false, false, true, true, false, false, null, null, null));
