@@ -119,7 +119,7 @@ namespace SqlNormalization {
             string result;
 			// With clustering on, Server reports the active list entry instead of the stored list
 			// string.
-			bool passThrough = !this.clusterEnabled || !StringHelper.IsKeyMatch(name, "Server");
+			bool passThrough = !this.clusterEnabled || this.servers == null || !StringHelper.IsKeyMatch(name, "Server");
 			if (!passThrough) {
 				result = this.servers.ItemAt(this.serverIndex);
 			} else {
@@ -219,13 +219,16 @@ namespace SqlNormalization {
 				string[] serverValues = StringHelper.Qt(value, true, ",");
 				skip = serverValues.Length <= 1;
 				if (!skip) {
-					// A new list replaces any earlier one, so serverIndex may point past its end
-					// until the next switch.
+					// A new list replaces any earlier one, so serverIndex is reset when it points
+					// past its end.
 					this.servers = new ItemCollection<string>();
 					int index = 0;
 					while (index < serverValues.Length) {
 						this.servers.Add(serverValues[index]);
 						index++;
+					}
+					if (this.serverIndex >= this.servers.GetCount()) {
+						this.serverIndex = 0;
 					}
 					// At least two entries are certain at this point, so the count check never
 					// blocks. Clustering is switched on the first time a list is seen.
@@ -239,8 +242,7 @@ namespace SqlNormalization {
 				skip = !StringHelper.IsKeyMatch(name, "Port");
 				if (!skip) {
 					// A Port list alone also turns clustering on. In that state servers may still
-					// be null, and GetConnectionProperty("Server") and TrySwitchServer read it
-					// without a null check.
+					// be null, and TrySwitchServer reads it without a null check.
 					string[] portValues = StringHelper.Qt(value, true, ",");
 					skip = portValues.Length <= 1;
 					if (!skip) {
