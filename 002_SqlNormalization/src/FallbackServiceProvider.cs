@@ -320,7 +320,9 @@ internal sealed class
                 }
             }
             else if (((stmt is EvdeFen.Sql.SqlXsertStatement) || (stmt is EvdeFen.Sql.SqlUpdateStatement)) || (stmt is EvdeFen.Sql.SqlDeleteStatement)) {
-                stmt.SetTable(this.ResolveTable(stmt.GetTable(), metadata));
+                if (metadata != null) {
+                    stmt.SetTable(this.ResolveTable(stmt.GetTable(), metadata));
+                }
                 EvdeFen.Sql.SqlQueryStatement query;
                 if (stmt is EvdeFen.Sql.SqlXsertStatement) {
                     query = ((EvdeFen.Sql.SqlXsertStatement)stmt).GetSelect();
