@@ -1011,7 +1011,16 @@ namespace SqlNormalization
 					ItemList body = new ItemList();
 					this.BuildManagementUrl(this.shareName.u(), url);
 					this.t("api-version", "2023-01-01");
-					this.BuildSharePropertiesJson(0, body);
+					bool savedSendMetadata = this.sendMetadata;
+					this.sendMetadata = true;
+					try
+					{
+						this.BuildSharePropertiesJson(0, body);
+					}
+					finally
+					{
+						this.sendMetadata = savedSendMetadata;
+					}
 					this.m(url.u(), 7, body.u());
 				}
 				else
