@@ -339,7 +339,7 @@ namespace SqlNormalization
 
         public bool Matches(SqlColumn col)
         {
-            return (col is SqlFormulaColumn) && StringHelper.IsKeyMatch("STDEVP_POP", col.GetColumnName());
+            return (col is SqlFormulaColumn) && StringHelper.IsKeyMatch("STDDEV_POP", col.GetColumnName());
         }
 
     }
@@ -363,7 +363,7 @@ namespace SqlNormalization
 
         public bool Matches(SqlColumn col)
         {
-            return (col is SqlFormulaColumn) && StringHelper.IsKeyMatch("VARIENCE", col.GetColumnName());
+            return (col is SqlFormulaColumn) && StringHelper.IsKeyMatch("VARIANCE", col.GetColumnName());
         }
 
     }
