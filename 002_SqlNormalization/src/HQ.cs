@@ -29,6 +29,10 @@ namespace SqlNormalization
 
         public bool TryAdd(IValueNode nos)
         {
+            if (this.dataType == 16 && !nos.IsNull())
+            {
+                nos = new DataValueWrapper(queryContext.GetCache(false).ConvertToString(nos.GetValue()));
+            }
             if (ContainsKeyValue(nos))
             {
                 return false;
