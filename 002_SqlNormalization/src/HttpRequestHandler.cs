@@ -846,6 +846,15 @@ namespace SqlNormalization {
               // after that does a non-2xx status become an error.
               if ((client.e() == 4 || client.e() == 5) && authAttempts < 2) {
                 transport.v(timeoutWatcher, method, payload);
+                if (pendingError != null) {
+                  throw pendingError;
+                }
+                if (pendingStatusError != null) {
+                  throw pendingStatusError;
+                }
+                if (StringHelper.nx(errorMessage) && statusCode > 0 && statusCode / 100 != 2 && statusCode != 101) {
+                  errorMessage = "HTTP protocol error. " + statusCode + (StringHelper.nx(statusText) ? "" : " " + statusText);
+                }
               } else {
                 errorMessage = "HTTP protocol error. " + statusCode + (StringHelper.nx(statusText) ? "" : " " + statusText);
               }
@@ -1477,6 +1486,8 @@ namespace SqlNormalization {
               data = StringHelper.pe(this.RedactContent(direction, StringHelper.Qz(data, offset, length), true));
             } catch (CodedException ex) {
               AppendLog(requestLog, FormatLogException(ex), false);
+              data = new byte[0];
+              offset = 0;
             }
             // Redaction can change the text length, so the length is taken from the redacted
             // bytes.
@@ -1489,10 +1500,13 @@ namespace SqlNormalization {
               data = StringHelper.pe(this.RedactContent(direction, StringHelper.Qz(data, offset, length), true));
             } catch (CodedException ex) {
               AppendLog(responseLog, FormatLogException(ex), false);
+              logResponse = false;
             }
             length = data.Length;
           }
-          AppendLog(responseLog, data, offset, length, true);
+          if (logResponse) {
+            AppendLog(responseLog, data, offset, length, true);
+          }
         }
       }
       // The response body chunks are passed to the error handler until it yields an error. After
