@@ -116,8 +116,8 @@ namespace SqlNormalization
 					int columnCount = rowsTable.GetResultColumns().GetCount();
 					DataTypeList row = new DataTypeList();
 					// The fixed fields are written in the same order as the success rows written
-					// in ProcessResultSet: a success flag, two empty fields, the error message,
-					// and an affected count of zero.
+					// in ProcessResultSet: a success flag, an empty status code, the error message,
+					// an empty description and an affected count of zero.
 					row.Add("false");
 					row.Add(null);
 					row.Add(StringHelper.GetMessage(ex));
@@ -518,7 +518,11 @@ namespace SqlNormalization
 		{
 			// The results table is recreated first, so only outcomes from this execution are read.
 			GetParameters2();
-			ExecuteParsed(parser, parameters);
+			IResultSet insertResult = ExecuteParsed(parser, parameters);
+			if (insertResult != null)
+			{
+				insertResult.Close();
+			}
 			BulkRowsTable rowsTable = base.Connection.GetSessionConnection();
 			DataReaderBase reader = rowsTable.OpenReader(BulkRowsTable.LastResultTable);
 			int total = 0;
