@@ -64,8 +64,8 @@ namespace SqlNormalization
                     }
                     catch (Exception exception)
                     {
-                        // The data transaction begins with false but rolls back with true.
-                        SqlSchemaHelper.RollbackDdlTransaction(this.Session, true, mergeOptions.TransactionEnabled, this.Logger, exception);
+                        // The data transaction begins, commits and rolls back with false.
+                        SqlSchemaHelper.RollbackDdlTransaction(this.Session, false, mergeOptions.TransactionEnabled, this.Logger, exception);
                         throw;
                     }
                     finally
