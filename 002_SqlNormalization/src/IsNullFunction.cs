@@ -62,7 +62,14 @@ namespace SqlNormalization
 					}
 					else
 					{
-						dataType = functionArgArray[1].GetStaticBinding().GetDataType();
+						if (functionArgArray[1].GetDynamicBinding() != null)
+						{
+							dataType = functionArgArray[1].GetDynamicBinding().GetDataType();
+						}
+						else if (functionArgArray[1].GetStaticBinding() != null)
+						{
+							dataType = functionArgArray[1].GetStaticBinding().GetDataType();
+						}
 					}
 				}
 			}
