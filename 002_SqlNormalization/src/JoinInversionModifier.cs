@@ -93,6 +93,9 @@ namespace SqlNormalization {
 					 EvdeFen.Sql.SqlTable r = tables.Get(0), t = tables.Get(1);
 					 tables.Set(0, t);
 					 tables.Set(1, r);
+					 // The fields follow the swap, so a bare * still expands in the original order.
+					 this.leftTable = t;
+					 this.rightTable = r;
 					 modified = true;
 				}
 			}
