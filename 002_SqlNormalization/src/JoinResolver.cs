@@ -1734,9 +1734,9 @@ namespace SqlNormalization
 		{
 			private string GetKey(IJoinCondition column)
 			{
-				// Columns are keyed by alias prefix and table alias in lower case, so states merge
-				// case-insensitively.
-				string key = (column.GetAliasPrefix() + ":" + column.GetTableAlias()).ToLower();
+				// Columns are keyed by alias prefix, table alias and column name in lower case, so
+				// states merge case-insensitively.
+				string key = (column.GetAliasPrefix() + ":" + column.GetTableAlias() + ":" + column.GetColumnName()).ToLower();
 				return key;
 			}
 
