@@ -319,10 +319,10 @@ namespace SqlNormalization {
 
 																		// During InitConversions these arrays are still
 																		// null, so the first call returns unconverted
-																		// values; later calls convert to the master side's
+																		// values; later calls convert to the match side's
 																		// type.
-																		if (this.keyOrders != null) {
-																				value = ConfigRoot.H(value, this.keyOrders[pos], this.keySentinels[pos], this.conditions.L());
+																		if (this.matchOrders != null) {
+																				value = ConfigRoot.H(value, this.matchOrders[pos], this.matchSentinels[pos], this.conditions.L());
 																				pos++;
 																		}
 
@@ -555,18 +555,21 @@ namespace SqlNormalization {
 								if (p.HasFunction()) {
 										SqlCollection<SqlExpression> parms = new SqlCollection<SqlExpression>();
 
-										// fNamef holds only the included columns, but it is
-										// indexed with orders positions; this matches only when no
-										// earlier position was skipped.
-										for (int o = 0; o < fNamef.Length; o++) {
+										// fNamef holds only the included columns, so a separate
+										// index follows it while orders positions are walked.
+										int f = 0;
+										for (int o = 0; o < orders.Length; o++) {
 												if (orders[o] < 0)
 														continue;
-												parms.Clear();
-												parms.Add(fNamef[o]);
+												if (orders[o] == ConfigRoot.Hf.D.Xh()) {
+														parms = new SqlCollection<SqlExpression>();
+														parms.Add(fNamef[f]);
 
-												SqlFormulaColumn formula = new SqlFormulaColumn(p.GetFunctionName(), parms);
+														SqlFormulaColumn formula = new SqlFormulaColumn(p.GetFunctionName(), parms);
 
-												fNamef[o] = formula;
+														fNamef[f] = formula;
+												}
+												f++;
 
 										}
 
