@@ -3,14 +3,14 @@ using EvdeFen.Sql;
 namespace SqlNormalization
 {
   /// <summary>
-  /// LEAST. The base call is constructed with the name "GREATEST", so the evaluated function is
-  /// chosen by that name.
+  /// LEAST. The base call is constructed with the name "LEAST", which the base names in its
+  /// "not supported" error; the evaluated function is resolved from the source column.
   /// </summary>
   internal sealed class LeastFunction : FunctionColumn
   {
     private ResultDataType resultType;
 
-    public LeastFunction(SqlFormulaColumn column, ItemCollection<ColumnMapping> expressions) : base(column, "GREATEST", expressions)
+    public LeastFunction(SqlFormulaColumn column, ItemCollection<ColumnMapping> expressions) : base(column, "LEAST", expressions)
     {
     }
 
