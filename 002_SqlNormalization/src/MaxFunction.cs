@@ -11,7 +11,7 @@ namespace SqlNormalization
 		protected override IValueNode ga(AccumulatorBase o, IValueNode v)
 		{
 			// Keeps the larger value, the mirror image of MinFunction.
-			IValueNode highestVal = o.IsNull() ? v : (o.CompareWith(v, u()) > 0 ? v : o);
+			IValueNode highestVal = o.IsNull() ? v : (o.CompareWith(v, u()) < 0 ? v : o);
 			o.SetOwner(highestVal.GetValue());
 			return o;
 		}
