@@ -1517,7 +1517,7 @@ namespace SqlNormalization
      string tableName = statement.GetTableName();
      if (column.GetTable() != null)
      {
-      tableName = column.GetTableName();
+      tableName = statement.GetResolvedTableName(column.GetTableName());
      }
      ColumnInfo columnInfo = tableColumns.v(tableName.ToLower()).ColumnByName(column.GetColumnName());
      if (StringHelper.QN(columnInfo.GetExtraInfo("OLAPType"), "Measure"))
@@ -1556,6 +1556,7 @@ namespace SqlNormalization
    if (expression is SqlCondition)
    {
     SqlCondition condition = (SqlCondition) expression;
+    int postFilterStart = PostFilterExpressions.GetCount();
     ItemCollection<Hierarchy> left = AnalyzeCriteria(condition.GetLeft(), hierarchies, membersByLevel, having);
     ItemCollection<Hierarchy> right = AnalyzeCriteria(condition.GetRight(), hierarchies, membersByLevel, having);
     bool isOr = condition.GetLogicOp() == SqlLogicalOperator.Or;
@@ -1631,6 +1632,7 @@ namespace SqlNormalization
        Hierarchy leftHierarchy = left.ItemAt(i);
        if (invalid || leftHierarchy == invalidHierarchy)
        {
+        invalid = true;
         break;
        }
        if (leftHierarchy == measureHierarchy)
@@ -1679,6 +1681,20 @@ namespace SqlNormalization
        result.Add(invalidHierarchy);
       }
      }
+    }
+    else if (isOr && (left.GetCount() != 0 || right.GetCount() != 0))
+    {
+     ItemCollection<SqlExpression> kept = new ItemCollection<SqlExpression>();
+     for (int i = 0; i < postFilterStart; i++)
+     {
+      kept.Add(PostFilterExpressions.ItemAt(i));
+     }
+     PostFilterExpressions.Clear();
+     for (int i = 0; i < kept.GetCount(); i++)
+     {
+      PostFilterExpressions.Add(kept.ItemAt(i));
+     }
+     PostFilterExpressions.Add(expression);
     }
    }
    else if (expression is SqlConditionNot)
