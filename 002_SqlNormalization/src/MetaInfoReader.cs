@@ -62,9 +62,9 @@ namespace SqlNormalization {
                     }
                     else
                     {
-                        // A table-qualified wildcard takes the alias of the table passed in, while
-                        // the column names stay as stored in the info.
-                        meta = Copy(Results.GetCount(), info, table.GetAlias(), null);
+                        // A table-qualified wildcard takes the alias of the table passed in (or of its
+                        // nested join), while the column names stay as stored in the info.
+                        meta = Copy(Results.GetCount(), info, table.GetNestedJoin() == null ? table.GetAlias() : table.GetNestedJoin().GetAlias(), null);
                     }
                 } else if(column is EvdeFen.Sql.SqlGeneralColumn) {
                     string tableName = null;
