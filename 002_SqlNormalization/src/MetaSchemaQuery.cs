@@ -142,7 +142,9 @@ namespace SqlNormalization {
 			// one drops the whole set of meta tables.
 			try {
 			    // create and populate metatables
-			    Function(da);
+			    if (da != null) {
+			        Function(da);
+			    }
 				// When there is no meta database, nothing is queried and the caller gets the empty
 				// result set built at the end of the method.
 				if (da != null) {
@@ -160,7 +162,9 @@ namespace SqlNormalization {
 					// original exception.
 					DropTable(da, MetaTableNames[i]);
 				}
-				da.Disconnect();
+				if (da != null) {
+					da.Disconnect();
+				}
 				// A bare throw keeps the original stack trace after the cleanup.
 				throw;  // then re-throw the exception after dropping the tables
 			}
@@ -421,7 +425,7 @@ namespace SqlNormalization {
 					int existingType = parameters.ParamTypeAt(procIndex.v(id));
 					int currentType  = parameters.ParamTypeAt(i);
 
-					if (existingType == 1 && currentType != 1) {
+					if (existingType != 1 && currentType == 1) {
 						procIndex.v(id, i);
 					}
 				}
