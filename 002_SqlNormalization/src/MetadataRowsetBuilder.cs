@@ -342,9 +342,9 @@ namespace SqlNormalization {
             // is reversed to look at MEASUREGROUP_NAME.
             if (splitMeasures && StringHelper.IsKeyMatch(measureGroup, "Measures")) {
                 if(isDisplayFolder)
-                    conditionsTokenList.Ug(" and [MEASUREGROUP_NAME] <> '' ");
+                    conditionsTokenList.Ug(" and [MEASUREGROUP_NAME] = '' ");
                 else
-                    conditionsTokenList.Ug(" and [MEASURE_DISPLAY_FOLDER] <> '' ");
+                    conditionsTokenList.Ug(" and [MEASURE_DISPLAY_FOLDER] = '' ");
             }
             else {
                 // A display-folder table is matched on MEASURE_DISPLAY_FOLDER, and any other table
