@@ -12,7 +12,7 @@ namespace SqlNormalization
 		{
 			// Keeps the smaller value; the first non-null accumulator state is taken from v
 			// directly.
-			IValueNode lowestVal = o.IsNull() ? v : (o.CompareWith(v, u()) < 0 ? v : o);
+			IValueNode lowestVal = o.IsNull() ? v : (o.CompareWith(v, u()) > 0 ? v : o);
 			o.SetOwner(lowestVal.GetValue());
 			return o;
 		}
