@@ -21,8 +21,8 @@ namespace SqlNormalization
 		}
 
 		/// <summary>
-		/// Accepts only MIN/MAX with exactly one bare column argument; non-remote ones are also
-		/// queued in localAggregates for the rewrite below.
+		/// Accepts only non-remote MIN/MAX with exactly one bare column argument and queues them
+		/// in localAggregates for the rewrite below.
 		/// </summary>
 		private bool IsMinMaxColumn(SqlExpression expression)
 		{
@@ -35,6 +35,10 @@ namespace SqlNormalization
 					if (!IsRemoteFunction(function))
 					{
 						localAggregates.Add((SqlFormulaColumn)expression);
+					}
+					else
+					{
+						return false;
 					}
 					return true;
 				}
@@ -147,7 +151,7 @@ namespace SqlNormalization
 			{
 				((IDisposable)enumerator2).Dispose();
 			}
-			// Null when every aggregate is remote, so nothing was queued.
+			// Null when nothing was queued.
 			if (target == null)
 			{
 				return null;
