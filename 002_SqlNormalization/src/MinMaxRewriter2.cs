@@ -166,7 +166,7 @@ namespace SqlNormalization {
 							}
 							// Nullable columns are skipped: MIN and MAX ignore nulls, but an
 							// ordered query could return a null row first.
-							if (!IsColumnNullable(source, argument.GetColumnName())) {
+							if (!IsColumnNullable(source, argument.GetColumnName()) && result.IsEmpty()) {
 								result.Add(formula);
 								continue;
 							}
