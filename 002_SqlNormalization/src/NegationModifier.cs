@@ -145,9 +145,9 @@ namespace SqlNormalization
 					SqlFormulaColumn negation = (SqlFormulaColumn)aggregate.GetParameters().Get(0);
 					// MIN(NEGATE(x)) becomes NEGATE(MAX(x)) and MAX(NEGATE(x)) becomes
 					// NEGATE(MIN(x)), since min(-a, -b) = -max(a, b): for x in {2, 5}, MIN(-x) =
-					// -5 = -MAX(x). Any other aggregate has NEGATE pulled outside as is, as in
-					// SUM(NEGATE(x)) to NEGATE(SUM(x)).
-					if (StringHelper.IsKeyMatch("NEGATE", negation.GetColumnName()))
+					// -5 = -MAX(x). Any other aggregate except COUNT has NEGATE pulled outside as
+					// is, as in SUM(NEGATE(x)) to NEGATE(SUM(x)).
+					if (StringHelper.IsKeyMatch("NEGATE", negation.GetColumnName()) && !StringHelper.IsKeyMatch("COUNT", aggregate.GetColumnName()))
 					{
 						SqlExpression operand = negation.GetParameters().Get(0);
 						if (StringHelper.IsKeyMatch("MIN", aggregate.GetColumnName()))
