@@ -147,6 +147,11 @@ namespace SqlNormalization {
       DataTypeList values = null;
       bool tokenWritten = false;
       while (rs.Next()) {
+        if (values != null) {
+          RowDefinition page = new RowDefinition(false, tbl, values, (DataTypeList)null);
+          RowSource message = new RowSource((string)null, page);
+          sink.Send(message);
+        }
         values = new DataTypeList(tbl.GetKeysMap());
         values.SetKeys(tbl.GetKeysMap());
         for (int i = 0; i < metaColumnsInfo.Length; i++) {
@@ -163,14 +168,16 @@ namespace SqlNormalization {
           values.SetValue((int)tbl.GetIndex("rows@next"), _lastPageToken);
           tokenWritten = true;
         }
-        RowDefinition page = new RowDefinition(false, tbl, values, (DataTypeList)null);
-        RowSource message = new RowSource((string)null, page);
-        sink.Send(message);
       }
       // With a token but nothing marked as written, the token is set on the last values when there
       // were any rows.
       if (!tokenWritten && _lastPageToken != null && values != null) {
         values.SetValue((int)tbl.GetIndex("rows@next"), _lastPageToken);
+      }
+      if (values != null) {
+        RowDefinition page = new RowDefinition(false, tbl, values, (DataTypeList)null);
+        RowSource message = new RowSource((string)null, page);
+        sink.Send(message);
       }
     }
 
