@@ -65,7 +65,7 @@ namespace SqlNormalization
 			{
 				SqlConditionNode scn = null;
 				if (isCom.GetOperator() == ComparisonType.EQUAL)
-					scn = CombineEqualComps(leftCom, isCom);
+					scn = leftCom.GetOperator() == ComparisonType.IN ? CombineEqualWithInComp(isCom, leftCom) : CombineEqualComps(leftCom, isCom);
 				else if (isCom.GetOperator() == ComparisonType.IN)
 				{
 					if (leftCom.GetOperator() == ComparisonType.EQUAL)
