@@ -551,6 +551,7 @@ namespace SqlNormalization
 						}
 					} catch(System.Exception ex){
 						this.LogMessage(RealDbDataAccess.ErrorLogLevel, "Invoking postWrite is failed, ERROR: {0}", new Object[]{StringHelper.GetMessage(ex)});
+						throw;
 					}
 				}
 			}
@@ -803,7 +804,7 @@ namespace SqlNormalization
 				result0 =  (bool)param0 ? 1 : 0;
 			}else{
 				if (param1 == 9){
-					result0 =  param0.ToString();
+					result0 =  param0 == null ? null : param0.ToString();
 				}else{
 					result0 = base.ConvertValue(param0, param1, param2);
 				}
