@@ -677,6 +677,7 @@ namespace SqlNormalization {
                 LogMessage(ErrorLogLevel, "Invoking postWrite is failed, ERROR: {0}", new object[] {
                     StringHelper.GetMessage(e)
                 });
+                throw;
             }
         }
 
@@ -1036,7 +1037,7 @@ namespace SqlNormalization {
             string aq = l.GetString("DATATYPE");
             int ax = GetDataTypeCodeFromName(aq);
             int bf;
-            if (StringHelper.IsKeyMatch("CHAR", aq) || StringHelper.IsKeyMatch("VARCHAR2", aq) || StringHelper.IsKeyMatch("NCHAR", aq) || StringHelper.IsKeyMatch("NVARCHAR", aq)) {
+            if (StringHelper.IsKeyMatch("CHAR", aq) || StringHelper.IsKeyMatch("VARCHAR2", aq) || StringHelper.IsKeyMatch("NCHAR", aq) || StringHelper.IsKeyMatch("NVARCHAR", aq) || StringHelper.IsKeyMatch("NVARCHAR2", aq)) {
                 // Character types take their length in characters; a missing value is read as
                 // 2000. CLOB takes int.MaxValue.
                 bf = l.GetInt("LENGTHINCHARS", 2000);
