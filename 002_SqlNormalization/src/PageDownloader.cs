@@ -200,6 +200,10 @@ namespace SqlNormalization
             bool suspended = false;
             while (true)
             {
+                if (cancelled)
+                {
+                    return;
+                }
                 // The count is read outside readyLock, so it may already be stale when it is
                 // compared.
                 if (readyPages.Count < maxReadyPages)
