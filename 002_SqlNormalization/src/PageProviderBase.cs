@@ -385,7 +385,7 @@ namespace SqlNormalization {
 							names.Add(columnName);
 						}
 					}
-				} else {
+				} else if (pages != null) {
 					ItemEnumerator<IPropertyBag> rows = pages.GetItemEnumerator();
 					try {
 						while (rows.MoveNext()) {
