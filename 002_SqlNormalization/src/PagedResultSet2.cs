@@ -74,6 +74,8 @@ namespace SqlNormalization {
 
 			// In forced mode, no metadata means the attempt is treated as having no result.
 			current = forceFirstImmediate && slices.GetMetadata() == null ? null : slices;
+			if (current == null)
+				slices.Close();
 
 			return current != null;
 		}
