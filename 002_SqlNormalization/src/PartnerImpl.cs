@@ -84,10 +84,13 @@ namespace SqlNormalization {
 			// exception from the wait becomes a ReplicationBusyException.
 			lock (p) {
 				try {
-					WaitOn(p, milliseconds);
+					if (!p.isSignaled) {
+						WaitOn(p, milliseconds);
+					}
 				} catch (Exception) {
 					throw new ReplicationBusyException("Replicate is busy.");
 				}
+				p.isSignaled = false;
 			}
 		}
 
