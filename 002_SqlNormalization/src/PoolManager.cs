@@ -188,13 +188,21 @@ namespace SqlNormalization
       // Null and unknown keys are ignored.
       if (key == null)
         return;
-      lock (pools)
+      lock (SyncRoot)
       {
         if (!pools.ContainsKey(key))
           return;
         ConnectionPool4 pool = pools.v(key);
+        KeyedMap<string, ConnectionPool4> tmp = new KeyedMap<string, ConnectionPool4>();
+        IValueHolder h = pools.f();
+        while (h.pr())
+        {
+          string s = (string)h.pE();
+          if (!s.Equals(key))
+            tmp.v(s, pools.v(s));
+        }
+        pools = tmp;
         pool.c();
-        pools.u(key);
       }
     }
 
