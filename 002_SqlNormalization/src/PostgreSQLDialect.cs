@@ -52,16 +52,18 @@ namespace SqlNormalization {
 				string input = s.GetInputText();
 				int pIdx = s.CurrentPosition();
 				StringBuilder filename = new StringBuilder();
-				// These scans have no end-of-input check: if no quote follows FROM, or the closing
-				// quote is missing, indexing runs past the string and throws.
-				while (input[pIdx] != '\'') { pIdx++; } // find the beginning of the file name
+				// If no quote follows FROM, or the closing quote is missing, the statement is
+				// reported as malformed.
+				while (pIdx < input.Length && input[pIdx] != '\'') { pIdx++; } // find the beginning of the file name
+				if (pIdx >= input.Length) throw s.MalformedSql(ResourceText.S("Expected quoted file name after FROM."));
 				pIdx++; // consume the open quote
 				// A doubled quote inside the name is not treated as an escape; the name ends at
 				// the first quote after the opening one.
-				while (input[pIdx] != '\'') {
+				while (pIdx < input.Length && input[pIdx] != '\'') {
 					filename.Append(input[pIdx]);
 					pIdx++;
 				} // get the file name without quote
+				if (pIdx >= input.Length) throw s.MalformedSql(ResourceText.S("Expected closing quote of file name."));
 				pIdx++; // consume the close quote
 				// Moves the tokenizer to just past the closing quote so parsing resumes after the
 				// file name.
@@ -244,10 +246,12 @@ namespace SqlNormalization {
 					DataTypeDefinition typ = DialectUtilities.ParseDataType(s, null);
 
 					col.DataType = typ.GetDataType();
-					// Only the first type factor is kept as the column size. A scale given as a
-					// second factor is dropped.
+					// The first type factor is kept as the column size. A scale given as a
+					// second factor is kept as the column scale.
 					if (typ.GetFactors().Length >= 1)
 						col.ColumnSize = typ.GetFactors()[0];
+					if (typ.GetFactors().Length >= 2)
+						col.Scale = typ.GetFactors()[1];
 				} else {
 					return null; // fail to parse
 				}
