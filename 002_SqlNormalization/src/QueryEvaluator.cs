@@ -251,9 +251,10 @@ namespace SqlNormalization
 
 				if (this.Connection != null) {
 					// IN criteria are collected only when a connection is present, because the
-					// rewrite reads table metadata through it. PushdownCriteria is never cleared
-					// in the shown code, so criteria from earlier evaluations stay counted by the
+					// rewrite reads table metadata through it. PushdownCriteria is refilled for
+					// each statement, so only this statement's criteria are counted by the
 					// GetCount check in TryRewriteCriteria.
+					this.PushdownCriteria = new ItemCollection<EvdeFen.Sql.SqlCriteria>();
 					this.CollectPushdownCriteria(statement.GetCriteria());
 					for (int index = 0; index < this.PushdownCriteria.GetCount(); ++index) {
 						SqlCriteria sqlCriteria = this.PushdownCriteria.ItemAt(index);
@@ -579,9 +580,9 @@ namespace SqlNormalization
 				}
 
 				foreach (SqlExpression sqlExpression in sqlFormulaColumn.GetParameters()) {
-					// The expression test here is always true inside this branch, so every
+					// A formula parameter is checked as an expression, and every other
 					// parameter is checked as a condition.
-					if (expression is SqlFormulaColumn && !this.IsConditionSupported(sqlExpression, functionResolver)) {
+					if (!(sqlExpression is SqlFormulaColumn ? this.IsExpressionSupported(sqlExpression, functionResolver) : this.IsConditionSupported(sqlExpression, functionResolver))) {
 						return false;
 					}
 				}
@@ -660,8 +661,8 @@ namespace SqlNormalization
 					IQueryEvaluation queryEvaluation = connectionBase.GetQueryEvaluation();
 					// The probe query is run through the connection's own evaluator, which may be
 					// this instance. The lock taken in CanExecute is reentrant on the same thread,
-					// but this nested call resets evaluationResult and UnsupportedItems through
-					// EvaluateStatement.
+					// but this nested call resets evaluationResult, UnsupportedItems, UnsupportedByRank,
+					// ValueMap and PushdownCriteria.
 					IQueryEvaluationResult queryEvaluationResult = queryEvaluation.CanExecute(new DataStatementBase(this.Connection, new SQLQuery(new SqlParser(sqlSelectStatement), 1)));
 					// A slicing mode is returned only when the single-column equality probe would
 					// run entirely on the source; a Partial or None probe result leaves the
@@ -901,7 +902,7 @@ namespace SqlNormalization
 		}
 
 		protected KeyedMap<EvdeFen.Sql.OperationRank, ItemCollection<object>> UnsupportedByRank = new KeyedMap<EvdeFen.Sql.OperationRank, ItemCollection<object>>();
-		protected readonly ItemCollection<EvdeFen.Sql.SqlCriteria> PushdownCriteria = new ItemCollection<EvdeFen.Sql.SqlCriteria>();
+		protected ItemCollection<EvdeFen.Sql.SqlCriteria> PushdownCriteria = new ItemCollection<EvdeFen.Sql.SqlCriteria>();
 		protected bool NoCount;
 		protected bool NoAvg;
 		protected bool NoMax;
@@ -941,10 +942,12 @@ namespace SqlNormalization
 		{
 			CurrentQuery = query;
 			// Each evaluation starts from Complete, and the checks only lower it.
-			// UnsupportedByRank and ValueMap are not reset here, so their entries carry over from
+			// UnsupportedByRank and ValueMap are reset here, so no entries carry over from
 			// earlier calls on this instance.
 			this.evaluationResult = new QueryEvaluationResult(ResultInfo.Complete);
 			this.UnsupportedItems = null;
+			this.UnsupportedByRank = new KeyedMap<EvdeFen.Sql.OperationRank, ItemCollection<object>>();
+			this.ValueMap = null;
 			if (query.GetCommandType() == 1) {
 				var parser = query.GetQuery();
 				if (parser.GetStatement() == null) {
