@@ -145,7 +145,7 @@ namespace SqlNormalization
 				}
 			}
 
-			if (result == null)
+			if (result == null && msc != null)
 			{
 				result = msc.GetLatestRows();
 			}
