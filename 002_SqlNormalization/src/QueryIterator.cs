@@ -9,6 +9,7 @@ namespace SqlNormalization {
 		private PageReader _pageReader;
 		private string _queryId;
 		private int _iteratorKey;
+		private int _released;
 
 		public QueryIterator(CacheStore _db, IDocumentStore _nSchema, object _obj, PropertyBag _paging, SQLQuery _query, IRequestHandler _provider) :
 			base(_db, _nSchema, _obj, _paging) {
@@ -24,6 +25,7 @@ namespace SqlNormalization {
 
 		public override void StartReading() {
 			_iteratorKey = AcquireIterator(l, _queryId);
+			System.Threading.Interlocked.Exchange(ref _released, 0);
 
 			ObjectDescriptor schema = null;
 
@@ -75,8 +77,14 @@ namespace SqlNormalization {
 
 				return records;
 			} finally {
-				// Runs even when reading throws. Interrupt also releases, so both running for the
-				// same key would release the semaphore twice.
+				// Runs even when reading throws. Interrupt also releases; only the first of the
+				// two releases the key.
+				ReleaseOnce();
+			}
+		}
+
+		private void ReleaseOnce() {
+			if (System.Threading.Interlocked.Exchange(ref _released, 1) == 0) {
 				ReleaseIterator(l, _queryId, _iteratorKey);
 			}
 		}
@@ -87,7 +95,7 @@ namespace SqlNormalization {
 					_pageReader.W(new InterruptSignal(null));
 				}
 
-				ReleaseIterator(l, _queryId, _iteratorKey);
+				ReleaseOnce();
 			} catch (CodedException) {
 
 			}
