@@ -252,6 +252,10 @@ namespace SqlNormalization
 			{
 				// Later writes through OpenOperation create a new writer and start a new "tracing"
 				// root.
+				if (this.writer == null)
+				{
+					return ;
+				}
 				this.writer.Dispose();
 				this.writer = null;
 			}
