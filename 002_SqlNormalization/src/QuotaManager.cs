@@ -87,6 +87,7 @@ namespace SqlNormalization
 			try {
 				LimitRecord record = this.ReadLimitFile();
 				int count = this.GetCurrentCount(record);
+				record = this.ReadLimitFile();
 
 				// The check uses the count already on file, before pending calls are added, so one
 				// batch may push the total past the limit.
