@@ -12,7 +12,7 @@ namespace SqlNormalization
   {
     protected internal RealDbOption realDbOptions2 = null;
     protected internal IDataConnection dataConnection = null;
-    protected internal bool AutoCommit = false;
+    protected internal bool AutoCommit = true;
     protected internal bool IsOpened = false;
 
     protected internal DataAccessOptions2 queryModifier = null;
@@ -1528,7 +1528,6 @@ namespace SqlNormalization
       {
         return li.GetAutoCommit();
       }
-      AutoCommit = true;
       return AutoCommit && transaction == null;
     }
 
