@@ -1566,6 +1566,7 @@ namespace SqlNormalization
 					if (segment.IsAck() && !(segment.IsRst() || segment.GetTimestampEcho() == this.initialSequence))
 					{
 						this.SendSegment(this.BuildResetSegment(segment.GetTimestampEcho() + 1L, -1L), false);
+						break;
 					}
 					if (segment.IsRst())
 					{
@@ -1686,14 +1687,13 @@ namespace SqlNormalization
 						int probedSize = segment.ReadField(totalLength);
 						if (probedSize > 0)
 						{
-							this.UpdateDetectedMtu(probedSize);
+							this.SendMtuProbe(probedSize, true);
 						}
 						else
 						{
-							// A zero size field means an unpadded request arrived, so we answer
-							// with a padded probe whose total length (payload plus 13 header
-							// bytes) equals the received data length plus 13.
-							this.SendMtuProbe(segment.GetDataLength() + 13, true);
+							// A zero size field means a padded reply arrived; its total length
+							// (payload plus 13 header bytes) equals the received data length plus 13.
+							this.UpdateDetectedMtu(segment.GetDataLength() + 13);
 						}
 						// The passive side may never pass through SYN-RCVD's ACK branch, so it
 						// starts its own probe round on the first probe it sees; mtuProbesSent
@@ -1723,7 +1723,7 @@ namespace SqlNormalization
 					}
 					else if (segment.IsNul())
 					{
-						this.receiveSequence = segment.GetTimestamp();
+						this.DeliverSegment(segment);
 					}
 					else if (segment.IsSyn())
 					{
@@ -2012,6 +2012,13 @@ namespace SqlNormalization
 					// Out-of-order segments are still queued so that the contiguous run can later
 					// be counted and EACKs can report them. Their payload is delivered immediately
 					// below, so no queued payload is delivered a second time.
+					for (Segment queued = this.outOfOrderQueue.PeekFirst(); queued != null; queued = queued.next)
+					{
+						if (queued.GetTimestamp() == segment.GetTimestamp())
+						{
+							return;
+						}
+					}
 					this.outOfOrderQueue.InsertOrdered(segment);
 				}
 				if (segment.GetDataLength() > 0)
