@@ -55,7 +55,7 @@ namespace SqlNormalization
                         {
                             continue;
                         }
-                        if (id != null && !StringHelper.IsKeyMatch(id, entry.Id))
+                        if (!StringHelper.IsNullOrEmpty(id) && !StringHelper.IsKeyMatch(id, entry.Id))
                         {
                             continue;
                         }
