@@ -74,14 +74,14 @@ namespace SqlNormalization
 			{
 				try
 				{
-					// Any failure while advancing is treated as the end of the rows.
+					// Any failure while advancing is passed on to the caller.
 					result = this.resultSet.Next();
 					return result;
 				}
-				catch (System.Exception)
+				catch (System.Exception ex)
 				{
+					throw DriverErrors.ToOmExceptionFromSource(ex, ErrorSource.BULK);
 				}
-				result = false;
 			}
 			else
 			{
