@@ -25,6 +25,9 @@ namespace SqlNormalization {
             }
 
             //2)close out the current result set
+            if(resultSetIdx + 1 < resultSetList.GetCount() && resultSetList.ItemAt(resultSetIdx) != null) {
+                resultSetList.ItemAt(resultSetIdx).Close();
+            }
             resultSetList.SetAt(resultSetIdx, null);
 
             //3)move to the next result set
