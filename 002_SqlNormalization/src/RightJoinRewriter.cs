@@ -82,7 +82,7 @@ namespace SqlNormalization {
         /// <returns>RIGHT JOINを持つ場合 true</returns>
         private static bool ContainsRightJoin(SqlTable table) {
             bool found = false;
-            if (table != null && table.HasJoin()) {
+            if (table != null) {
                 if (table.IsNestedJoinTable()) {
                     found = ContainsRightJoin(table.GetNestedJoin());
                 }
@@ -146,6 +146,13 @@ namespace SqlNormalization {
                     }
                     join = new SqlJoin(EvdeFen.Sql.JoinType.LEFT, newRight, join.GetCondition(), join.IsEach(), join.HasOuter());
                     table = EvdeFen.Sql.SqlTable.CreateBuilder(newLeft.GetCatalog(), newLeft.GetSchema(), newLeft.GetName()).SetAlias(newLeft.GetAlias()).SetJoin(join).SetNestedJoin(newLeft.GetNestedJoin()).SetQuery(newLeft.GetQuery()).SetTableValueFunction(newLeft.GetTableValueFunction()).SetCrossApply(newLeft.GetCrossApply()).SetPivot(newLeft.GetPivot()).Build();
+                } else if (join.GetTable() != null && join.GetTable().IsNestedJoinTable()) {
+                    SqlTable rightTable = join.GetTable();
+                    SqlTable convertedRight = ConvertRightJoin(rightTable);
+                    if (rightTable != convertedRight) {
+                        join = new SqlJoin(join.GetJoinType(), convertedRight, join.GetCondition(), join.IsEach(), join.HasOuter());
+                        table = EvdeFen.Sql.SqlTable.CreateBuilder(table.GetCatalog(), table.GetSchema(), table.GetName()).SetAlias(table.GetAlias()).SetJoin(join).SetNestedJoin(table.GetNestedJoin()).SetQuery(table.GetQuery()).SetTableValueFunction(table.GetTableValueFunction()).SetCrossApply(table.GetCrossApply()).SetPivot(table.GetPivot()).Build();
+                    }
                 }
             }
             SqlTable result = table;
