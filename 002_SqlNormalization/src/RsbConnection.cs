@@ -316,7 +316,7 @@ namespace SqlNormalization
           // table. The columns must arrive grouped by table; if a table shows up again after
           // another table, its file is generated again. The first row always triggers, since cat,
           // sch and tbl start as null.
-          foreach (var item in array)
+          foreach (var item in OrEmpty(array))
           {
             if ((!StringHelper.IsKeyMatch(tbl, item.GetTableName())) || (!StringHelper.IsKeyMatch(sch, item.GetSchemaName())) || (!StringHelper.IsKeyMatch(cat, item.GetCatalogName())))
             {
@@ -1612,7 +1612,7 @@ namespace SqlNormalization
       var query2 = query.GetQuery();
       string text = "sys_tables.rsd";
       string filepath = StringHelper.O(connection.Cv(), text);
-      if (!StringHelper.IsNullInput(new LogFile(filepath)) && !GetSchemaScope().u(text))
+      if (!StringHelper.W(filepath) && !GetSchemaScope().u(text))
       {
         return null;
       }
