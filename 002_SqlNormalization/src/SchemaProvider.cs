@@ -10,7 +10,7 @@ namespace SqlNormalization
     /// </summary>
     class SchemaProvider : ProxyBase, IKeyLister
     {
-        private bool initialized;
+        private volatile bool initialized;
         private ILogger logger;
         private object syncRoot;
         public SchemaProvider(
@@ -86,16 +86,15 @@ namespace SqlNormalization
                 {
                     return;
                 }
-                // The flag is set before the slots are registered. Another thread can pass the
-                // unlocked check and call before registration ends, and a failing registration is
-                // never retried.
-                initialized = true;
+                // The flag is set only after the slots are registered, so a failing registration
+                // is retried on the next call.
                 this.L(0, "listSchemas", new Type[0]);
                 int methodIndex = 1;
                 string methodName = "getSchema";
                 Type[] parameterTypes = new Type[1];
                 parameterTypes[0] = typeof(string);
                 this.L(methodIndex, methodName, parameterTypes);
+                initialized = true;
             }
         }
     }
