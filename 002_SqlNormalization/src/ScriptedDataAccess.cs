@@ -354,8 +354,7 @@ namespace SqlNormalization {
 								Boolean cacheCatAndSche = true;
 								// When a specific procedure is requested, other procedures are
 								// still visited but are not added in the mapped-schema branch.
-								// Note that the useCatAndSche branch below does not apply this
-								// filter.
+								// The useCatAndSche branch below applies the same filter.
 								if (!(proc == null || StringHelper.IsKeyMatch(proc, sp))) { 
 									cacheCatAndSche = false;
 								}
@@ -365,6 +364,7 @@ namespace SqlNormalization {
 								// schema given, the procedure is reported under exactly the
 								// requested pair, skipping schema mapping.
 								if (useCatAndSche && !StringHelper.IsNullOrEmpty(catalog) && !StringHelper.IsNullOrEmpty(schema)) {
+									if (cacheCatAndSche)
 									procedures.AddItem(new SpInfo(catalog, schema, sp,
 										"PROCEDURE", isHidden, description, spProperties));
 									continue;
@@ -445,8 +445,8 @@ namespace SqlNormalization {
 					if (metaCacheEntry != null) {
 						TableDefinitionWriter metaCacheDocument = sourceSchemaCache.d(metaCacheEntry);
 						ScriptDefinition rsb = metaCacheDocument.dlv.H();
-						// A script whose definition is missing gets an empty name here. IsRsHidden
-						// below then reads rsb.f on a null rsb.
+						// A script whose definition is missing gets an empty name here and is not
+						// treated as hidden below.
 						String procedureName = rsb != null ? rsb.S : "";
 						if (CacheStore.E == metaCacheEntry.Position) {
 							procedureName = procedureName.Replace(" ", "");
@@ -454,7 +454,7 @@ namespace SqlNormalization {
 							procedureName = GetFileName(filename);
 						}
 						// Hidden procedures contribute no parameters to the full listing.
-						if (IsRsHidden(rsb)) continue; //Abort parsing file. Procedure is hidden
+						if (rsb != null && IsRsHidden(rsb)) continue; //Abort parsing file. Procedure is hidden
 						outputMetaz = sourceSchemaCache.f(metaCacheEntry);
 						// This is recomputed for every script because the arguments do not change;
 						// results are identical each time.
