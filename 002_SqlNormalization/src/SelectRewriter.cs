@@ -265,6 +265,8 @@ namespace SqlNormalization
 				// is kept.
 				if (z.Equals("*"))
 				{
+					int e = F.GetMaxRank();
+					
 					foreach (ExpressionList d in j.Values)
 					{
 						// An inner entry with more than one open node cannot be resolved for the
@@ -273,8 +275,6 @@ namespace SqlNormalization
 						{
 							SelectRewriter.ThrowAmbiguousColumn(F.iZ(), F.iF());
 						}
-						
-						int e = F.GetMaxRank();
 						
 						H.RemoveColumn(F);
 						
@@ -630,13 +630,14 @@ namespace SqlNormalization
 						s = ((WindowFunctionBase)(n)).GetFormulaColumn();
 					}
 					
-					if (IsTimeWindowColumn(s))
+					if ((n == null) && IsTimeWindowColumn(s))
 					{
 						n = WindowFunctionBase.CreateWindow(s, Mj);
 						
 						s = ((WindowFunctionBase)(n)).GetFormulaColumn();
 					}
 					else
+					if (n == null)
 					{
 						n = FormulaColumn.CreateColumn(s, aoN, Mj);
 					}
