@@ -233,9 +233,8 @@ namespace SqlNormalization
 
                     EvdeFen.Sql.SqlTable subTable = EvdeFen.Sql.SqlTable.CreateBuilder(subQuery.GetTable().GetCatalog(), subQuery.GetTable().GetSchema(), subQuery.GetTable().GetName()).SetAlias(subAlias).Build();
                     EvdeFen.Sql.SqlTable outerRef = EvdeFen.Sql.SqlTable.CreateBuilder(table.GetCatalog(), table.GetSchema(), tableAlias).Build();
-                    // This reference takes the schema from the outer table, not from the subquery
-                    // table.
-                    EvdeFen.Sql.SqlTable subRef = EvdeFen.Sql.SqlTable.CreateBuilder(subTable.GetCatalog(), table.GetSchema(), subAlias).Build();
+                    // This reference takes the schema from the subquery table.
+                    EvdeFen.Sql.SqlTable subRef = EvdeFen.Sql.SqlTable.CreateBuilder(subTable.GetCatalog(), subTable.GetSchema(), subAlias).Build();
 
                     EvdeFen.Sql.SqlCriteria joinCriteria = new EvdeFen.Sql.SqlCriteria(NormalizationHelper.RewriteExpression(criteria.GetLeft(), criteria, aliasQualifier.UseTable(outerRef)), EvdeFen.Sql.ComparisonType.EQUAL, criteria.GetCustomOp(), NormalizationHelper.RewriteExpression(subQuery.GetColumns().Get(0), null, aliasQualifier.UseTable(subRef)));
 
@@ -303,7 +302,8 @@ namespace SqlNormalization
                 this.Rewrite(columns, tableRef, leftRef, type, limits, metadata, scope);
                 this.Rewrite(columns, tableRef, rightRef, type, limits, metadata, scope);
 
-                // When both sides changed, the logical node is rebuilt. When one side collapsed to
+                // When both sides changed, or one side changed without collapsing to null, the
+                // logical node is rebuilt. When one side collapsed to
                 // null, the other side replaces the node. If nothing changed, the original node is
                 // kept.
                 if (leftRef[0] != left && rightRef[0] != right)
@@ -317,6 +317,10 @@ namespace SqlNormalization
                 else if (rightRef[0] != null && leftRef[0] == null)
                 {
                     criteriaRef[0] = rightRef[0];
+                }
+                else if (leftRef[0] != left || rightRef[0] != right)
+                {
+                    criteriaRef[0] = new EvdeFen.Sql.SqlCondition(leftRef[0], logical.GetLogicOp(), rightRef[0]);
                 }
             }
             else if (condition is EvdeFen.Sql.SqlConditionNot && type == EvdeFen.Sql.JoinType.LEFT_SEMI)
