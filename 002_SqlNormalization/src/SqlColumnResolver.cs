@@ -76,9 +76,11 @@ namespace SqlNormalization {
 				}
 				else {
 					TableAliasList joins = GetTableAliases();
-					// Find can return null for an unknown alias, and GetTableColumns would then
-					// fail on it.
+					// Find returns null for an unknown alias, which is reported as an error.
 					SqlTable join = joins.Find(table.GetAlias());
+					if (join == null) {
+						throw DriverExceptionFactory.CreateDriverException(ErrorSource.CORE, "Unable to find the table '{0}'.", new object[] { table.GetAlias() });
+					}
 					
 					ColumnInfoList columns = GetTableColumns(join, true);
 					foreach(ColumnInfo column_info in columns) {
@@ -88,6 +90,9 @@ namespace SqlNormalization {
 			}
 			else if (column is SqlGeneralColumn) {
 				SqlTable table = FindTable((column.GetTable() == null ? null : column.GetTable().GetAlias()));
+				if (table == null) {
+					throw DriverExceptionFactory.CreateDriverException(ErrorSource.CORE, "Unable to find the table '{0}'.", new object[] { (column.GetTable() == null ? null : column.GetTable().GetAlias()) });
+				}
 				
 				ColumnInfoList columns = GetTableColumns(table, false);
 				ColumnInfo column_info = columns.Find(column.GetColumnName());
@@ -376,7 +381,10 @@ namespace SqlNormalization {
 				SqlColumn value_column = pivot.GetValueColumn();
 				
 				// column_info stays null when the list is empty or the first entry is not a plain
-				// column, so this line then throws.
+				// column or is not found, and an error is raised then.
+				if (column_info == null) {
+					throw DriverExceptionFactory.CreateDriverException(ErrorSource.CORE, "Unable to find the unpivot column in the table.", new object[0]);
+				}
 				columns.Add(new ColumnInfo(-1, column_info.GetCatalogName(), column_info.GetSchemaName(), column_info.GetTableName(), column_info.GetTableAlias(), value_column.GetColumnName(), value_column.GetAlias(), column_info.GetDataType(), -1, column_info.GetColumnSize(), column_info.GetPrecision(), column_info.GetScale(), false, false, false, true, true, false, false, null, null, null));
 				
 				SqlColumn pivot_column = pivot.GetPivotColumn();
