@@ -52,7 +52,7 @@ namespace SqlNormalization
 				}
 				else
 				{
-					rewritten = new SqlFormulaColumn(formula.GetColumnName(), formula.GetAlias(), parameters);
+					rewritten = new SqlFormulaColumn(formula.GetColumnName(), formula.GetAlias(), parameters, formula.HasAlias(), formula.GetOverClause());
 				}
 			}
 			else if(expression is SqlCondition)
@@ -323,7 +323,10 @@ namespace SqlNormalization
 							break;
 						}
 					}
-					innerColumns.AddAll(rewritten.GetColumns());
+					if(innerColumns != null)
+					{
+						innerColumns.AddAll(rewritten.GetColumns());
+					}
 					// This dereferences aggregates with no null check, so any caller that reaches
 					// this branch must pass a list.
 					aggregates.AddAll(rewritten.GetColumns());
@@ -453,8 +456,11 @@ namespace SqlNormalization
 							SqlColumn copy = CloneWithNewAlias(column);
 							alias = copy.GetAlias();
 							// Adds the copy to the inner select list and does not add an outer
-							// column. Its result is ignored.
-							TryExpandColumn(context, analyzer, copy, true, aggregateMap, table, outerColumns, innerColumns, hasWildcard, aggregates);
+							// column. When that fails, no alias is mapped.
+							if(!TryExpandColumn(context, analyzer, copy, true, aggregateMap, table, outerColumns, innerColumns, hasWildcard, aggregates))
+							{
+								alias = null;
+							}
 						}
 					}
 					else
