@@ -591,7 +591,7 @@ namespace SqlNormalization
 			{
 				result = new CountFunction2(!bFlag);
 			}
-			else if (StringSlicer.EqualsIgnoreCase(text, "BIG_COUNT"))
+			else if (StringSlicer.EqualsIgnoreCase(text, "COUNT_BIG"))
 			{
 				result = new CountBigFunction2(!bFlag);
 			}
