@@ -376,12 +376,12 @@ namespace SqlNormalization {
           B = null,
           p = null,
       });
-      // Guids map to VARCHAR with a size of 16.
+      // Guids map to VARCHAR with a size of 36.
       types.Add(new DataTypeInfo2 {
           N = "VARCHAR",
           q = (int)SqlDataType.GUID,
           F = (int)SqlDataType.VARCHAR,
-          A = 16,
+          A = 36,
           t = "VARCHAR",
           L = "length",
           f = "VARCHAR",
