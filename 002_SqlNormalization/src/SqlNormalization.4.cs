@@ -396,13 +396,13 @@ internal sealed class CriteriaInJoinVisitor : StatementHandler
       // With no joins the list is empty and the original table is returned unchanged.
       if (tables.K() > 0)
       {
-         result = tables.d(0);
+         result = tables.d(tables.K() - 1);
          // Links the rebuilt tables from the end backwards so each outer join points at the
          // rebuilt inner table. For [A', B'], A' is rebuilt once more to join to B', and that
          // becomes the result.
          for (int i = tables.K() - 1; i >= 1; i--)
          {
-            EvdeFen.Sql.SqlTable inner = tables.d(i);
+            EvdeFen.Sql.SqlTable inner = result;
             EvdeFen.Sql.SqlTable outer = tables.d(i - 1);
             EvdeFen.Sql.SqlJoin outerJoin = outer.GetJoin();
             outer = EvdeFen.Sql.SqlTable.CreateBuilder(outer.GetCatalog(), outer.GetSchema(), outer.GetName())
