@@ -239,7 +239,7 @@ namespace SqlNormalization
 			{
 				// For constraint keywords, the node path is cut back to the segment before
 				// "/token". For example, "/a/properties/x/maximum" becomes "/a/properties/x".
-				string nodePath = this.constraintKeywords.Contains(token) && !isNested ? StringSlicer.n(this.currentPath, 0, this.currentPath.IndexOf("/" + token)) : this.currentPath;
+				string nodePath = this.constraintKeywords.Contains(token) && !isNested ? StringSlicer.n(this.currentPath, 0, this.currentPath.LastIndexOf("/" + token)) : this.currentPath;
 				// This prevents a second node from being created for the path the top frame
 				// already represents.
 				bool isCurrent = !frames.W() && frames.Q().Node != null && StringHelper.IsKeyMatch(frames.Q().Node.O, nodePath);
@@ -325,6 +325,7 @@ namespace SqlNormalization
 					// The collected dependentRequired map is stored on the top frame's node. Each
 					// entry is filled from arrayValues, which is then cleared for the next entry.
 					frames.Q().SetDefinitions(this.dependencies);
+					this.dependencies = new KeyedMap<string, ItemList2<string>>();
 					currentKeyword = frames.Q().GetName();
 					keywordKind = GetKind(currentKeyword);
 				}
@@ -354,7 +355,7 @@ namespace SqlNormalization
 				}
 				else if (this.tokenKind == KindRef)
 				{
-					this.currentNode.a = this.ResolveRef();
+					this.SetAttribute(token);
 				}
 				else
 				{
