@@ -89,12 +89,12 @@ namespace SqlNormalization {
         SqlCollection<SqlExpression> parameters = formula.GetParameters();
 
         // A formula named as a window function counts at once; its nested parameters are checked
-        // with ContainsAggregation, not ContainsWindowFunction.
+        // with ContainsWindowFunction.
         bool windowFunctions = SqlUtilities.IsWindowFunctions(formula.GetColumnName());
 
         if (!windowFunctions) {
           foreach (SqlExpression expr in parameters) {
-            if (ContainsAggregation(expr)) {
+            if (ContainsWindowFunction(expr)) {
               b = true;
               break;
             }
