@@ -93,6 +93,8 @@ namespace SqlNormalization {
 				col.DataType = typ.GetDataType();
 				if (typ.GetFactors().Length >= 1)
 					col.ColumnSize = typ.GetFactors()[0];
+				if (typ.GetFactors().Length >= 2)
+					col.Scale = typ.GetFactors()[1];
 				columns.Add(col);
 
 				return new AlterColumnAction(columns);
