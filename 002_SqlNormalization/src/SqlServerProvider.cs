@@ -658,6 +658,7 @@ namespace SqlNormalization
                 catch (Exception e)
                 {
                     lastError = e;
+                    throw;
                 }
             }
         }
@@ -877,7 +878,7 @@ namespace SqlNormalization
                 //date
                 jdbcType = TYPE_DATE;
 
-            } else if (StringHelper.StartsWithIgnoreCase(databaseType, "time"))
+            } else if (StringHelper.StartsWithIgnoreCase(databaseType, "time") && !StringHelper.StartsWithIgnoreCase(databaseType, "timestamp"))
             {
                 //time
                 jdbcType = TYPE_TIME;
