@@ -655,7 +655,7 @@ namespace SqlNormalization
 							innerColumns.Add((SqlColumn) column.Clone());
 						}
 
-						newGroupBy.Add(new SqlGeneralColumn(column.GetAlias()));
+						newGroupBy.Add(new SqlGeneralColumn((column.GetAlias() != null) ? column.GetAlias() : column.GetColumnName()));
 					}
 					else
 					{
