@@ -71,10 +71,15 @@ namespace SqlNormalization {
         }
 
         MaxBinarySize = ReadIntProperty(connection, "maxbinarysize");
+
+        if (MaxBinarySize == 0) {
+          MaxBinarySize = -1;
+        }
+
         DefaultBinarySize = ReadIntProperty(connection, "defaultbinarysize");
 
-        // The same clamp is applied to binary sizes. This works whether or not a zero max is
-        // present, because zero is not mapped to -1 here.
+        // The same clamp is applied to binary sizes. A zero max is treated as no limit, as for
+        // text sizes.
         if (MaxBinarySize != -1 && MaxBinarySize < DefaultBinarySize) {
           DefaultBinarySize = MaxBinarySize;
         }
