@@ -567,13 +567,22 @@ namespace SqlNormalization {
 				// The dependency map is keyed by the lower-cased table name.
 				ColumnCollection h = m.Get(l.GetTableName().ToLower());
 				if (l.GetCriteria() != null) {
+					HashSet<string> criteriaColumns = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+					ItemCollection<SqlColumn> dimensions = ColumnCollector.CollectColumns(l.GetCriteria());
+					if (dimensions != null) {
+						using (ItemEnumerator<SqlColumn> items = dimensions.GetItemEnumerator()) {
+							while (items.MoveNext()) {
+								criteriaColumns.Add(items.Current.GetColumnName());
+							}
+						}
+					}
 					int keyCount = 0;
 					bool allKeys = true;
 					for (int i = 0; i < h.GetCount(); i++) {
 						if (h.IsKeyAt(i)) {
 							keyCount++;
 							string key = h.ColumnNameAt(i);
-							if (!h.ContainsName(key)) {
+							if (!criteriaColumns.Contains(key)) {
 								allKeys = false;
 								break;
 							}
