@@ -210,7 +210,7 @@ namespace SqlNormalization
             EvdeFen.Sql.IDataAccess access = this.GetDataAccess();
             // Preparation runs only when AllowPreparedStatement is true. Otherwise
             // CurrentStatement is returned unchanged and may be null.
-            if (!StringHelper.Qc(this.Session.GetConnectionProperty("AllowPreparedStatement"), false))
+            if (StringHelper.Qc(this.Session.GetConnectionProperty("AllowPreparedStatement"), false))
             {
               this.ApplyPassThrough();
               this.OnBeforeExecute();
@@ -774,8 +774,9 @@ namespace SqlNormalization
               }
             }
           }
-          // This dereferences dataStatement even when the creation call returned null.
-          this.Connection.SetQueryId(dataStatement.GetUserStatementId());
+          // The query id is recorded only when the creation call returned a statement.
+          if (dataStatement != null)
+            this.Connection.SetQueryId(dataStatement.GetUserStatementId());
           return dataStatement;
         }
 
@@ -860,7 +861,7 @@ namespace SqlNormalization
               // same parameter. The first match in collection order wins when names are
               // duplicated.
               int index2 = name.StartsWith("@") ? 1 : 0;
-              string strA = queryParameter.GetName();
+              string strA = queryParameter.GetName() == null ? StringHelper.nQ(index1) : queryParameter.GetName();
               int index3 = strA.StartsWith("@") ? 1 : 0;
               if (StringHelper.W(name, index2, strA, index3))
                 return queryParameter;
