@@ -21,6 +21,7 @@ namespace SqlNormalization
 		/// </summary>
 		public void Normalize(EvdeFen.Sql.SqlStatement statement)
 		{
+			this.steps = new ItemCollection<NormalizationStep>();
 			this.AddSteps(this.option);
 			// This value stays 0 when tracing is off. It is only read inside the tracing branches.
 			int num = 0;
