@@ -30,7 +30,7 @@ internal class StatementResultDispatcher : ResultDispatcher<IQueryPlanner, IQuer
 		// Only targets that are StatementNode<ConnectionBase> apply their tables; the planner is
 		// returned either way.
 		if (target is StatementNode<ConnectionBase>) {
-			((StatementNode<IQueryContext>)target).ApplyTables(GetResult());
+			((StatementNode<ConnectionBase>)target).ApplyTables(GetResult());
 			}
 		return GetResult();
 		}
