@@ -604,6 +604,8 @@ namespace SqlNormalization
           QueryParameterCollection parameters)
         {
             KeyedMap<string, SqlValueExpression> values = new KeyedMap<string, SqlValueExpression>();
+            if (parameters == null)
+                return StoredProcedureQuery.BuildCallFromMap(dialect, table, parameterInfos, values);
             SqlCollectionEnum<QueryParameter> queryParameterCollectionEnum = parameters.GetEnumerator();
             try
             {
