@@ -235,7 +235,11 @@ namespace SqlNormalization
             {
                 if (expression is EvdeFen.Sql.SqlConditionExists)
                 {
-                    this.owner.NormalizeQuery((EvdeFen.Sql.SqlSelectStatement)((EvdeFen.Sql.SqlConditionExists)expression).GetSubQuery(), this, metadata);
+                    var existsQuery = ((EvdeFen.Sql.SqlConditionExists)expression).GetSubQuery();
+                    if (existsQuery is EvdeFen.Sql.SqlSelectStatement && ((EvdeFen.Sql.SqlSelectStatement)existsQuery).GetTable() != null)
+                    {
+                        this.owner.NormalizeQuery((EvdeFen.Sql.SqlSelectStatement)existsQuery, this, metadata);
+                    }
                     return expression;
                 }
 
