@@ -154,7 +154,8 @@ namespace SqlNormalization {
 					.Append(")")
 					.Append(" WHEN MATCHED THEN")
 						.Append(" UPDATE SET ")
-					.Append(mq);
+					.Append(mq)
+					.Append(";");
 				SQLQuery ht=new SQLQuery(SqlParser.Parse(zu.ToString()), 1);
 				ExecuteWithDefaultTimeout(ht, null, 0);
 			}
