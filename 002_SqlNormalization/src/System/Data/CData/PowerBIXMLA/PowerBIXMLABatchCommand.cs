@@ -313,9 +313,10 @@ namespace System.Data.CData.PowerBIXMLA {
                         paramName = param.GetParameterName();
                         if (!StringHelper.nx(paramName)) {
                             // Maps each name, without a leading '@', to its position in the
-                            // parameter list. Hashtable.Add throws if the statement repeats the
-                            // same name.
-                            _paramMap.Add(paramName[0] == '@' ? paramName.Substring(1) : paramName, i);
+                            // parameter list. A repeated name keeps its first position.
+                            string key = paramName[0] == '@' ? paramName.Substring(1) : paramName;
+                            if (!_paramMap.Contains(key))
+                                _paramMap.Add(key, i);
                         }
                     }
                 }
