@@ -1369,8 +1369,9 @@ namespace System.Data.CData.PowerBIXMLA {
 		}
 		/// <summary>Resets the contents of the PowerBIXMLAConnectionStringBuilder</summary>
 		public override void Clear() {
-			// Clear leaves base.Clear uncalled. It resets the manager's values and drops the
-			// tracked extras and user inputs, but the base dictionary keeps its entries.
+			// Clear empties the base dictionary, resets the manager's values and drops the
+			// tracked extras and user inputs.
+			base.Clear();
 			PropertyManagerInternal.Synchronize();
 			// clear resets all the value to the default values.
 			// so the connection string builder should not keep track of any non-documented properties.
