@@ -1373,7 +1373,7 @@ namespace SqlNormalization {
 					index = columns.IndexOfItem(target);
 					if (index > -1)
 					{
-						columns.SetItemAt(index, ColumnInfo.CreateFrom(target, target.GetOrdinal(), target.GetCatalogName(), target.GetSchemaName(), target.GetTableName(), target.GetTableAlias(), target.GetColumnName(), target.GetColumnAlias(), target.GetDataType(), target.GetBinaryDataType(), target.GetColumnSize(), target.GetPrecision(), target.GetScale(), target.GetIsDbGenerated(), target.GetIsOwnedByDB(), target.GetIsHidden(), target.GetIsNullable(), target.GetIsReadonly(), target.GetIsKey(), target.GetIsAutoIncrement(), target.GetDescription(), target.GetReference()));
+						columns.SetItemAt(index, ColumnInfo.CreateFrom(target, target.GetOrdinal(), target.GetCatalogName(), target.GetSchemaName(), target.GetTableName(), target.GetTableAlias(), pair.SourceColumn.GetColumnAlias(), target.GetColumnAlias(), target.GetDataType(), target.GetBinaryDataType(), target.GetColumnSize(), target.GetPrecision(), target.GetScale(), target.GetIsDbGenerated(), target.GetIsOwnedByDB(), target.GetIsHidden(), target.GetIsNullable(), target.GetIsReadonly(), target.GetIsKey(), target.GetIsAutoIncrement(), target.GetDescription(), target.GetReference()));
 					}
 				}
 				int columnSize;
