@@ -65,7 +65,14 @@ namespace SqlNormalization {
 		        if (query is SqlSelectStatement)
 		            statement = (SqlSelectStatement) query;
 		        else if (query is SqlSelectUnionStatement)
-		            return ExpandSelectFromResultSet(((SqlSelectUnionStatement) query).GetLeft(), result);
+		        {
+		            SqlSelectUnionStatement un = (SqlSelectUnionStatement) query;
+		            SqlSelectUnionStatement stat = new SqlSelectUnionStatement(
+		                ExpandSelectFromResultSet(un.GetLeft(), result), un.GetDialectProcessor());
+		            stat.SetUnionType(un.GetUnionType());
+		            stat.SetRight(ExpandSelectFromResultSet(un.GetRight(), result));
+		            return stat;
+		        }
 
 		        // Work on a copy of the column list so that inserting and removing items does not
 		        // change the statement's own collection.
@@ -337,10 +344,10 @@ namespace SqlNormalization {
 					string tAlias = table.GetAlias();
 					SqlTable subtable = SqlTable.CreateBuilder(
 										tAlias).Build();
-					// Each column is named by the subquery column's alias, so a subquery column
-					// without an alias gives a column with a null name.
+					// Each column is named by the subquery column's alias, or by its column name
+					// when it has no alias.
 					newSet.Add(new SqlGeneralColumn(
-										subtable,sc.GetAlias()));
+										subtable,sc.GetAlias() != null ? sc.GetAlias() : sc.GetColumnName()));
 				}
 				tnames.Add(tabName);
 				collInfo.v(tabName, newSet);
