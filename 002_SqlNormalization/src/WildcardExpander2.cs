@@ -83,11 +83,20 @@ namespace SqlNormalization
 				}
 
 				// Rebuild table.
+				for (int i = 0; i < columns.Size(); i++)
+				{
+					// A column without an alias cannot be referenced by name, so the wildcard stays.
+					if (null == columns.Get(i).GetAlias())
+					{
+						result.Add(wildcard);
+						return;
+					}
+				}
                 for (int i = 0; i < columns.Size(); i++)
 				{
                     var column = columns.Get(i);
 					// Each nested column becomes a reference to its alias on the wildcard's table.
-					// Any column without an alias is built with a null alias.
+					// Every column here has an alias, as checked above.
 					result.Add(new SqlGeneralColumn(wildcard.GetTable(), column.GetAlias()));
 				}
 			}
