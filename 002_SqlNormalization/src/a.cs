@@ -62,11 +62,8 @@ namespace SqlNormalization
 			byte[] array = null;
 			if (generateIv)
 			{
-				// The sending IV is created once and then kept for later calls.
-				if (this.iv == null)
-				{
-					this.iv = RandomBytes.sJ(num);
-				}
+				// A new sending IV is created on each call and kept for Encrypt.
+				this.iv = RandomBytes.sJ(num);
 				array = this.iv;
 			}
 			else
@@ -156,7 +153,7 @@ namespace SqlNormalization
 				// padding.
 				int num2 = array[0] & byte.MaxValue;
 				int num3 = num2 + 1;
-				result = CryptoUtil.S(array, num3, count - num3);
+				result = CryptoUtil.S(array, num3, array.Length - num3);
 			}
 			catch (Exception ex)
 			{
@@ -370,12 +367,14 @@ namespace SqlNormalization
 				{
 					if (flag)
 					{
+						Synchronizer.u(this.eeh);
 						Monitor.Exit(obj);
 					}
 				}
 			}
-			catch
+			catch (Exception ex2)
 			{
+				base.uu(new ProtocolException(ex2));
 			}
 		}
 
