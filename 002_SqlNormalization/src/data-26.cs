@@ -621,7 +621,7 @@ namespace SqlNormalization {
                             keepChecking = false;
                             break;
                         }
-                        this.ignoredKeyColumns.Add(testKey);
+                        this.ignoredKeyColumns.Add(keyIndex.d(j));
                     }
                 }
             }
@@ -640,14 +640,22 @@ namespace SqlNormalization {
             if (!flag) {
                 indexBuf = new KeyedMap<string, string>();
                 for (i = 0; i < page.GetCount() && i < this.dupCheckMemoryCount / 2; i++) {
+                    int before = page.GetCount();
                     filterRow(page, i, indexBuf);
+                    if (page.GetCount() < before) {
+                        i--;
+                    }
                 }
                 i = this.dupCheckMemoryCount / 2;
                 if (page.GetCount() >= i) {
                     i = page.GetCount() - i;
                 }
                 for (; i < page.GetCount(); i++) {
+                    int before = page.GetCount();
                     filterRow(page, i, indexBuf);
+                    if (page.GetCount() < before) {
+                        i--;
+                    }
                 }
                 this.dupCheck = indexBuf;
             }
