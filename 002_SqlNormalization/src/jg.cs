@@ -547,7 +547,10 @@ namespace SqlNormalization
                     {
                         schema = metadata.GetDefaultSchema();
                     }
-                    table = SqlTable.CreateBuilder(catalog, schema, table.GetName()).SetAlias(table.GetAlias()).SetJoin(table.GetJoin()).Build();
+                    table = SqlTable.CreateBuilder(catalog, schema, table.GetName()).SetAlias(table.GetAlias()).SetJoin(table.GetJoin()).SetTableValueFunction(table.GetTableValueFunction())
+                        .SetCrossApply(table.GetCrossApply())
+                        .SetPivot(table.GetPivot())
+                        .Build();
                 }
                 result = table;
             }
