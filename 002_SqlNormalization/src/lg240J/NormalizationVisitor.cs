@@ -28,8 +28,9 @@ namespace lg240J
             EvdeFen.Sql.SqlStatement statement
         )
         {
-            // Normalizers are built from the options on every call and appended to the same list,
-            // so each Normalize call runs whatever that list then holds.
+            // Normalizers are built from the options on every call into a fresh list,
+            // so each Normalize call runs only what the options select.
+            normalizers = new lDT<lcr>();
             BuildNormalizers(normalizationOption);
 
             System.Int32 normalizeId = 0;
