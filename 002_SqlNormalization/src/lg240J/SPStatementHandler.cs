@@ -578,6 +578,7 @@ internal class lGS : lrw{
     /// </summary>
     public static SqlCallSPStatement q(EvdeFen.Sql.Dialect dialect,EvdeFen.Sql.SqlTable table,lvY infos,EvdeFen.Sql.QueryParameterCollection parameters){
         Xmm<string,SqlValueExpression> remainingParams = new Xmm<string,SqlValueExpression>();
+        if (parameters != null)
         foreach (EvdeFen.Sql.QueryParameter p in parameters){
             if (p == null){
                 continue;
