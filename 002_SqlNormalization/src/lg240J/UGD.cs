@@ -175,11 +175,27 @@ namespace lg240J
         // ICloneable implementation
         public object Clone()
         {
-            // MemberwiseClone is shallow, so the copy shares the same DpT holders as the original.
-            // Only authMechanism is copied by value; anything done to a holder through one object
-            // is seen through the other.
-            object result = this.MemberwiseClone();
+            // MemberwiseClone is shallow, so each DpT holder is replaced with a new one carrying
+            // the same value; the copy and the original can then be changed independently.
+            UGD copy = (UGD)this.MemberwiseClone();
+            copy.server = CopyHolder(this.server);
+            copy.database = CopyHolder(this.database);
+            copy.userId = CopyHolder(this.userId);
+            copy.password = CopyHolder(this.password);
+            copy.additionalHeaders = CopyHolder(this.additionalHeaders);
+            copy.applicationIntent = CopyHolder(this.applicationIntent);
+            copy.authToken = CopyHolder(this.authToken);
+            copy.executeType = CopyHolder(this.executeType);
+            copy.rowsetFormat = CopyHolder(this.rowsetFormat);
+            object result = copy;
             return result;
+        }
+
+        private static DpT CopyHolder(DpT source)
+        {
+            DpT holder = new DpT();
+            holder.T(source.H());
+            return holder;
         }
     }
 }
