@@ -290,7 +290,8 @@ namespace lg240J {
             // as the DIMENSION_UNIQUE_NAME filter.
             EvdeFen.Sql.TableInfo dimTableInfo = Sv.t(czz, __catalogName, __cubeName, fwMetadata.cr("tablename"), true,
                 false);
-            Uck.b(measuresConstraints, "DIMENSION_UNIQUE_NAME", "=", dimTableInfo.GetExtraInfo("other:uniquename"));
+            if (dimTableInfo != null)
+                Uck.b(measuresConstraints, "DIMENSION_UNIQUE_NAME", "=", dimTableInfo.GetExtraInfo("other:uniquename"));
             Uck.b(measuresConstraints, "LEVEL_NAME", "<>", "(All)");
             if (!__showHiddenEntities)
             {
@@ -313,7 +314,8 @@ namespace lg240J {
         private string mondrianQueryForMeassures(XoG fwMetadata, string splitName) {
             UXU measuresConstraints = new UXU();
             Uck.b(measuresConstraints, "CATALOG_NAME", "=", __mondrianAccessor.a(__catalogName));
-            Uck.b(measuresConstraints, "CUBE_NAME", "=", __cubeName);
+            if (!mc.PR(__cubeName))
+                Uck.b(measuresConstraints, "CUBE_NAME", "=", __cubeName);
             // A split name names a measure group unless its view is flagged other:isdisplayfolder;
             // without a split name this stays false.
             Boolean isDisplayFolder = false;
@@ -379,7 +381,8 @@ namespace lg240J {
                 Uck.b(measuresConstraints, "CUBE_NAME", "=", __cubeName);
             EvdeFen.Sql.TableInfo dimTableInfo = Sv.t(czz, __catalogName, __cubeName,
                 fwMetadata.cr("tablename"), true, false);
-            Uck.b(measuresConstraints, "DIMENSION_UNIQUE_NAME", "=", dimTableInfo.GetExtraInfo("other:uniquename"));
+            if (dimTableInfo != null)
+                Uck.b(measuresConstraints, "DIMENSION_UNIQUE_NAME", "=", dimTableInfo.GetExtraInfo("other:uniquename"));
             string returnString = mc.WS(__hierarchiesExpression, measuresConstraints.ToString());
             return returnString;
         }
@@ -578,7 +581,7 @@ namespace lg240J {
 			if (mc.PR(mdxRow.cc("LEVEL_NAME_SQL_COLUMN_NAME"))) //skip empty level names.
 				return false;
 			//skip sequential columns
-			if (__isHierarchyAppeared(mdxRow.cc("LEVEL_NAME_SQL_COLUMN_NAME")) == false)
+			if (__isHierarchyAppeared(__catalogName + "|" + mdxRow.cc("DIMENSION_UNIQUE_NAME") + "|" + mdxRow.cc("LEVEL_NAME_SQL_COLUMN_NAME")) == false)
 				return false;
 
 			// The mapped row values are copied into the current output row before the fields below
