@@ -103,7 +103,7 @@ namespace lg240J
         
         /// <summary>
         /// Returns true only when every SqlCondition in the subtree uses the given operator. Leaf
-        /// criteria and non-condition operands do not affect the result.
+        /// criteria do not affect the result; any other kind of operand makes it false.
         /// </summary>
         private bool UsesOnlyOperator(SqlConditionNode node, SqlLogicalOperator logicOperator)
         {
@@ -115,7 +115,11 @@ namespace lg240J
                     return false;
                 }
                 SqlExpression left = condition.GetLeft();
-                if (left is SqlConditionNode)
+                if (!(left is SqlConditionNode))
+                {
+                    return false;
+                }
+                else
                 {
                     if (!UsesOnlyOperator((SqlConditionNode) left, logicOperator))
                     {
@@ -123,13 +127,21 @@ namespace lg240J
                     }
                 }
                 SqlExpression right = condition.GetRight();
-                if (right is SqlConditionNode)
+                if (!(right is SqlConditionNode))
+                {
+                    return false;
+                }
+                else
                 {
                     if (!UsesOnlyOperator((SqlConditionNode) right, logicOperator))
                     {
                         return false;
                     }
                 }
+            }
+            else if (!(node is SqlCriteria))
+            {
+                return false;
             }
             return true;
         }
