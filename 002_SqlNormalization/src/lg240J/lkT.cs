@@ -72,7 +72,7 @@ namespace lg240J
                 }
             }
             SqlTable table = query.GetTable();
-            if (table.IsNestedQueryTable())
+            if (table != null && table.IsNestedQueryTable())
             {
                 return IsConstantColumnAlias(column, table.GetQuery());
             }
