@@ -161,9 +161,9 @@ namespace SqlNormalization {
             else {
                 if (expression is SqlConditionNot) {
                     // NOT is pushed down by flipping the negated flag, so the operators below it
-                    // are inverted instead of wrapped. The result of the inner call is discarded,
-                    // so this node stays invalid.
-                    BuildCondition(output, ((SqlConditionNot)(expression)).GetCondition(), !negated);
+                    // are inverted instead of wrapped. The result of the inner call is returned
+                    // as this node's result.
+                    result = BuildCondition(output, ((SqlConditionNot)(expression)).GetCondition(), !negated);
                 }
                 else if (expression is SqlFormulaColumn) {
                     unhandledConditions.Add(expression);
@@ -205,7 +205,7 @@ namespace SqlNormalization {
                             // With NOT IN every listed caption must differ, so the terms are
                             // joined with AND; with IN any one match suffices, so they are joined
                             // with OR.
-                            if ((criteria.GetOperator() == ComparisonType.NOT_IN)) {
+                            if (((criteria.GetOperator() == ComparisonType.NOT_IN) != negated)) {
                                 joiner = @" AND ";
                             }
                             output.Ug(@"(");
