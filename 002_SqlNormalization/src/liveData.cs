@@ -300,10 +300,10 @@ namespace SqlNormalization
                             flag = maxDigits <= text.Length;
                             if (flag)
                             {
-                                // The integer part is cut to maxDigits. For digits "12345",
-                                // exponent 0 and maxDigits 3 this gives "123", so the magnitude is
-                                // not kept.
-                                value = (text.Length == maxDigits) ? text : StringSlicer.n(text, 0, maxDigits);
+                                // The integer part keeps maxDigits significant digits and is padded
+                                // back to its full width. For digits "12345", exponent 0 and
+                                // maxDigits 3 this gives "12300", so the magnitude is kept.
+                                value = ((text.Length == maxDigits) ? text : StringSlicer.n(text, 0, maxDigits)) + this.Zeros(num - maxDigits);
                             }
                             else
                             {
@@ -316,9 +316,9 @@ namespace SqlNormalization
                                 }
                                 else
                                 {
-                                    // The padding stops at maxDigits, so the result is shorter
-                                    // than the true integer part.
-                                    value = text + this.Zeros(maxDigits - text.Length);
+                                    // The integer part is padded back to its full width here too,
+                                    // so the magnitude is kept.
+                                    value = text + this.Zeros(num - text.Length);
                                 }
                             }
                         }
@@ -329,7 +329,7 @@ namespace SqlNormalization
                             flag = maxDigits <= num;
                             if (flag)
                             {
-                                value = StringSlicer.n(text, 0, (num == maxDigits) ? num : maxDigits);
+                                value = StringSlicer.n(text, 0, maxDigits) + this.Zeros(num - maxDigits);
                                 str = "0";
                             }
                             else
@@ -1017,10 +1017,13 @@ namespace SqlNormalization
         public string[] GetEntryKeys()
         {
             ItemCollection<string> keys = new ItemCollection<string>();
-            IValueHolder enumerator = this.entries.f();
-            while (enumerator.pr())
+            lock (syncRoot)
             {
-                keys.Add((string)enumerator.pE());
+                IValueHolder enumerator = this.entries.f();
+                while (enumerator.pr())
+                {
+                    keys.Add((string)enumerator.pE());
+                }
             }
             string[] result = keys.ToArrayOf(typeof(string));
             return result;
@@ -1028,7 +1031,11 @@ namespace SqlNormalization
 
         public CacheEntry GetEntry(string tableName)
         {
-            CacheEntry result = this.entries.v(tableName.ToLower());
+            CacheEntry result;
+            lock (syncRoot)
+            {
+                result = this.entries.v(tableName.ToLower());
+            }
             return result;
         }
 
@@ -1099,7 +1106,7 @@ namespace SqlNormalization
                             {
                                 string[] parts = new string[5];
                                 parts[0] = "CACHE SELECT * FROM ";
-                                parts[1] = (StringHelper.IsNullOrEmpty(schemaName) ? "" : ("[" + schemaName + "]"));
+                                parts[1] = (StringHelper.IsNullOrEmpty(schemaName) ? "" : ("[" + schemaName + "]."));
                                 parts[2] = "[";
                                 parts[3] = name;
                                 parts[4] = "]";
@@ -1326,7 +1333,7 @@ namespace SqlNormalization
             {
                 string text = array2[i];
                 CacheEntry entry = this.cache.GetEntry(text);
-                bool flag = entry.IsExpired();
+                bool flag = entry != null && entry.IsExpired();
                 if (flag)
                 {
                     this.cache.Evict(text);
