@@ -417,6 +417,7 @@ namespace SqlNormalization
                     dataAccess = dataAccess.GetNext();
                 }
                 catch (Exception) {
+                    dataAccess = null;
                 }
             }
             return flag;
