@@ -815,10 +815,9 @@ namespace SqlNormalization
 				{
 					throw new System.Exception("Lack of the original table name or temp table name.");
 				}
-				// On servers before major version 21 the keyword slot gets null rather than the
-				// "TEMP" that GetTemporaryKeyword returns. The DDL is therefore built without that
-				// keyword.
-				temporaryKeyword = this.GetServerVersion().MajorVersion >= 21 ? "LOCAL TEMP" : null;
+				// On servers before major version 21 the keyword slot gets "TEMP", the same value
+				// that GetTemporaryKeyword returns.
+				temporaryKeyword = this.GetServerVersion().MajorVersion >= 21 ? "LOCAL TEMP" : "TEMP";
 				// Example: with version 21 this gives CREATE LOCAL TEMP TABLE <temp> LIKE
 				// <original>. The temp table copies the original's column layout, not its rows.
 				string createFormat = "CREATE {0} TABLE {1} LIKE {2}";
