@@ -300,14 +300,16 @@ namespace SqlNormalization {
         }
 
         public override ColumnInfo FindColumnInfo(SqlTable table, SqlColumn column) {
-            // A column not present in the expanded select list gets no info.
+            // A column not present in the expanded select list, or one with neither a result
+            // column nor metadata, gets no info.
             int index = this.queryColumns.IndexOf(column);
+            int sourceIndex = index > -1 ? FindSourceIndex(this.queryColumns.Get(index)) : -1;
             ColumnInfo resultColumn, sourceInfo;
             SqlColumn queryColumn;
             string name, alias;
             ColumnInfo info;
-            if (index > -1) {
-                resultColumn = resultColumns[index];
+            if (index > -1 && (sourceIndex > -1 || metaColumns != null)) {
+                resultColumn = sourceIndex > -1 ? resultColumns[sourceIndex] : metaColumns[index];
                 sourceInfo = metaColumns == null ? resultColumn : metaColumns[index];
                 queryColumn = this.queryColumns.Get(index);
                 // Names and aliases from the query take priority over those reported by the
@@ -319,6 +321,19 @@ namespace SqlNormalization {
                 info = null;
             }
             return info;
+        }
+
+        private int FindSourceIndex(SqlColumn queryColumn) {
+            // A stripped helper function is located through its first plain column argument.
+            int position = this.sourceColumns.IndexOf(queryColumn);
+            if (position < 0 && queryColumn is SqlFormulaColumn) {
+                foreach (SqlExpression parameter in ((SqlFormulaColumn)queryColumn).GetParameters()) {
+                    if (parameter is SqlColumn) {
+                        return this.sourceColumns.IndexOf((SqlColumn)parameter);
+                    }
+                }
+            }
+            return position;
         }
     }
 
