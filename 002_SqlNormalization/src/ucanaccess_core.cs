@@ -597,10 +597,9 @@ namespace SqlNormalization
                 //ColumnMap value: destination column index
                 int[] columnMap_ = new int[targetColumns.Length];
 
-                // Only the first columnMap.Length slots are filled, so columnMap_ must not be
-                // longer than targetColumns. Each slot holds the source column index for
+                // Every slot of columnMap_ is filled. Each slot holds the source column index for
                 // destination column i, or -1 when the source has no such column.
-                for (int i = 0; i < columnMap.Length; i++)
+                for (int i = 0; i < targetColumns.Length; i++)
                     columnMap_[i] = SqlSchemaHelper.FindColumnIndex(rs.GetMetadata(), targetColumns[i].GetColumnName(), option.I);
 
                 SQLQuery query = new SQLQuery(parser, 1);
@@ -643,7 +642,7 @@ namespace SqlNormalization
                                 }
 
                                 p.SetValue(val);
-                                p.SetDataType(targetColumns[query_column_idxs[i]].GetDataType());
+                                p.SetDataType(targetColumns[columnMap[query_column_idxs[i]]].GetDataType());
 
                                 if (Logger != null)
                                 {
@@ -732,8 +731,8 @@ namespace SqlNormalization
                 }
                 ColumnInfo columnInfo = targetColumns[columnMap[i]];
                 // Key columns go into the WHERE clause and all other mapped columns go into SET.
-                // If no column is a key, conditionNode stays null and the statement has no
-                // criteria. If every column is a key, SET is empty.
+                // If no column is a key, conditionNode stays null and the statement is rejected
+                // below. If every column is a key, SET is empty.
                 if (columnInfo.GetIsKey())
                 {
                     // The parameter name uses the destination index, e.g. destination column 3
@@ -754,6 +753,10 @@ namespace SqlNormalization
                     SqlColumn sqlColumn = new SqlGeneralColumn(columnInfo.GetColumnName(), new SqlValueExpression("@p" + columnMap[i]));
                     columns.Add(sqlColumn);
                 }
+            }
+            if (conditionNode == null)
+            {
+                throw new InvalidOperationException("The update requires at least one mapped key column.");
             }
             updateStatement.SetColumns(columns);
             updateStatement.SetTable(localTarget);
