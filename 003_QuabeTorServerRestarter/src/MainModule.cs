@@ -119,9 +119,9 @@ namespace QuabeTor.Server.Restarter
             {
                 lBinaryPath = lWmiObject.GetPropertyValue("PathName").ToString();
                 // PathName is often quoted when it holds spaces; the quotes are stripped here.
-                // Arguments after the executable are kept, so a path like "C:\x\svc.exe" -a keeps
-                // the text after the closing quote.
-                if (lBinaryPath.StartsWith("\"")) lBinaryPath = lBinaryPath.Substring(1);
+                // Text after the closing quote is dropped, so a path like "C:\x\svc.exe" -a yields
+                // only the text inside the quotes.
+                if (lBinaryPath.StartsWith("\"")) lBinaryPath = lBinaryPath.Substring(1, (lBinaryPath.IndexOf('"', 1) > 0 ? lBinaryPath.IndexOf('"', 1) : lBinaryPath.Length) - 1);
                 if (lBinaryPath.EndsWith("\"")) lBinaryPath = lBinaryPath.Substring(0, lBinaryPath.Length - 1);
                 return lBinaryPath;
             }
