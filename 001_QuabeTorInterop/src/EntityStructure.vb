@@ -34,7 +34,7 @@ Public MustInherit Class EntityStructure
 
                 ' This reads the value after any replacement, so a non-root pNewReference is
                 ' searched as well.
-                If Not TypeOf (lProperty.Value) Is RootEntityStructure Then
+                If lProperty.Value IsNot Nothing AndAlso Not TypeOf (lProperty.Value) Is RootEntityStructure Then
                     CType(lProperty.Value, EntityStructure).ReplaceReferences(pCurrentId, pNewReference)
                 End If
             End If
