@@ -255,7 +255,7 @@ Namespace Data
         Dim lNewDatasourceCache As New DatasourceCacheStructure With {
           .Datasource = GetDatasource(pDatasourceId)
         }
-        lNewDatasourceCache.Workspace = GetDatasource(pDatasourceId).Workspace
+        If lNewDatasourceCache.Datasource IsNot Nothing Then lNewDatasourceCache.Workspace = lNewDatasourceCache.Datasource.Workspace
 
         Return lNewDatasourceCache
       End Using
@@ -390,17 +390,19 @@ Namespace Data
     Friend Shared Function GetDatasourceFieldValues(ByVal pField As DatasourceFieldReferenceStructure) As InteropStructureCollection(Of InteropStructure)
       Dim lValue As InteropStructureCollection(Of InteropStructure) = Nothing
 
-      For Each lCurrentKnownFieldValue In CachedDatasourceFieldValues
-        If lCurrentKnownFieldValue.Key.DatasourceId = pField.DatasourceId AndAlso lCurrentKnownFieldValue.Key.FieldName = pField.FieldName Then
-          Return lCurrentKnownFieldValue.Value
-        End If
-      Next
+      Using lDataContextLock As DataContextLock = CreateLock()
+        For Each lCurrentKnownFieldValue In CachedDatasourceFieldValues
+          If lCurrentKnownFieldValue.Key.DatasourceId = pField.DatasourceId AndAlso lCurrentKnownFieldValue.Key.FieldName = pField.FieldName Then
+            Return lCurrentKnownFieldValue.Value
+          End If
+        Next
 
-      lValue = RuntimeContext.ServerConnector.GetDatasourceFieldValues(pField)
+        lValue = RuntimeContext.ServerConnector.GetDatasourceFieldValues(pField)
 
-      CachedDatasourceFieldValues.Add(pField, lValue)
+        CachedDatasourceFieldValues.Add(pField, lValue)
 
-      Return lValue
+        Return lValue
+      End Using
     End Function
 
     ''' <summary>
