@@ -78,6 +78,7 @@ Friend Class MsExcelApplication
 
     ' Construction fails when no nonzero window handle was read.
     If Me.Window Is Nothing Then
+      Me.Close()
       Throw New Exception("The window of the Microsoft Excel Workbook could not be determined.")
     End If
   End Sub
