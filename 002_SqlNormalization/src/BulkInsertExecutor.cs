@@ -334,7 +334,11 @@ namespace SqlNormalization
 			GetParameters2();
 			try
 			{
-				ExecuteParsed(sel, null);
+				EvdeFen.Sql.IResultSet insertResult = ExecuteParsed(sel, null);
+				if (insertResult != null)
+				{
+					insertResult.Close();
+				}
 			}
 			finally
 			{
