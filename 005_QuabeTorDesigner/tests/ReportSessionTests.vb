@@ -292,6 +292,14 @@ Public Class ReportSessionTests
     End Sub
 
     <Fact>
+    Public Sub DatasourceObjectEditor_ShowsAnObjectOfADatasourceThatIsNotLoadedAsBlank()
+        Using lEditor As New DatasourceObjectPropertyGridEditor()
+            lEditor.Value = New DatasourceObjectReferenceStructure With {.DatasourceId = Guid.NewGuid(), .ObjectId = "CH01"}
+            Assert.Equal(String.Empty, lEditor.TextFld.Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ServerNotification_ComesBackAsServerNotificationException()
         Me.Server.Answer("Persist", Function(pBody) New LocalizedNotificationStructure With {.Type = NotificationType.Warning, .Title = "Locked", .Message = "The report is locked."})
 
