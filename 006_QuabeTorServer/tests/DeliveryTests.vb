@@ -205,6 +205,8 @@ Friend NotInheritable Class SmtpSink
                 If lLine Is Nothing OrElse lLine = "." Then Exit Do
                 lMessage.AppendLine(lLine)
               Loop
+              ' The message is kept before it is acknowledged, so the sender cannot finish first.
+              Messages.Enqueue(lMessage.ToString())
               lWriter.WriteLine("250 queued")
             ElseIf lCommand = "QUIT" Then
               lWriter.WriteLine("221 bye")
@@ -213,7 +215,6 @@ Friend NotInheritable Class SmtpSink
               lWriter.WriteLine("250 ok")
             End If
           Loop
-          Messages.Enqueue(lMessage.ToString())
         End Using
       Loop
     Catch
