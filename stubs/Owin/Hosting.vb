@@ -93,12 +93,13 @@ Namespace Microsoft.Owin.Hosting
 
       Private ReadOnly Listener As HttpListener
       Private ReadOnly Pipeline As OwinMiddleware
+      Private ReadOnly Listening As Task
 
       Friend Sub New(pListener As HttpListener, pPipeline As OwinMiddleware)
         Listener = pListener
         Pipeline = pPipeline
         Listener.Start()
-        Task.Run(AddressOf Listen)
+        Listening = Task.Run(AddressOf Listen)
       End Sub
 
       Private Async Function Listen() As Task
@@ -139,6 +140,9 @@ Namespace Microsoft.Owin.Hosting
       Public Sub Dispose() Implements IDisposable.Dispose
         If Listener.IsListening Then Listener.Stop()
         Listener.Close()
+        ' The listening loop ends before the host is gone, so no callback of the listener still
+        ' runs when the process exits (Mono's Environment.Exit can hang on one).
+        Listening.Wait(TimeSpan.FromSeconds(10))
       End Sub
 
     End Class
