@@ -106,9 +106,10 @@ namespace SqlNormalization
         protected virtual IFunctionArg BuildResultArgument(IFunctionArg[] args)
         {
             ColumnInfo ci = args[0].GetDynamicBinding();
+            int binding = GetReturnDataType(args);
             // Result takes the fixed binding type if one was given, else the argument's data type, and
             // the argument's column size; with no column metadata, null makes Prepare fall back to the static value.
-            return (ci != null) ? new FunctionArgument(new MetaInfo(-1, "", "", "", "", GetName(), GetName(), GetReturnDataType(args) != -99 ? GetReturnDataType(args) : ci.GetDataType(), 0, ci.GetColumnSize(), 0, 0, false, false, false, true, true, false, false, null, null, null), null) : null;
+            return (ci != null) ? new FunctionArgument(new MetaInfo(-1, "", "", "", "", GetName(), GetName(), binding != -99 ? binding : ci.GetDataType(), 0, ci.GetColumnSize(), 0, 0, false, false, false, true, true, false, false, null, null, null), null) : null;
         }
 
         public override bool IsSetFunction()

@@ -1684,15 +1684,9 @@ namespace SqlNormalization
     }
     else if (isOr && (left.GetCount() != 0 || right.GetCount() != 0))
     {
-     ItemCollection<SqlExpression> kept = new ItemCollection<SqlExpression>();
-     for (int i = 0; i < postFilterStart; i++)
+     while (PostFilterExpressions.GetCount() > postFilterStart)
      {
-      kept.Add(PostFilterExpressions.ItemAt(i));
-     }
-     PostFilterExpressions.Clear();
-     for (int i = 0; i < kept.GetCount(); i++)
-     {
-      PostFilterExpressions.Add(kept.ItemAt(i));
+      PostFilterExpressions.RemoveAt(PostFilterExpressions.GetCount() - 1);
      }
      PostFilterExpressions.Add(expression);
     }

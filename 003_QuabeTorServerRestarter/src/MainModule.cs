@@ -121,7 +121,8 @@ namespace QuabeTor.Server.Restarter
                 // PathName is often quoted when it holds spaces; the quotes are stripped here.
                 // Text after the closing quote is dropped, so a path like "C:\x\svc.exe" -a yields
                 // only the text inside the quotes.
-                if (lBinaryPath.StartsWith("\"")) lBinaryPath = lBinaryPath.Substring(1, (lBinaryPath.IndexOf('"', 1) > 0 ? lBinaryPath.IndexOf('"', 1) : lBinaryPath.Length) - 1);
+                int lClosingQuote = lBinaryPath.IndexOf('"', 1);
+                if (lBinaryPath.StartsWith("\"")) lBinaryPath = lClosingQuote > 0 ? lBinaryPath.Substring(1, lClosingQuote - 1) : lBinaryPath.Substring(1);
                 if (lBinaryPath.EndsWith("\"")) lBinaryPath = lBinaryPath.Substring(0, lBinaryPath.Length - 1);
                 return lBinaryPath;
             }
