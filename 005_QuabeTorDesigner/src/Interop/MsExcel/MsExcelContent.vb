@@ -63,15 +63,23 @@ Namespace Interop.MsExcel
 
             ' The type's extension is appended to the temp name; for example tmpAB12.tmp becomes
             ' tmpAB12.tmp.xlsx.
-            Me.FilePath = Path.GetTempFileName & IoSupporter.GetExtension(pFileType)
+            Dim tempName As String = Path.GetTempFileName
+            File.Delete(tempName)
+            Me.FilePath = tempName & IoSupporter.GetExtension(pFileType)
             Me._FileType = pFileType
 
             File.WriteAllBytes(Me.FilePath, pContent)
 
-            Me._Application = New MsExcelApplication
-            Me._Window = Me.Application.Window
+            Try
+                Me._Application = New MsExcelApplication
+                Me._Window = Me.Application.Window
 
-            Me._Workbook = Me.Application.Workbooks.Open(Me.FilePath)
+                Me._Workbook = Me.Application.Workbooks.Open(Me.FilePath)
+            Catch
+                If Me.Application IsNot Nothing Then Me.Application.Close()
+                File.Delete(Me.FilePath)
+                Throw
+            End Try
         End Sub
 
 #End Region
@@ -95,7 +103,9 @@ Namespace Interop.MsExcel
         Friend Function GetBytes() As Byte()
 
             Dim fullName As String = String.Empty
-            fullName = Path.GetTempFileName & IoSupporter.GetExtension(Me.FileType)
+            Dim tempName As String = Path.GetTempFileName
+            File.Delete(tempName)
+            fullName = tempName & IoSupporter.GetExtension(Me.FileType)
 
             ' SaveAs moves the workbook to the new path. The second SaveAs points it back to its
             ' own temp file, so Close deletes that file and the copy can be read and removed.
