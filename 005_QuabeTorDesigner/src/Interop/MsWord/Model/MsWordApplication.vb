@@ -74,6 +74,7 @@ Namespace Interop.MsWord.Model
             If processes.Length = 0 Then Me._Window = Windows.Win32Window.GetAllWindows.FirstOrDefault(Function(q) q.Title.EndsWith("Word"))
 
             If Me.Window Is Nothing Then
+                Close()
                 Throw New Exception("The window of the Microsoft Word Application could not be determined.")
             End If
         End Sub
