@@ -66,20 +66,26 @@ Namespace Interop.MsWord
 
         Friend Sub New(pContent As Byte(), pFileType As FileType)
 
-            Me.FilePath = Path.GetTempFileName & IoSupporter.GetExtension(pFileType)
+            Me.FilePath = Path.Combine(Path.GetTempPath, Path.GetRandomFileName & IoSupporter.GetExtension(pFileType))
             Me._FileType = pFileType
 
             'write content/template to disk
             File.WriteAllBytes(Me.FilePath, pContent)
 
-            'create a new word application instance
-            Me._Application = New MsWordApplication
+            Try
+                'create a new word application instance
+                Me._Application = New MsWordApplication
 
-            ' The window comes from the application, which finds it by position before any
-            ' document is open.
-            Me._Window = Me.Application.Window
+                ' The window comes from the application, which finds it by position before any
+                ' document is open.
+                Me._Window = Me.Application.Window
 
-            Me._Document = Me.Application.Documents.Open(Me.FilePath)
+                Me._Document = Me.Application.Documents.Open(Me.FilePath)
+            Catch
+                If Me.Application IsNot Nothing Then Me.Application.Close()
+                File.Delete(Me.FilePath)
+                Throw
+            End Try
         End Sub
 
 #End Region
@@ -103,7 +109,7 @@ Namespace Interop.MsWord
         Friend Function GetBytes() As Byte()
 
             Dim fullName As String = String.Empty
-            fullName = Path.GetTempFileName & IoSupporter.GetExtension(Me.FileType)
+            fullName = Path.Combine(Path.GetTempPath, Path.GetRandomFileName & IoSupporter.GetExtension(Me.FileType))
 
             ' Pictures are embedded first so the returned bytes carry their images; this also
             ' changes the open document.
