@@ -311,6 +311,7 @@ Namespace Io
 
             Dim workbookElement As XmlElement = Nothing
             Dim workbookPrElement As XmlElement = Nothing
+            Dim precedingElement As XmlElement = Nothing
 
             ' The first pass reads from an in-memory copy, so the file is not locked while the XML
             ' is edited. After this archive closes, only the entry's FullName is used.
@@ -355,6 +356,8 @@ Namespace Io
             contentsDocument = New XmlDocument
             ' Malformed XML throws here, before anything is written, so the file stays untouched.
             contentsDocument.LoadXml(contents)
+            ' In workbook.xml the workbook element is the root itself.
+            workbookElement = contentsDocument.DocumentElement
 
             ' Move through all the child nodes of the root element.
             For Each rootChildNode As System.Xml.XmlNode In contentsDocument.DocumentElement.ChildNodes
@@ -370,6 +373,8 @@ Namespace Io
                         workbookElement = rootChildElement
                     Case "workbookpr"
                         workbookPrElement = rootChildElement
+                    Case "fileversion", "filesharing"
+                        precedingElement = rootChildElement
                 End Select
 
                 ' The scan stops as soon as both elements have been seen.
@@ -391,8 +396,8 @@ Namespace Io
 
             ' Add or update the element.
             If workbookPrElement Is Nothing Then
-                workbookPrElement = contentsDocument.CreateElement("workbookPr")
-                workbookElement.AppendChild(workbookPrElement)
+                workbookPrElement = contentsDocument.CreateElement("workbookPr", workbookElement.NamespaceURI)
+                workbookElement.InsertAfter(workbookPrElement, precedingElement)
             End If
 
             workbookPrElement.SetAttribute("autoCompressPictures", "0")
