@@ -37,7 +37,7 @@ Namespace Localization
 
                             Case XmlNodeType.Element
                                 If xmlReader.Name = "LocalizationDictionary" Then
-                                    rootNamespace = xmlReader.GetAttribute("RootNamespace")
+                                    rootNamespace = If(xmlReader.GetAttribute("RootNamespace"), String.Empty)
                                     If rootNamespace.Length > 0 Then rootNamespace &= "."
                                 End If
                                 If xmlReader.Name = "Phrase" Then
