@@ -18,15 +18,15 @@ Namespace Platform.Windows
             ' Initialize the base template and add the source code.
             Dim returnValue As String = My.Resources.File_HtmlClipboardDataTemplate_txt
             ' The code is inserted before the offsets are computed, since they must count its
-            ' characters. The offset placeholders are ten characters wide, the same as the
+            ' UTF-8 bytes. The offset placeholders are ten characters wide, the same as the
             ' ten-digit numbers that replace them, so filling one does not shift the other.
             returnValue = returnValue.Replace("{{HtmlCode}}", pCode)
 
             ' Initialize the EH fragment.
-            returnValue = returnValue.Replace("{{0000EH}}", returnValue.Length.ToString("0000000000"))
+            returnValue = returnValue.Replace("{{0000EH}}", System.Text.Encoding.UTF8.GetByteCount(returnValue).ToString("0000000000"))
 
             ' Initialize the EF fragment.
-            returnValue = returnValue.Replace("{{0000EF}}", returnValue.IndexOf("<!--EndFragment-->").ToString("0000000000"))
+            returnValue = returnValue.Replace("{{0000EF}}", System.Text.Encoding.UTF8.GetByteCount(returnValue.Substring(0, returnValue.IndexOf("<!--EndFragment-->"))).ToString("0000000000"))
 
             ' Provide the output value.
             Return returnValue
