@@ -34,12 +34,12 @@ Namespace Platform.Windows
         ''' <remarks></remarks>
         Friend Sub New(pX As Integer, pY As Integer, pX2 As Integer, pY2 As Integer)
 
-            ' The corners are turned into a size. Example: corners (10, 20) and (110, 70) give
-            ' width 100 and height 50.
+            ' The corners are stored as they are, matching the native layout. Example: corners
+            ' (10, 20) and (110, 70) later give width 100 and height 50.
             Me.X = pX
             Me.Y = pY
-            Me.Width = (pX2 - pX)
-            Me.Height = (pY2 - pY)
+            Me.Width = pX2
+            Me.Height = pY2
 
         End Sub
 
@@ -48,11 +48,11 @@ Namespace Platform.Windows
 #Region "Methods"
 
         ''' <summary>
-        ''' Copies the four stored values as they are; no conversion happens here.
+        ''' Turns the stored left, top, right and bottom edges into a rectangle with a size.
         ''' </summary>
         Friend Function ToRectangle() As System.Drawing.Rectangle
 
-            Return New System.Drawing.Rectangle(Me.X, Me.Y, Me.Width, Me.Height)
+            Return System.Drawing.Rectangle.FromLTRB(Me.X, Me.Y, Me.Width, Me.Height)
 
         End Function
 
