@@ -11,7 +11,7 @@ Namespace Platform.Windows
         Friend Shared Function ReadRegistryString(pHive As RegistryHive, pKey As String, pName As String, pDefaultValue As String) As String
             Try
                 Using subkey = RegistryKey.OpenBaseKey(pHive, RegistryView.Registry64).OpenSubKey(pKey)
-                    Return CType(subkey.GetValue(pName), String)
+                    Return CType(subkey.GetValue(pName, pDefaultValue), String)
                 End Using
             Catch ex As Exception
                 Return pDefaultValue
