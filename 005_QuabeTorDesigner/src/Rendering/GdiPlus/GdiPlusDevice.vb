@@ -65,7 +65,9 @@ Namespace Rendering.GdiPlus
         End Function
 
         Friend Function MeasureText(pPortion As GdiPlusTextPortion, pFont As Font) As SizeF
-            Return MeasureText(pPortion.Text, New Font(pFont, pPortion.Style))
+            Using PortionFont As New Font(pFont, pPortion.Style)
+                Return MeasureText(pPortion.Text, PortionFont)
+            End Using
         End Function
 
         ''' <summary>
@@ -127,6 +129,7 @@ Namespace Rendering.GdiPlus
 
                     If Text = String.Empty Then
                         pPortion.Text = String.Empty
+                        Font.Dispose()
 
                         Exit Sub
                     End If
@@ -138,6 +141,7 @@ Namespace Rendering.GdiPlus
             End If
 
             pPortion.Text = Text
+            Font.Dispose()
         End Sub
 
         ''' <summary>
@@ -191,8 +195,9 @@ Namespace Rendering.GdiPlus
         End Sub
 
         ''' <summary>
-        ''' Keeps the leading lines whose running height stays within pMaximumHeight and drops the
-        ''' rest. The height total is Integer, so it is rounded after each line.
+        ''' Keeps the leading lines whose running height stays within pMaximumHeight, and with
+        ''' pIncludePartialLine the first line that overflows it, and drops the rest. The height
+        ''' total is Integer, so it is rounded after each line.
         ''' </summary>
         Private Sub CalculateText(pText As GdiPlusText, pFont As Font, pMaximumHeight As Integer, pIncludePartialLine As Boolean)
             Dim Height As Int32
@@ -205,9 +210,9 @@ Namespace Rendering.GdiPlus
 
                 If Not pIncludePartialLine AndAlso Height > pMaximumHeight Then Exit For
 
-                If Height > pMaximumHeight Then Exit For
-
                 Lines.Add(Line)
+
+                If Height > pMaximumHeight Then Exit For
             Next
 
             ' Kept lines are gathered in a separate list because pText.Lines cannot change while
@@ -281,11 +286,27 @@ Namespace Rendering.GdiPlus
                     Else
                         If .Item1 IsNot Nothing Then
                             Line.Portions.Add(.Item1)
+
+                            Portions.Insert(0, .Item2)
+                        ElseIf Line.Portions.Count = 0 Then
+                            ' A word wider than a whole line is placed alone on its own line.
+                            Dim RestWords As New List(Of String)(.Item2.GetWords)
+                            Dim FirstWordPortion = .Item2.GetClone
+
+                            FirstWordPortion.Text = RestWords(0)
+                            Line.Portions.Add(FirstWordPortion)
+
+                            If RestWords.Count > 1 Then
+                                Dim RestPortion = .Item2.GetClone
+
+                                RestPortion.Text = String.Join(Space(1), RestWords.GetRange(1, RestWords.Count - 1).ToArray)
+                                Portions.Insert(0, RestPortion)
+                            End If
+                        Else
+                            Portions.Insert(0, .Item2)
                         End If
 
                         Line = Nothing
-
-                        Portions.Insert(0, .Item2)
 
                         MaximumWidth = pMaximumWidth
                     End If
@@ -402,7 +423,9 @@ Namespace Rendering.GdiPlus
 
             Try
                 GdiGraphics.TextRenderingHint = System.Drawing.Text.TextRenderingHint.ClearTypeGridFit
-                GdiGraphics.DrawString(pPortion.Text, pPortion.GetFont(pFont), New SolidBrush(pColor), pLocation, TextFormat)
+                Using TextBrush As New SolidBrush(pColor), PortionFont As Font = pPortion.GetFont(pFont)
+                    GdiGraphics.DrawString(pPortion.Text, PortionFont, TextBrush, pLocation, TextFormat)
+                End Using
             Finally
                 GdiGraphics.TextRenderingHint = TextRenderingHint
             End Try
@@ -515,17 +538,24 @@ Namespace Rendering.GdiPlus
         End Sub
 
         Friend Sub RenderCircle(pLocation As Point, pDiameter As Single, pBorderColor As Color, pFillColor As Color)
-            GdiGraphics.FillEllipse(New SolidBrush(pFillColor), pLocation.X + pDiameter / 2, pLocation.Y + pDiameter / 2, pDiameter, pDiameter)
+            Using FillBrush As New SolidBrush(pFillColor), BorderPen As New Pen(pBorderColor)
+                GdiGraphics.FillEllipse(FillBrush, pLocation.X - pDiameter / 2, pLocation.Y - pDiameter / 2, pDiameter, pDiameter)
+                GdiGraphics.DrawEllipse(BorderPen, pLocation.X - pDiameter / 2, pLocation.Y - pDiameter / 2, pDiameter, pDiameter)
+            End Using
         End Sub
 
         Friend Sub RenderRectangle(pLocation As Point, pWidth As Single, pHeight As Single, pBorderColor As Color, pFillColor As Color)
-            GdiGraphics.FillRectangle(New SolidBrush(pFillColor), pLocation.X, pLocation.Y, pWidth, pHeight)
-            GdiGraphics.DrawRectangle(New Pen(pBorderColor), pLocation.X, pLocation.Y, pWidth, pHeight)
+            Using FillBrush As New SolidBrush(pFillColor), BorderPen As New Pen(pBorderColor)
+                GdiGraphics.FillRectangle(FillBrush, pLocation.X, pLocation.Y, pWidth, pHeight)
+                GdiGraphics.DrawRectangle(BorderPen, pLocation.X, pLocation.Y, pWidth, pHeight)
+            End Using
         End Sub
 
         Friend Sub RenderRectangle(pRectangle As Rectangle, pBorderColor As Color, pFillColor As Color)
-            GdiGraphics.FillRectangle(New SolidBrush(pFillColor), pRectangle)
-            GdiGraphics.DrawRectangle(New Pen(pBorderColor), pRectangle)
+            Using FillBrush As New SolidBrush(pFillColor), BorderPen As New Pen(pBorderColor)
+                GdiGraphics.FillRectangle(FillBrush, pRectangle)
+                GdiGraphics.DrawRectangle(BorderPen, pRectangle)
+            End Using
         End Sub
 
         ''' <summary>
@@ -567,6 +597,8 @@ Namespace Rendering.GdiPlus
                 GdiGraphics.Dispose()
 
                 GdiBitmap.Dispose()
+
+                TextFormat.Dispose()
             End If
 
             GC.SuppressFinalize(Me)
