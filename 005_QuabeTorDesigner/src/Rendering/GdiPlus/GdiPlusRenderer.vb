@@ -69,7 +69,9 @@ Namespace Rendering.GdiPlus
         Friend Shared Function MeasureText(ByVal pDevice As Graphics, ByVal pPortion As GdiPlusTextPortion, ByVal pFont As Font) As SizeF
             ' The portion's style is applied to the parent font, so portions of one line share a
             ' family and size but may differ in style.
-            Return MeasureText(pDevice, pPortion.Text, New Font(pFont, pPortion.Style))
+            Using mPortionFont As New Font(pFont, pPortion.Style)
+                Return MeasureText(pDevice, pPortion.Text, mPortionFont)
+            End Using
         End Function
 
         ''' <summary>
@@ -167,6 +169,7 @@ Namespace Rendering.GdiPlus
                     ' the dots alone.
                     If mNewText = String.Empty Then 'There is absolutely no way to create a text which fits.
                         pPortion.Text = String.Empty
+                        mNewFont.Dispose()
                         Exit Sub
                     End If
                     mSize = MeasureText(pDevice, mNewText & "...", mNewFont)
@@ -175,6 +178,7 @@ Namespace Rendering.GdiPlus
             End If
 
             pPortion.Text = mNewText
+            mNewFont.Dispose()
         End Sub
 
         ''' <summary>
@@ -276,18 +280,18 @@ Namespace Rendering.GdiPlus
             Dim mNewLines As New List(Of GdiPlusTextLine)
 
             ' Lines are kept in order until the running height first exceeds the maximum. That
-            ' line and all later ones are dropped. For example, heights of 15, 15 and 15 with a
-            ' maximum of 40 keep two lines, because the third brings the total to 45.
+            ' line is kept only when partial lines are included, and all later ones are dropped.
+            ' For example, heights of 15, 15 and 15 with a maximum of 40 keep two lines, because
+            ' the third brings the total to 45.
             For Each mLine As GdiPlusTextLine In pText.Lines
                 Dim mSize As SizeF = MeasureText(pDevice, mLine, pFont)
                 mHeight = CInt(mHeight + mSize.Height)
                 If Not pIncludePartialLine AndAlso mHeight > pMaximumHeight Then
                     Exit For
                 Else
+                    mNewLines.Add(mLine)
                     If mHeight > pMaximumHeight Then
                         Exit For
-                    Else
-                        mNewLines.Add(mLine)
                     End If
                 End If
             Next
@@ -395,13 +399,25 @@ Namespace Rendering.GdiPlus
                         ' Later portions on the same line only get the width that remains.
                         mAvailableWidth -= MeasureText(pDevice, .Item1, pFont).Width
                     Else ' The portion was splitted and part of it is continued on the next line.
-                        If Not .Item1 Is Nothing Then ' The portion was splitted but the first part is empty (the corresponding word is too long to fit the available space even in an empty line.
-                            mCurrentLine.Portions.Add(.Item1)
-                        End If
-                        mCurrentLine = Nothing
                         ' The remainder goes back to the front of the queue and starts a new line
                         ' at full width.
-                        mPortions.Insert(0, .Item2)
+                        If Not .Item1 Is Nothing Then ' The portion was splitted but the first part is empty (the corresponding word is too long to fit the available space even in an empty line.
+                            mCurrentLine.Portions.Add(.Item1)
+                            mPortions.Insert(0, .Item2)
+                        ElseIf mCurrentLine.Portions.Count = 0 Then
+                            ' The first word does not fit even an empty line, so it is placed alone
+                            ' and shortened when drawn.
+                            Dim mWords As New List(Of String)(.Item2.GetWords)
+                            Dim mWordPortion As GdiPlusTextPortion = .Item2.GetClone
+                            mWordPortion.Text = mWords(0)
+                            mCurrentLine.Portions.Add(mWordPortion)
+                            mWords.RemoveAt(0)
+                            .Item2.Text = String.Join(Space(1), mWords)
+                            If mWords.Count > 0 Then mPortions.Insert(0, .Item2)
+                        Else
+                            mPortions.Insert(0, .Item2)
+                        End If
+                        mCurrentLine = Nothing
                         mAvailableWidth = pMaximumWidth
                     End If
                 End With
@@ -562,7 +578,9 @@ Namespace Rendering.GdiPlus
         ''' <remarks></remarks>
         Friend Shared Sub RenderText(ByVal pDevice As Graphics, ByVal pLocation As Point, ByVal pPortion As GdiPlusTextPortion, ByVal pFont As Font, ByVal pColor As Color)
             ' Same flags as used when measuring, so drawn text matches the cached sizes.
-            TextRenderer.DrawText(pDevice, pPortion.Text, pPortion.GetFont(pFont), pLocation, pColor, TextFormatFlags.NoPrefix Or TextFormatFlags.NoPadding)
+            Using mPortionFont As Font = pPortion.GetFont(pFont)
+                TextRenderer.DrawText(pDevice, pPortion.Text, mPortionFont, pLocation, pColor, TextFormatFlags.NoPrefix Or TextFormatFlags.NoPadding)
+            End Using
         End Sub
 
         ''' <summary>
