@@ -58,9 +58,9 @@ Namespace Rendering.GdiPlus
             Dim mTextLine As String = String.Empty
 
             Do
-                ' The search matches "<br>" exactly, so a tag in other casing stays in the line
+                ' The search ignores casing, so a tag in any casing splits the line
                 ' text.
-                mNextIndex = mText.IndexOf("<br>", mIndex)
+                mNextIndex = mText.IndexOf("<br>", mIndex, StringComparison.OrdinalIgnoreCase)
                 If mNextIndex = -1 Then
                     ' The text after the last tag becomes the last line. "a<br>" gives "a" and an
                     ' empty line, and an empty string gives one empty line.
