@@ -173,8 +173,10 @@ Namespace Runtime
 			If ApplicationProcessingStatusTokenCount = 1 Then
 				Cursor.Current = Cursors.WaitCursor
 				Application.UseWaitCursor = True
-				MainForm.UseWaitCursor = True
-				MainForm.StatusStp_StatusLbl.Text = LanguageDictionary.Localize("[@Designer.Ui.MainForm.StatusStp.Message.Processing@]")
+				If Not MainForm Is Nothing Then
+					MainForm.UseWaitCursor = True
+					MainForm.StatusStp_StatusLbl.Text = LanguageDictionary.Localize("[@Designer.Ui.MainForm.StatusStp.Message.Processing@]")
+				End If
 				' Lets the cursor and status label repaint before the caller's blocking work
 				' starts.
 				Application.DoEvents()
