@@ -221,15 +221,18 @@ Partial Friend Class BrowseDatasourceFieldValueForm
             If TypeOf (vValue) Is DoubleStructure Then
                 Dim vDoubleValue As DoubleStructure = CType(vValue, DoubleStructure)
 
-                ' Numbers are padded to 25 digits only for the sort key, so plain string order
-                ' follows size. For example, 9 and 10 become "0…09" and "0…10", and 9 sorts first;
-                ' unpadded, "10" would sort before "9". The Double itself stays in Item1 as the
-                ' value returned.
-                vValues.Add(New Tuple(Of Object, String, String)(vDoubleValue.Value, vDoubleValue.Value.ToString, vDoubleValue.Value.ToString.PadLeft(25, "0"c)))
+                ' Numbers get a 25-digit sort key built by GetNumericSortKey, so plain string order
+                ' follows size, including fractions and negative values. For example, 9.5 sorts
+                ' before 10 and -5 before 3. The Double itself stays in Item1 as the value returned.
+                vValues.Add(New Tuple(Of Object, String, String)(vDoubleValue.Value, vDoubleValue.Value.ToString, GetNumericSortKey(vDoubleValue.Value)))
                 vDoubleValue = Nothing
             End If
         Next
 
+        ' Each item has a font of its own, released with it.
+        For Each vOldItem As ListViewItem In ItemsLvw.Items
+            vOldItem.Font.Dispose()
+        Next
         ItemsLvw.Items.Clear
 
         ' Strings and padded numbers share one ordering by the sort key, using the default string
@@ -254,6 +257,13 @@ Partial Friend Class BrowseDatasourceFieldValueForm
         Next
 
     End Sub
+
+    Private Function GetNumericSortKey(ByVal pValue As Double) As String
+        ' Maps the bits of the Double to an unsigned number whose order matches numeric order.
+        Dim vBits As Long = BitConverter.DoubleToInt64Bits(pValue)
+        Dim vKey As ULong = If(vBits < 0, CULng(Not vBits), CULng(vBits) Or &H8000000000000000UL)
+        Return vKey.ToString.PadLeft(25, "0"c)
+    End Function
 
 #End Region
 
