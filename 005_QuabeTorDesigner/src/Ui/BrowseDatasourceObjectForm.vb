@@ -129,6 +129,8 @@ Friend Class BrowseDatasourceObjectForm
 #End Region
 
 #Region "Event Handlers and Helpers"
+    Private _ItemsRegularFont As Font = Nothing
+
     Private Sub ReloadItems()
 
         ' Declare local variables
@@ -143,6 +145,8 @@ Friend Class BrowseDatasourceObjectForm
 
             ' Retrieve all datasource objects
             ItemsLvw.Items.Clear()
+            If _ItemsRegularFont IsNot Nothing Then _ItemsRegularFont.Dispose()
+            _ItemsRegularFont = New Font(ItemsLvw.Font, FontStyle.Regular)
             ' Rows are grouped by datasource name, then sorted by object name and then object ID.
             For Each myDatasourceCache As DatasourceCacheStructure In DataContext.DatasourceCaches.OrderBy(Function(qDatasourceCache) qDatasourceCache.Datasource.Name)
                 For Each myObject As DatasourceObjectStructure In myDatasourceCache.Objects.Select(Function(qObject) qObject).OrderBy(Function(qObject) qObject.Name).ThenBy(Function(qObject) qObject.ObjectId)
@@ -199,7 +203,7 @@ Friend Class BrowseDatasourceObjectForm
                                     ' Set font and icon
                                     .ImageKey = "Image.DatasourceElement.016"
                                     ' Items use the regular style of the list's bold font.
-                                    .Font = New Font(ItemsLvw.Font, FontStyle.Regular)
+                                    .Font = _ItemsRegularFont
 
                                     ' Attach tag
                                     .Tag = New DatasourceObjectReferenceStructure
@@ -273,6 +277,14 @@ Friend Class BrowseDatasourceObjectForm
         ' Selecting the only row lets the OK handler's single-selection check pass.
         ItemsLvw.Items(0).Selected = True
         OkayBtn.PerformClick()
+
+    End Sub
+
+    Private Sub BrowseDatasourceObjectForm_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+
+        ' Release the shared item font
+        If _ItemsRegularFont IsNot Nothing Then _ItemsRegularFont.Dispose()
+        _ItemsRegularFont = Nothing
 
     End Sub
 #End Region
