@@ -41,7 +41,7 @@ Partial Friend Class BrowseDatasourceReportForm
 			.Images.Clear()
 			.ImageSize = New Size(Me.DpiContext.Scale(16.0F), Me.DpiContext.Scale(16.0F))
 
-			.Images.Add("Image.Variable.016", My.Resources.Image_Variable_016)
+			.Images.Add("Image.DatasourceElement.016", My.Resources.Image_DatasourceElement_016)
 		End With
 
 		With Me.FilterFld
@@ -91,7 +91,11 @@ Partial Friend Class BrowseDatasourceReportForm
 
 		Using lDataContext = DataContext.CreateLock()
 
-			' The list is rebuilt on every filter change, which drops any current selection.
+			' The list is rebuilt on every filter change, which drops any current selection. Each item
+			' has a font of its own, released with it.
+			For Each lOldItem As ListViewItem In Me.ItemsLvw.Items
+				lOldItem.Font.Dispose()
+			Next
 			Me.ItemsLvw.Items.Clear()
 
 			For Each qDatasourceCache In DataContext.DatasourceCaches.OrderBy(Function(q) q.Datasource.Name)
