@@ -10,6 +10,9 @@ Friend Class BrowseGlobalVariableForm
     ''' </summary>
     Protected Friend Value As GlobalVariableStructure = Nothing
 
+    ' Regular-style font shared by all list items; replaced on each reload.
+    Private ItemFont As Font = Nothing
+
     Friend Sub New()
         Me.InitializeComponent()
         Me.Initialize()
@@ -90,6 +93,11 @@ Friend Class BrowseGlobalVariableForm
 
             Me.ItemsLvw.Items.Clear()
 
+            If Me.ItemFont IsNot Nothing Then
+                Me.ItemFont.Dispose()
+            End If
+            Me.ItemFont = New Font(Me.ItemsLvw.Font, FontStyle.Regular)
+
             For Each variable As GlobalVariableStructure In (From qVariable In DataContext.GlobalVariables
                                                             Select qVariable
                                                             Order By qVariable.Name)
@@ -98,7 +106,7 @@ Friend Class BrowseGlobalVariableForm
                         item = New ListViewItem
                         item.Text = Strings.Space(1) & .Name
                         item.ImageKey = "Image.Variable.016"
-                        item.Font = New Font(Me.ItemsLvw.Font, FontStyle.Regular)
+                        item.Font = Me.ItemFont
                         ' OK reads the chosen variable back from here.
                         item.Tag = variable
 
@@ -119,6 +127,13 @@ Friend Class BrowseGlobalVariableForm
             Me.DialogResult = DialogResult.OK
 
             Me.Close()
+        End If
+    End Sub
+
+    Private Sub BrowseGlobalVariableForm_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+        If Me.ItemFont IsNot Nothing Then
+            Me.ItemFont.Dispose()
+            Me.ItemFont = Nothing
         End If
     End Sub
 
