@@ -81,7 +81,13 @@ Friend Class BrowseLocalVariableForm
         ' every name.
         Dim qFilter As String = Me.FilterFld.Value.ToLower
 
+        Dim qOldItems As Windows.Forms.ListViewItem() = Me.ItemsLvw.Items.Cast(Of Windows.Forms.ListViewItem).ToArray()
+
         Me.ItemsLvw.Items.Clear()
+
+        For Each qOldItem As Windows.Forms.ListViewItem In qOldItems
+            qOldItem.Font.Dispose()
+        Next
 
         For Each qVariableName As String In (From qLocalName In Data.DataContext.GetLocalVariableNames Order By qLocalName)
             If qFilter = String.Empty OrElse qVariableName.ToLower.Contains(qFilter) Then
