@@ -41,7 +41,11 @@ Namespace Ui
       ' Imposta la posizione dell'etichetta di editing.
       With EditLbl
         ' A scaled copy of the image is made on every layout pass.
-        .Image = DpiContext.Scale(My.Resources.Resources.Image_Browse_CCC)
+        Dim oldImage As Image = .Image
+        Dim sourceImage As Bitmap = My.Resources.Resources.Image_Browse_CCC
+        .Image = DpiContext.Scale(sourceImage)
+        If sourceImage IsNot .Image Then sourceImage.Dispose()
+        If oldImage IsNot Nothing AndAlso oldImage IsNot .Image Then oldImage.Dispose()
         .Width = DpiContext.Scale(16)
         .Height = BackgroundPnl.Height - 2
         ' Right-aligns the label with a 1 px gap: with a panel width of 330 and a label width of
