@@ -253,6 +253,11 @@ Friend Partial Class ContentEditorHost
             lTitle = DirectCast(pContent, ReportTemplateStructure).Name
         End If
 
+        If lContentEditor Is Nothing Then
+            Me.PlaceholderLbl.Visible = (Me.EditorsTab.TabPages.Count = 0)
+            Return
+        End If
+
         lPage = New TabPage()
         ' The page joins the tab control before the editor is docked into it, so the editor's
         ' layout pass sees its final parent size.
@@ -307,6 +312,7 @@ Friend Partial Class ContentEditorHost
 
             lItem.Editor.Shutdown()
             RemoveHandler lItem.Editor.RequiresShutdown, AddressOf Me.ContentEditor_RequiresShutdown
+            lItem.Page.Dispose()
         End If
     End Sub
 
