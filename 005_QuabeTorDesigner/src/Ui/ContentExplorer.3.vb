@@ -46,7 +46,7 @@ Namespace Ui
         MainTab_ReportTpg_ElementsCmn_NewRepeaterElementItm.Text = RuntimeContext.Localize("[@Designer.Ui.ContentExplorer.Report.ElementsCmn.NewRepeaterElement@]")
         MainTab_ReportTpg_ElementsCmn_NewTableElementItm.Text = RuntimeContext.Localize("[@Designer.Ui.ContentExplorer.Report.ElementsCmn.NewTableElement@]")
         MainTab_ReportTpg_ElementsCmn_NewElementGroupItm.Text = RuntimeContext.Localize("[@Designer.Ui.ContentExplorer.Report.ElementsCmn.NewElementGroup@]")
-        MainTab_ReportTpg_ElementsCmn_NewChartElementItm.Text = RuntimeContext.Localize("[@Designer.Ui.ContentExplorer.Report.ElementsCmn.NewChartElement@]")
+        MainTab_ReportTpg_ReportElementGroupCmn_NewChartElementItm.Text = RuntimeContext.Localize("[@Designer.Ui.ContentExplorer.Report.ReportElementGroupCmn.NewChartElement@]")
         MainTab_ReportTpg_ModuleCmn_DeleteModuleItm.Text = RuntimeContext.Localize("[@Designer.Ui.ContentExplorer.Report.ModuleCmn.DeleteModule@]")
         MainTab_ReportTpg_ModulesCmn_NewModuleItm.Text = RuntimeContext.Localize("[@Designer.Ui.ContentExplorer.Report.ModulesCmn.NewModule@]")
         MainTab_ReportTpg_ReportElementGroupCmn_NewConditionElementItm.Text = RuntimeContext.Localize("[@Designer.Ui.ContentExplorer.Report.ReportElementGroupCmn.NewConditionElement@]")
@@ -143,7 +143,7 @@ Namespace Ui
         .Top = DpiContext.Scale(10.0F)
         ' The right margin equals the top margin. At 100% scaling with a 400-pixel width, the
         ' field is 320 wide and sits at Left 400 - 320 - 10 = 70, clear of the label at 5 to 65.
-        .Left = ClientRectangle.Width - .Width - .Top
+        .Left = MainTab.SelectedTab.ClientRectangle.Width - .Width - .Top
         .PerformLayouting()
       End With
       With MainTab_ReportTpg_ContentPnl_FilterLbl
