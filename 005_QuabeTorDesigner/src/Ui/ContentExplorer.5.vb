@@ -48,7 +48,7 @@ Partial Class ContentExplorer
         ' The right gap equals the top offset, so the field keeps the same margin above and to its
         ' right; e.g. if Scale returns values unchanged and the client is 300 wide, the width is
         ' 220 and Left is 300 - 220 - 10 = 70.
-        .Left = Me.ClientRectangle.Width - .Width - .Top
+        .Left = MainTab.SelectedTab.ClientRectangle.Width - .Width - .Top
         .PerformLayouting()
       End With
       With MainTab_DatasourceBrowserTpg_FilterLbl
