@@ -21,6 +21,7 @@ Partial Friend Class ContentExplorer
         Dim reportsFolderNode As TreeNode = Nothing
         Dim variablesFolderNode As TreeNode = Nothing
         Dim variableNode As TreeNode = Nothing
+        ' Both fonts are disposed at the end of this method.
         Dim normalFont As New Font(Me.Font.Name, Me.Font.Size, FontStyle.Regular)
         Dim boldFont As New Font(Me.Font.Name, Me.Font.Size, FontStyle.Bold)
         Dim datasourceContainers As New Dictionary(Of String, DatasourceBrowser_DatasourceContainerInfo)
@@ -146,9 +147,14 @@ Partial Friend Class ContentExplorer
                                 .DatasourceObject = datasourceObject
                             End With
 
-                            ' The parent's node must already exist from the container passes
-                            ' above, keyed by ParentContainerId.
-                            tmpDatasourceNodes(datasourceObject.ParentContainerId).Nodes.Add(datasourceObjectNode)
+                            ' An object without a parent container goes straight into the Objects
+                            ' folder. Otherwise the parent's node already exists from the container
+                            ' passes above, keyed by ParentContainerId.
+                            If datasourceObject.ParentContainerType = DatasourceObjectStructure.DatasourceObjectParentContainerType.None Then
+                                objectsFolderNode.Nodes.Add(datasourceObjectNode)
+                            Else
+                                tmpDatasourceNodes(datasourceObject.ParentContainerId).Nodes.Add(datasourceObjectNode)
+                            End If
                         End With
                     Next
 
@@ -161,7 +167,7 @@ Partial Friend Class ContentExplorer
                         If tmpDatasourceNodes(datasourceContainer.Key).Nodes.Count > 0 OrElse
                        (searchText <> String.Empty AndAlso
                         datasourceContainer.Value.IsDatasourceObject AndAlso
-                        (datasourceContainer.Value.Name.ToLower.Contains(searchText) OrElse
+                        (If(datasourceContainer.Value.Name Is Nothing, String.Empty, datasourceContainer.Value.Name).ToLower.Contains(searchText) OrElse
                          datasourceContainer.Value.DatasourceObject.ObjectId.ToLower.Contains(searchText))) Then
                             objectsFolderNode.Nodes.Add(tmpDatasourceNodes(datasourceContainer.Key))
                         End If
@@ -217,6 +223,8 @@ Partial Friend Class ContentExplorer
                 End If
             End With
         End Using
+        normalFont.Dispose()
+        boldFont.Dispose()
     End Sub
 
 #End Region
