@@ -365,6 +365,7 @@ Namespace Ui
                     End Select
                 End If
             End If
+            If vImage IsNot Nothing Then vImage.Dispose()
         End Sub
 
         Private Sub MainTab_ReportTpg_ContentTvw_NodeDropped(ByVal pDraggedNode As TreeNode, ByVal pDroppedNode As TreeNode) Handles MainTab_ReportTpg_ContentTvw.NodeDropped
