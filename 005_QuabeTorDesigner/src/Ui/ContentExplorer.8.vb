@@ -228,6 +228,7 @@ Partial Friend Class ContentExplorer
                         ReportTemplateStructure.Content = Encoding.UTF8.GetBytes(My.Resources.File_Template_Html_htm)
                     Case GetType(MicrosoftExcelReportStructure)
                         SelectMicrosoftExcelReportTemplateTypeForm = New SelectMicrosoftExcelReportTemplateTypeForm
+                        Using SelectMicrosoftExcelReportTemplateTypeForm
                         ' Returning inside the Using still disposes the lock. Nothing is added
                         ' because Templates.Add runs only after the Select Case. The choice dialog
                         ' is shown while the lock is held.
@@ -239,6 +240,7 @@ Partial Friend Class ContentExplorer
                             Case FileType.MicrosoftExcelMacroEnabledWorkbook
                                 ReportTemplateStructure.Content = My.Resources.File_Template_MicrosoftExcel_xlsm
                         End Select
+                        End Using
                     Case GetType(MicrosoftPowerPointReportStructure)
                         ReportTemplateStructure.Name = RuntimeContext.Localize("[@Designer.Phrase.General.NewTemplate@]")
                         ReportTemplateStructure.Content = My.Resources.File_Template_MicrosoftPowerPoint_pptx
