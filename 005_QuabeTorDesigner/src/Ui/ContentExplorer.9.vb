@@ -65,7 +65,7 @@ Partial Class ContentExplorer : Inherits BaseControl
         Dim qContainer As DatasourceBrowser_DatasourceContainerInfo = pNode.Tag
         ' AndAlso short-circuits, so DatasourceObject.Type is read only when IsDatasourceObject is
         ' true. A container without a datasource object shows neither item.
-        MainTab_DatasourceBrowserTpg_ContainerCmn_NewChartElementItm.Visible = (DataContext.SupportsTableElements AndAlso DataContext.SupportsChartElements AndAlso qContainer.IsDatasourceObject AndAlso qContainer.DatasourceObject.Type.VisualizationReportElementTypeNames.Contains("ChartReportElement"))
+        MainTab_DatasourceBrowserTpg_ContainerCmn_NewChartElementItm.Visible = (DataContext.SupportsTemplates AndAlso DataContext.SupportsChartElements AndAlso qContainer.IsDatasourceObject AndAlso qContainer.DatasourceObject.Type.VisualizationReportElementTypeNames.Contains("ChartReportElement"))
         MainTab_DatasourceBrowserTpg_ContainerCmn_NewExpressionElementWithObjectTitleItm.Visible = (DataContext.SupportsExpressionElements AndAlso qContainer.IsDatasourceObject AndAlso qContainer.DatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.HasTitle))
         MainTab_DatasourceBrowserTpg_ContainerCmn.Tag = pNode.Tag
         ' This runs after the Visible flags are set, so the layout works on the final set of
