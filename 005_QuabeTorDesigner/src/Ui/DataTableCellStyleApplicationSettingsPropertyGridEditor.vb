@@ -79,6 +79,8 @@ Friend Class DataTableCellStyleApplicationSettingsPropertyGridEditor
 
             EditCustomStyleEdt.Value = Value
         End If
+
+        Call Form.Dispose()
     End Sub
 
     Friend WriteOnly Property Value As DataTableCellStyleApplicationSettingsStructure
