@@ -119,8 +119,8 @@ Namespace Ui
                 ' allowed.
                 MergeLeftDimensionsFld.Visible = Not AllowIndentRows OrElse Not IndentRowsFld.Value
                 ' This overrides the visibility set in the branch above: the left alignment shows
-                ' whenever the merge checkbox shows, whether it is checked or not.
-                MergedLeftDimensionVerticalAlignmentFld.Visible = MergeLeftDimensionsFld.Visible
+                ' whenever the merge checkbox shows and is checked.
+                MergedLeftDimensionVerticalAlignmentFld.Visible = MergeLeftDimensionsFld.Visible AndAlso MergeLeftDimensionsFld.Value
             End Using
         End Sub
 
