@@ -69,12 +69,13 @@ Friend Class DatasourceFieldField
     End Sub
 
     Private Sub EditLbl_Click(sender As Object, e As EventArgs) Handles EditLbl.Click
-        Dim pForm = New BrowseDatasourceFieldForm
-        pForm.RequiredFeatures = Me.RequiredFeatures
-        ' Cancelling the dialog keeps the current value and raises no event.
-        If pForm.ShowDialog() = DialogResult.OK Then
-            Me.Value = pForm.Value
-        End If
+        Using pForm = New BrowseDatasourceFieldForm
+            pForm.RequiredFeatures = Me.RequiredFeatures
+            ' Cancelling the dialog keeps the current value and raises no event.
+            If pForm.ShowDialog() = DialogResult.OK Then
+                Me.Value = pForm.Value
+            End If
+        End Using
     End Sub
 
     Private Sub ValueCvs_Paint(sender As Object, e As PaintEventArgs) Handles ValueCvs.Paint
