@@ -10,9 +10,9 @@ Friend Class DatasourceFieldPropertyGridEditor
         Set(value As DatasourceFieldReferenceStructure)
             EditLbl.Tag = value
             Using Data.DataContext.CreateLock()
-                ' The lock is held while the datasource name is looked up; Nothing shows an empty
-                ' box.
-                TextFld.Text = If(value Is Nothing, String.Empty, Data.DataContext.GetDatasource(value.DatasourceId).Name & ": " & value.FieldName)
+                ' The lock is held while the datasource name is looked up; Nothing, or a missing
+                ' datasource, shows an empty box.
+                TextFld.Text = If(value Is Nothing OrElse Data.DataContext.GetDatasource(value.DatasourceId) Is Nothing, String.Empty, Data.DataContext.GetDatasource(value.DatasourceId).Name & ": " & value.FieldName)
             End Using
         End Set
     End Property
@@ -51,13 +51,13 @@ Friend Class DatasourceFieldPropertyGridEditor
     End Sub
 
     Private Sub EditLbl_Click(sender As Object, e As EventArgs) Handles EditLbl.Click
-        Dim BrowseForm As New BrowseDatasourceFieldForm()
+        Using BrowseForm As New BrowseDatasourceFieldForm()
 
-        ' Cancelling keeps the current Value.
-        If (BrowseForm.ShowDialog() = DialogResult.OK) Then
-            Value = BrowseForm.Value
-            BrowseForm = Nothing
-        End If
+            ' Cancelling keeps the current Value.
+            If (BrowseForm.ShowDialog() = DialogResult.OK) Then
+                Value = BrowseForm.Value
+            End If
+        End Using
     End Sub
 
     Private Sub TextFld_TextChanged(sender As Object, e As EventArgs) Handles TextFld.TextChanged
