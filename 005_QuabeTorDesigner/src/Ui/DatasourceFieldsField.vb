@@ -87,8 +87,9 @@ Partial Friend Class DatasourceFieldsField
                     listItem = New ListItem()
                     listItem.Tag = reference
                     listItem.Image = My.Resources.Image_DatasourceField_016
-                    ' The datasource name is wrapped in bold markup, followed by the field name.
-                    listItem.Text = "<b>" & DataContext.GetDatasource(reference.DatasourceId).Name & "</b>: " & reference.FieldName
+                    ' The datasource name is wrapped in bold markup, followed by the field name. A
+                    ' datasource that is not loaded leaves the bold name empty.
+                    listItem.Text = "<b>" & If(DataContext.GetDatasource(reference.DatasourceId) Is Nothing, String.Empty, DataContext.GetDatasource(reference.DatasourceId).Name) & "</b>: " & reference.FieldName
                     Call .Add(listItem)
                 Next
             End With
@@ -96,7 +97,7 @@ Partial Friend Class DatasourceFieldsField
     End Sub
 
     Private Sub AddFieldBtn_Click(sender As Object, e As EventArgs) Handles AddFieldBtn.Click
-        Dim form As New BrowseDatasourceFieldForm()
+        Using form As New BrowseDatasourceFieldForm()
 
         If (form.ShowDialog() <> DialogResult.OK) Then
             Return
@@ -113,6 +114,7 @@ Partial Friend Class DatasourceFieldsField
 
         Call Me.Value.Add(form.Value)
         Call Me.ReloadFields()
+        End Using
     End Sub
 
     Private Sub RemoveFieldBtn_Click(sender As Object, e As EventArgs) Handles RemoveFieldBtn.Click
