@@ -31,7 +31,9 @@ Public Class FormattedToolTip
         e.DrawBorder()
         ' Offset 5, font and wrap width 500 must match Popup's measurement, or the text overflows
         ' the box.
-        Rendering.GdiPlus.GdiPlusRenderer.RenderText(e.Graphics, New Point(pCommandBar.DpiContext.Scale(5.0!), pCommandBar.DpiContext.Scale(5.0!)), Rendering.GdiPlus.GdiPlusRenderer.CalculateTextWrap(e.Graphics, e.ToolTipText, New Font("Segoe UI", 9), pCommandBar.DpiContext.Scale(500.0!)), New Font("Segoe UI", 9), Color.FromArgb(80, 80, 80))
+        Using pFont As New Font("Segoe UI", 9)
+            Rendering.GdiPlus.GdiPlusRenderer.RenderText(e.Graphics, New Point(pCommandBar.DpiContext.Scale(5.0!), pCommandBar.DpiContext.Scale(5.0!)), Rendering.GdiPlus.GdiPlusRenderer.CalculateTextWrap(e.Graphics, e.ToolTipText, pFont, pCommandBar.DpiContext.Scale(500.0!)), pFont, Color.FromArgb(80, 80, 80))
+        End Using
     End Sub
     Private Sub FormattedToolTip_Popup(ByVal sender As Object, ByVal e As System.Windows.Forms.PopupEventArgs) Handles Me.Popup
         Dim pText As Rendering.GdiPlus.GdiPlusText = Nothing
@@ -39,8 +41,10 @@ Public Class FormattedToolTip
         Dim pBaseControl As BaseControl
         pBaseControl = UiSupporter.GetBaseControl(e.AssociatedControl)
         Using pGraphics As Graphics = pBaseControl.CreateGraphics
-            pText = Rendering.GdiPlus.GdiPlusRenderer.CalculateTextWrap(pGraphics, MyBase.GetToolTip(e.AssociatedControl), New Font("Segoe UI", 9), pBaseControl.DpiContext.Scale(500.0!))
-            pSize = Rendering.GdiPlus.GdiPlusRenderer.MeasureText(pGraphics, pText, New Font("Segoe UI", 9))
+            Using pFont As New Font("Segoe UI", 9)
+                pText = Rendering.GdiPlus.GdiPlusRenderer.CalculateTextWrap(pGraphics, MyBase.GetToolTip(e.AssociatedControl), pFont, pBaseControl.DpiContext.Scale(500.0!))
+                pSize = Rendering.GdiPlus.GdiPlusRenderer.MeasureText(pGraphics, pText, pFont)
+            End Using
             ' Adds the 5 margin on each side. For example, 300×40 measured text becomes 310×50
             ' before scaling.
             e.ToolTipSize = New Size(CInt(pSize.Width + pBaseControl.DpiContext.Scale(10.0!)), CInt(pSize.Height + pBaseControl.DpiContext.Scale(10.0!)))
