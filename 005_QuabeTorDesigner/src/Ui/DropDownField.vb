@@ -6,6 +6,8 @@ Friend Class DropDownField
 	Friend Event SelectionChanged()
 #End Region
 
+	Private ScaledValueFont As Drawing.Font
+
 #Region "Control Properties"
 	''' <summary>
 	''' Expects DropDownItem entries; a plain string added by AddTextItem would fail this cast once
@@ -84,12 +86,20 @@ Friend Class DropDownField
 		With Me.ValueFld
 			' The font is set first because the combo height follows it, and Top below uses that
 			' height.
-			.Font = Me.DpiContext.Scale(
-			 FontManager.GetNormalUiFont(
-			  10,
-			  Drawing.FontStyle.Regular
-			 )
+			Dim previousFont As Drawing.Font = Me.ScaledValueFont
+			Using normalFont As Drawing.Font = FontManager.GetNormalUiFont(
+			 10,
+			 Drawing.FontStyle.Regular
 			)
+				Me.ScaledValueFont = Me.DpiContext.Scale(normalFont)
+			End Using
+			.Font = Me.ScaledValueFont
+			If (
+			 previousFont IsNot Nothing AndAlso
+			 previousFont IsNot Me.ScaledValueFont
+			) Then
+				previousFont.Dispose()
+			End If
 			.Left = 0
 			' Clamped at 0, so a combo taller than the panel starts at the top edge instead of
 			' above it.
