@@ -303,10 +303,10 @@ Friend Class ExpressionEditorForm
                             Me.InsertValueCmn_RepeatedValueItm.DropDownItems.Add(lItem)
                             AddHandler lItem.Click, AddressOf Me.InsertValueCmn_RepeatedValueItm_RepeatedValueItm_Click
                         Next
-                        ' The entry is shown only when at least one repeater level was found.
-                        Me.InsertValueCmn_RepeatedValueItm.Tag = (Me.InsertValueCmn_RepeatedValueItm.DropDownItems.Count > 0)
-                        Me.InsertValueCmn_RepeatedValueItm.Visible = (Me.InsertValueCmn_RepeatedValueItm.DropDownItems.Count > 0)
                     End If
+                    ' The entry is shown only when at least one repeater level was found.
+                    Me.InsertValueCmn_RepeatedValueItm.Tag = (Me.InsertValueCmn_RepeatedValueItm.DropDownItems.Count > 0)
+                    Me.InsertValueCmn_RepeatedValueItm.Visible = (Me.InsertValueCmn_RepeatedValueItm.DropDownItems.Count > 0)
                 End Using
             Case Else
                 Me.InsertValueCmn_RepeatedValueItm.Tag = False
