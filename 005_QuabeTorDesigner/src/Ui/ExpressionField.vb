@@ -67,9 +67,11 @@ Friend Class ExpressionField
 		If (
 		 otherForm.ShowDialog() <> System.Windows.Forms.DialogResult.OK
 		) Then
+			otherForm.Dispose()
 			Return
 		End If
 		Me.Value = otherForm.Expression
+		otherForm.Dispose()
 		otherForm = Nothing
 	End Sub
 
