@@ -83,8 +83,9 @@ Friend Class ExpressionPropertyGridEditor
         ' it.
         If pExpressionEditor.ShowDialog = Windows.Forms.DialogResult.OK Then
             Value = pExpressionEditor.Expression
-            pExpressionEditor = Nothing
         End If
+        pExpressionEditor.Dispose()
+        pExpressionEditor = Nothing
     End Sub
     Private Sub TextFld_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TextFld.TextChanged
         ' Commits on every text change, including each keystroke.
