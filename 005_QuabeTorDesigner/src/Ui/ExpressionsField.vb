@@ -9,6 +9,7 @@ Friend Class ExpressionsField
 
     Private m_Value As InteropStructureCollection(Of ExpressionStructure) = Nothing
     Private m_DatasourceField As DatasourceFieldReferenceStructure = Nothing
+    Private m_ExpressionsFont As Font = Nothing
 
 #End Region
 
@@ -142,7 +143,12 @@ Friend Class ExpressionsField
 
         With ExpressionsLvw
 
-            .Font = Me.DpiContext.Scale(New Font("Segoe UI", 10.0!, FontStyle.Regular))
+            Dim PreviousFont = m_ExpressionsFont
+            Using BaseFont As New Font("Segoe UI", 10.0!, FontStyle.Regular)
+                m_ExpressionsFont = Me.DpiContext.Scale(BaseFont)
+            End Using
+            .Font = m_ExpressionsFont
+            If PreviousFont IsNot Nothing AndAlso PreviousFont IsNot m_ExpressionsFont Then PreviousFont.Dispose()
             .Top = 0
             .Left = 0
             ' The list stops 5 scaled pixels short of the buttons, and its single column is 20
@@ -186,7 +192,7 @@ Friend Class ExpressionsField
 
     Private Sub CreateExpressionBtn_Click(sender As Object, e As EventArgs) Handles CreateExpressionBtn.Click
 
-        Dim EditorForm = New ExpressionEditorForm(ExpressionType)
+        Using EditorForm = New ExpressionEditorForm(ExpressionType)
         If EditorForm.ShowDialog() = DialogResult.OK Then
 
             Me.Value.Add(EditorForm.Expression)
@@ -194,6 +200,7 @@ Friend Class ExpressionsField
             ReloadExpressions()
 
         End If
+        End Using
 
     End Sub
 
@@ -201,12 +208,13 @@ Friend Class ExpressionsField
 
         If ExpressionsLvw.SelectedItems.Count = 0 Then Return
 
-        Dim EditorForm = New ExpressionEditorForm(ExpressionType)
+        Using EditorForm = New ExpressionEditorForm(ExpressionType)
 
         EditorForm.Expression = CType(ExpressionsLvw.SelectedItems(0).Tag, ExpressionStructure)
 
         ' On OK only the list is redrawn; nothing is added to Value here.
         If EditorForm.ShowDialog() = DialogResult.OK Then ReloadExpressions()
+        End Using
 
     End Sub
 
@@ -246,6 +254,7 @@ Friend Class ExpressionsField
 
         End Using
 
+        Using Form
         If Form.ShowDialog() = DialogResult.OK Then
 
             If TypeOf Form.Value Is String _
@@ -265,6 +274,7 @@ Friend Class ExpressionsField
             ReloadExpressions()
 
         End If
+        End Using
 
     End Sub
 
