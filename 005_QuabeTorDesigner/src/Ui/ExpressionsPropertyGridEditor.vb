@@ -232,13 +232,14 @@ Partial Class ExpressionsPropertyGridEditor
     End Sub
 
     Private Sub CreateExpressionBtn_Click(sender As Object, e As System.EventArgs) Handles CreateExpressionBtn.Click
-        Dim lEditor As New ExpressionEditorForm(ExpressionType)
+        Using lEditor As New ExpressionEditorForm(ExpressionType)
         If lEditor.ShowDialog() = DialogResult.OK Then
             ' New expressions always go to the end of Value.
             DirectCast(Me.Value, List(Of ExpressionStructure)).Add(lEditor.Expression)
             Me.ReloadData()
             Me.RaiseValueCommitted()
         End If
+        End Using
     End Sub
     ''' <summary>
     ''' The editor receives the same instance that Value holds, so an OK edit changes the list in
@@ -248,11 +249,12 @@ Partial Class ExpressionsPropertyGridEditor
         Dim lExpression As ExpressionStructure = Nothing
         If Me.ExpressionsLst.SelectedItem Is Nothing Then Exit Sub
         lExpression = DirectCast(Me.ExpressionsLst.SelectedItem.Tag, ExpressionStructure)
-        Dim lEditor As New ExpressionEditorForm(ExpressionType) With {.Expression = lExpression}
+        Using lEditor As New ExpressionEditorForm(ExpressionType) With {.Expression = lExpression}
         If lEditor.ShowDialog() = DialogResult.OK Then
             Me.ReloadData()
             Me.RaiseValueCommitted()
         End If
+        End Using
     End Sub
     Private Sub DeleteExpressionBtn_Click(sender As Object, e As System.EventArgs) Handles DeleteExpressionBtn.Click
         If Me.ExpressionsLst.SelectedItem Is Nothing Then Exit Sub
