@@ -120,7 +120,7 @@ Partial Friend Class GdiPlusCanvas
     End Sub
 
     Private Sub ContentPbx_MouseMove(sender As Object, e As MouseEventArgs) Handles ContentPbx.MouseMove
-        RaiseEvent CanvasMouseMoved(e.Location)
+        RaiseEvent CanvasMouseMoved(New Point(e.X, e.Y + Me.GetScrollOffsetY()))
     End Sub
 
 End Class
