@@ -26,7 +26,9 @@ Partial Class InputFieldPropertyGridEditor
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.FieldContainerPnl = New System.Windows.Forms.Panel
+        Me.components = New System.ComponentModel.Container
         Me.TitleTtp = New QuabeTor.Designer.Ui.Desktop.FormattedToolTip
+        Me.components.Add(Me.TitleTtp)
         Me.TitleCvs = New QuabeTor.Designer.Ui.Canvas
         Me.SuspendLayout()
         '
