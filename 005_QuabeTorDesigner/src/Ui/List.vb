@@ -80,6 +80,8 @@ Partial Friend Class List
             ContentCvs.Size() = New Size(wMaxWidth, wCurrentY)
         End If
 
+        DirectCast(wFont, Font).Dispose()
+
     End Sub
 
     Friend Function CreateUpdateContext() As ListUpdateContext
