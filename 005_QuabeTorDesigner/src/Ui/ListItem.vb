@@ -119,7 +119,9 @@ Friend Class ListItem
 
             ' The highlight spans the whole row from X 0, ignoring indent. It is drawn first so
             ' the icon and text paint over it.
-            pDevice.FillRectangle(New SolidBrush(Color.FromKnownColor(KnownColor.Highlight)), New Rectangle(0, pY, 10000, pItemHeight))
+            Using wHighlightBrush As New SolidBrush(Color.FromKnownColor(KnownColor.Highlight))
+                pDevice.FillRectangle(wHighlightBrush, New Rectangle(0, pY, 10000, pItemHeight))
+            End Using
 
         End If
 
