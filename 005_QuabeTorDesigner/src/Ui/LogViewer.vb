@@ -14,6 +14,7 @@ Friend Class LogViewer
 #Region "Fields"
 
     Private m_Entries As IEnumerable(Of ExecutionLogEntryStructure) = Nothing
+    Private m_Font As Font = Nothing
 
 #End Region
 
@@ -25,17 +26,11 @@ Friend Class LogViewer
         End Get
         Set(ByVal pValue As IEnumerable(Of ExecutionLogEntryStructure))
 
-            ' The old count is read before the field is replaced. The canvas is redrawn only when
-            ' a non-Nothing sequence has a different count, so a replacement of equal length or
-            ' Nothing keeps the current drawing.
-            Dim lPreviousCount As Integer = If(Me.Entries Is Nothing, 0, Me.Entries.Count)
+            ' The canvas is redrawn on every assignment, so a replacement of equal length or
+            ' Nothing does not keep the current drawing.
             Me.m_Entries = pValue
 
-            If pValue IsNot Nothing Then
-                If pValue.Count <> lPreviousCount Then
-                    Me.CanvasCvs.PerformRendering(True)
-                End If
-            End If
+            Me.CanvasCvs.PerformRendering(True)
 
         End Set
     End Property
@@ -51,7 +46,10 @@ Friend Class LogViewer
 #Region "Private methods"
 
     Private Function GetFont() As Font
-        Return New Font("Segoe UI", 9.0!, FontStyle.Regular)
+        If Me.m_Font Is Nothing Then
+            Me.m_Font = New Font("Segoe UI", 9.0!, FontStyle.Regular)
+        End If
+        Return Me.m_Font
     End Function
 
     Private Function GetEntryHeight() As Integer
@@ -124,7 +122,9 @@ Friend Class LogViewer
                         lEntryBackColor = Color.FromArgb(250, 250, 250)
                     End If
 
-                    pDevice.GdiGraphics.FillRectangle(New SolidBrush(lEntryBackColor), New Rectangle(0, lEntryTop, Me.ClientRectangle.Width, lEntryHeight))
+                    Using lBrush As New SolidBrush(lEntryBackColor)
+                        pDevice.GdiGraphics.FillRectangle(lBrush, New Rectangle(0, lEntryTop, Me.ClientRectangle.Width, lEntryHeight))
+                    End Using
 
                     Select Case lEntry.Notification.Type
 
@@ -185,6 +185,10 @@ Friend Class LogViewer
 
         End If
 
+        lIconInformation.Dispose()
+        lIconWarning.Dispose()
+        lIconCriticalError.Dispose()
+
     End Sub
 
     Private Sub CanvasCvs_CanvasClicked(ByVal pLocation As Point) Handles CanvasCvs.CanvasClicked
@@ -201,8 +205,9 @@ Friend Class LogViewer
 
         ' A click below the last row matches no region and opens nothing.
         If lEntry IsNot Nothing Then
-            Dim lForm As LogEntryForm = New LogEntryForm()
-            lForm.ShowDialog(lEntry)
+            Using lForm As LogEntryForm = New LogEntryForm()
+                lForm.ShowDialog(lEntry)
+            End Using
         End If
 
     End Sub
