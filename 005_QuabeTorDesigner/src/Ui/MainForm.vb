@@ -22,6 +22,10 @@ Namespace Ui
     ''' When True, PerformLayouting returns without laying out or saving.
     ''' </summary>
     Private Property SuppressLayouting As Boolean = False
+    ''' <summary>
+    ''' Shared by the status strip and the drop-down items on every layout pass.
+    ''' </summary>
+    Private ReadOnly LayoutFont As New System.Drawing.Font("Segoe UI", 9.0F, System.Drawing.FontStyle.Regular)
     Private ReadOnly Property UiLayout As New UiLayout
 
     ' Constructors/destructors
@@ -37,8 +41,10 @@ Namespace Ui
       ' repeats the same sequence.
       Me.SetUiLayoutDefaults()
       Me.UiLayout.LoadFromRegistry()
+      Me.SuppressLayouting = True
       Me.ActivateUiLayoutFormLayout()
       Me.ActivateUiLayoutFormContentLayout()
+      Me.SuppressLayouting = False
     End Sub
 
     ' Methods
@@ -162,7 +168,7 @@ Namespace Ui
         ' Customize the StatusStp.
         With Me.StatusStp
           .Height = Me.DpiContext.Scale(30.0F)
-          .Font = New System.Drawing.Font("Segoe UI", 9.0F, System.Drawing.FontStyle.Regular)
+          .Font = Me.LayoutFont
         End With
 
         ' Set the heights of grid elements.
@@ -215,7 +221,7 @@ Namespace Ui
                 .ImageScaling = ToolStripItemImageScaling.None
                 .ImageScaling = ToolStripItemImageScaling.SizeToFit
                 For Each lDropDownItem In .DropDownItems
-                  lDropDownItem.Font = New System.Drawing.Font("Segoe UI", 9.0F, System.Drawing.FontStyle.Regular)
+                  lDropDownItem.Font = Me.LayoutFont
                   lDropDownItem.ImageScaling = ToolStripItemImageScaling.None
                   lDropDownItem.ImageScaling = ToolStripItemImageScaling.SizeToFit
                 Next
@@ -274,8 +280,8 @@ Namespace Ui
         ' The left and bottom panels shrink to splitter width. The saved sizes stay untouched and
         ' are restored when the normal view is activated again.
         Case UiView.ExpandedContentEditor
-          Me.VerticalSpt.Enabled = True
-          Me.HorizontalSpt.Enabled = True
+          Me.VerticalSpt.Enabled = False
+          Me.HorizontalSpt.Enabled = False
           Me.GridLeftPnl.Width = Me.DpiContext.Scale(5.0F)
           Me.GridBottomPnl.Height = Me.DpiContext.Scale(5.0F)
 
