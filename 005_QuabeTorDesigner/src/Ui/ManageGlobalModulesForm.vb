@@ -5,6 +5,8 @@ Imports QuabeTor.Designer.Runtime
 Namespace Ui
 Friend Class ManageGlobalModulesForm
 
+    Private _itemsFont As Drawing.Font
+
     Friend Sub New()
         Me.InitializeComponent()
         Me.Initialize()
@@ -73,7 +75,12 @@ Friend Class ManageGlobalModulesForm
             .Width = Me.CreateBtn.Left - Me.DpiContext.Scale(20)
             .Height = Me.ClientRectangle.Height - Me.DpiContext.Scale(20)
 
-            .Font = Me.DpiContext.Scale(New Drawing.Font("Segoe UI", 10, FontStyle.Regular))
+            Dim previousFont As Drawing.Font = Me._itemsFont
+            Using baseFont As New Drawing.Font("Segoe UI", 10, FontStyle.Regular)
+                Me._itemsFont = Me.DpiContext.Scale(baseFont)
+            End Using
+            .Font = Me._itemsFont
+            If previousFont IsNot Nothing AndAlso previousFont IsNot Me._itemsFont Then previousFont.Dispose()
         End With
         With Me.ItemsLvw_NameClm
             .Width = Me.DpiContext.Scale(512)
@@ -110,20 +117,22 @@ Friend Class ManageGlobalModulesForm
     End Sub
 
     Private Sub CreateBtn_Click(sender As Object, e As EventArgs) Handles CreateBtn.Click
-        Dim form As New GlobalModuleForm
-        If form.ShowDialog() = DialogResult.OK Then
-            Me.ReloadItems()
-        End If
+        Using form As New GlobalModuleForm
+            If form.ShowDialog() = DialogResult.OK Then
+                Me.ReloadItems()
+            End If
+        End Using
     End Sub
 
     Private Sub EditBtn_Click(sender As Object, e As EventArgs) Handles EditBtn.Click
         If Me.ItemsLvw.SelectedItems.Count = 0 Then Exit Sub
 
-        Dim form As New GlobalModuleForm
-        ' The list reloads only when the dialog returns OK.
-        If form.ShowDialog(Me.ItemsLvw.SelectedItems(0).Tag) = DialogResult.OK Then
-            Me.ReloadItems()
-        End If
+        Using form As New GlobalModuleForm
+            ' The list reloads only when the dialog returns OK.
+            If form.ShowDialog(Me.ItemsLvw.SelectedItems(0).Tag) = DialogResult.OK Then
+                Me.ReloadItems()
+            End If
+        End Using
     End Sub
 
     Private Sub DeleteBtn_Click(sender As Object, e As EventArgs) Handles DeleteBtn.Click
