@@ -6,6 +6,8 @@ Imports QuabeTor.Designer.Connectors
 Namespace Ui
 Friend Class ManageGlobalStylesForm
 
+    Private _itemsFont As Font
+
     Friend Sub New()
 
         MyBase.New()
@@ -103,7 +105,12 @@ Friend Class ManageGlobalStylesForm
             ' the edge is at 583.
             .Width = CreateBtn.Left - Me.DpiContext.Scale(20)
             .Height = ClientRectangle.Height - Me.DpiContext.Scale(20)
-            .Font = Me.DpiContext.Scale(New Font("Segoe UI", 10.0!, FontStyle.Regular))
+            Dim previousFont As Font = Me._itemsFont
+            Using baseFont As New Font("Segoe UI", 10.0!, FontStyle.Regular)
+                Me._itemsFont = Me.DpiContext.Scale(baseFont)
+            End Using
+            .Font = Me._itemsFont
+            If previousFont IsNot Nothing Then previousFont.Dispose()
 
             ItemsLvw_NameClm.Width = Me.DpiContext.Scale(250)
             ItemsLvw_TypeClm.Width = Me.DpiContext.Scale(275)
@@ -157,11 +164,13 @@ Friend Class ManageGlobalStylesForm
 
     Private Sub CreateBtn_Click(ByVal sender As Object, ByVal e As EventArgs) Handles CreateBtn.Click
 
-        Dim qForm As New DataTableCellStyleForm(True)
+        Using qForm As New DataTableCellStyleForm(True)
 
-        If (qForm.ShowDialog() = DialogResult.OK) Then
-            ReloadItems()
-        End If
+            If (qForm.ShowDialog() = DialogResult.OK) Then
+                ReloadItems()
+            End If
+
+        End Using
 
     End Sub
 
@@ -171,12 +180,14 @@ Friend Class ManageGlobalStylesForm
             Exit Sub
         End If
 
-        Dim qForm As New DataTableCellStyleForm(True)
+        Using qForm As New DataTableCellStyleForm(True)
 
-        ' Tag holds the GlobalStyleStructure stored by ReloadItems.
-        If (qForm.ShowDialog(ItemsLvw.SelectedItems(0).Tag) = DialogResult.OK) Then
-            ReloadItems()
-        End If
+            ' Tag holds the GlobalStyleStructure stored by ReloadItems.
+            If (qForm.ShowDialog(ItemsLvw.SelectedItems(0).Tag) = DialogResult.OK) Then
+                ReloadItems()
+            End If
+
+        End Using
 
     End Sub
 
