@@ -66,6 +66,13 @@ Friend Class MicrosoftOfficeTemplateContentEditor
             ' Clearing Editor makes HasUnsavedChanges report False after shutdown.
             Editor = Nothing
         End If
+
+        DeleteTemplateFile()
+    End Sub
+
+    Private Sub DeleteTemplateFile()
+        If Not String.IsNullOrEmpty(TemplateFilePath) AndAlso File.Exists(TemplateFilePath) Then File.Delete(TemplateFilePath)
+        TemplateFilePath = String.Empty
     End Sub
 
     Protected Overrides Function HasUnsavedChanges() As Boolean
@@ -100,6 +107,8 @@ Friend Class MicrosoftOfficeTemplateContentEditor
             MsExcelEdt.Visible = False
             MsWordEdt.Visible = False
             MsPowerPointEdt.Visible = False
+
+            DeleteTemplateFile()
 
             Select Case DataContext.TemplateBasedReport.GetType()
                 Case GetType(MicrosoftExcelReportStructure)
