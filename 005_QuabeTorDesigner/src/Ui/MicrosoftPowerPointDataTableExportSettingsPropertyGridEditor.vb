@@ -80,6 +80,10 @@ Namespace Ui
 
                 Select Case Me.InsertionModeFld.Value
                     Case MicrosoftPowerPointPresentationDataTableInsertionMode.CreateNewTable
+                        Me.ExistingTableInsertionModeFld.Visible = False
+                        Me.MsoChartSettingsFld.Visible = False
+
+                    Case MicrosoftPowerPointPresentationDataTableInsertionMode.WriteIntoExistingTable
                         Me.ExistingTableInsertionModeFld.Visible = True
                         Me.MsoChartSettingsFld.Visible = False
 
