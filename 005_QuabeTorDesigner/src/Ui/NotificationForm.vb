@@ -109,6 +109,7 @@ Namespace Ui
             ' Notification is assigned before this, because the paint handler reads it.
             vInstance.Refresh()
             vInstance.ShowDialog()
+            vInstance.Dispose()
 
         End Sub
 
@@ -159,8 +160,8 @@ Namespace Ui
 
             ' Calculate and draw notification categories and items
             For Each vCategory In Notification.Categories
-                vTextHeight += 10
-                vLeft = 90
+                vTextHeight += DpiContext.Scale(10)
+                vLeft = DpiContext.Scale(90)
                 vText = GdiPlusRenderer.CalculateTextWrap(g, "<b>" & vCategory.Title & "</b>", vFont, vRightEdge - vLeft)
                 GdiPlusRenderer.RenderText(g, New Point(vLeft, vTextHeight), vText, vFont, Color.FromKnownColor(KnownColor.ControlText))
                 vTextWidth = CInt(GdiPlusRenderer.MeasureText(g, vText, vFont).Width + vLeft)
