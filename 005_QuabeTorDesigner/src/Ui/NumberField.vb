@@ -21,8 +21,12 @@ Partial Friend Class NumberField
     ''' 
     Public Property Value() As Integer
         Get
-            ' Convert.ToInt32 throws FormatException if the text is not a whole number.
-            Return Convert.ToInt32(Me.ValueFld.Text)
+            ' If the text is not a whole number, the cached value is returned.
+            Dim parsed As Integer
+            If Int32.TryParse(Me.ValueFld.Text, parsed) Then
+                Return parsed
+            End If
+            Return Me.CachedValue
         End Get
         Set(value As Integer)
             ' Out-of-range values are clamped, not rejected; with the default maximum of 100,
