@@ -650,7 +650,7 @@ Namespace Ui
                 'Move current action down by one
                 ActionCollection.Remove(pAction)
                 If (TypeOf NextAction Is ContainerActionStructure) Then
-                    NextAction.CastAs(Of ContainerActionStructure).Actions.Add(pAction)
+                    NextAction.CastAs(Of ContainerActionStructure).Actions.Insert(0, pAction)
                 Else
                     ' After Remove, the next sibling has moved to ActionIndex, so inserting at
                     ' ActionIndex + 1 puts the action just after it. Example: [A, B, C] moving A
