@@ -196,6 +196,7 @@ Friend Class RepeaterReportElementLevelsPropertyGridEditor
             Me.RaiseValueCommitted()
 
         End If
+        form.Dispose()
     End Sub
 
     Private Sub EditLevelBtn_Click(sender As Object, e As EventArgs) Handles EditLevelBtn.Click
@@ -217,6 +218,7 @@ Friend Class RepeaterReportElementLevelsPropertyGridEditor
                 'Raise valuecommitted-event
                 Me.RaiseValueCommitted()
             End If
+            form.Dispose()
 
         End If
     End Sub
