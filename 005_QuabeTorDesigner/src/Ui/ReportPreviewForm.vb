@@ -110,6 +110,8 @@ Friend Class ReportPreviewForm
         If DataCommunicationException IsNot Nothing Then
             ' A stored communication failure takes precedence over any received data.
             ServerConnector.DisplayServerConnectionExceptionNotification(DataCommunicationException)
+            IsComplete = True
+            PerformLayouting()
             Return
         End If
 
