@@ -525,6 +525,7 @@ Friend Class TableReportElementDataTableCellSettingsForm
     vCustomDataTableCellStyleSettings = New GlobalDataTableCellStyleStructure()
     vCustomDataTableCellStyleSettings.Style = DirectCast(Me.StylingGrp_EditCustomStyleBtn.Tag, DataTableCellStyleStructure)
     vDialogResult = vCustomDataTableCellStyleDlg.ShowDialog(vCustomDataTableCellStyleSettings)
+    vCustomDataTableCellStyleDlg.Dispose()
     If (vDialogResult = Windows.Forms.DialogResult.OK) Then
       ' The wrapper's Style is written back as the new custom style.
       Me.StylingGrp_EditCustomStyleBtn.Tag = vCustomDataTableCellStyleSettings.Style
