@@ -177,6 +177,7 @@ Friend Class TableReportElementDataTableCellSettingsPropertyGridEditor
             Me.ReloadData()
             Me.RaiseValueCommitted()
         End If
+        vSettingsFrm.Dispose()
     End Sub
 
     Private Sub EditSettingsBtn_Click(sender As Object, e As EventArgs) Handles EditSettingsBtn.Click
@@ -194,6 +195,7 @@ Friend Class TableReportElementDataTableCellSettingsPropertyGridEditor
                 Me.ReloadData()
                 Me.RaiseValueCommitted()
             End If
+            vSettingsFrm.Dispose()
         End If
     End Sub
 
