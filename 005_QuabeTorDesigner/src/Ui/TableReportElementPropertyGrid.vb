@@ -492,8 +492,8 @@ Partial Friend Class TableReportElementPropertyGrid
 
         If Not DataContext.SupportsTableReportElementRowHeights Then Return False
 
-        ' SqlQuery returns True here without the FillChart check that the column-width logic
-        ' applies. DaxOrDmvQuery, and any other source, gets False.
+        ' Query sources follow the same rule as the column-width logic: allowed unless a chart is
+        ' being filled.
         Select Case ContentCtg_SourceFld.GetValueAs(Of TableReportElementStructure.TableReportElementSource)()
             Case TableReportElementStructure.TableReportElementSource.DatasourceObject
                 qDatasourceObject = ContentCtg_DatasourceObjectFld.GetDatasourceObject()
@@ -504,8 +504,13 @@ Partial Friend Class TableReportElementPropertyGrid
                 Else
                     Return True
                 End If
-            Case TableReportElementStructure.TableReportElementSource.SqlQuery
-                Return True
+            Case TableReportElementStructure.TableReportElementSource.SqlQuery,
+                 TableReportElementStructure.TableReportElementSource.DaxOrDmvQuery
+                If CurrentlyFillsMsoChart() Then
+                    Return False
+                Else
+                    Return True
+                End If
             Case Else
                 Return False
         End Select
