@@ -19,12 +19,19 @@ Partial Class TextPropertyGridEditor
     End Property
 #End Region
 
+    Private appliedTextFldFont As Font
+
 
     Friend Overrides Sub ApplyLayout()
         MyBase.ApplyLayout()
 
         With Me.TextFld
-            .Font = Me.DpiContext.Scale(New Font("Segoe UI", 9, FontStyle.Regular))
+            Dim baseFont As New Font("Segoe UI", 9, FontStyle.Regular)
+            Dim scaledFont As Font = Me.DpiContext.Scale(baseFont)
+            .Font = scaledFont
+            If scaledFont IsNot baseFont Then baseFont.Dispose()
+            If Me.appliedTextFldFont IsNot Nothing AndAlso Me.appliedTextFldFont IsNot scaledFont Then Me.appliedTextFldFont.Dispose()
+            Me.appliedTextFldFont = scaledFont
             ' The left inset equals the vertical inset.
             .Top = Me.FieldContainerPnl.Height / 2 - Me.TextFld.Height / 2
             .Left = Me.FieldContainerPnl.Left + .Top
