@@ -83,7 +83,7 @@ Namespace Ui
                 If treeView Is Nothing = False Then
                     If treeView.SelectedNode IsNot Me OrElse value = False Then
                         If treeView.SelectedNode Is Me OrElse value Then
-                            treeView.SelectedNode = Me
+                            treeView.SelectedNode = If(value, Me, Nothing)
                         End If
                     End If
                 End If
@@ -191,7 +191,7 @@ Namespace Ui
             pDevice.DrawImage(Image, imageRectangle)
 
             If Selected Then
-                pDevice.FillRectangle(New SolidBrush(Color.FromKnownColor(KnownColor.Highlight)), selectionRectangle)
+                pDevice.FillRectangle(SystemBrushes.Highlight, selectionRectangle)
 
                 GdiPlusRenderer.RenderText(pDevice, textRectangle, Text, pFont, Color.FromKnownColor(KnownColor.HighlightText), HorizontalContentAlignment.Left, VerticalContentAlignment.Middle, False)
             Else
