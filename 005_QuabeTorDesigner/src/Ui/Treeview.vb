@@ -260,7 +260,7 @@ Friend Partial Class TreeView
    ''' which ends the recursion.
    ''' </summary>
    Friend Sub ExpandToNode(ByVal pNode As TreeNode)
-      For Each xNode As TreeNode In Me.GetAllVisibleNodes
+      For Each xNode As TreeNode In Me.GetAllNodes
          If (xNode.Nodes.Contains(pNode) = True) Then
             xNode.Expanded = True
             ExpandToNode(xNode)
@@ -409,9 +409,9 @@ Friend Partial Class TreeView
       Dim xNode As TreeNode = Nothing
 
       xNode = Me.GetNodeAt(ContentCvs.PointToClient(New Point(e.X, e.Y)))
-      If (xNode Is Nothing = True) Then Exit Sub
+      If (xNode IsNot Nothing) Then RaiseEvent NodeDropped(Me.CurrentInternallyDraggedNode, xNode)
 
-      RaiseEvent NodeDropped(Me.CurrentInternallyDraggedNode, xNode)
+      Me.StopInternalDragAndDropOperation()
 
    End Sub
 
