@@ -90,9 +90,10 @@ Namespace Ui
                 Else
                     ' Only the failure path opens a form. It gets the module code with the error
                     ' messages and their line numbers.
-                    Dim aForm As New SyntaxValidationResultForm(.ModulesCode, .ErrorMessages, .ErrorMessageLineNumbers)
+                    Using aForm As New SyntaxValidationResultForm(.ModulesCode, .ErrorMessages, .ErrorMessageLineNumbers)
 
-                    aForm.ShowDialog()
+                        aForm.ShowDialog()
+                    End Using
                 End If
             End With
         End Sub
