@@ -63,7 +63,7 @@ Namespace Ui
             aRowIndex = 0
             For Each aValidationMessage As ValidationMessage In Me.Value
                 ' The highlight is painted before icon and text so they draw on top of it.
-                If aRowIndex = Me.CurrentlyHoveredItemIndex Then pDevice.FillRectangle(New SolidBrush(Color.WhiteSmoke), 0, aImageTextY, Me.ContentCvs.Width, aNormalFontHeight)
+                If aRowIndex = Me.CurrentlyHoveredItemIndex Then pDevice.FillRectangle(Brushes.WhiteSmoke, 0, aImageTextY, Me.ContentCvs.Width, aNormalFontHeight)
                 ' Centres the icon in the row. A 20 px row with a 16 px icon puts it 2 px below
                 ' the row top.
                 aImageRectangle = New Rectangle(Me.DpiContext.Scale(5F), aImageTextY + ((aNormalFontHeight / 2D) - (aImageHeight / 2D)), aImageHeight, aNormalFontHeight)
@@ -81,6 +81,7 @@ Namespace Ui
                 aImageTextY += aNormalFontHeight
                 aRowIndex += 1
             Next
+            aNormalFont.Dispose()
         End Sub
 
         Public Overrides Sub Refresh()
@@ -99,7 +100,9 @@ Namespace Ui
             End If
             ' Five messages at 20 px give 100 px. An empty list still gets at least 5 scaled
             ' pixels.
-            aHeight = Math.Max(CInt(Me.DpiContext.Scale(New Font("Segoe UI", 9.75, FontStyle.Regular)).Height * 1.2F) * Me.Value.Count, Me.DpiContext.Scale(5F))
+            Using aMeasureFont As New Font("Segoe UI", 9.75, FontStyle.Regular)
+                aHeight = Math.Max(CInt(Me.DpiContext.Scale(aMeasureFont).Height * 1.2F) * Me.Value.Count, Me.DpiContext.Scale(5F))
+            End Using
             aWidth = Me.ClientRectangle.Width - Me.DpiContext.Scale(30F)
             Me.SuppressRendering = True
             ' Resizing only on a real change avoids extra layout passes on every Value assignment.
@@ -158,7 +161,9 @@ Namespace Ui
             If Me.CurrentlyHoveredItemIndex = Integer.MinValue Then Exit Sub
             ' The hovered index is the row position from the last render, so it assumes Value
             ' keeps the same order.
+            If Me.Value Is Nothing Then Exit Sub
             aValidationMessage = Me.Value(Me.CurrentlyHoveredItemIndex)
+            If aValidationMessage Is Nothing Then Exit Sub
             aTarget = aValidationMessage.Target
             If aTarget Is Nothing Then Exit Sub
             ' Only report and report element targets have nodes in the report tree. Other targets
