@@ -24,8 +24,8 @@ Friend Class HtmlSupporter
     Friend Shared Function ConvertHtmlToText(ByVal pHtml As String) As String
         Dim pResult As String = String.Empty
 
-        pResult = WebUtility.HtmlDecode(pHtml)
-        pResult = pResult.Replace("<br/>", Environment.NewLine)
+        pResult = pHtml.Replace("<br/>", Environment.NewLine)
+        pResult = WebUtility.HtmlDecode(pResult)
 
         Return pResult
     End Function
@@ -38,7 +38,9 @@ Friend Class HtmlSupporter
 
         Using pMemoryStream As New MemoryStream()
             pMemoryStream.Write(pBuffer, 0, pBuffer.Length)
-            pResult = New Bitmap(Image.FromStream(pMemoryStream))
+            Using pImage As Image = Image.FromStream(pMemoryStream)
+                pResult = New Bitmap(pImage)
+            End Using
         End Using
 
         Return pResult
@@ -74,7 +76,7 @@ Friend Class HtmlSupporter
 
             If pHtmlNode.Name <> "img" Then Continue For
 
-            pSource = WebUtility.UrlDecode(pHtmlNode.GetAttributeValue(Of String)("src", String.Empty))
+            pSource = Uri.UnescapeDataString(pHtmlNode.GetAttributeValue(Of String)("src", String.Empty))
 
             If pSource.ToLower.StartsWith("data:image/png;base64,") Then
                 ' The image is already a PNG image
@@ -97,6 +99,7 @@ Friend Class HtmlSupporter
                     End If
 
                 Catch pException As Exception
+                    If File.Exists(pFile) Then File.Delete(pFile)
                     Continue For
                 End Try
 
