@@ -53,6 +53,7 @@ Namespace Backup
 				' finishes.
 				Me.CoreThread.Join()
 				Me.CoreThread = Nothing
+				Me.IsStopRequested = False
 
 				LogWriter.WriteDebug("Backup Engine stopped.")
 			End If
