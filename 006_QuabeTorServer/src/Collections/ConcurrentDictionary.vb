@@ -42,7 +42,7 @@ Namespace Collections
         Public ReadOnly Property Keys As ICollection(Of TKey) Implements IDictionary(Of TKey, TValue).Keys
             Get
                 Using CreateLock()
-                    Return Dictionary.Keys
+                    Return New List(Of TKey)(Dictionary.Keys)
                 End Using
             End Get
         End Property
@@ -50,7 +50,7 @@ Namespace Collections
         Public ReadOnly Property Values As ICollection(Of TValue) Implements IDictionary(Of TKey, TValue).Values
             Get
                 Using CreateLock()
-                    Return Dictionary.Values
+                    Return New List(Of TValue)(Dictionary.Values)
                 End Using
             End Get
         End Property
