@@ -70,9 +70,13 @@ Namespace Collections
         End Sub
 
         Public Sub RemoveAt(ByVal pIndex As Integer) Implements IList(Of T).RemoveAt
-            ' Goes through Remove so the same ItemRemoved and ContentChanged events fire. An index
+            ' Raises the same ItemRemoved and ContentChanged events as Remove. An index
             ' out of range throws before any event.
-            Me.Remove(List.Item(pIndex))
+            Dim mItem As T = List.Item(pIndex)
+            List.RemoveAt(pIndex)
+
+            RaiseEvent ItemRemoved(mItem)
+            RaiseEvent ContentChanged()
         End Sub
 
         Public Sub Add(ByVal pItem As T) Implements ICollection(Of T).Add
