@@ -123,6 +123,9 @@ Namespace Compilers
 			' source, not to the user's code.
 			If lCompilerResult.HasErrors Then Throw New ExpressionCompilerException(lStringBuilder.ToString(), lCompilerResult.Errors.ToArray(), lCompilerResult.ErrorLineNumbers.ToArray())
 
+			'When only syntax is being validated, the compiled code is not run
+			If pPerformSyntaxValidation Then Return Nothing
+
 			'Retrieves the reference to the method info representing the method to evaluate the expression
 			Dim lType As Type = lCompilerResult.Assembly.GetType("ExpressionEvaluator")
 			lMethodInfo = lType.GetMethod("Evaluate")
@@ -354,8 +357,10 @@ Namespace Compilers
 			lCode = String.Join(System.Environment.NewLine, lCodeLines)
 
 			For Each lErrorMessageLineNumber As Integer In pException.ErrorMessageLineNumbers
-				' Only lines that were copied into the listing have a map entry, so each reported
-				' error line must fall inside an include region or the expression.
+				' Only lines that were copied into the listing have a map entry; an error line
+				' outside them leaves the original exception to be thrown unadjusted.
+				If Not lErrorMessageLineNumberMap.ContainsKey(lErrorMessageLineNumber) Then Throw pException
+
 				lErrorMessageLineNumbers.Add(lErrorMessageLineNumberMap(lErrorMessageLineNumber))
 			Next
 
