@@ -416,7 +416,7 @@ Namespace Compilers
             ' Each item of the ExpressionValue built from pValues is turned into text, and the
             ' texts are joined with pSeparator.
             For Each vItem In New ExpressionCompilerTypeProvider.ExpressionValue(pValues)
-                vSplitItems.Add(vItem.ToString)
+                vSplitItems.Add(If(vItem Is Nothing, String.Empty, vItem.ToString))
             Next
             Return String.Join(pSeparator, vSplitItems.ToArray)
         End Function
@@ -643,7 +643,7 @@ Namespace Compilers
 #Region "Case expression"
         ''' <summary>
         ''' Compares pValue with the case/result pairs in pParameters and returns the result of the
-        ''' first matching case. pValue is not part of pParameters, so at least three entries are
+        ''' first matching case. pValue is not part of pParameters, so at least two entries are
         ''' needed there.
         ''' </summary>
         Public Shared Function SelectCase(ByVal pValue As Object, ByVal ParamArray pParameters As Object()) As ExpressionCompilerTypeProvider.ExpressionValue
@@ -653,7 +653,7 @@ Namespace Compilers
             Dim vOtherResult As ExpressionCompilerTypeProvider.ExpressionValue = Nothing
             Dim vParameterOffset As Integer = Integer.MinValue
 
-            If (pParameters.Count < 3) Then
+            If (pParameters.Count < 2) Then
                 Throw New Exception("SelectCase needs to have at least three parameters: value, case1, result1.")
             End If
 
