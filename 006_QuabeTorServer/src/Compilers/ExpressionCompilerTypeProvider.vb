@@ -210,13 +210,13 @@ Namespace Compilers
 
       ' With single-item values, the one counted result decides. A single greater result gives
       ' that ordering, and an Equal result reaches the Else.
-      If (lNrOfEqualValues = 0) AndAlso (lNrOfGreater1Values = 1) AndAlso (lNrOfGreater2Values = 0) Then
+      If (lNrOfEqualValues = 0) AndAlso (lNrOfGreater1Values > 0) AndAlso (lNrOfGreater2Values = 0) Then
         ' All ExpressionValue.Values from the left operand were greater than all ExpressionValue' Values from right operand 
         Return ExpressionValueComparisonResult.Value1GreaterThanValue2
-      ElseIf (lNrOfEqualValues = 0) AndAlso (lNrOfGreater1Values = 0) AndAlso (lNrOfGreater2Values = 1) Then
+      ElseIf (lNrOfEqualValues = 0) AndAlso (lNrOfGreater1Values = 0) AndAlso (lNrOfGreater2Values > 0) Then
         ' All ExpressionValue.Values from the right operand were greater than all ExpressionValue' Values from left operand 
         Return ExpressionValueComparisonResult.Value2GreaterThanValue1
-      ElseIf (lNrOfGreater1Values > 0) AndAlso (lNrOfGreater2Values > 0) Then
+      ElseIf (lNrOfGreater1Values > 0) OrElse (lNrOfGreater2Values > 0) Then
         ' Both operands are unequal or undetermined
         Return ExpressionValueComparisonResult.Undetermined
       Else
@@ -346,7 +346,7 @@ Namespace Compilers
         For Each lValue As Object In Me
           Dim lExpressionValue As New ExpressionValue(lValue)
 
-          If lExpressionValue.GetScalarAs(Of String).Contains(pValue) Then
+          If (lValue IsNot Nothing) AndAlso lExpressionValue.GetScalarAs(Of String).Contains(pValue) Then
             Return True
           End If
         Next
