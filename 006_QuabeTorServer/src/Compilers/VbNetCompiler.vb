@@ -156,7 +156,7 @@ Namespace Compilers
 
           vDirectlyUnderResult = vResult.ChildNodes.First
 
-          If vDirectlyUnderResult.Kind = SyntaxKind.ReturnStatement Then
+          If vDirectlyUnderResult.Kind = SyntaxKind.ReturnStatement AndAlso vDirectlyUnderResult.ChildNodes.Any Then
 
             vChildOfDirectlyUnderResult = vDirectlyUnderResult.ChildNodes.First
 
@@ -254,15 +254,15 @@ Namespace Compilers
             vResult = vValueCasted.ToString & "L"
 
           Case GetType(Single)
-            ' "0.#" keeps at most one fractional digit; 3.14 becomes "3.1F", and the same holds
-            ' for Double and Decimal.
-            vResult = CType(vValueCasted, Single).ToString("0.#", CultureInfo.InvariantCulture) & "F"
+            ' "R" keeps every digit needed to read the same value back; the same holds for Double,
+            ' and Decimal is written in full.
+            vResult = CType(vValueCasted, Single).ToString("R", CultureInfo.InvariantCulture) & "F"
 
           Case GetType(Double)
-            vResult = CType(vValueCasted, Double).ToString("0.#", CultureInfo.InvariantCulture) & "R"
+            vResult = CType(vValueCasted, Double).ToString("R", CultureInfo.InvariantCulture) & "R"
 
           Case GetType(Decimal)
-            vResult = CType(vValueCasted, Decimal).ToString("0.#", CultureInfo.InvariantCulture) & "D"
+            vResult = CType(vValueCasted, Decimal).ToString(CultureInfo.InvariantCulture) & "D"
 
           Case GetType(DateTime)
             With CType(vValueCasted, DateTime)
