@@ -246,7 +246,7 @@ Namespace Connectors
     End Function
 
     Friend Function HasDataTableExtractor(pObjectId As String) As Boolean
-      If QueryExtractorTypeInformation(pObjectId, GetType(Graphic), GetType(DatasourceObjectDataTableExtractor)).ResultType = ExtractorTypeQueryResultType.Success Then
+      If QueryExtractorTypeInformation(pObjectId, GetType(DataTable), GetType(DatasourceObjectDataTableExtractor)).ResultType = ExtractorTypeQueryResultType.Success Then
         Return True
       Else
         Return False
