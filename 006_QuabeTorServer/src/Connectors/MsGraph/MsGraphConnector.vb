@@ -84,6 +84,7 @@ Namespace Connectors.MsGraph
 			' persist between calls to the provider.
 			Dim tAccessToken As String = String.Empty
 			Dim tExpirationDate As DateTime = Date.MinValue
+			Dim tClient = New HttpClient()
 
 			' Define a local (private) delegate that returns a valid access token on request. It will request a new
 			'  access token only when the current one expires.
@@ -91,7 +92,6 @@ Namespace Connectors.MsGraph
 
 				Dim tResponseData As JsonObject = Nothing
 				Dim tFormValues = New Dictionary(Of String, String)()
-				Dim tClient = New HttpClient()
 
 				' Configure the scopes
 				Dim tScopes = New String() {"Sites.ReadWrite.All", "Files.ReadWrite.All"}
@@ -123,6 +123,8 @@ Namespace Connectors.MsGraph
 
 				tResponseStringOp.Wait()
 
+				tResponse.Dispose()
+
 				' Any non-200 reply throws with the raw response body as the message, so the token
 				' endpoint's error JSON reaches the caller.
 				If tResponse.StatusCode <> System.Net.HttpStatusCode.OK Then
@@ -142,6 +144,7 @@ Namespace Connectors.MsGraph
 					LogWriter.WriteWarning("No updated refresh_token returned during access token request")
 
 				Else ' Refresh token has been updated, notify the caller
+					pRefreshToken = tRefreshToken
 					pUpdateRefreshToken(tRefreshToken)
 				End If
 
