@@ -92,6 +92,7 @@ Namespace Connectors.PowerBi
 				' Returns the groups (workspaces) visible to the app. Each one then costs one
 				' extra request for its datasets.
 				Dim tWorkspaceResponse = tHttpClient.GetAsync("https://api.powerbi.com/v1.0/myorg/groups").Result
+				tWorkspaceResponse.EnsureSuccessStatusCode()
 
 				Dim tWorkspaceResult = tWorkspaceResponse.Content.ReadAsStringAsync().Result
 
@@ -116,6 +117,7 @@ Namespace Connectors.PowerBi
 					tWorkspaceObject.Type = tWorkspace("type")
 
 					Dim tDatasetResponse = tHttpClient.GetAsync($"https://api.powerbi.com/v1.0/myorg/groups/{tWorkspaceObject.Id}/datasets").Result
+					tDatasetResponse.EnsureSuccessStatusCode()
 					Dim tDatasetResult = tDatasetResponse.Content.ReadAsStringAsync().Result
 
 					Dim tDatasetRoot = JObject.Parse(tDatasetResult)
