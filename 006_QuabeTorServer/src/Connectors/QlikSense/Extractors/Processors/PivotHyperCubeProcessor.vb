@@ -160,6 +160,7 @@ Namespace Connectors.QlikSense.Extractors.Processors
                             'We go the the nearest dimension to the left to evaluate, starting from the current cell.
                             If lColumnIndex > 0 Then
                                 lParentHeaderCell = Nothing
+                                lParentEntry = Nothing
                                 ' The parent is the nearest normal cell to the left on the same
                                 ' row. Pseudo, total and null cells are skipped over.
                                 For lParentColumnIndex As Integer = lColumnIndex - 1 To 0 Step -1
@@ -196,7 +197,7 @@ Namespace Connectors.QlikSense.Extractors.Processors
                             ' increment below, so later cells in the column move up into its
                             ' place. A total cell is checked only against its parent's ancestors,
                             ' not against the parent itself.
-                            If Me.HasDimensionExpansionLimitation() AndAlso lColumnIndex > 0 Then
+                            If Me.HasDimensionExpansionLimitation() AndAlso lColumnIndex > 0 AndAlso lParentEntry Is Nothing = False Then
                                 If lHeaderCell.NxCell.Type = NxDimCellType.NX_DIM_CELL_TOTAL Then
                                     For Each lParentParentHeader As PivotHyperCubeConfiguratorDimensionEntry In lParentEntry.GetParents
                                         If Me.CanDimensionBeExpanded(lParentParentHeader.DimensionIndex, lParentParentHeader.Cell.NxCell.Value) = False Then
@@ -250,6 +251,7 @@ Namespace Connectors.QlikSense.Extractors.Processors
                             'We go the the nearest dimension to the top of the current cell.
                             If lRowIndex > 0 Then
                                 lParentHeaderCell = Nothing
+                                lParentEntry = Nothing
                                 For lParentRowIndex As Integer = lRowIndex - 1 To 0 Step -1
                                     lParentHeaderCell = pStructure.TopHeaderRows(lParentRowIndex).Cells(lColumnIndex)
                                     If lParentHeaderCell.NxCell.Type = NxDimCellType.NX_DIM_CELL_NORMAL Then
@@ -274,7 +276,7 @@ Namespace Connectors.QlikSense.Extractors.Processors
                                 End If
                             End If
 
-                            ' Unlike the left side, this block is skipped when no parent entry was
+                            ' As on the left side, this block is skipped when no parent entry was
                             ' found.
                             If Me.HasDimensionExpansionLimitation() AndAlso lRowIndex > 0 AndAlso lParentEntry Is Nothing = False Then
                                 If lHeaderCell.NxCell.Type = NxDimCellType.NX_DIM_CELL_TOTAL Then
