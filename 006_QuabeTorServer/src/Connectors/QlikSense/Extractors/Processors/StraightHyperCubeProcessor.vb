@@ -264,8 +264,8 @@ Namespace Connectors.QlikSense.Extractors.Processors
             Else
                 lTotalWidth = lNumberOfColumns
                 ' Each GetData request holds at most 10000 cells, so a page has floor(10000 /
-                ' columns) rows; with 7 columns that is 1428 rows.
-                lBlockHeight = Convert.ToInt32(Math.Floor(10000 / lTotalWidth))
+                ' columns) rows, or one row when a row alone holds more; with 7 columns that is 1428 rows.
+                lBlockHeight = Math.Max(1, Convert.ToInt32(Math.Floor(10000 / lTotalWidth)))
                 ' There are never more threads than processors or than blocks: 5000 rows in blocks
                 ' of 1428 need ceil(3.5) = 4 threads, even on 8 processors.
                 lThreadsNumber = Convert.ToInt32(Math.Min(Environment.ProcessorCount, Math.Ceiling(lNumberOfRows / lBlockHeight)))
@@ -408,7 +408,9 @@ Namespace Connectors.QlikSense.Extractors.Processors
                                     End If
                                     If lColumn.HasTextColorExpression Then
                                         lBackgroundColor = QlikSenseAppConnector.ConvertToColor(lNxCell.AttrExps.Values(lColumn.TextColorExpressionIndex))
-                                        .Style.TextColor.SetValue(lBackgroundColor)
+                                        If Not lBackgroundColor.IsEmpty Then
+                                            .Style.TextColor.SetValue(lBackgroundColor)
+                                        End If
                                     End If
                                     If lSourceData.HasFormatString Then
                                         .Style.Format.SetValue(lSourceData.FormatString)
