@@ -516,12 +516,14 @@ Namespace Connectors.QlikSense.Extractors
         'Render sheet title, if title bar visible
         '
         If vTitleBarVisible Then
-          'Fill title rectangle
-          vGraphics.FillRectangle(New SolidBrush(Color.White), New Rectangle(0, 0, vWidth, vTitleHeight))
-          'Render title
-          GdiPlusRenderer.RenderText(vGraphics, New Rectangle(0, 0, vWidth, vTitleHeight), vTitle,
-            New Font("Segoe UI", vTitleBarFontSize, FontStyle.Regular), Color.FromArgb(175, 175, 175),
-                                          HorizontalContentAlignment.Left, VerticalContentAlignment.Middle, False)
+          Using vTitleBrush As New SolidBrush(Color.White), vTitleFont As New Font("Segoe UI", vTitleBarFontSize, FontStyle.Regular)
+            'Fill title rectangle
+            vGraphics.FillRectangle(vTitleBrush, New Rectangle(0, 0, vWidth, vTitleHeight))
+            'Render title
+            GdiPlusRenderer.RenderText(vGraphics, New Rectangle(0, 0, vWidth, vTitleHeight), vTitle,
+              vTitleFont, Color.FromArgb(175, 175, 175),
+                                            HorizontalContentAlignment.Left, VerticalContentAlignment.Middle, False)
+          End Using
         End If
 
         ' The capture size is given in unzoomed units. For example, at zoom 1.5 with a 1200x1125
@@ -531,6 +533,7 @@ Namespace Connectors.QlikSense.Extractors
                 Convert.ToInt32(vSheetWidth / ZoomFactor), Convert.ToInt32(vSheetHeight / ZoomFactor),
                 String.Empty, String.Empty, Nothing)
           vGraphics.DrawImage(.Image, 0, vTop)
+          .Image.Dispose()
         End With
 
         For Each Cell In Visualization.Cells
@@ -555,6 +558,7 @@ Namespace Connectors.QlikSense.Extractors
               ZoomFactor, DatasourceObjectTitleExtractionMode.Show, New NamedValueCollection())
 
             vGraphics.DrawImage(vObjectGraphic.Image, vLeft, vTitleHeight + vTop)
+            vObjectGraphic.Image.Dispose()
           End If
         Next
       End Using
