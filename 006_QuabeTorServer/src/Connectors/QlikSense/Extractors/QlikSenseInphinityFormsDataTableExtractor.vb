@@ -285,6 +285,7 @@ Namespace Connectors.QlikSense.Extractors
             lCell = New DataTableCell
             lCell.Value = lConversionResult.Value
             lCell.ValueType = DataTableCellValueType.Raw
+            lCell.Type = GetCellType(pCellObject)
             ' The format is only set when the conversion guessed one, so otherwise the cell keeps
             ' its default.
             If lConversionResult.GuessedFormatString <> String.Empty Then lCell.Style.Format.SetValue(lConversionResult.GuessedFormatString)
