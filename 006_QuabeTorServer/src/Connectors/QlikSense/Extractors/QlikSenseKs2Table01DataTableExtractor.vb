@@ -542,17 +542,17 @@ Namespace Connectors.QlikSense.Extractors
 				.MergeHorizontally = True
 				' With ShowPL, 13 cells cover columns 0 to 12, and the right block, 16 to 28,
 				' mirrors it after separator 13, column 14 and separator 15.
-				.MergedCellCount = If(Visualization.ShowPL, 13, 9)
+				.MergedCellCount = If(Visualization.ShowPL, 13, 7)
 				.HorizontallyMergedCellsContentAlignment = HorizontalContentAlignment.Centered
 			End With
 
-			With pTable.Rows.First.Cells(If(Visualization.ShowPL, 16, 12))
+			With pTable.Rows.First.Cells(16)
 				.Value = Visualization.RightTitle
 				.Style.BottomBorderLineType.SetValue(LineType.SingleSolid)
 				.Style.BottomBorderWidth.SetValue(CDec(2))
 				.Style.BottomBorderColor.SetValue(vSeparatorTextColor)
 				.MergeHorizontally = True
-				.MergedCellCount = If(Visualization.ShowPL, 13, 9)
+				.MergedCellCount = If(Visualization.ShowPL, 13, 7)
 				.HorizontallyMergedCellsContentAlignment = HorizontalContentAlignment.Centered
 			End With
 
@@ -621,12 +621,12 @@ Namespace Connectors.QlikSense.Extractors
 							' Indexes are after removing two columns: 6, 10, 22 and 26 hold
 							' differences, and 8, 12, 24 and 28 hold ratios.
 							Case 6, 10, 22, 26
-								If Convert.ToDouble(.Value) * 100 <= Visualization.LowerDifferenceLimit Then
+								If Convert.ToDouble(.Value) <= Visualization.LowerDifferenceLimit Then
 									.Style.TextColor.SetValue(Visualization.LowerDifferenceColor)
 								End If
 								' The upper check runs second, so when both limits match, the
 								' upper color wins.
-								If Convert.ToDouble(.Value) * 100 >= Visualization.UpperDifferenceLimit Then
+								If Convert.ToDouble(.Value) >= Visualization.UpperDifferenceLimit Then
 									.Style.TextColor.SetValue(Visualization.UpperDifferenceColor)
 								End If
 							Case 8, 12, 24, 28
