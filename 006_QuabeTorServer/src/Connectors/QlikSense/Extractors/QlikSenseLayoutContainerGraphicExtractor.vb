@@ -66,6 +66,7 @@ Namespace Connectors.QlikSense.Extractors
       lResultBitmap = New Bitmap(lBaseGraphic.ZoomedWidth, lBaseGraphic.ZoomedHeight)
       Using lResultGraphics As Drawing.Graphics = Drawing.Graphics.FromImage(lResultBitmap)
         lResultGraphics.DrawImage(lBaseGraphic.Image, 0, 0)
+        lBaseGraphic.Image.Dispose()
 
         'Alle Tab Container ausgeben
         For Each lChildObject As Model.QsLayoutContainerObject In Visualization.GetObjects.Reverse()
@@ -97,6 +98,7 @@ Namespace Connectors.QlikSense.Extractors
             ' Child positions are unzoomed page pixels, so they are scaled by ZoomFactor to fit
             ' the zoomed bitmap.
             lResultGraphics.DrawImage(lChildTabGraphic.Image, lChildObjectX * ZoomFactor, lChildObjectY * ZoomFactor)
+            lChildTabGraphic.Image.Dispose()
           End If
         Next
       End Using
