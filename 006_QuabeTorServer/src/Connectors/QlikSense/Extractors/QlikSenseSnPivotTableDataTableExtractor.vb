@@ -206,6 +206,9 @@ Namespace Connectors.QlikSense.Extractors
         .RightPadding.SetValue(5)
         .VerticalContentAlignment.SetValue(VerticalContentAlignment.Middle)
       End With
+      If pCell.Type = DataTableCellType.Data AndAlso Me.Visualization.HasMeasureValueTextColor Then
+        pCell.Style.TextColor.SetValue(Me.Visualization.MeasureValueTextColor)
+      End If
 
       ' Total and subtotal headers use the semi-bold theme font, with whatever Bold flag that
       ' font's settings carry.
@@ -477,7 +480,7 @@ Namespace Connectors.QlikSense.Extractors
       ' Only header rows above the last top header row (indexes 0 to firstBodyRowIndex - 2) are
       ' made bold, and only from the first value column on. The header row just above the body
       ' keeps its regular font.
-      For i As Integer = 0 To firstBodyRowIndex - 2
+      For i As Integer = 0 To If(firstBodyRowIndex = Integer.MinValue, -1, firstBodyRowIndex - 2)
         With pTable.Rows(i)
           For j As Integer = firstLeftDimensionColumnIndex To .Cells.Count - 1
             .Cells(j).Style.FontName.SetValue(Me.DefaultBoldFontSettings.Name)
@@ -493,7 +496,7 @@ Namespace Connectors.QlikSense.Extractors
       End If
       For Each row In pTable.Rows
         ' This mirrors the row rule above: left header columns except the last one become bold.
-        For i As Integer = 0 To firstLeftDimensionColumnIndex - 2
+        For i As Integer = 0 To If(firstLeftDimensionColumnIndex = Integer.MinValue, -1, firstLeftDimensionColumnIndex - 2)
           row.Cells(i).Style.FontName.SetValue(Me.DefaultBoldFontSettings.Name)
           row.Cells(i).Style.FontBold.SetValue(Me.DefaultBoldFontSettings.Bold)
         Next
@@ -549,7 +552,7 @@ Namespace Connectors.QlikSense.Extractors
         End If
         ' This only styles the first row's cells in the left header columns, the corner above the
         ' row dimensions.
-        For i As Integer = 0 To firstLeftDimensionColumnIndex - 1
+        For i As Integer = 0 To If(firstLeftDimensionColumnIndex = Integer.MinValue, -1, firstLeftDimensionColumnIndex - 1)
           With pTable.Rows.First.Cells(i).Style
             If dimensionHeaderFont <> String.Empty Then .FontName.SetValue(dimensionHeaderFont)
             If dimensionHeaderFontSize <> Integer.MinValue Then .FontSize.SetValue(CByte(dimensionHeaderFontSize))
@@ -609,6 +612,7 @@ Namespace Connectors.QlikSense.Extractors
               cell.Style.TextColor.SetValue(measureValueColor)
             End If
             If measureValueFont <> String.Empty Then cell.Style.FontName.SetValue(measureValueFont)
+            If measureValueFontSize <> Integer.MinValue Then cell.Style.FontSize.SetValue(CByte(measureValueFontSize * 0.75))
             If measureValueBold Then cell.Style.FontBold.SetValue(True)
             If measureValueItalic Then cell.Style.FontItalic.SetValue(True)
             If measureValueUnderlined Then cell.Style.FontUnderlined.SetValue(True)
