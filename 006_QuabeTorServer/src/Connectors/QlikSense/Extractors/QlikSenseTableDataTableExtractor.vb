@@ -381,12 +381,16 @@ Namespace Connectors.QlikSense.Extractors
                     ' Header cells with Auto alignment get no alignment in
                     ' ExtractDataTableCellStyle, so they are resolved here from the column. If any
                     ' data cell in the column is not left-aligned, the header goes right;
-                    ' otherwise it goes left. Every row must have at least as many cells as the
-                    ' header row.
+                    ' otherwise it goes left. Rows with fewer cells than the column index are
+                    ' skipped.
                     If .Cells(iColumnIndex).Style.HorizontalContentAlignment.IsApplicable = False Then 'Si gestisce lo stile dell'allineamento dei dati in tabella solo se non è già stato impostato un allineamento esplicito nel passo precedente
                         Dim lBodyValuesCount As Integer = 0
 
                         For Each lTableBodyRow As DataTableRow In pTable.Rows
+                            If lTableBodyRow.Cells.Count <= iColumnIndex Then
+                                Continue For
+                            End If
+
                             With lTableBodyRow.Cells(iColumnIndex)
                                 If .Type = DataTableCellType.Data Then
                                     If .Style.HorizontalContentAlignment.Value <> HorizontalContentAlignment.Left Then
