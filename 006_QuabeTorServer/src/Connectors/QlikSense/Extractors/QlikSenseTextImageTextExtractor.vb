@@ -45,7 +45,9 @@ Namespace Connectors.QlikSense.Extractors
             lTextNode = lHtmlDocument.GetElementbyId(Me.Visualization.Id & "_content")
             ' Tabs and line feeds are removed rather than turned into spaces, so separate lines
             ' run together. Trim then strips the outer whitespace.
-            lCleanedText = lTextNode.InnerText.Replace(ControlChars.Tab, String.Empty).Replace(ControlChars.Lf, String.Empty).Trim()
+            If lTextNode IsNot Nothing Then
+                lCleanedText = lTextNode.InnerText.Replace(ControlChars.Tab, String.Empty).Replace(ControlChars.Lf, String.Empty).Trim()
+            End If
 
             Return lCleanedText
         End Function
