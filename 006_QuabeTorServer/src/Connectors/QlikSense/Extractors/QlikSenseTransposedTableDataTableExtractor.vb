@@ -292,8 +292,7 @@ Namespace Connectors.QlikSense.Extractors
 
 			' Exactly one of these four blocks runs, chosen by FormatAllValues and HideDecimals.
 			' Only numeric raw data cells of measures with UsesAutoFormat are touched. For
-			' example, 1234.56 shows as 1234.56, 1,234.56, 1235 or 1,235, and 5 shows as 05 under
-			' "#,#00".
+			' example, 1234.56 shows as 1234.56, 1,234.56, 1235 or 1,235.
 			If Not Visualization.FormatAllValues AndAlso Not Visualization.HideDecimals Then
 				' Ajusta o formato numérico dos valores de métricas
 				For vRowIndex As Integer = 1 To pTable.Rows.Count - 1
@@ -352,7 +351,7 @@ Namespace Connectors.QlikSense.Extractors
 							 AndAlso vCell.ValueType = Data.DataTableCellValueType.Raw _
 							 AndAlso vCell.Value IsNot Nothing _
 							 AndAlso Data.TypeSupporter.IsOfNumericType(vCell.Value) Then
-								vCell.Style.Format.SetValue("#,#00")
+								vCell.Style.Format.SetValue("#,##0")
 							End If
 						Next
 					End If
