@@ -338,7 +338,8 @@ Namespace Connectors.QlikSense.Extractors
                                                 End If
 
                                             Catch ex As Exception
-                                                Stop
+                                                lCell.ValueType = Data.DataTableCellValueType.Html
+                                                lCell.Value = lCellValueHtmlCode
                                             End Try
                                         End If
 
