@@ -409,7 +409,7 @@ Namespace Connectors.QlikSense.Extractors
                             ' Bold comes from attribute 8 when it is numeric and positive,
                             ' otherwise from the measure's CustomFontBold. Both paths need
                             ' UseCustomFontStyles.
-                            If pCell.Attributes.Count >= 7 AndAlso pCell.Attributes.GetAttribute(8).IsNumeric AndAlso pCell.Attributes.GetAttribute(8).Number > 0 Then
+                            If pCell.Attributes.Count >= 9 AndAlso pCell.Attributes.GetAttribute(8).IsNumeric AndAlso pCell.Attributes.GetAttribute(8).Number > 0 Then
                                 Return True
                             ElseIf pivotTableMeasure.CustomFontBold Then
                                 Return True
@@ -442,7 +442,7 @@ Namespace Connectors.QlikSense.Extractors
 
                         If pivotTableMeasure.UseCustomFontStyles Then
                             ' Italic follows the same rule using attribute 9 and CustomFontItalic.
-                            If pCell.Attributes.Count >= 8 AndAlso pCell.Attributes.GetAttribute(9).IsNumeric AndAlso pCell.Attributes.GetAttribute(9).Number > 0 Then
+                            If pCell.Attributes.Count >= 10 AndAlso pCell.Attributes.GetAttribute(9).IsNumeric AndAlso pCell.Attributes.GetAttribute(9).Number > 0 Then
                                 Return True
                             ElseIf pivotTableMeasure.CustomFontItalic Then
                                 Return True
@@ -476,7 +476,7 @@ Namespace Connectors.QlikSense.Extractors
                         If pivotTableMeasure.UseCustomFontStyles Then
                             ' Underline follows the same rule using attribute 10 and
                             ' CustomFontUnderlined.
-                            If pCell.Attributes.Count >= 9 AndAlso pCell.Attributes.GetAttribute(10).IsNumeric AndAlso pCell.Attributes.GetAttribute(10).Number > 0 Then
+                            If pCell.Attributes.Count >= 11 AndAlso pCell.Attributes.GetAttribute(10).IsNumeric AndAlso pCell.Attributes.GetAttribute(10).Number > 0 Then
                                 Return True
                             ElseIf pivotTableMeasure.CustomFontUnderlined Then
                                 Return True
