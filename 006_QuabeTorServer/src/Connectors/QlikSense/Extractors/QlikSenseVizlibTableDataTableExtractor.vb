@@ -176,7 +176,7 @@ Friend Class QlikSenseVizlibTableDataTableExtractor: Inherits QlikSenseDataTable
                 lCell.Style.RightPadding.SetValue(5)
             Next
         Next
-        If Not Visualization.CustomTotalsRowHeight Then
+        If Visualization.UseTotalsRowAutoHeight Then
             For Each lRow In pTable.GetBodyRows()
                 For Each lCell In lRow.Cells
                     If lCell.Type = DataTableCellType.Total Then
@@ -321,11 +321,11 @@ Friend Class QlikSenseVizlibTableDataTableExtractor: Inherits QlikSenseDataTable
                             .BottomBorderLineType.SetValue(lBorderLine)
                             .BottomBorderWidth.SetValue(CByte(lTotalsBorderWidth))
                         End If
-                        ' With inner borders enabled, every cell gets a right border, including
-                        ' the last one even when the right header border is off. For example, 3
-                        ' cells with inner borders on give 3 right borders.
+                        ' With inner borders enabled, every cell but the last gets a right border.
+                        ' The last one follows the right header border setting. For example, 3
+                        ' cells with inner borders on and the right border off give 2 right borders.
                         If (iCellIndex = lRow.Cells.Count - 1 AndAlso Visualization.HasRightHeaderBorder) OrElse
-                           Visualization.HasInnerHeaderBorders Then
+                           (iCellIndex < lRow.Cells.Count - 1 AndAlso Visualization.HasInnerHeaderBorders) Then
                             .RightBorderColor.SetValue(lTotalsBorderColor)
                             .RightBorderLineType.SetValue(lBorderLine)
                             .RightBorderWidth.SetValue(CByte(lTotalsBorderWidth))
@@ -557,7 +557,7 @@ Friend Class QlikSenseVizlibTableDataTableExtractor: Inherits QlikSenseDataTable
                 Return Visualization.TotalsBackgroundColor
             Case Else
                 ' Check for qAttributeExpressions.
-                If pCell.Attributes.Count >= 1 Then
+                If pCell.Attributes.Count >= 2 Then
                     ' The second attribute expression supplies the background colour. The first is
                     ' read as the text colour.
                     lBackgroundColor = QsAppConnector.ConvertToColor(pCell.Attributes.GetAttribute(1))
