@@ -580,7 +580,11 @@ Friend Class QsApp
     lStartTimestamp = DateTime.Now
     ' Also used for reconnects, so Handle and RpcConnection are overwritten with the new
     ' connection's values.
+    Dim lPreviousConnection As JsonRpcConnection = RpcConnection
     RpcConnection = Connector.EstablishRpcConnection(Settings.AppId, EngineSessionId)
+    If lPreviousConnection IsNot Nothing Then
+      lPreviousConnection.Dispose()
+    End If
     EnhancedTaskExecutionLogger.Instance.Write("QsApp", lStartTimestamp, Function() New With {.Stage = "EstablishRpcConnection", .AppId = Settings.AppId, .EngineSessionId = EngineSessionId})
     ' The handler is set before OpenDoc so change notifications are handled from the start.
     RpcConnection.RawMessageHandler = AddressOf HandleRawRpcMessage
@@ -698,7 +702,7 @@ Friend Class QsApp
   End Function
 
   ''' <summary>
-  ''' The engine pushes a "change" array of handles. Each one marks the matching tracked engine
+  ''' The engine pushes a "change" array of handles. Each one marks every matching tracked engine
   ''' object as invalid.
   ''' </summary>
   Private Sub HandleRawRpcMessage(ByVal pMessage As JsonObject)
@@ -707,8 +711,7 @@ Friend Class QsApp
         For Each lEngineObject In EngineObjects
           If lEngineObject.Handle = lChange.GetInt32 Then
             lEngineObject.Invalidate()
-            ' Only the first object with that handle is invalidated.
-            Exit For
+            ' Every object with that handle is invalidated.
           End If
         Next
       Next
