@@ -6,7 +6,7 @@ Friend Class QsGenericObjectIdentifier
   Friend Sub New(ByVal pId As String, ByVal pType As String)
     ' In VB a Nothing id also equals String.Empty. The break does not stop construction; the empty
     ' id is kept.
-    If pId = String.Empty Then System.Diagnostics.Debugger.Break()
+    If pId = String.Empty AndAlso System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
     _Id = pId
     _Type = pType
   End Sub
