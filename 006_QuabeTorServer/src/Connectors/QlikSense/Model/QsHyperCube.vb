@@ -2348,7 +2348,7 @@ Namespace Connectors.QlikSense.Model
 					tIndexIncrement = tCell.GetExpandedRowOrColumnCount - 1
 					tCollapseIndex = tCollapseIndex + tIndexIncrement
 					tVisitedNodes.Add(tCell.Id)
-					tCollapseIndex = tCollapseIndex + tIndexIncrement
+					tTopHeaderColumnCounter = tTopHeaderColumnCounter + tIndexIncrement
 
 				Next
 
