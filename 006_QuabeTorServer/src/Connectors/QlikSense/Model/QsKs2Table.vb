@@ -527,7 +527,7 @@ Namespace Connectors.QlikSense.Model
             If vAlignAsExpressionString IsNot Nothing AndAlso vAlignAsExpressionString <> String.Empty Then
                 'If the value IS set in Qlik Sense Desktop then return the value as in the Expression 
                 'It only uses Left, Centered, Right = 1,2,3 
-                vAlignAsByte = Convert.ToByte(vAlignAsExpressionString)
+                If Not Byte.TryParse(vAlignAsExpressionString, vAlignAsByte) Then vAlignAsByte = 0
             Else
                 'The Align is NOT defined as an Expression. So get the Aligner's constant value, which has a default value of 'Right'
                 'It uses Left, Centered, Auto, Right = 1,2,0,3
