@@ -42,7 +42,7 @@ Friend Class QsSnPivotTable
           ' An expression-driven background is not resolved here. The loop moves on, so the result
           ' is Color.Empty unless a later "general" entry holds a fixed colour.
           If Node.GetBoolean("bgColor/useColorExpression", False) Then
-            Debugger.Break()
+            Continue For
           Else
             Return QsAppConnector.ConvertToColor(Node.GetString("bgColor/color/color", ""))
           End If
