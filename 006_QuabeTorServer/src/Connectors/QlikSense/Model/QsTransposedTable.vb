@@ -100,7 +100,7 @@ Namespace Connectors.QlikSense.Model
     Friend ReadOnly Property IndentLevel As Integer
       Get
         ' indentLevel is stored as a string in the JSON and converted to Int32 here.
-        Return Convert.ToInt32(JsonObject.GetString("myOptions/indentLevel", ""))
+        Return Convert.ToInt32(JsonObject.GetString("myOptions/indentLevel", "0"))
       End Get
     End Property
 
