@@ -218,9 +218,11 @@ Namespace Connectors.QlikSense.Model
         ''' </summary>
         Friend Function GetRowStyles() As IEnumerable(Of QsVizlibFinanceReportRowStyle)
             Dim Returner As New List(Of QsVizlibFinanceReportRowStyle)
-            For Each jRowStyle As JsonObject In Me.Layout.GetArray("props/rowStyles", Nothing)
-                Returner.Add(New QsVizlibFinanceReportRowStyle(jRowStyle))
-            Next jRowStyle
+            If (Me.Layout.GetArray("props/rowStyles", Nothing) IsNot Nothing) Then
+                For Each jRowStyle As JsonObject In Me.Layout.GetArray("props/rowStyles", Nothing)
+                    Returner.Add(New QsVizlibFinanceReportRowStyle(jRowStyle))
+                Next jRowStyle
+            End If
             Return New ReadOnlyCollection(Of QsVizlibFinanceReportRowStyle)(Returner)
         End Function
 
