@@ -185,7 +185,7 @@ Namespace Connectors.QlikSense.Objects
                             lToken = lToken(lSteps(lIndex))
                         End If
                     End If
-                    If TypeOf lToken Is JArray Then
+                    If TypeOf lToken Is JArray AndAlso lIndex + 1 < lSteps.Count Then
                         'Get the next element of the path inside the array.
                         If DirectCast(lToken, JArray).Count <= Convert.ToInt32(lSteps(lIndex + 1)) Then
                             Return pDefaultValue
@@ -199,12 +199,17 @@ Namespace Connectors.QlikSense.Objects
                 Next
 
                 'Return the value.
-                If lToken(lLastStep) Is Nothing Then
+                Dim lLastKey As Object = lLastStep
+                If TypeOf lToken Is JArray Then
+                    If DirectCast(lToken, JArray).Count <= Convert.ToInt32(lLastStep) Then Return pDefaultValue
+                    lLastKey = Convert.ToInt32(lLastStep)
+                End If
+                If lToken(lLastKey) Is Nothing Then
                     ' A missing leaf also yields the default; Value(Of T) converts the JSON token
                     ' to T.
                     Return pDefaultValue
                 Else
-                    Return lToken.Value(Of T)(lLastStep)
+                    Return lToken.Value(Of T)(lLastKey)
                 End If
             End If
         End Function
