@@ -686,6 +686,8 @@ Namespace Connectors.QlikSense
 
       lHttpClient = New HttpClient()
 
+      Try
+
       lHttpClient.DefaultRequestHeaders.Authorization = New Headers.AuthenticationHeaderValue("Bearer", lSaasDatasource.ApiKey)
 
       lThemesPhaseTask = lHttpClient.GetAsync("https://cdn.qlikcloud.com/sense-client/7.853.0/assets/external/sense-themes-default/default-themes.json")
@@ -693,6 +695,7 @@ Namespace Connectors.QlikSense
 
       lTempTask = lThemesPhaseTask.Result.Content.ReadAsStringAsync()
       lTempTask.Wait()
+      lThemesPhaseTask.Result.Dispose()
 
       lJson = JsonObject.FromJsonString(lTempTask.Result)
 
@@ -709,6 +712,7 @@ Namespace Connectors.QlikSense
 
         lTempTask = lThemesPhaseTask.Result.Content.ReadAsStringAsync()
         lTempTask.Wait()
+        lThemesPhaseTask.Result.Dispose()
 
         Return lTempTask.Result
 
@@ -727,6 +731,7 @@ Namespace Connectors.QlikSense
 
       lTempTask = lThemesPhaseTask.Result.Content.ReadAsStringAsync()
       lTempTask.Wait()
+      lThemesPhaseTask.Result.Dispose()
 
       lJson = JsonObject.FromJsonString(lTempTask.Result)
 
@@ -744,8 +749,13 @@ Namespace Connectors.QlikSense
 
       lTempTask = lThemesPhaseTask.Result.Content.ReadAsStringAsync()
       lTempTask.Wait()
+      lThemesPhaseTask.Result.Dispose()
 
       Return lTempTask.Result
+
+      Finally
+        lHttpClient.Dispose()
+      End Try
 
     End Function
 
@@ -828,13 +838,18 @@ Namespace Connectors.QlikSense
       Dim lTask2 As Task(Of String) = Nothing
 
       lHttpClient = New HttpClient()
-      lTask = lHttpClient.GetAsync("http://127.0.0.1:4848/resources/assets/external/sense-themes-default/" & pThemeId & "/theme.json")
-      lTask.Wait()
+      Try
+        lTask = lHttpClient.GetAsync("http://127.0.0.1:4848/resources/assets/external/sense-themes-default/" & pThemeId & "/theme.json")
+        lTask.Wait()
 
-      lTask2 = lTask.Result.Content.ReadAsStringAsync()
-      lTask2.Wait()
+        lTask2 = lTask.Result.Content.ReadAsStringAsync()
+        lTask2.Wait()
+        lTask.Result.Dispose()
 
-      Return lTask2.Result
+        Return lTask2.Result
+      Finally
+        lHttpClient.Dispose()
+      End Try
 
     End Function
 
@@ -992,6 +1007,7 @@ Namespace Connectors.QlikSense
       Dim lImage As Graphic = Nothing
       Dim lExtractor As QlikSenseGraphicExtractor = Nothing
       Dim lShowTitleValue As Boolean = False
+      Dim lTitleSwitched As Boolean = False
       Dim lObject As DatasourceObject = Nothing
       Dim lGeneratedParameters As NamedValueCollection = New NamedValueCollection()
       Dim lRetryCount As Integer = 0
@@ -1015,6 +1031,7 @@ Namespace Connectors.QlikSense
 
           lShowTitleValue = lVisualization.ShowTitle
           lVisualization.ShowTitle = pTitleExtractionMode = DatasourceObjectGraphicExtractor.DatasourceObjectTitleExtractionMode.Show
+          lTitleSwitched = True
 
         End If
 
@@ -1050,16 +1067,16 @@ Namespace Connectors.QlikSense
           End Try
         Loop
 
-        If lObject.Type.SupportsFeature(DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.HasHideableTitle) AndAlso
-           lObject.ContainerType <> DatasourceObject.DatasourceObjectContainerType.Sheet Then
+        Return lImage
+
+      Finally
+
+        If lTitleSwitched Then
 
           lVisualization.ShowTitle = lShowTitleValue
 
         End If
 
-        Return lImage
-
-      Finally
         Me.FieldLockManager.RestoreTemporarilyRemovedFieldLocks()
       End Try
 
