@@ -111,6 +111,7 @@ Namespace Connectors.QlikSense
       l_Url = "/api/v1/spaces?limit=100"
       Do
 
+        l_Url = l_Url.Substring(l_Url.IndexOf("/api/"))
         l_JObject = l_RestClient.Get(Of JObject)(l_Url)
 
         For Each l_JToken As JToken In l_JObject("data")
