@@ -119,6 +119,7 @@ Namespace Connectors.QlikSense
             ' next or href ends the loop after the current page.
             Do
                 'Issue the GET request.
+                lNextPageUrl = lNextPageUrl.Substring(lNextPageUrl.IndexOf("/api/"))
                 lItemsJson = lClient.Get(Of JObject)(lNextPageUrl)
 
                 'Browse the returned values.
@@ -133,8 +134,8 @@ Namespace Connectors.QlikSense
                     If DirectCast(lItemsJson.GetValue("links"), JObject).ContainsKey("next") Then
                         If DirectCast(DirectCast(lItemsJson.GetValue("links"), JObject).GetValue("next"), JObject).ContainsKey("href") Then
                             If Not (DirectCast(DirectCast(lItemsJson.GetValue("links"), JObject).GetValue("next"), JObject).GetValue("href").Value(Of String) = String.Empty) Then
-                                ' Here the href is used as returned, without trimming to the API
-                                ' path.
+                                ' Here the href is stored as returned; it is trimmed to the API
+                                ' path before the next request.
                                 lNextPageUrl = DirectCast(DirectCast(lItemsJson.GetValue("links"), JObject).GetValue("next"), JObject).GetValue("href").Value(Of String)
                             Else
                                 Exit Do
