@@ -299,13 +299,18 @@ Namespace Connectors.QlikSense
         Case Else
           Throw New Exception("The instance type '" + Settings.InstanceType.ToString + "' is not supported.")
       End Select
-      ' This connection is not disposed here. It is handed to QsApp together with the OpenDoc
-      ' message and its response.
+      ' This connection is only disposed here when opening the app fails. Otherwise it is handed
+      ' to QsApp together with the OpenDoc message and its response.
       lRpcConnection = CreateRpcConnection(lResourceUri, lRpcHeaders.ToArray, lRpcCookies.ToArray, lRpcConnectionResetSettings)
-      lRpcMessage = New RpcMessage(-1, "OpenDoc", New RpcParameter() {New RpcParameter("qDocName", pAppId)})
-      ' Only %%AppId%% is filled in here. %%SheetId%%, %%VisualizationId%% and %%EngineSessionId%%
-      ' stay in the templates.
-      Return QsApp.FromRpcResponse(New QsAppSettings(pAppId, pEngineSessionId, Settings.AppVisitorUrlTemplate.Replace("%%AppId%%", WebSupporter.EncodeUriComponent(pAppId)), Settings.AppSheetUrlTemplate.Replace("%%AppId%%", WebSupporter.EncodeUriComponent(pAppId)), Settings.AppVisualizationUrlTemplate.Replace("%%AppId%%", WebSupporter.EncodeUriComponent(pAppId))), lRpcConnection, lRpcConnection.Send(lRpcMessage), lRpcMessage)
+      Try
+        lRpcMessage = New RpcMessage(-1, "OpenDoc", New RpcParameter() {New RpcParameter("qDocName", pAppId)})
+        ' Only %%AppId%% is filled in here. %%SheetId%%, %%VisualizationId%% and %%EngineSessionId%%
+        ' stay in the templates.
+        Return QsApp.FromRpcResponse(New QsAppSettings(pAppId, pEngineSessionId, Settings.AppVisitorUrlTemplate.Replace("%%AppId%%", WebSupporter.EncodeUriComponent(pAppId)), Settings.AppSheetUrlTemplate.Replace("%%AppId%%", WebSupporter.EncodeUriComponent(pAppId)), Settings.AppVisualizationUrlTemplate.Replace("%%AppId%%", WebSupporter.EncodeUriComponent(pAppId))), lRpcConnection, lRpcConnection.Send(lRpcMessage), lRpcMessage)
+      Catch
+        lRpcConnection.Dispose()
+        Throw
+      End Try
     End Function
 
 #End Region 'OpenApp
