@@ -104,14 +104,19 @@ Namespace Connectors.QlikSense
 
       ' The first message on a new connection must be the OnConnected request. Any other method
       ' counts as a failed attempt and throws, and the connection is not returned.
-      lRpcRequest = lRpcClient.Receive(TimeSpan.FromSeconds(30), "Unknown", -1, True).AsRequest
+      Try
+        lRpcRequest = lRpcClient.Receive(TimeSpan.FromSeconds(30), "Unknown", -1, True).AsRequest
 
-      If lRpcRequest.Method <> "OnConnected" Then
-        Monitoring.Instance.IncrementQsWsConnectionAttempt(0, False)
-        Throw New Exception($"JSON RPC request method 'OnConnected' was expected, but '{lRpcRequest.Method}' has been received.")
-      Else
-        Monitoring.Instance.IncrementQsWsConnectionAttempt(0, True)
-      End If
+        If lRpcRequest.Method <> "OnConnected" Then
+          Monitoring.Instance.IncrementQsWsConnectionAttempt(0, False)
+          Throw New Exception($"JSON RPC request method 'OnConnected' was expected, but '{lRpcRequest.Method}' has been received.")
+        Else
+          Monitoring.Instance.IncrementQsWsConnectionAttempt(0, True)
+        End If
+      Catch
+        lRpcClient.Dispose()
+        Throw
+      End Try
 
       lRpcRequest = Nothing
 
