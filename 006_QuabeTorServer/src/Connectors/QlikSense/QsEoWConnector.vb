@@ -332,6 +332,8 @@ Namespace Connectors.QlikSense
 
 #Region "Check OnConnected response"
 
+                Try
+
                 ' Messages are read one at a time, each with a 30 second timeout.
                 ' OnAuthenticationInformation messages are skipped, OnConnected returns the open
                 ' connection, and any other method or a non-request message throws.
@@ -375,6 +377,11 @@ Namespace Connectors.QlikSense
                 Monitoring.Instance.IncrementQsWsConnectionAttempt(0, False)
 
                 Throw New Exception("Unexpected 'mustAuthenticate' received by the JSON RPC server.")
+
+                Catch
+                    lRpcConnection.Dispose()
+                    Throw
+                End Try
 
 #End Region
 
@@ -448,11 +455,11 @@ Namespace Connectors.QlikSense
                             EnhancedTaskExecutionLogger.Instance.Write("PerformAuthentication", lBeginGet, Function() New With {.Jwt = False, .Redirect = True, .StatusCode = lResponseMessage.StatusCode, .Stage = NameOf(GetQrsAboutUrl), .Url = lResource, .Location = lResponseMessage.Headers.Location.ToString})
 
                             lSessionCookie = PerformWindowsFormsAuthentication(lClientHandler.CookieContainer, lResponseMessage.Headers.Location.ToString)
-                            ' The cookie "name=value" is split on "=". For example,
+                            ' The cookie "name=value" is split at the first "=". For example,
                             ' "X-Qlik-Session=abc123" gives the name "X-Qlik-Session" and the
                             ' value "abc123". This replaces any earlier cookie for this
                             ' connection.
-                            AuthenticationCookiesByHash(ConnectionHash) = New JsonRpcCookie(lSessionCookie.Split("="c).First, lSessionCookie.Split("="c).Last)
+                            AuthenticationCookiesByHash(ConnectionHash) = New JsonRpcCookie(lSessionCookie.Split({"="c}, 2).First, lSessionCookie.Split({"="c}, 2).Last)
 
                         Else
 
@@ -488,7 +495,7 @@ Namespace Connectors.QlikSense
                                 ' becomes "X-Qlik-Session=abc". Without a Set-Cookie header the
                                 ' previously cached cookie stays.
                                 lSessionCookie = lHeader.Value.First.Split(";"c).First
-                                AuthenticationCookiesByHash(ConnectionHash) = New JsonRpcCookie(lSessionCookie.Split("="c).First, lSessionCookie.Split("="c).Last)
+                                AuthenticationCookiesByHash(ConnectionHash) = New JsonRpcCookie(lSessionCookie.Split({"="c}, 2).First, lSessionCookie.Split({"="c}, 2).Last)
 
                             End If
 
@@ -802,6 +809,8 @@ Namespace Connectors.QlikSense
 
             End Using
 
+            Try
+
             'Import the key.
             lRsaCrypto.ImportParameters(lKeyPair)
 
@@ -810,6 +819,10 @@ Namespace Connectors.QlikSense
 
             'Generate the JWT.
             Return lJwtEncoder.Encode(lJwtPayload, lCertificatePrivateKey)
+
+            Finally
+                lRsaCrypto.Dispose()
+            End Try
 
         End Function
 
