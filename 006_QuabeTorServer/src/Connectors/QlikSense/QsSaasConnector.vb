@@ -289,14 +289,19 @@ Namespace Connectors.QlikSense
 			Dim aNewJsonRpcConnection As New JsonRpcConnection(pUri, aCookies.ToArray(), aHeaders.ToArray())
 			' The engine must send a message within 30 seconds. A method other than OnConnected
 			' counts as a failed attempt and throws.
-			Dim aOnConnectedMessage As JsonRpcRequest = aNewJsonRpcConnection.Receive(TimeSpan.FromSeconds(30), "Unknown", -1, True).AsRequest()
-			If aOnConnectedMessage.Method <> "OnConnected" Then
-				Monitoring.Instance.IncrementQsWsConnectionAttempt(0, False)
-				Throw New Exception($"JSON RPC request method 'OnConnected' was expected, but '{aOnConnectedMessage.Method}' has been received.")
-			Else
-				Monitoring.Instance.IncrementQsWsConnectionAttempt(0, True)
-				Return aNewJsonRpcConnection
-			End If
+			Try
+				Dim aOnConnectedMessage As JsonRpcRequest = aNewJsonRpcConnection.Receive(TimeSpan.FromSeconds(30), "Unknown", -1, True).AsRequest()
+				If aOnConnectedMessage.Method <> "OnConnected" Then
+					Monitoring.Instance.IncrementQsWsConnectionAttempt(0, False)
+					Throw New Exception($"JSON RPC request method 'OnConnected' was expected, but '{aOnConnectedMessage.Method}' has been received.")
+				Else
+					Monitoring.Instance.IncrementQsWsConnectionAttempt(0, True)
+					Return aNewJsonRpcConnection
+				End If
+			Catch
+				aNewJsonRpcConnection.Dispose()
+				Throw
+			End Try
 		End Function
 
 		''' <summary>
@@ -370,9 +375,13 @@ Namespace Connectors.QlikSense
 					aPrivateKeyObject = Org.BouncyCastle.Security.DotNetUtilities.ToRSAParameters(aPemReader.ReadObject())
 				End Using
 			End Using
-			aCryptoProvider.ImportParameters(If(aPrivateKeyObject Is Nothing, Nothing, CType(aPrivateKeyObject, System.Security.Cryptography.RSAParameters)))
-			Dim aResult As String = New JWT.JwtEncoder(New Algorithms.RS256Algorithm(aCryptoProvider, aCryptoProvider), New Serializers.JsonNetSerializer, New JwtBase64UrlEncoder).Encode(aExtraHeaders, aPayload, aPrivateKeyClear)
-			Return aResult
+			Try
+				aCryptoProvider.ImportParameters(If(aPrivateKeyObject Is Nothing, Nothing, CType(aPrivateKeyObject, System.Security.Cryptography.RSAParameters)))
+				Dim aResult As String = New JWT.JwtEncoder(New Algorithms.RS256Algorithm(aCryptoProvider, aCryptoProvider), New Serializers.JsonNetSerializer, New JwtBase64UrlEncoder).Encode(aExtraHeaders, aPayload, aPrivateKeyClear)
+				Return aResult
+			Finally
+				aCryptoProvider.Dispose()
+			End Try
 		End Function
 
 	End Class
