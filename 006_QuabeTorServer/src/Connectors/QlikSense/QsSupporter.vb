@@ -4,7 +4,8 @@ Namespace Connectors.QlikSense
 
         ''' <summary>
         ''' Splits each page into consecutive slices with the same Left and Width, so that each
-        ''' slice holds at most 10000 cells. Pages with no cells are skipped. The slices keep the
+        ''' slice holds at most 10000 cells, or a single row when one row alone holds more.
+        ''' Pages with no cells are skipped. The slices keep the
         ''' input order.
         ''' </summary>
         Friend Shared Function DistributeAcrossPages(ParamArray pPages() As QuabeTor.Server.Connectors.QlikSense.Model.QsNxPage) As IEnumerable(Of QuabeTor.Server.Connectors.QlikSense.Model.QsNxPage)
@@ -26,7 +27,7 @@ Namespace Connectors.QlikSense
                 remainingHeight = page.Height
                 ' These are the rows allowed per slice. Example: Width 30 gives Floor(10000/30) =
                 ' 333, so a height of 1000 becomes slices of 333, 333, 333 and 1 rows.
-                maximumHeight = Convert.ToInt32(Math.Floor(10000 / page.Width))
+                maximumHeight = Math.Max(1, Convert.ToInt32(Math.Floor(10000 / page.Width)))
 
                 'Try to adjust the page to the maximum height allowed
                 Do
