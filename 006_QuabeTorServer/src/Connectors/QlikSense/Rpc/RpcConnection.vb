@@ -207,6 +207,9 @@ Namespace Connectors.QlikSense.Rpc
         ''' </summary>
         Private Sub ConnectSocket(Optional ByVal pAllowException As Boolean = True)
 
+            If Me.Socket IsNot Nothing Then
+                Me.Socket.Dispose()
+            End If
             Me.Socket = New ClientWebSocket
 
             Select Case Me.AuthenticationMethod
@@ -338,9 +341,14 @@ Namespace Connectors.QlikSense.Rpc
                         Throw New Exception("Ticket authentication has failed. Please make sure you're connecting to the correct virtual proxy and you're providing the correct authentication details.", New Exception("HTTP status code '" & request.Result.StatusCode.ToString & "' instead of '" & HttpStatusCode.Found.ToString & "' returned when retrieving ticket."))
                     End If
 
-                    ' Replace affects every occurrence of "https" and "http" in the whole URL, not
-                    ' only the scheme.
-                    Return request.Result.Headers.Location.ToString.Replace("https", "wss").Replace("http", "ws")
+                    ' Only the scheme at the start of the URL is switched.
+                    Dim location As String = request.Result.Headers.Location.ToString
+                    If location.StartsWith("https", StringComparison.OrdinalIgnoreCase) Then
+                        Return "wss" & location.Substring(5)
+                    ElseIf location.StartsWith("http", StringComparison.OrdinalIgnoreCase) Then
+                        Return "ws" & location.Substring(4)
+                    End If
+                    Return location
                 End Using
             End Using
         End Function
@@ -542,6 +550,7 @@ Namespace Connectors.QlikSense.Rpc
                     Throw
                 Catch ex As Exception
                 End Try
+                Me.Socket.Dispose()
             End If
 
             GC.SuppressFinalize(Me)
