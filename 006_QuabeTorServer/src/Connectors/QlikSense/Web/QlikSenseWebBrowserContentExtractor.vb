@@ -141,6 +141,7 @@ Namespace Connectors.QlikSense.Web
 
             While (True)
                 lDocument.SetHtmlCode(Me.View.GetHtmlCode())
+                lSpinnerElement = Nothing
 
                 ' Only a div that has both single-load-indicator and spinner counts. If there is
                 ' no such div, there is nothing to wait for.
@@ -280,7 +281,7 @@ Namespace Connectors.QlikSense.Web
         End Sub
 
         ''' <summary>
-        ''' Equal means identical BMP encodings, byte for byte. A missing image or a width
+        ''' Equal means identical BMP encodings, byte for byte. A missing image or a size
         ''' difference is always unequal, so a Nothing snapshot keeps WaitForStaticImage waiting.
         ''' </summary>
         Private Function AreEqual(pImage1 As Image, pImage2 As Image) As Boolean
@@ -301,7 +302,7 @@ Namespace Connectors.QlikSense.Web
                 Return False
             End If
 
-            If (pImage1.Height <> pImage1.Height) Then
+            If (pImage1.Height <> pImage2.Height) Then
                 Return False
             End If
 
@@ -314,12 +315,14 @@ Namespace Connectors.QlikSense.Web
                 lBitmap1.Save(lStream1, Imaging.ImageFormat.Bmp)
 
                 lBytes1 = lStream1.ToArray()
+                lBitmap1.Dispose()
             End Using
 
             Using lStream2 As New System.IO.MemoryStream()
                 lBitmap2.Save(lStream2, Imaging.ImageFormat.Bmp)
 
                 lBytes2 = lStream2.ToArray()
+                lBitmap2.Dispose()
             End Using
 
             If (lBytes1.Length <> lBytes2.Length) Then
