@@ -30,7 +30,6 @@ Namespace Connectors.QlikView
 
             'Start a new DatasourceObjectType
             objectTypes.Add(New Persistency.Entities.QlikViewDatasourceObjectType())
-            objectTypes.Add(New Persistency.Entities.QlikViewDatasourceObjectType())
             With objectTypes.Last()
                 'Define the key
                 .Key = "QlikView_Stock_Sheet_V0001"
