@@ -98,7 +98,12 @@ Namespace Connectors.QlikView
                 ComObjectCreationLock.EnterWriteLock()
             
                 ' Initialize the QlikView environment so the given QlikView registry key is taken into account.
-                QlikViewEnvironment.Initialize()
+                Try
+                    QlikViewEnvironment.Initialize()
+                Catch
+                    ComObjectCreationLock.ExitWriteLock()
+                    Throw
+                End Try
             
                 ' Create the Application object that will connect to the QlikView document.
             
@@ -195,10 +200,13 @@ Namespace Connectors.QlikView
                 Case GetType(QlikViewLocalDocumentDatasource)
                     
                     FieldLockManager.TemporarilyRemoveFieldLocks()
-                    DeleteDummySheet()
-                    Document.SaveAs(Datasource.CastAs(Of QlikViewLocalDocumentDatasource).QvwPath, 0)
-                    CreateDummySheet()
-                    FieldLockManager.RestoreTemporarilyRemovedFieldLocks()
+                    Try
+                        DeleteDummySheet()
+                        Document.SaveAs(Datasource.CastAs(Of QlikViewLocalDocumentDatasource).QvwPath, 0)
+                    Finally
+                        CreateDummySheet()
+                        FieldLockManager.RestoreTemporarilyRemovedFieldLocks()
+                    End Try
                 
                 Case GetType(QlikViewServerDocumentDatasource)
                 
@@ -215,10 +223,13 @@ Namespace Connectors.QlikView
                 Case GetType(QlikViewLocalDocumentDatasource)
                     
                     FieldLockManager.TemporarilyRemoveFieldLocks()
-                    DeleteDummySheet()
-                    Document.SaveAs(pFilePath, 0)
-                    CreateDummySheet()
-                    FieldLockManager.RestoreTemporarilyRemovedFieldLocks()
+                    Try
+                        DeleteDummySheet()
+                        Document.SaveAs(pFilePath, 0)
+                    Finally
+                        CreateDummySheet()
+                        FieldLockManager.RestoreTemporarilyRemovedFieldLocks()
+                    End Try
                 
                 Case GetType(QlikViewServerDocumentDatasource)
                 
@@ -234,10 +245,13 @@ Namespace Connectors.QlikView
         Friend Overrides Sub SaveReducedAs(pFilePath As String)
 
             FieldLockManager.TemporarilyRemoveFieldLocks()
-            DeleteDummySheet()
-            Document.ReduceAndSaveAs(pFilePath, Nothing, System.Reflection.Missing.Value)
-            CreateDummySheet()
-            FieldLockManager.RestoreTemporarilyRemovedFieldLocks()
+            Try
+                DeleteDummySheet()
+                Document.ReduceAndSaveAs(pFilePath, Nothing, System.Reflection.Missing.Value)
+            Finally
+                CreateDummySheet()
+                FieldLockManager.RestoreTemporarilyRemovedFieldLocks()
+            End Try
             
         End Sub
 
@@ -1555,7 +1569,11 @@ Namespace Connectors.QlikView
 
                 If Not System.IO.File.Exists(lvFilePath) Then Throw New Exception("The table dump did not work as expected.")
 
-                Return System.IO.File.ReadAllBytes(lvFilePath)
+                Try
+                    Return System.IO.File.ReadAllBytes(lvFilePath)
+                Finally
+                    System.IO.File.Delete(lvFilePath)
+                End Try
 
             End Function
 
