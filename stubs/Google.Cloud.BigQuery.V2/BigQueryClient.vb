@@ -11,6 +11,7 @@ Namespace Google.Cloud.BigQuery.V2
     [String]
     [DateTime]
     Numeric
+    Bool
   End Enum
 
   Public Class BigQueryParameter

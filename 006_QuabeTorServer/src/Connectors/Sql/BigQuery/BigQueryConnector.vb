@@ -126,11 +126,12 @@ Namespace Connectors.Sql.BigQuery
                 If Parameter.Value Is Nothing Then
                     BigQueryParameters.Add(New BigQueryParameter(Parameter.Name, BigQueryDbType.String, Nothing))
                 Else
-                    ' Matching is on the exact runtime type. Every value that is neither String
-                    ' nor Date, such as Integer, Double or Decimal, is sent as NUMERIC.
+                    ' Matching is on the exact runtime type. Every value that is not String,
+                    ' Date or Boolean, such as Integer, Double or Decimal, is sent as NUMERIC.
                     Select Case Parameter.Value.GetType()
                         Case GetType(String) : BigQueryParameters.Add(New BigQueryParameter(Parameter.Name, BigQueryDbType.String, Parameter.Value))
                         Case GetType(Date) : BigQueryParameters.Add(New BigQueryParameter(Parameter.Name, BigQueryDbType.DateTime, Parameter.Value))
+                        Case GetType(Boolean) : BigQueryParameters.Add(New BigQueryParameter(Parameter.Name, BigQueryDbType.Bool, Parameter.Value))
                         Case Else : BigQueryParameters.Add(New BigQueryParameter(Parameter.Name, BigQueryDbType.Numeric, Parameter.Value))
                     End Select
                 End If
@@ -150,7 +151,7 @@ Namespace Connectors.Sql.BigQuery
                         Case "int64", "integer" : Column.DataType = GetType(Long)
                         Case "bool", "boolean" : Column.DataType = GetType(Boolean)
                         Case "float" : Column.DataType = GetType(Double)
-                        Case "numeric, bignumeric" : Column.DataType = GetType(Decimal)
+                        Case "numeric", "bignumeric" : Column.DataType = GetType(Decimal)
                         Case "date", "datetime" : Column.DataType = GetType(Date)
                     End Select
 
