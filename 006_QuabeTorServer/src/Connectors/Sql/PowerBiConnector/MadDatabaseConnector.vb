@@ -109,8 +109,9 @@ Friend Class PowerBiConnector
         ' Opened once and reused. CloseConnection resets the field to Nothing, so the next call
         ' opens a new connection.
         If SqlConnection Is Nothing Then
-            SqlConnection = New CData.PowerBIXMLA.PowerBIXMLAConnection(SqlConnectionString)
-            SqlConnection.Open()
+            Dim myNewConnection As New CData.PowerBIXMLA.PowerBIXMLAConnection(SqlConnectionString)
+            myNewConnection.Open()
+            SqlConnection = myNewConnection
         End If
 
         Return SqlConnection
@@ -118,8 +119,9 @@ Friend Class PowerBiConnector
 
     Private Function GetDaxOrDmvConnection() As CData.PowerBIXMLA.PowerBIXMLAConnection
         If DaxOrDmvConnection Is Nothing Then
-            DaxOrDmvConnection = New CData.PowerBIXMLA.PowerBIXMLAConnection(DaxOrDmvConnectionString)
-            DaxOrDmvConnection.Open()
+            Dim myNewConnection As New CData.PowerBIXMLA.PowerBIXMLAConnection(DaxOrDmvConnectionString)
+            myNewConnection.Open()
+            DaxOrDmvConnection = myNewConnection
 
         End If
 
@@ -320,6 +322,15 @@ Friend Class PowerBiConnector
         End If
 
         Using myAdapter As New CData.PowerBIXMLA.PowerBIXMLADataAdapter(pQuery, myConnection)
+            If pParameters IsNot Nothing Then
+                For Each myCurrentParameter In pParameters
+                    Dim myParameter = myAdapter.SelectCommand.CreateParameter()
+                    myParameter.ParameterName = myCurrentParameter.Name
+                    myParameter.Value = myCurrentParameter.Value
+                    myParameter.DbType = DbType.String
+                    myAdapter.SelectCommand.Parameters.Add(myParameter)
+                Next
+            End If
             myAdapter.Fill(myReturnValue)
         End Using
 
