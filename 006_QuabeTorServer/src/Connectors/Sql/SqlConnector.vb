@@ -744,13 +744,14 @@ Namespace Connectors.Sql
 							Dim OrStringBuilder As New StringBuilder
 							For Each Value In Filter.Values
 								If OrStringBuilder.Length Then
-									OrStringBuilder.Append(",")
+									OrStringBuilder.Append(" OR ")
 								End If
 
-								OrStringBuilder.Append("@Parameter" & pParameters.Count.ToString)
+								OrStringBuilder.Append(FullyQualifiedName & " LIKE " & CreateParameterPlaceholder(pParameters.Count))
 								pParameters.Add(New SqlCommandParameter(CreateParameterName(pParameters.Count), Value))
 							Next
 
+							WhereQueryComponentBuilder.Append(OrStringBuilder.ToString)
 							OrStringBuilder = Nothing
 						End If
 					Else
@@ -768,7 +769,7 @@ Namespace Connectors.Sql
 									OrQueryComponentBuilder.Append(" OR ")
 								End If
 
-								OrQueryComponentBuilder.Append(FullyQualifiedName & " LIKE " & CreateParameterPlaceholder(pParameters.Count))
+								OrQueryComponentBuilder.Append(FullyQualifiedName & " = " & CreateParameterPlaceholder(pParameters.Count))
 								pParameters.Add(New SqlCommandParameter(CreateParameterName(pParameters.Count), Value))
 							Next
 
