@@ -462,6 +462,10 @@ Namespace Data
             Dim lHeaderRowCount As Integer = 0
 
             lCrossAxisIndex = If(pParent Is Nothing, 0, pParent.FirstCrossAxisIndex + 1)
+            ' There are no rows, so there are no groups.
+            If Rows.Count = 0 Then
+                Return lNewGroups
+            End If
             lRow = Rows(lCrossAxisIndex)
             lStartIdx = If(pParent Is Nothing, GetLeftHeaderColumnCount, pParent.FirstIndex)
             lEndIdx = If(pParent Is Nothing, Columns.Count - 1, pParent.LastIndex)
@@ -662,7 +666,7 @@ Namespace Data
                             lValues.Add(.Value)
                         ElseIf TypeSupporter.IsOfNumericType(.Value) AndAlso DataSupporter.IsValidOleAutDateTime(Convert.ToDouble(.Value)) Then
                             lValues.Add(Date.FromOADate(Convert.ToDouble(.Value)))
-                        ElseIf TypeOf .Value Is String AndAlso Date.TryParse(.Value.ToString, lDate) Then
+                        ElseIf TypeOf .Value Is String AndAlso Date.TryParse(.Value.ToString, pCulture, DateTimeStyles.None, lDate) Then
                             lValues.Add(lDate)
                         Else
                             Throw New Exception("The value '" & .Value.ToString & "' of type '" & .Value.GetType.Name & "' cannot be converted to date-time.")
