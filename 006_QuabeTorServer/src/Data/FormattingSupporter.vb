@@ -46,7 +46,8 @@ Namespace Data
       End If
     End Function
     Friend Shared Function FormatShortDateTime(ByVal pValue As DateTime, ByVal pCulture As Globalization.CultureInfo, Optional ByVal pSeparator As String = " ") As String
-      If pValue = DateTime.MaxValue Then
+      ' MaxValue stands for "nothing planned" (see Task.GetNextPlannedExecutionDateTimeUtc).
+      If pValue = DateTime.MinValue OrElse pValue = DateTime.MaxValue Then
         Return "-"
       Else
         ' Date and time are formatted separately and joined by pSeparator.
