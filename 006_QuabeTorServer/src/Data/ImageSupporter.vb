@@ -33,7 +33,7 @@ Namespace Data
                 Case "ftp", "http", "https"
                     ' The whole download is held in memory before it is decoded.
                     Using lMemory As New System.IO.MemoryStream(Network.NetworkSupporter.Download(pUri.ToString))
-                        Return Image.FromStream(lMemory)
+                        Return ConvertToImage(lMemory)
 
                     End Using
                 Case Else
@@ -70,7 +70,8 @@ Namespace Data
             ' The Base64 payload starts right after the ";base64," marker, which is 8 characters
             ' long. For example, "data:image/png;base64,iVBOR" has the marker at index 14, so
             ' decoding starts at index 22.
-            Dim lStartIndex As Integer = pString.IndexOf(";base64,") + 8
+            Dim lStartIndex As Integer = pString.IndexOf(";base64,")
+            If lStartIndex >= 0 Then lStartIndex += 8 Else lStartIndex = 0
             Return ConvertToImage(Convert.FromBase64String(pString.Substring(lStartIndex)))
 
         End Function
@@ -85,7 +86,9 @@ Namespace Data
 
             ' Copying into a new Bitmap makes the result independent of the stream, so callers may
             ' dispose the stream as soon as this returns.
-            Return New Bitmap(Image.FromStream(pStream))
+            Using lDecoded As Image = Image.FromStream(pStream)
+                Return New Bitmap(lDecoded)
+            End Using
 
         End Function
 
@@ -127,7 +130,7 @@ Namespace Data
             lSaveOptions.HorizontalResolution = 384
 
             Using lStreamProvider As New MemoryStreamProvider(lTempFilePath)
-                Aspose.Html.Converters.Converter.ConvertSVG(pSvgFilePath, New ImageSaveOptions, lStreamProvider)
+                Aspose.Html.Converters.Converter.ConvertSVG(pSvgFilePath, lSaveOptions, lStreamProvider)
 
             End Using
 
