@@ -108,13 +108,13 @@ Namespace Data
             Select Case pFileType
                 Case FileType.HtmlDocument
                     Dim lBuilder As New System.Text.StringBuilder
-                    ' The title and messages are appended as they are.
-                    lBuilder.AppendLine("<html><head><title>" & pTitle & "</title></head><body style='font-family:Segoe UI;'>")
+                    ' The title and messages are HTML-encoded before they are appended.
+                    lBuilder.AppendLine("<html><head><title>" & System.Net.WebUtility.HtmlEncode(pTitle) & "</title></head><body style='font-family:Segoe UI;'>")
                     For Each lNotification As Notification In Me
                         ' Only line feeds become <br>, so a carriage return from a CRLF pair stays
                         ' in the text and renders as whitespace. Each notification is followed by
                         ' one more <br>.
-                        lBuilder.Append(lNotification.Message.GetLocalizedText(New Localization.LanguageDictionary(pLanguage)).Replace(vbLf, "<br>"))
+                        lBuilder.Append(System.Net.WebUtility.HtmlEncode(lNotification.Message.GetLocalizedText(New Localization.LanguageDictionary(pLanguage))).Replace(vbLf, "<br>"))
                         lBuilder.Append("<br>")
                     Next
                     lBuilder.AppendLine("</body></html>")
