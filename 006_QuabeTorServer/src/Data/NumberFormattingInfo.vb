@@ -18,6 +18,8 @@ Friend Class NumberFormattingInfo
         Me.NumberFormatInfo.CurrencyDecimalSeparator = pDecimalSeparator
         Me.NumberFormatInfo.NumberGroupSeparator = pThousandsSeparator
         Me.NumberFormatInfo.CurrencyGroupSeparator = pThousandsSeparator
+        Me.NumberFormatInfo.PercentDecimalSeparator = pDecimalSeparator
+        Me.NumberFormatInfo.PercentGroupSeparator = pThousandsSeparator
         ' The same instance is reused, so the currency pass in MatchesFormattedText is skipped.
         Me.CurrencyFormatInfo = Me.NumberFormatInfo
     End Sub
@@ -28,11 +30,15 @@ Friend Class NumberFormattingInfo
         Me.NumberFormatInfo.CurrencyDecimalSeparator = pNumberDecimalSeparator
         Me.NumberFormatInfo.NumberGroupSeparator = pNumberThousandsSeparator
         Me.NumberFormatInfo.CurrencyGroupSeparator = pNumberThousandsSeparator
+        Me.NumberFormatInfo.PercentDecimalSeparator = pNumberDecimalSeparator
+        Me.NumberFormatInfo.PercentGroupSeparator = pNumberThousandsSeparator
         Me.CurrencyFormatInfo = New NumberFormatInfo
         Me.CurrencyFormatInfo.NumberDecimalSeparator = pCurrencyDecimalSeparator
         Me.CurrencyFormatInfo.CurrencyDecimalSeparator = pCurrencyDecimalSeparator
         Me.CurrencyFormatInfo.NumberGroupSeparator = pCurrencyThousandsSeparator
         Me.CurrencyFormatInfo.CurrencyGroupSeparator = pCurrencyThousandsSeparator
+        Me.CurrencyFormatInfo.PercentDecimalSeparator = pCurrencyDecimalSeparator
+        Me.CurrencyFormatInfo.PercentGroupSeparator = pCurrencyThousandsSeparator
     End Sub
 
     Friend Function MatchesFormattedText(pValue As Double, pFormatString As String, pText As String) As Boolean
