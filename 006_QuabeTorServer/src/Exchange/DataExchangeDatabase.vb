@@ -105,7 +105,7 @@ Namespace Exchange
             Case Is = GetType(ScheduledAlertExecutionDuty)
               .Add("ExecutionType", pDictionary.Localize("[@Core.Phrase.Execution.Type.Alert@]"))
               .Add("ExecutionTrigger", pDictionary.Localize("[@Core.Phrase.Execution.TriggerType.ExecutionPlan@]"))
-              .Add("WorkspaceName", pResult.Duty.CastAs(Of ScheduledAlertExecutionDuty).Alert.Workspace)
+              .Add("WorkspaceName", pResult.Duty.CastAs(Of ScheduledAlertExecutionDuty).Alert.Workspace.Name)
               .Add("TaskName", Nothing)
               .Add("ReportName", Nothing)
               .Add("ExportDatasource", Nothing)
@@ -326,7 +326,7 @@ Namespace Exchange
             '---
             If Not vReportNameById.ContainsKey(vTrackedEMailedReport.ReportId) Then
               vReportNameById(vTrackedEMailedReport.ReportId) =
-                RuntimeContext.Repository.QueryEntity(Of Report)(vTrackedEMailedReport.ReportId).Name
+                If(RuntimeContext.Repository.QueryEntity(Of Report)(vTrackedEMailedReport.ReportId)?.Name, String.Empty)
             End If
 
             'Get foreign key value for Report
@@ -354,7 +354,7 @@ Namespace Exchange
             '---
             If Not vWorkspaceNameById.ContainsKey(vTrackedEMailedReport.WorkspaceId) Then
               vWorkspaceNameById(vTrackedEMailedReport.WorkspaceId) =
-                RuntimeContext.Repository.QueryEntity(Of Workspace)(vTrackedEMailedReport.WorkspaceId).Name
+                If(RuntimeContext.Repository.QueryEntity(Of Workspace)(vTrackedEMailedReport.WorkspaceId)?.Name, String.Empty)
             End If
 
             'Get foreign key value for Workspace
