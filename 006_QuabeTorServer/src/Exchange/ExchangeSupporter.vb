@@ -59,6 +59,7 @@ Namespace Exchange
       ' The shared lock lets only one thread of this process write at a time.
       Using Lock.CreateLock
         lConnection = CreateConnection()
+        Using lConnection
         lConnection.Open()
         lTransaction = lConnection.BeginTransaction
 
@@ -193,6 +194,7 @@ Namespace Exchange
           For Each lCurrentEntry As ExecutionLogEntry In pResult.Log.GetEntries
             lOrder += 1
 
+            lCommand.Dispose()
             lCommand = New SQLiteCommand("INSERT INTO [ExecutionLogEntries] VALUES(@ExecutionLogEntryId,@ExecutionId,@Order,@DateTimeOfOccurrenceUtc,@Type,@Message,@AdditionalInformation,@StackTrace)", lConnection, lTransaction)
             With lCommand.Parameters
               .AddWithValue("ExecutionLogEntryId", Guid.NewGuid.ToString)
@@ -217,8 +219,10 @@ Namespace Exchange
           ' Also reached when a branch above throws, for example on an unknown request origin.
           lTransaction.Rollback()
         Finally
+          If lCommand IsNot Nothing Then lCommand.Dispose()
           lConnection.Close()
         End Try
+        End Using
       End Using
     End Sub
 
