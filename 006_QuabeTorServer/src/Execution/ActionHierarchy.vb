@@ -101,9 +101,11 @@ Namespace Execution
       ElseIf pParentAction Is Nothing Then
         qNextAction = Nothing
       Else
-        ' Index just past the parent's direct children: a parent at index 2 with 3 children gives
-        ' 2 + 3 + 1 = 6; past the end means no stop action.
-        qNextActionIndex = qFlattenList.IndexOf(pParentAction) + pParentAction.Actions.Count + 1
+        ' Index just past the parent's whole subtree: a parent at index 2 whose subtree holds 4
+        ' actions, itself included, gives 2 + 4 = 6; past the end means no stop action.
+        Dim qSubtree As New EntityList(Of Action)
+        CollectFlattenedHierarchy(pParentAction, qSubtree)
+        qNextActionIndex = qFlattenList.IndexOf(pParentAction) + qSubtree.Count
         If qNextActionIndex > qFlattenList.Count - 1 Then
           qNextAction = Nothing
         Else
