@@ -58,6 +58,7 @@ Namespace Execution
     Friend Sub StartEngine()
       Using Me.CreateLock
         If Me.CoreThread Is Nothing Then
+          Me.RequestedState = ExecutionEngineState.Running
           Me.CoreThread = ThreadSupporter.CreateThread(AddressOf Run)
           Me.CoreThread.Name = "ExecutionEngine.Run"
           Me.CoreThread.Start()
@@ -128,6 +129,7 @@ Namespace Execution
                     lExecutor.AbortDutyExecution()
                   Next
                   Me.Executors.Clear()
+                  Me.AssignedDutyIdsByDutyGroupKeys.Clear()
                   Me.CoreThread = Nothing
                   Me.CurrentState = ExecutionEngineState.Stopped
                   Return
@@ -312,6 +314,7 @@ Namespace Execution
         Loop
       Catch pException As Exception
         Using Me.CreateLock
+          Me.CoreThread = Nothing
           Me.CurrentState = ExecutionEngineState.Stopped
         End Using
         Me.LogWriter.WriteException(pException, "")
@@ -676,7 +679,7 @@ Namespace Execution
             Try
               pResult.Duty.Task.Workspace.EMailServer.SendMessage(lEMailMessage)
             Catch lException As Exception
-
+              Me.LogWriter.WriteException(lException, "")
             End Try
           End With
         Next
@@ -708,7 +711,7 @@ Namespace Execution
             Try
               pResult.Duty.Task.Workspace.EMailServer.SendMessage(lEMailMessage)
             Catch lException As Exception
-
+              Me.LogWriter.WriteException(lException, "")
             End Try
           End With
         Next
