@@ -201,7 +201,9 @@ Friend Class TaskExecutionContext
       Try
         ' Processes that have already exited make GetProcessById throw, and the exception is
         ' ignored. Ids are never removed, so a second call tries them all again.
-        Process.GetProcessById(lId).Kill()
+        Using lProcess = Process.GetProcessById(lId)
+          lProcess.Kill()
+        End Using
       Catch e As Exception
       End Try
 
@@ -241,6 +243,7 @@ Friend Class TaskExecutionContext
     DatasourceIdentitiesByName(pDatasource.Name).Pop()
 
     If DatasourceConnectorsByName.ContainsKey(pDatasource.Name) AndAlso
+       DatasourceConnectorsByName(pDatasource.Name).Count <> 0 AndAlso
        DatasourceConnectorsByName(pDatasource.Name).Peek IsNot Nothing AndAlso
        DatasourceConnectorsByName(pDatasource.Name).Peek.Identity IsNot Nothing AndAlso
        DatasourceConnectorsByName(pDatasource.Name).Peek.Identity.Id = pIdentity.Id Then
