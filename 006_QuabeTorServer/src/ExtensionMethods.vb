@@ -305,6 +305,9 @@ Friend Module ExtensionMethods
           If (lParentNode Is Nothing) Then
             Return Nothing
           End If
+        Case Else
+          ' A scalar value has no properties, so the remaining segments cannot be resolved.
+          Return Nothing
       End Select
     Next
 
