@@ -116,7 +116,11 @@ Namespace FeatureFlags
 					Else
 						Me.ResetDefaults()
 					End If
+				Catch ex As Exception
+					Me.LogWriter.WriteException(ex, "")
+				End Try
 
+				Try
 					If Me.PostParseFeatureFlagModifier IsNot Nothing Then
 						Me.PostParseFeatureFlagModifier.Invoke(Me)
 					End If
