@@ -33,6 +33,7 @@ Namespace Fonts
 			If lFont.Name.ToLower().StartsWith(pFamilyName.ToLower()) Then
 				lResult = New FontSettings(lFont.Name, False)
 			Else
+				lFont.Dispose()
 				lFont = New Font(pFamilyName, 10)
 
 				If lFont.Name.ToLower().StartsWith(pFamilyName.ToLower()) Then
@@ -42,6 +43,7 @@ Namespace Fonts
 				End If
 			End If
 
+			lFont.Dispose()
 			Return lResult
 		End Function
 
@@ -67,6 +69,7 @@ Namespace Fonts
 			If lFont.Name.ToLower().StartsWith(pFamilyName.ToLower()) Then
 				lResult = New FontSettings(lFont.Name, False)
 			Else
+				lFont.Dispose()
 				lFont = New Font(pFamilyName, 10)
 				If lFont.Name.ToLower().StartsWith(pFamilyName.ToLower()) Then
 					lResult = New FontSettings(lFont.Name, True)
@@ -75,6 +78,7 @@ Namespace Fonts
 				End If
 			End If
 
+			lFont.Dispose()
 			Return lResult
 		End Function
 
