@@ -47,25 +47,25 @@ Friend Class HttpRequest
         vScheme = pUrl.Scheme
 
         ' Only the first value of each header is used.
-        If Me.HttpHeaders.ContainsKey("X-Forwarded-Proto") AndAlso Me.HttpHeaders("X-Forwarded-Proto").First <> vScheme Then
-            vScheme = Me.HttpHeaders("X-Forwarded-Proto").First
+        If Me.FindHttpHeader("X-Forwarded-Proto") IsNot Nothing AndAlso Me.FindHttpHeader("X-Forwarded-Proto") <> vScheme Then
+            vScheme = Me.FindHttpHeader("X-Forwarded-Proto")
             vPort = Web.WebSupporter.GetDefaultPort(Web.WebSupporter.GetProtocol(vScheme))
         End If
 
-        If Me.HttpHeaders.ContainsKey("X-Forwarded-Port") Then
+        If Me.FindHttpHeader("X-Forwarded-Port") IsNot Nothing Then
             ' The port is Int16: values above 32767 throw OverflowException and non-numeric text
             ' throws FormatException.
-            vPort = CShort(Convert.ToInt32(Me.HttpHeaders("X-Forwarded-Port").First))
+            vPort = CShort(Convert.ToInt32(Me.FindHttpHeader("X-Forwarded-Port")))
         End If
 
-        If Me.HttpHeaders.ContainsKey("X-Forwarded-Host") Then
-            Dim vHosts As String() = Me.HttpHeaders("X-Forwarded-Host").First.Split(":"c)
+        If Me.FindHttpHeader("X-Forwarded-Host") IsNot Nothing Then
+            Dim vHosts As String() = SplitHostAndPort(Me.FindHttpHeader("X-Forwarded-Host"))
 
             vHost = vHosts.First
 
             If vHosts.Count >= 2 Then vPort = Convert.ToInt16(vHosts(1))
-        ElseIf Me.HttpHeaders.ContainsKey("Host") Then
-            Dim vHosts As String() = Me.HttpHeaders("Host").First.Split(":"c)
+        ElseIf Me.FindHttpHeader("Host") IsNot Nothing Then
+            Dim vHosts As String() = SplitHostAndPort(Me.FindHttpHeader("Host"))
 
             vHost = vHosts.First
 
@@ -73,6 +73,22 @@ Friend Class HttpRequest
         End If
 
         Return New Data.Url(vScheme, vHost, vPort, pUrl.Folder)
+    End Function
+
+    ''' <summary>
+    ''' Splits "host:port"; a bracketed IPv6 host keeps its brackets and is split only after "]".
+    ''' </summary>
+    Private Shared Function SplitHostAndPort(pValue As String) As String()
+        If pValue.StartsWith("[") Then
+            Dim vEnd As Integer = pValue.IndexOf("]"c)
+            If vEnd >= 0 Then
+                Dim vRest As String = pValue.Substring(vEnd + 1)
+                If vRest.StartsWith(":") Then Return {pValue.Substring(0, vEnd + 1), vRest.Substring(1)}
+                Return {pValue.Substring(0, vEnd + 1)}
+            End If
+        End If
+
+        Return pValue.Split(":"c)
     End Function
 
     ''' <summary>
