@@ -103,6 +103,7 @@ Namespace Http
       For Each lHost In Hosts
         lHost.Dispose()
       Next
+      Hosts.Clear()
 
       HttpServer.Configuration = Nothing
 
