@@ -872,7 +872,10 @@ Namespace Interop
       ' whole patch fails here and leaves the entity partly set.
       If lEntityProperty Is Nothing Then Throw New Exception("The property '" & lPropertyName & "' could not be found in entity type '" & pEntity.GetType.Name & "'.")
 
-      pEntity.SetPropertyValue(lEntityProperty.Name, ConvertEntityPropertyValueFromInteropStructurePropertyValue(pStructureProperty.PropertyInfo.PropertyType, pStructureProperty.Value, lEntityProperty.Definition.ValueType))
+      'Internal secret properties (e.g. password) go out empty, so an empty one coming back keeps the stored value.
+      If Not lEntityProperty.HasFeature(EntityPropertyFeature.InternalSecret) OrElse Not (pStructureProperty.Value Is Nothing OrElse String.Empty.Equals(pStructureProperty.Value)) Then
+        pEntity.SetPropertyValue(lEntityProperty.Name, ConvertEntityPropertyValueFromInteropStructurePropertyValue(pStructureProperty.PropertyInfo.PropertyType, pStructureProperty.Value, lEntityProperty.Definition.ValueType))
+      End If
 
     End Sub
 
