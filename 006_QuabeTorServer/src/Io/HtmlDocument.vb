@@ -375,9 +375,9 @@ Namespace Io
         If Not HasEmbeddedImage() Then Throw New Exception("This image element does not contain an embedded image.")
         lBase64ImageSource = GetAttribute("src", String.Empty)
         ' Takes the part before the first ";" and after the last ":", e.g.
-        ' "data:image/png;base64,..." gives "image/png". A src without ";" makes Substring receive
-        ' -1 and throw.
-        Return (lBase64ImageSource.Substring(0, lBase64ImageSource.IndexOf(";")).Split(New Char() {":"c}).Last.ToLower)
+        ' "data:image/png;base64,..." gives "image/png". Without a ";" the part before the first ","
+        ' is used, e.g. "data:image/svg+xml,..." gives "image/svg+xml".
+        Return (lBase64ImageSource.Substring(0, lBase64ImageSource.IndexOfAny(New Char() {";"c, ","c})).Split(New Char() {":"c}).Last.ToLower)
       End Function
       ''' <summary>
       ''' Gets the embedded image.
@@ -763,7 +763,10 @@ Namespace Io
           Using lHtmlRenderer As New Aspose.Html.Rendering.HtmlRenderer()
             Using lHtmlDocument As New Aspose.Html.HTMLDocument(GetHtmlCode(), "")
               lHtmlRenderer.Render(lImageDevice, lHtmlDocument)
-              Return (Drawing.Image.FromStream(lStream))
+              lStream.Position = 0
+              Using lImage As Drawing.Image = Drawing.Image.FromStream(lStream)
+                Return New Bitmap(lImage)
+              End Using
             End Using
           End Using
         End Using
@@ -784,7 +787,11 @@ Namespace Io
     ''' </summary>
     Private Sub InitializePictures()
       For Each lImgElement As DocumentImgElement In RootElement.GetAllChildren(Of DocumentImgElement)()
-        If lImgElement.HasSupportedEmbeddedImage() Then lImgElement.SetAttribute("data-mdtag", Rendering.GdiPlus.GdiPlusRenderer.DecodeImageData(lImgElement.GetEmbeddedImage()))
+        If lImgElement.HasSupportedEmbeddedImage() Then
+          Using lImage As Drawing.Image = lImgElement.GetEmbeddedImage()
+            lImgElement.SetAttribute("data-mdtag", Rendering.GdiPlus.GdiPlusRenderer.DecodeImageData(lImage))
+          End Using
+        End If
       Next
       RebuildDom()
     End Sub
@@ -795,11 +802,11 @@ Namespace Io
     Private Function EvaluatePlaceholderPictureSize(pImage As Image, pWidthProperty As CssStyleWidthProperty, pHeightProperty As CssStyleHeightProperty) As Tuple(Of Integer, Integer)
       If pWidthProperty Is Nothing AndAlso pHeightProperty Is Nothing Then
         Return New Tuple(Of Integer, Integer)(pImage.Width, pImage.Height)
-      ElseIf pWidthProperty.Type = CssStyleLengthValueProperty.LengthType.Auto AndAlso pHeightProperty.Type = CssStyleLengthValueProperty.LengthType.Auto Then
+      ElseIf (pWidthProperty Is Nothing OrElse pWidthProperty.Type = CssStyleLengthValueProperty.LengthType.Auto) AndAlso (pHeightProperty Is Nothing OrElse pHeightProperty.Type = CssStyleLengthValueProperty.LengthType.Auto) Then
         Return New Tuple(Of Integer, Integer)(pImage.Width, pImage.Height)
-      ElseIf pWidthProperty.Type = CssStyleLengthValueProperty.LengthType.Auto Then
+      ElseIf pWidthProperty Is Nothing OrElse pWidthProperty.Type = CssStyleLengthValueProperty.LengthType.Auto Then
         Return New Tuple(Of Integer, Integer)(CInt(pHeightProperty.Value), CInt(pHeightProperty.Value))
-      ElseIf pHeightProperty.Type = CssStyleLengthValueProperty.LengthType.Auto Then
+      ElseIf pHeightProperty Is Nothing OrElse pHeightProperty.Type = CssStyleLengthValueProperty.LengthType.Auto Then
         Return New Tuple(Of Integer, Integer)(CInt(pWidthProperty.Value), CInt(pWidthProperty.Value))
       Else
         Return New Tuple(Of Integer, Integer)(CInt(pWidthProperty.Value), CInt(pHeightProperty.Value))
@@ -1095,12 +1102,13 @@ Namespace Io
       Dim lStyle As String = String.Empty
       Select Case pReference.GetType()
         Case GetType(DocumentTextReference)
-          Select Case pValue.GetType()
+          Select Case pValue?.GetType()
             Case GetType(Data.DataTable) : WriteTableContent(pReference, pValue)
             ' Url and display text are HTML-encoded before being placed in the anchor.
             Case GetType(Data.Hyperlink) : ReplaceContainer(pReference, "<a href='" & System.Net.WebUtility.HtmlEncode(DirectCast(pValue, Data.Hyperlink).Url) & "' target='_blank'>" & System.Net.WebUtility.HtmlEncode(DirectCast(pValue, Data.Hyperlink).EffectiveText) & "</a>")
-            ' The text node stays in place and takes the value's ToString as its text.
-            Case Else : DirectCast(pReference.Node.SourceNode, HtmlAgilityPack.HtmlTextNode).Text = pValue.ToString
+            ' The text node stays in place and takes the HTML-encoded ToString of the value, or an
+            ' empty string for Nothing, as its text.
+            Case Else : DirectCast(pReference.Node.SourceNode, HtmlAgilityPack.HtmlTextNode).Text = System.Net.WebUtility.HtmlEncode(If(pValue Is Nothing, String.Empty, pValue.ToString))
           End Select
         Case GetType(DocumentAttributeReference)
           With DirectCast(pReference, DocumentAttributeReference)
@@ -1109,7 +1117,7 @@ Namespace Io
             .Node.SourceNode.SetAttributeValue(.AttributeName, If(pValue Is Nothing, String.Empty, If(TypeOf (pValue) Is Data.Graphic, HtmlSupporter.ConvertToBase64ImageSource(DirectCast(pValue, Data.Graphic).Image), pValue.ToString())))
           End With
         Case GetType(DocumentPictureReference)
-          If pValue.GetType = GetType(Data.Graphic) Then
+          If pValue IsNot Nothing AndAlso pValue.GetType = GetType(Data.Graphic) Then
             With DirectCast(pReference.Node, DocumentImgElement)
               lLastImage = DirectCast(pValue, Data.Graphic)
               .SetAttribute("src", HtmlSupporter.ConvertToBase64ImageSource(lLastImage.Image))
@@ -1128,7 +1136,7 @@ Namespace Io
               .SetAttribute("style", lStyle)
             End With
           Else
-            ReplaceContainer(pReference, pValue.ToString())
+            ReplaceContainer(pReference, System.Net.WebUtility.HtmlEncode(If(pValue Is Nothing, String.Empty, pValue.ToString())))
           End If
       End Select
       RebuildDom()
