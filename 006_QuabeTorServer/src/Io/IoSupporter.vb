@@ -40,7 +40,14 @@ Namespace Io
             End If
 
             ' Test each directory and file name
-            Dim lNames = pPath.Substring(3).Split("\")
+            Dim lRest = pPath.Substring(3)
+            If lRest = String.Empty Then
+                Return True
+            End If
+            If lRest.EndsWith("\") Then
+                lRest = lRest.Substring(0, lRest.Length - 1)
+            End If
+            Dim lNames = lRest.Split("\")
             For Each lName In lNames
                 If IsValidDirectoryOrFileName(lName) = False Then
                     Return False
@@ -65,7 +72,7 @@ Namespace Io
             If pPath.Length = 2 Then
                 Return False
             Else
-                lNames = pPath.Substring(2).Split("\")
+                lNames = pPath.Substring(2).TrimEnd("\"c).Split("\")
             End If
 
             ' Make sure the path isn't only \\hostname
@@ -117,6 +124,11 @@ Namespace Io
             lInvalidCharacters.Add("/")
             lInvalidCharacters.Add("?")
             lInvalidCharacters.Add("*")
+            lInvalidCharacters.Add(":")
+            lInvalidCharacters.Add("|")
+            lInvalidCharacters.Add(Chr(34))
+            lInvalidCharacters.Add("<")
+            lInvalidCharacters.Add(">")
 
             ' Check if the name contains any invalid characters
             For Each lChar In pName
