@@ -914,7 +914,9 @@ Namespace Io
                   Dim lSheetRenderer As New Aspose.Cells.Rendering.SheetRender(lSheet, lImageOrPrintOptions)
                   lSheetRenderer.ToImage(0, lSheetContentStream)
                   lSheetRenderer.Dispose()
-                  lImages.Add(Image.FromStream(lSheetContentStream))
+                  Using lStreamImage As Image = Image.FromStream(lSheetContentStream)
+                    lImages.Add(New Bitmap(lStreamImage))
+                  End Using
                 End Using
               End If
             Next
@@ -934,11 +936,13 @@ Namespace Io
               For Each lImage As Image In lImages
                 lGraphics.DrawImage(lImage, 0, lDestinationY)
                 lDestinationY += lImage.Height
+                lImage.Dispose()
               Next
             End Using
 
             Using lImageStream As New MemoryStream
               lCombinedImage.Save(lImageStream, System.Drawing.Imaging.ImageFormat.Png)
+              lCombinedImage.Dispose()
               ' The PNG case returns here, from inside the Select, so lContentStream is not used
               ' for it.
               Return lImageStream.ToArray
@@ -1061,8 +1065,10 @@ Namespace Io
 
       ' Converts 1-based printer pages to the renderer's 0-based index and count. Pages 2 to 4
       ' give PageIndex 1 and PageCount 3.
-      lPrintOptions.PageIndex = lPrinterSettings.FromPage - 1
-      lPrintOptions.PageCount = lPrinterSettings.ToPage - lPrinterSettings.FromPage + 1
+      If lPrinterSettings.PrintRange = PrintRange.SomePages Then
+        lPrintOptions.PageIndex = lPrinterSettings.FromPage - 1
+        lPrintOptions.PageCount = lPrinterSettings.ToPage - lPrinterSettings.FromPage + 1
+      End If
 
       lSheetRender.ToPrinter(pSettings.PrinterName)
     End Sub
@@ -1339,8 +1345,8 @@ Namespace Io
     End Sub
 
     ''' <summary>
-    ''' After copying, each horizontal page break between the source start row and the target start
-    ''' row is added again at the same offset from the target. From row 5 to row 20, a break at row
+    ''' After copying, each horizontal page break on the copied source rows is added again at the
+    ''' same offset from the target. From row 5 to row 20, a break at row
     ''' 8 adds one at row 23. ToList keeps the added breaks out of this loop.
     ''' </summary>
     Friend Sub CopyRows(ByVal pWorksheetId As String, ByVal pFromRowIndex As Integer, ByVal pToRowIndex As Integer, ByVal pCount As Integer)
@@ -1350,7 +1356,7 @@ Namespace Io
       lWorksheet = Me.GetWorksheet(pWorksheetId)
       Me.GetWorksheet(pWorksheetId).Cells.CopyRows(lWorksheet.Cells, pFromRowIndex, pToRowIndex, pCount)
       For Each lHorizontalPageBreak As HorizontalPageBreak In lWorksheet.HorizontalPageBreaks.ToList
-        If lHorizontalPageBreak.Row >= pFromRowIndex AndAlso lHorizontalPageBreak.Row <= pToRowIndex Then
+        If lHorizontalPageBreak.Row >= pFromRowIndex AndAlso lHorizontalPageBreak.Row < pFromRowIndex + pCount Then
           lWorksheet.HorizontalPageBreaks.Add(pToRowIndex + (lHorizontalPageBreak.Row - pFromRowIndex))
         End If
       Next
@@ -1646,9 +1652,7 @@ Namespace Io
     End Sub
 
     Private Function GetPictureImage(ByVal pPicture As Aspose.Cells.Drawing.Picture) As System.Drawing.Image
-      Using lStream As New MemoryStream(pPicture.Data)
-        Return System.Drawing.Image.FromStream(lStream)
-      End Using
+      Return ImageSupporter.ConvertToImage(pPicture.Data)
     End Function
 
     Friend Sub SetPictureTag(ByVal pReference As WorkbookPictureReference, ByVal pTag As String)
@@ -1672,7 +1676,9 @@ Namespace Io
         For Each lPicture As Aspose.Cells.Drawing.Picture In lSheet.Pictures
           Select Case lPicture.ImageType
             Case Aspose.Cells.Drawing.ImageType.Jpeg, Aspose.Cells.Drawing.ImageType.Png, Aspose.Cells.Drawing.ImageType.Bmp, Aspose.Cells.Drawing.ImageType.Gif
-              lImageTag = GdiPlusRenderer.DecodeImageData(GetPictureImage(lPicture))
+              Using lPictureImage As System.Drawing.Image = GetPictureImage(lPicture)
+                lImageTag = GdiPlusRenderer.DecodeImageData(lPictureImage)
+              End Using
               If lImageTag.StartsWith("%%") AndAlso lImageTag.EndsWith("%%") Then
                 lPicture.AlternativeText = lImageTag
               End If
@@ -1782,7 +1788,7 @@ Namespace Io
           With CType(pReference, WorkbookPictureReference)
             lPicture = Me.GetPicture(.WorksheetId, .PictureId)
             Using lStream As New MemoryStream(lPicture.Data)
-              Return New WorkbookPicture(CType(pReference, WorkbookPictureReference), System.Drawing.Image.FromStream(lStream), lPicture.AlternativeText)
+              Return New WorkbookPicture(CType(pReference, WorkbookPictureReference), ImageSupporter.ConvertToImage(lStream), lPicture.AlternativeText)
             End Using
           End With
         Case GetType(WorkbookChartReference)
@@ -1828,7 +1834,7 @@ Namespace Io
               lGraphic = pValue
               ' The placeholder is then replaced by &G, the header and footer code that shows the
               ' section's picture.
-              With lWorksheet.PageSetup.SetPicture(.AreaType = MicrosoftExcelWorkbookPageSetupAreaType.FirstPage, .AreaType = MicrosoftExcelWorkbookPageSetupAreaType.EvenPage, .Area = MicrosoftExcelWorkbookPageSetupArea.Header, If(.Section = MicrosoftExcelWorkbookPageSetupAreaSection.Center, 1, 0), ImageSupporter.ConvertToBytes(lGraphic.Image, System.Drawing.Imaging.ImageFormat.Png))
+              With lWorksheet.PageSetup.SetPicture(.AreaType = MicrosoftExcelWorkbookPageSetupAreaType.FirstPage, .AreaType = MicrosoftExcelWorkbookPageSetupAreaType.EvenPage, .Area = MicrosoftExcelWorkbookPageSetupArea.Header, ConvertToPageSetupSection(.Section), ImageSupporter.ConvertToBytes(lGraphic.Image, System.Drawing.Imaging.ImageFormat.Png))
                 .IsAspectRatioLocked = False
                 .SourceFullName = Nothing
                 .Data = lGraphic.GetArray(System.Drawing.Imaging.ImageFormat.Png)
@@ -1996,7 +2002,7 @@ Namespace Io
       Next
 
       For Each lHyperlink As Aspose.Cells.Hyperlink In lWorksheet.Hyperlinks
-        If lWorksheet.Cells.CheckCell(lHyperlink.Area.StartRow, lHyperlink.Area.StartColumn).IsArrayFormula = False Then
+        If lWorksheet.Cells.CheckCell(lHyperlink.Area.StartRow, lHyperlink.Area.StartColumn) Is Nothing OrElse lWorksheet.Cells.CheckCell(lHyperlink.Area.StartRow, lHyperlink.Area.StartColumn).IsArrayFormula = False Then
           If RegularExpressionSupporter.Matches("^" & pPattern & "$", lHyperlink.TextToDisplay) Then
             lContent.Add(New WorkbookCellContent(New WorkbookHyperlinkReference(lWorksheet.UniqueId, lHyperlink.Area.StartRow, lHyperlink.Area.StartColumn, lHyperlink), lHyperlink.TextToDisplay))
           End If
@@ -2187,7 +2193,7 @@ Namespace Io
             lSheet.Cells.InsertRows(pReference.RowIndex + lRowIndex, 1, True)
             lSheet.Cells.CopyRow(lSheet.Cells, pReference.RowIndex, pReference.RowIndex + lRowIndex)
           Next
-          lChanges.RegisterRowChange(False, pReference.RowIndex, pReference.RowIndex + pTable.Rows.Count - 1, 0, Integer.MaxValue)
+          lChanges.RegisterRowChange(False, pReference.RowIndex + 1, pReference.RowIndex + pTable.Rows.Count - 1, 0, Integer.MaxValue)
         Case MicrosoftExcelWorkbookDataTableRowInsertionMode.CopyBodyRows
           ' CopyBodyRows expects the template to hold the header rows followed by one body row at
           ' RowIndex + header count. That body row is copied into each table row after it.
@@ -2196,7 +2202,7 @@ Namespace Io
             lSheet.Cells.InsertRows(pReference.RowIndex + lRowIndex, 1, True)
             lSheet.Cells.CopyRow(lSheet.Cells, pReference.RowIndex + pTable.GetHeaderRowCount, pReference.RowIndex + lRowIndex)
           Next
-          lChanges.RegisterRowChange(False, pReference.RowIndex, pReference.RowIndex + pTable.Rows.Count - 1 - pTable.GetHeaderRowCount, 0, Integer.MaxValue)
+          lChanges.RegisterRowChange(False, pReference.RowIndex + lTemplateIndex, pReference.RowIndex + pTable.Rows.Count - 1, 0, Integer.MaxValue)
       End Select
 
       ' The target range is built after the rows are inserted, so every table row has a real sheet
@@ -3111,14 +3117,14 @@ Namespace Io
 
         ' Both the bare form Name! and the quoted form 'Name'! are matched. The result is always
         ' written in the quoted form, which is valid for any name.
-        lPatterns = {pFromSheetName & "!", "'" & lFixedSheetName & "'!"}
+        lPatterns = {"(?<![\w.'])" & Regex.Escape(pFromSheetName & "!"), "(?<![\w.'])" & Regex.Escape("'" & lFixedSheetName & "'!")}
         lToPattern = "'" & lFixedToSheetName & "'!"
         For lIndex = 0 To lParts.Count - 1
           If lStringPartIndices.Contains(lIndex) = False Then
             For Each lFromPattern As String In lPatterns
-              If lParts(lIndex).Contains(lFromPattern) Then
+              If Regex.IsMatch(lParts(lIndex), lFromPattern) Then
                 pHasReplaced = True
-                lParts(lIndex) = lParts(lIndex).Replace(lFromPattern, lToPattern)
+                lParts(lIndex) = Regex.Replace(lParts(lIndex), lFromPattern, Function(pMatch As Match) lToPattern)
                 ' Only the first pattern found in a part is replaced. A part that holds both the
                 ' bare and the quoted form has only one of them rewritten.
                 Exit For
