@@ -330,6 +330,10 @@ Namespace Io
     End Sub
 
     Friend Sub Close()
+      If _Presentation IsNot Nothing Then
+        _Presentation.Dispose()
+        _Presentation = Nothing
+      End If
     End Sub
 
     Friend Sub SaveAs(ByVal pFilePath As String, ByVal pFileType As FileType)
@@ -479,20 +483,26 @@ Namespace Io
       Dim _Bitmap As Image = Nothing
       Dim _ImageFormat As Drawing.Imaging.ImageFormat = Nothing
 
-      _Bitmap = ConvertToImage(Presentation.Slides(pSlideNumber - 1).GetImage(CSng(pDpi / 72), CSng(pDpi / 72)))
+      Using _SlideImage As Aspose.Slides.IImage = Presentation.Slides(pSlideNumber - 1).GetImage(CSng(pDpi / 72), CSng(pDpi / 72))
+        _Bitmap = ConvertToImage(_SlideImage)
+      End Using
 
-      Select Case pFileType
-        Case FileType.BmpImage
-          _ImageFormat = Drawing.Imaging.ImageFormat.Bmp
-        Case FileType.PngImage
-          _ImageFormat = Drawing.Imaging.ImageFormat.Png
-        Case FileType.JpegImage
-          _ImageFormat = Drawing.Imaging.ImageFormat.Jpeg
-        Case Else
-          Throw New Exception("The file type " & pFileType.ToString() & " not supported when rendering a Microsoft PowerPoint Presentation slide to an image!")
-      End Select
-      ' Encoding to bytes and decoding again gives an image in the requested format.
-      _Result = ImageSupporter.ConvertToImage(ImageSupporter.ConvertToBytes(_Bitmap, _ImageFormat))
+      Try
+        Select Case pFileType
+          Case FileType.BmpImage
+            _ImageFormat = Drawing.Imaging.ImageFormat.Bmp
+          Case FileType.PngImage
+            _ImageFormat = Drawing.Imaging.ImageFormat.Png
+          Case FileType.JpegImage
+            _ImageFormat = Drawing.Imaging.ImageFormat.Jpeg
+          Case Else
+            Throw New Exception("The file type " & pFileType.ToString() & " not supported when rendering a Microsoft PowerPoint Presentation slide to an image!")
+        End Select
+        ' Encoding to bytes and decoding again gives an image in the requested format.
+        _Result = ImageSupporter.ConvertToImage(ImageSupporter.ConvertToBytes(_Bitmap, _ImageFormat))
+      Finally
+        _Bitmap.Dispose()
+      End Try
 
       Return _Result
     End Function
@@ -727,7 +737,9 @@ Namespace Io
         For Each _Shape In _Slide.Shapes
           If TypeOf _Shape Is PictureFrame Then
             _ModifiedAlternativeText = _Shape.AlternativeText
-            _Shape.AlternativeText = GdiPlusRenderer.DecodeImageData(ConvertToImage(CType(_Shape, PictureFrame).PictureFormat.Picture.Image.Image))
+            Using _Image As Image = ConvertToImage(CType(_Shape, PictureFrame).PictureFormat.Picture.Image.Image)
+              _Shape.AlternativeText = GdiPlusRenderer.DecodeImageData(_Image)
+            End Using
             If Not (_Shape.AlternativeText.StartsWith("%%") AndAlso _Shape.AlternativeText.EndsWith("%%")) Then
               _Shape.AlternativeText = _ModifiedAlternativeText
             End If
@@ -896,7 +908,7 @@ Namespace Io
       End If
       ' Only auto shapes are removed, never SmartArt. The checked condition is met only when the
       ' isolated placeholder was the frame's whole text: one paragraph with at most one portion.
-      If TypeOf pReference Is PresentationAutoShapeTextPortionReference Then
+      If Not pHasReplacementText AndAlso TypeOf pReference Is PresentationAutoShapeTextPortionReference Then
         With _TextFrame
           If .Paragraphs.Count = 1 AndAlso
              .Paragraphs.First.Portions.Count <= 1 Then
@@ -1271,7 +1283,7 @@ Namespace Io
         If _Axes.VerticalAxis IsNot Nothing AndAlso
            _Axes.VerticalAxis.CategoryAxisType = CategoryAxisType.Date Then
 
-          _CategoryAxisShowsDates = False
+          _CategoryAxisShowsDates = True
         End If
         _Axes = Nothing
 
@@ -1447,6 +1459,7 @@ Namespace Io
                 ' Each header or body template row is cloned once per additional row. Example: 5
                 ' body rows and no header rows leave the body template plus 4 clones.
                 _Table.Rows.InsertClone(_HeaderRowOffset + 1, _Table.Rows.Item(_HeaderRowOffset), True)
+                _BodyRowOffset += 1
               Next
               For _RowIndex As Integer = 1 To pTable.GetBodyRowCount() - 1
                 _Table.Rows.InsertClone(_BodyRowOffset + 1, _Table.Rows.Item(_BodyRowOffset), True)
@@ -1841,7 +1854,7 @@ Namespace Io
     Private Function ConvertToImage(ByVal pImage As Aspose.Slides.IImage) As Image
       Using _Stream As New MemoryStream()
         pImage.Save(_Stream, Aspose.Slides.ImageFormat.Png)
-        Return Image.FromStream(_Stream)
+        Return ImageSupporter.ConvertToImage(_Stream.ToArray())
       End Using
     End Function
 

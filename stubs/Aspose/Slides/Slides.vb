@@ -130,6 +130,7 @@ Namespace Aspose.Slides
   End Enum
 
   Public Interface IImage
+    Inherits IDisposable
     Sub Save(pStream As Stream, pFormat As ImageFormat)
   End Interface
 
@@ -142,6 +143,9 @@ Namespace Aspose.Slides
     End Sub
     Public Sub Save(pStream As Stream, pFormat As ImageFormat) Implements IImage.Save
       Me.Bitmap.Save(pStream, If(pFormat = ImageFormat.Jpeg, Imaging.ImageFormat.Jpeg, If(pFormat = ImageFormat.Bmp, Imaging.ImageFormat.Bmp, Imaging.ImageFormat.Png)))
+    End Sub
+    Public Sub Dispose() Implements IDisposable.Dispose
+      Me.Bitmap.Dispose()
     End Sub
   End Class
 
@@ -165,6 +169,9 @@ Namespace Aspose.Slides
       Using lIn As New MemoryStream(Me.Data), lImage As System.Drawing.Image = System.Drawing.Image.FromStream(lIn)
         lImage.Save(pStream, If(pFormat = ImageFormat.Jpeg, Imaging.ImageFormat.Jpeg, If(pFormat = ImageFormat.Bmp, Imaging.ImageFormat.Bmp, Imaging.ImageFormat.Png)))
       End Using
+    End Sub
+    ''' <summary>Holds only bytes: nothing to release.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
     End Sub
   End Class
 
