@@ -100,6 +100,7 @@ Namespace Io
       ' Create new document
       '
       _Document = New Document
+      _DocumentBuilder = New DocumentBuilder(Document)
 
       '
       ' Set page setup values
@@ -530,7 +531,9 @@ Namespace Io
             ' At load, each picture's alternative text is replaced by what
             ' GdiPlusRenderer.DecodeImageData returns for its image. FindContentInNode matches
             ' picture patterns against this text.
-            Shape.AlternativeText = GdiPlusRenderer.DecodeImageData(System.Drawing.Image.FromStream(MemoryStream))
+            Using DecodedImage As System.Drawing.Image = System.Drawing.Image.FromStream(MemoryStream)
+              Shape.AlternativeText = GdiPlusRenderer.DecodeImageData(DecodedImage)
+            End Using
           End Using
           Shape = Nothing
         End If
