@@ -135,7 +135,7 @@ Namespace Io
       Friend ReadOnly Property EndIndex As Integer = Integer.MinValue
       Friend ReadOnly Property Length As Integer
         Get
-          Return Me.EndIndex - Me.StartIndex - 1
+          Return Me.EndIndex - Me.StartIndex + 1
         End Get
       End Property
       Friend ReadOnly Property Content As String = String.Empty
