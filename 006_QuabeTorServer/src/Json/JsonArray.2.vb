@@ -166,11 +166,11 @@ Friend Class JsonArray
       If (lObject Is Nothing) OrElse (lObject.TryGetProperty(pPropertyPath, lProperty) = False) Then Continue For
 
       If (lProperty.Value Is Nothing) Then
-        lList.Add(CType(lProperty.Value, T))
+        lList.Add(CType(CObj(lProperty.Value), T))
       ElseIf (TypeOf (lProperty.Value) Is JsonValue) Then
         lList.Add(CType(lProperty.Value.AsValue.GetValue, T))
       Else
-        lList.Add(CType(lProperty.Value, T))
+        lList.Add(CType(CObj(lProperty.Value), T))
       End If
     Next
 
