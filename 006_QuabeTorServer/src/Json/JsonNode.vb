@@ -214,7 +214,8 @@ Namespace Json
       Dim lStringValue As String = String.Empty
       If Not GetType(T).IsEnum Then Throw New Exception("Type '" & GetType(T).Name & "' is not an enum type.")
       ' Matching is by member name, ignoring case, so numeric text never matches. A missing path
-      ' reads as an empty string, which matches no member and throws like any unknown name.
+      ' returns the supplied default.
+      If GetValue(pPath) Is Nothing Then Return pDefaultValue
       lStringValue = GetString(pPath)
       For Each lValue In [Enum].GetValues(GetType(T))
         If [Enum].GetName(GetType(T), lValue).ToLower = lStringValue.ToLower Then Return CType(lValue, T)
