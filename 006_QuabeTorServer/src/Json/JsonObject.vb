@@ -159,7 +159,7 @@ Namespace Json
       Dim lExistingProperty As JsonProperty = Nothing
       ' A repeated name, such as a duplicate key in parsed text, replaces the earlier value
       ' instead of adding an entry.
-      If Not TryGetProperty(pProperty.Name, lExistingProperty) Then
+      If Not PropertiesByName.TryGetValue(pProperty.Name, lExistingProperty) Then
         ' A new wrapper is stored, but object and array values remain the same instances.
         PropertiesByName.Add(pProperty.Name, New JsonProperty(pProperty.Name, pProperty.Value))
       Else
