@@ -146,11 +146,15 @@ Namespace Json
         If lPreviousCharWasBackslash Then
           ' Recover escaped character
           lPreviousCharWasBackslash = False
-          ' Only t, n, r and u are decoded. Any other escaped character is kept as is, so \" gives
+          ' Only t, n, r, b, f and u are decoded. Any other escaped character is kept as is, so \" gives
           ' a quote and \\ a backslash.
           Select Case lChar
             Case "t"c
               lLiteralBuilder.Append(vbTab)
+            Case "b"c
+              lLiteralBuilder.Append(vbBack)
+            Case "f"c
+              lLiteralBuilder.Append(vbFormFeed)
             Case "n"c
               lLiteralBuilder.Append(vbLf)
             Case "r"c
