@@ -35,8 +35,9 @@ Namespace Json
     Friend Shared Function GetStringLiteral(ByVal pValue As String) As String
       Dim lResult As New System.Text.StringBuilder
       lResult.Append(""""c)
-      ' Escapes only the quote, backslash, CR, LF and tab, each of which JsonParser reads back to
-      ' the same character. Example: a"b becomes "a\"b". A Nothing argument throws when
+      ' Escapes the quote, backslash, CR, LF and tab, each of which JsonParser reads back to
+      ' the same character, and writes other control characters as \u escapes.
+      ' Example: a"b becomes "a\"b". A Nothing argument throws when
       ' enumerated.
       For Each lChar As Char In pValue
         Select Case lChar
@@ -50,6 +51,8 @@ Namespace Json
             lResult.Append("\n")
           Case ChrW(9)
             lResult.Append("\t")
+          Case ChrW(0) To ChrW(31)
+            lResult.Append("\u" & AscW(lChar).ToString("x4"))
           Case Else
             lResult.Append(lChar)
         End Select
