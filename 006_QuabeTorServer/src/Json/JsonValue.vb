@@ -47,6 +47,8 @@ Namespace Json
                 Return New JsonValue(DirectCast(pValue, JsonValue).Value)
             ElseIf TypeOf pValue Is Double AndAlso Double.IsNaN(pValue) Then
                 Return FromValue("NaN")
+            ElseIf TypeOf pValue Is Double AndAlso Double.IsInfinity(pValue) Then
+                Return FromValue(DirectCast(pValue, Double).ToString(Globalization.CultureInfo.InvariantCulture))
             Else
                 Select Case pValue.GetType
                     Case GetType(Boolean)
@@ -54,7 +56,7 @@ Namespace Json
                     Case GetType(Byte), GetType(Int16), GetType(Int32), GetType(Int64)
                         Return New JsonValue(System.Convert.ToDecimal(pValue))
                     Case GetType(Single)
-                        Return New JsonValue(System.Convert.ToDouble(pValue))
+                        Return FromValue(System.Convert.ToDouble(pValue))
                     Case GetType(Double)
                         Return New JsonValue(DirectCast(pValue, Double))
                     Case GetType(Decimal)
@@ -82,7 +84,7 @@ Namespace Json
                     ' culture is, e.g. 1.5 is written as "1.5", never "1,5".
                     pJson.Append(DirectCast(Value, Double).ToString("G25", Globalization.CultureInfo.InvariantCulture))
                 Case GetType(Decimal)
-                    pJson.Append(DirectCast(Value, Decimal).ToString("G25", Globalization.CultureInfo.InvariantCulture))
+                    pJson.Append(DirectCast(Value, Decimal).ToString("G29", Globalization.CultureInfo.InvariantCulture))
                 Case GetType(String)
                     pJson.Append(JsonSupporter.GetStringLiteral(DirectCast(Value, String)))
                 Case Else
