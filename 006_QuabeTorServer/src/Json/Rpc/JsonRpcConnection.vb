@@ -247,7 +247,11 @@ Namespace Json.Rpc
         Friend Overrides Sub OnDispose()
             Dispose()
 
-            Client.CloseAsync(WebSocketCloseStatus.NormalClosure, String.Empty, CancellationToken.None).Await()
+            Try
+                Client.CloseAsync(WebSocketCloseStatus.NormalClosure, String.Empty, CancellationToken.None).Await()
+            Finally
+                Client.Dispose()
+            End Try
         End Sub
 
 #End Region
