@@ -49,12 +49,11 @@ Namespace Json.Rpc
         Protected Shared Function CreateId() As Integer
             Using IdCreationLock.CreateLock()
                 ' The first id returned is 1.
-                Dim lReturn As Integer = LastCreatedId + 1
                 If LastCreatedId = Integer.MaxValue Then
                     LastCreatedId = 0
-                Else
-                    LastCreatedId += 1
                 End If
+                LastCreatedId += 1
+                Dim lReturn As Integer = LastCreatedId
                 Return lReturn
             End Using
         End Function
