@@ -282,6 +282,9 @@ Namespace Localization
           ElseIf aSpecificationType = GetType(Persistency.Entities.CreateReportDocumentFromDatasourceObjectSpecification) Then
             Return New LocalizableString("[@Core.Phrase.Execution.Name.ReportDocumentRequest.FromDatasourceObject@]", aCreateReportDocumentRequest.Specification.CastAs(Of Persistency.Entities.CreateReportDocumentFromDatasourceObjectSpecification).DatasourceObject.Datasource.Name, aCreateReportDocumentRequest.Specification.CastAs(Of Persistency.Entities.CreateReportDocumentFromDatasourceObjectSpecification).DatasourceObject.GetDatasourceObjectTitle())
           End If
+        ElseIf aRequestType = GetType(Persistency.Entities.CreateReportDocumentsRequest) Then
+          Dim aCreateReportDocumentsRequest As Persistency.Entities.CreateReportDocumentsRequest = aRequestedTaskExecution.Request.CastAs(Of Persistency.Entities.CreateReportDocumentsRequest)()
+          Return New LocalizableString("[@Core.Phrase.Execution.Name.ReportDocumentRequest.FromReport@]", aCreateReportDocumentsRequest.Specification.Report.Name)
         ElseIf aRequestType = GetType(Persistency.Entities.ExecuteTaskRequest) Then
           Return aRequestedTaskExecution.Request.CastAs(Of Persistency.Entities.ExecuteTaskRequest)().Task.Name
         End If
