@@ -197,7 +197,7 @@ Friend Class AbstractEntity
             If propertyValue Is Nothing Then
                pEntity.SetProperty(entityPropertyItem.Name, propertyValue)
             ElseIf entityPropertyItem.Type.IsEnum Then
-               pEntity.SetProperty(entityPropertyItem.Name, Convert.ChangeType(GetPropertyValue(entityPropertyItem.Name), entityPropertyItem.Type.GetEnumUnderlyingType()))
+               pEntity.SetProperty(entityPropertyItem.Name, [Enum].ToObject(entityPropertyItem.Type, propertyValue))
             ElseIf entityPropertyItem.Type.IsArray AndAlso entityPropertyItem.Type.GetElementType().IsEnum() Then
                ' The reverse of FromEntity: the integral array is converted to an array of the
                ' enum element type.
@@ -358,6 +358,7 @@ Friend Class AbstractEntity
             Next
 
             .Append("</td>")
+            .Append("</tr>")
          Next
 
          .AppendLine("</table>")
