@@ -24,12 +24,16 @@ Namespace Persistency.Abstraction
       End Sub
 
       Friend Sub CacheEntity(pEntity As AbstractRootEntity)
+        Dim lCachedEntity As AbstractRootEntity = ReadEntity(pEntity.Id)
+        If lCachedEntity IsNot Nothing Then
+          Me.Entities.Remove(lCachedEntity)
+        End If
         Me.Entities.Add(pEntity)
       End Sub
 
       ''' <summary>
-      ''' The lookup is a linear scan over a list that is not keyed. Repeated loads append the same
-      ''' id again, and the first, earliest instance with that id is returned.
+      ''' The lookup is a linear scan over a list that is not keyed. Repeated loads replace the
+      ''' instance cached for that id, so the latest instance with that id is returned.
       ''' </summary>
       Friend Function ReadEntity(pId As Guid) As AbstractRootEntity
         For Each currentEntity In Me.Entities
@@ -200,6 +204,7 @@ Namespace Persistency.Abstraction
           lEntity = ReadEntityFromCacheOrDatabase(pEntity.EntityTypeName, pEntity.Id)
 
           If lEntity Is Nothing Then
+            CommitTransaction()
             Return
           End If
 
@@ -640,6 +645,9 @@ Namespace Persistency.Abstraction
       ' entities are changed in memory here and written back at the end, so their bytes match the
       ' renamed rows.
       For Each currentEntity In lReferencingRootEntities
+        If currentEntity.EntityTypeName = pFromTypeName Then
+          currentEntity.EntityTypeName = pToTypeName
+        End If
         For Each currentReference In currentEntity.GetReferences()
           If currentReference.ReferencedEntity.EntityTypeName = pFromTypeName Then
             currentReference.ReferencedEntity.EntityTypeName = pToTypeName
