@@ -183,11 +183,12 @@ Namespace Persistency.Caching
       If Not IsInTransaction Then Throw New Exception("Entities cannot be uncached from the memory cache without the context of a transaction.")
 
       Call EntitiesById.TryGetValue(pEntity.Id, lEntity)
+      If lEntity Is Nothing Then Call TransactionEntitiesById.TryGetValue(pEntity.Id, lEntity)
 
       Call UncacheEntity(pEntity, TransactionEntities, TransactionEntitiesById)
 
-      ' The removal is journalled only when the committed copy holds the entity; the working copy
-      ' is changed either way.
+      ' The removal is journalled when either the committed copy or the working copy holds the
+      ' entity; the working copy is changed either way.
       If lEntity IsNot Nothing Then Call TransactionJournal.Add(New UncacheJournalEntry(lEntity.GetClone))
     End Sub
     Private Sub UncacheEntity(ByVal pEntity As RootEntity, ByVal pTargetList As EntityList(Of RootEntity), ByVal pTargetDictionary As Dictionary(Of Guid, RootEntity))
