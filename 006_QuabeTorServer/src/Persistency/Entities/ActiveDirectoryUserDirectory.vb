@@ -47,6 +47,7 @@ Namespace Persistency.Entities
       mCredentials = RuntimeContext.Credentials
       If Me.UseCredentials Then mCredentials = Me.Credentials
 
+      Try
       Select Case Me.Type
         Case ActiveDirectoryType.Machine
           ' A machine context reads local groups. Host, Port, Container and the credentials are
@@ -69,6 +70,7 @@ Namespace Persistency.Entities
           ' After any other failure, the connection is retried once with Negotiate and SSL. A
           ' failure on the retry propagates to the caller.
           If mException IsNot Nothing Then
+            If mContext IsNot Nothing Then mContext.Dispose()
             mContext = New PrincipalContext(ContextType.Domain, Me.Host & ":" & Me.Port.ToString(), Me.Container, ContextOptions.Negotiate Or ContextOptions.SecureSocketLayer, mCredentials.Username, mCredentials.Password.PlainText)
             mSearcher = New PrincipalSearcher(New GroupPrincipal(mContext))
           End If
@@ -122,8 +124,10 @@ Namespace Persistency.Entities
         End If
       Next
 
-      mSearcher.Dispose()
-      mContext.Dispose()
+      Finally
+        If mSearcher IsNot Nothing Then mSearcher.Dispose()
+        If mContext IsNot Nothing Then mContext.Dispose()
+      End Try
 
       Return mContent
     End Function
