@@ -4,6 +4,8 @@ Namespace Ui
 Friend Class ManageGlobalVariablesForm
     Inherits BaseForm
 
+    Private _itemsFont As Font
+
 #Region "Initialize"
 
     Friend Sub New()
@@ -75,7 +77,12 @@ Friend Class ManageGlobalVariablesForm
             ' 631 at scale 1, the buttons start at 593, the list is 573 wide and ends at 583.
             .Width = Me.CreateBtn.Left - Me.DpiContext.Scale(20)
             .Height = Me.ClientRectangle.Height - Me.DpiContext.Scale(20)
-            .Font = Me.DpiContext.Scale(New Font("Segoe UI", 10, FontStyle.Regular))
+            Dim previousFont As Font = Me._itemsFont
+            Using baseFont As New Font("Segoe UI", 10, FontStyle.Regular)
+                Me._itemsFont = Me.DpiContext.Scale(baseFont)
+            End Using
+            .Font = Me._itemsFont
+            If previousFont IsNot Nothing Then previousFont.Dispose()
         End With
         Me.ItemsLvw_NameClm.Width = Me.DpiContext.Scale(250)
         Me.ItemsLvw_ValueClm.Width = Me.DpiContext.Scale(275)
@@ -120,10 +127,11 @@ Friend Class ManageGlobalVariablesForm
 
     Private Sub CreateBtn_Click(sender As Object, e As EventArgs) Handles CreateBtn.Click
 
-        Dim lo_GlobalVariableForm As New GlobalVariableForm()
-        If (lo_GlobalVariableForm.ShowDialog() = DialogResult.OK) Then
-            Me.ReloadItems()
-        End If
+        Using lo_GlobalVariableForm As New GlobalVariableForm()
+            If (lo_GlobalVariableForm.ShowDialog() = DialogResult.OK) Then
+                Me.ReloadItems()
+            End If
+        End Using
 
     End Sub
 
@@ -131,10 +139,11 @@ Friend Class ManageGlobalVariablesForm
 
         If (Me.ItemsLvw.SelectedItems.Count = 0) Then Exit Sub
 
-        Dim lo_GlobalVariableForm As New GlobalVariableForm()
-        If (lo_GlobalVariableForm.ShowDialog(Me.ItemsLvw.SelectedItems(0).Tag) = DialogResult.OK) Then
-            Me.ReloadItems()
-        End If
+        Using lo_GlobalVariableForm As New GlobalVariableForm()
+            If (lo_GlobalVariableForm.ShowDialog(Me.ItemsLvw.SelectedItems(0).Tag) = DialogResult.OK) Then
+                Me.ReloadItems()
+            End If
+        End Using
 
     End Sub
 
