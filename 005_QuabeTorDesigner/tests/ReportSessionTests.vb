@@ -192,6 +192,18 @@ Public Class ReportSessionTests
     End Sub
 
     <Fact>
+    Public Sub FocusingAnElementOfACollapsedGroupInACollapsedFolder_ExpandsBothAndSelectsIt()
+        Dim lInner As TreeNode = Me.NodeOf(Me.Element("Inner"))
+        Me.Tree.GetParentNode(lInner).Expanded = False
+        Me.Explorer.ReportTreeViewElementsFolderNode.Expanded = False
+
+        Me.Explorer.FocusReportTreeViewNode(Me.Element("Inner"))
+
+        Assert.Contains(lInner, Me.Tree.GetAllVisibleNodes())
+        Assert.Same(lInner, Me.Tree.SelectedNode)
+    End Sub
+
+    <Fact>
     Public Sub NewExpressionElement_IsSelectedWithItsPropertyGrid()
         Me.Explorer.MainTab_ReportTpg_ElementsCmn_NewExpressionElementItm.PerformClick()
 
