@@ -2,6 +2,8 @@ Imports System.Text.RegularExpressions
 Imports QuabeTor.Designer.Localization
 Imports QuabeTor.Designer.Platform.Windows
 Imports QuabeTor.Designer.Ui
+Imports QuabeTor.Designer.Web
+Imports System.Drawing
 
 Public Class SupportTests
 
@@ -26,6 +28,17 @@ Public Class SupportTests
         Assert.True(lData.Substring(lOffset("StartHTML")).StartsWith("<html>"))
         Assert.Equal(lData.Length, lOffset("EndHTML"))
         Assert.Equal("<b>Total</b>", lData.Substring(lOffset("StartFragment"), lOffset("EndFragment") - lOffset("StartFragment")))
+    End Sub
+
+    <Fact>
+    Public Sub HtmlImageSources_BecomePngDataOfTheSameImageWhenTheirBase64HoldsAPlus()
+        Dim lChanges As Boolean = False
+        Dim lHtml As String = HtmlSupporter.ConvertImageSourcesToBase64ImageSources("<p><img src=""data:image/bmp;base64,Qk06AAAAAAAAADYAAAAoAAAAAQAAAAEAAAABABgAAAAAAAQAAAATCwAAEwsAAAAAAAAAAAAA+/AAAA==""></p>", lChanges)
+
+        Assert.True(lChanges)
+        Using lImage As Bitmap = DirectCast(HtmlSupporter.ConvertFromBase64ImageSource(Regex.Match(lHtml, "src=""(data:image/png;base64,[^""]+)""").Groups(1).Value), Bitmap)
+            Assert.Equal(Color.FromArgb(0, &HF0, &HFB).ToArgb(), lImage.GetPixel(0, 0).ToArgb())
+        End Using
     End Sub
 
     <Fact>
