@@ -156,7 +156,7 @@ Namespace Persistency.Entities
             lImage = Drawing.Image.FromFile(lSourceUri.LocalPath)
           Case "ftp", "http", "https"
             Using lMemoryStream As New MemoryStream(NetworkSupporter.Download(lSourceUri.ToString))
-              lImage = Drawing.Image.FromStream(lMemoryStream)
+              lImage = ImageSupporter.ConvertToImage(lMemoryStream)
             End Using
           Case Else
             Throw New Exception($"The URI scheme '{lSourceUri.Scheme}' is not supported for loading images.")
@@ -191,7 +191,7 @@ Namespace Persistency.Entities
           ' region.
           Using lTransferUtility = New TransferUtility(Me.AwsS3BucketConnection.AccessKeyId, Me.AwsS3BucketConnection.SecretAccessKey.PlainText, lRegionEndpoint)
             Using lStream = lTransferUtility.OpenStream(Me.AwsS3BucketConnection.BucketName, Me.AwsS3RemotePath.EvaluateScalar(Of String))
-              lImage = Drawing.Image.FromStream(lStream)
+              lImage = ImageSupporter.ConvertToImage(lStream)
             End Using
           End Using
         Else
@@ -200,7 +200,7 @@ Namespace Persistency.Entities
           Using lAmazonS3Client = New AmazonS3Client(Me.AwsS3BucketConnection.AccessKeyId, Me.AwsS3BucketConnection.SecretAccessKey.PlainText, lS3Config)
             Using lTransferUtility = New TransferUtility(lAmazonS3Client)
               Using lStream = lTransferUtility.OpenStream(Me.AwsS3BucketConnection.BucketName, Me.AwsS3RemotePath.EvaluateScalar(Of String))
-                lImage = Drawing.Image.FromStream(lStream)
+                lImage = ImageSupporter.ConvertToImage(lStream)
               End Using
             End Using
           End Using
