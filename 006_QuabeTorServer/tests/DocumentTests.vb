@@ -122,6 +122,15 @@ Public Class DocumentTests
     AssertText("Total 42", Create(lReport, lFileType))
   End Sub
 
+  ''' <summary>A value with the characters of markup stands in the HTML document as the text it is.</summary>
+  <Fact>
+  Public Sub HtmlReportWritesAValueAsText()
+    Dim lReport As New HtmlReport With {.Name = "Html", .PageSize = A4}
+    lReport.Templates.Add(DocumentsFixture.Template("<html><body><p>%%Dish%%</p></body></html>"))
+    lReport.Elements.Add(New ExpressionReportElement With {.Code = "Dish", .Content = Expression.FromCode("""Fish & Chips <fresh>"""), .ExclusionSettings = New HtmlReportVisualizationReportElementExclusionSettings})
+    Assert.Contains("Fish &amp; Chips &lt;fresh&gt;", Encoding.UTF8.GetString(Create(lReport, FileType.HtmlDocument).Content))
+  End Sub
+
   <Theory>
   <InlineData(CByte(FileType.MicrosoftWordDocument))>
   <InlineData(CByte(FileType.AdobePdfDocument))>
