@@ -72,6 +72,16 @@ Public Class RulesTests
     End Using
   End Sub
 
+  ''' <summary>In a presentation the placeholder that is a shape's whole text gives way to the replacement text, and the shape stays.</summary>
+  <Fact>
+  Public Sub APresentationElementWithoutContentGivesItsReplacementText()
+    Dim lReport As New MicrosoftPowerPointReport With {.Name = "Empty"}
+    lReport.Templates.Add(New ReportTemplate With {.Name = "Template", .Content = DocumentLooks.PowerPointTemplate("%%Total%%")})
+    lReport.Elements.Add(New ExpressionReportElement With {.Code = "Total", .Content = Expression.FromCode("Nothing"), .ExclusionSettings = New MicrosoftPowerPointReportVisualizationReportElementExclusionSettings With {.ReplacementText = Expression.FromConstant("No sales")}})
+    Dim lDocument = DocumentsFixture.Run(DocumentsFixture.CreateDocument("Document", lReport, FileType.MicrosoftPowerPointPresentation)).GetReportDocument("Document")
+    Assert.Contains("No sales", DocumentLooks.Text(lDocument))
+  End Sub
+
   <Fact>
   Public Sub ACycleSplitsTheReportByTheValuesOfAField()
     Dim lFolder = Path.Combine(Path.GetTempPath(), "quabetor-cycle-" & Guid.NewGuid().ToString("N"))
