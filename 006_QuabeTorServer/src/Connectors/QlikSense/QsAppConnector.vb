@@ -591,6 +591,7 @@ Namespace Connectors.QlikSense
       ' Retrieve default themes
       lHttpClient = New HttpClient()
       lHttpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", lQlikSenseSaasAppDatasource.ApiKey)
+      Try
 
       lHttpResponseMessage = lHttpClient.GetAsync("https://cdn.qlikcloud.com/sense-client/7.853.0/assets/external/sense-themes-default/default-themes.json").Result
       lHttpStringContentTask = lHttpResponseMessage.Content.ReadAsStringAsync()
@@ -601,9 +602,6 @@ Namespace Connectors.QlikSense
       Next
 
       If (lDefaultThemes.ContainsKey(pThemeId) = True) Then
-        lHttpClient = New HttpClient()
-        lHttpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", lQlikSenseSaasAppDatasource.ApiKey)
-
         lHttpResponseMessage = lHttpClient.GetAsync("https://cdn.qlikcloud.com/sense-client/7.853.0/assets/external/sense-themes-default/" & pThemeId & "/theme.json").Result
         lHttpStringContentTask = lHttpResponseMessage.Content.ReadAsStringAsync()
         lHttpStringContentTask.Wait()
@@ -620,9 +618,6 @@ Namespace Connectors.QlikSense
 
       lThemesUrl = lThemesUrl & "api/v1/themes"
 
-      lHttpClient = New HttpClient()
-      lHttpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", lQlikSenseSaasAppDatasource.ApiKey)
-
       lHttpResponseMessage = lHttpClient.GetAsync(lThemesUrl).Result
       lHttpStringContentTask = lHttpResponseMessage.Content.ReadAsStringAsync()
       lHttpStringContentTask.Wait()
@@ -636,13 +631,13 @@ Namespace Connectors.QlikSense
         Return String.Empty
       End If
 
-      lHttpClient = New HttpClient()
-      lHttpClient.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", lQlikSenseSaasAppDatasource.ApiKey)
-
       lHttpResponseMessage = lHttpClient.GetAsync(lThemesUrl & "/" & lCoreThemes.Item(pThemeId) & "/file/theme.json").Result
       lHttpStringContentTask = lHttpResponseMessage.Content.ReadAsStringAsync()
       lHttpStringContentTask.Wait()
       Return lHttpStringContentTask.Result
+      Finally
+        lHttpClient.Dispose()
+      End Try
     End Function
 
     Private Function ReadServerThemeContent(pThemeId As String) As String
@@ -684,14 +679,15 @@ Namespace Connectors.QlikSense
     ''' Reads the theme from the fixed local address of the desktop app.
     ''' </summary>
     Private Function ReadDesktopThemeContent(pThemeId As String) As String
-      Dim lHttpClient As New HttpClient()
       Dim lHttpResponseMessage As HttpResponseMessage = Nothing
       Dim lHttpStringContentTask As Task(Of String) = Nothing
 
-      lHttpResponseMessage = lHttpClient.GetAsync("http://127.0.0.1:4848/resources/assets/external/sense-themes-default/" & pThemeId & "/theme.json").Result
-      lHttpStringContentTask = lHttpResponseMessage.Content.ReadAsStringAsync()
-      lHttpStringContentTask.Wait()
-      Return lHttpStringContentTask.Result
+      Using lHttpClient As New HttpClient()
+        lHttpResponseMessage = lHttpClient.GetAsync("http://127.0.0.1:4848/resources/assets/external/sense-themes-default/" & pThemeId & "/theme.json").Result
+        lHttpStringContentTask = lHttpResponseMessage.Content.ReadAsStringAsync()
+        lHttpStringContentTask.Wait()
+        Return lHttpStringContentTask.Result
+      End Using
     End Function
 
 #End Region
@@ -814,6 +810,7 @@ Namespace Connectors.QlikSense
       Dim lGraphic As Graphic = Nothing
       Dim lQlikSenseGraphicExtractor As QlikSenseGraphicExtractor = Nothing
       Dim lPreviousShowTiteState As Boolean = False
+      Dim lTitleSwitched As Boolean = False
       Dim lDatasourceObject As DatasourceObject = Nothing
       Dim lNamedValueCollection As New NamedValueCollection()
       Dim lExtractorTypeInformation As ExtractorTypeInformation = Nothing
@@ -849,6 +846,7 @@ Namespace Connectors.QlikSense
             If (lDatasourceObject.ContainerType <> DatasourceObject.DatasourceObjectContainerType.Sheet) Then
               lPreviousShowTiteState = lQsVisualization.ShowTitle
               lQsVisualization.ShowTitle = (pTitleExtractionMode = DatasourceObjectGraphicExtractor.DatasourceObjectTitleExtractionMode.Show)
+              lTitleSwitched = True
             End If
           End If
         End If
@@ -899,16 +897,12 @@ Namespace Connectors.QlikSense
 
 #End Region
 
-        If (lDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeature.DatasourceObjectTypeFeatureType.HasHideableTitle) = True) Then
-          If (lDatasourceObject.ContainerType <> DatasourceObject.DatasourceObjectContainerType.Sheet) Then
-            lQsVisualization.ShowTitle = lPreviousShowTiteState
-          End If
-        End If
-
         Return lGraphic
 #Region "Temporary code to Remove Field Locks - Look for 'WJFSYDIWDFGH528364TGU' to find code fragments"
 
       Finally
+        ' Only a title that was switched above is put back, also when the extraction failed.
+        If lTitleSwitched Then lQsVisualization.ShowTitle = lPreviousShowTiteState
         Me.FieldLockManager.RestoreTemporarilyRemovedFieldLocks()
       End Try
 
