@@ -57,7 +57,8 @@ Namespace Connectors.QlikSense.Model
     End Function
 
     ''' <summary>
-    ''' Splits each page into horizontal strips of at most 10000 cells, keeping Left and Width.
+    ''' Splits each page into horizontal strips of at most 10000 cells, or of one row where a row
+    ''' holds more, keeping Left and Width.
     ''' Example: Width 3 and Height 7000 give a strip height of floor(10000/3) = 3333. That yields
     ''' strips of 3333, 3333 and 334 rows at Top, Top+3333 and Top+6666.
     ''' </summary>
@@ -73,7 +74,7 @@ Namespace Connectors.QlikSense.Model
         lRequestedHeight = 0
         lHandledHeight = 0
         lRemainingHeight = lPage.Height
-        lMaximumHeight = Convert.ToInt32(Math.Floor(10000 / lPage.Width))
+        lMaximumHeight = Math.Max(1, Convert.ToInt32(Math.Floor(10000 / lPage.Width)))
         Do
           If lRemainingHeight = 0 Then Exit Do
           lRequestedHeight = Math.Min(lMaximumHeight, lRemainingHeight)
