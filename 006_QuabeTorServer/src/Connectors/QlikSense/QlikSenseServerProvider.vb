@@ -48,9 +48,9 @@ Namespace Connectors.QlikSense
 
           LogWriter.WriteDebug($"Trying to re-use existing session for Qlik Sense Server '{pHost}/{pVirtualProxyPath}' as user '{pCredentials.Username}'.")
 
-          ' The cookie is split at "=" into name and value, e.g. "Name=abc123" gives name "Name"
-          ' and value "abc123".
-          Location.AsExistingSessionViaProxy(Cookie.Split("="c).Last, Cookie.Split("="c).First)
+          ' The cookie is split at the first "=" into name and value, e.g. "Name=abc123" gives
+          ' name "Name" and value "abc123".
+          Location.AsExistingSessionViaProxy(Cookie.Split({"="c}, 2).Last, Cookie.Split({"="c}, 2).First)
 
           ' The cached session may have expired on the server. In that case log in again rather
           ' than fail.
@@ -177,8 +177,8 @@ Namespace Connectors.QlikSense
       WebBrowser.SetCookie(
         New WebBrowserCookie(
           Location.ServerUri.Scheme & Uri.SchemeDelimiter & Location.ServerUri.Host,
-          Location.SessionCookie.Split("="c).First,
-          Location.SessionCookie.Split("="c).Last
+          Location.SessionCookie.Split({"="c}, 2).First,
+          Location.SessionCookie.Split({"="c}, 2).Last
         )
       )
 
