@@ -220,6 +220,19 @@ Public Class ConnectorTests
   End Sub
 
   <Fact>
+  Public Sub QlikViewSaveIntoAMissingFolderLeavesTheDocumentSavable()
+    Dim lDatasource = Persisted(New QlikViewLocalDocumentDatasource With {.QvwPath = "C:" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sample.qvw").Replace("/", "\")})
+    Dim lCopyPath = Path.Combine(Path.GetTempPath(), "quabetor-" & Guid.NewGuid().ToString("N") & ".qvw")
+    Using lConnector = lDatasource.CreateConnector(Nothing)
+      Assert.ThrowsAny(Of IOException)(Sub() lConnector.SaveToFile(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "Copy.qvw")))
+      ' The failed save has put the field locks and the dummy sheet back.
+      lConnector.SaveToFile(lCopyPath)
+    End Using
+    Assert.True(File.Exists(lCopyPath))
+    File.Delete(lCopyPath)
+  End Sub
+
+  <Fact>
   Public Sub PowerBiIsRefusedWithoutTheProvidersLicenceKey()
     Dim lDatasource = Persisted(New PowerBiDatasource With {
       .AuthenticationType = PowerBiDatasource.PowerBiAuthenticationType.AzureServicePrincipal, .TenantId = "tenant", .ClientId = "client",
