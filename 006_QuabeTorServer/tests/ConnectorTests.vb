@@ -121,6 +121,32 @@ Public Class ConnectorTests
     End Using
   End Sub
 
+  <Fact>
+  Public Sub QlikSenseTransposedTableComesFromTheEngine()
+    ' Its measure carries none of the extension's own options (myOptions), such as the indent level.
+    Dim lApp = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")))
+    CType(lApp.SelectToken("objects[0].cells"), Newtonsoft.Json.Linq.JArray).Add(Newtonsoft.Json.Linq.JObject.Parse("{""name"": ""tt-sales"", ""type"": ""TransposedTable"", ""col"": 12, ""row"": 6, ""colspan"": 12, ""rowspan"": 6}"))
+    CType(lApp("objects"), Newtonsoft.Json.Linq.JArray).Add(Newtonsoft.Json.Linq.JObject.Parse("{""qInfo"": {""qId"": ""tt-sales"", ""qType"": ""TransposedTable""}, ""visualization"": ""TransposedTable"", ""qHyperCubeDef"": {""qMode"": ""S"", ""qDimensions"": [{""qDef"": {""qFieldDefs"": [""Region""], ""qFieldLabels"": [""Region""]}}], ""qMeasures"": [{""qDef"": {""qDef"": ""Sum(Quantity)"", ""qLabel"": ""Quantity""}}], ""qInitialDataFetch"": [{""qTop"": 0, ""qLeft"": 0, ""qWidth"": 2, ""qHeight"": 50}]}}"))
+    Dim lAppPath = Path.Combine(Path.GetTempPath(), "quabetor-" & Guid.NewGuid().ToString("N") & ".json")
+    File.WriteAllText(lAppPath, lApp.ToString())
+    Try
+      Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {lAppPath})
+        lEngine.Start()
+        Dim lDatasource = Persisted(New QlikSenseDesktopAppDatasource With {.AppId = "Sales.qvf"})
+        Using lConnector = lDatasource.CreateConnector(Nothing)
+          QuabeTor.Server.Execution.TaskExecutionContext.Current = New QuabeTor.Server.Execution.TaskExecutionContext(New Task With {.Workspace = lDatasource.Workspace}, {})
+          Try
+            Assert.Equal(",North,South,West|Quantity,33,47,10", CellTexts(lConnector.ExtractDataTable("tt-sales")))
+          Finally
+            QuabeTor.Server.Execution.TaskExecutionContext.Current = Nothing
+          End Try
+        End Using
+      End Using
+    Finally
+      File.Delete(lAppPath)
+    End Try
+  End Sub
+
   ''' <summary>The rows of "tbl-sales" in a CSV report of a task that first filters Region to North and West, then runs the actions of pThen.</summary>
   Private Shared Function QlikSenseReportRowsAfterARegionFilter(pInvert As Boolean, Optional pThen As Func(Of Datasource, Action()) = Nothing) As String
     Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")})
