@@ -72,6 +72,15 @@ Public Class ConnectorTests
   End Sub
 
   <Fact>
+  Public Sub MySqlMatchFilterWithSeveralPatternsKeepsTheRowsOfEach()
+    ExecuteMySql("DROP TABLE IF EXISTS people; CREATE TABLE people (name VARCHAR(20), city VARCHAR(20)); INSERT INTO people VALUES ('Ann','Bern'),('Bob','Chur'),('Cid','Bern')")
+    Using lConnector = Persisted(MySqlDatasource("127.0.0.1", "quabetor")).CreateConnector(Nothing)
+      lConnector.FilterField("people.name", New QuabeTor.Server.Collections.ObjectList From {"A%", "C%"}, True, False)
+      Assert.Equal("name,city|Ann,Bern|Cid,Bern", CellTexts(lConnector.ExtractDataTable("people")))
+    End Using
+  End Sub
+
+  <Fact>
   Public Sub OdbcTableAndFieldValuesComeFromTheDatabase()
     Dim lDatabasePath = Path.Combine(Path.GetTempPath(), "quabetor-odbc-" & Guid.NewGuid().ToString("N") & ".db")
     Try
