@@ -26,6 +26,11 @@ Public Class ExpressionCompilerTests
   End Sub
 
   <Fact>
+  Public Sub ValidatingAnExpressionDoesNotRunIt()
+    ExpressionCompiler.ValidateSyntax(Expression.FromCode("Pct(CDbl([CycleValue].[Rate]))"), Nothing, GlobalModules)
+  End Sub
+
+  <Fact>
   Public Sub AnInvalidExpressionGivesTheCompilersMessageAtItsLineInTheListing()
     Dim lException = Assert.Throws(Of ExpressionCompilerException)(Sub() ExpressionCompiler.ValidateSyntax(Expression.FromCode("1 = "), Nothing, GlobalModules))
 
