@@ -114,6 +114,17 @@ Public Class RepositoryRulesTests
   End Sub
 
   <Fact>
+  Public Sub AnEntityPatchedFromItsClientCopyKeepsItsSecretAndTakesANewOne()
+    Dim lUser As New User With {.Name = "Ann", .HasCustomCredentials = True, .CustomUsername = "ann", .CustomPassword = QuabeTor.Server.Data.EncryptedString.FromPlainText("first")}
+    Dim lStructure = DirectCast(QuabeTor.Server.Interop.InteropConverter.ConvertToInteropStructure(lUser), QuabeTor.Interop.UserStructure)
+    QuabeTor.Server.Interop.InteropConverter.PatchEntityFromInteropStructure(lStructure, lUser)
+    Assert.Equal("first", lUser.CustomPassword.PlainText)
+    lStructure.CustomPassword = "second"
+    QuabeTor.Server.Interop.InteropConverter.PatchEntityFromInteropStructure(lStructure, lUser)
+    Assert.Equal("second", lUser.CustomPassword.PlainText)
+  End Sub
+
+  <Fact>
   Public Sub NoActivationCodeGivesALicence()
     Assert.Null(QuabeTor.Server.Licensing.License.FromActivationCode("AAAA-BBBB-CCCC-DDDD"))
     Assert.Null(QuabeTor.Server.Licensing.License.FromActivationCode(String.Empty))
