@@ -91,6 +91,10 @@ Friend Class BrowseCultureForm
 
         Using grdLock = Data.DataContext.CreateLock()
             ' Every filter change rebuilds the list, which drops the current selection.
+            ' Each item has a font of its own, released with it.
+            For Each objOldItem As ListViewItem In Me.ItemsLvw.Items
+                objOldItem.Font.Dispose()
+            Next
             Me.ItemsLvw.Items.Clear()
 
             For Each qCulture In From objCulture In Globalization.CultureInfo.GetCultures(Globalization.CultureTypes.AllCultures) Order By objCulture.Name, objCulture.DisplayName
