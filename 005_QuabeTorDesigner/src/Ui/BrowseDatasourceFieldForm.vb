@@ -97,6 +97,10 @@ Partial Friend Class BrowseDatasourceFieldForm
         Dim tFilter As String = Me.FilterFld.Value.ToLower
 
         Using DataContext.CreateLock()
+            ' Each item has a font of its own, released with it.
+            For Each tOldItem As ListViewItem In Me.ItemsLvw.Items
+                tOldItem.Font.Dispose()
+            Next
             Me.ItemsLvw.Items.Clear()
             For Each qDatasourceCache In From iDatasourceCache In DataContext.DatasourceCaches
                                          Order By iDatasourceCache.Datasource.Name
