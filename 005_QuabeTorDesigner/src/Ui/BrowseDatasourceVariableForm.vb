@@ -83,6 +83,10 @@ Friend Class BrowseDatasourceVariableForm
         Using DataContext.CreateLock()
             ' The list is rebuilt from scratch on every filter change, which also drops the
             ' current selection.
+            ' Each item has a font of its own, released with it.
+            For Each oOldItem As ListViewItem In Me.ItemsLvw.Items
+                oOldItem.Font.Dispose()
+            Next
             Me.ItemsLvw.Items.Clear()
 
             For Each qDatasourceCache As DatasourceCacheStructure In (From qDatasourceCache2 As DatasourceCacheStructure In DataContext.DatasourceCaches Order By qDatasourceCache2.Datasource.Name)
