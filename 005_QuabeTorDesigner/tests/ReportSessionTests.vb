@@ -312,6 +312,18 @@ Public Class ReportSessionTests
     End Sub
 
     <Fact>
+    Public Sub FieldValueBrowser_ListsNumbersInNumericOrder()
+        Dim lValues As New InteropStructureCollection(Of InteropStructure)
+        For Each lNumber In {10.0R, 9.5R, -5.0R, 3.0R}
+            lValues.Add(New DoubleStructure(lNumber))
+        Next
+
+        Using lForm As New BrowseDatasourceFieldValueForm(lValues)
+            Assert.Equal(New Object() {-5.0R, 3.0R, 9.5R, 10.0R}, lForm.ItemsLvw.Items.Cast(Of System.Windows.Forms.ListViewItem)().Select(Function(q) q.Tag))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ServerNotification_ComesBackAsServerNotificationException()
         Me.Server.Answer("Persist", Function(pBody) New LocalizedNotificationStructure With {.Type = NotificationType.Warning, .Title = "Locked", .Message = "The report is locked."})
 
