@@ -324,6 +324,19 @@ Public Class ReportSessionTests
     End Sub
 
     <Fact>
+    Public Sub DatasourceBrowser_ShowsAnObjectThatSitsInNoContainerInTheObjectsFolder()
+        Dim lCache As New DatasourceCacheStructure With {.Datasource = DataContext.Datasources.Last()}
+        lCache.Objects.Add(New DatasourceObjectStructure With {.ObjectId = "CH01", .Name = "Revenue", .ContainerType = DatasourceObjectStructure.DatasourceObjectContainerType.None, .Type = New QlikSenseDatasourceObjectTypeStructure With {.Name = "Chart"}})
+        Dim lCaches As New InteropStructureCollection(Of DatasourceCacheStructure)
+        lCaches.Add(lCache)
+        Me.Server.Answer("GetDatasourceCaches", Function(pBody) lCaches)
+
+        Me.Open(DataContext.Report)
+
+        Assert.Contains(Me.Explorer.MainTab_DatasourceBrowserTpg_ContentTvw.GetAllNodes(), Function(q) q.Text.StartsWith("Revenue (Chart: CH01)"))
+    End Sub
+
+    <Fact>
     Public Sub ServerNotification_ComesBackAsServerNotificationException()
         Me.Server.Answer("Persist", Function(pBody) New LocalizedNotificationStructure With {.Type = NotificationType.Warning, .Title = "Locked", .Message = "The report is locked."})
 
