@@ -56,7 +56,7 @@ Namespace Interop.MsPowerPoint
         Friend Sub New(pContent As Byte(), pFileType As FileType)
 
             ' GetBytes always saves as pptx, whatever type is given here.
-            Me.FilePath = Path.GetTempFileName & IoSupporter.GetExtension(pFileType)
+            Me.FilePath = Path.Combine(Path.GetTempPath, Path.GetRandomFileName & IoSupporter.GetExtension(pFileType))
 
             'write content/template to disk
             File.WriteAllBytes(Me.FilePath, pContent)
@@ -90,7 +90,7 @@ Namespace Interop.MsPowerPoint
 
             'save the file
             Dim fullName As String = String.Empty
-            fullName = Path.GetTempFileName & IoSupporter.GetExtension(FileType.MicrosoftPowerPointPresentation)
+            fullName = Path.Combine(Path.GetTempPath, Path.GetRandomFileName & IoSupporter.GetExtension(FileType.MicrosoftPowerPointPresentation))
 
             ' The fresh path yields the bytes to return. Saving back to FilePath points the
             ' presentation at its own temp file again, so Close deletes the right file.
