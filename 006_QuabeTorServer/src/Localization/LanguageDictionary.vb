@@ -34,10 +34,10 @@ Namespace Localization
                 Case XmlNodeType.Element
                   ' The prefix applies to the Phrase elements that follow, including those of
                   ' later resources lacking their own root element. RootNamespace "Core" with Key
-                  ' "Phrase.Boolean.True" gives "Core.Phrase.Boolean.True". The attribute must be
-                  ' present, because a missing one returns Nothing and Length fails.
+                  ' "Phrase.Boolean.True" gives "Core.Phrase.Boolean.True". A missing attribute
+                  ' counts as empty.
                   If aXmlTextReader.Name = "LocalizationDictionary" Then
-                    aRootNamespace = aXmlTextReader.GetAttribute("RootNamespace")
+                    aRootNamespace = If(aXmlTextReader.GetAttribute("RootNamespace"), String.Empty)
                     If aRootNamespace.Length > 0 Then aRootNamespace = String.Concat(aRootNamespace, ".")
                   End If
                   If aXmlTextReader.Name = "Phrase" Then
