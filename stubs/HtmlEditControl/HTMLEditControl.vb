@@ -97,7 +97,8 @@ Namespace Zoople
 
         ''' <summary>
         ''' Inserts dropped HTML (the fragment of the clipboard's HTML format, which StartFragment
-        ''' and EndFragment point at) or else dropped text at the caret, and leaves the caret after it.
+        ''' and EndFragment point at in UTF-8 bytes) or else dropped text at the caret, and leaves
+        ''' the caret after it.
         ''' </summary>
         Private Sub EditTxt_DragDrop(sender As Object, e As DragEventArgs) Handles EditTxt.DragDrop
             Dim lText As String = TryCast(e.Data.GetData(DataFormats.Html), String)
@@ -106,7 +107,7 @@ Namespace Zoople
             Else
                 Dim lStart As Integer = Integer.Parse(System.Text.RegularExpressions.Regex.Match(lText, "StartFragment:(\d+)").Groups(1).Value)
                 Dim lEnd As Integer = Integer.Parse(System.Text.RegularExpressions.Regex.Match(lText, "EndFragment:(\d+)").Groups(1).Value)
-                lText = lText.Substring(lStart, lEnd - lStart)
+                lText = System.Text.Encoding.UTF8.GetString(System.Text.Encoding.UTF8.GetBytes(lText), lStart, lEnd - lStart)
             End If
             Dim lCaret As Integer = Me.EditTxt.SelectionStart
             Me.EditTxt.SelectedText = lText
