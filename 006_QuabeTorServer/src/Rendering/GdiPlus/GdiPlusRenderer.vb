@@ -126,7 +126,9 @@ Friend Class GdiPlusRenderer
     ''' plain text in one font are cached separately.
     ''' </summary>
     Friend Overloads Shared Function MeasureText(ByVal pDevice As Graphics, ByVal pPortion As GdiPlusTextPortion, ByVal pFont As Font) As SizeF
-        Return MeasureText(pDevice, pPortion.Text, New Font(pFont, pPortion.Style))
+        Using nFont As New Font(pFont, pPortion.Style)
+            Return MeasureText(pDevice, pPortion.Text, nFont)
+        End Using
     End Function
 
     ''' <summary>
@@ -197,6 +199,7 @@ Friend Class GdiPlusRenderer
                 'if the text string is now empty, exit this text portion
                 If nText = String.Empty Then
                     pPortion.Text = String.Empty
+                    nFont.Dispose()
                     Exit Sub
                 Else
                     nSize = MeasureText(pDevice, nText & "...", nFont)
@@ -209,6 +212,7 @@ Friend Class GdiPlusRenderer
         End If
 
         pPortion.Text = nText
+        nFont.Dispose()
 
     End Sub
 
@@ -284,7 +288,8 @@ Friend Class GdiPlusRenderer
 
     ''' <summary>
     ''' Keeps lines from the top while their running height stays within pMaximumHeight. It stops at
-    ''' the first line that overflows, even if later lines are shorter. Example: with a limit of 30
+    ''' the first line that overflows, even if later lines are shorter, and keeps that line only
+    ''' with pIncludePartialLine. Example: with a limit of 30
     ''' and line heights 12, 12, 12, two lines are kept (24), since the third would reach 36. pText
     ''' is changed in place, so callers pass a clone.
     ''' </summary>
@@ -299,8 +304,8 @@ Friend Class GdiPlusRenderer
             Dim nSize = MeasureText(pDevice, nLine, pFont)
             nHeight += nSize.Height
             If (Not pIncludePartialLine) AndAlso nHeight > pMaximumHeight Then Exit For
-            If nHeight > pMaximumHeight Then Exit For
             nLines.Add(nLine)
+            If nHeight > pMaximumHeight Then Exit For
         Next
 
         pText.Lines.Clear()
@@ -395,11 +400,20 @@ Friend Class GdiPlusRenderer
                     'yes; add the first portion to our current line if one exists
                     If .Item1 IsNot Nothing Then nNewLine.Portions.Add(.Item1)
 
+                    'a first word too wide even for an empty line stands alone on it
+                    Dim nWords As New List(Of String)(.Item2.GetWords)
+                    If .Item1 Is Nothing AndAlso nNewLine.Portions.Count = 0 Then
+                        nNewLine.Portions.Add(.Item2.GetClone)
+                        nNewLine.Portions.Last.Text = nWords(0)
+                        nWords.RemoveAt(0)
+                        .Item2.Text = String.Join(Space(1), nWords)
+                    End If
+
                     'start a new line
                     nNewLine = Nothing
 
                     'insert the remainder at the beginning of the content queue
-                    nPortionsToWrap.Insert(0, .Item2)
+                    If nWords.Count > 0 Then nPortionsToWrap.Insert(0, .Item2)
 
                     'start the available line width back at the maximum amount again for the second line
                     nLineWidth = pMaximumWidth
@@ -557,7 +571,9 @@ Friend Class GdiPlusRenderer
     ''' size used for wrapping and alignment.
     ''' </summary>
     Friend Overloads Shared Sub RenderText(ByVal pDevice As Graphics, ByVal pLocation As Point, ByVal pPortion As GdiPlusTextPortion, ByVal pFont As Font, ByVal pColor As Color)
-        pDevice.DrawString(pPortion.Text, pPortion.GetFont(pFont), New SolidBrush(pColor), pLocation)
+        Using nFont As Font = pPortion.GetFont(pFont), nBrush As New SolidBrush(pColor)
+            pDevice.DrawString(pPortion.Text, nFont, nBrush, pLocation)
+        End Using
     End Sub
 
     ''' <summary>
