@@ -39,7 +39,7 @@ Namespace Rendering.GdiPlus
       Dim lLine As String = String.Empty
 
       Do
-        lLineBreakIndex = lCleanText.IndexOf("<br>", lCurrentIndex)
+        lLineBreakIndex = lCleanText.IndexOf("<br>", lCurrentIndex, StringComparison.OrdinalIgnoreCase)
         ' The last segment is always added. For example, "a<br>" gives the lines "a" and "", and
         ' an empty input gives one empty line.
         If lLineBreakIndex = -1 Then
