@@ -1,6 +1,7 @@
 Imports System.Text.RegularExpressions
 Imports QuabeTor.Designer.Localization
 Imports QuabeTor.Designer.Platform.Windows
+Imports QuabeTor.Designer.Rendering.GdiPlus
 Imports QuabeTor.Designer.Ui
 Imports QuabeTor.Designer.Web
 Imports System.Drawing
@@ -38,6 +39,17 @@ Public Class SupportTests
         Assert.True(lChanges)
         Using lImage As Bitmap = DirectCast(HtmlSupporter.ConvertFromBase64ImageSource(Regex.Match(lHtml, "src=""(data:image/png;base64,[^""]+)""").Groups(1).Value), Bitmap)
             Assert.Equal(Color.FromArgb(0, &HF0, &HFB).ToArgb(), lImage.GetPixel(0, 0).ToArgb())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TextWrap_PutsAWordWiderThanTheLineAloneOnItsLineAndWrapsTheRest()
+        Using lBitmap As New Drawing.Bitmap(10, 10), lGraphics As Drawing.Graphics = Drawing.Graphics.FromImage(lBitmap), lFont As New Drawing.Font(Drawing.FontFamily.GenericSansSerif, 10)
+            Dim lWrap = Threading.Tasks.Task.Run(Function() GdiPlusRenderer.CalculateTextWrap(lGraphics, "Salesdevelopment by year", lFont, 40))
+
+            Assert.True(lWrap.Wait(5000))
+            Assert.Equal("Salesdevelopment", lWrap.Result.Lines(0).ToPlainText())
+            Assert.Equal("Salesdevelopment by year", String.Join(" ", lWrap.Result.Lines.Select(Function(q) q.ToPlainText())))
         End Using
     End Sub
 
