@@ -84,9 +84,11 @@ Namespace Connectors.QlikSense.Extractors
 
       Using lGraphics As Drawing.Graphics = Drawing.Graphics.FromImage(lContainerBitmap)
         lGraphics.DrawImage(lContainer.Image, 0, 0)
+        lContainer.Image.Dispose()
         ' Offsets are unzoomed page pixels; a measured x of 21 becomes 20 and is drawn at 40 with
         ' ZoomFactor 2.
         lGraphics.DrawImage(lClassInstanceGraphic.Image, lClassInstanceOffsetX * ZoomFactor, lClassInstanceOffsetY * ZoomFactor)
+        lClassInstanceGraphic.Image.Dispose()
       End Using
 
       lContainerGraphic = New Data.Graphic(lContainerBitmap, ZoomFactor)
