@@ -81,9 +81,11 @@ Namespace Connectors.QlikSense.Extractors
 
       Using lGraphics As Drawing.Graphics = Drawing.Graphics.FromImage(lContainerBitmap)
         lGraphics.DrawImage(lTabcontainer.Image, 0, 0)
+        lTabcontainer.Image.Dispose()
         ' Offsets are unzoomed page pixels and are scaled to the zoomed bitmap; a measured x of 41
         ' becomes 40, then 60 at ZoomFactor 1.5.
         lGraphics.DrawImage(lTabClassInstanceGraphic.Image, lTabClassInstanceOffsetX * ZoomFactor, lTabclassInstanceOffsetY * ZoomFactor)
+        lTabClassInstanceGraphic.Image.Dispose()
       End Using
       lContainerGraphic = New Data.Graphic(lContainerBitmap, ZoomFactor)
       lFinalTabContainerGraphic = lContainerGraphic
