@@ -156,6 +156,43 @@ Public Class ConnectorTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub QlikSensePivotTableCollapsesEachTopNodeBelowTheExpansionLevel()
+    ' The sample app with a pivot of Sales by Product (left) and Region, Country, Year (top).
+    Dim lApp = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")))
+    Dim lPivot = CType(CType(lApp("objects"), Newtonsoft.Json.Linq.JArray).Single(Function(o As Newtonsoft.Json.Linq.JToken) CStr(o("qInfo")("qId")) = "pvt-sales").DeepClone(), Newtonsoft.Json.Linq.JObject)
+    lPivot("qInfo")("qId") = "pvt-top"
+    lPivot("qHyperCubeDef")("qNoOfLeftDims") = 1
+    lPivot("qHyperCubeDef")("qInterColumnSortOrder") = New Newtonsoft.Json.Linq.JArray(3, 0, 1, 2)
+    CType(lPivot("qHyperCubeDef")("qDimensions"), Newtonsoft.Json.Linq.JArray).Add(Newtonsoft.Json.Linq.JObject.Parse("{""qDef"": {""qFieldDefs"": [""Product""], ""qSortCriterias"": [{""qSortByAscii"": 1}]}}"))
+    CType(lPivot("qHyperCubeDef")("qMeasures"), Newtonsoft.Json.Linq.JArray).RemoveAt(1)
+    CType(lApp("objects"), Newtonsoft.Json.Linq.JArray).Add(lPivot)
+    CType(lApp("objects")(0)("cells"), Newtonsoft.Json.Linq.JArray).Add(Newtonsoft.Json.Linq.JObject.Parse("{""name"": ""pvt-top"", ""type"": ""pivot-table"", ""col"": 12, ""row"": 6, ""colspan"": 12, ""rowspan"": 6}"))
+    Dim lAppPath = Path.Combine(Path.GetTempPath(), "quabetor-pivot-" & Guid.NewGuid().ToString("N") & ".json")
+    File.WriteAllText(lAppPath, lApp.ToString())
+    Try
+      Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {lAppPath})
+        lEngine.Start()
+        Dim lDatasource = Persisted(New QlikSenseDesktopAppDatasource With {.AppId = "Sales.qvf"})
+        Using lConnector = lDatasource.CreateConnector(Nothing)
+          QuabeTor.Server.Execution.TaskExecutionContext.Current = New QuabeTor.Server.Execution.TaskExecutionContext(New Task With {.Workspace = lDatasource.Workspace}, {})
+          Try
+            Dim lParameters As New QuabeTor.Server.Data.NamedValueCollection From {
+              QuabeTor.Server.Data.NamedValue.FromScalar("ExpandAllLeftDimensions", True), QuabeTor.Server.Data.NamedValue.FromScalar("ExpandAllTopDimensions", False),
+              QuabeTor.Server.Data.NamedValue.FromScalar("TopDimensionExpansionLevel", 1)}
+            ' Level 1 keeps the regions expanded and collapses every country, three of which span two years.
+            Assert.Equal(",North,North,South,South,West|Region,Norway,Sweden,Italy,Spain,France|Apples,1200.5,1500,1100,2000,|Pears,800,,700,,640|Plums,,300,,950.25,410",
+                         CellTexts(lConnector.ExtractDataTable("pvt-top", lParameters)))
+          Finally
+            QuabeTor.Server.Execution.TaskExecutionContext.Current = Nothing
+          End Try
+        End Using
+      End Using
+    Finally
+      File.Delete(lAppPath)
+    End Try
+  End Sub
+
   ''' <summary>The rows of "tbl-sales" in a CSV report of a task that first filters Region to North and West, then runs the actions of pThen.</summary>
   Private Shared Function QlikSenseReportRowsAfterARegionFilter(pInvert As Boolean, Optional pThen As Func(Of Datasource, Action()) = Nothing) As String
     Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")})
