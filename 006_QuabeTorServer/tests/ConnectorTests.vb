@@ -136,24 +136,7 @@ Public Class ConnectorTests
     Dim lApp = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")))
     CType(lApp.SelectToken("objects[0].cells"), Newtonsoft.Json.Linq.JArray).Add(Newtonsoft.Json.Linq.JObject.Parse("{""name"": ""tt-sales"", ""type"": ""TransposedTable"", ""col"": 12, ""row"": 6, ""colspan"": 12, ""rowspan"": 6}"))
     CType(lApp("objects"), Newtonsoft.Json.Linq.JArray).Add(Newtonsoft.Json.Linq.JObject.Parse("{""qInfo"": {""qId"": ""tt-sales"", ""qType"": ""TransposedTable""}, ""visualization"": ""TransposedTable"", ""qHyperCubeDef"": {""qMode"": ""S"", ""qDimensions"": [{""qDef"": {""qFieldDefs"": [""Region""], ""qFieldLabels"": [""Region""]}}], ""qMeasures"": [{""qDef"": {""qDef"": ""Sum(Quantity)"", ""qLabel"": ""Quantity""}}], ""qInitialDataFetch"": [{""qTop"": 0, ""qLeft"": 0, ""qWidth"": 2, ""qHeight"": 50}]}}"))
-    Dim lAppPath = Path.Combine(Path.GetTempPath(), "quabetor-" & Guid.NewGuid().ToString("N") & ".json")
-    File.WriteAllText(lAppPath, lApp.ToString())
-    Try
-      Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {lAppPath})
-        lEngine.Start()
-        Dim lDatasource = Persisted(New QlikSenseDesktopAppDatasource With {.AppId = "Sales.qvf"})
-        Using lConnector = lDatasource.CreateConnector(Nothing)
-          QuabeTor.Server.Execution.TaskExecutionContext.Current = New QuabeTor.Server.Execution.TaskExecutionContext(New Task With {.Workspace = lDatasource.Workspace}, {})
-          Try
-            Assert.Equal(",North,South,West|Quantity,33,47,10", CellTexts(lConnector.ExtractDataTable("tt-sales")))
-          Finally
-            QuabeTor.Server.Execution.TaskExecutionContext.Current = Nothing
-          End Try
-        End Using
-      End Using
-    Finally
-      File.Delete(lAppPath)
-    End Try
+    Assert.Equal(",North,South,West|Quantity,33,47,10", QlikSenseTableOfApp(lApp, "tt-sales"))
   End Sub
 
   <Fact>
@@ -168,8 +151,18 @@ Public Class ConnectorTests
     CType(lPivot("qHyperCubeDef")("qMeasures"), Newtonsoft.Json.Linq.JArray).RemoveAt(1)
     CType(lApp("objects"), Newtonsoft.Json.Linq.JArray).Add(lPivot)
     CType(lApp("objects")(0)("cells"), Newtonsoft.Json.Linq.JArray).Add(Newtonsoft.Json.Linq.JObject.Parse("{""name"": ""pvt-top"", ""type"": ""pivot-table"", ""col"": 12, ""row"": 6, ""colspan"": 12, ""rowspan"": 6}"))
-    Dim lAppPath = Path.Combine(Path.GetTempPath(), "quabetor-pivot-" & Guid.NewGuid().ToString("N") & ".json")
-    File.WriteAllText(lAppPath, lApp.ToString())
+    Dim lParameters As New QuabeTor.Server.Data.NamedValueCollection From {
+      QuabeTor.Server.Data.NamedValue.FromScalar("ExpandAllLeftDimensions", True), QuabeTor.Server.Data.NamedValue.FromScalar("ExpandAllTopDimensions", False),
+      QuabeTor.Server.Data.NamedValue.FromScalar("TopDimensionExpansionLevel", 1)}
+    ' Level 1 keeps the regions expanded and collapses every country, three of which span two years.
+    Assert.Equal(",North,North,South,South,West|Region,Norway,Sweden,Italy,Spain,France|Apples,1200.5,1500,1100,2000,|Pears,800,,700,,640|Plums,,300,,950.25,410",
+                 QlikSenseTableOfApp(lApp, "pvt-top", lParameters))
+  End Sub
+
+  ''' <summary>The cell texts of the object pObjectId of the app pApp, which the engine stand-in serves from a temporary file.</summary>
+  Private Shared Function QlikSenseTableOfApp(pApp As Newtonsoft.Json.Linq.JObject, pObjectId As String, Optional pParameters As QuabeTor.Server.Data.NamedValueCollection = Nothing) As String
+    Dim lAppPath = Path.Combine(Path.GetTempPath(), "quabetor-" & Guid.NewGuid().ToString("N") & ".json")
+    File.WriteAllText(lAppPath, pApp.ToString())
     Try
       Using lEngine As New QlikEngine.StandIn.EngineHost(4848, {lAppPath})
         lEngine.Start()
@@ -177,12 +170,7 @@ Public Class ConnectorTests
         Using lConnector = lDatasource.CreateConnector(Nothing)
           QuabeTor.Server.Execution.TaskExecutionContext.Current = New QuabeTor.Server.Execution.TaskExecutionContext(New Task With {.Workspace = lDatasource.Workspace}, {})
           Try
-            Dim lParameters As New QuabeTor.Server.Data.NamedValueCollection From {
-              QuabeTor.Server.Data.NamedValue.FromScalar("ExpandAllLeftDimensions", True), QuabeTor.Server.Data.NamedValue.FromScalar("ExpandAllTopDimensions", False),
-              QuabeTor.Server.Data.NamedValue.FromScalar("TopDimensionExpansionLevel", 1)}
-            ' Level 1 keeps the regions expanded and collapses every country, three of which span two years.
-            Assert.Equal(",North,North,South,South,West|Region,Norway,Sweden,Italy,Spain,France|Apples,1200.5,1500,1100,2000,|Pears,800,,700,,640|Plums,,300,,950.25,410",
-                         CellTexts(lConnector.ExtractDataTable("pvt-top", lParameters)))
+            Return CellTexts(lConnector.ExtractDataTable(pObjectId, pParameters))
           Finally
             QuabeTor.Server.Execution.TaskExecutionContext.Current = Nothing
           End Try
@@ -191,7 +179,7 @@ Public Class ConnectorTests
     Finally
       File.Delete(lAppPath)
     End Try
-  End Sub
+  End Function
 
   ''' <summary>The rows of "tbl-sales" in a CSV report of a task that first filters Region to North and West, then runs the actions of pThen.</summary>
   Private Shared Function QlikSenseReportRowsAfterARegionFilter(pInvert As Boolean, Optional pThen As Func(Of Datasource, Action()) = Nothing) As String
