@@ -89,7 +89,7 @@ Partial Friend Class DatasourceFieldsField
                     listItem.Image = My.Resources.Image_DatasourceField_016
                     ' The datasource name is wrapped in bold markup, followed by the field name. A
                     ' datasource that is not loaded leaves the bold name empty.
-                    listItem.Text = "<b>" & If(DataContext.GetDatasource(reference.DatasourceId) Is Nothing, String.Empty, DataContext.GetDatasource(reference.DatasourceId).Name) & "</b>: " & reference.FieldName
+                    listItem.Text = "<b>" & DataContext.GetDatasource(reference.DatasourceId)?.Name & "</b>: " & reference.FieldName
                     Call .Add(listItem)
                 Next
             End With

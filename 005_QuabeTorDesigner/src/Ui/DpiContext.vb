@@ -69,6 +69,18 @@ Namespace Ui
 		End Function
 
 		''' <summary>
+		''' Gives the control the scaled copy of the un-scaled font, which is disposed, and disposes
+		''' the scaled font that pAppliedFont held before; pAppliedFont then holds the new one.
+		''' </summary>
+		Friend Sub ApplyScaledFont(ByVal pControl As System.Windows.Forms.Control, ByRef pAppliedFont As Drawing.Font, ByVal pNativeFont As Drawing.Font)
+			Dim previousFont As Drawing.Font = pAppliedFont
+			pAppliedFont = Me.Scale(pNativeFont)
+			pNativeFont.Dispose()
+			pControl.Font = pAppliedFont
+			If previousFont IsNot Nothing Then previousFont.Dispose()
+		End Sub
+
+		''' <summary>
 		''' Adjusts the specified image to the currently set DPI.
 		''' </summary>
 		''' <param name="pImage">The image to scale.</param>

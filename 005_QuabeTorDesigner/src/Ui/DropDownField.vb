@@ -86,20 +86,14 @@ Friend Class DropDownField
 		With Me.ValueFld
 			' The font is set first because the combo height follows it, and Top below uses that
 			' height.
-			Dim previousFont As Drawing.Font = Me.ScaledValueFont
-			Using normalFont As Drawing.Font = FontManager.GetNormalUiFont(
-			 10,
-			 Drawing.FontStyle.Regular
+			Me.DpiContext.ApplyScaledFont(
+			 Me.ValueFld,
+			 Me.ScaledValueFont,
+			 FontManager.GetNormalUiFont(
+			  10,
+			  Drawing.FontStyle.Regular
+			 )
 			)
-				Me.ScaledValueFont = Me.DpiContext.Scale(normalFont)
-			End Using
-			.Font = Me.ScaledValueFont
-			If (
-			 previousFont IsNot Nothing AndAlso
-			 previousFont IsNot Me.ScaledValueFont
-			) Then
-				previousFont.Dispose()
-			End If
 			.Left = 0
 			' Clamped at 0, so a combo taller than the panel starts at the top edge instead of
 			' above it.

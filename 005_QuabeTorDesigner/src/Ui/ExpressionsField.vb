@@ -143,12 +143,7 @@ Friend Class ExpressionsField
 
         With ExpressionsLvw
 
-            Dim PreviousFont = m_ExpressionsFont
-            Using BaseFont As New Font("Segoe UI", 10.0!, FontStyle.Regular)
-                m_ExpressionsFont = Me.DpiContext.Scale(BaseFont)
-            End Using
-            .Font = m_ExpressionsFont
-            If PreviousFont IsNot Nothing AndAlso PreviousFont IsNot m_ExpressionsFont Then PreviousFont.Dispose()
+            Me.DpiContext.ApplyScaledFont(ExpressionsLvw, m_ExpressionsFont, New Font("Segoe UI", 10.0!, FontStyle.Regular))
             .Top = 0
             .Left = 0
             ' The list stops 5 scaled pixels short of the buttons, and its single column is 20

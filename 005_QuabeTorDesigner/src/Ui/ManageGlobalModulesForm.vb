@@ -75,12 +75,7 @@ Friend Class ManageGlobalModulesForm
             .Width = Me.CreateBtn.Left - Me.DpiContext.Scale(20)
             .Height = Me.ClientRectangle.Height - Me.DpiContext.Scale(20)
 
-            Dim previousFont As Drawing.Font = Me._itemsFont
-            Using baseFont As New Drawing.Font("Segoe UI", 10, FontStyle.Regular)
-                Me._itemsFont = Me.DpiContext.Scale(baseFont)
-            End Using
-            .Font = Me._itemsFont
-            If previousFont IsNot Nothing AndAlso previousFont IsNot Me._itemsFont Then previousFont.Dispose()
+            Me.DpiContext.ApplyScaledFont(Me.ItemsLvw, Me._itemsFont, New Drawing.Font("Segoe UI", 10, FontStyle.Regular))
         End With
         With Me.ItemsLvw_NameClm
             .Width = Me.DpiContext.Scale(512)

@@ -105,12 +105,7 @@ Friend Class ManageGlobalStylesForm
             ' the edge is at 583.
             .Width = CreateBtn.Left - Me.DpiContext.Scale(20)
             .Height = ClientRectangle.Height - Me.DpiContext.Scale(20)
-            Dim previousFont As Font = Me._itemsFont
-            Using baseFont As New Font("Segoe UI", 10.0!, FontStyle.Regular)
-                Me._itemsFont = Me.DpiContext.Scale(baseFont)
-            End Using
-            .Font = Me._itemsFont
-            If previousFont IsNot Nothing Then previousFont.Dispose()
+            Me.DpiContext.ApplyScaledFont(ItemsLvw, Me._itemsFont, New Font("Segoe UI", 10.0!, FontStyle.Regular))
 
             ItemsLvw_NameClm.Width = Me.DpiContext.Scale(250)
             ItemsLvw_TypeClm.Width = Me.DpiContext.Scale(275)

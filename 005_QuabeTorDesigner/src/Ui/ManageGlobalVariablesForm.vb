@@ -77,12 +77,7 @@ Friend Class ManageGlobalVariablesForm
             ' 631 at scale 1, the buttons start at 593, the list is 573 wide and ends at 583.
             .Width = Me.CreateBtn.Left - Me.DpiContext.Scale(20)
             .Height = Me.ClientRectangle.Height - Me.DpiContext.Scale(20)
-            Dim previousFont As Font = Me._itemsFont
-            Using baseFont As New Font("Segoe UI", 10, FontStyle.Regular)
-                Me._itemsFont = Me.DpiContext.Scale(baseFont)
-            End Using
-            .Font = Me._itemsFont
-            If previousFont IsNot Nothing Then previousFont.Dispose()
+            Me.DpiContext.ApplyScaledFont(Me.ItemsLvw, Me._itemsFont, New Font("Segoe UI", 10, FontStyle.Regular))
         End With
         Me.ItemsLvw_NameClm.Width = Me.DpiContext.Scale(250)
         Me.ItemsLvw_ValueClm.Width = Me.DpiContext.Scale(275)

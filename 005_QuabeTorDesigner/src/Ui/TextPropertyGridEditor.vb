@@ -26,12 +26,7 @@ Partial Class TextPropertyGridEditor
         MyBase.ApplyLayout()
 
         With Me.TextFld
-            Dim baseFont As New Font("Segoe UI", 9, FontStyle.Regular)
-            Dim scaledFont As Font = Me.DpiContext.Scale(baseFont)
-            .Font = scaledFont
-            If scaledFont IsNot baseFont Then baseFont.Dispose()
-            If Me.appliedTextFldFont IsNot Nothing AndAlso Me.appliedTextFldFont IsNot scaledFont Then Me.appliedTextFldFont.Dispose()
-            Me.appliedTextFldFont = scaledFont
+            Me.DpiContext.ApplyScaledFont(Me.TextFld, Me.appliedTextFldFont, New Font("Segoe UI", 9, FontStyle.Regular))
             ' The left inset equals the vertical inset.
             .Top = Me.FieldContainerPnl.Height / 2 - Me.TextFld.Height / 2
             .Left = Me.FieldContainerPnl.Left + .Top

@@ -61,11 +61,9 @@ Namespace Interop.MsExcel
 
         Friend Sub New(pContent As Byte(), pFileType As FileType)
 
-            ' The type's extension is appended to the temp name; for example tmpAB12.tmp becomes
-            ' tmpAB12.tmp.xlsx.
-            Dim tempName As String = Path.GetTempFileName
-            File.Delete(tempName)
-            Me.FilePath = tempName & IoSupporter.GetExtension(pFileType)
+            ' The type's extension is appended to a random name in the temp folder; for example
+            ' ab12cd34.x5y becomes ab12cd34.x5y.xlsx.
+            Me.FilePath = Path.Combine(Path.GetTempPath, Path.GetRandomFileName & IoSupporter.GetExtension(pFileType))
             Me._FileType = pFileType
 
             File.WriteAllBytes(Me.FilePath, pContent)
@@ -103,9 +101,7 @@ Namespace Interop.MsExcel
         Friend Function GetBytes() As Byte()
 
             Dim fullName As String = String.Empty
-            Dim tempName As String = Path.GetTempFileName
-            File.Delete(tempName)
-            fullName = tempName & IoSupporter.GetExtension(Me.FileType)
+            fullName = Path.Combine(Path.GetTempPath, Path.GetRandomFileName & IoSupporter.GetExtension(Me.FileType))
 
             ' SaveAs moves the workbook to the new path. The second SaveAs points it back to its
             ' own temp file, so Close deletes that file and the copy can be read and removed.
