@@ -47,25 +47,30 @@ Friend Class HttpRequest
         vScheme = pUrl.Scheme
 
         ' Only the first value of each header is used.
-        If Me.FindHttpHeader("X-Forwarded-Proto") IsNot Nothing AndAlso Me.FindHttpHeader("X-Forwarded-Proto") <> vScheme Then
-            vScheme = Me.FindHttpHeader("X-Forwarded-Proto")
+        Dim vForwardedProto As String = Me.FindHttpHeader("X-Forwarded-Proto")
+        Dim vForwardedPort As String = Me.FindHttpHeader("X-Forwarded-Port")
+        Dim vForwardedHost As String = Me.FindHttpHeader("X-Forwarded-Host")
+        Dim vHostHeader As String = Me.FindHttpHeader("Host")
+
+        If vForwardedProto IsNot Nothing AndAlso vForwardedProto <> vScheme Then
+            vScheme = vForwardedProto
             vPort = Web.WebSupporter.GetDefaultPort(Web.WebSupporter.GetProtocol(vScheme))
         End If
 
-        If Me.FindHttpHeader("X-Forwarded-Port") IsNot Nothing Then
+        If vForwardedPort IsNot Nothing Then
             ' The port is Int16: values above 32767 throw OverflowException and non-numeric text
             ' throws FormatException.
-            vPort = CShort(Convert.ToInt32(Me.FindHttpHeader("X-Forwarded-Port")))
+            vPort = CShort(Convert.ToInt32(vForwardedPort))
         End If
 
-        If Me.FindHttpHeader("X-Forwarded-Host") IsNot Nothing Then
-            Dim vHosts As String() = SplitHostAndPort(Me.FindHttpHeader("X-Forwarded-Host"))
+        If vForwardedHost IsNot Nothing Then
+            Dim vHosts As String() = SplitHostAndPort(vForwardedHost)
 
             vHost = vHosts.First
 
             If vHosts.Count >= 2 Then vPort = Convert.ToInt16(vHosts(1))
-        ElseIf Me.FindHttpHeader("Host") IsNot Nothing Then
-            Dim vHosts As String() = SplitHostAndPort(Me.FindHttpHeader("Host"))
+        ElseIf vHostHeader IsNot Nothing Then
+            Dim vHosts As String() = SplitHostAndPort(vHostHeader)
 
             vHost = vHosts.First
 

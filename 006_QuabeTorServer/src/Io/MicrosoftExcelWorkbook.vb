@@ -1787,9 +1787,7 @@ Namespace Io
         Case GetType(WorkbookPictureReference)
           With CType(pReference, WorkbookPictureReference)
             lPicture = Me.GetPicture(.WorksheetId, .PictureId)
-            Using lStream As New MemoryStream(lPicture.Data)
-              Return New WorkbookPicture(CType(pReference, WorkbookPictureReference), ImageSupporter.ConvertToImage(lStream), lPicture.AlternativeText)
-            End Using
+            Return New WorkbookPicture(CType(pReference, WorkbookPictureReference), GetPictureImage(lPicture), lPicture.AlternativeText)
           End With
         Case GetType(WorkbookChartReference)
           Return New WorkbookChart(CType(pReference, WorkbookChartReference), Me.GetChart(CType(pReference, WorkbookChartReference)).ChartObject.AlternativeText)

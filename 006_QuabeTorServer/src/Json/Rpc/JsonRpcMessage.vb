@@ -53,8 +53,7 @@ Namespace Json.Rpc
                     LastCreatedId = 0
                 End If
                 LastCreatedId += 1
-                Dim lReturn As Integer = LastCreatedId
-                Return lReturn
+                Return LastCreatedId
             End Using
         End Function
 

@@ -249,11 +249,9 @@ Namespace Connectors.QlikSense.Model
     Friend Shared Function FromJsonObject(ByVal pObject As JsonObject) As QsPAndLTableColorByPerformanceSettings
       ' Row names are kept as given, including duplicates and empty names.
       Dim lDimensionValues As New List(Of String)
-      If pObject.GetArray("rows", Nothing) IsNot Nothing Then
-        For Each lItem In pObject.GetArray("rows", Nothing)
-          lDimensionValues.Add(lItem.GetString("rowname", ""))
-        Next
-      End If
+      For Each lItem In pObject.GetArray("rows", New JsonArray())
+        lDimensionValues.Add(lItem.GetString("rowname", ""))
+      Next
       Dim lMeasureIndices As New List(Of Integer)
       ' measures is comma-separated integer indices, e.g. "0, 2" gives {0, 2}, since
       ' Convert.ToInt32 allows surrounding spaces. Empty or blank text gives no indices. An empty

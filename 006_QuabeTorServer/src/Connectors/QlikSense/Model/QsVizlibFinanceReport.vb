@@ -218,11 +218,9 @@ Namespace Connectors.QlikSense.Model
         ''' </summary>
         Friend Function GetRowStyles() As IEnumerable(Of QsVizlibFinanceReportRowStyle)
             Dim Returner As New List(Of QsVizlibFinanceReportRowStyle)
-            If (Me.Layout.GetArray("props/rowStyles", Nothing) IsNot Nothing) Then
-                For Each jRowStyle As JsonObject In Me.Layout.GetArray("props/rowStyles", Nothing)
-                    Returner.Add(New QsVizlibFinanceReportRowStyle(jRowStyle))
-                Next jRowStyle
-            End If
+            For Each jRowStyle As JsonObject In Me.Layout.GetArray("props/rowStyles", New JsonArray())
+                Returner.Add(New QsVizlibFinanceReportRowStyle(jRowStyle))
+            Next jRowStyle
             Return New ReadOnlyCollection(Of QsVizlibFinanceReportRowStyle)(Returner)
         End Function
 
