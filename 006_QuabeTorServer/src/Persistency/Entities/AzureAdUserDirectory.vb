@@ -220,12 +220,14 @@ Partial Friend Class AzureAdUserDirectory
       Do
         lGetResult = Me.Client.GetAsync(lUrl)
         lGetResult.Wait()
+        lGetResult.Result.EnsureSuccessStatusCode()
         lStringResult = lGetResult.Result.Content.ReadAsStringAsync
         lStringResult.Wait()
 
         lGroupJson = JsonConvert.DeserializeObject(lStringResult.Result)
 
         For Each lUserJSon As JToken In DirectCast(lGroupJson("value"), JArray)
+          If lUserJSon.Value(Of String)("@odata.type") <> "#microsoft.graph.user" Then Continue For
           lResult.Add(New User)
           With lResult.Last
             .Name = lUserJSon.Value(Of String)("displayName")
@@ -268,6 +270,7 @@ Partial Friend Class AzureAdUserDirectory
       Do
         lGetResult = Me.Client.GetAsync(lUrl)
         lGetResult.Wait()
+        lGetResult.Result.EnsureSuccessStatusCode()
         lStringResult = lGetResult.Result.Content.ReadAsStringAsync
         lStringResult.Wait()
 
