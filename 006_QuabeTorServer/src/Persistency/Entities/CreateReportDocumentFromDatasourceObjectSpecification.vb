@@ -79,9 +79,10 @@ Namespace Persistency.Entities
 
             MyBase.CollectValidationMessages(pResult)
 
-            ' Both checks run after the base checks. Each empty property adds its own message.
+            ' The checks run after the base checks. Each empty property adds its own message.
             If ReportDocumentTitle Is Nothing Then pResult.AddValidationMessage(CreatePropertyCannotBeEmptyValidationMessage(NameOf(ReportDocumentTitle)))
             If DatasourceObject Is Nothing Then pResult.AddValidationMessage(CreatePropertyCannotBeEmptyValidationMessage(NameOf(DatasourceObject)))
+            If PageSize Is Nothing AndAlso (FileType = FileType.AdobePdfDocument OrElse FileType = FileType.MicrosoftWordDocument OrElse (FileType = FileType.HtmlDocument AndAlso Not ExportAsTable)) Then pResult.AddValidationMessage(CreatePropertyCannotBeEmptyValidationMessage(NameOf(PageSize)))
 
         End Sub
 
