@@ -208,7 +208,7 @@ Namespace Persistency.Entities
 
                 With .Last.CastAs(Of CreateReportDocumentAction)
                   .ReportDocumentName = "ReportDocument"
-                  .Specification = Specification
+                  .Specification = Specification.GetCopy.CastAs(Of CreateReportDocumentFromReportSpecification)
 
                   If FeedParameterWithCycleValue = True Then
                     With .Specification.CastAs(Of CreateReportDocumentFromReportSpecification)
@@ -304,9 +304,9 @@ Namespace Persistency.Entities
               If PerformCycle = False OrElse FeedParameterWithCycleValue = False OrElse lParameterValue.ParameterName <> CycleParameterName Then
 
                 lParameterValuesHtml.Append("<br><blockquote>")
-                lParameterValuesHtml.Append("<b>" & lParameterValue.ParameterName & "</b><br>")
+                lParameterValuesHtml.Append("<b>" & System.Net.WebUtility.HtmlEncode(lParameterValue.ParameterName) & "</b><br>")
                 lParameterValuesHtml.Append("<blockquote>")
-                lParameterValuesHtml.Append(String.Join("<br>", lParameterValue.Value))
+                lParameterValuesHtml.Append(String.Join("<br>", lParameterValue.Value.Select(Function(v) System.Net.WebUtility.HtmlEncode(Convert.ToString(v)))))
                 lParameterValuesHtml.Append("</blockquote>")
                 lParameterValuesHtml.Append("</blockquote>")
 
