@@ -215,8 +215,8 @@ Friend Class CsvReport
 
     End While
 
-    ' The text is encoded as UTF-8 with GetBytes, which writes no byte order mark.
-    Return New ReportDocument(Me, pTitle, FileType.CsvFile, Encoding.UTF8.GetBytes(lResult.ToString), TaskExecutionContext.Current.GetReportParameterValues, GetEffectiveReportDocumentExpirationDateTimeUtc)
+    ' The text is encoded in the configured code page with GetBytes, which writes no byte order mark.
+    Return New ReportDocument(Me, pTitle, FileType.CsvFile, Encoding.GetEncoding(Me.CodePage).GetBytes(lResult.ToString), TaskExecutionContext.Current.GetReportParameterValues, GetEffectiveReportDocumentExpirationDateTimeUtc)
 
   End Function
 
