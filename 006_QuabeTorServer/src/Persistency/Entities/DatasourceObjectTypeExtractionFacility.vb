@@ -48,9 +48,9 @@ Friend Class DatasourceObjectTypeExtractionFacility
     Dim lResult As New NamedValueCollection
 
     For Each lExtractorSetting In ExtractorSettings
-      ' Takes the first and last "=" pieces, so "a=b=c" gives name "a" and value "c". A setting
+      ' Splits at the first "=", so "a=b=c" gives name "a" and value "b=c". A setting
       ' without "=" uses the whole string as both name and value.
-      lResult.Add(New NamedValue(lExtractorSetting.Split("="c).First, New ObjectList(lExtractorSetting.Split("="c).Last)))
+      lResult.Add(New NamedValue(lExtractorSetting.Split({"="c}, 2).First, New ObjectList(lExtractorSetting.Split({"="c}, 2).Last)))
     Next
 
     Return lResult
