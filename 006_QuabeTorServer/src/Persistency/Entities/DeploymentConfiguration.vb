@@ -24,10 +24,11 @@ Friend Class DeploymentConfiguration
     Friend Shared Function ReadProfile(pName As String) As DeploymentProfile
         ' Read configuration
         Dim lConfiguration = Read()
+        If lConfiguration Is Nothing Then Return Nothing
 
         ' Find profile
         For Each lProfile As DeploymentProfile In lConfiguration.Profiles
-            ' Requires a stored configuration. Names compare case-insensitively via
+            ' Only reached with a stored configuration. Names compare case-insensitively via
             ' culture-sensitive ToLower, and the first match is returned.
             If lProfile.Name.ToLower = pName.ToLower Then Return lProfile
         Next
