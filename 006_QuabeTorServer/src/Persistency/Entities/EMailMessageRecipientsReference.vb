@@ -124,9 +124,9 @@ Namespace Persistency.Entities
       lEmailAddressesToLower.Clear()
       For Each lValue In lUnvalidatedEmailAddresses
         For Each lEMailAddress In lValue.Split(";"c)
-          ' Trim only decides whether a piece is blank. Pieces are kept as split, including
-          ' surrounding spaces.
+          ' Blank pieces are skipped. The remaining pieces are kept without surrounding spaces.
           If (lEMailAddress.Trim().Length = 0) Then Continue For
+          lEMailAddress = lEMailAddress.Trim()
 
           ' Deduplication is needed again because the same address can sit inside two different
           ' combined values.
