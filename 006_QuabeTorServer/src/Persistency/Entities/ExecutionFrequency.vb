@@ -192,10 +192,11 @@ Namespace Persistency.Entities
             lNextExecutionDateTime = lCandidateDateTime
           Else
             lCandidateDateTime = pStartDateTime
+            lFrequencyDeltaCount = 0
             Do
               If (Me.SetToLastDayOfMonth) Then
-                ' Snapping on every pass is needed because AddMonths clamps to shorter months and
-                ' the next step would start from the clamped day. Seconds are dropped to zero
+                ' Snapping on every pass is needed because AddMonths keeps the start's day or
+                ' clamps it to a shorter month. Seconds are dropped to zero
                 ' here.
                 lCandidateDateTime = New DateTime(lCandidateDateTime.Year, lCandidateDateTime.Month, DateTime.DaysInMonth(lCandidateDateTime.Year, lCandidateDateTime.Month), pStartDateTime.Hour, pStartDateTime.Minute, 0, DateTimeKind.Unspecified)
               End If
@@ -205,9 +206,10 @@ Namespace Persistency.Entities
                 lNextExecutionDateTime = lCandidateDateTime
                 Exit Do
               End If
-              ' Without SetToLastDayOfMonth the clamped day carries forward, e.g. Jan 31 steps to
-              ' Feb 28 and then Mar 28.
-              lCandidateDateTime = lCandidateDateTime.AddMonths(1)
+              ' Each step counts whole months from the start, so a clamped day does not carry
+              ' forward, e.g. Jan 31 steps to Feb 28 and then Mar 31.
+              lFrequencyDeltaCount += 1
+              lCandidateDateTime = pStartDateTime.AddMonths(CInt(lFrequencyDeltaCount))
             Loop
           End If
 
@@ -220,6 +222,7 @@ Namespace Persistency.Entities
             lNextExecutionDateTime = lCandidateDateTime
           Else
             lCandidateDateTime = pStartDateTime
+            lFrequencyDeltaCount = 0
             Do
               If (Me.SetToLastDayOfMonth) Then
                 lCandidateDateTime = New DateTime(lCandidateDateTime.Year, lCandidateDateTime.Month, DateTime.DaysInMonth(lCandidateDateTime.Year, lCandidateDateTime.Month), pStartDateTime.Hour, pStartDateTime.Minute, 0, DateTimeKind.Unspecified)
@@ -228,7 +231,8 @@ Namespace Persistency.Entities
                 lNextExecutionDateTime = lCandidateDateTime
                 Exit Do
               End If
-              lCandidateDateTime = lCandidateDateTime.AddMonths(3)
+              lFrequencyDeltaCount += 3
+              lCandidateDateTime = pStartDateTime.AddMonths(CInt(lFrequencyDeltaCount))
             Loop
           End If
 
@@ -237,14 +241,16 @@ Namespace Persistency.Entities
             lNextExecutionDateTime = pStartDateTime
           Else
             lCandidateDateTime = pStartDateTime
+            lFrequencyDeltaCount = 0
             Do
               If (lCandidateDateTime > pReferenceDateTime) Then
                 lNextExecutionDateTime = lCandidateDateTime
                 Exit Do
               End If
-              ' AddYears turns Feb 29 into Feb 28 in a non-leap year, and later years keep the
-              ' 28th.
-              lCandidateDateTime = lCandidateDateTime.AddYears(1)
+              ' Years are counted from the start, so Feb 29 becomes Feb 28 in a non-leap year
+              ' only, and leap years keep the 29th.
+              lFrequencyDeltaCount += 1
+              lCandidateDateTime = pStartDateTime.AddYears(CInt(lFrequencyDeltaCount))
             Loop
           End If
 
