@@ -381,14 +381,16 @@ Namespace Persistency.Entities
         ' before processing so that an invalid template throws before any element is processed.
         ValidateReportTemplate(lDocument)
         ProcessReportElements(lDocument)
-        lDocument.SaveAs(lFilePath, pFileType, PageSize, PageOrientation)
+        Try
+          lDocument.SaveAs(lFilePath, pFileType, PageSize, PageOrientation)
 
-        lReportDocument =
-          New ReportDocument(
-            Me, pTitle, pFileType,
-            File.ReadAllBytes(lFilePath), TaskExecutionContext.Current.GetReportParameterValues(), GetEffectiveReportDocumentExpirationDateTimeUtc())
-
-        File.Delete(lFilePath)
+          lReportDocument =
+            New ReportDocument(
+              Me, pTitle, pFileType,
+              File.ReadAllBytes(lFilePath), TaskExecutionContext.Current.GetReportParameterValues(), GetEffectiveReportDocumentExpirationDateTimeUtc())
+        Finally
+          File.Delete(lFilePath)
+        End Try
 
         Return lReportDocument
 
