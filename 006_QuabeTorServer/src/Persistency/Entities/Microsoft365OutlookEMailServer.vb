@@ -69,9 +69,9 @@ Namespace Persistency.Entities
         ' Keys match case-insensitively. These two headers become Graph flags, and the address in
         ' their value is dropped.
         If ltHeader.Key.ToLower() = "return-receipt-to" Then
-          lMessage.IsReadReceiptRequested = True
-        ElseIf ltHeader.Key.ToLower() = "disposition-notification-to" Then
           lMessage.IsDeliveryReceiptRequested = True
+        ElseIf ltHeader.Key.ToLower() = "disposition-notification-to" Then
+          lMessage.IsReadReceiptRequested = True
         Else
           lHeaders.Add(New InternetMessageHeader)
           lHeaders.Last.Name = ltHeader.Key
