@@ -534,12 +534,12 @@ Namespace Persistency.Entities
                                     ' every clone.
                                     If lCrossProductIndex > 0 Then lCloneSlideIndex -= lDeletedSlideCount
 
-                                    ' Pass 0 does not clone; it uses the original slide at that
-                                    ' index. Every other pass clones from the template ids
+                                    ' Pass 0 does not clone; it uses the original slide recorded
+                                    ' for that item. Every other pass clones from the template ids
                                     ' recorded before any slide was changed.
                                     If lCrossProductIndex >= 1 Then pPresentation.CloneSlide(lTemplateSlideIds(lItemIndex), lCloneSlideIndex)
 
-                                    lCloneSlideId = pPresentation.GetSlideId(lCloneSlideIndex)
+                                    lCloneSlideId = If(lCrossProductIndex = 0, lTemplateSlideIds(lItemIndex), pPresentation.GetSlideId(lCloneSlideIndex))
 
                                     ' The slide is processed while this cross product's context is
                                     ' active, and the context ends with the Using block. The flags
