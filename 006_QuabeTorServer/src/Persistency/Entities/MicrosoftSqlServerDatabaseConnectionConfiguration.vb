@@ -1,3 +1,4 @@
+Imports System.Data.Common
 Imports QuabeTor.Server.Persistency.Model
 
 Namespace Persistency.Entities
@@ -45,17 +46,18 @@ Namespace Persistency.Entities
       Dim lConnectionString As New System.Text.StringBuilder
       If UseCustomPort Then
         ' SQL Server takes the port after a comma, for example "Server=db01,1433;".
-        lConnectionString.Append("Server=" + Me.Host + "," + Me.Port.ToString() + ";")
+        DbConnectionStringBuilder.AppendKeyValuePair(lConnectionString, "Server", Me.Host + "," + Me.Port.ToString())
       Else
-        lConnectionString.Append("Server=" + Me.Host + ";")
+        DbConnectionStringBuilder.AppendKeyValuePair(lConnectionString, "Server", Me.Host)
       End If
-      lConnectionString.Append("Database=" + Me.Database + ";")
+      DbConnectionStringBuilder.AppendKeyValuePair(lConnectionString, "Database", Me.Database)
       If Me.UseCredentials Then
-        lConnectionString.Append("User Id=" + Me.Credentials.Username + ";Password=" + Me.Credentials.Password.PlainText + ";")
+        DbConnectionStringBuilder.AppendKeyValuePair(lConnectionString, "User Id", Me.Credentials.Username)
+        DbConnectionStringBuilder.AppendKeyValuePair(lConnectionString, "Password", Me.Credentials.Password.PlainText)
       Else
         ' Without credentials, the connection logs in as the Windows account that runs the
         ' process.
-        lConnectionString.Append("Trusted_Connection=True;")
+        DbConnectionStringBuilder.AppendKeyValuePair(lConnectionString, "Trusted_Connection", "True")
       End If
       Return lConnectionString.ToString()
     End Function
