@@ -244,7 +244,7 @@ Friend Class MsoChartSettings
                 ' Every row, including the header row, is padded with empty Raw data cells up to
                 ' one cell per category plus the first column. The existing cells are kept and
                 ' overwritten later.
-                Do Until row.Cells.Count = categories.Count + 1
+                Do While row.Cells.Count < categories.Count + 1
                     row.Cells.Add(New DataTableCell())
                     With row.Cells.Last
                         .Type = DataTableCellType.Data
@@ -269,7 +269,11 @@ Friend Class MsoChartSettings
             Dim rowIndex = 1
             For Each pivotGroup In pivotGroups.First
                 pTable.Rows(rowIndex).Cells.First.Value = pivotGroup.Value
-                For Each child In pivotGroup.ChildGroups
+                Dim filledIndexes As New HashSet(Of Integer)
+                ' A group of one row has no child groups (only larger groups are split): its own
+                ' row stands for its one category.
+                For Each child In If(pivotGroup.Count > 1 OrElse pTable.Rows(pivotGroup.FirstIndex).Cells(1).Type = DataTableCellType.Filler, pivotGroup.ChildGroups.ToArray, {New DataTablePivotGroup(pivotGroup, DataTableCellType.DataLeftHeader, pivotGroup.FirstIndex, pivotGroup.FirstIndex, 1, pTable.Rows(pivotGroup.FirstIndex).Cells(1).Value)})
+                    filledIndexes.Add(categories(child.Value))
                     With pTable.Rows(rowIndex).Cells(categories(child.Value))
                         .Type = DataTableCellType.Data
                         ' The value comes from the third column of the first source row of the
@@ -279,6 +283,17 @@ Friend Class MsoChartSettings
                         .Style = New EffectiveDataTableCellStyle
                     End With
                 Next
+                ' Categories without a child in this group get an empty Raw data cell.
+                For Each category In categories
+                    If Not filledIndexes.Contains(category.Value) Then
+                        With pTable.Rows(rowIndex).Cells(category.Value)
+                            .Type = DataTableCellType.Data
+                            .Value = Nothing
+                            .ValueType = DataTableCellValueType.Raw
+                            .Style = New EffectiveDataTableCellStyle
+                        End With
+                    End If
+                Next
                 rowIndex += 1
             Next
 
@@ -287,6 +302,8 @@ Friend Class MsoChartSettings
             Do Until pTable.Rows.Count = pivotGroups.First.Count + 1
                 pTable.Rows.Remove(pTable.Rows.Last)
             Loop
+            ' A single category needs two columns only: the old value column is dropped.
+            If columnCount < 0 Then pTable.RemoveColumn(2)
 
         End If
     End Sub
