@@ -49,8 +49,8 @@ Namespace Persistency.Entities
       lConnectionString.Append("Port=" + Me.Port.ToString() + ";")
       lConnectionString.Append("Database=" + Me.Database + ";")
       If Me.UseCredentials Then
-        lConnectionString.Append("Uid=" + Me.Credentials.Username + ";")
-        lConnectionString.Append("Pwd=" + Me.Credentials.Password.PlainText + ";")
+        System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(lConnectionString, "Uid", Me.Credentials.Username)
+        System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(lConnectionString, "Pwd", Me.Credentials.Password.PlainText)
       Else
         ' Without credentials, the connection falls back to integrated Windows security.
         lConnectionString.Append("Integrated Security=SSPI;")
