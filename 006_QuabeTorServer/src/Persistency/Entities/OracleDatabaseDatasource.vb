@@ -47,15 +47,19 @@ Namespace Persistency.Entities
         Protected Overrides Sub CollectValidationMessages(pResult As EntityValidationResult)
             MyBase.CollectValidationMessages(pResult)
 
-            ' Only Host and ServiceName are checked here. Port keeps its default unless changed.
+            ' Only Host, ServiceName and Credentials are checked here. Port keeps its default unless changed.
             If Me.Host = String.Empty Then pResult.AddValidationMessage(Me.CreatePropertyCannotBeEmptyValidationMessage("Host"))
+            If Me.Credentials Is Nothing Then pResult.AddValidationMessage(Me.CreatePropertyCannotBeEmptyValidationMessage("Credentials"))
             If Me.ServiceName = String.Empty Then pResult.AddValidationMessage(Me.CreatePropertyCannotBeEmptyValidationMessage("ServiceName"))
         End Sub
 
         Friend NotOverridable Overrides Function CreateConnector(pIdentity As UserIdentity) As Connectors.DatasourceConnector
             ' Username and plain-text password go straight into the connection string, so every
             ' connector carries the credentials in readable form.
-            Return New Connectors.Sql.Oracle.OracleDatabaseConnector(Me, "Data Source=(DESCRIPTION=(ADDRESS_LIST=(ADDRESS=(PROTOCOL=TCP)(HOST=" + Me.Host + ")(PORT=" + Me.Port.ToString() + ")))(CONNECT_DATA=(SERVER=DEDICATED)(SERVICE_NAME=" + Me.ServiceName + ")));User Id=" + Me.Credentials.Username + ";Password=" + Me.Credentials.Password.PlainText + ";Validate Connection=true;")
+            Dim lConnectionString As New System.Text.StringBuilder("Data Source=(DESCRIPTION=(ADDRESS_LIST=(ADDRESS=(PROTOCOL=TCP)(HOST=" + Me.Host + ")(PORT=" + Me.Port.ToString() + ")))(CONNECT_DATA=(SERVER=DEDICATED)(SERVICE_NAME=" + Me.ServiceName + ")));")
+            System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(lConnectionString, "User Id", Me.Credentials.Username)
+            System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(lConnectionString, "Password", Me.Credentials.Password.PlainText)
+            Return New Connectors.Sql.Oracle.OracleDatabaseConnector(Me, lConnectionString.ToString() + ";Validate Connection=true;")
         End Function
     End Class
 
