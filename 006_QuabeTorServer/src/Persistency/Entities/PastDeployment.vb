@@ -69,6 +69,7 @@ Namespace Persistency.Entities
                 ' A single warning makes the result ContainsWarnings. If there are no
                 ' notifications, or none is a warning, the result is Success. Other notification
                 ' types do not affect the result.
+                If Me.Notifications Is Nothing Then Return PastDeploymentResult.Success
                 For Each lNotification As Notification In Me.Notifications
                     If lNotification.Type = Notification.NotificationType.Warning Then Return PastDeploymentResult.ContainsWarnings
                 Next
