@@ -162,7 +162,9 @@ Namespace Persistency.Entities
           ' The filter and the recursion share this per-value context, so the recursion must stay
           ' inside it.
           Using lTaskExecutionContext.CreateDatasourceStateContext
-            lDatasourceConnector.FilterField(lLevel.DatasourceField.FieldName, New Collections.ObjectList(lLevelValue), False, False)
+            If lLevel.Source = RepeaterReportElementLevel.RepeaterReportElementLevelSource.DatasourceField Then
+              lDatasourceConnector.FilterField(lLevel.DatasourceField.FieldName, New Collections.ObjectList(lLevelValue), False, False)
+            End If
 
             Me.CollectCrossProducts(pLevelIndex + 1, lRepeatedValuesToFilter, pCrossProducts)
           End Using
