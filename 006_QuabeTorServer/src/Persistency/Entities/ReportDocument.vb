@@ -148,6 +148,7 @@ Namespace Persistency.Entities
     Me.OriginId = pReport.Id
     Me.OriginName = pReport.Name
     Me.Workspace = pReport.Workspace
+    RecalculateSearchText()
   End Sub
 
   ''' <summary>
@@ -158,12 +159,14 @@ Namespace Persistency.Entities
     Me.Origin = ReportDocumentOrigin.MergeOperation
     Me.OriginId = Guid.Empty
     Me.OriginName = String.Empty
+    RecalculateSearchText()
   End Sub
 
   Friend Sub SetOriginConversionOperation()
     Me.Origin = ReportDocumentOrigin.ConversionOperation
     Me.OriginId = Guid.Empty
     Me.OriginName = String.Empty
+    RecalculateSearchText()
   End Sub
 
   ''' <summary>
@@ -175,6 +178,7 @@ Namespace Persistency.Entities
     Me.OriginId = pDatasourceObject.Datasource.Id
     Me.OriginName = $"{pDatasourceObject.Datasource.Name}: {pDatasourceObject.GetDatasourceObjectTitle}"
     Me.Workspace = pDatasourceObject.Datasource.Workspace
+    RecalculateSearchText()
   End Sub
 
   ''' <summary>
