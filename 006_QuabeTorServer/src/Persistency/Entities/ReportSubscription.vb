@@ -70,10 +70,10 @@ Namespace Persistency.Entities
               With New StringBuilder
                 For Each mParamValue As ParameterValue In Me.Specification.ParameterValues
                   .Append("<br><blockquote>")
-                  .Append($"<b>{mParamValue.ParameterName}</b><br>")
+                  .Append($"<b>{System.Net.WebUtility.HtmlEncode(mParamValue.ParameterName)}</b><br>")
                   .Append("<blockquote>")
                   For Each mValue As Expression In mParamValue.Values
-                    .Append(mValue.EvaluateScalar(Of String)())
+                    .Append(System.Net.WebUtility.HtmlEncode(mValue.EvaluateScalar(Of String)()))
                   Next
                   .Append("</blockquote>")
                   .Append("</blockquote>")
