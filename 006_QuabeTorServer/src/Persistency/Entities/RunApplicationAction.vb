@@ -147,21 +147,30 @@ Namespace Persistency.Entities
             End With
 
             'Start the process and retry as many times as stated.
-            Do
-                'Start and wait for the process.
-                lProcess = Process.Start(lProcessStartInfo)
-                ' Waits with no timeout, so a program that never exits blocks the task.
-                lProcess.WaitForExit()
+            Try
+                Do
+                    If lProcess IsNot Nothing Then lProcess.Dispose()
 
-                'Check exit code and retry, if necessary.
-                If lProcess.ExitCode = 0 Then Exit Do
+                    'Start and wait for the process.
+                    lProcess = Process.Start(lProcessStartInfo)
+                    lProcess.StandardInput.Close()
+                    lProcess.BeginOutputReadLine()
+                    lProcess.BeginErrorReadLine()
+                    ' Waits with no timeout, so a program that never exits blocks the task.
+                    lProcess.WaitForExit()
 
-                'Increment retries.
-                lRetries += 1S
-            Loop While lRetries <= Me.MaximumNumberOfRetries
+                    'Check exit code and retry, if necessary.
+                    If lProcess.ExitCode = 0 Then Exit Do
 
-            'Throw exception, if the process did not finish successfully.
-            If lProcess.ExitCode <> 0 Then Throw New Exception("Process returned exit code " + lProcess.ExitCode.ToString() + " and the maximum number of retries have been exceeded.")
+                    'Increment retries.
+                    lRetries += 1S
+                Loop While lRetries <= Me.MaximumNumberOfRetries
+
+                'Throw exception, if the process did not finish successfully.
+                If lProcess.ExitCode <> 0 Then Throw New Exception("Process returned exit code " + lProcess.ExitCode.ToString() + " and the maximum number of retries have been exceeded.")
+            Finally
+                If lProcess IsNot Nothing Then lProcess.Dispose()
+            End Try
 
             'Add retries to execution log entry, if necessary.
             If lRetries > 0 Then Me.CachedExecutionLogEntryAdditionalInformation = Me.CachedExecutionLogEntryAdditionalInformation + Environment.NewLine + Environment.NewLine + "NUMBER OF RETRIES" + Environment.NewLine + lRetries.ToString()
