@@ -230,12 +230,14 @@ Friend Class SendEMailAction
               graphics.DrawImage(fullImage, 0, topOfNextPart * -1)
             End Using
             mailMessage.Body = mailMessage.Body & "<img width='" & convertedImage.Width.ToString() & "px' height='" & convertedImage.Height.ToString() & "' style='margin:0;display:block;' src='" & Web.HtmlSupporter.ConvertToBase64ImageSource(convertedImage) & "'></img>"
+            convertedImage.Dispose()
             ' Both counters move by the same amount, so remainingHeight reaches exactly 0 and the
             ' loop ends.
             remainingHeight = remainingHeight - extractedHeight
             topOfNextPart = topOfNextPart + extractedHeight
           Loop
           mailMessage.Body = mailMessage.Body & "</body></html>"
+          fullImage.Dispose()
         End Using
         pngImageBodyReportDocument = Nothing
 
