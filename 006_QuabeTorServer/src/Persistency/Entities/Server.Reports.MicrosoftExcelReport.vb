@@ -278,7 +278,7 @@ Namespace Persistency.Entities
                   Throw New Exception("Table report elements referenced in worksheet cells cannot have exclusion behavior 'Exclude Chart'. Table report element '" + qDisplayName + "' does not fulfill that requirement.")
                 End If
 
-              Case GetType(MicrosoftExcelWorkbook.WorkbookChartReference)
+              Case GetType(MicrosoftExcelWorkbook.WorkbookChart)
 
                 If qExclusionBehavior = MicrosoftExcelReportVisualizationReportElementExclusionBehavior.ExcludeElement Then
                   Throw New Exception("Table report elements feeding MSO charts cannot have exclusion behavior 'Exclude Element'. Table report element '" + qDisplayName + "' does not fulfill that requirement.")
@@ -579,6 +579,7 @@ Namespace Persistency.Entities
           If qOpeningRepeaterReportElementCodesPerSheet.Contains(qPhrase.Code) AndAlso qValidVisualizationReportElementCodes.Contains(qPhrase.Code) Then
             Throw New Exception("Sheet repeater element '" + qPhrase.Code + "' occurs more than once on worksheet number " + qSheetIndex.ToString() + ". Any sheet repeater element can only be present once on a worksheet.")
           End If
+          qValidVisualizationReportElementCodes.Add(qPhrase.Code)
 
         Next qPhrase
 
@@ -662,6 +663,7 @@ Namespace Persistency.Entities
            qValidVisualizationReportElementCodes.Contains(qPhrase.Code) Then
             Throw New Exception("Sheet condition element '" + qPhrase.Code + "' occurs more than once on worksheet number " + qSheetIndex.ToString() + ". Any sheet condition element can only be present once on a worksheet.")
           End If
+          qValidVisualizationReportElementCodes.Add(qPhrase.Code)
         Next qPhrase
 
         qReportElementCodeStack.Clear()
@@ -986,7 +988,9 @@ Namespace Persistency.Entities
 
       For Each qVisualizationReportElementCreationResult In qVisualizationReportElementCreationResults
 
-        DirectCast(qVisualizationReportElementCreationResult.Visualization, Data.DataTable).ExportSettings.CastAs(Of MicrosoftExcelDataTableExportSettings).RowInsertionMode = MicrosoftExcelWorkbook.MicrosoftExcelWorkbookDataTableRowInsertionMode.Overwrite
+        If qVisualizationReportElementCreationResult.Type = VisualizationReportElement.VisualizationReportElementCreationResultType.Success Then
+          DirectCast(qVisualizationReportElementCreationResult.Visualization, Data.DataTable).ExportSettings.CastAs(Of MicrosoftExcelDataTableExportSettings).RowInsertionMode = MicrosoftExcelWorkbook.MicrosoftExcelWorkbookDataTableRowInsertionMode.Overwrite
+        End If
         qWorkbookChanges.Add(ProcessVisualizationResult(pWorkbook, qVisualizationReportElementCreationResultMap(qVisualizationReportElementCreationResult), qVisualizationReportElementCreationResult))
 
         'the element processing might have caused the current worksheet to be deleted
