@@ -38,9 +38,9 @@ Friend Class SetDatasourceVariableAction
 
     ' Evaluated untyped. The resulting object is logged and passed on with its runtime type.
     lVariableValue = Value.EvaluateScalar()
-    ' ToString and GetType are called on the result, so a Nothing result throws here before the
-    ' variable is set. Example text: "VALUE:", "42", a blank line, "VALUE TYPE:", "Int32".
-    CachedExecutionLogEntryAdditionalInformation = "VALUE:" & Environment.NewLine & lVariableValue.ToString & Environment.NewLine & Environment.NewLine & "VALUE TYPE:" & Environment.NewLine & lVariableValue.GetType.Name
+    ' A Nothing result is logged with an empty value and type, and the
+    ' variable is still set. Example text: "VALUE:", "42", a blank line, "VALUE TYPE:", "Int32".
+    CachedExecutionLogEntryAdditionalInformation = "VALUE:" & Environment.NewLine & If(lVariableValue Is Nothing, String.Empty, lVariableValue.ToString) & Environment.NewLine & Environment.NewLine & "VALUE TYPE:" & Environment.NewLine & If(lVariableValue Is Nothing, String.Empty, lVariableValue.GetType.Name)
     lTaskExecutionContext.GetDatasourceConnector(Me.DatasourceVariable.Datasource).SetVariableValue(DatasourceVariable.VariableName, lVariableValue)
 
     Return True
