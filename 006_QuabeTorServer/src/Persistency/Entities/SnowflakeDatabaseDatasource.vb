@@ -132,7 +132,7 @@ Namespace Persistency.Entities
       Dim lConnectionStringBuilder As New System.Text.StringBuilder
 
       ' Each setting is written as KEY=value; without quoting or escaping, e.g.
-      ' ACCOUNT=a1;DB=D;SCHEMA=S;.
+      ' ACCOUNT=a1;DB=D;SCHEMA=S;. Password and private key values are quoted where they need it.
       lConnectionStringBuilder.Append($"ACCOUNT={AccountIdentifier};")
       lConnectionStringBuilder.Append($"DB={Database};")
       lConnectionStringBuilder.Append($"SCHEMA={Schema};")
@@ -148,7 +148,7 @@ Namespace Persistency.Entities
         Case AuthenticationType.UsernamePassword
           ' Credentials must be set for this method. Validation reports it when it is missing.
           lConnectionStringBuilder.Append($"USER={Credentials.Username};")
-          lConnectionStringBuilder.Append($"PASSWORD={Credentials.Password.PlainText};")
+          System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(lConnectionStringBuilder, "PASSWORD", Credentials.Password.PlainText)
         Case AuthenticationType.KeyPair
           ' snowflake_jwt selects key-pair authentication in the Snowflake driver. USER then comes
           ' from Username, not from Credentials.
@@ -157,10 +157,10 @@ Namespace Persistency.Entities
 
           ' Written even when the password is empty.
           Dim lPrivateKeyPwd = PrivateKeyPassword.PlainText
-          lConnectionStringBuilder.Append($"PRIVATE_KEY_PWD={lPrivateKeyPwd};")
+          System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(lConnectionStringBuilder, "PRIVATE_KEY_PWD", lPrivateKeyPwd)
 
           Dim lPrivateKey = PrivateKey.PlainText
-          lConnectionStringBuilder.Append($"PRIVATE_KEY={lPrivateKey};")
+          System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(lConnectionStringBuilder, "PRIVATE_KEY", lPrivateKey)
       End Select
 
       Return lConnectionStringBuilder.ToString
