@@ -508,6 +508,7 @@ Namespace Persistency.Entities
           vCopiedCell = vDataTable.Rows(vRowIndex).Cells(vColumnIndex)
 
           Dim vTableReportElementDataTableCellSettings = GetApplicableCellSettings(vDataTable, vCopiedCell, vColumnIndex, vRowIndex)
+          If vTableReportElementDataTableCellSettings Is Nothing Then Continue For
 
           ' The value type only changes for Image, Graphic or Hyperlink results. Any other result
           ' keeps the cell's existing value type.
@@ -634,7 +635,7 @@ Namespace Persistency.Entities
           ' a list is applied by position, with its last value repeated for the remaining rows.
           If vRowHeightsFromExpression.Count = 1 Then
             For vRowIndex = 0 To vDataTable.Rows.Count - 1
-              vDataTable.Rows(vRowIndex).SetPixelsFromExpressionHeight(Expression.FromConstant(DataTableRow.EvaluateHeightExpression(RowHeight, vDataTable, vRowIndex + 1)))
+              vDataTable.Rows(vRowIndex).SetPixelsFromExpressionHeight(Expression.FromConstant(Convert.ToInt32(DataTableRow.EvaluateHeightExpression(RowHeight, vDataTable, vRowIndex + 1).First)))
             Next
           Else
             For vRowIndex = 0 To vDataTable.Rows.Count - 1
