@@ -29,6 +29,9 @@ Friend Class Task
   <ThreadStatic()>
   Private Shared m_TaskGuid As String = Nothing
 
+  <ThreadStatic()>
+  Private Shared m_StartCpuTime As TimeSpan
+
 #End Region
 
 #Region "Constructors"
@@ -179,6 +182,7 @@ Friend Class Task
     ' The start time is taken before defaults are evaluated, so the duration metric covers the
     ' whole run, including failing runs.
     m_StartTime = DateTime.Now
+    m_StartCpuTime = If(Monitoring.Instance.IsEnabled, GetCurrentThreadProcessorTime(), TimeSpan.Zero)
     ' Assigned to the field rather than the property, so a guid left on this thread by an earlier
     ' run is replaced instead of raising.
     m_TaskGuid = Guid.NewGuid.ToString
@@ -277,18 +281,31 @@ Friend Class Task
         Dim lCurrentThreadId As Integer = Win32Supporter.GetCurrentThreadId()
         ' ProcessThread.Id is the OS thread id, which differs from the managed thread id, so the
         ' Win32 id is used to find this thread. TotalProcessorTime is the thread's running total.
-        Dim lProcess As Process = Process.GetCurrentProcess()
-        Dim lCurrentThread As ProcessThread
+        Using lProcess As Process = Process.GetCurrentProcess()
+          Dim lCurrentThread As ProcessThread
 
-        For Each lCurrentThread In lProcess.Threads
-          If lCurrentThread.Id = lCurrentThreadId Then
-            Monitoring.Instance.IncrementTaskTotalCpuMilliSeconds(lTaskContext, CInt(lCurrentThread.TotalProcessorTime.TotalMilliseconds))
-            Exit For
-          End If
-        Next
+          For Each lCurrentThread In lProcess.Threads
+            If lCurrentThread.Id = lCurrentThreadId Then
+              Monitoring.Instance.IncrementTaskTotalCpuMilliSeconds(lTaskContext, CInt((lCurrentThread.TotalProcessorTime - m_StartCpuTime).TotalMilliseconds))
+              Exit For
+            End If
+          Next
+        End Using
       End If
     End Try
   End Sub
+
+  Private Shared Function GetCurrentThreadProcessorTime() As TimeSpan
+    Dim lCurrentThreadId As Integer = Win32Supporter.GetCurrentThreadId()
+    Using lProcess As Process = Process.GetCurrentProcess()
+      For Each lThread As ProcessThread In lProcess.Threads
+        If lThread.Id = lCurrentThreadId Then
+          Return lThread.TotalProcessorTime
+        End If
+      Next
+    End Using
+    Return TimeSpan.Zero
+  End Function
 
   Friend Function GetExecutionDutyGroups() As IEnumerable(Of ExecutionDutyGroup)
     Dim lExecutionDutyGroupId As String = String.Empty
