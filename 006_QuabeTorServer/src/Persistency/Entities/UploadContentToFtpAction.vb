@@ -139,11 +139,11 @@ Namespace Persistency.Entities
 				Dim vCurrentPath As String = String.Empty
 
 				If pRemotePath <> String.Empty Then
-					' Levels are built from the root one at a time, parents before children,
+					' Levels are built from the start of the path one at a time, parents before children,
 					' because a create call needs its parent to exist. For example "exports/daily"
-					' checks and creates "/exports", then "/exports/daily".
+					' checks and creates "exports", then "exports/daily".
 					For Each vPath In pRemotePath.Trim("/"c).Split("/"c)
-						vCurrentPath = vCurrentPath & "/" & vPath
+						vCurrentPath = If(vCurrentPath = String.Empty AndAlso Not pRemotePath.StartsWith("/"), vPath, vCurrentPath & "/" & vPath)
 
 						Select Case Protocol
 							Case WebProtocol.Ftp
@@ -202,6 +202,8 @@ Namespace Persistency.Entities
 				If Not (IsDisposed) Then
 					DebuggingContext.DumpText("FtpLog", FtpLogBuilder.ToString)
 					IsDisposed = True
+					If FtpSession IsNot Nothing Then FtpSession.Dispose()
+					If SftpClient IsNot Nothing Then SftpClient.Dispose()
 				End If
 				GC.SuppressFinalize(Me)
 			End Sub
