@@ -16,6 +16,7 @@ Imports System.IO
 Imports QuabeTor.Server.Codes
 Imports QuabeTor.Server.Data
 Imports Microsoft.SharePoint.Client
+Imports System.Security.Cryptography.X509Certificates
 
 Namespace Persistency.Entities
 ''' <summary>
@@ -201,7 +202,9 @@ Friend Class UploadContentToSharePointAction
                     pResult.AddValidationMessage(Me.CreatePropertyCannotBeEmptyValidationMessage(NameOf(Me.Certificate)))
                 Else
                     Try
-                        Convert.ToBase64String(Me.Certificate)
+                        If X509Certificate2.GetCertContentType(Me.Certificate) = X509ContentType.Unknown Then
+                            pResult.AddValidationMessage(CreatePropertyMustHaveCorrectFormatValidationMessage(NameOf(Me.Certificate)))
+                        End If
                     Catch ex As Exception
                         pResult.AddValidationMessage(CreatePropertyMustHaveCorrectFormatValidationMessage(NameOf(Me.Certificate)))
                     End Try
@@ -459,7 +462,7 @@ Friend Class UploadContentToSharePointAction
 
             ' Walks the path one segment at a time from the root and creates any segment that is
             ' missing. "Reports/Monthly" resolves root, then Reports, then Monthly.
-            For Each lFolderName In lRemoteDirectoryPath.Split("/"c)
+            For Each lFolderName In lRemoteDirectoryPath.Split({"/"c}, StringSplitOptions.RemoveEmptyEntries)
                 lTargetFolder = Me.LoadOrAddAndLoadSharePointFolder(lClientContext, lTargetFolder, lFolderName)
             Next
 
@@ -531,6 +534,7 @@ Friend Class UploadContentToSharePointAction
             pClientContext.ExecuteQuery()
 
             pClientContext.Load(lFolder)
+            pClientContext.Load(lFolder.Folders)
 
             pClientContext.ExecuteQuery()
 
