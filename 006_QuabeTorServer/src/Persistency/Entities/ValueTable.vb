@@ -411,7 +411,7 @@ Namespace Persistency.Entities
         mNewReportDocument.SetOriginMergeOperation()
 
         '--- Evaluate title
-        If Me.NewReportDocumentTitle IsNot Nothing Then Me.NewReportDocumentTitle.EvaluateScalar(Of String)()
+        If Me.NewReportDocumentTitle IsNot Nothing Then mNewReportDocument.Title = Me.NewReportDocumentTitle.EvaluateScalar(Of String)()
 
         '--- Sets content
         mNewReportDocument.Content = mMergedMemoryFile.Content
