@@ -93,10 +93,11 @@ Namespace Persistency.Entities
     Friend Shared Property Current As Workspace
       Get
         Dim vThread As System.Threading.Thread = System.Threading.Thread.CurrentThread
+        Dim vInstance As Workspace = Nothing
 
         ' A workspace set on the current thread wins over one set on a parent thread.
         Do
-          If (InstancesByThread.ContainsKey(vThread)) Then Return InstancesByThread(vThread)
+          If (InstancesByThread.TryGetValue(vThread, vInstance)) Then Return vInstance
 
           vThread = Server.Threading.ThreadSupporter.GetParentThread(vThread)
         Loop While vThread IsNot Nothing
