@@ -318,6 +318,7 @@ Namespace Persistency
     End Function
 
     Friend Function GetDeepClone(Optional pCache As Dictionary(Of Guid, RootEntity) = Nothing) As Entity
+      If pCache Is Nothing Then pCache = New Dictionary(Of Guid, RootEntity)
       Return GetDuplication(EntityDuplicationMethod.DeepClone, pCache)
     End Function
 
