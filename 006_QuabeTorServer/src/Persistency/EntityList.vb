@@ -94,7 +94,7 @@ Namespace Persistency
 
       ' Compares Id only, so an entity of another type sharing the Id still counts as contained.
       For Each currentEntity As Entity In Me.Entities
-        If (currentEntity.Id.Equals(pId)) Then
+        If (currentEntity IsNot Nothing AndAlso currentEntity.Id.Equals(pId)) Then
           Return True
         End If
       Next
@@ -163,7 +163,7 @@ Namespace Persistency
         Return Me.Entities.IndexOf(DirectCast(pEntity, T))
       Else
         For i As Integer = 0 To Me.Count - 1
-          If (Me.Entities(i).Id.Equals(pEntity.Id)) Then
+          If (Me.Entities(i) IsNot Nothing AndAlso Me.Entities(i).Id.Equals(pEntity.Id)) Then
             Return i
           End If
         Next
@@ -534,7 +534,7 @@ Namespace Persistency
       For Each queryLimit As EntityQueryLimit In pQueryComponents.OfType(Of EntityQueryLimit).ToList
 
         ' With several limits the smallest wins. A limit of zero or less empties the result.
-        Do While (entitiesToOturn.Count > queryLimit.NumberOfEntities)
+        Do While (entitiesToOturn.Count > 0 AndAlso entitiesToOturn.Count > queryLimit.NumberOfEntities)
           entitiesToOturn.RemoveAt(entitiesToOturn.Count - 1)
         Loop
 
