@@ -255,7 +255,7 @@ Namespace Persistency
 
       ' Test whether all indexed entity type child entity lists do not reference components
       For Each TypeInfo As Type In CachedEntityTypes
-        If Not IsRootEntityType(TypeInfo) Then
+        If IsRootEntityType(TypeInfo) Then
           For Each Field As EntityTypeChildEntityListField In CachedChildEntityListFields(TypeInfo)
             If Field.HasFeature(ChildEntityListFeature.Indexed) AndAlso Field.ReferenceType = EntityReferenceType.Component Then Throw New Exception("Indexed child entity lists cannot reference components.")
           Next
@@ -398,7 +398,7 @@ Namespace Persistency
     ''' </summary>
     Friend Shared Function GetPropertyField(pType As Type, pName As String) As EntityTypePropertyField
       ' Unregistered types and unknown property names both return Nothing.
-      If Not CachedEntityPropertyFields.ContainsKey(pType) Then Return Nothing
+      If pType Is Nothing OrElse Not CachedEntityPropertyFields.ContainsKey(pType) Then Return Nothing
       With CachedEntityPropertyFields(pType)
         If .ContainsKey(pName) Then Return .Item(pName)
       End With
