@@ -68,14 +68,14 @@ Friend Class EntityReferencePath
             Select Case lStep.Type
                 Case EntityReferencePathStepType.EntityProperty
                     If (Not lStep.EntityProperty.HasFeature(EntityPropertyFeature.UserInvisibleInReferencePath)) Then
-                        lCaption.Phrase += " → "
+                        If (lCaption.Phrase <> String.Empty) Then lCaption.Phrase += " → "
                         lCaption.AppendParameter(Localization.LocalizationSupporter.GetEntityPropertyCaption(lStep.ReferencingEntity.GetType(), lStep.EntityProperty.Name))
                     End If
                     ' Set even when the property label is hidden, so the next step's entity is
                     ' never captioned.
                     lDecrementStep = True
                 Case EntityReferencePathStepType.ChildEntityList
-                    lCaption.Phrase += " → "
+                    If (lCaption.Phrase <> String.Empty) Then lCaption.Phrase += " → "
                     lCaption.AppendParameter(Localization.LocalizationSupporter.GetEntityChildEntityListCaption(lStep.ReferencingEntity.GetType(), lStep.ChildEntityList.Name))
             End Select
             If (lStep.ReferencingEntity.Definition.EndsUserVisibleReferencePath) Then Exit For
