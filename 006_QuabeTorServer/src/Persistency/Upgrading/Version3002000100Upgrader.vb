@@ -206,7 +206,7 @@ Namespace Persistency.Upgrading
                         lDocument.Save(lOutStream, Aspose.Cells.SaveFormat.Xlsm)
                     End Select
 
-                    lTemplate.SetPropertyValue("Content", lOutStream.ToArray)
+                    If lOutStream.Length > 0 Then lTemplate.SetPropertyValue("Content", lOutStream.ToArray)
 
                   End Using
 
