@@ -35,6 +35,7 @@ Namespace Platform.Windows
     Friend ReadOnly Property Password As String = String.Empty
     Private Property Identity As WindowsIdentity = Nothing
     Private Property Principal As WindowsPrincipal = Nothing
+    Private Declare Function CloseHandle Lib "kernel32" (hObject As IntPtr) As Boolean
 #End Region
 
 #Region "Constructors"
@@ -88,8 +89,11 @@ Namespace Platform.Windows
 
 #Region "Methods"
     Friend Function ValidateCredentials() As Boolean
-      ' A network logon only checks the credentials, and no token is requested.
-      Return Win32Supporter.LogonUser(Me.Name, Me.Domain, Me.Password, Win32Supporter.LogonType.LOGON32_LOGON_NETWORK, Win32Supporter.LogonProvider.LOGON32_PROVIDER_DEFAULT, Nothing) <> 0
+      ' A network logon only checks the credentials, and the returned token is closed at once.
+      Dim lHandle As IntPtr
+      Dim lResult As Boolean = Win32Supporter.LogonUser(Me.Name, Me.Domain, Me.Password, Win32Supporter.LogonType.LOGON32_LOGON_NETWORK, Win32Supporter.LogonProvider.LOGON32_PROVIDER_DEFAULT, lHandle) <> 0
+      If lHandle <> IntPtr.Zero Then CloseHandle(lHandle)
+      Return lResult
     End Function
 
     Friend Overloads Function GetFullName() As String
@@ -129,6 +133,7 @@ Namespace Platform.Windows
         If Win32Supporter.LogonUser(Me.Name, Me.Domain, Me.Password, Win32Supporter.LogonType.LOGON32_LOGON_SERVICE, Win32Supporter.LogonProvider.LOGON32_PROVIDER_DEFAULT, lHandle) = 0 Then
           Return False
         Else
+          CloseHandle(lHandle)
           Return True
         End If
       Catch lException As System.Exception
@@ -145,7 +150,11 @@ Namespace Platform.Windows
 
       If Me.Identity Is Nothing Then
         If Win32Supporter.LogonUser(Me.Name, Me.Domain, Me.Password, Win32Supporter.LogonType.LOGON32_LOGON_NETWORK, Win32Supporter.LogonProvider.LOGON32_PROVIDER_DEFAULT, lHandle) = 0 Then Throw New System.Exception("Logon of windows account '" & Me.GetFullName & "' failed with code " & Win32Supporter.GetLastErrorCode.ToString & ".")
-        Me.Identity = New WindowsIdentity(lHandle)
+        Try
+          Me.Identity = New WindowsIdentity(lHandle)
+        Finally
+          CloseHandle(lHandle)
+        End Try
       End If
 
       Return Me.Identity
