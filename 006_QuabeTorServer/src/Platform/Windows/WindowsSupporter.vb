@@ -2,6 +2,7 @@
 
 Imports System.Security.Principal
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports QuabeTor.Server.Tools
 Imports System.Management
 
@@ -80,7 +81,7 @@ Namespace Platform.Windows
       ' The right is granted before sc.exe assigns the account, so the service can start under it.
       Platform.Windows.WindowsSupporter.GrantServiceLogonRight(lAccount)
       ' GetFullName passes local accounts as <computer>\name.
-      ToolsSupporter.RunCommandlineTool("sc.exe", "config """ & WindowsSupporter.GetEscapedBatchFileParameter(pServiceName) & """ type= own obj=""" & WindowsSupporter.GetEscapedBatchFileParameter(lAccount.GetFullName) & """ password=""" & WindowsSupporter.GetEscapedBatchFileParameter(pPassword) & """")
+      ToolsSupporter.RunCommandlineTool("sc.exe", "config """ & WindowsSupporter.GetEscapedBatchFileParameter(pServiceName) & """ type= own obj= """ & WindowsSupporter.GetEscapedBatchFileParameter(lAccount.GetFullName) & """ password= """ & WindowsSupporter.GetEscapedBatchFileParameter(pPassword) & """")
     End Sub
 #End Region
 
@@ -94,8 +95,10 @@ Namespace Platform.Windows
 
 #Region "Methods - SUPPORT"
     Friend Shared Function GetEscapedBatchFileParameter(pValue As String) As String
-      ' Only double quotes are escaped, each with a backslash: a"b becomes a\"b.
-      Return pValue.Replace("""", "\""")
+      ' Double quotes are escaped with a backslash: a"b becomes a\"b. Backslashes directly before
+      ' a double quote or at the end of the value are doubled.
+      Dim lValue As String = Regex.Replace(pValue, "(\\*)""", "$1$1\""")
+      Return Regex.Replace(lValue, "(\\+)$", "$1$1")
     End Function
 
     '''
