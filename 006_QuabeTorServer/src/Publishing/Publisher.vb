@@ -215,6 +215,11 @@ Namespace Publishing
                 lTypeIdentified = True
             End If
 
+            If TypeOf pEntity Is UserDirectory Then
+                AddPublishedUserDirectory(pEntity, pContext)
+                lTypeIdentified = True
+            End If
+
             'Not a supported entity type.
             If lTypeIdentified = False Then Throw New Exception("Entities of type '" & pEntity.Definition.EntityTypeName & "' cannot be published.")
 
@@ -348,6 +353,24 @@ Namespace Publishing
                 Else
                     'Existing e-mail server: keep it untouched
                     pContext.TargetEntitiesBySourceEntityId(pEMailServer.Id) = lTargetEMailServer
+                End If
+            End If
+
+        End Sub
+
+        ''' <summary>Adds the referenced user directory to publish.</summary>
+        Private Shared Sub AddPublishedUserDirectory(ByVal pUserDirectory As UserDirectory, ByVal pContext As PublisherContext)
+
+            Dim lTargetUserDirectory As UserDirectory = Nothing
+            If Not pContext.TargetEntitiesBySourceEntityId.ContainsKey(pUserDirectory.Id) Then
+                lTargetUserDirectory = pContext.FindTargetUserDirectory(pUserDirectory)
+                If lTargetUserDirectory Is Nothing Then
+                    lTargetUserDirectory = CType(pUserDirectory.GetClone(), UserDirectory)
+                    pContext.TargetEntitiesBySourceEntityId(pUserDirectory.Id) = lTargetUserDirectory
+                    pContext.RegisterPublishedEntity(lTargetUserDirectory)
+                Else
+                    'Existing user directory: keep it untouched
+                    pContext.TargetEntitiesBySourceEntityId(pUserDirectory.Id) = lTargetUserDirectory
                 End If
             End If
 
