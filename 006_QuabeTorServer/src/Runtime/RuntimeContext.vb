@@ -783,7 +783,7 @@ Namespace Runtime
 					' restart.command file, and no process is started.
 					lProcessInfo = New System.Diagnostics.ProcessStartInfo(RootDirectoryPath & "\Tools\Restarter.exe")
 				Case RuntimeType.Application
-					lProcessInfo = New System.Diagnostics.ProcessStartInfo(System.Reflection.Assembly.GetEntryAssembly.Location, System.Environment.CommandLine)
+					lProcessInfo = New System.Diagnostics.ProcessStartInfo(System.Reflection.Assembly.GetEntryAssembly.Location, String.Join(" ", System.Environment.GetCommandLineArgs.Skip(1).Select(Function(a) """" & Platform.Windows.WindowsSupporter.GetEscapedBatchFileParameter(a) & """")))
 				Case RuntimeType.HostApplication
 					File.WriteAllText(RootDirectoryPath & "\restart.command", "Restart")
 			End Select
@@ -799,9 +799,6 @@ Namespace Runtime
 
 			'Read the server configuration
 			lInstanceConfiguration = QuabeTor.Server.Persistency.Entities.ServerConfiguration.Read
-
-			'Clear existing endpoint configurations
-			ServiceEndpointConfigurations.Clear()
 
 			'Add built-in service endpoints
 			lServiceByTypeName.Add("DesignerService", ServiceModel.CreateService(GetType(DesignerService)))
@@ -853,8 +850,9 @@ Namespace Runtime
 
 			'Add all service endpoints
 			Using ServiceEndpointConfigurations.CreateLock
-				' The shared list was cleared above without this lock, so GetService can see it
-				' empty or partly filled while services restart.
+				' The shared list is cleared and refilled under this lock, so GetService never
+				' sees it empty or partly filled while services restart.
+				ServiceEndpointConfigurations.Clear()
 				For Each lServiceEndpointConfiguration As HttpServiceEndpointConfiguration In lServiceEndpointConfigurations
 					ServiceEndpointConfigurations.Add(lServiceEndpointConfiguration)
 				Next
@@ -926,11 +924,12 @@ Namespace Runtime
 
 		Friend Shared Function GetFontNames() As System.Collections.Generic.IEnumerable(Of String)
 			Dim lFontNames As New List(Of String)
-			Dim lFontCollection As New System.Drawing.Text.InstalledFontCollection
+			Using lFontCollection As New System.Drawing.Text.InstalledFontCollection
 
-			For Each lFontFamily As System.Drawing.FontFamily In From qFontFamily In lFontCollection.Families Order By qFontFamily.Name
-				lFontNames.Add(lFontFamily.Name) ' Font Family containing the Name
-			Next
+				For Each lFontFamily As System.Drawing.FontFamily In From qFontFamily In lFontCollection.Families Order By qFontFamily.Name
+					lFontNames.Add(lFontFamily.Name) ' Font Family containing the Name
+				Next
+			End Using
 
 			Return lFontNames
 		End Function
