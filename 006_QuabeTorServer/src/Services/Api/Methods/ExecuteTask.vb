@@ -22,6 +22,7 @@ Namespace Services.Api.Methods
       Dim vPlannedExecutionDateTimeUtc As Date = DateTime.UtcNow
       Dim vRequest As ExecuteTaskRequest = Nothing
       Dim vParameterValues As New List(Of ParameterValue)
+      Dim vResult As RepositoryOperationResult = Nothing
 
       ValidateParameters(ParameterValidationType.All, "TaskId")
 
@@ -58,8 +59,9 @@ Namespace Services.Api.Methods
       With vRequest
         .ParameterValues.AddRange(vParameterValues)
 
-        .Persist()
+        vResult = .Persist()
       End With
+      If vResult.Success = False Then Return InteropConverter.ConvertRepositoryOperationResultToInteropStructure(vResult)
 
       Do
         vRequest = CType(RuntimeContext.Repository.QueryEntity(Of Persistency.Entities.Request)(vRequest.Id), ExecuteTaskRequest)
