@@ -21,6 +21,7 @@ Namespace Services.Api.Methods
 
       If Request.Parameters.ContainsKey("ReportId") = True Then
         vReport = RuntimeContext.Repository.QueryEntity(Of Report)(New Guid(Request.Parameters("ReportId")))
+        If vReport Is Nothing Then Throw New Exception("Report '" & Request.Parameters("ReportId") & "' does not exist.")
 
         For Each vReference As Persistency.EntityReference In vReport.GetReferences
           If TypeOf vReference.ReferencedEntity Is Datasource _
@@ -33,6 +34,7 @@ Namespace Services.Api.Methods
 
       ElseIf Request.Parameters.ContainsKey("DatasourceId") = True Then
         vDatasource = RuntimeContext.Repository.QueryEntity(Of Datasource)(New Guid(Request.Parameters("DatasourceId")))
+        If vDatasource Is Nothing Then Throw New Exception("Datasource '" & Request.Parameters("DatasourceId") & "' does not exist.")
         If vDatasource.HasFeatures(Persistency.Entities.DatasourceFeature.Impersonation) = True Then
           Return New StringStructure(vDatasource.Id.ToString)
         Else
