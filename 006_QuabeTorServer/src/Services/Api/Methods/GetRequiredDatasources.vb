@@ -22,7 +22,9 @@ Namespace Services.Api.Methods
 			Dim lGuidStructures As New InteropStructureCollection(Of GuidStructure)()
 
 			Me.ValidateParameters(ApiMethod.ParameterValidationType.All, "Id")
-			With RuntimeContext.Repository.QueryEntity(Of RootEntity)(New Guid(Me.Request.Parameters("Id")))
+			Dim lEntity As RootEntity = RuntimeContext.Repository.QueryEntity(Of RootEntity)(New Guid(Me.Request.Parameters("Id")))
+			If (lEntity Is Nothing) Then Return lGuidStructures
+			With lEntity
 				For Each lReference As EntityReference In .GetReferences()
 					' Only Datasource references count. lGuidList makes a datasource referenced
 					' several times appear once, in order of its first reference.
