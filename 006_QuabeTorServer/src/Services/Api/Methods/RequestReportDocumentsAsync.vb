@@ -86,12 +86,12 @@ Namespace Services.Api.Methods
                     .Report = report
                     .FileType = CType(requestJsonData.GetInt32("FileType", Integer.MinValue), Io.FileType)
                     If .FileType = Io.FileType.AdobePdfDocument Then .FileTypeSettings = New Entities.AdobePdfDocumentFileTypeSettings
-                    For Each parameterJsonData In requestJsonData.GetArray("ParameterValues/Items", Nothing)
+                    For Each parameterJsonData In requestJsonData.GetArray("ParameterValues/Items", New JsonArray())
                         If requestJsonData.GetBoolean("PerformCycle", False) AndAlso requestJsonData.GetBoolean("CycleFeedParameter", False) AndAlso requestJsonData.GetString("CycleParameterName", "") = parameterJsonData.GetString("ParameterName", "") Then Continue For
                         .ParameterValues.Add(New Entities.ParameterValue)
                         With .ParameterValues.Last
                             .ParameterName = parameterJsonData.GetString("ParameterName", "")
-                            For Each valueExpressionAsString In parameterJsonData.GetArray("Values/Items", Nothing)
+                            For Each valueExpressionAsString In parameterJsonData.GetArray("Values/Items", New JsonArray())
                                 .Values.Add(Expression.FromCode(valueExpressionAsString.GetString("Code", "")))
                             Next valueExpressionAsString
                         End With
