@@ -179,7 +179,11 @@ Namespace Services.Designer
       Dim lReport As Report = Nothing
       Dim lValidationResult As EntityValidationResult = Nothing
       lReport = RuntimeContext.Repository.QueryEntity(Of Report)(pReport.Id)
-      InteropConverter.PatchEntityFromInteropStructure(pReport, lReport)
+      If lReport Is Nothing Then
+        lReport = DirectCast(InteropConverter.ConvertFromInteropStructure(pReport), Report)
+      Else
+        InteropConverter.PatchEntityFromInteropStructure(pReport, lReport)
+      End If
       lValidationResult = lReport.Validate()
       If lValidationResult.Success Then
         Return Me.CreateResponse(New SuccessStructure)
