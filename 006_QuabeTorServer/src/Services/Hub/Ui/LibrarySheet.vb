@@ -39,7 +39,7 @@ Namespace Services.Hub.Ui
         Private ReadOnly Property BottomContainer_DocumentsGroup_DocumentsTable As LibraryReportDocumentTable = New LibraryReportDocumentTable(5)
 
         ''' <summary>
-        ''' Keeps the current offset so a search reload stays on the same page.
+        ''' Keeps the current offset of the documents table.
         ''' </summary>
         Private Property CachedFirstReportDocumentIndex As Integer = 0
         Private Property HasInitialDataBeenLoaded As Boolean = False
@@ -52,15 +52,15 @@ Namespace Services.Hub.Ui
 
                 .AddItem(Me.TopContainer).CastAs(Of Container).Components.AddItem(Me.TopContainer_SearchTextGroup).CastAs(Of Group).Components.Add(Me.TopContainer_SearchTextGroup_SearchTextField)
 
-                ' Both Enter and every change reload, using the cached offset.
+                ' Both Enter and every change reload, starting again at the first page.
                 AddHandler Me.TopContainer_SearchTextGroup_SearchTextField.OnEnterKeyPressed,
                     Sub()
-                        Me.ReloadDocuments()
+                        Me.ReloadDocuments(0)
                     End Sub
 
                 AddHandler Me.TopContainer_SearchTextGroup_SearchTextField.OnChange,
                     Sub()
-                        Me.ReloadDocuments()
+                        Me.ReloadDocuments(0)
                     End Sub
 
                 With .AddItem(Me.BottomContainer).CastAs(Of Container).Components.AddItem(Me.BottomContainer_DocumentsGroup).CastAs(Of Group).Components
