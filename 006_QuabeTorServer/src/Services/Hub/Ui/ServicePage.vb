@@ -31,7 +31,7 @@ Namespace Services.Hub.Ui
           .Items.Add(New MainMenu.MainMenuItem("MainMenu_Library", Symbol.Library, "[@HubService.Ui.ServicePage.MainMenu.Category.Content.Item.Library@]"))
           .Items.Add(New MainMenu.MainMenuItem("MainMenu_Alerts", Symbol.Alert, "[@HubService.Ui.ServicePage.MainMenu.Category.Content.Item.Alerts@]"))
           .Items.Add(New MainMenu.MainMenuItem("MainMenu_Subscriptions", Symbol.Subscription, "[@HubService.Ui.ServicePage.MainMenu.Category.Content.Item.Subscriptions@]"))
-          .Items.Add(New MainMenu.MainMenuItem("MainMenu_Tasks", Symbol.Report, "[@HubService.Ui.ServicePage.MainMenu.Category.Content.Item.Tasks@]"))
+          .Items.Add(New MainMenu.MainMenuItem("MainMenu_Tasks", Symbol.Task, "[@HubService.Ui.ServicePage.MainMenu.Category.Content.Item.Tasks@]"))
         End With
         .Categories.Add(New MainMenu.MainMenuCategory("[@HubService.Ui.ServicePage.MainMenu.Category.Tools@]"))
         With .Categories.Last
