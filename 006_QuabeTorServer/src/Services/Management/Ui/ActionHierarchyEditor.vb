@@ -276,6 +276,9 @@ Namespace Services.Management.Ui
       ' The origin is removed before any target index is read, so every index below is taken from
       ' the list without the origin. For example, with origin at 1 and target at 3 in the same
       ' list, the target moves to 2, and inserting at 2 lands the origin just before it.
+      If theTargetAction Is theOriginAction OrElse theActionHierarchy.GetParents(theTargetAction).Contains(theOriginAction.Id) Then
+        Return
+      End If
       theActionHierarchy.GetParentList(theOriginAction).Remove(theOriginAction)
 
       Select Case theDropPosition
@@ -312,6 +315,9 @@ Namespace Services.Management.Ui
       ' This holds a reference to the target's parent list. The later Remove and Insert change the
       ' same list, so IndexOf below sees the list after the origin has been removed.
       theTargetParentList = theActionHierarchy.GetParentList(theTargetAction) ' This list contains the target action
+      If theTargetAction Is theOriginAction OrElse theActionHierarchy.GetParents(theTargetAction).Contains(theOriginAction.Id) Then
+        Return
+      End If
       theActionHierarchy.GetParentList(theOriginAction).Remove(theOriginAction)
 
       Select Case theDropPosition
