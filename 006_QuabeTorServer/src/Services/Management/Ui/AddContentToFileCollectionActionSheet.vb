@@ -98,8 +98,9 @@ Friend Class AddContentToFileCollectionActionSheet
                 Entity.FileName = GeneralPage_FileNameField.Expression
             Case Persistency.Entities.ContentReference.ContentReferenceContentStructure.MultipleFilesWithName
                 Entity.FileName = Nothing
+            Case Else
+                Entity.FileName = GeneralPage_FileNameField.Expression
         End Select
-        Entity.FileName = GeneralPage_FileNameField.Expression
 
         'Options
         Entity.ReplaceExistingFilesWithTheSameName = GeneralPage_ReplaceExistingFilesWithTheSameNameField.Checked
