@@ -19,7 +19,7 @@ Namespace Services.Management.Ui
 
     Protected ReadOnly Property ListPage_IncomingGroup_PastDeploymentsTable As Table =
       New Table(New Table.TableColumn() {New Table.TableColumn("[@ManagementService.Ui.DeploymentsSheet.ListPage.IncomingGroup.PastDeploymentsTable.NameColumn.Title@]", ComponentLength.FromPercentage(40), ControlHorizontalAlignment.Left, True),
-                                         New Table.TableColumn("[@ManagementService.Ui.DeploymentsSheet.ListPage.IncomingGroup.PastDeploymentsTable.SourceColumn.Title@]", ComponentLength.FromPercentage(40), ControlHorizontalAlignment.Left, True),
+                                         New Table.TableColumn("[@ManagementService.Ui.DeploymentsSheet.ListPage.IncomingGroup.PastDeploymentsTable.SourceColumn.Title@]", ComponentLength.FromPercentage(30), ControlHorizontalAlignment.Left, True),
                                          New Table.TableColumn("[@ManagementService.Ui.DeploymentsSheet.ListPage.IncomingGroup.PastDeploymentsTable.DeploymentDateColumn.Title@]", ComponentLength.FromPercentage(20), ControlHorizontalAlignment.Right, True),
                                          New Table.TableColumn("[@ManagementService.Ui.DeploymentsSheet.ListPage.IncomingGroup.PastDeploymentsTable.ResultColumn.Title@]", ComponentLength.FromPercentage(10), ControlHorizontalAlignment.Left, True),
                                          New Table.TableColumn(String.Empty, ComponentLength.FromAbsolute(20), ControlHorizontalAlignment.Right)})
