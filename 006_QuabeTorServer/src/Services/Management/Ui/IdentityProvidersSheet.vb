@@ -72,7 +72,7 @@ Namespace Services.Management.Ui
 #Region "Helper methods"
 
     Private Sub ReloadIdentityProvidersTable()
-      ' Declared outside the loop and set only when the type is exactly
+      ' Declared outside the loop, reset per row and given the label only when the type is exactly
       ' OpenIdConnectIdentityProvider, so subclasses do not match this check.
       Dim lIdentityProviderTypeName As String = String.Empty
       Dim lTableRows As ComponentCollection(Of Table.TableRow) = Me.ListPage_IdentityProvidersTable.Rows
@@ -81,6 +81,8 @@ Namespace Services.Management.Ui
       For Each lIdentityProvider In (From qIdentityProvider In RuntimeContext.Repository.QueryEntities(Of IdentityProvider) Order By qIdentityProvider.Name)
         If lIdentityProvider.GetType Is GetType(OpenIdConnectIdentityProvider) Then
           lIdentityProviderTypeName = "[@Core.Phrase.IdentityProviderType.OpenIdConnect@]"
+        Else
+          lIdentityProviderTypeName = String.Empty
         End If
 
         ' The row tag is the entity itself. The button keys must match the cases in
