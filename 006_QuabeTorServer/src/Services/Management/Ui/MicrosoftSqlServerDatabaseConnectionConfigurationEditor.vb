@@ -12,9 +12,9 @@ Namespace Services.Management.Ui
         Private ReadOnly Property HostField As New TextField("[@ManagementService.Ui.MicrosoftSqlServerDatabaseConnectionConfigurationEditor.HostField.Title@]")
         Private ReadOnly Property UseCustomPortField As New CheckboxField("[@ManagementService.Ui.MicrosoftSqlServerDatabaseConnectionConfigurationEditor.UseCustomPortField.Title@]")
         ''' <summary>
-        ''' Port input is limited to 1 through 20000.
+        ''' Port input is limited to 1 through 32767, the largest port the stored Int16 holds.
         ''' </summary>
-        Private ReadOnly Property PortField As New NumberField("[@ManagementService.Ui.MicrosoftSqlServerDatabaseConnectionConfigurationEditor.PortField.Title@]", 1, 20000)
+        Private ReadOnly Property PortField As New NumberField("[@ManagementService.Ui.MicrosoftSqlServerDatabaseConnectionConfigurationEditor.PortField.Title@]", 1, 32767)
         Private ReadOnly Property UseCredentialsField As New CheckboxField("[@ManagementService.Ui.MicrosoftSqlServerDatabaseConnectionConfigurationEditor.UseCredentialsField.Title@]")
         Private ReadOnly Property CredentialsEditor As New CredentialsEditor(New Credentials.CredentialsType(0) {})
         Private ReadOnly Property DatabaseField As New TextField("[@ManagementService.Ui.MicrosoftSqlServerDatabaseConnectionConfigurationEditor.DatabaseField.Title@]")
