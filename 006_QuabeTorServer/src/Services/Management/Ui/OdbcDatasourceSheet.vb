@@ -52,6 +52,7 @@ Namespace Services.Management.Ui
             ' error checking the field names: No fields found". The checks run as fields, then
             ' views, then tables, and the first failure skips the rest.
             Try
+            Try
               If Not String.IsNullOrEmpty(Me.FieldQueryField.Text) AndAlso lConnector.GetFieldNames.Count < 1 Then Throw New Exception("No fields found")
             Catch ex As Exception
               Throw New Exception($"There was an error checking the field names: {ex.Message}")
@@ -70,7 +71,9 @@ Namespace Services.Management.Ui
               Throw New Exception($"There was an error checking table names: {ex.Message}")
             End Try
 
-            lConnector.CloseConnection()
+            Finally
+              lConnector.CloseConnection()
+            End Try
           Catch ex As Exception
             Me.Page.DisplayNotificationDialog(New NotificationDialog(CreateExceptionWhenConnectingUiNotification(ex), Nothing, Nothing, Nothing))
             Return
