@@ -121,10 +121,13 @@ Namespace Services.Management.Ui
       GeneralPage_ApiKeyField.Text = Me.Entity.ApiKey
 
       ' A connection failure while loading is ignored so the sheet still opens with the stored
-      ' address and key. The app list then stays empty until Refresh succeeds.
+      ' address and key. The app list then holds only the stored app id until Refresh succeeds.
       Try
         ReloadAppsDropDown()
       Catch ex As Exception
+        If Not String.IsNullOrEmpty(Me.Entity.AppId) Then
+          GeneralPage_AppField.Items.Add(New DropDownInput.DropDownItem(Me.Entity.AppId, Me.Entity.AppId, Me.Entity.AppId))
+        End If
       End Try
 
       ' This must run after the reload, because selecting by tag needs the items to be present.
