@@ -187,15 +187,16 @@ Namespace Services.Management.Ui
 			GeneralPage_DefaultUserSubjectField.Text = Entity.DefaultUserSubject
 			' The dropdown is reloaded only after the URL, authentication and token fields are
 			' filled, because the connector reads those fields rather than the entity. A failure
-			' here is swallowed so the sheet still opens. The app list then stays empty, since it
-			' is cleared before the connector call.
+			' here is swallowed so the sheet still opens. The app list then holds only the stored
+			' app id, so saving keeps it.
 			Try
 				'This might throw an exception.
 				ReloadAppsDropDown()
 			Catch ex As Exception
+				If Not String.IsNullOrEmpty(Entity.AppId) Then GeneralPage_AppField.Items.Add(New DropDownInput.DropDownItem(Entity.AppId, Entity.AppId, Entity.AppId))
 			End Try
 			' This runs after the reload because selecting by tag needs the app items to exist. If
-			' the reload failed, no app ends up selected.
+			' the reload failed, the stored app id stays selected.
 			GeneralPage_AppField.SelectItemByTag(Entity.AppId)
 
 			'ADDITIONAL SETTINGS
