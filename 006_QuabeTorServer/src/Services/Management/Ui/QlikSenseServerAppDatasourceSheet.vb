@@ -195,11 +195,12 @@ Namespace Services.Management.Ui
 			GeneralPage_DefaultUserIdField.Text = Entity.DefaultUserId
 
 			' Errors while listing apps are ignored here so the sheet still opens when the server
-			' can't be reached. In that case the list may stay empty and the stored app is not
-			' selected.
+			' can't be reached. In that case the stored app is listed by its id alone, so it
+			' stays selected and is kept on write.
 			Try
 				ReloadAppsDropDown()
 			Catch ex As Exception
+				If Not String.IsNullOrEmpty(Entity.AppId) Then GeneralPage_AppField.Items.Add(New DropDownInput.DropDownItem(Entity.AppId, Entity.AppId, Entity.AppId))
 			End Try
 			GeneralPage_AppField.SelectItemByTag(Entity.AppId)
 
