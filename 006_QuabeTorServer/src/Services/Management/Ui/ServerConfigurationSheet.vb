@@ -296,6 +296,7 @@ Namespace Services.Management.Ui
           Dim downloads As String = $"<a href='{baseUrl}QuabeTor.ReportRequester-{version}.zip'>{reportRequesterTitle}</a> - " &
                                     $"<a href='{baseUrl}QuabeTor.TaskExecutor-{version}.zip'>{taskExecutorTitle}</a> - " &
                                     $"<a href='{baseUrl}QuabeTor.VisualizationExporter-{version}.zip'>{visualizationExporterTitle}</a> - " &
+                                    $"<a href='{baseUrl}QuabeTor.SelfService-{version}.zip'>{selfServiceTitle}</a> - " &
                                     $"<a href='{baseUrl}QuabeTor.Extensions-{version}.zip'>{extensionPackageTitle}</a>"
 
           .Components.Add(New TextLiteral(downloads))
