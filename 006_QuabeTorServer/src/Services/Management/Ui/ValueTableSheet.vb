@@ -160,9 +160,10 @@ Namespace Services.Management.Ui
 																	 Dim lStringBuilder = New StringBuilder
 																	 For Each lEntry In Me.Entity.GetEntries()
 																		 ' One line per entry: the key, a comma, then the
-																		 ' value's ToCode text. The whole file is encoded as
+																		 ' value's ToCode text, each quoted as CSV where
+																		 ' needed. The whole file is encoded as
 																		 ' UTF-8 and offered as Values.csv.
-																		 lStringBuilder.AppendLine(lEntry.Key & "," & lEntry.Value.ToCode)
+																		 lStringBuilder.AppendLine(ToCsvField(lEntry.Key) & "," & ToCsvField(lEntry.Value.ToCode))
 																	 Next
 																	 UiServiceRequestContext.InstructFileDownload(HttpFileDownload.CreateFromFile(FileType.CsvFile, Encoding.UTF8.GetBytes(lStringBuilder.ToString()), "Values.csv"))
 																 End Sub
@@ -261,6 +262,16 @@ Namespace Services.Management.Ui
 			' The value field name is written regardless of matching mode.
 			Entity.ValueFieldName = GeneralPage_ValueFieldNameField.GetSelectedTag(Of String)()
 		End Sub
+
+		''' <summary>
+		''' Quotes a CSV field when it contains a comma, quote or line break.
+		''' </summary>
+		''' <param name="pText">The field text.</param>
+		''' <returns>The field text, quoted when required.</returns>
+		Private Shared Function ToCsvField(pText As String) As String
+			If pText Is Nothing OrElse pText.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) < 0 Then Return pText
+			Return """" & pText.Replace("""", """""") & """"
+		End Function
 
 #End Region
 
