@@ -88,7 +88,7 @@ Friend Class PrometheusMetricsTrackingProvider
       ' this will initialize the performance counter on first access
       CpuTotal = New PerformanceCounter("Processor", "% Processor Time", "_Total")
     Catch ex As Exception
-      Debugger.Break()
+      If Debugger.IsAttached Then Debugger.Break()
     End Try
 
     ComputerInfo = New Microsoft.VisualBasic.Devices.ComputerInfo
@@ -352,6 +352,7 @@ Friend Class PrometheusMetricsTrackingProvider
     Gauge_mad_memory_bytes.WithLabels("NonpagedSystemMemorySize").Set(lProcess.NonpagedSystemMemorySize64)
     Gauge_mad_memory_bytes.WithLabels("PagedMemorySize").Set(lProcess.PagedMemorySize64)
     Gauge_mad_memory_bytes.WithLabels("PagedSystemMemorySize").Set(lProcess.PagedSystemMemorySize64)
+    lProcess.Dispose()
 
     ' The first NextValue on a processor-time counter returns 0, so the first refresh publishes 0.
     ' Later values cover the interval since the previous call. Rounding keeps two decimals, e.g.
@@ -363,7 +364,7 @@ Friend Class PrometheusMetricsTrackingProvider
       ' Counts every process on the machine, not just this server.
       Gauge_mad_process_count.Set(Process.GetProcesses().Count())
     Catch ex As Exception
-      Debugger.Break()
+      If Debugger.IsAttached Then Debugger.Break()
     End Try
 
     If Runtime.RuntimeContext.IsDebugModeEnabled Then
