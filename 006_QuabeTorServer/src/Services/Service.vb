@@ -146,10 +146,9 @@ Namespace Services
     End Sub
 
     Friend Sub ExtendExpiration()
-      ' Each extension adds to the current expiry, not to the current time. A token created at t
-      ' expires at t+60 minutes. After two lookups it expires at t+180, no matter when the lookups
-      ' happened.
-      ExpirationDateTimeUtc = ExpirationDateTimeUtc.AddMinutes(60)
+      ' Each extension sets the expiry to 60 minutes after the current time. A token created at t
+      ' expires at t+60 minutes. After a lookup at time u it expires at u+60 minutes.
+      ExpirationDateTimeUtc = Date.UtcNow.AddMinutes(60)
     End Sub
 
   End Class
