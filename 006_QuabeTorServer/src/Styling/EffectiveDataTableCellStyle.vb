@@ -279,22 +279,22 @@ Friend Class EffectiveDataTableCellStyle
             ' A border style given without a colour still comes out as none, because output writes
             ' the line type only when a non-empty colour is also set.
             If pCssStyle.BorderTopStyleProperty IsNot Nothing Then lRet.TopBorderLineType.SetValue(pCssStyle.BorderTopStyleProperty.ToLineType())
-            ' Border width and padding values are stored as they are. Output writes them back as
-            ' pixels.
-            If pCssStyle.BorderTopWidthProperty IsNot Nothing Then lRet.TopBorderWidth.SetValue(pCssStyle.BorderTopWidthProperty.Value)
+            ' Only pixel border width and padding values are taken, capped at the Byte maximum.
+            ' Output writes them back as pixels.
+            If pCssStyle.BorderTopWidthProperty IsNot Nothing AndAlso pCssStyle.BorderTopWidthProperty.Type = CssStyleLengthValueProperty.LengthType.Pixels Then lRet.TopBorderWidth.SetValue(Math.Min(pCssStyle.BorderTopWidthProperty.Value, Byte.MaxValue))
             If pCssStyle.BorderBottomColorProperty IsNot Nothing Then lRet.BottomBorderColor.SetValue(pCssStyle.BorderBottomColorProperty.Color())
             If pCssStyle.BorderBottomStyleProperty IsNot Nothing Then lRet.BottomBorderLineType.SetValue(pCssStyle.BorderBottomStyleProperty.ToLineType())
-            If pCssStyle.BorderBottomWidthProperty IsNot Nothing Then lRet.BottomBorderWidth.SetValue(pCssStyle.BorderBottomWidthProperty.Value)
+            If pCssStyle.BorderBottomWidthProperty IsNot Nothing AndAlso pCssStyle.BorderBottomWidthProperty.Type = CssStyleLengthValueProperty.LengthType.Pixels Then lRet.BottomBorderWidth.SetValue(Math.Min(pCssStyle.BorderBottomWidthProperty.Value, Byte.MaxValue))
             If pCssStyle.BorderLeftColorProperty IsNot Nothing Then lRet.LeftBorderColor.SetValue(pCssStyle.BorderLeftColorProperty.Color())
             If pCssStyle.BorderLeftStyleProperty IsNot Nothing Then lRet.LeftBorderLineType.SetValue(pCssStyle.BorderLeftStyleProperty.ToLineType())
-            If pCssStyle.BorderLeftWidthProperty IsNot Nothing Then lRet.LeftBorderWidth.SetValue(pCssStyle.BorderLeftWidthProperty.Value)
+            If pCssStyle.BorderLeftWidthProperty IsNot Nothing AndAlso pCssStyle.BorderLeftWidthProperty.Type = CssStyleLengthValueProperty.LengthType.Pixels Then lRet.LeftBorderWidth.SetValue(Math.Min(pCssStyle.BorderLeftWidthProperty.Value, Byte.MaxValue))
             If pCssStyle.BorderRightColorProperty IsNot Nothing Then lRet.RightBorderColor.SetValue(pCssStyle.BorderRightColorProperty.Color())
             If pCssStyle.BorderRightStyleProperty IsNot Nothing Then lRet.RightBorderLineType.SetValue(pCssStyle.BorderRightStyleProperty.ToLineType())
-            If pCssStyle.BorderRightWidthProperty IsNot Nothing Then lRet.RightBorderWidth.SetValue(pCssStyle.BorderRightWidthProperty.Value)
-            If pCssStyle.PaddingTopProperty IsNot Nothing Then lRet.TopPadding.SetValue(pCssStyle.PaddingTopProperty.Value)
-            If pCssStyle.PaddingBottomProperty IsNot Nothing Then lRet.BottomPadding.SetValue(pCssStyle.PaddingBottomProperty.Value)
-            If pCssStyle.PaddingLeftProperty IsNot Nothing Then lRet.LeftPadding.SetValue(pCssStyle.PaddingLeftProperty.Value)
-            If pCssStyle.PaddingRightProperty IsNot Nothing Then lRet.RightPadding.SetValue(pCssStyle.PaddingRightProperty.Value)
+            If pCssStyle.BorderRightWidthProperty IsNot Nothing AndAlso pCssStyle.BorderRightWidthProperty.Type = CssStyleLengthValueProperty.LengthType.Pixels Then lRet.RightBorderWidth.SetValue(Math.Min(pCssStyle.BorderRightWidthProperty.Value, Byte.MaxValue))
+            If pCssStyle.PaddingTopProperty IsNot Nothing AndAlso pCssStyle.PaddingTopProperty.Type = CssStyleLengthValueProperty.LengthType.Pixels Then lRet.TopPadding.SetValue(Math.Min(pCssStyle.PaddingTopProperty.Value, Byte.MaxValue))
+            If pCssStyle.PaddingBottomProperty IsNot Nothing AndAlso pCssStyle.PaddingBottomProperty.Type = CssStyleLengthValueProperty.LengthType.Pixels Then lRet.BottomPadding.SetValue(Math.Min(pCssStyle.PaddingBottomProperty.Value, Byte.MaxValue))
+            If pCssStyle.PaddingLeftProperty IsNot Nothing AndAlso pCssStyle.PaddingLeftProperty.Type = CssStyleLengthValueProperty.LengthType.Pixels Then lRet.LeftPadding.SetValue(Math.Min(pCssStyle.PaddingLeftProperty.Value, Byte.MaxValue))
+            If pCssStyle.PaddingRightProperty IsNot Nothing AndAlso pCssStyle.PaddingRightProperty.Type = CssStyleLengthValueProperty.LengthType.Pixels Then lRet.RightPadding.SetValue(Math.Min(pCssStyle.PaddingRightProperty.Value, Byte.MaxValue))
         End With
 
         Return lRet
