@@ -10,7 +10,7 @@ Namespace Text
 
     Friend Shared Function Matches(pPattern As String, pText As String) As Boolean
 
-      If pText = String.Empty AndAlso pPattern <> "^$" Then Return False
+      If pText Is Nothing Then Return False
 
       Return System.Text.RegularExpressions.Regex.Match(pText, pPattern, RegexOptions.Compiled Or RegexOptions.IgnoreCase).Success
 
