@@ -42,7 +42,7 @@ Namespace Threading
 
         For Each lEntry In ParentThreadsByThread
 
-          If lEntry.Key.IsAlive = False OrElse lEntry.Value.IsAlive = False Then
+          If (lEntry.Key.IsAlive = False AndAlso (lEntry.Key.ThreadState And System.Threading.ThreadState.Unstarted) = 0) OrElse lEntry.Value.IsAlive = False Then
 
             ParentThreadsByThread.Remove(lEntry.Key)
 
@@ -56,13 +56,15 @@ Namespace Threading
 
     Friend Shared Function GetParentThread(pThread As System.Threading.Thread) As System.Threading.Thread
 
-      If ParentThreadsByThread.ContainsKey(pThread) = False Then
+      Dim lParentThread As System.Threading.Thread = Nothing
+
+      If ParentThreadsByThread.TryGetValue(pThread, lParentThread) = False Then
 
         Return Nothing
 
       End If
 
-      Return ParentThreadsByThread(pThread)
+      Return lParentThread
 
     End Function
 
