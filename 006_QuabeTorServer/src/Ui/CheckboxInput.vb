@@ -56,7 +56,7 @@ Friend Class CheckboxInput
   Private Sub IViewStateComponent_SetViewStateValue(pValue As String) Implements IViewStateComponent.SetViewStateValue
     ' The value already comes from the browser, so the next change skips the component update.
     ' CheckedChanged is still raised.
-    SuppressAutomaticComponentUpdateForNextCheckedChange = True
+    If Checked <> (pValue = "true") Then SuppressAutomaticComponentUpdateForNextCheckedChange = True
     ' Only the exact string "true" checks the box. Any other value, including an empty one,
     ' unchecks it.
     Checked = (pValue = "true")
