@@ -50,6 +50,7 @@ Namespace Ui
 					' AllowColorSelection and the constructor rely on.
 					Me.Buttons.Insert(0, New Button(Symbol.Pick, "[@Core.Ui.ColorField.BrowseButton.Tooltip@]"))
 					Me.Buttons.First.Key = "Browse"
+					AddHandler Me.Buttons.First.Clicked, AddressOf Me.BrowseButton_Clicked
 				Else
 					Me.Buttons.RemoveAt(0)
 				End If
@@ -84,16 +85,20 @@ Namespace Ui
 
 			Me.Color = Drawing.Color.White
 			Me.IsReadOnly = False
-			AddHandler Me.Buttons.First.Clicked,
-				Sub(pSender As String)
-					Me.Page.DisplayWindow(BrowserSheet.CreateColorBrowserWindow(
-						Sub(pResult As Window.WindowResult)
-							' The colour browser hands the chosen Drawing.Color back in Tag;
-							' cancelling leaves the colour unchanged.
-							If Not pResult.HasBeenCancelled Then Me.Color = DirectCast(pResult.Tag, Drawing.Color)
-						End Sub
-					))
+		End Sub
+
+		#End Region
+
+		#Region "Private - Methods"
+
+		Private Sub BrowseButton_Clicked(pSender As String)
+			Me.Page.DisplayWindow(BrowserSheet.CreateColorBrowserWindow(
+				Sub(pResult As Window.WindowResult)
+					' The colour browser hands the chosen Drawing.Color back in Tag;
+					' cancelling leaves the colour unchanged.
+					If Not pResult.HasBeenCancelled Then Me.Color = DirectCast(pResult.Tag, Drawing.Color)
 				End Sub
+			))
 		End Sub
 
 		#End Region
