@@ -45,9 +45,13 @@ Friend Class ComponentCollection(Of T As Component)
     End Get
 
     Set(value As T)
+      Dim lBaseIndex As Integer = BaseList.IndexOf(List(pIndex))
       List.Item(pIndex) = value
-      BaseList.RemoveAt(pIndex)
-      BaseList.Add(CType(value, Component))
+      If lBaseIndex >= 0 Then
+        BaseList(lBaseIndex) = CType(value, Component)
+      Else
+        BaseList.Add(CType(value, Component))
+      End If
     End Set
   End Property
 #End Region
@@ -65,7 +69,11 @@ Friend Class ComponentCollection(Of T As Component)
 
   Friend Sub Insert(pIndex As Integer, pItem As T) Implements IList(Of T).Insert
     List.Insert(pIndex, CType(pItem, Component))
-    BaseList.Insert(pIndex, CType(pItem, Component))
+    If pIndex + 1 < List.Count Then
+      BaseList.Insert(BaseList.IndexOf(List(pIndex + 1)), CType(pItem, Component))
+    Else
+      BaseList.Add(CType(pItem, Component))
+    End If
   End Sub
 
   Friend Sub RemoveAt(pIndex As Integer) Implements IList(Of T).RemoveAt
