@@ -29,9 +29,8 @@ Namespace Ui
                 Return List(pIndex)
             End Get
             Set(value As T)
+                BaseList(BaseList.IndexOf(List(pIndex))) = value
                 List(pIndex) = value
-                BaseList.RemoveAt(pIndex)
-                BaseList.Add(value)
             End Set
         End Property
 
@@ -70,8 +69,9 @@ Namespace Ui
         End Function
 
         Friend Sub Insert(pIndex As Integer, pItem As T) Implements IList(Of T).Insert
+            Dim baseIndex As Integer = If(pIndex < List.Count, BaseList.IndexOf(List(pIndex)), BaseList.Count)
             List.Insert(pIndex, pItem)
-            BaseList.Insert(pIndex, pItem)
+            BaseList.Insert(baseIndex, pItem)
         End Sub
 
         Friend Sub RemoveAt(pIndex As Integer) Implements IList(Of T).RemoveAt
