@@ -21,9 +21,8 @@ Namespace Ui
         Return CType(List(pIndex), T)
       End Get
       Set(value As T)
+        BaseList(BaseList.IndexOf(List(pIndex))) = value
         List(pIndex) = value
-        BaseList.RemoveAt(pIndex)
-        BaseList.Add(value)
       End Set
     End Property
 
@@ -49,7 +48,11 @@ Namespace Ui
 
     Friend Sub Insert(ByVal pIndex As Integer, ByVal pItem As T) Implements IList(Of T).Insert
       List.Insert(pIndex, pItem)
-      BaseList.Insert(pIndex, pItem)
+      If pIndex + 1 < List.Count Then
+        BaseList.Insert(BaseList.IndexOf(List.Item(pIndex + 1)), pItem)
+      Else
+        BaseList.Add(pItem)
+      End If
     End Sub
 
     Friend Sub RemoveAt(ByVal pIndex As Integer) Implements IList(Of T).RemoveAt
