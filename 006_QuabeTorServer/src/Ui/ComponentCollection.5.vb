@@ -21,9 +21,8 @@ Namespace Ui
         Return List(pIndex)
       End Get
       Set(value As T)
+        BaseList(BaseList.IndexOf(List(pIndex))) = value
         List(pIndex) = value
-        BaseList.RemoveAt(pIndex)
-        BaseList.Add(value)
       End Set
     End Property
 
@@ -49,8 +48,9 @@ Namespace Ui
     End Function
 
     Friend Overloads Sub Insert(ByVal pIndex As Integer, ByVal pItem As T) Implements IList(Of T).Insert
+      Dim lBaseIndex As Integer = If(pIndex < List.Count, BaseList.IndexOf(List(pIndex)), BaseList.Count)
       List.Insert(pIndex, pItem)
-      BaseList.Insert(pIndex, pItem)
+      BaseList.Insert(lBaseIndex, pItem)
     End Sub
 
     Friend Overloads Sub RemoveAt(ByVal pIndex As Integer) Implements IList(Of T).RemoveAt
