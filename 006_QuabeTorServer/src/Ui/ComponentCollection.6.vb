@@ -27,9 +27,8 @@ Namespace Ui
         Return CType(List.Item(pIndex), T)
       End Get
       Set
+        BaseList(BaseList.IndexOf(List.Item(pIndex))) = value
         List.Item(pIndex) = value
-        BaseList.RemoveAt(pIndex)
-        BaseList.Add(value)
       End Set
     End Property
 
@@ -60,8 +59,9 @@ Namespace Ui
     End Function
 
     Friend Sub Insert(pIndex As Integer, pItem As T) Implements IList(Of T).Insert
+      Dim lBaseIndex As Integer = If(pIndex < List.Count, BaseList.IndexOf(List(pIndex)), BaseList.Count)
       List.Insert(pIndex, pItem)
-      BaseList.Insert(pIndex, pItem)
+      BaseList.Insert(lBaseIndex, pItem)
     End Sub
 
     Friend Sub RemoveAt(pIndex As Integer) Implements IList(Of T).RemoveAt
