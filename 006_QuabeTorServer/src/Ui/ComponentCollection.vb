@@ -44,9 +44,8 @@ Namespace Ui
             Return Me.List(pIndex)
          End Get
          Set(value As T)
+            Me.BaseList(Me.BaseList.IndexOf(Me.List(pIndex))) = value
             Me.List(pIndex) = value
-            Me.BaseList.RemoveAt(pIndex)
-            Me.BaseList.Add(value)
          End Set
       End Property
 
@@ -111,8 +110,9 @@ Namespace Ui
       '/// <param name="pIndex">The index.</param>
       '/// <param name="pItem">The item.</param>
       Friend Sub Insert(pIndex As Integer, pItem As T) Implements IList(Of T).Insert
+         Dim lBaseIndex As Integer = If(pIndex < Me.List.Count, Me.BaseList.IndexOf(Me.List(pIndex)), Me.BaseList.Count)
          Me.List.Insert(pIndex, pItem)
-         Me.BaseList.Insert(pIndex, pItem)
+         Me.BaseList.Insert(lBaseIndex, pItem)
       End Sub
 
       '/// <summary>
