@@ -214,7 +214,7 @@ Namespace Ui
 
             ' Left and top only take effect against a positioned ancestor, so the parent's
             ' position is checked here instead of letting the layout silently shift.
-            If BoxPosition = ControlPosition.Absolute AndAlso ParentControl.GetBoxPosition() <> ControlPosition.Absolute AndAlso ParentControl.GetBoxPosition() <> ControlPosition.Relative Then Throw New Exception("A control with position 'Absolute' needs to have a parent control with a position of either 'Absolute' or 'Relative'.")
+            If BoxPosition = ControlPosition.Absolute AndAlso ParentControl IsNot Nothing AndAlso ParentControl.GetBoxPosition() <> ControlPosition.Absolute AndAlso ParentControl.GetBoxPosition() <> ControlPosition.Relative Then Throw New Exception("A control with position 'Absolute' needs to have a parent control with a position of either 'Absolute' or 'Relative'.")
 
             If StackWrapping Then
                 ' Wrapping needs a flex direction to wrap along and cannot be combined with stack
