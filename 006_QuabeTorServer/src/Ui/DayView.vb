@@ -567,13 +567,13 @@ Namespace Ui
             Private ReadOnly Property ContainerY2 As Integer = Integer.MinValue
             Private ReadOnly Property ContainerHeight As Integer
                 Get
-                    Return Me.ContainerY2 - Me.ContainerY + 1
+                    Return Me.ContainerY2 - Me.ContainerY
                 End Get
             End Property
             Private ReadOnly Property PixelsPerMinute As Double
                 Get
-                    ' ContainerHeight includes both end pixels. With ContainerY = 0 and
-                    ' ContainerY2 = 1920 it is 1921, giving about 1.334 px per minute.
+                    ' ContainerHeight is the distance between both end pixels. With ContainerY = 0 and
+                    ' ContainerY2 = 1920 it is 1920, giving about 1.333 px per minute.
                     Return Me.ContainerHeight / 1440 'one day has 1440 minutes
                 End Get
             End Property
@@ -684,8 +684,8 @@ Namespace Ui
                 End If
 
                 ' Clamping runs after the minimum height, so an item near midnight can end up
-                ' shorter than the minimum. At 23:55, Y is 1914 and the minimum of 21 would reach
-                ' 1934; clamped to 1920, the height is 7.
+                ' shorter than the minimum. At 23:55, Y is 1913 and the minimum of 21 would reach
+                ' 1933; clamped to 1920, the height is 8.
                 If mExtent.Y < Me.ContainerY Then mExtent.Y = Me.ContainerY
                 If mExtent.Y2 > Me.ContainerY2 Then mExtent.Y2 = Me.ContainerY2
             End Sub
@@ -731,8 +731,8 @@ Namespace Ui
             End Sub
             Private Function CalculateY(pTime As Date) As Integer
                 ' Times before Day give a negative Y and times after the day go past ContainerY2;
-                ' CalculateVerticalExtent clamps both. Worked example at 1.334 px/min: 09:00 is
-                ' 540 min * 1.334 ≈ 720.4, and CInt gives 720.
+                ' CalculateVerticalExtent clamps both. Worked example at 1.333 px/min: 09:00 is
+                ' 540 min * 1.333 ≈ 720, and CInt gives 720.
                 Return CInt(Me.ContainerY + pTime.Subtract(Me.Day).TotalMinutes * Me.PixelsPerMinute)
             End Function
 #End Region
