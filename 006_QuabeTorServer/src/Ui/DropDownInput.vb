@@ -228,6 +228,7 @@ Namespace Ui
             ' That change is the one SelectItemByValue makes.
             Me.m_SelectedItem.SuppressComponentUpdateOnNextValueChange = True
             Me.SelectItemByValue(HtmlSupporter.ConvertHtmlToText(pValue))
+            Me.m_SelectedItem.SuppressComponentUpdateOnNextValueChange = False
         End Sub
 
         Private Sub SetViewStateSelection(pStartIndex As Integer, pEndIndex As Integer) Implements IViewStateComponent.SetViewStateSelection
