@@ -118,13 +118,17 @@ Namespace Ui
          Dim CurrentEntity As Persistency.Entity = Me.Entity
 
 
-         Me.Entity = pEntity
+         m_Entity = pEntity
 
-         WriteEntityFromUserInterface()
+         Try
 
-         ' Restoring through the property setter also reloads the user interface from the restored
-         ' entity.
-         Me.Entity = DirectCast(CurrentEntity, T)
+            WriteEntityFromUserInterface()
+
+         Finally
+
+            m_Entity = DirectCast(CurrentEntity, T)
+
+         End Try
 
       End Sub
 
