@@ -202,9 +202,15 @@ Namespace Ui
 
          Me.Entity = pEntity
 
-         WriteEntityFromUserInterface()
+         Try
 
-         Me.Entity = DirectCast(CurrentEntity, T)
+            WriteEntityFromUserInterface()
+
+         Finally
+
+            Me.Entity = DirectCast(CurrentEntity, T)
+
+         End Try
 
       End Sub
 
@@ -356,7 +362,19 @@ Namespace Ui
             Case "Close"
 
                'Check if entity has been modified
-               If Me.HasUnsavedChanges() = True
+               Dim HasChanges As Boolean
+
+               Try
+
+                  HasChanges = Me.HasUnsavedChanges()
+
+               Catch ex As Exception
+
+                  HasChanges = True
+
+               End Try
+
+               If HasChanges = True
 
                   'Confirm if user wants to discard changes
                   Me.Page.DisplayNotificationDialog(New NotificationDialog(Data.Notification.CreateItemHasUnsavedChangesUiNotification(),
