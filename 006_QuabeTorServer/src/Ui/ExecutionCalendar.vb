@@ -437,10 +437,11 @@ Friend Class ExecutionCalendar
                                   " OR ([StartDateTimeUtc]<=" & lFromParameterName & " AND [EndDateTimeUtc]>=" & lFromParameterName & "))"
 
         lFilteredUsers.AddRange(Filter.FilteredUsers)
-        ' With the Own scope, or for a non-administrator under DependingOnUserType, the current
-        ' user is always added. When no users were chosen, this limits the rows to the current
-        ' user's own runs.
+        ' With the Own scope, or for a non-administrator under DependingOnUserType, the user
+        ' list is always replaced by the current user. Whatever users were chosen, this limits
+        ' the rows to the current user's own runs.
         If DisplayScope = ExecutionDataDisplayScope.Own OrElse (DisplayScope = ExecutionDataDisplayScope.DependingOnUserType AndAlso ServiceRequestContext.User.Type <> UserType.Administrator) Then
+            lFilteredUsers.Clear()
             lFilteredUsers.Add(ServiceRequestContext.User)
         End If
         ' With no users at all, no user condition is added and every user's runs match.
