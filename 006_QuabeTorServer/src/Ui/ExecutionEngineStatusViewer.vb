@@ -318,12 +318,13 @@ Friend Class ExecutionEngineStatusViewer
 
                                                                  ' A new status is read at confirmation time. The
                                                                  ' duties aborted are all those the user HasAccess to
-                                                                 ' at that moment, which can differ from the rows on
-                                                                 ' screen.
+                                                                 ' and HasPermission allows at that moment, which can
+                                                                 ' differ from the rows on screen.
                                                                  lExecutionEngineStatus = Runtime.RuntimeContext.ExecutionEngine.GetStatus
 
                                                                  For Each lDutyStatus In lExecutionEngineStatus.DutyStatuses
-                                                                   If lDutyStatus.Duty.HasAccess(Server.Services.ServiceRequestContext.User) Then
+                                                                   If lDutyStatus.Duty.HasAccess(Server.Services.ServiceRequestContext.User) AndAlso
+                                                                      Me.HasPermission(lDutyStatus) Then
                                                                      Runtime.RuntimeContext.ExecutionEngine.AbortDutyAsync(lDutyStatus.Duty.Id)
                                                                    End If
                                                                  Next
