@@ -191,15 +191,14 @@ Namespace Ui
 
             Dim lCode As String = String.Empty
 
-            ' Expression is parsed from the input text on every read. This check guards against
-            ' that read yielding Nothing, in which case the insertion starts from empty code.
-            If Me.Expression IsNot Nothing Then
-                lCode = Me.Expression.ToCode
+            ' The raw input text is used as typed. This check guards against the text being
+            ' Nothing, in which case the insertion starts from empty code.
+            If Me.Input.Text IsNot Nothing Then
+                lCode = Me.Input.Text
             End If
 
-            ' The selection indices come from the browser view state but are applied to the text
-            ' produced by ToCode, not to the raw input text. They only line up while both texts
-            ' are identical.
+            ' The selection indices come from the browser view state and are applied to the raw
+            ' input text they were taken from.
             If Me.Input.ViewStateHasSelection Then
                 Select Case Me.Input.ViewStateSelectionStartIndex
                     Case 0
