@@ -110,6 +110,8 @@ Namespace Ui
         If Not pValue Then
           Me.ExpandButton.Visible = False
           Me.CollapseButton.Visible = False
+          Me.ContentContainer.Visible = True
+          Me.m_IsExpanded.Value = True
         End If
       End Set
     End Property
