@@ -70,11 +70,12 @@ Namespace Ui
         Value = MinimumValue
         ForceUpdate()
       Else
-        ' Text that is not an integer, or lies outside the Int32 range, makes Convert.ToInt32
-        ' throw. Only parsed values are clamped: with bounds 1 and 10, "15" becomes 10.
-        Value = Convert.ToInt32(pValue, System.Globalization.CultureInfo.InvariantCulture)
-        If Value < MinimumValue Then Value = MinimumValue
-        If Value > MaximumValue Then Value = MaximumValue
+        ' Text that is not a number makes Double.Parse throw. Parsed values, decimals and
+        ' exponents included, are clamped and rounded: with bounds 1 and 10, "15" becomes 10.
+        Dim lValue As Double = Double.Parse(pValue, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture)
+        If lValue < MinimumValue Then lValue = MinimumValue
+        If lValue > MaximumValue Then lValue = MaximumValue
+        Value = Convert.ToInt32(lValue)
       End If
     End Sub
 
