@@ -102,7 +102,7 @@ Namespace Ui
 
             ' Each navigation button is hidden on the page where it would lead out of range.
             GoToPreviousPageButton.Visible = Not CurrentPageNumber = 1
-            GoToNextPageButton.Visible = Not CurrentPageNumber = pTotalPageCount
+            GoToNextPageButton.Visible = CurrentPageNumber < pTotalPageCount
             CurrentPageLabel.Text = QuabeTor.Server.Services.ServiceRequestContext.LanguageDictionary.Localize("[@Core.Ui.Paginator.CurrentPageLabel.Title@]", CurrentPageNumber.ToString, TotalPageCount.ToString)
         End Sub
 
