@@ -426,7 +426,9 @@ Friend MustInherit Class Sheet
       .Height = ComponentLength.FromAbsolute(22)
       ' The width is the measured pixel width of the upper-cased title in Tahoma 10 bold, with no
       ' padding added.
-      .Width = ComponentLength.FromAbsolute(Rendering.GdiPlus.GdiPlusRenderer.MeasureText(pItem.Title.ToUpper, New Drawing.Font("Tahoma", 10, Drawing.FontStyle.Bold)).Width)
+      Using lFont As New Drawing.Font("Tahoma", 10, Drawing.FontStyle.Bold)
+        .Width = ComponentLength.FromAbsolute(Rendering.GdiPlus.GdiPlusRenderer.MeasureText(pItem.Title.ToUpper, lFont).Width)
+      End Using
       ' Page and button point at each other through Tag. The click lookup uses the button Tag;
       ' SelectedPage uses the page Tag.
       .Tag = pItem
