@@ -54,9 +54,11 @@ Class TextInput
       Return m_Text.Value
     End Get
     Set(ByVal pText As String)
+      Dim lChanged As Boolean = Me.Text <> pText
+
       m_Text.Value = pText
 
-      If Me.Text <> pText Then
+      If lChanged Then
         RaiseEvent OnChange()
       End If
     End Set
