@@ -162,18 +162,24 @@ Namespace Web
                     Case "flex-basis"
                         ' The value is late-bound through CObj so that IsRelative and Value can be
                         ' read from whatever concrete value type the parser returned. A member
-                        ' missing at run time fails only here, not at compile time.
-                        With CObj(prop.RawValue)
-                            ' A relative value is stored as its raw number and treated as a
-                            ' percentage. Anything else is converted to whole pixels.
-                            If .IsRelative Then
-                                style.FlexBasisProperty = _
-                                    CssStyleFlexBasisProperty.FromPercentage(.Value)
-                            Else
-                                style.FlexBasisProperty = _
-                                    CssStyleFlexBasisProperty.FromPixels(Convert.ToInt32(prop.RawValue.AsPx(Nothing, AngleSharp.Css.RenderMode.Undefined)))
-                            End If
-                        End With
+                        ' missing at run time fails only here, not at compile time. The auto
+                        ' keyword has no such members and is handled first, as for height.
+                        If prop.RawValue.CssText = "auto" Then
+                            style.FlexBasisProperty = _
+                                CssStyleFlexBasisProperty.FromAuto()
+                        Else
+                            With CObj(prop.RawValue)
+                                ' A relative value is stored as its raw number and treated as a
+                                ' percentage. Anything else is converted to whole pixels.
+                                If .IsRelative Then
+                                    style.FlexBasisProperty = _
+                                        CssStyleFlexBasisProperty.FromPercentage(.Value)
+                                Else
+                                    style.FlexBasisProperty = _
+                                        CssStyleFlexBasisProperty.FromPixels(Convert.ToInt32(prop.RawValue.AsPx(Nothing, AngleSharp.Css.RenderMode.Undefined)))
+                                End If
+                            End With
+                        End If
                     Case "flex-direction"
                         ' Only row and column are mapped. Other directions leave the property
                         ' unset.
