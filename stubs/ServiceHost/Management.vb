@@ -16,6 +16,8 @@ Namespace System.Management
   End Class
 
   Public Class ManagementBaseObject
+    Implements IDisposable
+
     Private ReadOnly _Properties As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
 
     Friend Sub New(pProperties As IDictionary(Of String, Object))
@@ -35,6 +37,9 @@ Namespace System.Management
         Return GetPropertyValue(propertyName)
       End Get
     End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+    End Sub
   End Class
 
   Public Class ManagementObject

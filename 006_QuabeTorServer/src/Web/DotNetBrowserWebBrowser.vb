@@ -343,17 +343,21 @@ Namespace Web
       Dim lResult As New List(Of Integer)
 
       Using lProcessClass As New Management.ManagementClass("Win32_Process")
-        For Each lProcess As Management.ManagementObject In lProcessClass.GetInstances
-          lPid = CInt(lProcess.GetPropertyValue("ProcessId"))
-          lProcessName = CStr(lProcess.GetPropertyValue("Name"))
-          lCommandLine = CStr(lProcess.GetPropertyValue("CommandLine"))
+        Using lInstances As Management.ManagementObjectCollection = lProcessClass.GetInstances
+          For Each lProcess As Management.ManagementObject In lInstances
+            Using lProcess
+              lPid = CInt(lProcess.GetPropertyValue("ProcessId"))
+              lProcessName = CStr(lProcess.GetPropertyValue("Name"))
+              lCommandLine = CStr(lProcess.GetPropertyValue("CommandLine"))
 
-          'CLP-3586
-          'In some circumstances, lProcessName and lCommandLine can be nothing
-          If (lProcessName IsNot Nothing AndAlso lCommandLine IsNot Nothing AndAlso lProcessName = "chromium.exe" AndAlso lCommandLine.Contains(UserDataDirectoryPath)) Then
-            lResult.Add(lPid)
-          End If
-        Next
+              'CLP-3586
+              'In some circumstances, lProcessName and lCommandLine can be nothing
+              If (lProcessName IsNot Nothing AndAlso lCommandLine IsNot Nothing AndAlso lProcessName = "chromium.exe" AndAlso lCommandLine.Contains(UserDataDirectoryPath)) Then
+                lResult.Add(lPid)
+              End If
+            End Using
+          Next
+        End Using
       End Using
 
       Return lResult.ToArray
