@@ -20,9 +20,9 @@ Namespace Web
     Friend Shared Function ConvertTextToHtml(ByVal pText As String) As String
       Dim result As String = pText
 
-      result = result.Replace(Environment.NewLine, "<br/>")
-
       result = WebUtility.HtmlEncode(result)
+
+      result = result.Replace(Environment.NewLine, "<br/>")
 
       ' For Each walks the string as it was at loop start, so replacing inside the loop does not
       ' disturb it. Characters above 255 become hex references, e.g. '€' (8364) becomes &#x20AC;.
@@ -33,7 +33,6 @@ Namespace Web
       Next
 
       result = result.Replace("""", "\""")
-      result = result.Replace("&amp;", "&")
 
       Return result
     End Function
