@@ -71,6 +71,7 @@ Namespace Web
 
       View = pView
       Options = pOptions
+      Exception = Nothing
 
       ' Extract content.
       lExtractContentThread = ThreadSupporter.CreateThread(AddressOf ExtractContent)
