@@ -98,7 +98,7 @@ Namespace Web
         Case "ftp" : Return WebProtocol.Ftp
         Case "http" : Return WebProtocol.Http
         Case "https" : Return WebProtocol.Https
-        Case "ftps" : Return WebProtocol.SFtp
+        Case "sftp" : Return WebProtocol.SFtp
         Case "ws" : Return WebProtocol.Ws
         Case "wss" : Return WebProtocol.Wss
         Case Else : Throw New Exception("The URI scheme '" + pUriScheme + "' is unknown.")
