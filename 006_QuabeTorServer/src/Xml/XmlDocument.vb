@@ -117,9 +117,9 @@ Namespace Xml
     End Function
 
     Friend Shared Function RemoveInvalidXmlCharacters(ByVal pText As String, Optional pReplacement As String = "?") As String
-      ' Every character the class matches becomes pReplacement; a U+0001 control character turns
+      ' Every character the pattern matches becomes pReplacement; a U+0001 control character turns
       ' into "?".
-      Return Regex.Replace(pText, "[^\x09\x0A\x0D\x20-\uD7FF\uE000-\uFFFD\u10000-\u10FFFF]", pReplacement)
+      Return Regex.Replace(pText, "[\uD800-\uDBFF](?![\uDC00-\uDFFF])|(?<![\uD800-\uDBFF])[\uDC00-\uDFFF]|[^\x09\x0A\x0D\x20-\uD7FF\uE000-\uFFFD\uD800-\uDFFF]", pReplacement)
     End Function
 
     Friend Shared Function PrettifyXmlCode(ByVal pXmlCode As String) As String
