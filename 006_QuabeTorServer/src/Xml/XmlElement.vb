@@ -135,6 +135,10 @@ Namespace Xml
           .WriteAttributeString(lKeyValuePair.Key, XmlDocument.RemoveInvalidXmlCharacters(lKeyValuePair.Value))
         Next
 
+        If Text <> String.Empty Then
+          .WriteString(XmlDocument.RemoveInvalidXmlCharacters(Text))
+        End If
+
         For Each lChildElement As XmlElement In Elements
           lChildElement.AppendXmlCode(pXmlWriter)
         Next
