@@ -152,6 +152,9 @@ Friend Class ElementNode
             For Each j In Attributes
                 .WriteAttributeString(j.Key, XmlTreeDocument.ReplaceInvalidChars(j.Value, ResourceStrings.GetEntry(25556)))
             Next
+            If (Not String.IsNullOrEmpty(Text)) Then
+                .WriteString(XmlTreeDocument.ReplaceInvalidChars(Text, ResourceStrings.GetEntry(25556)))
+            End If
             For Each e In Children
                 e.WriteTo(writer)
             Next
