@@ -90,13 +90,13 @@ Friend Class SetupProgram
 		EnsureDirectories()
 		ExtractFiles()
 		DeleteObsoleteFiles()
-		' The persistency assembly is written to disk before a Repository is created from that
-		' path.
+		' The persistency assembly and the bundled database are written to disk before a
+		' Repository is created on the database.
 		File.WriteAllBytes(SetupState.FilePath & "QuabeTor.Server.Persistency.dll", My.Resources.afp)
-		repository = New Persistency.Repository(SetupState.FilePath & "QuabeTor.Server.Persistency.dll")
 		' WriteAllBytes replaces any existing file, so Install starts from the bundled database.
 		' Upgrade opens the existing one instead.
 		File.WriteAllBytes(SetupState.FilePath & "QuabeTor.Server.db4o", My.Resources.abt)
+		repository = New Persistency.Repository(SetupState.FilePath & "QuabeTor.Server.db4o")
 		' The entity model must be initialised before any query or persist call below.
 		Persistency.Model.EntityModel.Initialize()
 		If SetupState.ValidationTarget <> String.Empty Then
@@ -195,9 +195,9 @@ Friend Class SetupProgram
 						' one "=" of padding, because 8 bytes form two full 3-byte groups plus a
 						' 2-byte remainder.
 						.SaasAdminPassword = EncryptedString.FromPlainText(Convert.ToBase64String(randomBytes))
-						' The relative file name resolves against the process's current directory,
-						' not against SetupState.FilePath.
-						File.WriteAllText("QuabeTor_initialAdminPassword.txt", .SaasAdminPassword.PlainText)
+						' The file is written to the installation folder, where the cleanup looks
+						' for it.
+						File.WriteAllText(SetupState.FilePath & "QuabeTor_initialAdminPassword.txt", .SaasAdminPassword.PlainText)
 					End Using
 					With serverConfiguration
 						' Each endpoint is added only when no endpoint with the same UrlFolder
@@ -263,9 +263,10 @@ Friend Class SetupProgram
 		End With
 		shortcutName = "QuabeTor Server Manager"
 		wshShell = New IWshRuntimeLibrary.WshShell
+		FileHelper.EnsureDirectory(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\")
 		' CreateShortcut returns Object. The cast gives early-bound access here, while the later
 		' blocks rely on late binding.
-		With CType(wshShell.CreateShortcut(Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\" & shortcutName & ".lnk"), IWshRuntimeLibrary.IWshShortcut)
+		With CType(wshShell.CreateShortcut(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\" & shortcutName & ".lnk"), IWshRuntimeLibrary.IWshShortcut)
 			.Arguments = String.Empty
 			' Custom accounts are sent to the login route. Any other Elevation leaves TargetPath
 			' empty.
@@ -283,7 +284,7 @@ Friend Class SetupProgram
 		' machine name.
 		If instanceConfiguration.Edition = Edition.SaaS Then
 			shortcutName = "QuabeTor Web Portal"
-			With wshShell.CreateShortcut(Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\" & shortcutName & ".lnk")
+			With wshShell.CreateShortcut(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\" & shortcutName & ".lnk")
 				.Arguments = String.Empty
 				.TargetPath = "http://localhost:" & SetupState.RetryCount.ToString & "/QuabeTor_portal/index.html?bootstrapper"
 				.Description = shortcutName
@@ -291,7 +292,7 @@ Friend Class SetupProgram
 				.Save()
 			End With
 			shortcutName = "QuabeTor Designer"
-			With wshShell.CreateShortcut(Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\" & shortcutName & ".lnk")
+			With wshShell.CreateShortcut(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\" & shortcutName & ".lnk")
 				.Arguments = String.Empty
 				.TargetPath = "http://localhost:" & SetupState.RetryCount.ToString & "/QuabeTor_portal/index.html#/designer?bootstrapper"
 				.Description = shortcutName
@@ -299,7 +300,7 @@ Friend Class SetupProgram
 				.Save()
 			End With
 			shortcutName = ResourceStrings.GetEntry(12587)
-			With wshShell.CreateShortcut(Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\" & shortcutName & ".lnk")
+			With wshShell.CreateShortcut(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\" & shortcutName & ".lnk")
 				.Arguments = String.Empty
 				.TargetPath = "http://localhost:" & SetupState.RetryCount.ToString & ResourceStrings.GetEntry(12597)
 				.Description = shortcutName
@@ -374,8 +375,8 @@ Friend Class SetupProgram
 		' skipped and Run records the error.
 		Directory.Delete(SetupState.FilePath, True)
 		' Only the Web Portal shortcut is removed here.
-		If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\QuabeTor Web Portal.lnk") Then
-			File.Delete(Environment.GetFolderPath(Environment.SpecialFolder.Desktop) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\QuabeTor Web Portal.lnk")
+		If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\QuabeTor Web Portal.lnk") Then
+			File.Delete(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Microsoft\Windows\Start Menu\Programs\QuabeTor\QuabeTor Web Portal.lnk")
 		End If
 		Try
 			' A fresh RegistryState is used instead of a loaded one, and a registry failure is
@@ -410,10 +411,14 @@ Friend Class SetupProgram
 			.CreateNoWindow = True
 		End With
 		Dim setupProcess As Process = Process.Start(startInfo)
-		setupProcess.WaitForExit()
-		If setupProcess.ExitCode <> 0 Then
-			Throw New Exception("Server Setup Failure. Installer script exited with error " & setupProcess.ExitCode.ToString & ".")
-		End If
+		Try
+			setupProcess.WaitForExit()
+			If setupProcess.ExitCode <> 0 Then
+				Throw New Exception("Server Setup Failure. Installer script exited with error " & setupProcess.ExitCode.ToString & ".")
+			End If
+		Finally
+			setupProcess.Dispose()
+		End Try
 		setupProcess = Nothing
 	End Sub
 
@@ -427,17 +432,17 @@ Friend Class SetupProgram
 		File.WriteAllBytes(scriptPath, My.Resources.agu)
 		File.WriteAllBytes(GetTempFilePath("protobuf-net.dll"), My.Resources.agv)
 		File.WriteAllBytes(GetTempFilePath("nuget.exe"), My.Resources.agw)
-		Dim migrationProcess As Process = Process.Start(New ProcessStartInfo With {
+		Using migrationProcess As Process = Process.Start(New ProcessStartInfo With {
 			.FileName = scriptPath,
 			.Arguments = ResourceStrings.GetEntry(4055) & SetupState.FilePath & ResourceStrings.GetEntry(4048),
 			.WindowStyle = ProcessWindowStyle.Hidden,
 			.CreateNoWindow = True
 		})
-		migrationProcess.WaitForExit()
-		If migrationProcess.ExitCode <> 0 Then
-			Throw New Exception("Server Setup Failure. Installer script exited with error " & migrationProcess.ExitCode.ToString & ".")
-		End If
-		migrationProcess = Nothing
+			migrationProcess.WaitForExit()
+			If migrationProcess.ExitCode <> 0 Then
+				Throw New Exception("Server Setup Failure. Installer script exited with error " & migrationProcess.ExitCode.ToString & ".")
+			End If
+		End Using
 	End Sub
 
 	Private Shared Sub RunEndpointScript()
@@ -455,12 +460,12 @@ Friend Class SetupProgram
 			.WindowStyle = ProcessWindowStyle.Hidden
 			.CreateNoWindow = True
 		End With
-		Dim endpointProcess As Process = Process.Start(startInfo)
-		endpointProcess.WaitForExit()
-		If endpointProcess.ExitCode <> 0 Then
-			Throw New Exception("Server Setup Failure. Installer script exited with error " & endpointProcess.ExitCode.ToString & ".")
-		End If
-		endpointProcess = Nothing
+		Using endpointProcess As Process = Process.Start(startInfo)
+			endpointProcess.WaitForExit()
+			If endpointProcess.ExitCode <> 0 Then
+				Throw New Exception("Server Setup Failure. Installer script exited with error " & endpointProcess.ExitCode.ToString & ".")
+			End If
+		End Using
 		' web.config is written only after the endpoint script has succeeded.
 		File.WriteAllBytes(SetupState.FilePath & "web.config", My.Resources.aay)
 	End Sub
@@ -477,7 +482,9 @@ Friend Class SetupProgram
 			.WindowStyle = ProcessWindowStyle.Hidden
 			.CreateNoWindow = True
 		End With
-		Process.Start(startInfo).WaitForExit()
+		Using bridgeProcess As Process = Process.Start(startInfo)
+			bridgeProcess.WaitForExit()
+		End Using
 	End Sub
 
 	''' <summary>
@@ -639,7 +646,7 @@ Friend Class SetupProgram
 		File.WriteAllBytes(SetupState.FilePath & ResourceStrings.GetEntry(6180), My.Resources.agp)
 		File.WriteAllBytes(SetupState.FilePath & ResourceStrings.GetEntry(6217), My.Resources.agq)
 		File.WriteAllBytes(SetupState.FilePath & ResourceStrings.GetEntry(6250), My.Resources.agr)
-		Using stream As New FileStream(SetupState.FilePath & ResourceStrings.GetEntry(6536), FileMode.OpenOrCreate)
+		Using stream As New FileStream(SetupState.FilePath & ResourceStrings.GetEntry(6536), FileMode.Create)
 			My.Resources.aba.Save(stream)
 		End Using
 		File.WriteAllBytes(SetupState.FilePath & ResourceStrings.GetEntry(6552), My.Resources.act)
@@ -698,15 +705,17 @@ Friend Class SetupProgram
 	''' Assumes the service is installed, since reading Status for an unknown service name throws.
 	''' </summary>
 	Private Shared Function IsServiceRunning() As Boolean
-		With New ServiceController(SetupState.DefaultTitle)
-			.Refresh()
-			Select Case .Status
-				Case ServiceControllerStatus.Running
-					Return True
-				Case Else
-					Return False
-			End Select
-		End With
+		Using controller As New ServiceController(SetupState.DefaultTitle)
+			With controller
+				.Refresh()
+				Select Case .Status
+					Case ServiceControllerStatus.Running
+						Return True
+					Case Else
+						Return False
+				End Select
+			End With
+		End Using
 	End Function
 
 	''' <summary>
@@ -715,11 +724,15 @@ Friend Class SetupProgram
 	Private Shared Sub StartService()
 		Dim controller As ServiceController = Nothing
 		controller = New ServiceController(SetupState.DefaultTitle)
-		controller.Refresh()
-		If controller.Status <> ServiceControllerStatus.Running Then
-			controller.Start()
-			controller.WaitForStatus(ServiceControllerStatus.Running)
-		End If
+		Try
+			controller.Refresh()
+			If controller.Status <> ServiceControllerStatus.Running Then
+				controller.Start()
+				controller.WaitForStatus(ServiceControllerStatus.Running)
+			End If
+		Finally
+			controller.Dispose()
+		End Try
 	End Sub
 
 	''' <summary>
@@ -729,11 +742,15 @@ Friend Class SetupProgram
 	Private Shared Sub StopService()
 		Dim controller As ServiceController = Nothing
 		controller = New ServiceController(SetupState.DefaultTitle)
-		controller.Refresh()
-		If controller.Status <> ServiceControllerStatus.Stopped Then
-			controller.Stop()
-			controller.WaitForStatus(ServiceControllerStatus.Stopped)
-		End If
+		Try
+			controller.Refresh()
+			If controller.Status <> ServiceControllerStatus.Stopped Then
+				controller.Stop()
+				controller.WaitForStatus(ServiceControllerStatus.Stopped)
+			End If
+		Finally
+			controller.Dispose()
+		End Try
 	End Sub
 
 	Private Shared Sub RunConfigurationTool()
