@@ -65,7 +65,7 @@ Module Program
                     If Not parameters.ContainsKey("accountType") Then Throw New Exception("An account type is required.")
                     If Not parameters.ContainsKey("username") Then Throw New Exception("A username is required.")
                     If parameters("accountType").ToLower = "user" AndAlso Not parameters.ContainsKey("password") Then Throw New Exception("A password is required.")
-                    If SetupState.RootPath.ToLower = "myServer" AndAlso parameters("accountType").ToLower = ResourceStrings.GetEntry(4659) Then Throw New Exception(ResourceStrings.GetEntry(4683))
+                    If SetupState.RootPath.ToLower = "myserver" AndAlso parameters("accountType").ToLower = ResourceStrings.GetEntry(4659) Then Throw New Exception(ResourceStrings.GetEntry(4683))
                 End If
 
                 ' The mode is matched case-insensitively. An unknown mode throws into the catch
