@@ -113,6 +113,15 @@ Public Class RepositoryRulesTests
     Assert.Null(Repository.QueryEntity(Of Calendar)(lCalendar.Id))
   End Sub
 
+  ''' <summary>A plan started on a day that a shorter month lacks comes back to that day after it.</summary>
+  <Fact>
+  Public Sub AMonthlyOrQuarterlyPlanKeepsItsDayAfterAShortMonth()
+    Dim lMonthly As New ExecutionFrequency With {.Type = ExecutionFrequency.ExecutionFrequencyType.Monthly}
+    Assert.Equal(New DateTime(2025, 3, 31, 8, 0, 0), lMonthly.CalculateNextExecutionDateTime(New DateTime(2025, 1, 31, 8, 0, 0), New DateTime(2025, 2, 28, 8, 0, 0)))
+    Dim lQuarterly As New ExecutionFrequency With {.Type = ExecutionFrequency.ExecutionFrequencyType.Quarterly}
+    Assert.Equal(New DateTime(2026, 5, 30, 8, 0, 0), lQuarterly.CalculateNextExecutionDateTime(New DateTime(2025, 11, 30, 8, 0, 0), New DateTime(2026, 2, 28, 8, 0, 0)))
+  End Sub
+
   <Fact>
   Public Sub AnEntityPatchedFromItsClientCopyKeepsItsSecretAndTakesANewOne()
     Dim lUser As New User With {.Name = "Ann", .HasCustomCredentials = True, .CustomUsername = "ann", .CustomPassword = QuabeTor.Server.Data.EncryptedString.FromPlainText("first")}
