@@ -87,6 +87,13 @@ Public Class DocumentTests
     Assert.Equal("Head" & Environment.NewLine & "kept" & Environment.NewLine, Encoding.UTF8.GetString(lDocument.Content))
   End Sub
 
+  <Fact>
+  Public Sub CsvReportIsWrittenInItsCodePage()
+    Dim lReport As New CsvReport With {.Name = "Csv", .CodePage = 1252}
+    lReport.Templates.Add(DocumentsFixture.Template("M" & ChrW(252) & "ller"))
+    Assert.Equal(Encoding.GetEncoding(1252).GetBytes("M" & ChrW(252) & "ller" & Environment.NewLine), Create(lReport, FileType.CsvFile).Content)
+  End Sub
+
   ''' <summary>The report with one template and its element "Total", as the designer saves them (with the exclusion settings of the report kind).</summary>
   Private Shared Function Filled(pReport As TemplateBasedReport, pTemplate As Byte(), pExclusionSettings As VisualizationReportElementExclusionSettings) As TemplateBasedReport
     pReport.Name = pReport.GetType().Name
