@@ -312,6 +312,14 @@ Public Class ConnectorTests
     Assert.Throws(Of Data.Odbc.OdbcException)(Sub() Call New OdbcDatasource With {.ConnectionString = QuabeTor.Server.Data.EncryptedString.FromPlainText("Driver=NoSuchDriver")}.CreateConnector(Nothing))
   End Sub
 
+  ''' <summary>A password with a semicolon stays one value of the SQL Server connection string.</summary>
+  <Fact>
+  Public Sub SqlServerConnectionStringKeepsAPasswordWithASemicolon()
+    Dim lConfiguration As New MicrosoftSqlServerDatabaseConnectionConfiguration With {.Host = "db01", .Database = "sales", .UseCredentials = True,
+      .Credentials = New Credentials With {.Username = "ann", .Password = QuabeTor.Server.Data.EncryptedString.FromPlainText("se;cret")}}
+    Assert.Equal("se;cret", New Data.SqlClient.SqlConnectionStringBuilder(lConfiguration.GetConnectionString()).Password)
+  End Sub
+
   <Fact>
   Public Sub QlikSenseServerSignsInThroughTheProxysFormLogin()
     Using lEngine As New QlikEngine.StandIn.EngineHost(4849, {Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sales.json")})
