@@ -18,6 +18,10 @@ Class NativeMethods
     Friend Shared Function LookupAccountName(systemName As String, accountName As String, sid As Byte(), ByRef sidLength As Integer, domainName As StringBuilder, ByRef domainNameLength As Integer, ByRef sidUse As SidNameUse) As Boolean
     End Function
 
+    <DllImport("kernel32.dll", SetLastError:=True)>
+    Friend Shared Function CloseHandle(handle As IntPtr) As Boolean
+    End Function
+
     Friend Enum SidNameUse As Integer
         SidTypeUser = 1
     End Enum

@@ -169,5 +169,6 @@ Friend Class SetupState
             domain = name.Substring(name.IndexOf("@") + 1)
         End If
         If NativeMethods.LogonUser(user, domain, password, type, NativeMethods.LogonProvider.Default, token) = 0 Then Throw New Exception(message)
+        NativeMethods.CloseHandle(token)
     End Sub
 End Class
