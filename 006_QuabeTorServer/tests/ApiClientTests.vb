@@ -128,6 +128,22 @@ Public Class ApiClientTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub AReportDocumentIsRequestedWithoutParameterValues()
+    Dim lWorkspace = Client.GetWorkspaces().Single()
+    Dim lDatasource As New MySqlDatabaseDatasourceStructure With {.Name = "Requested MySQL", .Workspace = lWorkspace, .ConnectionConfiguration = New MySqlDatabaseConnectionConfigurationStructure With {.Host = "127.0.0.1", .Database = "quabetor"}}
+    Dim lReport As New HtmlReportStructure With {.Name = "Requested", .Workspace = lWorkspace}
+    Client.Persist(lDatasource)
+    Client.Persist(lReport)
+    Try
+      Dim lData = $"{{""WorkspaceId"":""{lWorkspace.Id}"",""DatasourceId"":""{lDatasource.Id}"",""ReportId"":""{lReport.Id}"",""FileType"":0,""UserId"":""{Client.GetAuthenticatedUser().Id}""}}"
+      Client.Delete(WebServer.Answer(Of GuidStructure)(Net.Http.HttpMethod.Post, "Api/?Method=RequestReportDocumentsAsync&RequestData=" & Uri.EscapeDataString(lData), "QuabeTorAccessKey", WebServer.AccessKey).Value)
+    Finally
+      Client.Delete(lReport.Id)
+      Client.Delete(lDatasource.Id)
+    End Try
+  End Sub
+
   ''' <summary>The sandbox (004) as a user drives it; its form is found by name, as its own start does.</summary>
   <Fact>
   Public Sub TheSandboxSendsAMethodToTheServerAndShowsThePrettyAnswer()
