@@ -133,6 +133,14 @@ Public Class RepositoryRulesTests
     Assert.Equal("second", lUser.CustomPassword.PlainText)
   End Sub
 
+  ''' <summary>A thread that the engine creates keeps its parent (whose workspace and execution it reads) until it starts.</summary>
+  <Fact>
+  Public Sub AThreadKeepsItsParentWhileAnotherIsCreatedBeforeItStarts()
+    Dim lFirst = QuabeTor.Server.Threading.ThreadSupporter.CreateThread(Sub() Return)
+    QuabeTor.Server.Threading.ThreadSupporter.CreateThread(Sub() Return)
+    Assert.Same(System.Threading.Thread.CurrentThread, QuabeTor.Server.Threading.ThreadSupporter.GetParentThread(lFirst))
+  End Sub
+
   <Fact>
   Public Sub NoActivationCodeGivesALicence()
     Assert.Null(QuabeTor.Server.Licensing.License.FromActivationCode("AAAA-BBBB-CCCC-DDDD"))
