@@ -160,6 +160,15 @@ Public Class WebHostTests
     Next
   End Sub
 
+  ''' <summary>Each use of a service token (the designer's) keeps it for an hour from then, not an hour more.</summary>
+  <Fact>
+  Public Sub AServiceTokenIsKeptForAnHourFromItsLastUse()
+    Dim lToken As New QuabeTor.Server.Services.ServiceToken(Nothing)
+    lToken.ExtendExpiration()
+    lToken.ExtendExpiration()
+    Assert.InRange(lToken.ExpirationDateTimeUtc, Date.UtcNow.AddMinutes(59), Date.UtcNow.AddMinutes(60))
+  End Sub
+
   <Fact>
   Public Sub TheDeploymentServiceTellsVersionAndRuntimeToTheKeyThatTheDeploymentSends()
     Assert.Equal(3006009100L, WebServer.Answer(Of Int64Structure)(HttpMethod.Get, "Deployment/?Method=GetVersion", "AccessKey", WebServer.AccessKey).Value)
