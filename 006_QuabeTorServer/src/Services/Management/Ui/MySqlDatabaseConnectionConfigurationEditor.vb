@@ -12,9 +12,9 @@ Namespace Services.Management.Ui
         Private ReadOnly Property HostField As New TextField("[@ManagementService.Ui.MySqlDatabaseConnectionConfigurationEditor.HostField.Title@]")
         Private ReadOnly Property UseCustomPortField As New CheckboxField("[@ManagementService.Ui.MySqlDatabaseConnectionConfigurationEditor.UseCustomPortField.Title@]")
         ''' <summary>
-        ''' Port input is limited to 1 through 20000, the same range as the SQL Server editor.
+        ''' Port input is limited to 1 through 32767, the same range as the SQL Server editor.
         ''' </summary>
-        Private ReadOnly Property PortField As New NumberField("[@ManagementService.Ui.MySqlDatabaseConnectionConfigurationEditor.PortField.Title@]", 1, 20000)
+        Private ReadOnly Property PortField As New NumberField("[@ManagementService.Ui.MySqlDatabaseConnectionConfigurationEditor.PortField.Title@]", 1, 32767)
         Private ReadOnly Property UseCredentialsField As New CheckboxField("[@ManagementService.Ui.MySqlDatabaseConnectionConfigurationEditor.UseCredentialsField.Title@]")
         Private ReadOnly Property CredentialsEditor As New CredentialsEditor(New Credentials.CredentialsType(0) {})
         Private ReadOnly Property DatabaseField As New TextField("[@ManagementService.Ui.MySqlDatabaseConnectionConfigurationEditor.DatabaseField.Title@]")
