@@ -11,10 +11,10 @@ Namespace Services.Management.Ui
 
     Private _GeneralPage_HostField As New TextField("[@ManagementService.Ui.OracleDatabaseDatasourceSheet.GeneralPage.HostField.Title@]")
     ''' <summary>
-    ''' The range 1 to 20000 lies within Short's maximum of 32767, so the CShort conversion in
+    ''' The range 1 to 32767 lies within Short's range, so the CShort conversion in
     ''' WriteEntityFromUserInterface cannot overflow.
     ''' </summary>
-    Private _GeneralPage_PortField As New NumberField("[@ManagementService.Ui.OracleDatabaseDatasourceSheet.GeneralPage.PortField.Title@]", 1, 20000)
+    Private _GeneralPage_PortField As New NumberField("[@ManagementService.Ui.OracleDatabaseDatasourceSheet.GeneralPage.PortField.Title@]", 1, 32767)
     ''' <summary>
     ''' Only the Default credentials type is offered for Oracle.
     ''' </summary>
