@@ -104,6 +104,8 @@ Namespace Services.Management.Ui
         ReloadAppsDropDown()
       Catch ex As Exception
         ' Even if Qlik Sense Desktop is not installed, go on and let the user define the datasource
+        ' An edited datasource keeps its app: it is listed by its id alone.
+        If Entity IsNot Nothing AndAlso Not String.IsNullOrEmpty(Entity.AppId) Then GeneralPage_AppField.Items.Add(New DropDownInput.DropDownItem(Entity.AppId, Entity.AppId, Entity.AppId))
       End Try
     End Sub
 
