@@ -99,8 +99,16 @@ Public Class PagesTests
       Return Send(Regex.Match(Html.Substring(Html.IndexOf("Base_NotificationDialog_Footer")), "RequestEventHandling\(&#39;([0-9a-f-]{36})&#39;, &#39;Clicked&#39;,&#39;(\w*)&#39;,&#39;&#39;,&#39;([0-9a-f-]*)&#39;"), "Clicked", Nothing)
     End Function
 
+    ''' <summary>Drops the action pOriginId before or after (pEventName) the row of pTargetId in the action editor, as its script does.</summary>
+    Friend Function Drop(pEventName As String, pTargetId As String, pOriginId As String) As String
+      Return Send(Regex.Match(Html, "id='([0-9a-f-]{36})'\s+data-controltype='ActionHierarchyEditor'").Groups(1).Value, pEventName, pTargetId & ";normal", pOriginId, Nothing)
+    End Function
+
     Private Function Send(pButton As Match, pEventName As String, pInputValues As Dictionary(Of String, String)) As String
-      Dim lButton = pButton
+      Return Send(pButton.Groups(1).Value, pEventName, pButton.Groups(2).Value, String.Empty, pInputValues)
+    End Function
+
+    Private Function Send(pComponentId As String, pEventName As String, pSender As String, pParameter As String, pInputValues As Dictionary(Of String, String)) As String
       Dim lViewState As New Text.StringBuilder("<ViewState>")
       For Each lInput In If(pInputValues, New Dictionary(Of String, String))
         lViewState.Append("<ViewStateProperty ComponentId=""" & lInput.Key & """ Value=""" & WebUtility.HtmlEncode(lInput.Value) & """ SelectionStartIndex=""0"" SelectionEndIndex=""0"" />")
@@ -110,7 +118,7 @@ Public Class PagesTests
         lClient.Headers(HttpRequestHeader.Authorization) = _Authorization
         lClient.Headers("SessionId") = _SessionId
         lClient.Headers(HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
-        Dim lAnswer = lClient.UploadString(_Url, "RequestType=HandleEvent&ComponentId=" & lButton.Groups(1).Value & "&EventName=" & pEventName & "&EventSender=" & lButton.Groups(2).Value & "&EventParameter=&IsBlockingEvent=true&RequestData=" &
+        Dim lAnswer = lClient.UploadString(_Url, "RequestType=HandleEvent&ComponentId=" & pComponentId & "&EventName=" & pEventName & "&EventSender=" & pSender & "&EventParameter=" & pParameter & "&IsBlockingEvent=true&RequestData=" &
                                            Uri.EscapeDataString(WebUtility.HtmlEncode(lViewState.ToString())))
         Dim lDocument = XDocument.Parse(lAnswer)
         ' The answer replaces components; their new HTML is searched next.
@@ -243,6 +251,35 @@ Public Class PagesTests
 
   Private Shared Function MenuItemDisplay(pHtml As String, pCaption As String) As String
     Return Regex.Match(pHtml, "data-controltype='MainMenuItem'\s+style='display:([\w-]+);(?:(?!MainMenuItem).)*?>" & pCaption & "</div>").Groups(1).Value
+  End Function
+
+  <Fact>
+  Public Sub AnActionIsMovedInItsTaskButAGroupNotIntoItself()
+    Using lServer As New PagesServer
+      Dim lPage As New PageSession("http://localhost:14999/Management/", "admin", lServer.AdministratorPassword)
+      lPage.Click("Tasks")
+      lPage.Click("Create")
+      lPage.Click("Save And Close", New Dictionary(Of String, String) From {{lPage.FindFirstWindowTextInput(), "Nightly"}})
+      lPage.Click("Edit")
+      lPage.Click("Actions")
+      lPage.Click("Create", pAfter:="data-controltype='ActionHierarchyEditor'")
+      lPage.ClickRow("Group Action")
+      lPage.Click("Save And Close", New Dictionary(Of String, String) From {{lPage.FindInput("New Group Action"), "Steps"}}, "New Group Action")
+      lPage.Click("Create Child Action")
+      lPage.ClickRow("Stop Task Execution Action")
+      ' The rows: the group, its action, the group's end.
+      Dim lRows = ActionRows(lPage.Html)
+      Dim lGroup = lRows(0), lAction = lRows(1)
+      ' The group dropped after its own action stays; the action dropped before the group leaves it.
+      lPage.Drop("ActionDroppedAfter", lAction, lGroup)
+      lPage.Drop("ActionDroppedBefore", lGroup, lAction)
+      Assert.Equal({lAction, lGroup, lGroup}, ActionRows(lPage.Html))
+    End Using
+  End Sub
+
+  ''' <summary>The action ids of the first three rows of the newest content of the action editor.</summary>
+  Private Shared Function ActionRows(pHtml As String) As String()
+    Return Regex.Matches(pHtml, "data-actionhierarchyeditor_actionid=""([0-9a-f-]{36})""").Cast(Of Match)().Select(Function(m) m.Groups(1).Value).Take(3).ToArray()
   End Function
 
   <Fact>
