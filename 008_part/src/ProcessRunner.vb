@@ -3,9 +3,10 @@ Imports System.IO
 Class ProcessRunner
     Friend Shared Function RunProcess(fileName As String, arguments As String) As Integer
         ' This waits with no timeout, so a tool that never exits blocks setup.
-        Dim process As Process = Process.Start(New ProcessStartInfo With {.FileName = fileName, .Arguments = arguments, .CreateNoWindow = True, .WindowStyle = ProcessWindowStyle.Hidden})
-        process.WaitForExit()
-        Return process.ExitCode
+        Using process As Process = Process.Start(New ProcessStartInfo With {.FileName = fileName, .Arguments = arguments, .CreateNoWindow = True, .WindowStyle = ProcessWindowStyle.Hidden})
+            process.WaitForExit()
+            Return process.ExitCode
+        End Using
     End Function
 
     ''' <summary>
