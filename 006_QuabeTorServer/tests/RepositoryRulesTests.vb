@@ -141,6 +141,13 @@ Public Class RepositoryRulesTests
     Assert.Same(System.Threading.Thread.CurrentThread, QuabeTor.Server.Threading.ThreadSupporter.GetParentThread(lFirst))
   End Sub
 
+  ''' <summary>A user's access key keeps a name with a character beyond the basic plane (U+20BB7, as in Yoshida).</summary>
+  <Fact>
+  Public Sub AnAccessKeyKeepsTheUsername()
+    Dim lUsername = Char.ConvertFromUtf32(&H20BB7) & "da"
+    Assert.Equal(lUsername, Credentials.FromAccessKey(Credentials.CreateAccessKey(Credentials.CredentialsType.Custom, lUsername, "secret")).Username)
+  End Sub
+
   <Fact>
   Public Sub NoActivationCodeGivesALicence()
     Assert.Null(QuabeTor.Server.Licensing.License.FromActivationCode("AAAA-BBBB-CCCC-DDDD"))
