@@ -100,4 +100,11 @@ Partial Public Class PagesTests
     End Using
   End Sub
 
+  ''' <summary>A field shows a text with an entity as it is written, so that saving the page keeps it.</summary>
+  <Fact>
+  Public Sub AFieldShowsATextWithAnEntityAsWritten()
+    Dim lHtml = (New QuabeTor.Server.Ui.TextInput With {.Text = "R&amp;D"}).ToInnerHtmlCode()
+    Assert.Equal("R&amp;D", Net.WebUtility.HtmlDecode(Regex.Match(lHtml, "value=""([^""]*)""").Groups(1).Value))
+  End Sub
+
 End Class
