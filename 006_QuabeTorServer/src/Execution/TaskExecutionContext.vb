@@ -105,10 +105,11 @@ Friend Class TaskExecutionContext
   Friend Shared Property Current As TaskExecutionContext
     Get
       Dim lCurrentThread = System.Threading.Thread.CurrentThread
+      Dim lInstance As TaskExecutionContext = Nothing
 
       Do
-        If InstancesByThread.ContainsKey(lCurrentThread) Then
-          Return InstancesByThread(lCurrentThread)
+        If InstancesByThread.TryGetValue(lCurrentThread, lInstance) Then
+          Return lInstance
         End If
 
         lCurrentThread = Threading.ThreadSupporter.GetParentThread(lCurrentThread)
