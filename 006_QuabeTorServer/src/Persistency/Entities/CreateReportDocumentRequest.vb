@@ -162,9 +162,9 @@ Namespace Persistency.Entities
                         ' <br>. For example, "Region" with values A and B gives
                         ' "<br><blockquote><b>Region</b><br><blockquote>A<br>B</blockquote></blockquote>".
                         parameters.Append("<br><blockquote>")
-                        parameters.Append($"<b>{pair.ParameterName}</b><br>")
+                        parameters.Append($"<b>{System.Net.WebUtility.HtmlEncode(pair.ParameterName)}</b><br>")
                         parameters.Append("<blockquote>")
-                        parameters.Append(String.Join("<br>", pair.Value))
+                        parameters.Append(String.Join("<br>", pair.Value.Select(Function(v) System.Net.WebUtility.HtmlEncode(Convert.ToString(v)))))
                         parameters.Append("</blockquote>")
                         parameters.Append("</blockquote>")
                       Next
