@@ -215,6 +215,31 @@ Public Class DocumentTests
     End Using
   End Sub
 
+  ''' <summary>Two tables synchronized in one row: one whose cell settings fit no cell and one without rows, which gives way to its replacement text.</summary>
+  <Fact>
+  Public Sub ExcelReportWritesSynchronizedTablesBesideAnEmptyOne()
+    Dim lDatasource As New OdbcDatasource With {.Name = "Odbc", .ConnectionString = QuabeTor.Server.Data.EncryptedString.FromPlainText("Driver=SQLite3;Database=:memory:")}
+    Dim lReport As New MicrosoftExcelReport With {.Name = "Synchronized"}
+    For Each lCode In {"Sales", "None"}
+      Dim lTable As New TableReportElement With {.Code = lCode, .Source = TableReportElement.TableReportElementSource.SqlQuery, .SqlQueryDatasource = lDatasource, .IncludeHeader = False,
+        .SqlQuery = Expression.FromConstant(If(lCode = "Sales", "SELECT 'North', 42", "SELECT 1 WHERE 0")),
+        .ExclusionSettings = New MicrosoftExcelReportVisualizationReportElementExclusionSettings With {.ReplacementText = Expression.FromConstant("No sales")}, .ExportSettings = New MicrosoftExcelDataTableExportSettings With {.SynchronizeCellInsertion = True}}
+      lTable.CellSettings.AddRange({New TableReportElementDataTableCellSettings, New TableReportElementDataTableCellSettings})
+      lReport.Elements.Add(lTable)
+    Next
+    Using lTemplate As New ClosedXML.Excel.XLWorkbook, lStream As New MemoryStream
+      lTemplate.AddWorksheet("Sales").Cell(1, 1).Value = "%%Sales%%"
+      lTemplate.Worksheet(1).Cell(1, 4).Value = "%%None%%"
+      lTemplate.SaveAs(lStream)
+      lReport.Templates.Add(New ReportTemplate With {.Name = "Template", .Content = lStream.ToArray()})
+    End Using
+    Using lWorkbook As New ClosedXML.Excel.XLWorkbook(New MemoryStream(Create(lReport, FileType.MicrosoftExcelWorkbook, lDatasource).Content))
+      With lWorkbook.Worksheet(1)
+        Assert.Equal({"North", "42", "No sales"}, {.Cell(1, 1).GetString(), .Cell(1, 2).GetString(), .Cell(1, 4).GetString()})
+      End With
+    End Using
+  End Sub
+
   <Fact>
   Public Sub ExcelReportKeepsTheMacrosOfItsTemplate()
     Dim lMacros = Encoding.ASCII.GetBytes("macros of the template")
