@@ -8,7 +8,8 @@ Imports Xunit
 ''' <summary>
 ''' The rules the documents rest on: a table written into a workbook's placeholder cell as the Excel
 ''' report writes it (cell styles and number formats), an element that yields nothing (as an empty
-''' table does), and a report split by the values of a field through a cycle.
+''' table does), a chart table whose second column becomes series, a report split by the values of
+''' a field through a cycle, a repeater of nested levels, and a program that a task runs.
 ''' </summary>
 <Collection("Server")>
 Public Class RulesTests
@@ -82,6 +83,25 @@ Public Class RulesTests
     Assert.Contains("No sales", DocumentLooks.Text(lDocument))
   End Sub
 
+  ''' <summary>Pivots the rows "Region:Product:Sales" as an MSO chart with its second column as series does (within ten seconds) and gives its rows, "|" between the cells.</summary>
+  Private Shared Function Series(ParamArray pRows As String()) As String
+    Dim lTable As New QuabeTor.Server.Data.DataTable
+    For Each lRow In ("Region:Product:Sales " & String.Join(" ", pRows)).Split(" "c)
+      Dim lCells = lRow.Split(":"c)
+      If lTable.Rows.Count = 0 Then lTable.Columns.AddRange(lCells.Select(Function(c) New DataTableColumn(DataTableColumnWidthType.DoNotSet)))
+      lTable.Rows.Add(New DataTableRow)
+      lTable.Rows.Last.Cells.AddRange(lCells.Select(Function(c, i) Cell(If(lTable.Rows.Count = 1, DataTableCellType.DataTopHeader, If(i < 2, DataTableCellType.DataLeftHeader, DataTableCellType.Data)), c)))
+    Next
+    Assert.True(Threading.Tasks.Task.Run(Sub() Call New MsoChartSettings With {.TransformSecondColumnToSeries = True}.PrepareTable(lTable)).Wait(10000))
+    Return String.Join(" ", lTable.Rows.Select(Function(r) String.Join("|", r.Cells.Select(Function(c) c.Value))))
+  End Function
+
+  <Fact>
+  Public Sub AChartTableGivesEachCategoryOfItsSecondColumnASeries()
+    Assert.Equal("Region|A|B North|1|2 South|3|", Series("North:A:1", "North:B:2", "South:A:3"))
+    Assert.Equal("Region|A North|1 South|2", Series("North:A:1", "South:A:2"))
+  End Sub
+
   <Fact>
   Public Sub ACycleSplitsTheReportByTheValuesOfAField()
     Dim lFolder = Path.Combine(Path.GetTempPath(), "quabetor-cycle-" & Guid.NewGuid().ToString("N"))
@@ -98,6 +118,27 @@ Public Class RulesTests
     Finally
       If Directory.Exists(lFolder) Then Directory.Delete(lFolder, True)
     End Try
+  End Sub
+
+  <Fact>
+  Public Sub ARepeaterRepeatsItsBodyForEachValueOfItsNestedLevels()
+    Dim lReport As New XmlReport With {.Name = "Repeated"}
+    lReport.Templates.Add(DocumentsFixture.Template("<?xml version=""1.0"" encoding=""utf-8""?><R>{{Pairs}}<V>%%Pair%%</V>{{/Pairs}}</R>"))
+    Dim lRepeater As New RepeaterReportElement With {.Code = "Pairs"}
+    For Each lName In {"Letter", "Digit"}
+      lRepeater.Levels.Add(New RepeaterReportElementLevel With {.Source = RepeaterReportElementLevel.RepeaterReportElementLevelSource.Expression, .ValueName = lName, .Values = Expression.FromCode(If(lName = "Letter", "{""A"", ""B""}", "{""1"", ""2""}"))})
+    Next
+    lReport.Elements.Add(lRepeater)
+    lReport.Elements.Add(New ExpressionReportElement With {.Code = "Pair", .Content = Expression.FromCode("[RepeatedValue].[Letter] & [RepeatedValue].[Digit]"), .ExclusionSettings = New XmlReportVisualizationReportElementExclusionSettings})
+    Dim lDocument = DocumentsFixture.Run(DocumentsFixture.CreateDocument("Document", lReport, FileType.XmlFile)).GetReportDocument("Document")
+    Assert.Equal({"A1", "A2", "B1", "B2"}, System.Xml.Linq.XDocument.Parse(System.Text.Encoding.UTF8.GetString(lDocument.Content)).Root.Elements().Select(Function(e) e.Value))
+  End Sub
+
+  ''' <summary>A program that writes more than a pipe holds and reads its input to the end finishes, and the task with it.</summary>
+  <Fact>
+  Public Sub ARunApplicationActionWaitsForAProgramThatWritesMuch()
+    Dim lRun = Threading.Tasks.Task.Run(Sub() DocumentsFixture.Run(New RunApplicationAction With {.ApplicationPath = Expression.FromConstant("/bin/sh"), .Arguments = Expression.FromConstant("-c ""head -c 200000 /dev/zero; cat""")}))
+    Assert.True(lRun.Wait(60000))
   End Sub
 
 End Class
