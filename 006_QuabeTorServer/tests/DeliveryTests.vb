@@ -156,6 +156,15 @@ Public Class DeliveryTests
     End Using
   End Sub
 
+  ''' <summary>A relative path lies below the folder the login starts in (the server's folder here).</summary>
+  <Fact>
+  Public Sub UploadsToSftpBelowTheLoginFolder()
+    Using lServer = LocalServer.StartSsh()
+      DocumentsFixture.Run(CreateReport(), New UploadContentToFtpAction With {.ContentReference = TheReport(), .Host = "127.0.0.1", .Port = CShort(lServer.Port), .Protocol = QuabeTor.Server.Web.WebProtocol.SFtp, .AuthenticationType = UploadContentToFtpAction.UploadContentToFtpActionAuthenticationType.UsernamePassword, .Username = Environment.UserName, .Password = EncryptedString.FromPlainText(String.Empty), .UsePrivateKey = True, .PrivateKey = lServer.ClientKey, .PrivateKeyPassword = EncryptedString.FromPlainText(String.Empty), .CodePage = 65001, .RemotePath = Expression.FromConstant("Monthly/Sales")})
+      Assert.Equal(Expected, File.ReadAllText(Path.Combine(lServer.Folder, "Monthly", "Sales.csv")))
+    End Using
+  End Sub
+
 End Class
 
 ''' <summary>A minimal SMTP server on 127.0.0.1 that keeps each message's dialogue and data.</summary>

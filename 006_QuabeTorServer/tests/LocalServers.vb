@@ -42,7 +42,7 @@ Friend NotInheritable Class LocalServer
                                                 End Function)
   End Function
 
-  ''' <summary>sshd on Folder with a host key and a client key (ClientKey) that logs the current user in.</summary>
+  ''' <summary>sshd on Folder with a host key and a client key (ClientKey) that logs the current user in, SFTP starting in Folder.</summary>
   Friend Shared Function StartSsh() As LocalServer
     Return New LocalServer("/usr/sbin/sshd", Function(s)
                                                For Each lKey In {"host", "client"}
@@ -51,7 +51,7 @@ Friend NotInheritable Class LocalServer
                                                Dim lConfig = Path.Combine(s.Folder, "sshd_config")
                                                File.WriteAllLines(lConfig, {"ListenAddress 127.0.0.1", "Port " & s.Port, "HostKey " & Path.Combine(s.Folder, "host"),
                                                  "AuthorizedKeysFile " & Path.Combine(s.Folder, "client.pub"), "PermitRootLogin yes", "StrictModes no", "UsePAM no",
-                                                 "PasswordAuthentication no", "PidFile " & Path.Combine(s.Folder, "sshd.pid"), "Subsystem sftp internal-sftp"})
+                                                 "PasswordAuthentication no", "PidFile " & Path.Combine(s.Folder, "sshd.pid"), "Subsystem sftp internal-sftp -d " & s.Folder})
                                                Directory.CreateDirectory("/run/sshd")
                                                Return "-D -e -f """ & lConfig & """"
                                              End Function)
