@@ -277,25 +277,15 @@ Friend Class Task
 
       ' Track CPU time for the current thread
       If Monitoring.Instance.IsEnabled Then
-        ' Get the CPU time for the current thread
-        Dim lCurrentThreadId As Integer = Win32Supporter.GetCurrentThreadId()
-        ' ProcessThread.Id is the OS thread id, which differs from the managed thread id, so the
-        ' Win32 id is used to find this thread. TotalProcessorTime is the thread's running total.
-        Using lProcess As Process = Process.GetCurrentProcess()
-          Dim lCurrentThread As ProcessThread
-
-          For Each lCurrentThread In lProcess.Threads
-            If lCurrentThread.Id = lCurrentThreadId Then
-              Monitoring.Instance.IncrementTaskTotalCpuMilliSeconds(lTaskContext, CInt((lCurrentThread.TotalProcessorTime - m_StartCpuTime).TotalMilliseconds))
-              Exit For
-            End If
-          Next
-        End Using
+        ' The CPU time this thread used since the task started.
+        Monitoring.Instance.IncrementTaskTotalCpuMilliSeconds(lTaskContext, CInt((GetCurrentThreadProcessorTime() - m_StartCpuTime).TotalMilliseconds))
       End If
     End Try
   End Sub
 
   Private Shared Function GetCurrentThreadProcessorTime() As TimeSpan
+    ' ProcessThread.Id is the OS thread id, which differs from the managed thread id, so the
+    ' Win32 id is used to find this thread. TotalProcessorTime is the thread's running total.
     Dim lCurrentThreadId As Integer = Win32Supporter.GetCurrentThreadId()
     Using lProcess As Process = Process.GetCurrentProcess()
       For Each lThread As ProcessThread In lProcess.Threads
