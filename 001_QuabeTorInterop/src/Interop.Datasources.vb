@@ -80,14 +80,14 @@ Public Class QlikViewLocalDocumentDatasourceStructure
 	''' document structure does not override this method, so it gets only the three base features.
 	''' </summary>
 	Public Overrides Function GetFeatures() As DatasourceFeature()
-		Dim f As New List(Of DatasourceFeature)
-		f.AddRange(MyBase.GetFeatures())
-		f.Add(DatasourceFeature.SaveAsQvw)
-		f.Add(DatasourceFeature.VariableDefinitions)
-		f.Add(DatasourceFeature.InlineTables)
-		f.Add(DatasourceFeature.QlikViewUiAlerts)
-		f.Add(DatasourceFeature.NPrintingConnections)
-		Return f.ToArray()
+		Dim lFeatures As New List(Of DatasourceFeature)
+		lFeatures.AddRange(MyBase.GetFeatures())
+		lFeatures.Add(DatasourceFeature.SaveAsQvw)
+		lFeatures.Add(DatasourceFeature.VariableDefinitions)
+		lFeatures.Add(DatasourceFeature.InlineTables)
+		lFeatures.Add(DatasourceFeature.QlikViewUiAlerts)
+		lFeatures.Add(DatasourceFeature.NPrintingConnections)
+		Return lFeatures.ToArray()
 	End Function
 End Class
 
