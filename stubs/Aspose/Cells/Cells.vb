@@ -1073,7 +1073,7 @@ Namespace Aspose.Cells
           Return
         End If
       End If
-      Me.PutValue(CObj(pValue))
+      Me.PutValue(pValue)
     End Sub
 
     ''' <summary>Puts HTML as rich text: bold, italic and underline tags are kept, other tags are dropped.</summary>
