@@ -34,7 +34,7 @@ Namespace Data
 
     Friend Shared ReadOnly Property TemplateBasedReport As TemplateBasedReportStructure
       Get
-        Return CType(Report, InteropStructure).CastAs(Of TemplateBasedReportStructure)
+        Return Report.CastAs(Of TemplateBasedReportStructure)
       End Get
     End Property
 
@@ -42,7 +42,7 @@ Namespace Data
       Get
         ' GetLocalVariableNames reads TemplateBasedReport only after TypeOf confirms the report is
         ' template-based.
-        Return CType(Report, InteropStructure).CastAs(Of DatasourceEmbeddedReportStructure)
+        Return Report.CastAs(Of DatasourceEmbeddedReportStructure)
       End Get
     End Property
 
@@ -338,7 +338,7 @@ Namespace Data
         ' Global preparation actions
         For Each lCurrentPreparationAction In Report.PreparationActions
           If TypeOf lCurrentPreparationAction Is SetLocalVariableActionStructure Then
-            Dim lCurrentSetLocalVariableAction As SetLocalVariableActionStructure = CType(lCurrentPreparationAction, InteropStructure).CastAs(Of SetLocalVariableActionStructure)
+            Dim lCurrentSetLocalVariableAction As SetLocalVariableActionStructure = lCurrentPreparationAction.CastAs(Of SetLocalVariableActionStructure)
 
             If lLocalVariableNames.Contains(lCurrentSetLocalVariableAction.Name) = False Then
               lLocalVariableNames.Add(lCurrentSetLocalVariableAction.Name)
@@ -352,7 +352,7 @@ Namespace Data
           For Each lCurrentGroup In TemplateBasedReport.ElementGroups
             For Each lCurrentPreparationAction In lCurrentGroup.PreparationActions
               If TypeOf lCurrentPreparationAction Is SetLocalVariableActionStructure Then
-                Dim lCurrentSetLocalVariableAction As SetLocalVariableActionStructure = CType(lCurrentPreparationAction, InteropStructure).CastAs(Of SetLocalVariableActionStructure)
+                Dim lCurrentSetLocalVariableAction As SetLocalVariableActionStructure = lCurrentPreparationAction.CastAs(Of SetLocalVariableActionStructure)
 
                 If lLocalVariableNames.Contains(lCurrentSetLocalVariableAction.Name) = False Then
                   lLocalVariableNames.Add(lCurrentSetLocalVariableAction.Name)
@@ -368,7 +368,7 @@ Namespace Data
           For Each lCurrentElement In TemplateBasedReport.Elements
             For Each lCurrentPreparationAction In lCurrentElement.PreparationActions
               If TypeOf lCurrentPreparationAction Is SetLocalVariableActionStructure Then
-                Dim lCurrentSetLocalVariableAction As SetLocalVariableActionStructure = CType(lCurrentPreparationAction, InteropStructure).CastAs(Of SetLocalVariableActionStructure)
+                Dim lCurrentSetLocalVariableAction As SetLocalVariableActionStructure = lCurrentPreparationAction.CastAs(Of SetLocalVariableActionStructure)
 
                 If lLocalVariableNames.Contains(lCurrentSetLocalVariableAction.Name) = False Then
                   lLocalVariableNames.Add(lCurrentSetLocalVariableAction.Name)
