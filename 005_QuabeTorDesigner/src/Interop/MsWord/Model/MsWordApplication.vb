@@ -64,7 +64,7 @@ Namespace Interop.MsWord.Model
                 ' a match.
                 If Math.Abs(Windows.Win32Window.GetPosition(CInt(process.MainWindowHandle)).Left - CType(Windows.Win32Window.GetDpiForWindow(process.MainWindowHandle), Decimal) / 96 * GetComProperty(Of Integer)("Left") / 0.75D) < 5 Then
 
-                    Me._Window = New Windows.Win32Window(CType(process.MainWindowHandle, IntPtr))
+                    Me._Window = New Windows.Win32Window(process.MainWindowHandle)
                     Exit For
                 End If
             Next
