@@ -877,7 +877,7 @@ Namespace Rendering.GdiPlus
             For mI As Byte = 1 To CByte(mComponents.Count / 3)
 
                 'The number of the component.
-                mLookup = CInt((mI - 1) * 3)
+                mLookup = (mI - 1) * 3
 
                 'Access all 3 components of a each pixel and set the color
                 mTarget.SetPixel(mX, mY, Color.FromArgb(mComponents(mLookup), mComponents(mLookup + 1), mComponents(mLookup + 2)))
@@ -967,9 +967,9 @@ Namespace Rendering.GdiPlus
                     mComponents.Add(.B)
                 End With
 
-                mX += CInt(1)
+                mX += 1
                 ' Wraps at the image width, the same way encoding does.
-                If mX > mSource.Width - 1 Then mX = 0 : mY += CInt(1)
+                If mX > mSource.Width - 1 Then mX = 0 : mY += 1
 
             Loop
 
