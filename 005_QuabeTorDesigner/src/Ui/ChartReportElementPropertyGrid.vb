@@ -34,13 +34,13 @@ Partial Class ChartReportElementPropertyGrid
             Case GetType(QuabeTor.Interop.HtmlReportStructure)
                 ' The cast fails if the stored exclusion settings are not of the type that belongs
                 ' to this report format.
-                ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.Value = CType(CType(ChartElement, QuabeTor.Interop.VisualizationReportElementStructure).ExclusionSettings, QuabeTor.Interop.HtmlReportVisualizationReportElementExclusionSettingsStructure)
+                ExclusionSettingsCtg_HtmlReportVisualizationReportElementExclusionSettingsFld.Value = CType(ChartElement.ExclusionSettings, QuabeTor.Interop.HtmlReportVisualizationReportElementExclusionSettingsStructure)
             Case GetType(QuabeTor.Interop.MicrosoftExcelReportStructure)
-                ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.Value = CType(CType(ChartElement, QuabeTor.Interop.VisualizationReportElementStructure).ExclusionSettings, QuabeTor.Interop.MicrosoftExcelReportVisualizationReportElementExclusionSettingsStructure)
+                ExclusionSettingsCtg_MicrosoftExcelReportVisualizationReportElementExclusionSettingsFld.Value = CType(ChartElement.ExclusionSettings, QuabeTor.Interop.MicrosoftExcelReportVisualizationReportElementExclusionSettingsStructure)
             Case GetType(QuabeTor.Interop.MicrosoftPowerPointReportStructure)
-                ExclusionSettingsCtg_MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsFld.Value = CType(CType(ChartElement, QuabeTor.Interop.VisualizationReportElementStructure).ExclusionSettings, QuabeTor.Interop.MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsStructure)
+                ExclusionSettingsCtg_MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsFld.Value = CType(ChartElement.ExclusionSettings, QuabeTor.Interop.MicrosoftPowerPointReportVisualizationReportElementExclusionSettingsStructure)
             Case GetType(QuabeTor.Interop.MicrosoftWordReportStructure)
-                ExclusionSettingsCtg_MicrosoftWordReportVisualizationReportElementExclusionSettingsFld.Value = CType(CType(ChartElement, QuabeTor.Interop.VisualizationReportElementStructure).ExclusionSettings, QuabeTor.Interop.MicrosoftWordReportVisualizationReportElementExclusionSettingsStructure)
+                ExclusionSettingsCtg_MicrosoftWordReportVisualizationReportElementExclusionSettingsFld.Value = CType(ChartElement.ExclusionSettings, QuabeTor.Interop.MicrosoftWordReportVisualizationReportElementExclusionSettingsStructure)
         End Select
     End Sub
 
