@@ -43,7 +43,7 @@ Friend Class EntityForm
 
         ' The snapshot is taken before the form loads the entity, so Cancel can copy it back onto
         ' the same instance the caller holds.
-        Me.OriginalEntity = CType(Me.Entity.GetClone(), QuabeTor.Interop.EntityStructure)
+        Me.OriginalEntity = Me.Entity.GetClone()
 
         LoadEntityStructure()
 
