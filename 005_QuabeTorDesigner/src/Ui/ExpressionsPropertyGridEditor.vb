@@ -159,16 +159,16 @@ Partial Class ExpressionsPropertyGridEditor
     ''' </summary>
     Private Sub MoveExpressionUp(pExpression As ExpressionStructure)
         Dim lIndex As Integer = Integer.MinValue
-        lIndex = DirectCast(Me.Value, List(Of ExpressionStructure)).IndexOf(pExpression)
+        lIndex = Me.Value.IndexOf(pExpression)
         If lIndex = 0 Then Exit Sub
-        DirectCast(Me.Value, List(Of ExpressionStructure)).Remove(pExpression)
-        DirectCast(Me.Value, List(Of ExpressionStructure)).Insert(lIndex - 1, pExpression)
+        Me.Value.Remove(pExpression)
+        Me.Value.Insert(lIndex - 1, pExpression)
         Me.RaiseValueCommitted()
     End Sub
     Private Sub MoveExpressionCompletelyUp(pExpression As ExpressionStructure)
-        If DirectCast(Me.Value, List(Of ExpressionStructure)).IndexOf(pExpression) = 0 Then Exit Sub
-        DirectCast(Me.Value, List(Of ExpressionStructure)).Remove(pExpression)
-        DirectCast(Me.Value, List(Of ExpressionStructure)).Insert(0, pExpression)
+        If Me.Value.IndexOf(pExpression) = 0 Then Exit Sub
+        Me.Value.Remove(pExpression)
+        Me.Value.Insert(0, pExpression)
         Me.RaiseValueCommitted()
     End Sub
     ''' <summary>
@@ -178,16 +178,16 @@ Partial Class ExpressionsPropertyGridEditor
     ''' </summary>
     Private Sub MoveExpressionDown(pExpression As ExpressionStructure)
         Dim lIndex As Integer = Integer.MinValue
-        lIndex = DirectCast(Me.Value, List(Of ExpressionStructure)).IndexOf(pExpression)
-        If lIndex = DirectCast(Me.Value, List(Of ExpressionStructure)).Count - 1 Then Exit Sub
-        DirectCast(Me.Value, List(Of ExpressionStructure)).Remove(pExpression)
-        DirectCast(Me.Value, List(Of ExpressionStructure)).Insert(lIndex + 1, pExpression)
+        lIndex = Me.Value.IndexOf(pExpression)
+        If lIndex = Me.Value.Count - 1 Then Exit Sub
+        Me.Value.Remove(pExpression)
+        Me.Value.Insert(lIndex + 1, pExpression)
         Me.RaiseValueCommitted()
     End Sub
     Private Sub MoveExpressionCompletelyDown(pExpression As ExpressionStructure)
-        If DirectCast(Me.Value, List(Of ExpressionStructure)).IndexOf(pExpression) = DirectCast(Me.Value, List(Of ExpressionStructure)).Count - 1 Then Exit Sub
-        DirectCast(Me.Value, List(Of ExpressionStructure)).Remove(pExpression)
-        DirectCast(Me.Value, List(Of ExpressionStructure)).Add(pExpression)
+        If Me.Value.IndexOf(pExpression) = Me.Value.Count - 1 Then Exit Sub
+        Me.Value.Remove(pExpression)
+        Me.Value.Add(pExpression)
         Me.RaiseValueCommitted()
     End Sub
 
@@ -235,7 +235,7 @@ Partial Class ExpressionsPropertyGridEditor
         Using lEditor As New ExpressionEditorForm(ExpressionType)
         If lEditor.ShowDialog() = DialogResult.OK Then
             ' New expressions always go to the end of Value.
-            DirectCast(Me.Value, List(Of ExpressionStructure)).Add(lEditor.Expression)
+            Me.Value.Add(lEditor.Expression)
             Me.ReloadData()
             Me.RaiseValueCommitted()
         End If
@@ -260,7 +260,7 @@ Partial Class ExpressionsPropertyGridEditor
         If Me.ExpressionsLst.SelectedItem Is Nothing Then Exit Sub
         If MessageBox.Show(QuabeTor.Designer.Runtime.RuntimeContext.Localize("[@Designer.Phrase.Message.ReallyDeleteItem.Text@]"),
                            QuabeTor.Designer.Runtime.RuntimeContext.Localize("[@Designer.Phrase.Message.ReallyDeleteItem.Title@]"), MessageBoxButtons.YesNo, MessageBoxIcon.Question) = System.Windows.Forms.DialogResult.Yes Then
-            DirectCast(Me.Value, List(Of ExpressionStructure)).Remove(CType(Me.ExpressionsLst.SelectedItem.Tag, ExpressionStructure))
+            Me.Value.Remove(CType(Me.ExpressionsLst.SelectedItem.Tag, ExpressionStructure))
             Me.ReloadData()
             ' The handler is called directly so the buttons are refreshed once the deleted
             ' expression is gone from the list.
