@@ -85,7 +85,7 @@ Friend Class GlobalModuleForm
             .Left = Me.NameLbl.Left
             .Top = Me.NameFld.Bottom + Me.DpiContext.Scale(8.0F)
             ' Leaves a margin on the right equal to the left margin.
-            .Width = Me.ClientRectangle.Width - CInt(2 * .Left)
+            .Width = Me.ClientRectangle.Width - 2 * .Left
             ' Stops 10 scaled pixels above the OK button row, which also holds the syntax button.
             .Height = Me.OkayBtn.Top - .Top - Me.DpiContext.Scale(10.0F)
             .FontSize = Me.DpiContext.Scale(12.0F)
