@@ -57,8 +57,8 @@ Friend Class HtmlTemplateContentEditor
         With Me.CodePnl
             ' Lays the panel exactly over HtmlEdt's own code view, found by child position, so it
             ' covers the built-in code editor.
-            .Top = CInt(Me.HtmlEdt.Top + Me.HtmlEdt.Controls(0).Controls(1).Top)
-            .Left = CInt(Me.HtmlEdt.Left + Me.HtmlEdt.Controls(0).Controls(1).Left)
+            .Top = Me.HtmlEdt.Top + Me.HtmlEdt.Controls(0).Controls(1).Top
+            .Left = Me.HtmlEdt.Left + Me.HtmlEdt.Controls(0).Controls(1).Left
             .Width = Me.HtmlEdt.Controls(0).Controls(1).Width
             .Height = Me.HtmlEdt.Controls(0).Controls(1).Height
         End With
