@@ -12,7 +12,7 @@ Friend Class LocalModulePropertyGrid
     Private ReadOnly Property LocalModule As LocalModuleStructure
         Get
             ' Cast from Entity on every access.
-            Return CType(Entity, InteropStructure).CastAs(Of LocalModuleStructure)()
+            Return Entity.CastAs(Of LocalModuleStructure)()
         End Get
     End Property
 #End Region
