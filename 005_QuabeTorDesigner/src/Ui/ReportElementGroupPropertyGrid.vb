@@ -9,7 +9,7 @@ Class ReportElementGroupPropertyGrid
         Get
             ' Entity is cast again on every access, so this always follows the current Entity; an
             ' Entity that is not an InteropStructure throws here.
-            Return CType(Entity, InteropStructure).CastAs(Of ReportElementGroupStructure)()
+            Return Entity.CastAs(Of ReportElementGroupStructure)()
         End Get
     End Property
 
