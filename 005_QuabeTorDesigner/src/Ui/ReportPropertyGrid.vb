@@ -137,7 +137,7 @@ Partial Friend Class ReportPropertyGrid
         If TypeOf Report Is CsvReportStructure
             Report.CastAs(Of CsvReportStructure).Separator = FormatCtg_SeparatorFld.Value
             Report.CastAs(Of CsvReportStructure).CodePage = CType(FormatCtg_EncodingFld.Value, Integer)
-            Report.CastAs(Of CsvReportStructure).EnforceRfc4180 = CType(FormatCtg_EnforceRfc4180Fld.Value, Boolean)
+            Report.CastAs(Of CsvReportStructure).EnforceRfc4180 = FormatCtg_EnforceRfc4180Fld.Value
         End If
 
         If TypeOf Report Is ImageReportStructure
