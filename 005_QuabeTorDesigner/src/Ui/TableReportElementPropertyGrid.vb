@@ -381,7 +381,7 @@ Partial Friend Class TableReportElementPropertyGrid
                 ElseIf qDatasourceObject Is Nothing Then
                     Return False
                 Else
-                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.ProvidesGrandTotals))
+                    Return qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.ProvidesGrandTotals)
                 End If
             Case Else
                 Return False
@@ -403,7 +403,7 @@ Partial Friend Class TableReportElementPropertyGrid
                 ElseIf qDatasourceObject Is Nothing Then
                     Return False
                 Else
-                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.SupportsTrueChartSubChartExtraction))
+                    Return qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.SupportsTrueChartSubChartExtraction)
                 End If
             Case Else
                 Return False
@@ -456,7 +456,7 @@ Partial Friend Class TableReportElementPropertyGrid
                 ElseIf qDatasourceObject Is Nothing Then
                     Return False
                 Else
-                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.ProvidesColumnWidths))
+                    Return qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.ProvidesColumnWidths)
                 End If
             Case Else
                 Return False
@@ -531,7 +531,7 @@ Partial Friend Class TableReportElementPropertyGrid
                 ElseIf qDatasourceObject Is Nothing Then
                     Return False
                 Else
-                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.ProvidesRowHeights))
+                    Return qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.ProvidesRowHeights)
                 End If
             Case Else
                 Return False
@@ -553,7 +553,7 @@ Partial Friend Class TableReportElementPropertyGrid
                 ElseIf qDatasourceObject Is Nothing Then
                     Return False
                 Else
-                    Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.AcceptsDataTablePivotSettings))
+                    Return qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.AcceptsDataTablePivotSettings)
                 End If
             Case Else
                 Return False
@@ -576,7 +576,7 @@ Partial Friend Class TableReportElementPropertyGrid
         ElseIf qDatasourceObject Is Nothing Then
             Return False
         Else
-            Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.AcceptsDataTablePivotExpansionSettings))
+            Return qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.AcceptsDataTablePivotExpansionSettings)
         End If
     End Function
 
@@ -596,7 +596,7 @@ Partial Friend Class TableReportElementPropertyGrid
         ElseIf qDatasourceObject Is Nothing Then
             Return False
         Else
-            Return CBool(qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.SupportsIndentedRowsPivoting))
+            Return qDatasourceObject.Type.SupportsFeature(DatasourceObjectTypeFeatureStructure.DatasourceObjectTypeFeatureType.SupportsIndentedRowsPivoting)
         End If
     End Function
 
