@@ -92,24 +92,24 @@ Friend Class ManageGlobalVariablesForm
 
             Data.DataContext.ReloadSupportingData()
 
-            Dim ls_Iob = Me.ItemsLvw.Items
-            ls_Iob.Clear()
+            Dim lItems = Me.ItemsLvw.Items
+            lItems.Clear()
 
-            Dim lc_Iob As ListViewItem = Nothing
-            For Each loGlobalVariable In (From qGlobalVariable In Data.DataContext.GlobalVariables
+            Dim lItem As ListViewItem = Nothing
+            For Each lGlobalVariable In (From qGlobalVariable In Data.DataContext.GlobalVariables
                                           Order By qGlobalVariable.Name)
 
-                lc_Iob = New ListViewItem()
+                lItem = New ListViewItem()
                 ' The leading space is only for display; the list is ordered by Name in the query
                 ' above.
-                lc_Iob.Text = Space(1) & loGlobalVariable.Name & ""
-                lc_Iob.SubItems.Add(loGlobalVariable.Value.Code)
-                lc_Iob.ImageKey = "Image.Variable.016"
+                lItem.Text = Space(1) & lGlobalVariable.Name & ""
+                lItem.SubItems.Add(lGlobalVariable.Value.Code)
+                lItem.ImageKey = "Image.Variable.016"
                 ' Edit passes this object to the dialog, and Delete casts it to
                 ' RootEntityStructure.
-                lc_Iob.Tag = loGlobalVariable
+                lItem.Tag = lGlobalVariable
 
-                ls_Iob.Add(lc_Iob)
+                lItems.Add(lItem)
             Next
 
         End Using
