@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 Option Infer On
 
-Imports InteropStructure = QuabeTor.Interop.HtmlReportVisualizationReportElementExclusionSettingsStructure
+Imports ExclusionSettingsStructure = QuabeTor.Interop.HtmlReportVisualizationReportElementExclusionSettingsStructure
 Imports InteropEnum = QuabeTor.Interop.HtmlReportVisualizationReportElementExclusionBehavior
 Imports System.Linq
 Imports QuabeTor.Designer.Runtime
@@ -10,18 +10,18 @@ Imports QuabeTor.Designer.Runtime
 Namespace Ui
   Partial Class HtmlReportVisualizationReportElementExclusionSettingsPropertyGridEditor
 
-    Friend Property Value() As InteropStructure
+    Friend Property Value() As ExclusionSettingsStructure
       Get
         ' Unlike the Excel editor, the replacement text is returned for every behaviour.
-        Return New InteropStructure() With { _
+        Return New ExclusionSettingsStructure() With { _
           .ExclusionBehavior = CType(CByte(ExclusionBehaviorFld.Value), InteropEnum), _
           .ReplacementText = ReplacementTextFld.Value _
         }
       End Get
-      Set(ByVal pValue As InteropStructure)
+      Set(ByVal pValue As ExclusionSettingsStructure)
         ' Nothing yields the default values of a new structure.
         If pValue Is Nothing Then
-          pValue = New InteropStructure()
+          pValue = New ExclusionSettingsStructure()
         End If
 
         ExclusionBehaviorFld.Value = pValue.ExclusionBehavior

@@ -6,38 +6,38 @@ Imports System.Linq
 Imports QuabeTor.Designer.Runtime
 Imports QuabeTor.Designer.Data
 
-Imports InteropStructure = QuabeTor.Interop.MicrosoftExcelReportVisualizationReportElementExclusionSettingsStructure
+Imports ExclusionSettingsStructure = QuabeTor.Interop.MicrosoftExcelReportVisualizationReportElementExclusionSettingsStructure
 Imports InteropEnum = QuabeTor.Interop.MicrosoftExcelReportVisualizationReportElementExclusionBehavior
 
 Namespace Ui
   Partial Class MicrosoftExcelReportVisualizationReportElementExclusionSettingsPropertyGridEditor
 
-    Friend Property Value() As InteropStructure
+    Friend Property Value() As ExclusionSettingsStructure
       Get
 
-        Dim ls As New InteropStructure
+        Dim lSettings As New ExclusionSettingsStructure
         ' The field value passes through Byte before the enum cast, so behaviour values must fit 0
         ' to 255. An empty value (Nothing) becomes 0.
-        ls.ExclusionBehavior = CType(CByte(ExclusionBehaviorFld.Value), InteropEnum)
+        lSettings.ExclusionBehavior = CType(CByte(ExclusionBehaviorFld.Value), InteropEnum)
 
         ' Replacement text only supported if content is either removed or replaced
-        Select Case ls.ExclusionBehavior
+        Select Case lSettings.ExclusionBehavior
           Case InteropEnum.ExcludeElement, _
                InteropEnum.ExcludeChart
-            ls.ReplacementText = ReplacementTextFld.Value
+            lSettings.ReplacementText = ReplacementTextFld.Value
           Case Else
             ' The text field keeps its contents, so switching back to a replacement behaviour
             ' brings the text back.
-            ls.ReplacementText = Nothing
+            lSettings.ReplacementText = Nothing
         End Select
 
-        Return ls
+        Return lSettings
       End Get
-      Set(ByVal pValue As InteropStructure)
+      Set(ByVal pValue As ExclusionSettingsStructure)
         ' Nothing resets both fields to the defaults of a new structure instead of leaving earlier
         ' values shown.
         If pValue Is Nothing Then
-          pValue = New InteropStructure()
+          pValue = New ExclusionSettingsStructure()
         End If
 
         ExclusionBehaviorFld.Value = pValue.ExclusionBehavior
