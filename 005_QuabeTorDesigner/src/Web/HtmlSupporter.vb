@@ -48,16 +48,13 @@ Friend Class HtmlSupporter
 
     Friend Shared Function ConvertToBase64ImageSource(ByVal pImage As Image) As String
         Dim pBuffer As Byte() = Nothing
-        Dim pResult As String
 
         Using pMemoryStream As New MemoryStream()
             pImage.Save(pMemoryStream, Imaging.ImageFormat.Png)
             pBuffer = pMemoryStream.ToArray()
         End Using
 
-        pResult = "data:image/png;base64," & Convert.ToBase64String(pBuffer)
-
-        Return pResult
+        Return "data:image/png;base64," & Convert.ToBase64String(pBuffer)
     End Function
 
     Friend Shared Function ConvertImageSourcesToBase64ImageSources(ByVal pHtmlCode As String, ByRef pChanges As Boolean) As String
