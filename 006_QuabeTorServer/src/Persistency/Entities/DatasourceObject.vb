@@ -1,161 +1,125 @@
-Imports QuabeTor.Server.Execution
-Imports QuabeTor.Server.Localization
 Imports QuabeTor.Server.Persistency.Model
-Imports QuabeTor.Server.Persistency.Validation
 
 Namespace Persistency.Entities
-
-
-  <Action(ActionHierarchyType.FullActionHierarchy, ActionHierarchyType.PreparationActionHierarchy)>
-  Partial Friend Class InitializeDatasourceObjectAction
-    Inherits Action
-
-
-#Region "Fields"
-
-    <EntityProperty>
-    Friend Property DatasourceObject As DatasourceObjectReference = Nothing
-
-#End Region
-
-#Region "Construction"
-
-#End Region
-
-#Region "Validation"
-
-    Protected Overrides Sub CollectValidationMessages(pResult As EntityValidationResult)
-      MyBase.CollectValidationMessages(pResult)
-
-      ' The caption, both log entries and ExecuteAction read DatasourceObject and its Datasource
-      ' without checks, so this rule keeps them from failing.
-      If DatasourceObject Is Nothing Then
-        pResult.AddValidationMessage(CreatePropertyCannotBeEmptyValidationMessage(NameOf(DatasourceObject)))
-      End If
-    End Sub
-
-#End Region
-
-#Region "Methods"
-
-    Friend Overrides Function GetFormattedActionCaption() As Localization.LocalizableString
-      Return New Localization.LocalizableString(LocalizationSupporter.GetEntityCaptionPhrase(MyBase.GetType(), NameOf(Action)), DatasourceObject.ObjectId, DatasourceObject.Datasource.Name)
-    End Function
-
-    Friend Overrides Function ExecuteAction() As Boolean
-      ' The extracted graphic is discarded. The call runs only for its effect on the connector, so
-      ' its fixed arguments need not match any later extraction.
-      TaskExecutionContext.Current.GetDatasourceConnector(DatasourceObject.Datasource).ExtractGraphic(DatasourceObject.ObjectId, 1000, 1000, Decimal.One, Connectors.DatasourceObjectGraphicExtractor.DatasourceObjectTitleExtractionMode.KeepOriginal, New Data.NamedValueCollection())
-
-      ' Always True. A failure can only surface as an exception from the connector.
-      Return True
-    End Function
-
-    Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.InitializingDatasourceObject.Message@]", New Localization.LocalizableString() {DatasourceObject.ObjectId, DatasourceObject.Datasource.Name}, String.Empty, String.Empty)
-    End Function
-
-    Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedInitializingDatasourceObject.Message@]", New Localization.LocalizableString() {}, String.Empty, String.Empty)
-    End Function
-
-#End Region
-
-  End Class
-
-  <Action(ActionHierarchyType.FullActionHierarchy, ActionHierarchyType.PreparationActionHierarchy)>
-  Partial Friend Class ActivateDatasourceThemeAction
-    Inherits Action
-
-#Region "Consts"
-
-
-#End Region
-
-#Region "Fields"
-
-    <EntityProperty>
-    Friend Property Datasource As Datasource = Nothing
-
-    <EntityProperty>
-    Friend Property ThemeId As Expression = Nothing
+  ''' <summary>
+  ''' Describes one object of a connected datasource, identified by ObjectId, together with its
+  ''' container and parent container.
+  ''' </summary>
+  Friend Class DatasourceObject
+    Inherits ComponentEntity
 
     ''' <summary>
-    ''' This value is kept in the current TaskExecutionContext under a fixed key, not on the entity.
-    ''' It therefore passes from ExecuteAction to CreateFinishedExecutionLogEntry. Every instance in
-    ''' the same context shares the key, so the latest activation wins.
+    ''' Both container enums are stored as Byte. The constructor starts both at None (0).
     ''' </summary>
-    Private Property CachedExecutionLogEntryAdditionalInformation As String
+    Friend Enum DatasourceObjectContainerType As Byte
+      None = 0
+      Sheet = 1
+    End Enum
+    Friend Enum DatasourceObjectParentContainerType As Byte
+      None = 0
+      Sheet = 1
+      CustomFolder = 2
+    End Enum
+
+#Region " Properties "
+
+    Private _ObjectId As String
+    <EntityProperty>
+    Friend Property ObjectId As String
       Get
-        Return TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation")
+        Return _ObjectId
       End Get
       Set(value As String)
-        TaskExecutionContext.Current("CachedExecutionLogEntryAdditionalInformation") = value
+        _ObjectId = value
+      End Set
+    End Property
+
+    Private _Name As String
+    <EntityProperty>
+    Friend Property Name As String
+      Get
+        Return _Name
+      End Get
+      Set(value As String)
+        _Name = value
+      End Set
+    End Property
+
+    Private _Type As DatasourceObjectType
+    <EntityProperty>
+    Friend Property Type As DatasourceObjectType
+      Get
+        Return _Type
+      End Get
+      Set(value As DatasourceObjectType)
+        _Type = value
+      End Set
+    End Property
+
+    Private _ContainerType As DatasourceObjectContainerType
+    <EntityProperty>
+    Friend Property ContainerType As DatasourceObjectContainerType
+      Get
+        Return _ContainerType
+      End Get
+      Set(value As DatasourceObjectContainerType)
+        _ContainerType = value
+      End Set
+    End Property
+
+    Private _ParentContainerId As String
+    <EntityProperty>
+    Friend Property ParentContainerId As String
+      Get
+        Return _ParentContainerId
+      End Get
+      Set(value As String)
+        _ParentContainerId = value
+      End Set
+    End Property
+
+    Private _ParentContainerType As DatasourceObjectParentContainerType
+    <EntityProperty>
+    Friend Property ParentContainerType As DatasourceObjectParentContainerType
+      Get
+        Return _ParentContainerType
+      End Get
+      Set(value As DatasourceObjectParentContainerType)
+        _ParentContainerType = value
+      End Set
+    End Property
+
+    Private _ParentContainerName As String
+    <EntityProperty>
+    Friend Property ParentContainerName As String
+      Get
+        Return _ParentContainerName
+      End Get
+      Set(value As String)
+        _ParentContainerName = value
       End Set
     End Property
 
 #End Region
 
-#Region "Construction"
+#Region " Constructors "
 
+    ''' <summary>
+    ''' Strings start as String.Empty rather than Nothing, which the empty-name check in
+    ''' DatasourceObjectReference.GetDatasourceObjectTitle depends on. Type = Nothing assigns the
+    ''' default value of DatasourceObjectType.
+    ''' </summary>
     Public Sub New()
+      ObjectId = String.Empty
+      Name = String.Empty
+      Type = Nothing
+      ContainerType = DatasourceObjectContainerType.None
+      ParentContainerId = String.Empty
+      ParentContainerType = DatasourceObjectParentContainerType.None
+      ParentContainerName = String.Empty
     End Sub
-
-#End Region
-
-#Region "Validation"
-
-    Protected Overrides Sub CollectValidationMessages(pResult As EntityValidationResult)
-      MyBase.CollectValidationMessages(pResult)
-
-      ' Caption, log entries and ExecuteAction dereference Datasource and ThemeId unchecked.
-      If Datasource Is Nothing Then
-        pResult.AddValidationMessage(CreatePropertyCannotBeEmptyValidationMessage(NameOf(Datasource)))
-      End If
-
-      If ThemeId Is Nothing Then
-        pResult.AddValidationMessage(CreatePropertyCannotBeEmptyValidationMessage(NameOf(ThemeId)))
-      End If
-
-    End Sub
-
-#End Region
-
-#Region "Methods"
-
-    Friend Overrides Function GetFormattedActionCaption() As Localization.LocalizableString
-      Return New Localization.LocalizableString(LocalizationSupporter.GetEntityCaptionPhrase(MyBase.GetType(), NameOf(Action)), Datasource.Name)
-    End Function
-
-    Friend Overrides Function ExecuteAction() As Boolean
-      Dim lThemeId As String = String.Empty
-      Dim lTaskExecutionContext = TaskExecutionContext.Current
-
-      ' The expression must yield a single value. For example, "T1" becomes "THEME ID:", a
-      ' newline, then "T1".
-      lThemeId = ThemeId.EvaluateScalar(Of String)()
-
-      ' The value is cached before the connector call, so the id is already stored if
-      ' ActivateTheme throws.
-      CachedExecutionLogEntryAdditionalInformation = "THEME ID:" & System.Environment.NewLine & lThemeId
-      lTaskExecutionContext.GetDatasourceConnector(Datasource).ActivateTheme(lThemeId)
-
-      Return True
-    End Function
-
-    Protected Overrides Function CreateStartExecutionLogEntry() As ExecutionLogEntry
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.OpenGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.ActivatingThemeInDatasource.Message@]", New Localization.LocalizableString() {Datasource.Name}, String.Empty, String.Empty)
-    End Function
-
-    Protected Overrides Function CreateFinishedExecutionLogEntry() As ExecutionLogEntry
-      ' This shows whatever the context holds under the key, normally the id cached by
-      ' ExecuteAction.
-      Return New ExecutionLogEntry(ExecutionLogEntry.ExecutionLogEntryIndentType.CloseGroup, Data.Notification.NotificationType.Information, "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedActivatingThemeInDatasource.Message@]", New Localization.LocalizableString() {}, CachedExecutionLogEntryAdditionalInformation, String.Empty)
-    End Function
 
 #End Region
 
   End Class
-
-
 End Namespace
