@@ -275,7 +275,7 @@ Namespace Persistency.Entities
             ' Entries are taken in stored order and the first one later than lFromDateTime wins,
             ' so this branch expects DateTimes sorted ascending. Each entry's own time of day is
             ' replaced by the custom hour and minute.
-            For Each lEntry In CType(Me.Calendar, Calendar).DateTimes
+            For Each lEntry In Me.Calendar.DateTimes
               lToDateTime = New Date(lEntry.Year, lEntry.Month, lEntry.Day, Me.CustomTimeHour, Me.CustomTimeMinute, 0, DateTimeKind.Unspecified)
               If (lToDateTime > lFromDateTime) Then
                 lNextExecutionDateTime = lToDateTime
@@ -283,7 +283,7 @@ Namespace Persistency.Entities
               End If
             Next
           Else
-            Dim lQueryable = (From qDateTime In CType(Me.Calendar, Calendar).DateTimes
+            Dim lQueryable = (From qDateTime In Me.Calendar.DateTimes
                                Where qDateTime >= lFromDateTime AndAlso qDateTime <> pReferenceDateTime
                                Order By qDateTime)
             For Each lEntry In lQueryable
