@@ -30,7 +30,7 @@ Partial Friend Class HttpServiceEndpointConfigurationGroup
             vGroups.Add(New HttpServiceEndpointConfigurationGroup(vKeyItem.Value.First.Service.AllowsCors, vKeyItem.Value.First.AuthenticationMethod, vKeyItem.Value.First.AuthenticationUserDirectory, vKeyItem.Value.First.AuthenticationIdentityProvider))
 
             ' Last is the group added just above.
-            CType(vGroups.Last, HttpServiceEndpointConfigurationGroup).Configurations.AddRange(vKeyItem.Value)
+            vGroups.Last.Configurations.AddRange(vKeyItem.Value)
         Next
 
         Return vGroups
