@@ -62,7 +62,7 @@ Public Class HttpServerController
     ''' <summary>
     ''' Evaluated once per process from the instance configuration when the type is first used.
     ''' </summary>
-    Private Shared ReadOnly Property m_IsSaas As Boolean = CBool(RuntimeContext.InstanceConfiguration.Edition = Data.Edition.Saas)
+    Private Shared ReadOnly Property m_IsSaas As Boolean = RuntimeContext.InstanceConfiguration.Edition = Data.Edition.Saas
 
     ''' <summary>
     ''' Uses Add, so this throws if pHeaders already holds any of these names.
