@@ -572,7 +572,7 @@ Namespace Compilers
 
         ' Only the first item is split, and the separator is taken as text from its own first
         ' item.
-        Return Me.GetScalarAs(Of String).Split(CStr(New ExpressionValue(pSeparator).GetScalarAs(Of String)))
+        Return Me.GetScalarAs(Of String).Split(New ExpressionValue(pSeparator).GetScalarAs(Of String))
       End Function
       ''' <summary>
       ''' Built from a new array of the current items, so later Adds to this value do not change the
