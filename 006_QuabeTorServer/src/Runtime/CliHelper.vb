@@ -870,7 +870,7 @@ Namespace Runtime
                      .Index = _Index,
                      .Type = l_Notification.Type.ToString(),
                      .Timestamp = _LogEntry.DateTimeOfOccurrenceUtc,
-                     .TimestampUnix = CType(New DateTimeOffset(_LogEntry.DateTimeOfOccurrenceUtc), DateTimeOffset).ToUnixTimeSeconds,
+                     .TimestampUnix = New DateTimeOffset(_LogEntry.DateTimeOfOccurrenceUtc).ToUnixTimeSeconds,
                      .Message = l_LogMessage,
                      .HasAdditionalInformation = l_Notification.HasAdditionalInformation,
                      .AdditionalInformation = l_Notification.AdditionalInformation,
@@ -1452,7 +1452,7 @@ Namespace Runtime
                         ' warnings, errors and failure audits remain.
                         If l_Entry.EntryType = EventLogEntryType.SuccessAudit OrElse l_Entry.EntryType = EventLogEntryType.Information OrElse l_Entry.EntryType = 0 Then Continue For
 
-                        l_Result.Rows.Add(l_LogName, l_Entry.Source, l_Entry.TimeGenerated, CType(New DateTimeOffset(l_Entry.TimeGenerated), DateTimeOffset).ToUnixTimeSeconds, l_Entry.EntryType.ToString(), l_Entry.InstanceId, l_Entry.Message)
+                        l_Result.Rows.Add(l_LogName, l_Entry.Source, l_Entry.TimeGenerated, New DateTimeOffset(l_Entry.TimeGenerated).ToUnixTimeSeconds, l_Entry.EntryType.ToString(), l_Entry.InstanceId, l_Entry.Message)
 
                     Next
 
