@@ -850,9 +850,9 @@ Friend Class GdiPlusRenderer
 
         'load the retrieved pixel data into an array of bytes; start with the number of data bytes
         nPixel = nImage.GetPixel(0, 0)
-        nDataByteCount = CType(nPixel.R, Byte)
-        nDataBytes.Add(CType(nPixel.G, Byte))
-        nDataBytes.Add(CType(nPixel.B, Byte))
+        nDataByteCount = nPixel.R
+        nDataBytes.Add(nPixel.G)
+        nDataBytes.Add(nPixel.B)
 
         'reset the pixel's values
         nPixel = New Color()
@@ -861,9 +861,9 @@ Friend Class GdiPlusRenderer
 
             'load the data byte
             nColor = nImage.GetPixel(nColumn, nRow)
-            nDataBytes.Add(CType(nColor.R, Byte))
-            nDataBytes.Add(CType(nColor.G, Byte))
-            nDataBytes.Add(CType(nColor.B, Byte))
+            nDataBytes.Add(nColor.R)
+            nDataBytes.Add(nColor.G)
+            nDataBytes.Add(nColor.B)
 
             'reset the actual colors
             nColor = New Color()
