@@ -678,14 +678,12 @@ Namespace Interop
         Return Nothing
       Else
 
-        Dim lEntityStructure = DirectCast(pEntityStructure, EntityStructure)
-
         'Create entity
         lResultEntity = EntityModel.CreateEntity(GetMatchingInternalType(pEntityStructure.GetType))
 
         ' Patching is shared with updates of existing entities, and here it fills a freshly
         ' created one.
-        PatchEntityFromInteropStructure(lEntityStructure, lResultEntity)
+        PatchEntityFromInteropStructure(pEntityStructure, lResultEntity)
 
         Return lResultEntity
       End If
