@@ -423,7 +423,7 @@ Friend Class Task
   Private Function CreateTaskExecutionCancelledExecutionLogEntry(pException As Exception) As ExecutionLogEntry
     Return New ExecutionLogEntry(ExecutionLogEntryIndentType.None,
                                  Data.Notification.NotificationType.Warning,
-                                 "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(CType(Me, Entity)) & ".Notification.TaskExecutionCancelled.Message@]",
+                                 "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.TaskExecutionCancelled.Message@]",
                                  New LocalizableString() {},
                                  BuildAdditionalInformation(pException),
                                  NotificationSupporter.GetStackTrace(pException))
@@ -450,7 +450,7 @@ Friend Class Task
   Private Function CreateTaskExecutionAbortedExecutionLogEntry() As ExecutionLogEntry
     Return New ExecutionLogEntry(ExecutionLogEntryIndentType.None,
                                  Data.Notification.NotificationType.Exception,
-                                 "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(CType(Me, Entity)) & ".Notification.TaskExecutionAborted.Message@]",
+                                 "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.TaskExecutionAborted.Message@]",
                                  New LocalizableString() {},
                                  String.Empty,
                                  String.Empty)
@@ -459,7 +459,7 @@ Friend Class Task
   Private Function CreateTaskExecutionTimedOutExecutionLogEntry() As ExecutionLogEntry
     Return New ExecutionLogEntry(ExecutionLogEntryIndentType.None,
                                  Data.Notification.NotificationType.Exception,
-                                 "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(CType(Me, Entity)) & ".Notification.TaskExecutionTimedOut.Message@]",
+                                 "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.TaskExecutionTimedOut.Message@]",
                                  New LocalizableString() {},
                                  String.Empty,
                                  String.Empty)
@@ -468,7 +468,7 @@ Friend Class Task
   Private Function CreateFinishedExecutingTaskLogEntry() As ExecutionLogEntry
     Return New ExecutionLogEntry(ExecutionLogEntryIndentType.CloseGroup,
                                  Data.Notification.NotificationType.Information,
-                                 "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(CType(Me, Entity)) & ".Notification.FinishedExecutingTask.Message@]",
+                                 "[@" & LocalizationSupporter.GetEntityTypeRootNamespace(Me) & ".Notification.FinishedExecutingTask.Message@]",
                                  New LocalizableString() {},
                                  String.Empty,
                                  String.Empty)
