@@ -31,7 +31,7 @@ Namespace Persistency.Abstraction
     Friend Default Property Item(pIndex As Integer) As AbstractEntity
       Get
         ' The stored object itself is returned; no copy is made.
-        Return CType(Entities(pIndex), AbstractEntity)
+        Return Entities(pIndex)
       End Get
       Set(value As AbstractEntity)
         ' Throws InvalidCastException when the value is not a T.
