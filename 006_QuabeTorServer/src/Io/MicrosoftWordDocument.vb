@@ -1312,7 +1312,7 @@ Namespace Io
       ' dropped from every tracking list, so the steps below never handle a detached node.
       For Each Subtree As CompositeNode In Ancestors.ToArray()
         ' A previous ancestor may have already removed this subtree, so there's no need to process it.
-        If Not AllChildNodes.Contains(CType(Subtree, Node)) AndAlso IsNodeEmpty(Subtree) Then
+        If Not AllChildNodes.Contains(Subtree) AndAlso IsNodeEmpty(Subtree) Then
           For Each Child As Node In Subtree.GetChildNodes(NodeType.Any, True)
             RemoveNodes.Remove(Child)
             Ancestors.Remove(TryCast(Child, CompositeNode))
@@ -1320,7 +1320,7 @@ Namespace Io
           Next
           Subtree.Remove()
           Ancestors.Remove(Subtree)
-          RemoveNodes.Remove(CType(Subtree, Node))
+          RemoveNodes.Remove(Subtree)
           Subtrees.Remove(Subtree)
           AllChildNodes.AddRange(Subtree.GetChildNodes(NodeType.Any, True))
         End If
@@ -1379,8 +1379,8 @@ Namespace Io
       Dim EndParagraph As Paragraph = Nothing
 
 
-      StartParagraph = CType(CType(pRange.StartRun.ContainerReference, DocumentRunReference).Run, Inline).ParentParagraph
-      EndParagraph = CType(CType(pRange.EndRun.ContainerReference, DocumentRunReference).Run, Inline).ParentParagraph
+      StartParagraph = CType(pRange.StartRun.ContainerReference, DocumentRunReference).Run.ParentParagraph
+      EndParagraph = CType(pRange.EndRun.ContainerReference, DocumentRunReference).Run.ParentParagraph
       '
       ' Obtain the section of the start and end node
       '
@@ -2006,7 +2006,7 @@ Namespace Io
     Friend Sub Dump()
       Dim DumpBuilder As New System.Text.StringBuilder
 
-      DumpNodes(0, CType(Document, CompositeNode).GetChildNodes(NodeType.Any, False), DumpBuilder)
+      DumpNodes(0, Document.GetChildNodes(NodeType.Any, False), DumpBuilder)
       System.IO.File.WriteAllText("C:\TEmp\word_dump.txt", DumpBuilder.ToString())
     End Sub
 
@@ -3106,7 +3106,7 @@ Namespace Io
 
         ' A new table takes the alignment of the paragraph it was placed in, with justified
         ' treated as left.
-        Select Case CType(pReference.Run, Inline).ParentParagraph.ParagraphFormat.Alignment
+        Select Case pReference.Run.ParentParagraph.ParagraphFormat.Alignment
 
           Case ParagraphAlignment.Left, ParagraphAlignment.Justify
             Table.Alignment = TableAlignment.Left
