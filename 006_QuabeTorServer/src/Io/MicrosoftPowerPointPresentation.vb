@@ -1669,8 +1669,8 @@ Namespace Io
           For Each _Paragraph As IParagraph In _Cell.TextFrame.Paragraphs
             _AutoShape.TextFrame.Paragraphs.Add(New Paragraph(CType(_Paragraph, Paragraph)))
           Next
-          If CType(_AutoShape, IShape).Width > _Result Then
-            _Result = CType(_AutoShape, IShape).Width
+          If _AutoShape.Width > _Result Then
+            _Result = _AutoShape.Width
           End If
         End If
       Next
