@@ -58,19 +58,19 @@ Namespace Data
     ''' With no values, the result is Date.MaxValue. The result always has kind Unspecified.
     ''' </summary>
     Friend Shared Function GetMaxDateTime(ParamArray pValues() As Date) As Date
-      Dim lMaxDateTleocalTime As Date = Nothing
+      Dim lMaxLocalDateTime As Date = Nothing
 
       ' Check if the max time can be determined
       If pValues.Count = 0 Then Return DateTimeSupporter.GetNeutralDateTime(Date.MaxValue)
 
       ' Determine lmax local date time
-      lMaxDateTleocalTime = Date.MinValue
+      lMaxLocalDateTime = Date.MinValue
       For Each lDate As Date In pValues
-        If lDate > lMaxDateTleocalTime Then lMaxDateTleocalTime = lDate
+        If lDate > lMaxLocalDateTime Then lMaxLocalDateTime = lDate
       Next
 
       ' Return the max local date time
-      Return DateTimeSupporter.GetNeutralDateTime(lMaxDateTleocalTime)
+      Return DateTimeSupporter.GetNeutralDateTime(lMaxLocalDateTime)
 
 
 #Disable Warning BC42105, BC42106 ' Not all code paths
