@@ -470,7 +470,7 @@ Namespace Persistency
 
       Dim assignableEntities As New EntityList(Of Entity)
       Dim entitiesToCheck As New EntityList(Of Entity)
-      Dim entitiesToOturn As New EntityList(Of Entity)
+      Dim entitiesToReturn As New EntityList(Of Entity)
 
       For Each currentEntity As T In Me
         If (entityDefinition.IsAssignable(currentEntity)) Then assignableEntities.Add(currentEntity)
@@ -517,31 +517,31 @@ Namespace Persistency
       Next
 
       If (orderedEntities Is Nothing) Then
-        entitiesToOturn.AddRange(entitiesToCheck)
+        entitiesToReturn.AddRange(entitiesToCheck)
       Else
-        entitiesToOturn.AddRange(orderedEntities)
+        entitiesToReturn.AddRange(orderedEntities)
       End If
 
       ' Skips add up: skips of 2 and 3 drop the first 5. A count of zero or less drops nothing,
       ' and skipping past the end leaves an empty list.
       For Each querySkip As EntityQuerySkip In pQueryComponents.OfType(Of EntityQuerySkip).ToList
         For i As Integer = 1 To querySkip.NumberOfEntities
-          If (entitiesToOturn.Count = 0) Then Exit For
-          entitiesToOturn.RemoveAt(0)
+          If (entitiesToReturn.Count = 0) Then Exit For
+          entitiesToReturn.RemoveAt(0)
         Next
       Next
 
       For Each queryLimit As EntityQueryLimit In pQueryComponents.OfType(Of EntityQueryLimit).ToList
 
         ' With several limits the smallest wins. A limit of zero or less empties the result.
-        Do While (entitiesToOturn.Count > 0 AndAlso entitiesToOturn.Count > queryLimit.NumberOfEntities)
-          entitiesToOturn.RemoveAt(entitiesToOturn.Count - 1)
+        Do While (entitiesToReturn.Count > 0 AndAlso entitiesToReturn.Count > queryLimit.NumberOfEntities)
+          entitiesToReturn.RemoveAt(entitiesToReturn.Count - 1)
         Loop
 
       Next
 
       Dim outputList As New EntityList(Of T)
-      For Each resultEntity As Entity In entitiesToOturn
+      For Each resultEntity As Entity In entitiesToReturn
         outputList.Add(DirectCast(resultEntity, T))
       Next
 
