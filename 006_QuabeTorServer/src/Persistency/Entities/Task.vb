@@ -267,7 +267,7 @@ Friend Class Task
         lTaskContext = "task"
         If String.IsNullOrEmpty(lTask.Name) Then
           lTaskContext = "preview"
-        ElseIf lTask.Name.StartsWith("Report Document Request (") Or lTask.Name.StartsWith("Report Document Request (") Then
+        ElseIf lTask.Name.StartsWith(CreateReportDocumentRequest.ReportDocumentRequestPrefix) Or lTask.Name.StartsWith(CreateReportDocumentsRequest.ReportDocumentRequestPrefix) Then
           lTaskContext = "extension"
         End If
       End If
