@@ -108,9 +108,7 @@ Namespace Persistency.Entities
     Friend NotOverridable Overrides Function CreateConnector(pIdentity As UserIdentity) As DatasourceConnector
 
       Dim lConnection As QsConnector = CreateQsConnection(pIdentity)
-      Dim lConnector As DatasourceConnector = lConnection.OpenApp(Me, pIdentity)
-
-      Return lConnector
+      Return lConnection.OpenApp(Me, pIdentity)
 
     End Function
 
