@@ -190,8 +190,7 @@ Namespace Persistency.Model
     Friend Shared Function CreateEntity(pType As Type) As Entity
       ' Resolves the type by its simple name, so a type not registered by Initialize throws here
       ' instead of being constructed.
-      Dim xEntity As Entity = GetEntityDefinition(pType).Constructor.Invoke
-      Return xEntity
+      Return GetEntityDefinition(pType).Constructor.Invoke
     End Function
 
     Friend Shared Function CreateEntity(pTypeName As String) As Entity
