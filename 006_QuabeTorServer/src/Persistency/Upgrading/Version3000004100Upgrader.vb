@@ -29,11 +29,11 @@ Namespace Persistency.Upgrading
 				repository.BeginTransaction()
 				Try
 					'Create the new SqlConfiguration root entities
-					'#649: Implement notification and escalations
+					'Part of notifications and escalations
 					repository.ExecuteSql(My.Resources.BaseResources.Sql_Version3000004100RepositoryUpgrader_01_sql)
 
 					'Get all Alert entities and remove the property LastTriggerDateTimeUtc, not needed any more
-					'#649: Implement notification and escalations
+					'Part of notifications and escalations
 					For Each alert As AbstractRootEntity In repository.QueryEntities("Alert")
 						' The property is removed before Persist, so the alert is written through
 						' the new model without it.
