@@ -95,7 +95,7 @@ Namespace Persistency.Upgrading
 			Dim reportElementTableDataCellSettings As AbstractComponentEntity = Nothing
 			Dim styleApplicationSettings As AbstractComponentEntity = Nothing
 			Dim exportSettings As AbstractComponentEntity = Nothing
-			Dim notUsed As AbstractComponentEntity = Nothing
+			Dim newCellSettings As AbstractComponentEntity = Nothing
 			Dim cellsettingsList As AbstractComponentEntityList = Nothing
 
 			For Each rootEntityTypeName In New String() {
@@ -201,18 +201,18 @@ Namespace Persistency.Upgrading
 											Select Case customCellSettings.GetPropertyValueAs(Of Byte)("ApplicationMode")
 												Case 0
 													'2nd CellSettings
-													notUsed = New AbstractComponentEntity("TableReportElementDataTableCellSettings")
+													newCellSettings = New AbstractComponentEntity("TableReportElementDataTableCellSettings")
 													' The index gives the name, e.g. i = 3 gives "Custom
 													' Settings 3" with SelectorCellTypes {3}.
-													notUsed.SetPropertyValue("Name", "Custom Settings " & i.ToString)
-													notUsed.SetPropertyValue("Selector", CByte(ReportElementTableDataCellSettingsSelector.SpecificCellTypes))
-													notUsed.SetPropertyValue("SelectorCellTypes", New Byte() {CByte(i)})
+													newCellSettings.SetPropertyValue("Name", "Custom Settings " & i.ToString)
+													newCellSettings.SetPropertyValue("Selector", CByte(ReportElementTableDataCellSettingsSelector.SpecificCellTypes))
+													newCellSettings.SetPropertyValue("SelectorCellTypes", New Byte() {CByte(i)})
 													'StyleApplicationSettings
 													styleApplicationSettings = New AbstractComponentEntity("DataTableCellStyleApplicationSettings")
 													styleApplicationSettings.SetPropertyValue("ApplicationMode", CByte(DataTableCellStyleApplicationMode.DontUseStyles))
-													notUsed.SetPropertyValue("StyleApplicationSettings", styleApplicationSettings)
+													newCellSettings.SetPropertyValue("StyleApplicationSettings", styleApplicationSettings)
 													'Zur Liste hinzufügen
-													cellsettingsList.Add(notUsed)
+													cellsettingsList.Add(newCellSettings)
 												Case 1 'In den Report geschriebene Konfiguration verwenden.
 													' This Continue For skips to the next cell type, so
 													' such cell types get no entry of their own and fall
@@ -221,32 +221,32 @@ Namespace Persistency.Upgrading
 													Continue For
 												Case 2 'Benutzerdefinierten Zellstyleablauf verwenden.
 													'2nd CellSettings
-													notUsed = New AbstractComponentEntity("TableReportElementDataTableCellSettings")
-													notUsed.SetPropertyValue("Name", "Custom Settings " & i.ToString)
-													notUsed.SetPropertyValue("Selector", CByte(ReportElementTableDataCellSettingsSelector.SpecificCellTypes))
-													notUsed.SetPropertyValue("SelectorCellTypes", New Byte() {CByte(i)})
+													newCellSettings = New AbstractComponentEntity("TableReportElementDataTableCellSettings")
+													newCellSettings.SetPropertyValue("Name", "Custom Settings " & i.ToString)
+													newCellSettings.SetPropertyValue("Selector", CByte(ReportElementTableDataCellSettingsSelector.SpecificCellTypes))
+													newCellSettings.SetPropertyValue("SelectorCellTypes", New Byte() {CByte(i)})
 													'StyleApplicationSettings
 													styleApplicationSettings = New AbstractComponentEntity("DataTableCellStyleApplicationSettings")
 													styleApplicationSettings.SetPropertyValue("ApplicationMode", CByte(DataTableCellStyleApplicationMode.UseCustomStyle))
 													styleApplicationSettings.SetPropertyValue("CustomStyle", customCellSettings.GetPropertyValueAs(Of AbstractComponentEntity)("CustomStyle"))
-													notUsed.SetPropertyValue("StyleApplicationSettings", styleApplicationSettings)
+													newCellSettings.SetPropertyValue("StyleApplicationSettings", styleApplicationSettings)
 													'Zur Liste hinzufügen
-													cellsettingsList.Add(notUsed)
+													cellsettingsList.Add(newCellSettings)
 												Case 3 'Globalen Zellstyle verwenden.
 													'2nd CellSettings
-													notUsed = New AbstractComponentEntity("TableReportElementDataTableCellSettings")
-													notUsed.SetPropertyValue("Name", "Custom Settings " & i.ToString)
-													notUsed.SetPropertyValue("Selector", CByte(ReportElementTableDataCellSettingsSelector.SpecificCellTypes))
-													notUsed.SetPropertyValue("SelectorCellTypes", New Byte() {CByte(i)})
+													newCellSettings = New AbstractComponentEntity("TableReportElementDataTableCellSettings")
+													newCellSettings.SetPropertyValue("Name", "Custom Settings " & i.ToString)
+													newCellSettings.SetPropertyValue("Selector", CByte(ReportElementTableDataCellSettingsSelector.SpecificCellTypes))
+													newCellSettings.SetPropertyValue("SelectorCellTypes", New Byte() {CByte(i)})
 													'StyleApplicationSettings
 													styleApplicationSettings = New AbstractComponentEntity("DataTableCellStyleApplicationSettings")
 													styleApplicationSettings.SetPropertyValue("ApplicationMode", CByte(DataTableCellStyleApplicationMode.UseGlobalStyle))
 													' GlobalStyle is read as a root entity here, while
 													' CustomStyle above is read as a component entity.
 													styleApplicationSettings.SetPropertyValue("GlobalStyle", customCellSettings.GetPropertyValueAs(Of AbstractRootEntity)("GlobalStyle"))
-													notUsed.SetPropertyValue("StyleApplicationSettings", styleApplicationSettings)
+													newCellSettings.SetPropertyValue("StyleApplicationSettings", styleApplicationSettings)
 													'Zur Liste hinzufügen
-													cellsettingsList.Add(notUsed)
+													cellsettingsList.Add(newCellSettings)
 											End Select
 											customCellSettings = Nothing
 										Next
