@@ -44,7 +44,7 @@ Namespace Connectors
         _UpdatedTypes = New List(Of DatasourceObjectType)
         Dim lNewRelevantTypeCollection = New List(Of DatasourceObjectType)
         Dim lNewKeyCollection = New List(Of String)
-        Dim lNewRevansTypesDict = New Dictionary(Of String, DatasourceObjectType)
+        Dim lNewRelevantTypesDict = New Dictionary(Of String, DatasourceObjectType)
         Dim lCurrentKeys = New List(Of String)
         For Each lDatasourceObjectType In pCurrentTypes
           lCurrentKeys.Add(lDatasourceObjectType.Key)
@@ -56,7 +56,7 @@ Namespace Connectors
             lNewRelevantTypeCollection.Add(lDatasourceObjectType)
             lNewKeyCollection.Add(lDatasourceObjectType.Key)
             ' A repeated Key among the gathered types would throw here.
-            lNewRevansTypesDict.Add(lDatasourceObjectType.Key, lDatasourceObjectType)
+            lNewRelevantTypesDict.Add(lDatasourceObjectType.Key, lDatasourceObjectType)
           End If
         Next
 
@@ -79,7 +79,7 @@ Namespace Connectors
           ' A stored type that is not removed has its Key among the gathered keys, so the
           ' dictionary lookup below always finds it.
           If Not RemovedTypes.Contains(lDatasourceObjectType) Then
-            If Not lDatasourceObjectType.IsEqualTo(lNewRevansTypesDict(lDatasourceObjectType.Key)) Then
+            If Not lDatasourceObjectType.IsEqualTo(lNewRelevantTypesDict(lDatasourceObjectType.Key)) Then
               UpdatedTypes.Add(lDatasourceObjectType)
             End If
           End If
