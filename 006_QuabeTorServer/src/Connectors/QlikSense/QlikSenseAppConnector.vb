@@ -242,8 +242,8 @@ Namespace Connectors.QlikSense
       pInvert As Boolean
     )
 
-      Dim lAllendingValues As ObjectList = Nothing
-      Dim lProcessedFidelityValues As ObjectList = Nothing
+      Dim lApplicableValues As ObjectList = Nothing
+      Dim lFilteredValues As ObjectList = Nothing
       Dim lNewValues As ObjectList = Nothing
 
       Me.CheckFieldFilterRestrictions(pName)                                               ' We must enable the field before a filter operation can be performed!
@@ -270,13 +270,13 @@ Namespace Connectors.QlikSense
 
         lNewValues = New ObjectList()
 
-        lProcessedFidelityValues = Me.GetFieldValues(pName, DatasourceFieldValueSelector.Filtered)
+        lFilteredValues = Me.GetFieldValues(pName, DatasourceFieldValueSelector.Filtered)
 
         Me.RemoveFieldFilter(pName)
-        lAllendingValues = Me.GetFieldValues(pName, DatasourceFieldValueSelector.Applicable)
+        lApplicableValues = Me.GetFieldValues(pName, DatasourceFieldValueSelector.Applicable)
 
-        For Each lValue As Object In lAllendingValues
-          If Not lProcessedFidelityValues.Contains(lValue) Then
+        For Each lValue As Object In lApplicableValues
+          If Not lFilteredValues.Contains(lValue) Then
             lNewValues.Add(lValue)
           End If
         Next
