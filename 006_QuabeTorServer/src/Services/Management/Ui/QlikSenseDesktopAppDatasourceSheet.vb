@@ -117,7 +117,7 @@ Namespace Services.Management.Ui
 
       ' Check workspace filter
       Dim isFilterEmpty As Boolean = True
-      Dim qlkViewInWs As New List(Of String)
+      Dim allowedStreams As New List(Of String)
 
       Dim currentWorkspace As Workspace = Nothing
       currentWorkspace = RuntimeContext.Repository.QueryEntity(Of Workspace)(UiServiceRequestContext.Session.CurrentWorkspace.Id)
@@ -128,7 +128,7 @@ Namespace Services.Management.Ui
         isFilterEmpty = False
         ' Entries are matched exactly and case-sensitively against ContainerName, with no
         ' trimming. For example, "A; B" yields " B", which does not match a container named "B".
-        qlkViewInWs.AddRange(currentWorkspace.QlikSenseStreamFilter.Split(CType(";", Char)))
+        allowedStreams.AddRange(currentWorkspace.QlikSenseStreamFilter.Split(CType(";", Char)))
       End If
 
       With GeneralPage_AppField
@@ -138,7 +138,7 @@ Namespace Services.Management.Ui
         For Each qlikApp In New QsDesktopConnector().GetAppIdentifiers() _
             .Select(Function(qApp) qApp) _
             .OrderBy(Function(qApp) qApp.FullName)
-          If (isFilterEmpty = True OrElse qlkViewInWs.Contains(qlikApp.ContainerName)) Then
+          If (isFilterEmpty = True OrElse allowedStreams.Contains(qlikApp.ContainerName)) Then
             ' The AppId is stored as the tag. SelectItemByTag and GetSelectedTag rely on it to map
             ' between the entity and the selection.
             .Items.Add(New DropDownInput.DropDownItem(qlikApp.AppId, qlikApp.FullName, qlikApp.AppId))
