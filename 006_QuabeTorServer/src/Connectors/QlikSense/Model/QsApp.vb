@@ -169,7 +169,7 @@ Friend Class QsApp
   End Sub
   Friend Function Reload() AS Boolean
     Dim lParams As New JsonObject
-    lParams("qMode") = CInt(1)
+    lParams("qMode") = 1
     lParams("qPartial") = False
     lParams("qDebug") = False
     ' Uses its own five-hour timeout instead of the 30-minute default used by other requests.
