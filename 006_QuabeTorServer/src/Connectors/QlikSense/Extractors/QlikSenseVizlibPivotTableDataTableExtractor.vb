@@ -103,7 +103,7 @@ Namespace Connectors.QlikSense.Extractors
         End Sub
 
         Protected Overrides Sub ApplyStyles(pTable As DataTable)
-            Dim height As Integer = CInt([Integer].MinValue)
+            Dim height As Integer = [Integer].MinValue
             Dim borderType As LineType = LineType.None
             Dim borderWidth As Integer = [Integer].MinValue
             Dim borderColor As Color = Color.Empty
