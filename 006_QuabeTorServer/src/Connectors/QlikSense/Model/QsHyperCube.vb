@@ -2054,7 +2054,7 @@ Namespace Connectors.QlikSense.Model
 
 					Case GetType(QsMeasure)
 						If tGrandTotalMeasureRow.Count - 1 >= tMeasureIndex Then
-							tRow.Add(CType(tGrandTotalMeasureRow(tMeasureIndex), QsNxCell))
+							tRow.Add(tGrandTotalMeasureRow(tMeasureIndex))
 							tMeasureIndex = tMeasureIndex + 1
 						Else
 							tRow.Add(New QsNxCell(String.Empty,
@@ -2075,7 +2075,7 @@ Namespace Connectors.QlikSense.Model
 													  New QsDual(.Number, .Text),
 													  .IsNull,
 													  .Attributes,
-													  CType(tValueProviders(tCellIndex), QsValueProvider)))
+													  tValueProviders(tCellIndex)))
 				End With
 			Next
 
