@@ -317,7 +317,7 @@ Namespace Connectors.QlikSense
                 Dim lUriBuilder As New UriBuilder(pUri)
                 ' Appends the "qlik-csrf-token=value" pair returned by PerformAuthentication. When
                 ' a CSRF token is not offered, the URI is left unchanged.
-                If lAuthentication <> String.Empty Then lUriBuilder.Query &= CStr(If(lUriBuilder.Query = String.Empty, String.Empty, "&")) & lAuthentication
+                If lAuthentication <> String.Empty Then lUriBuilder.Query &= If(lUriBuilder.Query = String.Empty, String.Empty, "&") & lAuthentication
                 lUri = lUriBuilder.Uri
                 lUriBuilder = Nothing
 
