@@ -26,7 +26,7 @@ Namespace Services.Management.Ui
       MyBase.InitializeUi()
       ' This targets the last group of the first page, which MyBase.InitializeUi builds. It must
       ' therefore run after that call.
-      With CType(Me.Pages.First, Sheet.SheetPage).Components.Last.CastAs(Of Group).Components
+      With Me.Pages.First.Components.Last.CastAs(Of Group).Components
         .Add(Me.ConnectionStringField)
         .Add(Me.FieldQueryField)
         .Add(Me.TableQueryField)
