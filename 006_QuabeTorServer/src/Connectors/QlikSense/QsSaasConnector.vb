@@ -377,8 +377,7 @@ Namespace Connectors.QlikSense
 			End Using
 			Try
 				aCryptoProvider.ImportParameters(If(aPrivateKeyObject Is Nothing, Nothing, CType(aPrivateKeyObject, System.Security.Cryptography.RSAParameters)))
-				Dim aResult As String = New JWT.JwtEncoder(New Algorithms.RS256Algorithm(aCryptoProvider, aCryptoProvider), New Serializers.JsonNetSerializer, New JwtBase64UrlEncoder).Encode(aExtraHeaders, aPayload, aPrivateKeyClear)
-				Return aResult
+				Return New JWT.JwtEncoder(New Algorithms.RS256Algorithm(aCryptoProvider, aCryptoProvider), New Serializers.JsonNetSerializer, New JwtBase64UrlEncoder).Encode(aExtraHeaders, aPayload, aPrivateKeyClear)
 			Finally
 				aCryptoProvider.Dispose()
 			End Try
