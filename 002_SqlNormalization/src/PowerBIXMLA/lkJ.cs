@@ -1,0 +1,28 @@
+using System;
+
+using EvdeFen.Sql;
+
+namespace SqlNormalization.PowerBIXMLA
+{
+    /// <summary>
+    /// Runs the subquery-criteria rewrite through lHF.
+    /// </summary>
+    internal sealed class lkJ : lcr
+    {
+        public lkJ(IDataMetadata metadata, lDT<Exception> errors) : base(NormalizationOptions.CriteriaWithSubQuery, metadata, errors)
+        {
+        }
+
+        public override void MW(SqlStatement statement)
+        {
+            lHF normalizer = new lHF(NormalizationOptions.CriteriaWithSubQuery, null, m);
+            normalizer.H((SqlQueryStatement) statement, u);
+        }
+
+        protected internal override bool MG(SqlStatement statement)
+        {
+            bool result = lcr.X(statement);
+            return result;
+        }
+    }
+}

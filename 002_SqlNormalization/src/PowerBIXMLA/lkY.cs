@@ -1,0 +1,28 @@
+using System;
+
+using EvdeFen.Sql;
+
+namespace SqlNormalization.PowerBIXMLA
+{
+    /// <summary>
+    /// Runs the constant-column rewrite through lJQ.
+    /// </summary>
+    internal sealed class lkY : lcr
+    {
+        public lkY(IDataMetadata metadata, lDT<Exception> errors) : base(NormalizationOptions.ConstantColumn, metadata, errors)
+        {
+        }
+
+        public override void MW(SqlStatement statement)
+        {
+            lJQ normalizer = new lJQ(null, m);
+            normalizer.H((SqlQueryStatement) statement, u);
+        }
+
+        protected internal override bool MG(SqlStatement statement)
+        {
+            bool result = lcr.X(statement);
+            return result;
+        }
+    }
+}
