@@ -4,9 +4,9 @@ namespace SqlNormalization.PowerBIXMLA {
     /// <summary>
     /// Represents a node in a linked list of operation tracing records.
     /// </summary>
-    internal sealed class Xrv {
+    internal sealed class TraceRecord {
 
-        public Xrv(SqlStatement query, string description, int number)
+        public TraceRecord(SqlStatement query, string description, int number)
             : this(query, description, null, number) {
         }
 
@@ -22,21 +22,21 @@ namespace SqlNormalization.PowerBIXMLA {
             return description;
         }
 
-        public Xrv H() {
+        public TraceRecord H() {
             return parent;
         }
 
         /// <summary>
         /// Creates a child whose parent is this record; this record itself is not changed.
         /// </summary>
-        public Xrv g(SqlStatement query, string description, int number) {
-            return new Xrv(query, description, this, number);
+        public TraceRecord g(SqlStatement query, string description, int number) {
+            return new TraceRecord(query, description, this, number);
         }
 
         /// <summary>
         /// Same as H; used when popping the current operation.
         /// </summary>
-        public Xrv a() {
+        public TraceRecord a() {
             return parent;
         }
 
@@ -58,7 +58,7 @@ namespace SqlNormalization.PowerBIXMLA {
             return text;
         }
 
-        private Xrv(SqlStatement query, string description, Xrv parent, int number) {
+        private TraceRecord(SqlStatement query, string description, TraceRecord parent, int number) {
             this.query = query;
             this.description = description;
             this.parent = parent;
@@ -71,6 +71,6 @@ namespace SqlNormalization.PowerBIXMLA {
 
         private SqlStatement query;
 
-        private Xrv parent;
+        private TraceRecord parent;
     }
 }

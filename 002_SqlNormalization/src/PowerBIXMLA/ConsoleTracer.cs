@@ -7,7 +7,7 @@ namespace SqlNormalization.PowerBIXMLA {
     /// <summary>
     /// Supports tracing into the <c>Console</c>.
     /// </summary>
-    internal class XrT : XrY {
+    internal class ConsoleTracer : XrY {
 
         /// <summary>
         /// Opens a nested console operation; newQuery and instance are accepted but not written,
@@ -172,7 +172,7 @@ namespace SqlNormalization.PowerBIXMLA {
 
                     // The counter is shared across roots and children, so operation numbers are
                     // unique and increasing for this tracer's lifetime.
-                    current = new Xrv(query, description, ++counter);
+                    current = new TraceRecord(query, description, ++counter);
                 }
                 else {
                     current = current.g(query, description, ++counter);
@@ -369,7 +369,7 @@ namespace SqlNormalization.PowerBIXMLA {
         private void endOperation(Exception ex) {
             if(current == null) return;
 
-            Xrv parent = current.H();
+            TraceRecord parent = current.H();
             string parentName = ((parent == null) ? "parent IDataAccess" : parent.g());
             if(ex == null) {
                 write(mc.WW("Ended operation {0} (return to {1}): {2}", new string[] {current.g(), parentName, current.L()}));
@@ -382,7 +382,7 @@ namespace SqlNormalization.PowerBIXMLA {
             write("\r\n");
         }
 
-        private Xrv current;
+        private TraceRecord current;
 
         private int counter;
 

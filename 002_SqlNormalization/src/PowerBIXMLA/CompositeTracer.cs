@@ -6,9 +6,9 @@ namespace SqlNormalization.PowerBIXMLA {
     /// <summary>
     /// Dispatches the calls to all contained traces.
     /// </summary>
-    internal class Xrc : XrY {
+    internal class CompositeTracer : XrY {
 
-        public Xrc(Xrk xmlTracer, XrT consoleTracer) {
+        public CompositeTracer(XmlTracer xmlTracer, ConsoleTracer consoleTracer) {
             this.xmlTracer = xmlTracer;
             this.consoleTracer = consoleTracer;
         }
@@ -105,9 +105,9 @@ namespace SqlNormalization.PowerBIXMLA {
             }
         }
 
-        private Xrk xmlTracer;
+        private XmlTracer xmlTracer;
 
-        private XrT consoleTracer;
+        private ConsoleTracer consoleTracer;
 
     }
 

@@ -4,17 +4,17 @@ namespace SqlNormalization.PowerBIXMLA {
     /// <summary>
     /// Does nothing. It's here for internal use only. Do not use.
     /// </summary>
-    internal class Xrw : XrY {
+    internal class NullTracer : XrY {
 
         /// <summary>
         /// Returns one shared instance created at type load; the type has no state, so sharing it
         /// is harmless.
         /// </summary>
-        public static Xrw I() {
+        public static NullTracer I() {
             return instance;
         }
 
-        public Xrw() {
+        public NullTracer() {
         }
 
         public void WK(EvdeFen.Sql.IDataStatement statement, string description, bool newQuery, int index) {
@@ -57,6 +57,6 @@ namespace SqlNormalization.PowerBIXMLA {
         public void Pd() {
         }
 
-        private static Xrw instance = new Xrw();
+        private static NullTracer instance = new NullTracer();
     }
 }

@@ -8,13 +8,13 @@ namespace SqlNormalization.PowerBIXMLA {
     /// <summary>
     /// Supports tracing into XML, written to a file or kept in memory.
     /// </summary>
-    internal class Xrk : XrY {
+    internal class XmlTracer : XrY {
 
         /// <summary>
         /// An empty or null path keeps the XML in memory; otherwise the XML is written to that
         /// file.
         /// </summary>
-        public Xrk(string path)
+        public XmlTracer(string path)
             : base() {
             filePath = path;
         }
@@ -225,7 +225,7 @@ namespace SqlNormalization.PowerBIXMLA {
                 current = current.g(query, description, ++counter);
             }
             else {
-                current = new Xrv(query, description, ++counter);
+                current = new TraceRecord(query, description, ++counter);
             }
         }
 
@@ -417,7 +417,7 @@ namespace SqlNormalization.PowerBIXMLA {
 
         private TwQ writer;
 
-        private Xrv current;
+        private TraceRecord current;
 
         private int counter;
 
