@@ -374,7 +374,7 @@ namespace SqlNormalization.PowerBIXMLA
                     break;
 
                 case EvdeFen.Sql.NormalizationOptions.CriteriaWithSubQuery:
-                    normalizers.Add(new lkJ(metadata, exceptions));
+                    normalizers.Add(new CriteriaWithSubQueryNormalizer(metadata, exceptions));
                     break;
 
                 case EvdeFen.Sql.NormalizationOptions.CriteriaWithNot:
@@ -402,7 +402,7 @@ namespace SqlNormalization.PowerBIXMLA
                     break;
 
                 case EvdeFen.Sql.NormalizationOptions.CriteriaInJoin:
-                    normalizers.Add(new lkQ(metadata, exceptions));
+                    normalizers.Add(new CriteriaInJoinNormalizer(metadata, exceptions));
                     break;
 
                 case EvdeFen.Sql.NormalizationOptions.OperationExpression:
@@ -426,7 +426,7 @@ namespace SqlNormalization.PowerBIXMLA
                     break;
 
                 case EvdeFen.Sql.NormalizationOptions.ConstantColumn:
-                    normalizers.Add(new lkY(metadata, exceptions));
+                    normalizers.Add(new ConstantColumnNormalizer(metadata, exceptions));
                     break;
 
                 case EvdeFen.Sql.NormalizationOptions.EmptyGroupBy:
@@ -545,7 +545,7 @@ namespace SqlNormalization.PowerBIXMLA
                     break;
 
                 case EvdeFen.Sql.NormalizationOptions.ComparisonQuantifier:
-                    normalizers.Add(new lkF(metadata, exceptions));
+                    normalizers.Add(new ComparisonQuantifierNormalizer(metadata, exceptions));
                     break;
 
                 case EvdeFen.Sql.NormalizationOptions.MinimizeIsnullKeyColumn:

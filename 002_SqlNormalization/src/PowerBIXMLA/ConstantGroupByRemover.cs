@@ -8,9 +8,9 @@ namespace SqlNormalization.PowerBIXMLA
     /// Drops the GROUP BY clause when every item is a constant, or an alias of a constant select
     /// column. Such grouping yields one group, just like having no GROUP BY at all.
     /// </summary>
-    internal class lkT : lcH
+    internal class ConstantGroupByRemover : lcH
     {
-        public lkT(lcH parent, lDT<Exception> errors) : base(parent, errors)
+        public ConstantGroupByRemover(lcH parent, lDT<Exception> errors) : base(parent, errors)
         {
         }
         

@@ -6,13 +6,13 @@ namespace SqlNormalization.PowerBIXMLA
 {
     /// <summary>
     /// Replaces chains of the string concatenation operator in select columns with a single
-    /// CONCAT(...) call, using lkD to do the rewrite.
+    /// CONCAT(...) call, using ConcatTreeFlattener to do the rewrite.
     /// </summary>
-    internal sealed class lkX : lcH
+    internal sealed class ConcatOperatorRewriter : lcH
     {
-        private readonly lkD concatRewriter = new lkD();
+        private readonly ConcatTreeFlattener concatRewriter = new ConcatTreeFlattener();
 
-        public lkX(lcH parent, lDT<Exception> errors) : base(parent, errors)
+        public ConcatOperatorRewriter(lcH parent, lDT<Exception> errors) : base(parent, errors)
         {
         }
 

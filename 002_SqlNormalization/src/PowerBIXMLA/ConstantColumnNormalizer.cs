@@ -5,17 +5,17 @@ using EvdeFen.Sql;
 namespace SqlNormalization.PowerBIXMLA
 {
     /// <summary>
-    /// Runs the subquery-criteria rewrite through lHF.
+    /// Runs the constant-column rewrite through lJQ.
     /// </summary>
-    internal sealed class lkJ : lcr
+    internal sealed class ConstantColumnNormalizer : lcr
     {
-        public lkJ(IDataMetadata metadata, lDT<Exception> errors) : base(NormalizationOptions.CriteriaWithSubQuery, metadata, errors)
+        public ConstantColumnNormalizer(IDataMetadata metadata, lDT<Exception> errors) : base(NormalizationOptions.ConstantColumn, metadata, errors)
         {
         }
 
         public override void MW(SqlStatement statement)
         {
-            lHF normalizer = new lHF(NormalizationOptions.CriteriaWithSubQuery, null, m);
+            lJQ normalizer = new lJQ(null, m);
             normalizer.H((SqlQueryStatement) statement, u);
         }
 

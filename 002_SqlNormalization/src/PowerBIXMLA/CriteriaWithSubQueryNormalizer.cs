@@ -5,17 +5,17 @@ using EvdeFen.Sql;
 namespace SqlNormalization.PowerBIXMLA
 {
     /// <summary>
-    /// Runs the rewrite of criteria placed in JOIN conditions through lkm.
+    /// Runs the subquery-criteria rewrite through lHF.
     /// </summary>
-    internal sealed class lkQ : lcr
+    internal sealed class CriteriaWithSubQueryNormalizer : lcr
     {
-        public lkQ(IDataMetadata metadata, lDT<Exception> errors) : base(NormalizationOptions.CriteriaInJoin, metadata, errors)
+        public CriteriaWithSubQueryNormalizer(IDataMetadata metadata, lDT<Exception> errors) : base(NormalizationOptions.CriteriaWithSubQuery, metadata, errors)
         {
         }
 
         public override void MW(SqlStatement statement)
         {
-            lkm normalizer = new lkm(null, m);
+            lHF normalizer = new lHF(NormalizationOptions.CriteriaWithSubQuery, null, m);
             normalizer.H((SqlQueryStatement) statement, u);
         }
 

@@ -5,17 +5,17 @@ using EvdeFen.Sql;
 namespace SqlNormalization.PowerBIXMLA
 {
     /// <summary>
-    /// Runs the constant-column rewrite through lJQ.
+    /// Runs the rewrite of criteria placed in JOIN conditions through lkm.
     /// </summary>
-    internal sealed class lkY : lcr
+    internal sealed class CriteriaInJoinNormalizer : lcr
     {
-        public lkY(IDataMetadata metadata, lDT<Exception> errors) : base(NormalizationOptions.ConstantColumn, metadata, errors)
+        public CriteriaInJoinNormalizer(IDataMetadata metadata, lDT<Exception> errors) : base(NormalizationOptions.CriteriaInJoin, metadata, errors)
         {
         }
 
         public override void MW(SqlStatement statement)
         {
-            lJQ normalizer = new lJQ(null, m);
+            lkm normalizer = new lkm(null, m);
             normalizer.H((SqlQueryStatement) statement, u);
         }
 

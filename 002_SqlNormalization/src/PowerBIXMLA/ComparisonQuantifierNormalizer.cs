@@ -7,9 +7,9 @@ namespace SqlNormalization.PowerBIXMLA
     /// <summary>
     /// Runs the comparison-quantifier rewrite through lSH on a freshly parsed statement.
     /// </summary>
-    internal sealed class lkF : lcr
+    internal sealed class ComparisonQuantifierNormalizer : lcr
     {
-        public lkF(IDataMetadata metadata, lDT<Exception> errors) : base(NormalizationOptions.ComparisonQuantifier, metadata, errors)
+        public ComparisonQuantifierNormalizer(IDataMetadata metadata, lDT<Exception> errors) : base(NormalizationOptions.ComparisonQuantifier, metadata, errors)
         {
         }
 

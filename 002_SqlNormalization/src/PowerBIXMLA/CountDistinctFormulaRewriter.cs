@@ -7,9 +7,9 @@ namespace SqlNormalization.PowerBIXMLA
     /// <summary>
     /// Rewrites COUNT(DISTINCT x) as a single COUNT_DISTINCT(x) formula and keeps the alias.
     /// </summary>
-    internal sealed class lkA : lcH
+    internal sealed class CountDistinctFormulaRewriter : lcH
     {
-        public lkA(lcH parent, lDT<Exception> errors) : base(parent, errors)
+        public CountDistinctFormulaRewriter(lcH parent, lDT<Exception> errors) : base(parent, errors)
         {
         }
 

@@ -8,9 +8,9 @@ namespace SqlNormalization.PowerBIXMLA
     /// Replaces SELECT DISTINCT of a single constant column with the same select limited to one
     /// row, since every row would be identical.
     /// </summary>
-    internal sealed class lkN : lcH
+    internal sealed class ConstantDistinctRewriter : lcH
     {
-        public lkN(lcH parent, lDT<Exception> errors) : base(parent, errors)
+        public ConstantDistinctRewriter(lcH parent, lDT<Exception> errors) : base(parent, errors)
         {
         }
 

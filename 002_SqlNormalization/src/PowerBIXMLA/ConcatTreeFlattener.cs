@@ -6,7 +6,7 @@ namespace SqlNormalization.PowerBIXMLA
     /// Flattens a tree made only of CONCAT operations into one CONCAT formula. For example, a || b
     /// || c becomes CONCAT(a, b, c).
     /// </summary>
-    internal sealed class lkD : lkU
+    internal sealed class ConcatTreeFlattener : lkU
     {
         public bool VB(SqlExpression expression, SqlExpression parent)
         {
