@@ -9,7 +9,7 @@ namespace SqlNormalization.PowerBIXMLA
     /// or only from OR. Lower bounds (&gt; and &gt;=) and upper bounds (&lt; and &lt;=) are merged
     /// in two separate passes.
     /// </summary>
-    internal class lcZ : lcH
+    internal class RangeBoundMerger : lcH
     {
         private readonly SqlStatement sourceStatement;
         
@@ -19,11 +19,11 @@ namespace SqlNormalization.PowerBIXMLA
         /// </summary>
         private readonly bool useColumnTypes;
 
-        public lcZ(lcH parent, lDT<Exception> errors, SqlStatement statement) : this(parent, errors, statement, false)
+        public RangeBoundMerger(lcH parent, lDT<Exception> errors, SqlStatement statement) : this(parent, errors, statement, false)
         {
         }
 
-        public lcZ(lcH parent, lDT<Exception> errors, SqlStatement statement, bool useTypes) : base(parent, errors)
+        public RangeBoundMerger(lcH parent, lDT<Exception> errors, SqlStatement statement, bool useTypes) : base(parent, errors)
         {
             sourceStatement = statement;
             useColumnTypes = useTypes;
