@@ -35,15 +35,13 @@ namespace SqlNormalization
         public string GetBaseMessage()
         {
             string text = Message;
-            string result = text;
-            return result;
+            return text;
         }
 
         public string GetDetails()
         {
             string text = details;
-            string result = text;
-            return result;
+            return text;
         }
 
         public void SetDetails(string details)
@@ -54,8 +52,7 @@ namespace SqlNormalization
         public string GetCode()
         {
             string text = code;
-            string result = text;
-            return result;
+            return text;
         }
 
         public override string ToString()
@@ -64,8 +61,7 @@ namespace SqlNormalization
             // message".
             if (code == null || code.Equals(""))
             {
-                string result = Message;
-                return result;
+                return Message;
             }
             return "[" + code + "] " + Message;
         }

@@ -33,8 +33,7 @@ namespace SqlNormalization
 				sQueryId = ((CodedException)p_ex).GetCode();
 			}
 
-			string ret = StringHelper.NullToEmpty(sQueryId, "");
-			return ret;
+			return StringHelper.NullToEmpty(sQueryId, "");
 		}
 
 		/**
@@ -54,8 +53,7 @@ namespace SqlNormalization
 				sMsg = StringHelper.GetMessage(p_ex);
 			}
 
-			string ret = StringHelper.NullToEmpty(sMsg, "");
-			return ret;
+			return StringHelper.NullToEmpty(sMsg, "");
 		}
 
 		/**
@@ -138,9 +136,7 @@ namespace SqlNormalization
 
 			string sDetails = p_cErr.Format(false);
 
-			ErrorInfo retExcep = new ErrorInfo(nNative, sState, nVendorCode, sDetails);
-
-			return retExcep;
+			return new ErrorInfo(nNative, sState, nVendorCode, sDetails);
 		}
 
 		/**
@@ -148,9 +144,7 @@ namespace SqlNormalization
 		 */
 		public static EvdeFen.Sql.DriverException CreateFromRecord(EvdeFen.Sql.ErrorRecord p_cErr)
 		{
-			EvdeFen.Sql.DriverException retExcep = new EvdeFen.Sql.DriverException(p_cErr);
-
-			return retExcep;
+			return new EvdeFen.Sql.DriverException(p_cErr);
 		}
 
 		/**
@@ -158,8 +152,7 @@ namespace SqlNormalization
 		 */
 		public static EvdeFen.Sql.DriverException CreateDefault(EvdeFen.Sql.ErrorRecord p_cErr)
 		{
-			EvdeFen.Sql.DriverException retExcep = CreateRetrying(p_cErr, null, null);
-			return retExcep;
+			return CreateRetrying(p_cErr, null, null);
 		}
 
 		/**
@@ -167,14 +160,12 @@ namespace SqlNormalization
 		 */
 		public static EvdeFen.Sql.DriverException CreateWithCause(EvdeFen.Sql.ErrorRecord p_cErr, System.Exception p_ex)
 		{
-			EvdeFen.Sql.DriverException retExcep = CreateRetrying(p_cErr, null, p_ex);
-			return retExcep;
+			return CreateRetrying(p_cErr, null, p_ex);
 		}
 
 		public static EvdeFen.Sql.DriverException CreateWithRetryConfig(EvdeFen.Sql.ErrorRecord p_cErr, RetryConfig p_cRetryConfig)
 		{
-			EvdeFen.Sql.DriverException retExcep = CreateRetrying(p_cErr, p_cRetryConfig, null);
-			return retExcep;
+			return CreateRetrying(p_cErr, p_cRetryConfig, null);
 		}
 
 		/**
@@ -195,8 +186,7 @@ namespace SqlNormalization
 
 		public static EvdeFen.Sql.DriverException CreateUnsupported(EvdeFen.Sql.ErrorRecord p_cErr)
 		{
-			EvdeFen.Sql.DriverException retExcep = CreateUnsupportedException(p_cErr, null);
-			return retExcep;
+			return CreateUnsupportedException(p_cErr, null);
 		}
 
 		/**
@@ -204,10 +194,8 @@ namespace SqlNormalization
 		 */
 		public static EvdeFen.Sql.DriverException CreateUnsupportedException(EvdeFen.Sql.ErrorRecord p_cErr, System.Exception p_ex)
 		{
-			EvdeFen.Sql.DriverException retExcep =
+			return 
 				DriverErrors.Refine(p_ex, p_cErr).SetBehavior(new EvdeFen.Sql.ErrorBehavior.Unsupported());
-
-			return retExcep;
 		}
 
 		/**
@@ -216,16 +204,13 @@ namespace SqlNormalization
 		[Obsolete]
 		public static EvdeFen.Sql.DriverException CreateWrapped(EvdeFen.Sql.ErrorRecord p_cErr, System.Exception p_ex)
 		{
-			EvdeFen.Sql.DriverException retExcep = DriverErrors.Refine(p_ex, p_cErr);
-			return retExcep;
+			return DriverErrors.Refine(p_ex, p_cErr);
 		}
 
 		public static EvdeFen.Sql.DriverException CreateKeyNotFound(EvdeFen.Sql.ErrorRecord p_cErr, System.Exception p_ex)
 		{
-			EvdeFen.Sql.DriverException retExcep =
+			return 
 				DriverErrors.Refine(p_ex, p_cErr).SetBehavior(new EvdeFen.Sql.ErrorBehavior.KeyNotFound());
-
-			return retExcep;
 		}
 
 		/**
@@ -234,8 +219,7 @@ namespace SqlNormalization
 		[Obsolete]
 		public static EvdeFen.Sql.DriverException CreateLegacy(EvdeFen.Sql.ErrorRecord p_cErr)
 		{
-			EvdeFen.Sql.DriverException retExcep = DriverErrors.CreateFromRecord(p_cErr);
-			return retExcep;
+			return DriverErrors.CreateFromRecord(p_cErr);
 		}
 
 		/**
@@ -244,8 +228,7 @@ namespace SqlNormalization
 		[Obsolete]
 		public static EvdeFen.Sql.DriverException CreateLegacyWrapped(EvdeFen.Sql.ErrorRecord p_cErr, System.Exception p_ex)
 		{
-			EvdeFen.Sql.DriverException retExcep = DriverErrors.Refine(p_ex, p_cErr);
-			return retExcep;
+			return DriverErrors.Refine(p_ex, p_cErr);
 		}
 
 		public static CodedException ToOmExceptionRefined(System.Exception p_ex, EvdeFen.Sql.ErrorRecord p_err)
@@ -265,25 +248,20 @@ namespace SqlNormalization
 
 		public static CodedException ToOmException(System.Exception p_ex)
 		{
-			CodedException ret = ToOmExceptionRefined(p_ex, EvdeFen.Sql.ErrorRecord.FromException(p_ex).Build());
-			return ret;
+			return ToOmExceptionRefined(p_ex, EvdeFen.Sql.ErrorRecord.FromException(p_ex).Build());
 		}
 
 		public static CodedException ToOmExceptionFromSource(System.Exception p_ex, EvdeFen.Sql.ErrorSource p_errSource)
 		{
-			CodedException ret = ToOmExceptionRefined(p_ex, EvdeFen.Sql.ErrorRecord.FromException(p_ex)
+			return ToOmExceptionRefined(p_ex, EvdeFen.Sql.ErrorRecord.FromException(p_ex)
 															.WithSource(p_errSource)
 															.BuildDefaults());
-
-			return ret;
 		}
 
 		public static System.Exception ToSystemException(CodedException p_ex)
 		{
-			System.Exception retExcep =
+			return 
 				new System.Exception(DriverErrors.GetErrorMessage(null, p_ex), p_ex);
-
-			return retExcep;
 		}
 
 		/**
@@ -367,20 +345,17 @@ namespace SqlNormalization
 
 		public static bool HasRetryBehavior(System.Exception p_ex)
 		{
-			bool bRet = FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.Retry), typeof(RetryException), false) != null;
-			return bRet;
+			return FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.Retry), typeof(RetryException), false) != null;
 		}
 
 		public static bool HasRefreshOAuthBehavior(System.Exception p_ex)
 		{
-			bool bRet = FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.RefreshOAuth), typeof(RefreshOAuthException), false) != null;
-			return bRet;
+			return FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.RefreshOAuth), typeof(RefreshOAuthException), false) != null;
 		}
 
 		public static bool HasUnsupportedBehavior(System.Exception p_ex)
 		{
-			bool bRet = FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.Unsupported), typeof(UnsupportedOperationException), false) != null;
-			return bRet;
+			return FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.Unsupported), typeof(UnsupportedOperationException), false) != null;
 		}
 
 		public static bool IsFatalForMetadata2(System.Exception p_ex)
@@ -401,14 +376,12 @@ namespace SqlNormalization
 
 		public static CodedException AsRetryException(System.Exception p_ex)
 		{
-			CodedException ret = FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.Retry), typeof(RetryException), true);
-			return ret;
+			return FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.Retry), typeof(RetryException), true);
 		}
 
 		public static CodedException AsRefreshCredentialException(System.Exception p_ex)
 		{
-			CodedException ret = FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.RefreshCredential), typeof(RefreshCredentialException), true);
-			return ret;
+			return FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.RefreshCredential), typeof(RefreshCredentialException), true);
 		}
 
 		/**
@@ -420,14 +393,12 @@ namespace SqlNormalization
 			*/
 		public static CodedException AsRefreshOAuthException(System.Exception p_ex)
 		{
-			CodedException ret = FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.RefreshOAuth), typeof(RefreshOAuthException), true);
-			return ret;
+			return FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.RefreshOAuth), typeof(RefreshOAuthException), true);
 		}
 
 		public static CodedException AsRefreshCredentialFileException(System.Exception p_ex)
 		{
-			CodedException ret = FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.RefreshCredentialFile), typeof(RefreshCredentialFileException), true);
-			return ret;
+			return FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.RefreshCredentialFile), typeof(RefreshCredentialFileException), true);
 		}
 
 		/**
@@ -439,8 +410,7 @@ namespace SqlNormalization
 		 */
 		public static CodedException AsKeyNotFoundException(System.Exception p_ex)
 		{
-			CodedException ret = FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.KeyNotFound), typeof(KeyNotFoundException), true);
-			return ret;
+			return FindBehaviorException(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.KeyNotFound), typeof(KeyNotFoundException), true);
 		}
 
 		public static int GetMaximumRequests(CodedException p_ex)
@@ -570,14 +540,12 @@ namespace SqlNormalization
 
 		public static CodedException RemoveRetryBehavior(CodedException p_ex)
 		{
-			CodedException ret = RemoveBehavior(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.Retry));
-			return ret;
+			return RemoveBehavior(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.Retry));
 		}
 
 		public static CodedException RemoveRefreshOAuthBehavior(CodedException p_ex)
 		{
-			CodedException ret = RemoveBehavior(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.RefreshOAuth));
-			return ret;
+			return RemoveBehavior(p_ex, typeof(EvdeFen.Sql.ErrorBehavior.RefreshOAuth));
 		}
 
 		public static string GetFirstErrorCode(CodedException p_ex)

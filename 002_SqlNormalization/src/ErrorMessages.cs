@@ -58,20 +58,17 @@ namespace SqlNormalization
 
         public static string FormatMessage(string key, params object[] args)
         {
-            string result = ErrorKeys.e(ErrorMessages.Instance, key, args);
-            return result;
+            return ErrorKeys.e(ErrorMessages.Instance, key, args);
         }
 
         public static CodedException CreateException(string module, string key, params object[] args)
         {
-            CodedException result = ErrorKeys.P(ErrorMessages.Instance, ErrorMessages.QualifyModule(module), key, args);
-            return result;
+            return ErrorKeys.P(ErrorMessages.Instance, ErrorMessages.QualifyModule(module), key, args);
         }
 
         private static string QualifyModule(string module)
         {
-            string result = module + "DataAccess";
-            return result;
+            return module + "DataAccess";
         }
 
         static ErrorMessages()

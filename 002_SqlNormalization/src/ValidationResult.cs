@@ -11,18 +11,15 @@ namespace SqlNormalization {
 		private readonly bool flagged;
 
 		public static ValidationResult Success() {
-			ValidationResult result = new ValidationResult(true, null, false);
-			return result;
+			return new ValidationResult(true, null, false);
 		}
 
 		public static ValidationResult Failure(string message) {
-			ValidationResult result = FailureWithFlag(message, false);
-			return result;
+			return FailureWithFlag(message, false);
 		}
 
 		public static ValidationResult FailureWithFlag(string message, bool flagged) {
-			ValidationResult result = new ValidationResult(false, message, flagged);
-			return result;
+			return new ValidationResult(false, message, flagged);
 		}
 
 		private ValidationResult(bool success, string message, bool flagged) {

@@ -70,15 +70,13 @@ namespace EvdeFen.Sql {
 
 		string GetMessageImpl() {
 			// A primary message that is null or empty does not replace the top record's message.
-			string re = !StringHelper.IsNullOrEmpty(_message) ? _message! : Top().Message();
-			return re;
+			return !StringHelper.IsNullOrEmpty(_message) ? _message! : Top().Message();
 		}
 
 		public override
 		string Message {
 			get {
-				var re = GetMessageImpl();
-				return re;
+				return GetMessageImpl();
 			}
 		}
 
@@ -100,26 +98,22 @@ namespace EvdeFen.Sql {
 		ErrorBehavior GetBehavior() {
 			// This is null unless SetBehavior has been called, either directly or by Refine for a
 			// wrapped credential or retry exception.
-			var re = _behavior;
-			return re;
+			return _behavior;
 		}
 		public
 		DriverException SetBehavior(ErrorBehavior behavior) {
 			_behavior = behavior;
-			var re = this;
-			return re;
+			return this;
 		}
 
 		public
 		bool IsFatalForMetadata() {
-			var re = _metadataFatal;
-			return re;
+			return _metadataFatal;
 		}
 		public
 		DriverException SetFatalForMetadata(bool value) {
 			_metadataFatal = value;
-			var re = this;
-			return re;
+			return this;
 		}
 
 		/// <summary>
@@ -127,14 +121,12 @@ namespace EvdeFen.Sql {
 		/// </summary>
 		public
 		string? GetPrimaryMessage() {
-			string? re = _message;
-			return re;
+			return _message;
 		}
 		public
 		DriverException SetPrimaryMessage(string message) {
 			_message = message;
-			var re = this;
-			return re;
+			return this;
 		}
 
 		/// <summary>
@@ -158,8 +150,7 @@ namespace EvdeFen.Sql {
 		/// </summary>
 		public
 		IEnumerable<ErrorRecord> RecordsBottomToTop() {
-			var re = _records;
-			return re;
+			return _records;
 		}
 
 		/// <summary>
@@ -169,8 +160,7 @@ namespace EvdeFen.Sql {
 		public
 		IEnumerable<ErrorRecord> RecordsTopToBottom() {
 			// A new reverse iterator is made on each call, so every enumeration starts at the top.
-			var re = new ReverseListIterator<ErrorRecord>(_records);
-			return re;
+			return new ReverseListIterator<ErrorRecord>(_records);
 		}
 
 		/// <summary>
@@ -187,13 +177,11 @@ namespace EvdeFen.Sql {
 		public
 		ErrorRecord Top() {
 			// This throws only if the list were empty, which the constructors prevent.
-			var re = _records.ItemAt(_records.GetCount() - 1);
-			return re;
+			return _records.ItemAt(_records.GetCount() - 1);
 		}
 		public
 		ErrorRecord Bottom() {
-			var re = _records.ItemAt(0);
-			return re;
+			return _records.ItemAt(0);
 		}
 
 		/// <summary>
@@ -204,8 +192,7 @@ namespace EvdeFen.Sql {
 			// The record is added to the given exception in place, so every holder of that
 			// exception sees the new top record.
 			ex._records.Add(rec);
-			var re = ex;
-			return re;
+			return ex;
 		}
 		/// <summary>
 		///   Defines an exception in the chain above the given exception ex, using the new- record to say
@@ -255,8 +242,7 @@ namespace EvdeFen.Sql {
 		/// </summary>
 		public static
 		DriverException Refine(Exception ex, ErrorRecord.Builder recb) {
-			var re = Refine(ex, recb.Build());
-			return re;
+			return Refine(ex, recb.Build());
 		}
 
 		/// <summary>
@@ -292,8 +278,7 @@ namespace EvdeFen.Sql {
 		}
 		public override
 		string ToString() {
-			var re = Format(true);
-			return re;
+			return Format(true);
 		}
 
 		/// <summary>
@@ -315,8 +300,7 @@ namespace EvdeFen.Sql {
 			IEnumerator<T> GetEnumerator() {
 				// Each enumeration gets a fresh copy, so enumerating the same object again starts
 				// over from the top.
-				var re = Copy();
-				return re;
+				return Copy();
 			}
 			public
 			void Dispose() { }
@@ -328,18 +312,15 @@ namespace EvdeFen.Sql {
 			public
 			T Current {
 				get {
-					var re = _list[_index];
-					return re;
+					return _list[_index];
 				}
 			}
 			IEnumerator IEnumerable.GetEnumerator() {
-				var re = GetEnumerator();
-				return re;
+				return GetEnumerator();
 			}
 			Object IEnumerator.Current {
 				get {
-					var re = Current;
-					return re;
+					return Current;
 				}
 			}
 			public
@@ -358,8 +339,7 @@ namespace EvdeFen.Sql {
 			}
 
 			ReverseListIterator<T> Copy() {
-				var re = new ReverseListIterator<T>(_list);
-				return re;
+				return new ReverseListIterator<T>(_list);
 			}
 		}
 	} // class DriverException

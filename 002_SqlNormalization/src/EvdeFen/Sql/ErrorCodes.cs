@@ -72,8 +72,7 @@ class ErrorCodes {
 	int Group(int code) {
 		// The mask keeps the group within 16 bits even when a negative code is shifted, since >>
 		// on int keeps the sign.
-		var re = (code >> 0x10) & 0xFFFF;
-		return re;
+		return (code >> 0x10) & 0xFFFF;
 	}
 
 	/// <summary>
