@@ -22,8 +22,7 @@ namespace SqlNormalization
 
 		public long GetValue()
 		{
-			long ret = Interlocked.Read(ref _value);
-			return ret;
+			return Interlocked.Read(ref _value);
 		}
 
 		public void Reset()

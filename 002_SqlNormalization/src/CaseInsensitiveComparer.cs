@@ -7,8 +7,7 @@ namespace SqlNormalization {
         public int Compare(string X, string Y) {
             // Ordinal rules are not used; the comparison is case-insensitive under the current
             // culture.
-            int retValue = String.Compare(X, Y, true);
-            return retValue;
+            return String.Compare(X, Y, true);
         }
     }
 }

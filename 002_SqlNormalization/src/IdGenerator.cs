@@ -7,8 +7,7 @@ namespace SqlNormalization
         {
             // A 32-bit hash of a GUID in hex, so it is shorter than a GUID and collisions can
             // happen.
-            string id = System.Guid.NewGuid().GetHashCode().ToString("x");
-            return id;
+            return System.Guid.NewGuid().GetHashCode().ToString("x");
         }
     }
 }

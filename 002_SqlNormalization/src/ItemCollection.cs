@@ -42,8 +42,7 @@ namespace SqlNormalization {
 		/// Returns the inner list itself, not a copy. A null source throws.
 		/// </summary>
 		public static implicit operator List<T>(ItemCollection<T> source) {
-			List<T> list = source.ToList();
-			return list;
+			return source.ToList();
 		}
 		
 		public void SetCapacity(int capacity) {
@@ -63,8 +62,7 @@ namespace SqlNormalization {
 		}
 		
 		public T ItemAt(int index) {
-			T ret = this[index];
-			return ret;
+			return this[index];
 		}
 		
 		public void SetAt(int index, T value) {
@@ -72,18 +70,15 @@ namespace SqlNormalization {
 		}
 		
 		System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() {
-			System.Collections.IEnumerator ret = GetItemEnumerator();
-			return ret;
+			return GetItemEnumerator();
 		}
 		
 		System.Collections.Generic.IEnumerator<T> System.Collections.Generic.IEnumerable<T>.GetEnumerator() {
-			System.Collections.Generic.IEnumerator<T> ret = GetItemEnumerator();
-			return ret;
+			return GetItemEnumerator();
 		}
 		
 		public ItemEnumerator<T> GetItemEnumerator() {
-			ItemEnumerator<T> ret = new ItemEnumerator<T>(this);
-			return ret;
+			return new ItemEnumerator<T>(this);
 		}
 		
 		/// <summary>
@@ -94,14 +89,12 @@ namespace SqlNormalization {
 		}
 		
 		public List<T> ToList() {
-			List<T> list = inner;
-			return list;
+			return inner;
 		}
 		
 		public T this[int index] {
 			get {
-				T ret = this.inner[index];
-				return ret;
+				return this.inner[index];
 			}
 			set {
 				this.inner[index] = value;
@@ -109,21 +102,18 @@ namespace SqlNormalization {
 		}
 		
 		public int GetCount() {
-			int ret = this.inner.Count;
-			return ret;
+			return this.inner.Count;
 		}
 		
 		public Boolean IsEmpty() {
-			Boolean ret = GetCount() == 0;
-			return ret;
+			return GetCount() == 0;
 		}
 		
 		/// <summary>
 		/// The Type argument to ToArrayOf is ignored. The array is always T[], in current order.
 		/// </summary>
 		public T[] ToArray() {
-			T[] ret = this.ToArrayOf(typeof(T));
-			return ret;
+			return this.ToArrayOf(typeof(T));
 		}
 		
 		public T[] ToArrayOf(Type t) {
@@ -136,8 +126,7 @@ namespace SqlNormalization {
 		
 		#region IList Members
 		public Boolean Contains(T value) {
-			Boolean ret = inner.Contains(value);
-			return ret;
+			return inner.Contains(value);
 		}
 		
 		public virtual void Clear() {
@@ -145,24 +134,20 @@ namespace SqlNormalization {
 		}
 		
 		public int IndexOf(T value) {
-			int ret = inner.IndexOf(value);
-			return ret;
+			return inner.IndexOf(value);
 		}
 		
 		int IList.IndexOf(object value) {
-			int ret = ((IList) inner).IndexOf(value);
-			return ret;
+			return ((IList) inner).IndexOf(value);
 		}
 		
 		bool IList.Contains(Object value) {
-			Boolean ret = ((IList) inner).Contains(value);
-			return ret;
+			return ((IList) inner).Contains(value);
 		}
 		
 		public int Count {
 			get {
-				int ret = GetCount();
-				return ret;
+				return GetCount();
 			}
 		}
 		
@@ -180,22 +165,19 @@ namespace SqlNormalization {
 		
 		bool IList.IsReadOnly {
 			get {
-				Boolean ret = ((IList) this.inner).IsReadOnly;
-				return ret;
+				return ((IList) this.inner).IsReadOnly;
 			}
 		}
 		
 		bool IList.IsFixedSize {
 			get {
-				Boolean ret = ((IList) this.inner).IsFixedSize;
-				return ret;
+				return ((IList) this.inner).IsFixedSize;
 			}
 		}
 		
 		Object IList.this[int index] {
 			get {
-				Object ret = ((IList) this.inner)[index];
-				return ret;
+				return ((IList) this.inner)[index];
 			}
 			set {
 				((IList) this.inner)[index] = value;
@@ -211,28 +193,24 @@ namespace SqlNormalization {
 		}
 		
 		int IList.Add(Object value) {
-			int ret = ((IList) this.inner).Add(value);
-			return ret;
+			return ((IList) this.inner).Add(value);
 		}
 		
 		bool ICollection.IsSynchronized {
 			get {
-				Boolean ret = ((ICollection) this.inner).IsSynchronized;
-				return ret;
+				return ((ICollection) this.inner).IsSynchronized;
 			}
 		}
 		
 		object ICollection.SyncRoot {
 			get {
-				Object ret = ((ICollection) this.inner).SyncRoot;
-				return ret;
+				return ((ICollection) this.inner).SyncRoot;
 			}
 		}
 		
 		bool ICollection<T>.IsReadOnly {
 			get {
-				Boolean ret = ((ICollection<T>) this.inner).IsReadOnly;
-				return ret;
+				return ((ICollection<T>) this.inner).IsReadOnly;
 			}
 		}
 		
@@ -241,8 +219,7 @@ namespace SqlNormalization {
 		}
 		
 		public bool Remove(T value) {
-			Boolean ret = inner.Remove(value);
-			return ret;
+			return inner.Remove(value);
 		}
 		#endregion		
 		

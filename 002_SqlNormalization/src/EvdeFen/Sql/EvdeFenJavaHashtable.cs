@@ -45,8 +45,7 @@ public class EvdeFenJavaHashtable<Tk, Tv> : Hashtable {
 		synchronizedThis[key] = val;
 		// A stored null and a missing key both come back as default(Tv), so callers cannot tell
 		// them apart.
-		var re = prevVal == null ? default(Tv) : (Tv)prevVal!;
-		return re;
+		return prevVal == null ? default(Tv) : (Tv)prevVal!;
 	}
 	public
 	Tv Remove(Tk key) {
@@ -54,27 +53,23 @@ public class EvdeFenJavaHashtable<Tk, Tv> : Hashtable {
 		// when the key was absent.
 		var element = this[key];
 		synchronizedThis.Remove(key);
-		var re = element == null ? default(Tv) : (Tv)element!;
-		return re;
+		return element == null ? default(Tv) : (Tv)element!;
 	}
 	public
 	bool Contains(Tv value) {
 		// This searches values, not keys, in linear time, which differs from the
 		// Hashtable.Contains inherited for keys.
-		var re = synchronizedThis.ContainsValue(value);
-		return re;
+		return synchronizedThis.ContainsValue(value);
 	}
 
 	public
 	int Size() {
-		var re = Count;
-		return re;
+		return Count;
 	}
 
 	public
 	ICollection BaseKeys() {
-		var re = Keys;
-		return re;
+		return Keys;
 	}
 
 	public
@@ -150,8 +145,7 @@ public class EvdeFenJavaHashtable<Tk, Tv> : Hashtable {
 			// A key that no store in the chain holds gives null, the same result as a key stored
 			// with a null value.
 			var store = FindFirstStateStoreThatContainsKey(key);
-			object re = store==null? null: store.Get(key);
-			return re;
+			return store==null? null: store.Get(key);
 		}
 		public
 		DataStatementStateStore? FindFirstStateStoreThatContainsKey(string key) {
@@ -186,8 +180,7 @@ public class EvdeFenJavaHashtable<Tk, Tv> : Hashtable {
 		/// <returns>This store's immediate parent state store.</returns>
 		public
 		DataStatementStateStore? GetParentStateStore() {
-		   var re = parentStateStore;
-		   return re;
+		   return parentStateStore;
 		}
 
 		/// <summary>
