@@ -4,13 +4,11 @@ namespace SqlNormalization {
     /// </summary>
     internal class ArgumentProvider {
         public virtual object[] GetArguments() {
-            object[] arguments = null;
-            return arguments;
+            return null;
         }
 
         public virtual ArgumentProvider WithName(string name) {
-            ArgumentProvider provider = null;
-            return provider;
+            return null;
         }
     }
 }

@@ -5,23 +5,19 @@ namespace SqlNormalization {
     internal class OptionFlags {
         public static bool HasOptionTwo(int flags) {
             // For example, a flags value of 10 has bits 2 and 8 set.
-            bool isSet = (flags & 2) > 0;
-            return isSet;
+            return (flags & 2) > 0;
         }
 
         public static bool HasOptionEight(int flags) {
-            bool isSet = (flags & 8) > 0;
-            return isSet;
+            return (flags & 8) > 0;
         }
 
         public static bool HasOptionFour(int flags) {
-            bool isSet = (flags & 4) > 0;
-            return isSet;
+            return (flags & 4) > 0;
         }
 
         public static bool HasOptionSixteen(int flags) {
-            bool isSet = (flags & 16) > 0;
-            return isSet;
+            return (flags & 16) > 0;
         }
     }
 }

@@ -30,8 +30,7 @@ namespace SqlNormalization {
 			double[] xm = new double[xp.Length];
 			for (int i = 0; i < xp.Length; i++)
 				xm[i] = a * xp[i] - b * xn[i];
-			double[] xr = xm;
-			return xr;
+			return xm;
 		}
 
 		/// <summary>
@@ -55,8 +54,7 @@ namespace SqlNormalization {
 				// Extra smoothing.
 				sdn [i] = E * sd [i] + (1.0 - E) * sdn [i];
 			}
-			double[] xr2 = sdn;
-			return xr2;
+			return sdn;
 		}
 
 		/// <summary>

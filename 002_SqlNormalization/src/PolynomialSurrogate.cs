@@ -26,16 +26,14 @@ namespace SqlNormalization
                 this.minSize = this.samples.GetCount();
             }
             
-            int count = this.samples.GetCount();
-            return count;
+            return this.samples.GetCount();
         }
 
         private static double InverseWeight(double a)
         {
             // Regularization keeps a sample that coincides with the query point from producing an
             // infinite weight.
-            double inv = 1.0 / (a + Regularization);
-            return inv;
+            return 1.0 / (a + Regularization);
         }
 
         /*Approximation.*/
@@ -110,8 +108,7 @@ namespace SqlNormalization
             {
                 double d1 = SquaredDistance(first, this.target);
                 double d2 = SquaredDistance(second, this.target);
-                int retval = d1 < d2 ? - 1 : (d1 > d2 ? 1 : 0);
-                return retval;
+                return d1 < d2 ? - 1 : (d1 > d2 ? 1 : 0);
             }
         }
         
@@ -169,8 +166,7 @@ namespace SqlNormalization
                 R[i][i] += Regularization;
             }
             
-            double[] q = SolveLinear(R, F, n);
-            return q;
+            return SolveLinear(R, F, n);
         }
         
         private static double[] SolveLinear(double[][] a, double[] c, int d)
@@ -243,8 +239,7 @@ namespace SqlNormalization
                 x[i] = A[i][d];
             }
             
-            double[] retval = x;
-            return retval;
+            return x;
         }
 
         private ItemCollection<Sample> samples;

@@ -4,11 +4,7 @@ namespace SqlNormalization {
     /// </summary>
     internal class TextTraceItem : IStringProvider {
         public string GetText() {
-            string ret = location_hint;
-
-            
-
-            return ret;
+            return location_hint;
         }
 
         private string location_hint;
