@@ -50,7 +50,7 @@ namespace EvdeFen.Sql {
 		bool _metadataFatal = true;
 
 		public
-		DriverException(ErrorRecord rc) : base(((int)rc.Code()).ToString(), rc.Message()) {
+		DriverException(ErrorRecord rc) : base(rc.Code().ToString(), rc.Message()) {
 			_records.Add(rc);
 		}
 
@@ -64,7 +64,7 @@ namespace EvdeFen.Sql {
 		/// This constructor is private and is used only by Refine to wrap an exception that is not
 		/// a DriverException.
 		/// </summary>
-		DriverException(ErrorRecord rc, Exception cause) : base(((int)rc.Code()).ToString(), rc.Message(), cause) {
+		DriverException(ErrorRecord rc, Exception cause) : base(rc.Code().ToString(), rc.Message(), cause) {
 			_records.Add(rc);
 		}
 

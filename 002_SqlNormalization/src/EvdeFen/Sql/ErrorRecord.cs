@@ -185,7 +185,7 @@ namespace EvdeFen.Sql {
       IDictionary<string,string> props = new Dictionary<string,string>();
       foreach(object key in this._properties.x() ) {
         string name = (string) key;
-        props[name] = (string) this._properties[(object) name];
+        props[name] = (string) this._properties[name];
       }
       return props;
     }

@@ -9,7 +9,7 @@ namespace System.Data.CData.PowerBIXMLA {
     #region Constructors
 
     public PowerBIXMLAParameter()
-      : this((string)null) {
+      : this(null) {
     }
 
     /// <summary>
