@@ -155,7 +155,7 @@ namespace EvdeFen.Sql{
 		}
 		private static string[] MatchedModulesByModule(string module, string[] defaultModules)
 		{
-			if (StringHelper.nx(module))
+			if (StringHelper.IsNullOrEmpty(module))
 			{
 				return new string[0];
 			}
@@ -313,7 +313,7 @@ namespace EvdeFen.Sql{
 			try
 			{
 				string fullName = ex.GetType().FullName;
-				Log(level, module, StringHelper.pH(ex) + "\r\n" + fullName + "\r\n" + GetStackTrace(ex));
+				Log(level, module, StringHelper.GetMessage(ex) + "\r\n" + fullName + "\r\n" + GetStackTrace(ex));
 			}
 			catch (Exception)
 			{

@@ -148,7 +148,7 @@ namespace SqlNormalization
 			{
 				// An empty name or DAILY selects daily periods. Any other unknown name leaves
 				// format null, and then PeriodChanged never reports a change.
-				if (StringHelper.nx(periodName) || StringHelper.QN("DAILY", periodName))
+				if (StringHelper.IsNullOrEmpty(periodName) || StringHelper.QN("DAILY", periodName))
 				{
 					format = DailyFormat;
 				}

@@ -20,7 +20,7 @@ namespace SqlNormalization {
       requestId = NextRequestId();
       if (settings.pr() != null) {
         responseCapture = new ResponseCapture(settings.pr());
-      } else if (!StringHelper.nx(settings.LN())) {
+      } else if (!StringHelper.IsNullOrEmpty(settings.LN())) {
         transport = new TransportClient(settings);
       }
       logger = settings.pL();
@@ -266,7 +266,7 @@ namespace SqlNormalization {
       // NTLMv2 is used unless p.Lj() is true.
       bool useNtlmV2 = !p.Lj();
       client.nS("UseNTLMv2=" + useNtlmV2);
-      if (!StringHelper.nx(p.p())) {
+      if (!StringHelper.IsNullOrEmpty(p.p())) {
         if (StringHelper.QN(p.p(), "basic")) {
           client.bb(0);
         } else if (StringHelper.QN(p.p(), "digest")) {
@@ -278,7 +278,7 @@ namespace SqlNormalization {
           // value already held in client.P() is cleared and pre-authentication is turned off for
           // NTLM.
           if (this.connection.IsReadyForPost() && p.MG("PreAuthenticate=true")) {
-            if (!StringHelper.nx(client.P())) {
+            if (!StringHelper.IsNullOrEmpty(client.P())) {
               client.c("");
               client.nS("PreAuthenticate=false");
             }
@@ -286,30 +286,30 @@ namespace SqlNormalization {
           client.bb(4);
         } else if (StringHelper.QN(p.p(), "negotiate") || StringHelper.QN(p.p(), "kerberos")) {
           client.bb(5);
-          if (!StringHelper.nx(p.Lb())) {
+          if (!StringHelper.IsNullOrEmpty(p.Lb())) {
             hasServiceName = true;
           }
           KerberosSession kerberos = new KerberosSession();
           string realm = null;
-          if (!StringHelper.nx(p.LI())) {
+          if (!StringHelper.IsNullOrEmpty(p.LI())) {
             realm = p.LI();
           } else {
             try {
               realm = kerberos.S();
             } catch (System.Exception ex) {
               if (logger != null) {
-                logger.Log(1, LogModule.HttpKerberos.WithConnId(connectionId).WithQryId(queryId), "Parse krb5conf Realm failed. Exception: {0}", StringHelper.pH(ex));
+                logger.Log(1, LogModule.HttpKerberos.WithConnId(connectionId).WithQryId(queryId), "Parse krb5conf Realm failed. Exception: {0}", StringHelper.GetMessage(ex));
               }
             }
           }
-          if (!StringHelper.nx(realm)) {
-            if (hasServiceName && !StringHelper.nx(user) && user.IndexOf('@') < 0) {
+          if (!StringHelper.IsNullOrEmpty(realm)) {
+            if (hasServiceName && !StringHelper.IsNullOrEmpty(user) && user.IndexOf('@') < 0) {
               user = user + "@" + realm;
             }
           }
           //  kerberos kdc
           string kdc = null;
-          if (!StringHelper.nx(p.LW())) {
+          if (!StringHelper.IsNullOrEmpty(p.LW())) {
             kdc = p.LW();
           } else {
             ItemCollection<string> kdcList = new ItemCollection<string>();
@@ -318,14 +318,14 @@ namespace SqlNormalization {
               kdcList = kerberos.c(realm);
             } catch (System.Exception ex) {
               if (logger != null) {
-                logger.Log(1, LogModule.HttpKerberos.WithConnId(connectionId).WithQryId(queryId), "Parse krb5conf KDC failed. Exception: {0}", StringHelper.pH(ex));
+                logger.Log(1, LogModule.HttpKerberos.WithConnId(connectionId).WithQryId(queryId), "Parse krb5conf KDC failed. Exception: {0}", StringHelper.GetMessage(ex));
               }
             }
             if (kdcList.GetCount() > 0) {
               kdc = kdcList.ItemAt(0);
             }
           }
-          if (!StringHelper.nx(kdc)) {
+          if (!StringHelper.IsNullOrEmpty(kdc)) {
             if (logger != null) {
               logger.Log(2, LogModule.HttpKerberos.WithConnId(connectionId).WithQryId(queryId), "KDC for Realm {0}: {1}", realm, kdc);
             }
@@ -344,10 +344,10 @@ namespace SqlNormalization {
             client.nS("KerberosKDC=" + kdcHost);
             client.nS("KerberosKDCPort=" + kdcPort);
           }
-          if (!StringHelper.nx(p.LG())) {
+          if (!StringHelper.IsNullOrEmpty(p.LG())) {
             client.nS("KerberosServiceRealm=" + p.LG());
           }
-          if (!StringHelper.nx(p.Lf())) {
+          if (!StringHelper.IsNullOrEmpty(p.Lf())) {
             if (logger != null) {
               logger.Log(2, LogModule.HttpKerberos.WithConnId(connectionId).WithQryId(queryId), "KDC for Realm {0}: {1}", p.LG(), p.Lf());
             }
@@ -365,10 +365,10 @@ namespace SqlNormalization {
           }
           // When no encryption types are configured, the defaults from the Kerberos configuration
           // are stored back into the settings.
-          if (StringHelper.nx(p.Lh())) {
+          if (StringHelper.IsNullOrEmpty(p.Lh())) {
             p.aM(kerberos.x());
           }
-          if (!StringHelper.nx(p.Lh())) {
+          if (!StringHelper.IsNullOrEmpty(p.Lh())) {
             client.nS("KerberosEncryptionTypes=" + p.Lh());
           }
           if (p.Lx()) {
@@ -383,12 +383,12 @@ namespace SqlNormalization {
             try {
               environmentCache = System.Environment.GetEnvironmentVariable("KRB5CCNAME");
             } catch (System.Exception ex) {
-              log.Ug(StringHelper.pH(ex));
+              log.Ug(StringHelper.GetMessage(ex));
               environmentCache = null;
             }
             // The KRB5CCNAME cache is reported only when it names the same file as the
             // KerberosTicketCache setting and that file exists.
-            if (!StringHelper.nx(environmentCache) && StringHelper.QN(environmentCache, p.Lt())) {
+            if (!StringHelper.IsNullOrEmpty(environmentCache) && StringHelper.QN(environmentCache, p.Lt())) {
               if (StringHelper.W(environmentCache)) {
                 log.Ug("Credentials Cache File [").Ug(environmentCache).Ug("], ");
                 usedEnvironmentCache = true;
@@ -398,7 +398,7 @@ namespace SqlNormalization {
             }
             if (!usedEnvironmentCache) {
               bool usedTicketCache = false;
-              if (!StringHelper.nx(p.Lt())) {
+              if (!StringHelper.IsNullOrEmpty(p.Lt())) {
                 if (StringHelper.W(p.Lt())) {
                   log.Ug("Credentials Cache File [").Ug(p.Lt()).Ug("], ");
                   usedTicketCache = true;
@@ -406,18 +406,18 @@ namespace SqlNormalization {
                   logger.Log(2, LogModule.HttpKerberos.WithConnId(connectionId).WithQryId(queryId), "The credentials cache file specified by the KerberosTicketCache property does not exist.");
                 }
               }
-              if (!usedTicketCache && !StringHelper.nx(p.La())) {
+              if (!usedTicketCache && !StringHelper.IsNullOrEmpty(p.La())) {
                 log.Ug("Keytab File [").Ug(p.La()).Ug("], ");
               } else {
                 log.Ug("Password").Ug(" ");
               }
             }
-            if (!StringHelper.nx(p.LG())) {
+            if (!StringHelper.IsNullOrEmpty(p.LG())) {
               log.Ug("KerberosServiceSPN: ").Ug(p.Lb() + "@" + p.LG()).Ug(", ");
             } else {
               log.Ug("KerberosServiceSPN: ").Ug(p.Lb() + "@" + realm).Ug(", ");
             }
-            if (!StringHelper.nx(p.Lh())) {
+            if (!StringHelper.IsNullOrEmpty(p.Lh())) {
               log.Ug("Kerberos encryption types: " + p.Lh());
             }
             logger.Log(2, LogModule.HttpKerberos.WithConnId(connectionId).WithQryId(queryId), log.ToString());
@@ -438,7 +438,7 @@ namespace SqlNormalization {
           client.nS("KerberosMaxAuthRetryCount=3");
         }
       }
-      if (!StringHelper.nx(p.Lb())) {
+      if (!StringHelper.IsNullOrEmpty(p.Lb())) {
         string serviceName = p.Lb();
         //  if servicename contains @host, extract the servicename without host 
         if (serviceName.IndexOf('@') > 0) {
@@ -446,13 +446,13 @@ namespace SqlNormalization {
         }
         client.nS("KerberosSPN=\"" + serviceName + "\"");
       }
-      if (!StringHelper.nx(p.LS())) {
+      if (!StringHelper.IsNullOrEmpty(p.LS())) {
         client.nS("KerberosToken=\"" + p.LS() + "\"");
       }
-      if (!StringHelper.nx(p.Lt())) {
+      if (!StringHelper.IsNullOrEmpty(p.Lt())) {
         client.nS("KerberosCredentialsCacheFile=\"" + p.Lt() + "\"");
       }
-      if (!StringHelper.nx(p.La())) {
+      if (!StringHelper.IsNullOrEmpty(p.La())) {
         client.nS("KerberosKeytabFile=\"" + p.La() + "\"");
       }
       if (this.ShouldSetUser(user, client.e(), p)) {
@@ -465,12 +465,12 @@ namespace SqlNormalization {
 
     private bool ShouldSetUser(string user, int authScheme, SettingsProvider p) {
       // With Negotiate and a ticket cache, the user is not set, so the cached principal is used.
-      return !StringHelper.nx(user) && (authScheme != 5 || StringHelper.nx(p.Lt()));
+      return !StringHelper.IsNullOrEmpty(user) && (authScheme != 5 || StringHelper.IsNullOrEmpty(p.Lt()));
     }
 
     private bool ShouldSetPassword(string password, int authScheme, SettingsProvider p) {
       // With Negotiate, a password is set only when neither a ticket cache nor a keytab is given.
-      return !StringHelper.nx(password) && (authScheme != 5 || (StringHelper.nx(p.Lt()) && StringHelper.nx(p.La())));
+      return !StringHelper.IsNullOrEmpty(password) && (authScheme != 5 || (StringHelper.IsNullOrEmpty(p.Lt()) && StringHelper.IsNullOrEmpty(p.La())));
     }
 
     private void ConfigureLogging(SettingsProvider p) {
@@ -552,15 +552,15 @@ namespace SqlNormalization {
 
     private void ConfigureProxy(SettingsProvider p) {
       string autoDetect = p.pu();
-      if (StringHelper.nx(autoDetect)) {
+      if (StringHelper.IsNullOrEmpty(autoDetect)) {
         autoDetect = "false";
       } else {
         autoDetect = autoDetect.ToLower();
       }
       // When proxy auto-detection is on, the explicit proxy settings are ignored.
-      if (!StringHelper.nx(p.pD()) && !autoDetect.Equals("true")) {
+      if (!StringHelper.IsNullOrEmpty(p.pD()) && !autoDetect.Equals("true")) {
         client.F(p.pD(), p.pj());
-        if (!StringHelper.nx(p.pN())) {
+        if (!StringHelper.IsNullOrEmpty(p.pN())) {
           if (StringHelper.QN(p.pN(), "basic")) {
             client.bq(0);
           } else if (StringHelper.QN(p.pN(), "digest")) {
@@ -573,13 +573,13 @@ namespace SqlNormalization {
             client.bq(5);
           }
         }
-        if (!StringHelper.nx(p.pI())) {
+        if (!StringHelper.IsNullOrEmpty(p.pI())) {
           client.Dm(p.pI());
         }
-        if (!StringHelper.nx(p.pm())) {
+        if (!StringHelper.IsNullOrEmpty(p.pm())) {
           client.DX(p.pm());
         }
-        if (!StringHelper.nx(p.pE())) {
+        if (!StringHelper.IsNullOrEmpty(p.pE())) {
           client.nS("ProxyAuthorization=" + p.pE());
         }
         if (StringHelper.QN(p.pb(), "auto")) {
@@ -591,7 +591,7 @@ namespace SqlNormalization {
         } else if (StringHelper.QN(p.pb(), "tunnel")) {
           client.bg(3);
         }
-        if (!StringHelper.nx(p.pV())) {
+        if (!StringHelper.IsNullOrEmpty(p.pV())) {
           client.nS("ProxyExceptionsList=" + p.pV());
         }
       }
@@ -602,11 +602,11 @@ namespace SqlNormalization {
     }
 
     private void ConfigureFirewall(SettingsProvider p) {
-      if (!StringHelper.nx(p.K())) {
+      if (!StringHelper.IsNullOrEmpty(p.K())) {
         client.u();
         client.O(p.K());
         client.t(p.O());
-        if (!StringHelper.nx(p.Ly())) {
+        if (!StringHelper.IsNullOrEmpty(p.Ly())) {
           client.DH(p.Ly());
           client.P(p.x());
         }
@@ -633,15 +633,15 @@ namespace SqlNormalization {
       if (p.py() != null) {
         client.DW(p.py());
       }
-      if (!StringHelper.nx(p.pZ())) {
+      if (!StringHelper.IsNullOrEmpty(p.pZ())) {
         // A store type of -1 means "derive it from the name". If the name is not recognised
         // either, the settings are rejected.
         int storeType = p.rr() == -1 ? StringHelper.xY(p.rp()) : p.rr();
         string store = p.pZ();
         // An empty password becomes "". An empty subject becomes "*", which is passed on to the
         // certificate selection.
-        string password = StringHelper.nx(p.ry()) ? "" : p.ry();
-        string subject = StringHelper.nx(p.rL()) ? "*" : p.rL();
+        string password = StringHelper.IsNullOrEmpty(p.ry()) ? "" : p.ry();
+        string subject = StringHelper.IsNullOrEmpty(p.rL()) ? "*" : p.rL();
         if (storeType == -1) {
           string messageKey = ExceptionFactory.O;
           object[] args = new object[] {
@@ -651,7 +651,7 @@ namespace SqlNormalization {
         }
         client.o(storeType, store, password, subject);
       }
-      if (!StringHelper.nx(p.pK())) {
+      if (!StringHelper.IsNullOrEmpty(p.pK())) {
         SslConfigurator2.ApplySettingsLogged((object) client, p.pK(), logger);
       }
       certificateValidator = p.pp();
@@ -665,7 +665,7 @@ namespace SqlNormalization {
       string certSubject = p.rL();
       string poolKey = ConnectionPool2.u(p.rV(), groupName, certStore, certSubject, p.E());
       // Sharing needs a group name, because it is part of the pool key.
-      if (sharedConnection && StringHelper.nx(groupName)) {
+      if (sharedConnection && StringHelper.IsNullOrEmpty(groupName)) {
         throw ExceptionFactory.G(ExceptionFactory.w);
       }
       if (sharedConnection && secondaryListener != null) {
@@ -682,7 +682,7 @@ namespace SqlNormalization {
       client.nS("SynchronizeEvents=false");
       client.nS("InBufferSize=" + p.ru());
       client.nS("SSLIncludeCertChain=True");
-      if (StringHelper.nx(p.rD())) {
+      if (StringHelper.IsNullOrEmpty(p.rD())) {
         client.nS("UserAgent=EvdeFen Data Provider Engine - www.vendor.example - gzip");
       } else {
         client.nS("UserAgent=" + p.rD());
@@ -746,7 +746,7 @@ namespace SqlNormalization {
         bool? logRequest = settings.LC();
         bool? logResponse = settings.Lu();
         this.InitializeClient(settings);
-        if (!StringHelper.nx(configuredCharset)) {
+        if (!StringHelper.IsNullOrEmpty(configuredCharset)) {
           this.charset = configuredCharset;
         }
         if (logRequest != null) {
@@ -824,7 +824,7 @@ namespace SqlNormalization {
               payload = bodyBytes;
             }
           }
-          if (!StringHelper.nx(settings.W())) {
+          if (!StringHelper.IsNullOrEmpty(settings.W())) {
             offlineContentType = settings.W();
           }
           transport.v(timeoutWatcher, method, payload);
@@ -837,7 +837,7 @@ namespace SqlNormalization {
           if (pendingStatusError != null) {
             throw pendingStatusError;
           }
-          if (StringHelper.nx(errorMessage)) {
+          if (StringHelper.IsNullOrEmpty(errorMessage)) {
             // A 2xx status or 101 counts as success. Any other positive status, such as 404, gives
             // "HTTP protocol error. 404 Not Found", unless an error message is already set.
             if (statusCode > 0 && statusCode / 100 != 2 && statusCode != 101) {
@@ -852,15 +852,15 @@ namespace SqlNormalization {
                 if (pendingStatusError != null) {
                   throw pendingStatusError;
                 }
-                if (StringHelper.nx(errorMessage) && statusCode > 0 && statusCode / 100 != 2 && statusCode != 101) {
-                  errorMessage = "HTTP protocol error. " + statusCode + (StringHelper.nx(statusText) ? "" : " " + statusText);
+                if (StringHelper.IsNullOrEmpty(errorMessage) && statusCode > 0 && statusCode / 100 != 2 && statusCode != 101) {
+                  errorMessage = "HTTP protocol error. " + statusCode + (StringHelper.IsNullOrEmpty(statusText) ? "" : " " + statusText);
                 }
               } else {
-                errorMessage = "HTTP protocol error. " + statusCode + (StringHelper.nx(statusText) ? "" : " " + statusText);
+                errorMessage = "HTTP protocol error. " + statusCode + (StringHelper.IsNullOrEmpty(statusText) ? "" : " " + statusText);
               }
             }
           }
-          if (!StringHelper.nx(errorMessage)) {
+          if (!StringHelper.IsNullOrEmpty(errorMessage)) {
             ThrowHttpError(null, errorMessage);
           }
         }
@@ -877,7 +877,7 @@ namespace SqlNormalization {
         client.ng(settings.rV());
         client.Dg(settings.LV());
         client.nn(settings.rC());
-        if (!StringHelper.nx(settings.Lm())) {
+        if (!StringHelper.IsNullOrEmpty(settings.Lm())) {
           client.DF(settings.Lm());
         }
         if (settings.L() != null) {
@@ -887,16 +887,16 @@ namespace SqlNormalization {
           client.nS("UseChunkedEncoding=true");
         }
         client.bw(settings.Lr());
-        if (!StringHelper.nx(settings.r())) {
+        if (!StringHelper.IsNullOrEmpty(settings.r())) {
           client.c(settings.r());
         }
-        if (!StringHelper.nx(settings.pW())) {
+        if (!StringHelper.IsNullOrEmpty(settings.pW())) {
           client.DI(settings.pW());
         }
-        if (!StringHelper.nx(settings.y())) {
+        if (!StringHelper.IsNullOrEmpty(settings.y())) {
           client.n(settings.y());
         }
-        if (!StringHelper.nx(settings.W())) {
+        if (!StringHelper.IsNullOrEmpty(settings.W())) {
           client.J(settings.W());
         }
         if (settings.u() != null) {
@@ -929,7 +929,7 @@ namespace SqlNormalization {
           }
           client.Du(content);
         } else if (StringHelper.QN(method, "get")) {
-          if (!StringHelper.nx(settings.LK())) {
+          if (!StringHelper.IsNullOrEmpty(settings.LK())) {
             client.DQ(settings.LK());
           }
           if (settings.LZ() != null) {
@@ -961,7 +961,7 @@ namespace SqlNormalization {
           content = BuildUploadBody();
           client.Dn(StringHelper.fc(settings.G()));
           client.Du(content);
-        } else if (!StringHelper.nx(method)) {
+        } else if (!StringHelper.IsNullOrEmpty(method)) {
           client.Dn(StringHelper.fc(method));
         }
         if (settings.rE() > 0) {
@@ -1002,7 +1002,7 @@ namespace SqlNormalization {
           }
           if (!requestStarted && logger != null) {
             string url = RedactUrl(client.gn());
-            logger.Log(2, LogModule.HttpRequest.WithConnId(connectionId).WithQryId(queryId).WithModExtra(requestId), "{0} {1}. Error: {2}", client.l().ToUpper(), url, StringHelper.pH(ex));
+            logger.Log(2, LogModule.HttpRequest.WithConnId(connectionId).WithQryId(queryId).WithModExtra(requestId), "{0} {1}. Error: {2}", client.l().ToUpper(), url, StringHelper.GetMessage(ex));
           }
           if (logger != null && settings.MG("LogHttpErrorTrace=true")) {
             logger.Log(2, LogModule.HttpRequest.WithConnId(connectionId).WithQryId(queryId).WithModExtra(requestId), "{0}. HTTP error trace: {1}", client.l().ToUpper(), ex.ToString());
@@ -1168,7 +1168,7 @@ namespace SqlNormalization {
         string value = (string) settings.LL().I(name);
         text.Ug(name);
         text.Ug(": ");
-        if (StringHelper.nx(value)) {
+        if (StringHelper.IsNullOrEmpty(value)) {
           // An empty header value is sent as two quote characters rather than nothing.
           text.Ug("\"\"");
         } else {
@@ -1257,7 +1257,7 @@ namespace SqlNormalization {
             text.Ug("\r\nUser: ").Ug(client.gK());
             // The password is masked with "*" before it is logged.
             text.Ug("\r\nPassword: ").Ug(StringHelper.QP(client.fP(), ".", "*")).Ug("\r\n");
-            if (client.e() == 4 && StringHelper.nx(client.gK()) && StringHelper.nx(client.fP())) {
+            if (client.e() == 4 && StringHelper.IsNullOrEmpty(client.gK()) && StringHelper.IsNullOrEmpty(client.fP())) {
               text.Ug("NTLM: User and password were not specified, using credentials from the credential cache.\r\n");
               if (statusCode == 401) {
                 text.Ug("NTLM: The server requested authentication but credentials were not specified and none were found in credential cache.\r\n");
@@ -1267,7 +1267,7 @@ namespace SqlNormalization {
               text.Ug("\r\nKerberos: ").Ug(client.nS("KerberosLog")).Ug("\r\n");
             }
             string sentHeaders = client.nS("SentHeaders");
-            if (StringHelper.nx(sentHeaders)) {
+            if (StringHelper.IsNullOrEmpty(sentHeaders)) {
               sentHeaders = offlineRequestHeaders.ToString();
             }
             text.Ug(RedactUrl(StringHelper.pg(sentHeaders)));
@@ -1279,7 +1279,7 @@ namespace SqlNormalization {
             SqlTextBuilder text = new SqlTextBuilder();
             text.Ug("\r\n[HTTP Headers]");
             string receivedHeaders = client.gW();
-            if (StringHelper.nx(receivedHeaders)) {
+            if (StringHelper.IsNullOrEmpty(receivedHeaders)) {
               receivedHeaders = offlineResponseHeaders.ToString();
             }
             text.Ug("\r\n").Ug(client.gi()).Ug("\r\n").Ug(this.RedactContent(1, StringHelper.pg(receivedHeaders), false));
@@ -1305,7 +1305,7 @@ namespace SqlNormalization {
       if (!(statusCode == 301 || statusCode == 302)) {
         responseChecked = true;
       }
-      if (statusCode == 0 && StringHelper.nx(statusText)) {
+      if (statusCode == 0 && StringHelper.IsNullOrEmpty(statusText)) {
         string message = null;
         if (error != null) {
           message = error.Message;
@@ -1320,7 +1320,7 @@ namespace SqlNormalization {
           SqlTextBuilder text = new SqlTextBuilder();
           string host = ErrorCodeMapper.O(settings.rV());
           text.Ug("Invalid HTTP response");
-          if (!StringHelper.nx(host)) {
+          if (!StringHelper.IsNullOrEmpty(host)) {
             text.Ug(" from " + host);
           }
           text.Ug("!");
@@ -1366,7 +1366,7 @@ namespace SqlNormalization {
       if (statusCode >= 400) {
         try {
           string errorContentType = null;
-          if (!StringHelper.nx(settings.a())) {
+          if (!StringHelper.IsNullOrEmpty(settings.a())) {
             errorContentType = settings.a();
           } else {
             errorContentType = GetContentType();
@@ -1408,7 +1408,7 @@ namespace SqlNormalization {
           if (logger.IsEnabled(3, LogModule.HttpResponse)) {
             if (!responseHeadersLogged) {
               string receivedHeaders = client.gW();
-              if (StringHelper.nx(receivedHeaders)) {
+              if (StringHelper.IsNullOrEmpty(receivedHeaders)) {
                 receivedHeaders = offlineResponseHeaders.ToString();
               }
               SqlTextBuilder text = new SqlTextBuilder();
@@ -1536,7 +1536,7 @@ namespace SqlNormalization {
       if (logger != null && logger.IsEnabled(2, LogModule.HttpRequest)) {
         StringBuilder text = new StringBuilder();
         LogModule.HttpRequest.WithConnId(connectionId).WithQryId(queryId).WithModExtra(requestId).Build(text);
-        text.Append("Exception: ").Append(StringHelper.pH(error));
+        text.Append("Exception: ").Append(StringHelper.GetMessage(error));
         try {
           result = StringHelper.pe(text.ToString());
         } catch (CodedException) {}
@@ -1574,13 +1574,13 @@ namespace SqlNormalization {
 
     private void AddCookie(string name, string value, string expires, string domain, string path, bool secure) {
       string cookie = value;
-      if (!StringHelper.nx(expires)) {
+      if (!StringHelper.IsNullOrEmpty(expires)) {
         cookie = cookie + "; expires=" + expires;
       }
-      if (!StringHelper.nx(domain)) {
+      if (!StringHelper.IsNullOrEmpty(domain)) {
         cookie = cookie + "; domain=" + domain;
       }
-      if (!StringHelper.nx(path)) {
+      if (!StringHelper.IsNullOrEmpty(path)) {
         cookie = cookie + "; path=" + path;
       }
       if (secure) {
@@ -1874,7 +1874,7 @@ namespace SqlNormalization {
             length = client.go();
             // For responses, the secondary listener gets the length from the client. In offline
             // mode, when that length is 0, the running total is used.
-            if (length == 0 && !StringHelper.nx(settings.LN())) {
+            if (length == 0 && !StringHelper.IsNullOrEmpty(settings.LN())) {
               length = (int) total;
             }
           }

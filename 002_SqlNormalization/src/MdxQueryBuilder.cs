@@ -1333,7 +1333,7 @@ namespace SqlNormalization
     }
     ColumnInfo columnInfo = columnsByTable.v(table.GetName().ToLower()).ColumnByName(column.GetColumnName());
     string hierarchyName = columnInfo.GetExtraInfo("other:hierarchyuniquename");
-    if (!StringHelper.nx(hierarchyName))
+    if (!StringHelper.IsNullOrEmpty(hierarchyName))
     {
      builder.Ug(" ").Ug(hierarchyName).Ug(".CurrentMember.MEMBER_CAPTION ");
     }
@@ -1487,7 +1487,7 @@ namespace SqlNormalization
     having.Ug("AND ");
    }
    // Without an alias the formula text is written directly.
-   if (StringHelper.nx(alias))
+   if (StringHelper.IsNullOrEmpty(alias))
    {
     having.Ug(expression).Ug(" ").Ug(comparison).Ug(" ").Ug(value);
    }
@@ -1705,11 +1705,11 @@ namespace SqlNormalization
     ColumnMatch expected = new ColumnMatch();
     ColumnMatch actual = new ColumnMatch();
     string tableName = statement.GetTableName().ToLower();
-    if (criteria.GetLeft() is SqlGeneralColumn && !StringHelper.nx(((SqlGeneralColumn) criteria.GetLeft()).GetTableName()))
+    if (criteria.GetLeft() is SqlGeneralColumn && !StringHelper.IsNullOrEmpty(((SqlGeneralColumn) criteria.GetLeft()).GetTableName()))
     {
      tableName = ((SqlGeneralColumn) criteria.GetLeft()).GetTableName().ToLower();
     }
-    else if (criteria.GetRight() is SqlGeneralColumn && !StringHelper.nx(((SqlGeneralColumn) criteria.GetRight()).GetTableName()))
+    else if (criteria.GetRight() is SqlGeneralColumn && !StringHelper.IsNullOrEmpty(((SqlGeneralColumn) criteria.GetRight()).GetTableName()))
     {
      tableName = ((SqlGeneralColumn) criteria.GetRight()).GetTableName().ToLower();
     }
@@ -1722,7 +1722,7 @@ namespace SqlNormalization
     }
     // A cube column must match on one side, with a literal on the other. LIKE, CUSTOM, CONTAINS
     // and FALSE cannot become member sets.
-    if (matchedColumn && !StringHelper.nx(expected.c) && expected.y == ConnectionHelpers.ValueKind.kt && actual.y != ConnectionHelpers.ValueKind.kt)
+    if (matchedColumn && !StringHelper.IsNullOrEmpty(expected.c) && expected.y == ConnectionHelpers.ValueKind.kt && actual.y != ConnectionHelpers.ValueKind.kt)
     {
      if (StringHelper.QN(expected.R.GetExtraInfo("OLAPType"), "Measure"))
      {

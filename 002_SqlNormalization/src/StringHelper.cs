@@ -14,11 +14,6 @@ namespace SqlNormalization
             return string.IsNullOrEmpty(value);
         }
 
-        public static bool nx(string value)
-        {
-            return string.IsNullOrEmpty(value);
-        }
-
         /// <summary>
         /// Keys and names are matched without regard to case.
         /// </summary>
@@ -64,11 +59,6 @@ namespace SqlNormalization
         public static string GetMessage(Exception ex)
         {
             return string.IsNullOrEmpty(ex.Message) ? ex.GetType().FullName : ex.Message;
-        }
-
-        public static string pH(Exception ex)
-        {
-            return GetMessage(ex);
         }
 
         /// <summary>

@@ -143,7 +143,7 @@ namespace EvdeFen.Sql {
     /// </summary>
     public Int32 VendorCode() {
       string vendorCodeString = this.FindProperty(ErrorRecord.PRP_EXCEPTION_VENDOR_CODE);
-      if ( StringHelper.nx(vendorCodeString) ) {
+      if ( StringHelper.IsNullOrEmpty(vendorCodeString) ) {
         return 0;
       }
       else {
@@ -235,12 +235,12 @@ namespace EvdeFen.Sql {
     /// </summary>
     public static ErrorRecord.Builder FromException(Exception ex) {
       string stackFrame = ErrorRecord.GetExceptionStackFrame(ex);
-      ErrorRecord.Builder builder = new ErrorRecord.Builder().WithSource(ErrorSource.DATA_SOURCE).WithCode(0).WithMessage(StringHelper.pH(ex));
+      ErrorRecord.Builder builder = new ErrorRecord.Builder().WithSource(ErrorSource.DATA_SOURCE).WithCode(0).WithMessage(StringHelper.GetMessage(ex));
       // Only CodedException carries a code; other exceptions get no PRP_EXCEPTION_CODE property.
       if ( ex is CodedException ) {
         builder.WithProperty(ErrorRecord.PRP_EXCEPTION_CODE, ((CodedException) ex).GetCode());
       }
-      if ( !StringHelper.nx(stackFrame) ) {
+      if ( !StringHelper.IsNullOrEmpty(stackFrame) ) {
         builder.WithStackFrame(stackFrame);
       }
       return builder;
@@ -329,7 +329,7 @@ namespace EvdeFen.Sql {
       /// Unlike WithProperty, empty strings are skipped as well as null.
       /// </summary>
       public ErrorRecord.Builder WithPropertyIfNonEmpty(string name, string value) {
-        if ( !StringHelper.nx(value) ) {
+        if ( !StringHelper.IsNullOrEmpty(value) ) {
           this.rec._properties.v(name, value);
         }
         return this;

@@ -179,7 +179,7 @@ namespace EvdeFen.Sql
         // time format. Any other kind goes on to the checks that follow.
         if (kind == 0)
         {
-          if (sourceDataTimeFormats != null && !StringHelper.nx(sourceDataTimeFormats.DateTimeFormatForQueryParameter))
+          if (sourceDataTimeFormats != null && !StringHelper.IsNullOrEmpty(sourceDataTimeFormats.DateTimeFormatForQueryParameter))
             s = ((DateValue)obj).oY(sourceDataTimeFormats.DateTimeFormatForQueryParameter);
           else
             s = ((DateValue)obj).oY(DEFAULT_DATE_FORMAT);
@@ -187,7 +187,7 @@ namespace EvdeFen.Sql
         }
         if (kind == 1)
         {
-          if (sourceDataTimeFormats != null && !StringHelper.nx(sourceDataTimeFormats.DateFormat))
+          if (sourceDataTimeFormats != null && !StringHelper.IsNullOrEmpty(sourceDataTimeFormats.DateFormat))
             s = ((DateValue)obj).oY(sourceDataTimeFormats.DateFormat);
           else
             s = ((DateValue)obj).oY(DEFAULT_DATE_FORMAT);
@@ -195,7 +195,7 @@ namespace EvdeFen.Sql
         }
         if (kind == 2)
         {
-          if (sourceDataTimeFormats != null && !StringHelper.nx(sourceDataTimeFormats.TimeFormat))
+          if (sourceDataTimeFormats != null && !StringHelper.IsNullOrEmpty(sourceDataTimeFormats.TimeFormat))
             s = ((DateValue)obj).oY(sourceDataTimeFormats.TimeFormat);
           else
             s = ((DateValue)obj).oY(DEFAULT_DATE_FORMAT);
@@ -205,14 +205,14 @@ namespace EvdeFen.Sql
       if (obj is DateTimeValue)
       {
         // DateTimeValue is rendered with the query-parameter date-time format.
-        if (sourceDataTimeFormats != null && !StringHelper.nx(sourceDataTimeFormats.DateTimeFormatForQueryParameter))
+        if (sourceDataTimeFormats != null && !StringHelper.IsNullOrEmpty(sourceDataTimeFormats.DateTimeFormatForQueryParameter))
           return ((DateTimeValue)obj).S(sourceDataTimeFormats.DateTimeFormatForQueryParameter);
         return ((DateTimeValue)obj).S(DEFAULT_DATE_FORMAT);
       }
       else if (obj is TimeSpanValue)
       {
         TimeSpanValue.TimeFormatOptions options = TimeSpanValue.e();
-        if (sourceDataTimeFormats != null && !StringHelper.nx(sourceDataTimeFormats.TimeFormat))
+        if (sourceDataTimeFormats != null && !StringHelper.IsNullOrEmpty(sourceDataTimeFormats.TimeFormat))
           options.L = sourceDataTimeFormats.TimeFormat;
         else
           options.L = DEFAULT_DATE_FORMAT;
@@ -227,21 +227,21 @@ namespace EvdeFen.Sql
           // 17 the time format. Any other type uses the default.
           if (6 == dataType)
           {
-            if (sourceDataTimeFormats != null && !StringHelper.nx(sourceDataTimeFormats.DateTimeFormat))
+            if (sourceDataTimeFormats != null && !StringHelper.IsNullOrEmpty(sourceDataTimeFormats.DateTimeFormat))
               s1 = sourceDataTimeFormats.DateTimeFormat;
             else
               s1 = DEFAULT_DATE_FORMAT;
           }
           else if (5 == dataType)
           {
-            if (sourceDataTimeFormats != null && !StringHelper.nx(sourceDataTimeFormats.DateFormat))
+            if (sourceDataTimeFormats != null && !StringHelper.IsNullOrEmpty(sourceDataTimeFormats.DateFormat))
               s1 = sourceDataTimeFormats.DateFormat;
             else
               s1 = DEFAULT_DATE_FORMAT;
           }
           else if (17 == dataType)
           {
-            if (sourceDataTimeFormats != null && !StringHelper.nx(sourceDataTimeFormats.TimeFormat))
+            if (sourceDataTimeFormats != null && !StringHelper.IsNullOrEmpty(sourceDataTimeFormats.TimeFormat))
               s1 = sourceDataTimeFormats.TimeFormat;
             else
               s1 = DEFAULT_DATE_FORMAT;

@@ -127,7 +127,7 @@ namespace System.Data.CData.PowerBIXMLA {
             global::EvdeFen.Sql.QueryParameter qp = new global::EvdeFen.Sql.QueryParameter(paramName, dbtype, paramValue);
 
             // Names are looked up without a leading '@', so "@id" and "id" land in the same slot.
-            if (!StringHelper.nx(paramName))
+            if (!StringHelper.IsNullOrEmpty(paramName))
                 paramName = paramName[0] == '@' ? paramName.Substring(1) : paramName;
 
             // A name found in the statement goes to its position in the parameter list, and the
@@ -311,7 +311,7 @@ namespace System.Data.CData.PowerBIXMLA {
                     for (int i = 0; i < paramList.Count; ++i) {
                         param = paramList.Get(i);
                         paramName = param.GetParameterName();
-                        if (!StringHelper.nx(paramName)) {
+                        if (!StringHelper.IsNullOrEmpty(paramName)) {
                             // Maps each name, without a leading '@', to its position in the
                             // parameter list. A repeated name keeps its first position.
                             string key = paramName[0] == '@' ? paramName.Substring(1) : paramName;

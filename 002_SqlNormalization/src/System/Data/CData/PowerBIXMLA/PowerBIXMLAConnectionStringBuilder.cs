@@ -1698,7 +1698,7 @@ namespace System.Data.CData.PowerBIXMLA {
 				// null or empty, the call returns false and the indexer throws, even though the
 				// manager already holds the value.
 				string toStore = PropertyManagerInternal.ReadValue(key);
-				if (SqlNormalization.StringHelper.nx(toStore)) {
+				if (SqlNormalization.StringHelper.IsNullOrEmpty(toStore)) {
 					return false;
 				} else {
 					SetValue(toStore, value);
