@@ -539,7 +539,7 @@ namespace SqlNormalization
                         }
                         Exception error = null;
                         // A missing or unparsable AffectedRows value falls back to 1.
-                        int affectedRows = StringHelper.Ql(reader.GetString(affectedOrdinal), 1);
+                        int affectedRows = StringHelper.ParseInt(reader.GetString(affectedOrdinal), 1);
                         bool success = StringHelper.Qc(reader.GetString(successOrdinal), false);
                         if (!success)
                         {

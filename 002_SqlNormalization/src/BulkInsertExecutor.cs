@@ -356,7 +356,7 @@ namespace SqlNormalization
 			{
 				// A missing or unparsable count defaults to 1, and any negative count on success
 				// is also counted as 1 row.
-				int batchRowsAffected = StringHelper.Ql(resTable.GetString(colAffected), 1);
+				int batchRowsAffected = StringHelper.ParseInt(resTable.GetString(colAffected), 1);
 				bool succeeded = StringHelper.Qc(resTable.GetString(colSucc), false);
 				if (succeeded)
 				{

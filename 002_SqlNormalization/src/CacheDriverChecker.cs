@@ -448,7 +448,7 @@ namespace SqlNormalization
             {
                 try
                 {
-                    verbosity = StringHelper.Ql(verbosityStr, verbosity);
+                    verbosity = StringHelper.ParseInt(verbosityStr, verbosity);
                 }
                 catch (CodedException)
                 {

@@ -228,7 +228,7 @@ namespace EvdeFen.Sql{
 				}
 				if (hasArgs)
 				{
-					stringBuilder.Append(StringHelper.Qa(message, true, args));
+					stringBuilder.Append(StringHelper.Format(message, true, args));
 				}
 				else
 				{

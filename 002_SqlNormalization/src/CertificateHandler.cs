@@ -93,7 +93,7 @@ namespace SqlNormalization {
           // goes ahead without it. ProxyAutoDetect, ProxyPort and Timeout are handled the same
           // way.
           try {
-            connector.K(StringHelper.Ql(firewallPort, 0));
+            connector.K(StringHelper.ParseInt(firewallPort, 0));
           }
           catch (CodedException e) {
             if (logger != null)
@@ -140,7 +140,7 @@ namespace SqlNormalization {
         string proxyPort = connection.GetConnectionProperty("ProxyPort");
         if (proxyPort != null && proxyPort.Length > 0) {
           try {
-            connector.pt(StringHelper.Ql(proxyPort, 0));
+            connector.pt(StringHelper.ParseInt(proxyPort, 0));
           }
           catch (CodedException e) {
             if (logger != null)
@@ -152,7 +152,7 @@ namespace SqlNormalization {
         if (timeout != null && timeout.Length > 0) {
           try {
             // The Ql result is multiplied by 1000 before rO, so a result of 30 is passed as 30000.
-            connector.rO(StringHelper.Ql(timeout, 0) * 1000);
+            connector.rO(StringHelper.ParseInt(timeout, 0) * 1000);
           }
           catch (CodedException e) {
             if (logger != null)

@@ -98,7 +98,7 @@ internal abstract class ClusterConnection : IFlushable {
         try { 
             // A MasterSize value that is missing or unparsable gives 1, both through the default
             // argument and through the catch.
-            this.masterSize = StringHelper.Ql(masterSizeStr, 1);
+            this.masterSize = StringHelper.ParseInt(masterSizeStr, 1);
         } catch (System.Exception e) { 
             masterSize = 1;
         }
@@ -128,7 +128,7 @@ internal abstract class ClusterConnection : IFlushable {
         }
 
         // An unparsable port gives -1, which is rejected just below. Port 0 is accepted.
-        int port = StringHelper.Ql(portStr, -1);
+        int port = StringHelper.ParseInt(portStr, -1);
 
         w2 = port < 0; if(w2) { 
             throw DriverExceptionFactory.CreateDriverException(ErrorSource.CLUSTER, "The port setting '{0}' is invalid.", portStr);

@@ -386,7 +386,7 @@ namespace SqlNormalization
 					{
 						if (!StringHelper.IsNullOrEmpty(array[0]))
 						{
-							minLength = StringHelper.Ql(array[0], -1);
+							minLength = StringHelper.ParseInt(array[0], -1);
 							maxLength = minLength;
 						}
 					}
@@ -394,11 +394,11 @@ namespace SqlNormalization
 					{
 						if (!StringHelper.IsNullOrEmpty(array[0]))
 						{
-							minLength = StringHelper.Ql(array[0], -1);
+							minLength = StringHelper.ParseInt(array[0], -1);
 						}
 						if (!StringHelper.IsNullOrEmpty(array[1]))
 						{
-							maxLength = StringHelper.Ql(array[1], -1);
+							maxLength = StringHelper.ParseInt(array[1], -1);
 						}
 					}
 				}

@@ -348,7 +348,7 @@ namespace SqlNormalization
             int result;
             try
             {
-                result = StringHelper.Ql(this.GetConnectionProperty(key), v);
+                result = StringHelper.ParseInt(this.GetConnectionProperty(key), v);
             }
             catch (Exception)
             {

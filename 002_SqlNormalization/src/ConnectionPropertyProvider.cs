@@ -33,7 +33,7 @@ namespace SqlNormalization {
 		/// </summary>
 		public int GetConnectionPropertyAsInt(string propertyName, int defaultValue) {
 			try {
-				return StringHelper.Ql(GetConnectionProperty(propertyName), defaultValue);
+				return StringHelper.ParseInt(GetConnectionProperty(propertyName), defaultValue);
 			} catch (Exception) {
 				return defaultValue;
 			}

@@ -44,7 +44,7 @@ namespace SqlNormalization {
                 }
             }
             else {
-                request.XN("filedata", StringHelper.pf(script));
+                request.XN("filedata", StringHelper.ToBase64(script));
             }
             request.XN("result", "success");
             request.Na();

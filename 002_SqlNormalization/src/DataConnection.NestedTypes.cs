@@ -1007,7 +1007,7 @@ namespace SqlNormalization
 	            } else {
 	                try
 	                {
-	                    result = new System.Nullable<int>(StringHelper.Ql(connectionProperty, 0));
+	                    result = new System.Nullable<int>(StringHelper.ParseInt(connectionProperty, 0));
 	                }
 	                catch (System.Exception)
 	                {

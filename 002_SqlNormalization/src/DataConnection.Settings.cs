@@ -8,7 +8,7 @@ namespace SqlNormalization {
         /// An unparsable value, or a CodedException from the lookup, yields defaultValue.
         /// </summary>
         public int GetIntProperty(string name, int defaultValue) {
-            try { return StringHelper.Ql(this.GetConnectionProperty(name), defaultValue); }
+            try { return StringHelper.ParseInt(this.GetConnectionProperty(name), defaultValue); }
             catch (CodedException) { return defaultValue; }
         }
 
@@ -445,7 +445,7 @@ namespace SqlNormalization {
                 // Clamp to the range 1..5, falling back to 1 when the value does not parse; for
                 // example "9" becomes 5 and "0" becomes 1. The result is cached on ChangeNotifier,
                 // so later changes to the environment or to the property are not seen.
-                this.ChangeNotifier.ExtraColumnSize = Math.Min(Math.Max(StringHelper.Ql(verbosityStr, 1), 1), 5);
+                this.ChangeNotifier.ExtraColumnSize = Math.Min(Math.Max(StringHelper.ParseInt(verbosityStr, 1), 1), 5);
             }
             return this.ChangeNotifier.ExtraColumnSize.Value;
         }

@@ -398,14 +398,14 @@ namespace SqlNormalization {
                 int size = 255;
                 if (!StringHelper.IsNullOrEmpty(sizeValue)) {
                     try {
-                        size = StringHelper.Ql(sizeValue, 255);
+                        size = StringHelper.ParseInt(sizeValue, 255);
                     } catch (Exception) {
                     }
                 }
                 int max = 65535;
                 if (!StringHelper.IsNullOrEmpty(maxValue)) {
                     try {
-                        max = StringHelper.Ql(maxValue, 255);
+                        max = StringHelper.ParseInt(maxValue, 255);
                     } catch (Exception) {
                     }
                 }

@@ -18,7 +18,7 @@ namespace SqlNormalization
         internal static string e(IStringResolver lang, string format, object[] args)
         {
             string text = lang == null ? format : lang.Localize(CultureInfo.CurrentUICulture.TwoLetterISOLanguageName, format);
-            return StringHelper.Qa(text, true, args);
+            return StringHelper.Format(text, true, args);
         }
 
         /// <summary>

@@ -66,7 +66,7 @@ namespace SqlNormalization {
                 l.Pq("/json/token_type");
                 this.tokenType = l.t();
                 l.Pq("/json/expires_in");
-                expiresIn = StringHelper.Ql(l.t(), 0);
+                expiresIn = StringHelper.ParseInt(l.t(), 0);
                 l.Pq("/json/access_token");
                 this.accessToken = l.t();
             }

@@ -337,7 +337,7 @@ namespace SqlNormalization {
             string[] kdcParts = StringHelper.uT(kdc, ":");
             if (kdcParts.Length == 2) {
               kdcHost = kdcParts[0].Trim();
-              kdcPort = StringHelper.Ql(kdcParts[1].Trim(), 88);
+              kdcPort = StringHelper.ParseInt(kdcParts[1].Trim(), 88);
             } else {
               kdcHost = kdcParts[0].Trim();
             }
@@ -356,7 +356,7 @@ namespace SqlNormalization {
             string tgsHost;
             if (tgsParts.Length == 2) {
               tgsHost = tgsParts[0].Trim();
-              tgsPort = StringHelper.Ql(tgsParts[1].Trim(), 88);
+              tgsPort = StringHelper.ParseInt(tgsParts[1].Trim(), 88);
             } else {
               tgsHost = tgsParts[0].Trim();
             }

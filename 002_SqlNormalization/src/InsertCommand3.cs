@@ -532,7 +532,7 @@ namespace SqlNormalization
 			int statusIndex = reader.GetOrdinal("ErrorStatusCode");
 			while (reader.MoveNext())
 			{
-				int affected = StringHelper.Ql(reader.GetString(affectedIndex), 1);
+				int affected = StringHelper.ParseInt(reader.GetString(affectedIndex), 1);
 				if (StringHelper.Qc(reader.GetString(successIndex), false))
 				{
 					// A successful row that reports a negative affected count is counted as one

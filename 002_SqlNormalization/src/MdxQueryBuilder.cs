@@ -309,7 +309,7 @@ namespace SqlNormalization
   }
   private void CheckResponseRowLimit(KeyedMap<string, Hierarchy> hierarchies, KeyedMap<string, LevelMembers> membersByLevel, int limit)
   {
-   long rowLimit = StringHelper.Ql(connection.GetConnectionProperty("ResponseRowLimit"), 1000000);
+   long rowLimit = StringHelper.ParseInt(connection.GetConnectionProperty("ResponseRowLimit"), 1000000);
    if (rowLimit <= 0L)
    {
     return;
@@ -598,7 +598,7 @@ namespace SqlNormalization
    {
     return;
    }
-   int levelNumber = StringHelper.Ql(columnInfo.GetExtraInfo("other:levelnumber"), 0);
+   int levelNumber = StringHelper.ParseInt(columnInfo.GetExtraInfo("other:levelnumber"), 0);
    levelNumbers.v(levelName, levelNumber);
    levelHierarchies.v(levelName, hierarchyName);
    // A higher levelnumber is a deeper level and replaces the stored one. The first level seen for
@@ -707,8 +707,8 @@ namespace SqlNormalization
     reference.Hierarchy.Name = columnInfo.GetExtraInfo("other:hierarchyuniquename");
     reference.Hierarchy.Caption = columnInfo.GetTableName();
     Level level = new Level();
-    level.Index = StringHelper.Ql(columnInfo.GetExtraInfo("other:levelnumber"), 0);
-    level.Ordinal = StringHelper.Ql(columnInfo.GetExtraInfo("other:levelcardinality"), 0);
+    level.Index = StringHelper.ParseInt(columnInfo.GetExtraInfo("other:levelnumber"), 0);
+    level.Ordinal = StringHelper.ParseInt(columnInfo.GetExtraInfo("other:levelcardinality"), 0);
     level.Name = columnInfo.GetExtraInfo("other:leveluniquename");
     if ("EVDEFEN_REFERENCE".Equals(level.Name))
     {
@@ -1534,7 +1534,7 @@ namespace SqlNormalization
      }
      else
      {
-      ordering.Position = StringHelper.Ql(columnInfo.GetExtraInfo("other:levelnumber"), 0);
+      ordering.Position = StringHelper.ParseInt(columnInfo.GetExtraInfo("other:levelnumber"), 0);
       ordering.Hierarchy = hierarchies.v(columnInfo.GetExtraInfo("other:hierarchyuniquename"));
      }
     }
@@ -1753,8 +1753,8 @@ namespace SqlNormalization
        if (collectAllLevels || (members != null && members.memberNames.GetCount() > 0))
        {
         Level level = new Level();
-        level.Index = StringHelper.Ql(expected.R.GetExtraInfo("other:levelnumber"), -1);
-        level.Ordinal = StringHelper.Ql(expected.R.GetExtraInfo("other:levelcardinality"), 1);
+        level.Index = StringHelper.ParseInt(expected.R.GetExtraInfo("other:levelnumber"), -1);
+        level.Ordinal = StringHelper.ParseInt(expected.R.GetExtraInfo("other:levelcardinality"), 1);
         level.Name = levelName;
         hierarchy.Levels.Add(level);
         hierarchy.Properties.v(levelName, levelName);

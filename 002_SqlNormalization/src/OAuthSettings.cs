@@ -896,8 +896,8 @@ namespace SqlNormalization {
 			result.SetUseJwtCertStore(StringHelper.Qc(store.jk("oauth_use_jwt_cert_store"), false));
 			result.SetJwtCertStorePassword(store.jk("jwt_cert_store_password"));
 			result.SetJwtCertSubject(store.jk("jwt_cert_subject"));
-			result.SetJwtValidityTime(StringHelper.Ql(store.jk("jwt_validity_time"), 3600));
-			result.SetWebServerTimeout(StringHelper.Ql(store.jk("webservertimeout"), 120));
+			result.SetJwtValidityTime(StringHelper.ParseInt(store.jk("jwt_validity_time"), 3600));
+			result.SetWebServerTimeout(StringHelper.ParseInt(store.jk("webservertimeout"), 120));
 			PropertyBag headerParams = new PropertyBag();
 			for (int i = 0; i < store.aZ("jwt_extraHeaderParams"); i++) {
 				headerParams.H(store.Xl("jwt_extraHeaderParams", i), store.Xl("jwt_extraHeaderParamsValue", i));
@@ -982,7 +982,7 @@ namespace SqlNormalization {
 			result.SetExtraClaimParams(claimParams);
 			String certStoreType = StringHelper.NullToEmpty(bag.jl("jwt_cert_store_type"), "0");
 			if (StringHelper.fV(certStoreType)) {
-				result.SetJwtCertStoreTypeCode(StringHelper.Ql(certStoreType, 0));
+				result.SetJwtCertStoreTypeCode(StringHelper.ParseInt(certStoreType, 0));
 			} else {
 				result.SetJwtCertStoreType(certStoreType);
 			}
@@ -990,8 +990,8 @@ namespace SqlNormalization {
 			result.SetUseJwtCertStore(StringHelper.Qc(bag.jl("oauth_use_jwt_cert_store"), false));
 			result.SetJwtCertStorePassword(bag.jl("jwt_cert_store_password"));
 			result.SetJwtCertSubject(bag.jl("jwt_cert_subject"));
-			result.SetJwtValidityTime(StringHelper.Ql(bag.jl("jwt_validity_time"), 3600));
-			result.SetWebServerTimeout(StringHelper.Ql(bag.jl("webservertimeout"), 120));
+			result.SetJwtValidityTime(StringHelper.ParseInt(bag.jl("jwt_validity_time"), 3600));
+			result.SetWebServerTimeout(StringHelper.ParseInt(bag.jl("webservertimeout"), 120));
 			result.SetExternal(StringHelper.Qc(bag.jl("is_external"), false));
 			result.SetSslCert(bag.jl("SSLCert"));
 			result.SetFirewallServer(bag.jl("firewall_server"));

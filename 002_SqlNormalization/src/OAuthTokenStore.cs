@@ -54,7 +54,7 @@ namespace SqlNormalization {
             af = l == null || !(l.Length > 0);
             if (!af) {
                 try {
-                    HttpClient.K(StringHelper.Ql(l, 0));
+                    HttpClient.K(StringHelper.ParseInt(l, 0));
                 } catch (CodedException aq) {
                     n = aq;
                     af = logger == null;
@@ -110,7 +110,7 @@ namespace SqlNormalization {
             af = v == null || !(v.Length > 0);
             if (!af) {
                 try {
-                    HttpClient.pt(StringHelper.Ql(v, 0));
+                    HttpClient.pt(StringHelper.ParseInt(v, 0));
                 } catch (CodedException br) {
                     n = br;
                     af = logger == null;
@@ -123,7 +123,7 @@ namespace SqlNormalization {
             af = x == null || !(x.Length > 0);
             if (!af) {
                 try {
-                    HttpClient.rO(StringHelper.Ql(x, 0) * 1000);
+                    HttpClient.rO(StringHelper.ParseInt(x, 0) * 1000);
                 } catch (CodedException ca) {
                     n = ca;
                     af = logger == null;

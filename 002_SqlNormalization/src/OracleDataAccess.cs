@@ -48,7 +48,7 @@ namespace SqlNormalization
 
                 // A configured size is kept only when it is at most the server limit and is not
                 // -1. Anything else falls back to the limit.
-                tableNamesMaxLength = StringHelper.Ql(this.GetConnectionProperty("tablenamemaxsize"), catalogMax);
+                tableNamesMaxLength = StringHelper.ParseInt(this.GetConnectionProperty("tablenamemaxsize"), catalogMax);
                 flag = (tableNamesMaxLength <= catalogMax) && (tableNamesMaxLength != -1);
                 if (!flag)
                 {

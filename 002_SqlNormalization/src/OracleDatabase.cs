@@ -907,7 +907,7 @@ namespace SqlNormalization {
 
                 // The tablenamemaxsize property can only lower the limit. A larger value, or -1,
                 // falls back to the version limit.
-                MaxIdentifierLength = StringHelper.Ql(GetConnectionProperty("tablenamemaxsize"), q);
+                MaxIdentifierLength = StringHelper.ParseInt(GetConnectionProperty("tablenamemaxsize"), q);
                 if (MaxIdentifierLength > q || MaxIdentifierLength == -1) {
                     MaxIdentifierLength = q;
                 }

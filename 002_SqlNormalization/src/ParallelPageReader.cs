@@ -122,8 +122,8 @@ namespace SqlNormalization {
 			if( m != null ) {
 				// Page size defaults to 50 rows; parallel level falls back to the DbOptions value,
 				// then to 2.
-				o = StringHelper.Ql( config.GetConnectionProperty( "PageBufferSize" ),  50 ); 
-				int parallelLevel = StringHelper.Ql( config.GetConnectionProperty( "ParallelLevel" ), config.GetDbOptionInt( EvdeFen.Sql.DbOptions.ParallelLevel, 2 ) );
+				o = StringHelper.ParseInt( config.GetConnectionProperty( "PageBufferSize" ),  50 ); 
+				int parallelLevel = StringHelper.ParseInt( config.GetConnectionProperty( "ParallelLevel" ), config.GetDbOptionInt( EvdeFen.Sql.DbOptions.ParallelLevel, 2 ) );
 
 				int bufferMode = 2; 
 				var stateStore = ( IHandlerRegistry )base.services.jo( "statestore" ); 

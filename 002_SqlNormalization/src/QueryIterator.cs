@@ -130,7 +130,7 @@ namespace SqlNormalization {
 
 			try {
 				// Values below 1 become 1; a value that fails to parse falls back to 5.
-				maxThreads = Math.Max(StringHelper.Ql(maxThreadsProperty, 5), 1);
+				maxThreads = Math.Max(StringHelper.ParseInt(maxThreadsProperty, 5), 1);
 			} catch (CodedException) {
 				maxThreads = 5;
 			}

@@ -2651,7 +2651,7 @@ namespace SqlNormalization {
 			string g = a.GetFullName();
 			ReplicationLock h = ReplicationLock.Create(g, 0);
 			// The wait time is in milliseconds, with a default of 1200000 (20 minutes).
-			int l = StringHelper.Ql(this.Connection.GetConnectionProperty("ReplicateWaitTime"), 1200000);
+			int l = StringHelper.ParseInt(this.Connection.GetConnectionProperty("ReplicateWaitTime"), 1200000);
 			h.WaitForSignal(l);
 			ReplicationLock o = h;
 			return o;

@@ -52,7 +52,7 @@ namespace SqlNormalization {
             int result;
             if (!StringHelper.IsNullOrEmpty(s)) {
                 // Unparsable text falls back to -1, the same as when the qualifier is absent.
-                result = StringHelper.Ql(s, -1);
+                result = StringHelper.ParseInt(s, -1);
                 // The qualifier item is removed only when it carried a value, so later processing
                 // sees the remaining items.
                 collection.RemoveAt(0);

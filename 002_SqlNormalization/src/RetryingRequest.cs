@@ -237,7 +237,7 @@ namespace SqlNormalization
             {
                 // Precedence is the connection property, then the global config, then 2000 ms. A
                 // value of -1 or an unreadable value counts as unset.
-                value = StringHelper.Ql(dataConnection.GetConnectionProperty("RetryWaitTime"), -1);
+                value = StringHelper.ParseInt(dataConnection.GetConnectionProperty("RetryWaitTime"), -1);
             }
             catch (CodedException)
             {
@@ -263,7 +263,7 @@ namespace SqlNormalization
             try
             {
                 // Precedence is the connection property, then the global config, then 4 retries.
-                value = StringHelper.Ql(dataConnection.GetConnectionProperty("MaximumRequestRetries"), -1);
+                value = StringHelper.ParseInt(dataConnection.GetConnectionProperty("MaximumRequestRetries"), -1);
             }
             catch (CodedException)
             {

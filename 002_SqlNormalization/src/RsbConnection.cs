@@ -449,7 +449,7 @@ namespace SqlNormalization
             var columnNameS = row.jl("ColumnName");
             var indexNameS = row.jl("IndexName");
             // IndexType defaults to 3 when it is missing or cannot be parsed.
-            int indexType = StringHelper.Ql(row.jl("IndexType"), 3);
+            int indexType = StringHelper.ParseInt(row.jl("IndexType"), 3);
             bool flag5 = StringHelper.Qc(row.jl("IsKey"), false);
             // A key column always counts as unique, whatever IsUnique says.
             bool isUnique = ((flag5) || (StringHelper.Qc(row.jl("IsUnique"), false)));
@@ -1124,7 +1124,7 @@ namespace SqlNormalization
         var columnSizeText = row.jl("ColumnSize");
         // A longvarchar column always gets defaultLongVarCharColumnSize. Otherwise a missing
         // ColumnSize, or one that cannot be parsed, becomes -1.
-        int num3 = StringHelper.IsKeyMatch("longvarchar", str3) ? defaultLongVarCharColumnSize : ((columnSizeText == null) ? -1 : StringHelper.Ql(columnSizeText, -1));
+        int num3 = StringHelper.IsKeyMatch("longvarchar", str3) ? defaultLongVarCharColumnSize : ((columnSizeText == null) ? -1 : StringHelper.ParseInt(columnSizeText, -1));
 
         int dataType;
         int columnSize;

@@ -832,7 +832,7 @@ namespace SqlNormalization {
 					// The version is always read from the first row, whichever summary row is
 					// being processed. Version 20 or above selects the bq normalizer instead of
 					// bg.
-					parentJoinKeyChildDataTypeVersion = StringHelper.Ql(outputMetaz[0].jl("other:version"), -1);
+					parentJoinKeyChildDataTypeVersion = StringHelper.ParseInt(outputMetaz[0].jl("other:version"), -1);
 					// A script whose methods allow only reading makes every following column
 					// read-only.
 					if (StringHelper.IsKeyMatch("VIEW", ResolveTableType(nsm.jl("info:methods")))) {
@@ -877,7 +877,7 @@ namespace SqlNormalization {
 				String origColSize = nsm.jl("info:columnsize");
 				// longvarchar always uses defaultLongVarCharColumnSize. A missing or unparsable
 				// size becomes -1.
-				int passCharSize = (StringHelper.IsKeyMatch("longvarchar", colDataType) ? defaultLongVarCharColumnSize : (origColSize == null ? -1 : StringHelper.Ql(origColSize, -1)));
+				int passCharSize = (StringHelper.IsKeyMatch("longvarchar", colDataType) ? defaultLongVarCharColumnSize : (origColSize == null ? -1 : StringHelper.ParseInt(origColSize, -1)));
 				ResultDataType normalizedCol; 
 				int mappedKDSType; 
 				int columnSize;

@@ -621,7 +621,7 @@ namespace SqlNormalization
             if (this.Parser.GetStatement() != null)
               flag |= this.ApplyModifiers();
           }
-          int num = StringHelper.Ql(this.Session.GetConnectionProperty("MaxRows"), -1);
+          int num = StringHelper.ParseInt(this.Session.GetConnectionProperty("MaxRows"), -1);
           // A row limit is added only when no execution flags are set, the statement is a plain
           // SELECT and not a stored procedure, MaxRows is zero or more, and the query has no
           // positive limit of its own. Because MaxRows defaults to -1, no limit is added when the

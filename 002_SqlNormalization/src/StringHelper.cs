@@ -30,7 +30,7 @@ namespace SqlNormalization
         /// <summary>
         /// Formats with the current culture for messages, and with the invariant culture otherwise.
         /// </summary>
-        public static string Qa(string format, bool message, params object[] args)
+        public static string Format(string format, bool message, params object[] args)
         {
             if (args == null || args.Length == 0) return format;
             return string.Format(message ? CultureInfo.CurrentCulture : CultureInfo.InvariantCulture, format, args);
@@ -39,7 +39,7 @@ namespace SqlNormalization
         /// <summary>
         /// A null or empty text gives the default; text that is no integer throws.
         /// </summary>
-        public static int Ql(string text, int defaultValue)
+        public static int ParseInt(string text, int defaultValue)
         {
             if (string.IsNullOrEmpty(text)) return defaultValue;
             int value;
@@ -51,7 +51,7 @@ namespace SqlNormalization
         /// <summary>
         /// Error codes are shown in hex with their group in the high 16 bits, e.g. 0x00030004.
         /// </summary>
-        public static string uY(int value, bool upperCase)
+        public static string FormatHexCode(int value, bool upperCase)
         {
             return "0x" + value.ToString(upperCase ? "X8" : "x8", CultureInfo.InvariantCulture);
         }
@@ -64,7 +64,7 @@ namespace SqlNormalization
         /// <summary>
         /// Puts a multi-line value on one line.
         /// </summary>
-        public static string pf(string value)
+        public static string ToBase64(string value)
         {
             return Convert.ToBase64String(pe(value));
         }

@@ -1103,7 +1103,7 @@ namespace SqlNormalization {
 				flags |= 4;
 			}
 			DataTypeInfo2 typeInfo = null;
-			int extendedType = StringHelper.Ql(targetColumn.GetExtraInfo("RealDbExtendDataType"), -1);
+			int extendedType = StringHelper.ParseInt(targetColumn.GetExtraInfo("RealDbExtendDataType"), -1);
 			string nativeType = (extendedType == -1) ? RealDbDataAccess.GetNativeTypeName(targetColumn.GetDataType()) : RealDbDataAccess.GetNativeTypeName(extendedType);
 			try
 			{
@@ -1114,7 +1114,7 @@ namespace SqlNormalization {
 				// as that type.
 				if (sourceColumn.GetDataType() == 7 && typeInfo.q != 7)
 				{
-					int maxPrecision = StringHelper.Ql(typeInfo.bsm, 38);
+					int maxPrecision = StringHelper.ParseInt(typeInfo.bsm, 38);
 					string replacementType = null;
 					int replacementSize = -1;
 					if (sourceColumn.GetPrecision() <= 0)

@@ -27,7 +27,7 @@ namespace SqlNormalization {
             this.pageBuffer = new PageDownloader(connectionService.GetDbOptionInt(DbOptions.PageBufferMaxPages, 5), connectionService);
             // The Timeout property is in seconds; a missing or unparsable value gives -1, and -1 *
             // 1000 is -1000. For example "30" becomes 30000 ms.
-            this.timeout = StringHelper.Ql(connectionService.GetConnectionProperty("Timeout"), -1) * 1000;
+            this.timeout = StringHelper.ParseInt(connectionService.GetConnectionProperty("Timeout"), -1) * 1000;
             // Zero or negative results all collapse to -1, so every non-positive setting means the
             // same thing: no timeout.
             this.timeout = this.timeout <= 0 ? -1 : this.timeout;
@@ -396,7 +396,7 @@ namespace SqlNormalization {
             this.schemaPageBuffer.services.Xj("pageprovider", this);
             this.connectionService = conn;
             this.dupCheck = new KeyedMap<string, string>();
-            this.dupCheckMemoryCount = StringHelper.Ql(this.connectionService.GetConnectionProperty("DUPLICATECHECKCOUNT"), DEFAULT_DUPLICATECHECKCOUNT);
+            this.dupCheckMemoryCount = StringHelper.ParseInt(this.connectionService.GetConnectionProperty("DUPLICATECHECKCOUNT"), DEFAULT_DUPLICATECHECKCOUNT);
             // A paging strategy on the schema buffer switches to hybrid mode. It supplies the
             // chunk size, the starting page offset and the total row count, and it may request the
             // first client-page tokens straight away.
@@ -852,7 +852,7 @@ namespace SqlNormalization {
                 // As elsewhere, the timeout in seconds becomes milliseconds. A value that is not
                 // positive becomes -1, meaning no timeout. If the property is missing, the timeout
                 // field keeps its default of zero.
-                this.timeout = StringHelper.Ql(timeoutValue, -1) * 1000;
+                this.timeout = StringHelper.ParseInt(timeoutValue, -1) * 1000;
                 flag = this.timeout > 0;
                 if (!flag) {
                     this.timeout = -1;

@@ -99,7 +99,7 @@ namespace EvdeFen.Sql {
       // FrameCount must exceed the index, so GetFrame is never asked for a frame past the end.
       if ( trace.FrameCount > frames ) {
         StackFrame frame = trace.GetFrame(frames);
-        return StringHelper.Qa(ErrorRecord.STACK_FRAME_FORMAT, false, frame.GetMethod().DeclaringType.FullName, frame.GetMethod().Name, frame.GetFileName(), frame.GetFileLineNumber());
+        return StringHelper.Format(ErrorRecord.STACK_FRAME_FORMAT, false, frame.GetMethod().DeclaringType.FullName, frame.GetMethod().Name, frame.GetFileName(), frame.GetFileLineNumber());
       }
       else {
         return null;
@@ -149,7 +149,7 @@ namespace EvdeFen.Sql {
       else {
         Int32 vendorCode;
         try {
-          vendorCode = StringHelper.Ql(vendorCodeString, 0);
+          vendorCode = StringHelper.ParseInt(vendorCodeString, 0);
         }
         catch ( CodedException ) {
           vendorCode = 0;
@@ -197,7 +197,7 @@ namespace EvdeFen.Sql {
     public void Format(SqlTextBuilder sb, bool includeDetails) {
       sb.Ug(Source().ToString());
       if ( this._code != 0 ) {
-        sb.Ug(" [").Ug(StringHelper.uY(Code(), false)).Ug("]");
+        sb.Ug(" [").Ug(StringHelper.FormatHexCode(Code(), false)).Ug("]");
       }
       sb.Ug(" ").Ug(Message());
       if ( includeDetails ) {
@@ -212,7 +212,7 @@ namespace EvdeFen.Sql {
           // encoding throws ConnectionTestException the raw value is kept.
           if ( value.Contains("\r") || value.Contains("\n") ) {
             try {
-              value = "(encoded) " + StringHelper.pf(value);
+              value = "(encoded) " + StringHelper.ToBase64(value);
             }
             catch ( ConnectionTestException ) {
             }
@@ -292,7 +292,7 @@ namespace EvdeFen.Sql {
       }
 
       public ErrorRecord.Builder WithMessage(string format, params object[] args) {
-        this.rec._message = StringHelper.Qa(format, true, args);
+        this.rec._message = StringHelper.Format(format, true, args);
         return this;
       }
 

@@ -503,7 +503,7 @@ namespace EvdeFen.Sql {
     public int GetConnectionPropertyAsInt(string name, int defValue) {
       int num;
       try {
-        num = SqlNormalization.StringHelper.Ql(GetConnectionProperty(name), defValue);
+        num = SqlNormalization.StringHelper.ParseInt(GetConnectionProperty(name), defValue);
       } catch (System.Exception) {
         num = defValue;
       }
