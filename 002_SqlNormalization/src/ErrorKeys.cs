@@ -10,12 +10,12 @@ namespace SqlNormalization
         /// <summary>
         /// The language that the provider's translated messages are written in.
         /// </summary>
-        internal static readonly string u = "ja";
+        internal static readonly string TranslationLanguage = "ja";
 
         /// <summary>
         /// The resolver's text for the format in the current UI language, filled with the arguments.
         /// </summary>
-        internal static string e(IStringResolver lang, string format, object[] args)
+        internal static string Localize(IStringResolver lang, string format, object[] args)
         {
             string text = lang == null ? format : lang.Localize(CultureInfo.CurrentUICulture.TwoLetterISOLanguageName, format);
             return StringHelper.Format(text, true, args);
@@ -24,9 +24,9 @@ namespace SqlNormalization
         /// <summary>
         /// An error of the module with the localized message.
         /// </summary>
-        internal static CodedException P(IStringResolver lang, string module, string format, object[] args)
+        internal static CodedException CreateException(IStringResolver lang, string module, string format, object[] args)
         {
-            return new CodedException(module, e(lang, format, args));
+            return new CodedException(module, Localize(lang, format, args));
         }
     }
 }

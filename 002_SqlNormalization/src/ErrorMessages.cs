@@ -43,7 +43,7 @@ namespace SqlNormalization
         public string Localize(string source, string key)
         {
             string text = key;
-            bool flag2 = source.Equals(ErrorKeys.u);
+            bool flag2 = source.Equals(ErrorKeys.TranslationLanguage);
             if (flag2)
             {
                 string text2 = this.messages.v(key);
@@ -58,12 +58,12 @@ namespace SqlNormalization
 
         public static string FormatMessage(string key, params object[] args)
         {
-            return ErrorKeys.e(ErrorMessages.Instance, key, args);
+            return ErrorKeys.Localize(ErrorMessages.Instance, key, args);
         }
 
         public static CodedException CreateException(string module, string key, params object[] args)
         {
-            return ErrorKeys.P(ErrorMessages.Instance, ErrorMessages.QualifyModule(module), key, args);
+            return ErrorKeys.CreateException(ErrorMessages.Instance, ErrorMessages.QualifyModule(module), key, args);
         }
 
         private static string QualifyModule(string module)

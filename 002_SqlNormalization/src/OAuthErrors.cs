@@ -43,7 +43,7 @@ namespace SqlNormalization {
 		public string Localize(string language, string message) {
 			String translated;
 			String result = message;
-			if (language.Equals(ErrorKeys.u) && (translated = this.translations.v(message)) != null && !StringHelper.IsNullOrEmpty(translated)) {
+			if (language.Equals(ErrorKeys.TranslationLanguage) && (translated = this.translations.v(message)) != null && !StringHelper.IsNullOrEmpty(translated)) {
 				result = translated;
 			}
 			return result;

@@ -297,12 +297,12 @@ namespace EvdeFen.Sql {
       }
 
       public ErrorRecord.Builder WithMessage(IStringResolver lang, string msg) {
-        this.rec._message = ErrorKeys.e(lang, msg, NO_FORMAT);
+        this.rec._message = ErrorKeys.Localize(lang, msg, NO_FORMAT);
         return this;
       }
 
       public ErrorRecord.Builder WithMessage(IStringResolver lang, string format, params object[] args) {
-        this.rec._message = ErrorKeys.e(lang, format, args);
+        this.rec._message = ErrorKeys.Localize(lang, format, args);
         return this;
       }
 
