@@ -77,35 +77,35 @@ namespace SqlNormalization
                 {
                     if(wandTextBuilder.P() == 0)
                     {
-                        wandTextBuilder.Ug(" WHERE ");
+                        wandTextBuilder.Append(" WHERE ");
                     }
-                    wandTextBuilder.Ug(" CatalogName LIKE @catalog");
+                    wandTextBuilder.Append(" CatalogName LIKE @catalog");
                     qpc.Add(new QueryParameter("catalog", c));
                 }
                 if(!(s == null))
                 {
                     if(wandTextBuilder.P() == 0)
                     {
-                        wandTextBuilder.Ug(" WHERE ");
+                        wandTextBuilder.Append(" WHERE ");
                     }
                     else
                     {
-                        wandTextBuilder.Ug(" AND ");
+                        wandTextBuilder.Append(" AND ");
                     }
-                    wandTextBuilder.Ug(" SchemaName LIKE @schema");
+                    wandTextBuilder.Append(" SchemaName LIKE @schema");
                     qpc.Add(new QueryParameter("schema", s));
                 }
                 if(!(t == null))
                 {
                     if(wandTextBuilder.P() == 0)
                     {
-                        wandTextBuilder.Ug(" WHERE ");
+                        wandTextBuilder.Append(" WHERE ");
                     }
                     else
                     {
-                        wandTextBuilder.Ug(" AND ");
+                        wandTextBuilder.Append(" AND ");
                     }
-                    wandTextBuilder.Ug(" TableName LIKE @table");
+                    wandTextBuilder.Append(" TableName LIKE @table");
                     qpc.Add(new QueryParameter("table", t));
                 }
                 // The filter text is built first and the SELECT is added afterwards, which is why
@@ -270,31 +270,31 @@ namespace SqlNormalization
             {
                 throw new CodedException("DB2", "You must provide a server to connect.");
             }
-            wandTextBuilder.Ug("Server=").Ug(se).Ug(";");
+            wandTextBuilder.Append("Server=").Append(se).Append(";");
 
             string po = properties.v("port");
             if (!(po != null && po.Length > 0))
             {
                 throw new CodedException("DB2", "To connect please provide a value for port.");
             }
-            wandTextBuilder.Ug("Port=").Ug(po).Ug(";");
+            wandTextBuilder.Append("Port=").Append(po).Append(";");
 
             string da = properties.v("database");
             if (da != null && da.Length > 0)
             {
-                wandTextBuilder.Ug("Database=").Ug(da).Ug(";");
+                wandTextBuilder.Append("Database=").Append(da).Append(";");
             }
 
             string us = properties.v("user");
             if (us != null && us.Length > 0)
             {
-                wandTextBuilder.Ug("User=").Ug(us).Ug(";");
+                wandTextBuilder.Append("User=").Append(us).Append(";");
             }
 
             string ps = properties.v("password");
             if (ps != null && ps.Length > 0)
             {
-                wandTextBuilder.Ug("Password=").Ug(ps).Ug(";");
+                wandTextBuilder.Append("Password=").Append(ps).Append(";");
             }
 
             string sts = wandTextBuilder.ToString();
@@ -714,10 +714,10 @@ namespace SqlNormalization
                         if(StringHelper.IsKeyMatch(fk.FirstName, baseColumn))
                         {
                             SqlTextBuilder sb = new SqlTextBuilder();
-                            sb.Ug(_rebuildOptions.QuoteIdentifierWithDot(fk.SecondName));
-                            sb.Ug(".").Ug(_rebuildOptions.QuoteIdentifierWithDot(fk.ThirdName));
-                            sb.Ug(".").Ug(_rebuildOptions.QuoteIdentifierWithDot(fk.FourthName));
-                            sb.Ug(".").Ug(_rebuildOptions.QuoteIdentifierWithDot(fk.FifthName));
+                            sb.Append(_rebuildOptions.QuoteIdentifierWithDot(fk.SecondName));
+                            sb.Append(".").Append(_rebuildOptions.QuoteIdentifierWithDot(fk.ThirdName));
+                            sb.Append(".").Append(_rebuildOptions.QuoteIdentifierWithDot(fk.FourthName));
+                            sb.Append(".").Append(_rebuildOptions.QuoteIdentifierWithDot(fk.FifthName));
                             remoteName = sb.ToString();
                             break;
                         }
@@ -747,7 +747,7 @@ namespace SqlNormalization
             if(!(c == null))
             {
                 // Unlike GetColumns, this lookup uses exact equality rather than LIKE.
-                sb.Ug(" WHERE CatalogName = @catalog");
+                sb.Append(" WHERE CatalogName = @catalog");
                 qpc.Add(new EvdeFen.Sql.QueryParameter("catalog", c));
             }
 
@@ -755,13 +755,13 @@ namespace SqlNormalization
             {
                 if(sb.P() == 0)
                 {
-                    sb.Ug(" WHERE");
+                    sb.Append(" WHERE");
                 }
                 else
                 {
-                    sb.Ug(" AND");
+                    sb.Append(" AND");
                 }
-                sb.Ug(" SchemaName = @schema");
+                sb.Append(" SchemaName = @schema");
                 qpc.Add(new EvdeFen.Sql.QueryParameter("schema", s));
             }
 
@@ -769,13 +769,13 @@ namespace SqlNormalization
             {
                 if(sb.P() == 0)
                 {
-                    sb.Ug(" WHERE");
+                    sb.Append(" WHERE");
                 }
                 else
                 {
-                    sb.Ug(" AND");
+                    sb.Append(" AND");
                 }
-                sb.Ug(" TableName = @table");
+                sb.Append(" TableName = @table");
                 qpc.Add(new EvdeFen.Sql.QueryParameter("table", t));
             }
 
@@ -830,11 +830,11 @@ namespace SqlNormalization
                 c = _rebuildOptions.GetStoresUpperCaseIdentifiers() ? StringHelper.fc(c) : c;
                 if(sb.P() > 0)
                 {
-                    sb.Ug(",").Ug(QuoteIdentifier(c));
+                    sb.Append(",").Append(QuoteIdentifier(c));
                 }
                 else
                 {
-                    sb.Ug(QuoteIdentifier(c));
+                    sb.Append(QuoteIdentifier(c));
                 }
                 bool iskey = false;
                 // The entries in keys are positions in colls, not names, so colls must keep the
@@ -846,11 +846,11 @@ namespace SqlNormalization
                         iskey = true;
                         if(keysb.P() > 0)
                         {
-                            keysb.Ug(" AND ").Ug("A.").Ug(QuoteIdentifier(c)).Ug("=B.").Ug(QuoteIdentifier(c));
+                            keysb.Append(" AND ").Append("A.").Append(QuoteIdentifier(c)).Append("=B.").Append(QuoteIdentifier(c));
                         }
                         else
                         {
-                            keysb.Ug("A.").Ug(QuoteIdentifier(c)).Ug("=B.").Ug(QuoteIdentifier(c));
+                            keysb.Append("A.").Append(QuoteIdentifier(c)).Append("=B.").Append(QuoteIdentifier(c));
                         }
                         break;
                     }
@@ -859,20 +859,20 @@ namespace SqlNormalization
                 {
                     if(updatesb.P() > 0)
                     {
-                        updatesb.Ug(",").Ug("A.").Ug(QuoteIdentifier(c)).Ug("=B.").Ug(QuoteIdentifier(c));
+                        updatesb.Append(",").Append("A.").Append(QuoteIdentifier(c)).Append("=B.").Append(QuoteIdentifier(c));
                     }
                     else
                     {
-                        updatesb.Ug("A.").Ug(QuoteIdentifier(c)).Ug("=B.").Ug(QuoteIdentifier(c));
+                        updatesb.Append("A.").Append(QuoteIdentifier(c)).Append("=B.").Append(QuoteIdentifier(c));
                     }
                 }
                 if(insertsb2.P() > 0)
                 {
-                    insertsb2.Ug(",").Ug("B.").Ug(QuoteIdentifier(c));
+                    insertsb2.Append(",").Append("B.").Append(QuoteIdentifier(c));
                 }
                 else
                 {
-                    insertsb2.Ug("B.").Ug(QuoteIdentifier(c));
+                    insertsb2.Append("B.").Append(QuoteIdentifier(c));
                 }
             }
             // The UPDATE branch is added only when at least one non-key column exists. When every

@@ -103,7 +103,7 @@ namespace SqlNormalization
                             state = 2;
                         }
 
-                        buf.Ug(c);
+                        buf.Append(c);
                         ++position; // Move on
                         continue;
                     }
@@ -127,9 +127,9 @@ namespace SqlNormalization
                         // A leading dot gets a zero, so .5 becomes the value 0.5.
                         if (c == '.' && buf.P() == 0)
                         {
-                            buf.Ug('0');
+                            buf.Append('0');
                         }
-                        buf.Ug(c);
+                        buf.Append(c);
                     }
                     else if (tokenKind == OperatorToken)
                     {
@@ -145,7 +145,7 @@ namespace SqlNormalization
 
                     if (buf.P() > 0)
                     {
-                        buf.Ug(c);
+                        buf.Append(c);
                     }
                     else
                     {
@@ -160,7 +160,7 @@ namespace SqlNormalization
                         {
                             return "0";
                         }
-                        buf.Ug(c);
+                        buf.Append(c);
                     }
                 }
                 else
@@ -172,7 +172,7 @@ namespace SqlNormalization
 
                     if (tokenKind == OperatorToken)
                     {
-                        buf.Ug(c);
+                        buf.Append(c);
                         switch (c)
                         {
                             // Only single-character operators, except for the ones extended by TryConsume below.
@@ -259,7 +259,7 @@ namespace SqlNormalization
         {
             if (position + 1 < text.Length && text[position + 1] == ec)
             {
-                buf.Ug(ec);
+                buf.Append(ec);
                 ++position; // consume next
                 return true;
             }
@@ -521,7 +521,7 @@ namespace SqlNormalization
                             }
                             else
                             {
-                                sb.Ug(c);
+                                sb.Append(c);
                             }
                             break;
 
@@ -698,7 +698,7 @@ namespace SqlNormalization
                             }
                             else
                             {
-                                sb.Ug(c);
+                                sb.Append(c);
                             }
 
                             break;

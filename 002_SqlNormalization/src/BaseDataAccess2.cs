@@ -737,9 +737,9 @@ protected internal IResultSet WrapResultSet(SQLQuery p0, int p1, IPageReader p2)
 						for (int i = 0; i < c1159.Length; i++) {
 							string name = c1159[i];
 							if (buf.P() > 0) {
-								buf.Ug(", ");
+								buf.Append(", ");
 							}
-							buf.Ug("[").Ug(name).Ug("]");
+							buf.Append("[").Append(name).Append("]");
 						}
 					}
 				}

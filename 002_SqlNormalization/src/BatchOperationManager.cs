@@ -208,29 +208,29 @@ namespace SqlNormalization
                 if (this.verboseLogging)
                 {
                     SqlTextBuilder text = new SqlTextBuilder();
-                    text.Ug("Inserted data. Parameters:");
+                    text.Append("Inserted data. Parameters:");
                     for (int j = 0; j < row.A(); j++)
                     {
                         if (j != 0)
                         {
-                            text.Ug(",");
+                            text.Append(",");
                         }
                         // The explicit-null marker is compared by reference so it is logged apart
                         // from a plain null.
                         if (object.ReferenceEquals(row.n(j), NullMarkers.l))
                         {
-                            text.Ug("EXPLICIT_NULL");
+                            text.Append("EXPLICIT_NULL");
                         }
                         else if (row.n(j) == null)
                         {
-                            text.Ug("[null]");
+                            text.Append("[null]");
                         }
                         else
                         {
-                            text.Ug(row.n(j));
+                            text.Append(row.n(j));
                         }
                     }
-                    text.Ug(".");
+                    text.Append(".");
                     this.connection.GetLogger().Log(4, LogModule.SqlBulk, text.ToString(), new object[0]);
                 }
             }
@@ -455,12 +455,12 @@ namespace SqlNormalization
         private void LogInsertTarget(BatchStatementBase statement, SqlParser parser)
         {
             SqlTextBuilder text = new SqlTextBuilder();
-            text.Ug("Inserting data into memory table ");
-            text.Ug(statement.GetCurrentGroup().targetTable.GetFullName());
-            text.Ug(".");
-            text.Ug(" Query:");
-            text.Ug(parser.GetStatement().ToString());
-            text.Ug(".");
+            text.Append("Inserting data into memory table ");
+            text.Append(statement.GetCurrentGroup().targetTable.GetFullName());
+            text.Append(".");
+            text.Append(" Query:");
+            text.Append(parser.GetStatement().ToString());
+            text.Append(".");
             this.connection.GetLogger().Log(4, LogModule.SqlBulk, text.ToString(), new object[0]);
         }
 
@@ -1346,9 +1346,9 @@ namespace SqlNormalization
                 {
                     if (columnList.P() > 0)
                     {
-                        columnList.Ug(", ");
+                        columnList.Append(", ");
                     }
-                    columnList.Ug("[").Ug(IdentifierQuoter.IX(batchColumns[i].GetColumnName())).Ug("]");
+                    columnList.Append("[").Append(IdentifierQuoter.IX(batchColumns[i].GetColumnName())).Append("]");
                 }
                 string source = this.FormatTableName(this.sourceTable, '[', ']');
                 string tempName = this.targetTable.GetName() + "#Temp";
@@ -1357,23 +1357,23 @@ namespace SqlNormalization
                 SqlTextBuilder sql = new SqlTextBuilder();
                 if (this.operationKind == 1)
                 {
-                    sql.Ug("INSERT INTO ").Ug(source).Ug(" (").Ug(columnList.ToString()).Ug(") ");
-                    sql.Ug("SELECT ").Ug(columnList.ToString()).Ug(" FROM ").Ug(temp);
+                    sql.Append("INSERT INTO ").Append(source).Append(" (").Append(columnList.ToString()).Append(") ");
+                    sql.Append("SELECT ").Append(columnList.ToString()).Append(" FROM ").Append(temp);
                 }
                 else if (this.operationKind == 2)
                 {
-                    sql.Ug("UPDATE ").Ug(source).Ug(" (").Ug(columnList.ToString()).Ug(") ");
-                    sql.Ug("SELECT ").Ug(columnList.ToString()).Ug(" FROM ").Ug(temp);
+                    sql.Append("UPDATE ").Append(source).Append(" (").Append(columnList.ToString()).Append(") ");
+                    sql.Append("SELECT ").Append(columnList.ToString()).Append(" FROM ").Append(temp);
                 }
                 else if (this.operationKind == 3)
                 {
-                    sql.Ug("DELETE FROM ").Ug(source).Ug(" ");
-                    sql.Ug("WHERE EXISTS SELECT ").Ug(columnList.ToString()).Ug(" FROM ").Ug(temp);
+                    sql.Append("DELETE FROM ").Append(source).Append(" ");
+                    sql.Append("WHERE EXISTS SELECT ").Append(columnList.ToString()).Append(" FROM ").Append(temp);
                 }
                 else if (this.operationKind == 4)
                 {
-                    sql.Ug("UPSERT INTO ").Ug(source).Ug(" (").Ug(columnList.ToString()).Ug(") ");
-                    sql.Ug("SELECT ").Ug(columnList.ToString()).Ug(" FROM ").Ug(temp);
+                    sql.Append("UPSERT INTO ").Append(source).Append(" (").Append(columnList.ToString()).Append(") ");
+                    sql.Append("SELECT ").Append(columnList.ToString()).Append(" FROM ").Append(temp);
                 }
                 else
                 {
@@ -1397,25 +1397,25 @@ namespace SqlNormalization
                 string catalog = sqlTable.GetCatalog();
                 if (!StringHelper.IsNullOrEmpty(catalog))
                 {
-                    text.Ug(open).Ug(IdentifierQuoter.IX(catalog)).Ug(close);
+                    text.Append(open).Append(IdentifierQuoter.IX(catalog)).Append(close);
                 }
                 string schema = sqlTable.GetSchema();
                 if (!StringHelper.IsNullOrEmpty(schema))
                 {
                     if (text.P() != 0)
                     {
-                        text.Ug('.');
+                        text.Append('.');
                     }
-                    text.Ug(open).Ug(IdentifierQuoter.IX(schema)).Ug(close);
+                    text.Append(open).Append(IdentifierQuoter.IX(schema)).Append(close);
                 }
                 string name = sqlTable.GetName();
                 if (!StringHelper.IsNullOrEmpty(name))
                 {
                     if (text.P() != 0)
                     {
-                        text.Ug('.');
+                        text.Append('.');
                     }
-                    text.Ug(open).Ug(IdentifierQuoter.IX(name)).Ug(close);
+                    text.Append(open).Append(IdentifierQuoter.IX(name)).Append(close);
                 }
                 return text.ToString();
             }

@@ -67,11 +67,11 @@ namespace SqlNormalization
 				if (this.logger != null && this.verbosity >= 4)
 				{
 					SqlTextBuilder b = new SqlTextBuilder();
-					b.Ug("Executing general addbatch operation.");
-					b.Ug(" Query:");
+					b.Append("Executing general addbatch operation.");
+					b.Append(" Query:");
 					string text = (sqlParser.GetStatement() == null) ? sqlParser.GetOriginal() : sqlParser.GetStatement().ToString();
-					b.Ug(text);
-					b.Ug(".");
+					b.Append(text);
+					b.Append(".");
 					this.connection.GetLogger().Log(4, LogModule.SqlBulk, b.ToString(), new object[0]);
 				}
 				this.batchManager.AddBatch(dataStatement, sqlParser);
@@ -89,11 +89,11 @@ namespace SqlNormalization
 				if (this.logger != null && this.verbosity >= 4)
 				{
 					SqlTextBuilder b = new SqlTextBuilder();
-					b.Ug("Executing general addbatch operation.");
-					b.Ug(" Query:");
+					b.Append("Executing general addbatch operation.");
+					b.Append(" Query:");
 					string text = (sqlParser.GetStatement() == null) ? sqlParser.GetOriginal() : sqlParser.GetStatement().ToString();
-					b.Ug(text);
-					b.Ug(".");
+					b.Append(text);
+					b.Append(".");
 					this.connection.GetLogger().Log(4, LogModule.SqlBulk, b.ToString(), new object[0]);
 				}
 				this.batchManager.AddBatch(dataStatement, sqlParser, parameters);
@@ -102,29 +102,29 @@ namespace SqlNormalization
 					if (this.verbosity >= 4)
 					{
 						SqlTextBuilder b2 = new SqlTextBuilder();
-						b2.Ug("Inserted data. Parameters:");
+						b2.Append("Inserted data. Parameters:");
 						for (int i = 0; i < parameters.Size(); i++)
 						{
 							if (i != 0)
 							{
-								b2.Ug(",");
+								b2.Append(",");
 							}
 							QueryParameter queryParameter = parameters.Get(i);
 							object originalValue = queryParameter.GetOriginalValue();
 							if (originalValue == null)
 							{
-								b2.Ug("[null]");
+								b2.Append("[null]");
 							}
 							else if (object.ReferenceEquals(originalValue, NullMarkers.l))
 							{
-								b2.Ug("EXPLICIT_NULL");
+								b2.Append("EXPLICIT_NULL");
 							}
 							else
 							{
-								b2.Ug(queryParameter.GetValueAsString());
+								b2.Append(queryParameter.GetValueAsString());
 							}
 						}
-						b2.Ug(".");
+						b2.Append(".");
 						this.connection.GetLogger().Log(4, LogModule.SqlBulk, b2.ToString(), new object[0]);
 					}
 					if (this.verbosity >= 2)

@@ -184,12 +184,12 @@ namespace SqlNormalization
 				{
 					if (i > 0)
 					{
-						selInsertSb.Ug(", ");
+						selInsertSb.Append(", ");
 					}
 					EvdeFen.Sql.ColumnInfo colInfo = aColInfos[i];
 					// The alias is preferred so the staged column names match the SELECT output
 					// names.
-					selInsertSb.Ug("[").Ug(!(StringHelper.IsNullOrEmpty(colInfo.GetColumnAlias())) ? colInfo.GetColumnAlias() : colInfo.GetColumnName()).Ug("]");
+					selInsertSb.Append("[").Append(!(StringHelper.IsNullOrEmpty(colInfo.GetColumnAlias())) ? colInfo.GetColumnAlias() : colInfo.GetColumnName()).Append("]");
 					i++;
 				}
 			}
@@ -197,7 +197,7 @@ namespace SqlNormalization
 			selInsertSb.W(0);
 			// Copies the staged rows into the target in one INSERT ... SELECT; the column list is
 			// left out when none was given.
-			selInsertSb.Ug("INSERT INTO ").Ug(builder.BuildTable(TargetTable)).Ug(StringHelper.IsNullOrEmpty(columnNames) ? "" : " (" + columnNames + ") ").Ug("SELECT ").Ug(selCols).Ug(" FROM " + builder.BuildTable(EvdeFen.Sql.SqlUtilities.BuildTempTable(TargetTable)));
+			selInsertSb.Append("INSERT INTO ").Append(builder.BuildTable(TargetTable)).Append(StringHelper.IsNullOrEmpty(columnNames) ? "" : " (" + columnNames + ") ").Append("SELECT ").Append(selCols).Append(" FROM " + builder.BuildTable(EvdeFen.Sql.SqlUtilities.BuildTempTable(TargetTable)));
 			string inSelStmt = selInsertSb.ToString();
 			return inSelStmt;
 		}
@@ -386,7 +386,7 @@ namespace SqlNormalization
 			EvdeFen.Sql.SqlBuilder builder = EvdeFen.Sql.SqlBuilder.CreateBuilder();
 			// Positional parameters @p0..@pN-1 follow the source column order, e.g. 3 columns give
 			// VALUES (@p0, @p1, @p2).
-			insBuf.Ug(ConnectionHelpers.GetStatementTypeName(Parser.GetStatementType())).Ug(" INTO ").Ug(TargetTable.GetFullName()).Ug(cols.Size() == 0 ? "" : " (" + builder.BuildColumns(cols) + ")").Ug(" VALUES (");
+			insBuf.Append(ConnectionHelpers.GetStatementTypeName(Parser.GetStatementType())).Append(" INTO ").Append(TargetTable.GetFullName()).Append(cols.Size() == 0 ? "" : " (" + builder.BuildColumns(cols) + ")").Append(" VALUES (");
 			{
 				int i = 0;
 				while (i < size)
@@ -396,13 +396,13 @@ namespace SqlNormalization
 					}
 					else
 					{
-						insBuf.Ug(", ");
+						insBuf.Append(", ");
 					}
-					insBuf.Ug("@p" + i);
+					insBuf.Append("@p" + i);
 					i++;
 				}
 			}
-			insBuf.Ug(")");
+			insBuf.Append(")");
 			EvdeFen.Sql.SqlParser stmt = EvdeFen.Sql.SqlParser.Parse(insBuf.ToString());
 			int rowsAffected = 0;
 			ValueConverter2 conv = Connection.wi();
@@ -492,7 +492,7 @@ namespace SqlNormalization
 			int size = colInfos.Length;
 			SqlTextBuilder insBuf = new SqlTextBuilder();
 			EvdeFen.Sql.SqlBuilder builder = EvdeFen.Sql.SqlBuilder.CreateBuilder();
-			insBuf.Ug(ConnectionHelpers.GetStatementTypeName(Parser.GetStatementType())).Ug(" INTO ").Ug(TargetTable.GetFullName()).Ug(cols.Size() == 0 ? "" : " (" + builder.BuildColumns(cols) + ")").Ug(" VALUES (");
+			insBuf.Append(ConnectionHelpers.GetStatementTypeName(Parser.GetStatementType())).Append(" INTO ").Append(TargetTable.GetFullName()).Append(cols.Size() == 0 ? "" : " (" + builder.BuildColumns(cols) + ")").Append(" VALUES (");
 			{
 				int i = 0;
 				while (i < size)
@@ -502,13 +502,13 @@ namespace SqlNormalization
 					}
 					else
 					{
-						insBuf.Ug(", ");
+						insBuf.Append(", ");
 					}
-					insBuf.Ug("@p" + i);
+					insBuf.Append("@p" + i);
 					i++;
 				}
 			}
-			insBuf.Ug(")");
+			insBuf.Append(")");
 			int rowsAffected = 0;
 			ValueConverter2 conv = Connection.wi();
 			while (source.Next())

@@ -139,15 +139,15 @@ namespace SqlNormalization
                 ColumnInfo column = allColumns[selectedIndices[i]];
                 if (csb.P() > 0)
                 {
-                    csb.Ug(",");
-                    vsb.Ug(",");
+                    csb.Append(",");
+                    vsb.Append(",");
                 }
-                csb.Ug(roptions.QuoteIdentifierWithDot(column.GetColumnName()));
+                csb.Append(roptions.QuoteIdentifierWithDot(column.GetColumnName()));
                 // The parameter number comes from the position in selectedIndices, not from a
                 // count of emitted columns, so skipped entries leave gaps such as @p1, @p3. The
                 // second loop uses the same i + 1, which keeps the SQL placeholders and the
                 // command parameters matched.
-                vsb.Ug(new SqlValueExpression("@p" + (i + 1)).GetValueAsNamedParameter(roptions));
+                vsb.Append(new SqlValueExpression("@p" + (i + 1)).GetValueAsNamedParameter(roptions));
             }
             string tableName = BuildTableName(table);
             // REPLACE INTO deletes any row that conflicts on a unique or primary key and then
@@ -324,7 +324,7 @@ namespace SqlNormalization
                                 + url + ".");
             }
             SqlTextBuilder connectionString = new SqlTextBuilder();
-            connectionString.Ug("Data Source=").Ug(url);
+            connectionString.Append("Data Source=").Append(url);
             return connectionString.ToString();
         }
 

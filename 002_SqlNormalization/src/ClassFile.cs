@@ -413,7 +413,7 @@ namespace SqlNormalization {
                     SqlExpression[] exprList = ((SqlExpressionList)valueExpression).GetExprList();
                     foreach (SqlExpression expression in exprList) {
                         if (listBuilder.P() > 0) {
-                            listBuilder.Ug(",");
+                            listBuilder.Append(",");
                         }
 
                         SqlValueType sqlValueType = SqlValueType.UNKNOWN;
@@ -451,10 +451,10 @@ namespace SqlNormalization {
                         }
 
                         if (sqlValueType == SqlValueType.STRING || sqlValueType == SqlValueType.DATETIME) {
-                            listBuilder.Ug("'").Ug(text).Ug("'");
+                            listBuilder.Append("'").Append(text).Append("'");
                         }
                         else {
-                            listBuilder.Ug(text);
+                            listBuilder.Append(text);
                         }
                     }
 

@@ -586,7 +586,7 @@ internal sealed class AlternateServerParser {
                         w14 = ch == '['; if(!w14) { 
                             state = 2;
 
-                            host.Ug(ch);
+                            host.Append(ch);
                         } else { 
                             state = 1;
 
@@ -596,7 +596,7 @@ internal sealed class AlternateServerParser {
 
                     case 1:
                         w14 = ch == ']'; if(!w14) { 
-                            host.Ug(ch);
+                            host.Append(ch);
                         } else { 
                             state = 3;
 
@@ -628,11 +628,11 @@ internal sealed class AlternateServerParser {
                             w14 = !lastColon || hostHasColon; if(!w14) { 
                                 state = 3;
                             } else { 
-                                host.Ug(ch);
+                                host.Append(ch);
 
                             }
                         } else { 
-                            host.Ug(ch);
+                            host.Append(ch);
                         }
 
                         break;
@@ -645,7 +645,7 @@ internal sealed class AlternateServerParser {
                             w14 = char.IsDigit(ch); if(!w14) { 
                                 throw DriverExceptionFactory.CreateDriverException(ErrorSource.CLUSTER, "The server setting '{0}' is invalid.", srvStr);
                             } else { 
-                                port.Ug(ch);
+                                port.Append(ch);
                             }
                         }
 

@@ -38,7 +38,7 @@ namespace SqlNormalization
 		public CodeBuilder Indent()
 		{
 			this.indentLevel++;
-			this.buffer.Ug("  ");
+			this.buffer.Append("  ");
 			return this;
 		}
 
@@ -60,11 +60,11 @@ namespace SqlNormalization
 
 		public CodeBuilder NewLine()
 		{
-			this.buffer.Ug(StringHelper.bfn);
+			this.buffer.Append(StringHelper.bfn);
 			int num = this.indentLevel;
 			while (num > 0)
 			{
-				this.buffer.Ug("  ");
+				this.buffer.Append("  ");
 				num--;
 			}
 			return this;
@@ -80,7 +80,7 @@ namespace SqlNormalization
 		{
 			if (text != null)
 			{
-				this.buffer.Ug(text);
+				this.buffer.Append(text);
 			}
 			return this;
 		}
@@ -99,7 +99,7 @@ namespace SqlNormalization
 
 		public CodeBuilder WriteFormat(string format, params string[] args)
 		{
-			this.buffer.Ug(StringHelper.FormatString(format, args));
+			this.buffer.Append(StringHelper.FormatString(format, args));
 			return this;
 		}
 
@@ -205,44 +205,44 @@ namespace SqlNormalization
 			{
 				return this.Write("null");
 			}
-			this.buffer.Ug(prefix);
+			this.buffer.Append(prefix);
 			for (int i = 0; i < text.Length; i++)
 			{
 				char c = text[i];
 				switch (c)
 				{
 				case '\b':
-					this.buffer.Ug("\\b");
+					this.buffer.Append("\\b");
 					break;
 				default:
 					switch (c)
 					{
 					case '"':
 					case '\\':
-						this.buffer.Ug('\\').Ug(c);
+						this.buffer.Append('\\').Append(c);
 						break;
 					default:
 						switch (c)
 						{
 						case '\n':
-							this.buffer.Ug("\\n").Ug(suffix);
+							this.buffer.Append("\\n").Append(suffix);
 							this.NewLine();
-							this.buffer.Ug(continuation);
+							this.buffer.Append(continuation);
 							break;
 						case '\f':
-							this.buffer.Ug("\\f");
+							this.buffer.Append("\\f");
 							break;
 						case '\r':
-							this.buffer.Ug("\\r");
+							this.buffer.Append("\\r");
 							break;
 						default:
 							switch (c)
 							{
 							case '\t':
-								this.buffer.Ug("\\t");
+								this.buffer.Append("\\t");
 								break;
 							default:
-								this.buffer.Ug(c);
+								this.buffer.Append(c);
 								break;
 							}
 							break;
@@ -252,7 +252,7 @@ namespace SqlNormalization
 					break;
 				}
 			}
-			this.buffer.Ug(suffix);
+			this.buffer.Append(suffix);
 			return this;
 		}
 

@@ -29,7 +29,7 @@ namespace SqlNormalization
         {
             SqlTable tbl = table.iF();
 
-            SqlTextBuilder x_r = new SqlTextBuilder(tbl.GetName()).Ug(".").Ug(table.iZ());
+            SqlTextBuilder x_r = new SqlTextBuilder(tbl.GetName()).Append(".").Append(table.iZ());
 
             string scm = tbl.GetSchema();
             if (StringComparisons.IsBlank(scm))
@@ -37,7 +37,7 @@ namespace SqlNormalization
                 return x_r.ToString().ToLower();
             }
 
-            x_r.Ug("@").Ug(scm);
+            x_r.Append("@").Append(scm);
 
             string cat = tbl.GetCatalog();
             if (StringComparisons.IsBlank(cat))
@@ -45,7 +45,7 @@ namespace SqlNormalization
                 return x_r.ToString().ToLower();
             }
 
-            x_r.Ug("@").Ug(cat);
+            x_r.Append("@").Append(cat);
 
             return x_r.ToString().ToLower();
         }
@@ -55,21 +55,21 @@ namespace SqlNormalization
         /// </summary>
         private string CreateColumnKey(ColumnInfo column, string cat, string scm)
         {
-            SqlTextBuilder x_r = new SqlTextBuilder(column.GetTableName()).Ug(".").Ug(column.GetColumnName());
+            SqlTextBuilder x_r = new SqlTextBuilder(column.GetTableName()).Append(".").Append(column.GetColumnName());
 
             if (StringComparisons.IsBlank(scm))
             {
                 return x_r.ToString().ToLower();
             }
 
-            x_r.Ug("@").Ug(column.GetSchemaName());
+            x_r.Append("@").Append(column.GetSchemaName());
 
             if (StringComparisons.IsBlank(cat))
             {
                 return x_r.ToString().ToLower();
             }
 
-            x_r.Ug("@").Ug(column.GetCatalogName());
+            x_r.Append("@").Append(column.GetCatalogName());
 
             return x_r.ToString().ToLower();
         }

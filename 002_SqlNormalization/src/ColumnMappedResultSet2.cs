@@ -421,11 +421,11 @@ namespace SqlNormalization
 				char ch = text[i];
 				if (IsAllowed(ch))
 				{
-					builder.Ug(ch);
+					builder.Append(ch);
 				}
 				else if (replacement != 0)
 				{
-					builder.Ug(replacement);
+					builder.Append(replacement);
 				}
 				// Output stops as soon as the built text reaches maxLength. For example, with
 				// {1,30}, a 40-character name yields 30 characters.

@@ -66,7 +66,7 @@ namespace SqlNormalization {
 								state = 3;
 							} else {
 								state = 2;
-								buffer.Ug(current);
+								buffer.Append(current);
 							}
 						}
 						break;
@@ -80,7 +80,7 @@ namespace SqlNormalization {
 							entry.Y = TrimKey(buffer);
 							entry.p = StringHelper.fH(entry.Y);
 						} else {
-							buffer.Ug(current);
+							buffer.Append(current);
 						}
 						break;
 					}
@@ -90,7 +90,7 @@ namespace SqlNormalization {
 						// gives the key "a=b".
 						if ('=' == current) {
 							state = 2;
-							buffer.Ug('=');
+							buffer.Append('=');
 						} else {
 							entry.Y = TrimKey(buffer);
 							entry.p = StringHelper.fH(entry.Y);
@@ -124,7 +124,7 @@ namespace SqlNormalization {
 							if ('\0' == current) {
 								throw DriverExceptionFactory.CreateDriverException(global::EvdeFen.Sql.ErrorSource.CORE, "Invalid connection string syntax at index [{0}]", new object[] { position });
 							}
-							buffer.Ug(current);
+							buffer.Append(current);
 						}
 						break;
 					}
@@ -134,7 +134,7 @@ namespace SqlNormalization {
 						// "a""b" gives a"b.
 						if ('"' == current) {
 							state = 6;
-							buffer.Ug(current);
+							buffer.Append(current);
 						} else {
 							entry.C = ExtractValue(buffer, false);
 							state = 10;
@@ -149,7 +149,7 @@ namespace SqlNormalization {
 							if ('\0' == current) {
 								throw DriverExceptionFactory.CreateDriverException(global::EvdeFen.Sql.ErrorSource.CORE, "Invalid connection string syntax at index [{0}]", new object[] { position });
 							}
-							buffer.Ug(current);
+							buffer.Append(current);
 						}
 						break;
 					}
@@ -157,7 +157,7 @@ namespace SqlNormalization {
 					{
 						if ('\'' == current) {
 							state = 8;
-							buffer.Ug(current);
+							buffer.Append(current);
 						} else {
 							entry.C = ExtractValue(buffer, false);
 							state = 10;
@@ -172,7 +172,7 @@ namespace SqlNormalization {
 							if ('\0' == current) {
 								throw DriverExceptionFactory.CreateDriverException(global::EvdeFen.Sql.ErrorSource.CORE, "Invalid connection string syntax at index [{0}]", new object[] { position });
 							}
-							buffer.Ug(current);
+							buffer.Append(current);
 						}
 						break;
 					}
@@ -183,7 +183,7 @@ namespace SqlNormalization {
 						if ('}' == current) {
 							state = 13;
 						} else {
-							buffer.Ug('}');
+							buffer.Append('}');
 							state = 5;
 						}
 						break;
@@ -192,7 +192,7 @@ namespace SqlNormalization {
 					{
 						if ('}' == current) {
 							state = 13;
-							buffer.Ug(current);
+							buffer.Append(current);
 						} else {
 							entry.C = ExtractValue(buffer, false);
 							state = 10;
@@ -218,7 +218,7 @@ namespace SqlNormalization {
 					if (separator == current) {
 						break;
 					}
-					buffer.Ug(current);
+					buffer.Append(current);
 				} else if (state == 4) {
 					if ('\'' == current) {
 						state = 8;
@@ -230,7 +230,7 @@ namespace SqlNormalization {
 						state = 15;
 					} else if (separator != current && current != 0) {
 						state = 5;
-						buffer.Ug(current);
+						buffer.Append(current);
 					} else {
 						break;
 					}

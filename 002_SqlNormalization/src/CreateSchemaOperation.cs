@@ -67,7 +67,7 @@ namespace SqlNormalization {
             }
             catch (System.Exception) {
             }
-            builder.Ug("<api:script xmlns:api=\"http://apiscript.com/ns?v1\" xmlns:xs=\"http://www.rsbscript.example/ns/rsbscript/2\" xmlns:other=\"http://apiscript.com/ns?v1\">\r\n");
+            builder.Append("<api:script xmlns:api=\"http://apiscript.com/ns?v1\" xmlns:xs=\"http://www.rsbscript.example/ns/rsbscript/2\" xmlns:other=\"http://apiscript.com/ns?v1\">\r\n");
             WriteInfo(builder, CurrentTable, columns);
             WriteSetAttributes(builder);
             WriteOperation(builder, "GET", Request.jk("GetOp"), CurrentTable);
@@ -75,12 +75,12 @@ namespace SqlNormalization {
             WriteOperation(builder, "MERGE", Request.jk("MergeOp"), CurrentTable);
             WriteOperation(builder, "DELETE", Request.jk("DeleteOp"), CurrentTable);
             WriteOperation(builder, "GETDELETED", Request.jk("GetDeletedOp"), CurrentTable);
-            builder.Ug("</api:script>");
+            builder.Append("</api:script>");
         }
         
         protected internal virtual void WriteOperation(SqlTextBuilder builder, string method, string operation, EvdeFen.Sql.TableInfo table) {
             if (!StringHelper.IsKeyMatch(table.GetTableType(), "VIEW") || StringHelper.IsKeyMatch("GET", method)) {
-                builder.Ug(BuildOperationScript(method, operation));
+                builder.Append(BuildOperationScript(method, operation));
             }
         }
         
@@ -98,7 +98,7 @@ namespace SqlNormalization {
                     catch (CodedException) {
                     }
                     value = EscapeBackslashes(value);
-                    builder.Ug("  <api:set attr=\"").Ug(StringHelper.QF(name, false, true)).Ug("\" value=\"").Ug(value).Ug("\" />\r\n");
+                    builder.Append("  <api:set attr=\"").Append(StringHelper.QF(name, false, true)).Append("\" value=\"").Append(value).Append("\" />\r\n");
                 }
             }
         }
@@ -111,20 +111,20 @@ namespace SqlNormalization {
             string catalog = FormatName(simplify, table.GetCatalogName(), true, false, false);
             string schema = FormatName(simplify, table.GetSchemaName(), false, true, false);
             string title = FormatName(simplify, table.GetTableName(), false, false, true);
-            builder.Ug("  <api:info title=\"" + title + "\" ");
+            builder.Append("  <api:info title=\"" + title + "\" ");
             if (!StringHelper.IsNullOrEmpty(catalog)) {
-                builder.Ug("other:catalog=\"" + catalog + "\" ");
+                builder.Append("other:catalog=\"" + catalog + "\" ");
             }
             if (!StringHelper.IsNullOrEmpty(schema)) {
-                builder.Ug("other:schema=\"" + schema + "\" ");
+                builder.Append("other:schema=\"" + schema + "\" ");
             }
             SqlTextBuilder extra = new SqlTextBuilder();
             WriteExtraAttributes(table, extra);
             if (extra.P() > 0) {
-                extra.Ug(" ");
+                extra.Append(" ");
             }
-            extra.Ug(" other:version=\"").Ug("20").Ug("\"");
-            builder.Ug("description=\"" + StringHelper.nI(StringHelper.nI(table.GetRemark())) + "\"" + extra.ToString() + ">\r\n");
+            extra.Append(" other:version=\"").Append("20").Append("\"");
+            builder.Append("description=\"" + StringHelper.nI(StringHelper.nI(table.GetRemark())) + "\"" + extra.ToString() + ">\r\n");
             KeyedMap<string, int> widths = new KeyedMap<string, int>();
             ItemCollection<KeyedMap<string, string>> attrLines = new ItemCollection<KeyedMap<string, string>>();
             ItemCollection<KeyedMap<string, string>> inputLines = new ItemCollection<KeyedMap<string, string>>();
@@ -161,15 +161,15 @@ namespace SqlNormalization {
             }
             int padding = 3;
             for (int i = 0; i < attrLines.GetCount(); i++) {
-                builder.Ug(BuildColumnLine(padding, widths, attributeNames, attrLines.ItemAt(i), false));
+                builder.Append(BuildColumnLine(padding, widths, attributeNames, attrLines.ItemAt(i), false));
             }
             if (inputLines.GetCount() > 0) {
-                builder.Ug("\r\n");
+                builder.Append("\r\n");
                 for (int i = 0; i < inputLines.GetCount(); i++) {
-                    builder.Ug(BuildColumnLine(padding, widths, attributeNames, inputLines.ItemAt(i), true));
+                    builder.Append(BuildColumnLine(padding, widths, attributeNames, inputLines.ItemAt(i), true));
                 }
             }
-            builder.Ug("  </api:info>\r\n\r\n");
+            builder.Append("  </api:info>\r\n\r\n");
         }
         
         protected internal static void WriteExtraAttributes(EvdeFen.Sql.TableInfo table, SqlTextBuilder builder) {
@@ -177,7 +177,7 @@ namespace SqlNormalization {
             foreach (string name in StringHelper.FormatString(table.ListExtraInfoNames())) {
                 if (name.ToLower().StartsWith("other:")) {
                     string value = table.GetExtraInfo(name);
-                    builder.Ug(" " + name.ToLower() + "=\"" + StringHelper.nI(value) + "\"");
+                    builder.Append(" " + name.ToLower() + "=\"" + StringHelper.nI(value) + "\"");
                 }
             }
         }
@@ -283,9 +283,9 @@ namespace SqlNormalization {
             SqlTextBuilder escaped = new SqlTextBuilder();
             foreach (char ch in value) {
                 if (ch == '\\') {
-                    escaped.Ug('\\');
+                    escaped.Append('\\');
                 }
-                escaped.Ug(ch);
+                escaped.Append(ch);
             }
             return escaped.ToString();
         }
@@ -305,14 +305,14 @@ namespace SqlNormalization {
                     string name = enumerator.Current;
                     if (attributes.ContainsKey(name)) {
                         string text = attributes.v(name);
-                        line.Ug(text).Ug(Spaces(widths.v(name) + padding - text.Length));
+                        line.Append(text).Append(Spaces(widths.v(name) + padding - text.Length));
                     }
                     else if (widths.ContainsKey(name) && widths.v(name) > 0) {
-                        line.Ug(Spaces(widths.v(name) + padding));
+                        line.Append(Spaces(widths.v(name) + padding));
                     }
                 }
             }
-            line.Ug("/>\r\n");
+            line.Append("/>\r\n");
             return line.ToString();
         }
         

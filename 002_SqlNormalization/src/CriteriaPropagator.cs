@@ -110,14 +110,14 @@ namespace SqlNormalization
 							foreach (ColumnRef column in found)
 							{
 								if (first)
-									diagnoseLine.Ug(" == ");
+									diagnoseLine.Append(" == ");
 
-								diagnoseLine.Ug(column.f()).Ug(".").Ug(column.K().iZ());
+								diagnoseLine.Append(column.f()).Append(".").Append(column.K().iZ());
 
 								first = true;
 							}
 
-							diagnose.Ug("\n").Ug(diagnoseLine);
+							diagnose.Append("\n").Append(diagnoseLine);
 						}
 
 						options.LogOperation(diagnose.ToString(), MessageLevel.ON);

@@ -508,7 +508,7 @@ namespace SqlNormalization
             bool flag = !StringHelper.IsNullOrEmpty(providerName);
             if (flag)
             {
-                stringBuilder.Ug(providerName);
+                stringBuilder.Append(providerName);
             }
             SqlTextBuilder stringBuilder2 = new SqlTextBuilder();
             bool flag2 = parameters != null;
@@ -522,7 +522,7 @@ namespace SqlNormalization
                 }
                 foreach (string keyString in StringHelper.pk(hashSet.ToArray()))
                 {
-                    stringBuilder2.Ug(keyString).Ug("='").Ug((string)parameters.I(keyString)).Ug("';");
+                    stringBuilder2.Append(keyString).Append("='").Append((string)parameters.I(keyString)).Append("';");
                 }
             }
             bool flag4 = stringBuilder2.P() > 0;
@@ -531,9 +531,9 @@ namespace SqlNormalization
                 bool flag5 = stringBuilder.P() > 0;
                 if (flag5)
                 {
-                    stringBuilder.Ug(";");
+                    stringBuilder.Append(";");
                 }
-                stringBuilder.Ug(stringBuilder2.ToString());
+                stringBuilder.Append(stringBuilder2.ToString());
             }
             return StringHelper.fb(stringBuilder.ToString());
         }

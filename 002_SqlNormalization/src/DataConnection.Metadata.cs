@@ -841,17 +841,17 @@ namespace SqlNormalization
 					{
 						if (sInputCatalog != null)
 						{
-							oPKName.Ug(sInputCatalog).Ug("_");
+							oPKName.Append(sInputCatalog).Append("_");
 						}
 						if (sInputSchema != null)
 						{
-							oPKName.Ug(sInputSchema).Ug("_");
+							oPKName.Append(sInputSchema).Append("_");
 						}
-						oPKName.Ug(oColInfo.GetTableName()).Ug("_PRIMARYKEY");
+						oPKName.Append(oColInfo.GetTableName()).Append("_PRIMARYKEY");
 					}
 					else
 					{
-						oPKName.Ug(sInputPKName);
+						oPKName.Append(sInputPKName);
 					}
 
 					string sPKName = oPKName.ToString();

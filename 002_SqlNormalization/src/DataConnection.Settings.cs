@@ -279,13 +279,13 @@ namespace SqlNormalization {
                             continue;
                         object v = connectionProperties.v(k);
                         if (!(v is string) || StringHelper.IsNullOrEmpty((string)v)) continue;
-                        spb.Ug(k).Ug("=").Ug((string)v).Ug(";");
+                        spb.Append(k).Append("=").Append((string)v).Append(";");
                         vL.P(k);
                         vL.P((string)v);
                     }
                     // The KeyBuilder output is appended after every pair, so the same set of
                     // properties always yields the same string.
-                    ServerHost = spb.Ug(vL.P()).ToString();
+                    ServerHost = spb.Append(vL.P()).ToString();
                 } catch (Exception re) {
                     throw DriverErrors.ToOmExceptionFromSource(re, EvdeFen.Sql.ErrorSource.CORE);
                 }

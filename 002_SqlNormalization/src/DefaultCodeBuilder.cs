@@ -18,7 +18,7 @@ namespace SqlNormalization
 		public string NewVariable(string typeName, params object[] args)
 		{
 			string text = this.DeclareVariable(StringHelper.fH(typeName));
-			this.buffer.Ug(typeName).Ug(" ").Ug(text).Ug(" = ");
+			this.buffer.Append(typeName).Append(" ").Append(text).Append(" = ");
 			this.WriteConstructorCall(typeName, args);
 			return text;
 		}
@@ -28,21 +28,21 @@ namespace SqlNormalization
 			// "this" and "super" are written as chained constructor calls without "new".
 			if (!typeName.Equals("this") && !typeName.Equals("super"))
 			{
-				this.buffer.Ug("new ");
+				this.buffer.Append("new ");
 			}
-			this.buffer.Ug(typeName).Ug("(");
+			this.buffer.Append(typeName).Append("(");
 			if (args != null && args.Length > 0)
 			{
 				for (int i = 0; i < args.Length; i++)
 				{
 					if (i > 0)
 					{
-						this.buffer.Ug(", ");
+						this.buffer.Append(", ");
 					}
 					object obj = args[i];
 					if (obj == null)
 					{
-						this.buffer.Ug("null");
+						this.buffer.Append("null");
 					}
 					else if (obj is string || obj is ICodeLiteral)
 					{
@@ -69,11 +69,11 @@ namespace SqlNormalization
 					}
 					else
 					{
-						this.buffer.Ug(obj);
+						this.buffer.Append(obj);
 					}
 				}
 			}
-			this.buffer.Ug(")");
+			this.buffer.Append(")");
 			return this;
 		}
 	}

@@ -129,7 +129,7 @@ namespace SqlNormalization {
             // The Measures dimension is excluded here because measures are listed separately.
             SchemaOperationBase.AppendFilter(conditionsTokenList, "DIMENSION_UNIQUE_NAME", "<>", "[Measures]");
             if (!showHidden) {
-                conditionsTokenList.Ug(" AND [DIMENSION_IS_VISIBLE]");
+                conditionsTokenList.Append(" AND [DIMENSION_IS_VISIBLE]");
             }
 
             string sql = StringHelper.pK(DimensionsQuery, conditionsTokenList.ToString());
@@ -144,9 +144,9 @@ namespace SqlNormalization {
             if (!showHidden) {
                 // The WHERE is opened here when no filter text has been written yet.
                 if (conditionsTokenList.P() == 0)
-                    conditionsTokenList.Ug("where [MEASURE_IS_VISIBLE]");
+                    conditionsTokenList.Append("where [MEASURE_IS_VISIBLE]");
                 else
-                    conditionsTokenList.Ug(" and [MEASURE_IS_VISIBLE]");
+                    conditionsTokenList.Append(" and [MEASURE_IS_VISIBLE]");
             }
             string sql = StringHelper.pK(MeasureGroupsQuery, conditionsTokenList.ToString());
 

@@ -68,8 +68,8 @@ namespace SqlNormalization
 							while (enumerator.MoveNext())
 							{
 								SqlColumn column = enumerator.Current;
-								message.Ug("\t\tSqlColumn: ").Ug(builder.BuildExpr(column));
-								message.Ug("\n");
+								message.Append("\t\tSqlColumn: ").Append(builder.BuildExpr(column));
+								message.Append("\n");
 							}
 						}
 						logger.LogOperation(message.ToString(), LogLevel.LOGLEVEL_DEBUG);

@@ -534,7 +534,7 @@ namespace SqlNormalization
                 var updateText = new SqlTextBuilder("UPDATE ");
 
                 var builder = SqlBuilder.CreateBuilder();
-                updateText.Ug(builder.BuildTable(table)).Ug(" SET ");
+                updateText.Append(builder.BuildTable(table)).Append(" SET ");
 
                 QueryParameterCollection parameters = new QueryParameterCollection();
                 ColumnInfo[] metadata = rows.GetMetadata();
@@ -557,15 +557,15 @@ namespace SqlNormalization
                     {
                         if (index > 0)
                         {
-                            updateText.Ug(", ");
+                            updateText.Append(", ");
                         }
 
-                        updateText.Ug("[")
-                            .Ug(columns.Get(index).GetColumnName())
-                            .Ug("]");
+                        updateText.Append("[")
+                            .Append(columns.Get(index).GetColumnName())
+                            .Append("]");
                         updateText
-                            .Ug("=@")
-                            .Ug(parameterName);
+                            .Append("=@")
+                            .Append(parameterName);
                     }
                 }
 
@@ -575,7 +575,7 @@ namespace SqlNormalization
                 // The affected counts of these UPDATEs are added up.
                 while (rows.Next())
                 {
-                    SqlTextBuilder statementText = new SqlTextBuilder().Ug(updateText).Ug(" WHERE ");
+                    SqlTextBuilder statementText = new SqlTextBuilder().Append(updateText).Append(" WHERE ");
                     for (index = 0; index < metadata.Length; ++index)
                     {
                         var parameter = parameters.Get(index);
@@ -591,23 +591,23 @@ namespace SqlNormalization
                         // written before later ones.
                         if (index > columns.Size())
                         {
-                            statementText.Ug(" AND ");
+                            statementText.Append(" AND ");
                         }
 
-                        statementText.Ug("[")
-                            .Ug(metadata[index].GetColumnName())
-                            .Ug("]");
+                        statementText.Append("[")
+                            .Append(metadata[index].GetColumnName())
+                            .Append("]");
 
                         // A NULL never matches with "=", so NULL columns are compared with IS
                         // NULL. Their parameter is still set but not referenced.
                         if (null == value)
                         {
-                            statementText.Ug(" IS NULL");
+                            statementText.Append(" IS NULL");
                         }
                         else
                         {
-                            statementText.Ug("=@")
-                                .Ug(parameter.GetName());
+                            statementText.Append("=@")
+                                .Append(parameter.GetName());
                         }
                     }
 

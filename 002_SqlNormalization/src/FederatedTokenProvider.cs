@@ -69,11 +69,11 @@ namespace SqlNormalization
         private string BuildAssertionBody(string id, string clientAssertion)
         {
             SqlTextBuilder builder = new SqlTextBuilder();
-            builder.Ug("client_id=").Ug(id);
-            builder.Ug("&client_assertion_type=").Ug(StringHelper.nY("urn:ietf:params:oauth:client-assertion-type:jwt-bearer"));
-            builder.Ug("&client_assertion=").Ug(clientAssertion);
-            builder.Ug("&scope=").Ug(StringHelper.nY("https://database.windows.net//.default"));
-            builder.Ug("&grant_type=client_credentials");
+            builder.Append("client_id=").Append(id);
+            builder.Append("&client_assertion_type=").Append(StringHelper.nY("urn:ietf:params:oauth:client-assertion-type:jwt-bearer"));
+            builder.Append("&client_assertion=").Append(clientAssertion);
+            builder.Append("&scope=").Append(StringHelper.nY("https://database.windows.net//.default"));
+            builder.Append("&grant_type=client_credentials");
             string result = builder.ToString();
             return result;
         }

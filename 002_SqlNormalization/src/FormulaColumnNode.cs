@@ -24,7 +24,7 @@ internal class FormulaColumnNode : TableColumnNode, IJoinCondition, IOperand, IE
 		SqlBuilder sqlBuilder = SqlBuilder.CreateBuilder();
 		SqlCollection<SqlColumn> columns = new SqlCollection<SqlColumn>();
 		columns.Add((SqlFormulaColumn)this.Eb());
-		return builder.Ug(sqlBuilder.BuildColumns(columns));
+		return builder.Append(sqlBuilder.BuildColumns(columns));
 		}
 
 

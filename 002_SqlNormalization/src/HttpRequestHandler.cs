@@ -112,9 +112,9 @@ namespace SqlNormalization {
         }
         SqlTextBuilder text = new SqlTextBuilder();
         if (this.Mode == 1) {
-          text.Ug(ToHexDump(Data, 0, Offset));
+          text.Append(ToHexDump(Data, 0, Offset));
         } else {
-          text.Ug(StringHelper.Qz(Data, 0, Offset));
+          text.Append(StringHelper.Qz(Data, 0, Offset));
         }
         logger.Log(level, this.LogModule, text.ToString());
       }
@@ -125,9 +125,9 @@ namespace SqlNormalization {
         }
         SqlTextBuilder text = new SqlTextBuilder();
         if (this.Mode == 1) {
-          text.Ug(ToHexDump(data, offset, length));
+          text.Append(ToHexDump(data, offset, length));
         } else {
-          text.Ug(StringHelper.Qz(data, offset, length));
+          text.Append(StringHelper.Qz(data, offset, length));
         }
         logger.Log(level, this.LogModule, text.ToString());
       }
@@ -137,7 +137,7 @@ namespace SqlNormalization {
           return;
         }
         SqlTextBuilder text = new SqlTextBuilder();
-        text.Ug(StringHelper.Qz(data, offset, length));
+        text.Append(StringHelper.Qz(data, offset, length));
         logger.Log(level, this.LogModule, text.ToString());
       }
 
@@ -150,10 +150,10 @@ namespace SqlNormalization {
         // one line of 16 and one of 4.
         while (index < end) {
           if (column >= 16) {
-            text.Ug("\r\n");
+            text.Append("\r\n");
             column = 0;
           }
-          text.Ug(data[index].ToString("X02")).Ug(" ");
+          text.Append(data[index].ToString("X02")).Append(" ");
           column++;
           index++;
         }
@@ -376,21 +376,21 @@ namespace SqlNormalization {
           }
           if (hasServiceName && logger != null && logger.IsEnabled(2, LogModule.HttpKerberos)) {
             SqlTextBuilder log = new SqlTextBuilder();
-            log.Ug("[Kerberos Log] ");
-            log.Ug("KerberosUser: ").Ug(user).Ug(", ").Ug("Kerberos AuthType: ");
+            log.Append("[Kerberos Log] ");
+            log.Append("KerberosUser: ").Append(user).Append(", ").Append("Kerberos AuthType: ");
             bool usedEnvironmentCache = false;
             string environmentCache;
             try {
               environmentCache = System.Environment.GetEnvironmentVariable("KRB5CCNAME");
             } catch (System.Exception ex) {
-              log.Ug(StringHelper.GetMessage(ex));
+              log.Append(StringHelper.GetMessage(ex));
               environmentCache = null;
             }
             // The KRB5CCNAME cache is reported only when it names the same file as the
             // KerberosTicketCache setting and that file exists.
             if (!StringHelper.IsNullOrEmpty(environmentCache) && StringHelper.QN(environmentCache, p.Lt())) {
               if (StringHelper.W(environmentCache)) {
-                log.Ug("Credentials Cache File [").Ug(environmentCache).Ug("], ");
+                log.Append("Credentials Cache File [").Append(environmentCache).Append("], ");
                 usedEnvironmentCache = true;
               } else {
                 logger.Log(2, LogModule.HttpKerberos.WithConnId(connectionId).WithQryId(queryId), "The credentials cache file specified by the KRB5CCNAME environment variable does not exist.");
@@ -400,25 +400,25 @@ namespace SqlNormalization {
               bool usedTicketCache = false;
               if (!StringHelper.IsNullOrEmpty(p.Lt())) {
                 if (StringHelper.W(p.Lt())) {
-                  log.Ug("Credentials Cache File [").Ug(p.Lt()).Ug("], ");
+                  log.Append("Credentials Cache File [").Append(p.Lt()).Append("], ");
                   usedTicketCache = true;
                 } else {
                   logger.Log(2, LogModule.HttpKerberos.WithConnId(connectionId).WithQryId(queryId), "The credentials cache file specified by the KerberosTicketCache property does not exist.");
                 }
               }
               if (!usedTicketCache && !StringHelper.IsNullOrEmpty(p.La())) {
-                log.Ug("Keytab File [").Ug(p.La()).Ug("], ");
+                log.Append("Keytab File [").Append(p.La()).Append("], ");
               } else {
-                log.Ug("Password").Ug(" ");
+                log.Append("Password").Append(" ");
               }
             }
             if (!StringHelper.IsNullOrEmpty(p.LG())) {
-              log.Ug("KerberosServiceSPN: ").Ug(p.Lb() + "@" + p.LG()).Ug(", ");
+              log.Append("KerberosServiceSPN: ").Append(p.Lb() + "@" + p.LG()).Append(", ");
             } else {
-              log.Ug("KerberosServiceSPN: ").Ug(p.Lb() + "@" + realm).Ug(", ");
+              log.Append("KerberosServiceSPN: ").Append(p.Lb() + "@" + realm).Append(", ");
             }
             if (!StringHelper.IsNullOrEmpty(p.Lh())) {
-              log.Ug("Kerberos encryption types: " + p.Lh());
+              log.Append("Kerberos encryption types: " + p.Lh());
             }
             logger.Log(2, LogModule.HttpKerberos.WithConnId(connectionId).WithQryId(queryId), log.ToString());
           }
@@ -429,7 +429,7 @@ namespace SqlNormalization {
             byte[] checksumBytes = new byte[24];
             StringHelper.z(16L, checksumBytes, 0, 4);
             StringHelper.z(62L, checksumBytes, 20, 4);
-            checksum.Ug(StringHelper.pc(StringHelper.ug(checksumBytes, false), "utf-8"));
+            checksum.Append(StringHelper.pc(StringHelper.ug(checksumBytes, false), "utf-8"));
             client.nS("KerberosGSSChecksum=" + checksum.ToString());
             client.nS("KerberosAutoRefreshToken=true");
             client.nS("useInternalKerberos=true");
@@ -1079,11 +1079,11 @@ namespace SqlNormalization {
         // A byte-array value is sent base64-encoded and carries a header saying so. Every other
         // value is appended as text.
         string header = "Content-Disposition: form-data; name=\"" + part.Name + "\"\r\n" + (part.Value is byte[] ? "Content-Transfer-Encoding: base64\r\n" : "") + "\r\n";
-        text.Ug("\r\n");
-        text.Ug(header);
-        text.Ug(part.Value is byte[] ? StringHelper.pn((byte[])part.Value) : part.Value);
-        text.Ug("\r\n");
-        text.Ug(StringHelper.pc(boundaryBytes, this.charset));
+        text.Append("\r\n");
+        text.Append(header);
+        text.Append(part.Value is byte[] ? StringHelper.pn((byte[])part.Value) : part.Value);
+        text.Append("\r\n");
+        text.Append(StringHelper.pc(boundaryBytes, this.charset));
       }
       string result = text.ToString();
       return result;
@@ -1166,15 +1166,15 @@ namespace SqlNormalization {
       while (names.pr()) {
         string name = (string) names.pE();
         string value = (string) settings.LL().I(name);
-        text.Ug(name);
-        text.Ug(": ");
+        text.Append(name);
+        text.Append(": ");
         if (StringHelper.IsNullOrEmpty(value)) {
           // An empty header value is sent as two quote characters rather than nothing.
-          text.Ug("\"\"");
+          text.Append("\"\"");
         } else {
-          text.Ug(value);
+          text.Append(value);
         }
-        text.Ug("\r\n");
+        text.Append("\r\n");
       }
       string result = text.ToString();
       return result;
@@ -1246,43 +1246,43 @@ namespace SqlNormalization {
         if (direction == 0) {
           if (logger.IsEnabled(3, LogModule.HttpRequest)) {
             SqlTextBuilder text = new SqlTextBuilder();
-            text.Ug("[");
+            text.Append("[");
             if (this.connection.IsNegotiated()) {
-              text.Ug("Reused");
+              text.Append("Reused");
             } else {
-              text.Ug("New");
+              text.Append("New");
             }
-            text.Ug("]\r\n[HTTP Headers]\r\n");
-            text.Ug("HTTP Auth Scheme: ").Ug(client.e());
-            text.Ug("\r\nUser: ").Ug(client.gK());
+            text.Append("]\r\n[HTTP Headers]\r\n");
+            text.Append("HTTP Auth Scheme: ").Append(client.e());
+            text.Append("\r\nUser: ").Append(client.gK());
             // The password is masked with "*" before it is logged.
-            text.Ug("\r\nPassword: ").Ug(StringHelper.QP(client.fP(), ".", "*")).Ug("\r\n");
+            text.Append("\r\nPassword: ").Append(StringHelper.QP(client.fP(), ".", "*")).Append("\r\n");
             if (client.e() == 4 && StringHelper.IsNullOrEmpty(client.gK()) && StringHelper.IsNullOrEmpty(client.fP())) {
-              text.Ug("NTLM: User and password were not specified, using credentials from the credential cache.\r\n");
+              text.Append("NTLM: User and password were not specified, using credentials from the credential cache.\r\n");
               if (statusCode == 401) {
-                text.Ug("NTLM: The server requested authentication but credentials were not specified and none were found in credential cache.\r\n");
+                text.Append("NTLM: The server requested authentication but credentials were not specified and none were found in credential cache.\r\n");
               }
             }
             if (client.e() == 5) {
-              text.Ug("\r\nKerberos: ").Ug(client.nS("KerberosLog")).Ug("\r\n");
+              text.Append("\r\nKerberos: ").Append(client.nS("KerberosLog")).Append("\r\n");
             }
             string sentHeaders = client.nS("SentHeaders");
             if (StringHelper.IsNullOrEmpty(sentHeaders)) {
               sentHeaders = offlineRequestHeaders.ToString();
             }
-            text.Ug(RedactUrl(StringHelper.pg(sentHeaders)));
-            text.Ug("\r\n");
+            text.Append(RedactUrl(StringHelper.pg(sentHeaders)));
+            text.Append("\r\n");
             logger.Log(3, LogModule.HttpRequest.WithConnId(connectionId).WithQryId(queryId).WithModExtra(requestId), RedactUrl(text.ToString()));
           }
         } else {
           if (logger.IsEnabled(3, LogModule.HttpResponse)) {
             SqlTextBuilder text = new SqlTextBuilder();
-            text.Ug("\r\n[HTTP Headers]");
+            text.Append("\r\n[HTTP Headers]");
             string receivedHeaders = client.gW();
             if (StringHelper.IsNullOrEmpty(receivedHeaders)) {
               receivedHeaders = offlineResponseHeaders.ToString();
             }
-            text.Ug("\r\n").Ug(client.gi()).Ug("\r\n").Ug(this.RedactContent(1, StringHelper.pg(receivedHeaders), false));
+            text.Append("\r\n").Append(client.gi()).Append("\r\n").Append(this.RedactContent(1, StringHelper.pg(receivedHeaders), false));
             logger.Log(3, LogModule.HttpResponse.WithConnId(connectionId).WithQryId(queryId).WithModExtra(requestId), text.ToString());
             responseHeadersLogged = true;
           }
@@ -1319,13 +1319,13 @@ namespace SqlNormalization {
         if (reportInvalid) {
           SqlTextBuilder text = new SqlTextBuilder();
           string host = ErrorCodeMapper.O(settings.rV());
-          text.Ug("Invalid HTTP response");
+          text.Append("Invalid HTTP response");
           if (!StringHelper.IsNullOrEmpty(host)) {
-            text.Ug(" from " + host);
+            text.Append(" from " + host);
           }
-          text.Ug("!");
+          text.Append("!");
           if (message != null) {
-            text.Ug(" ").Ug(message).Ug(".");
+            text.Append(" ").Append(message).Append(".");
           }
           string description = text.ToString();
           if (error != null && logger != null) {
@@ -1344,7 +1344,7 @@ namespace SqlNormalization {
         for (int i = 0; i < settings.pt().Length; i += 1) {
           if (code == settings.pt()[i]) {
             SqlTextBuilder text = new SqlTextBuilder();
-            text.Ug("Code: ").Ug(code).Ug(", Status: ").Ug(status).Ug(".");
+            text.Append("Code: ").Append(code).Append(", Status: ").Append(status).Append(".");
             string description = text.ToString();
             if (error != null && logger != null) {
               EvdeFen.Sql.ILogModule module = LogModule.HttpResponse.WithConnId(connectionId).WithQryId(queryId).WithModExtra(requestId);
@@ -1412,8 +1412,8 @@ namespace SqlNormalization {
                 receivedHeaders = offlineResponseHeaders.ToString();
               }
               SqlTextBuilder text = new SqlTextBuilder();
-              text.Ug("\r\n[HTTP Headers]");
-              text.Ug("\r\n").Ug(client.gi()).Ug("\r\n").Ug(this.RedactContent(1, StringHelper.pg(receivedHeaders), false));
+              text.Append("\r\n[HTTP Headers]");
+              text.Append("\r\n").Append(client.gi()).Append("\r\n").Append(this.RedactContent(1, StringHelper.pg(receivedHeaders), false));
               logger.Log(3, LogModule.HttpResponse.WithConnId(connectionId).WithQryId(queryId).WithModExtra(requestId), text.ToString());
               responseHeadersLogged = true;
             }
@@ -1611,12 +1611,12 @@ namespace SqlNormalization {
       SqlTextBuilder text = new SqlTextBuilder();
       foreach (HttpRequestHandler.FormPart part in parts) {
         if (text.P() > 0) {
-          text.Ug("&");
+          text.Append("&");
         }
-        text.Ug(part.Name);
-        text.Ug("=");
+        text.Append(part.Name);
+        text.Append("=");
         try {
-          text.Ug(part.Value is byte[] ? StringHelper.pn((byte[])part.Value) : StringHelper.nY((string)part.Value));
+          text.Append(part.Value is byte[] ? StringHelper.pn((byte[])part.Value) : StringHelper.nY((string)part.Value));
         } catch (ConnectionTestException) {}
       }
       string result = text.ToString();
@@ -1744,11 +1744,11 @@ namespace SqlNormalization {
       if (transport != null) {
         if (name.StartsWith("HttpOfflineTestResponseHeaders:")) {
           name = StringSlicer.n(name, "HttpOfflineTestResponseHeaders:".Length);
-          offlineResponseHeaders.Ug(name).Ug(": ").Ug(value).Ug("\r\n");
+          offlineResponseHeaders.Append(name).Append(": ").Append(value).Append("\r\n");
         } else if (name.StartsWith("HttpOfflineTestRequestHeaders:")) {
           storeHeader = false;
           name = StringSlicer.n(name, "HttpOfflineTestRequestHeaders:".Length);
-          offlineRequestHeaders.Ug(name).Ug(": ").Ug(value).Ug("\r\n");
+          offlineRequestHeaders.Append(name).Append(": ").Append(value).Append("\r\n");
         }
       }
       if (forwardEvents) {

@@ -271,125 +271,125 @@ namespace SqlNormalization
 
 			if (HasStatusCode)
 			{
-				sb.Ug("StatusCode");
+				sb.Append("StatusCode");
 			}
 
 			if (HasStatusMessage)
 			{
 				AppendSeparator(sb);
-				sb.Ug("StatusMessage");
+				sb.Append("StatusMessage");
 			}
 
 			if (HasRequestHeaders)
 			{
 				AppendSeparator(sb);
-				sb.Ug("RequestHeaders");
+				sb.Append("RequestHeaders");
 			}
 			if (HasResponseHeaders)
 			{
 				AppendSeparator(sb);
-				sb.Ug("ResponseHeaders");
+				sb.Append("ResponseHeaders");
 			}
 
 			if (HasRequestLines)
 			{
 				AppendSeparator(sb);
-				sb.Ug("RequestLines");
+				sb.Append("RequestLines");
 			}
 			if (HasResponseLines)
 			{
 				AppendSeparator(sb);
-				sb.Ug("ResponseLines");
+				sb.Append("ResponseLines");
 			}
 
 			if (ValidateUrl)
 			{
 				AppendSeparator(sb);
-				sb.Ug("ValidateUrl");
+				sb.Append("ValidateUrl");
 			}
 
 			if (ValidateHttpMethod)
 			{
 				AppendSeparator(sb);
-				sb.Ug("ValidateHttpMethod");
+				sb.Append("ValidateHttpMethod");
 			}
 
 			if (IgnoreOrder)
 			{
 				AppendSeparator(sb);
-				sb.Ug("IgnoreOrder");
+				sb.Append("IgnoreOrder");
 			}
 
 			if (ValidateRequestHeaders)
 			{
 				AppendSeparator(sb);
-				sb.Ug("ValidateRequestHeaders");
+				sb.Append("ValidateRequestHeaders");
 			}
 
 			if (CaseInsensitive)
 			{
 				AppendSeparator(sb);
-				sb.Ug("CaseInsensitive");
+				sb.Append("CaseInsensitive");
 			}
 
 			if (EncodeRequest)
 			{
 				AppendSeparator(sb);
-				sb.Ug("EncodeRequest");
+				sb.Append("EncodeRequest");
 			}
 
 			if (EncodeResponse)
 			{
 				AppendSeparator(sb);
-				sb.Ug("EncodeResponse");
+				sb.Append("EncodeResponse");
 			}
 
 			if (ResetConnection)
 			{
 				AppendSeparator(sb);
-				sb.Ug("ResetConnection");
+				sb.Append("ResetConnection");
 			}
 
 			if (Interrupted)
 			{
 				AppendSeparator(sb);
-				sb.Ug("Interrupted");
+				sb.Append("Interrupted");
 			}
 
 			if (!StringHelper.IsNullOrEmpty(LineSeparator))
 			{
 				AppendSeparator(sb);
-				sb.Ug("LineSeparator=").Ug(LineSeparator);
+				sb.Append("LineSeparator=").Append(LineSeparator);
 			}
 
 			if (!StringHelper.IsNullOrEmpty(HttpTestFile))
 			{
 				AppendSeparator(sb);
-			    sb.Ug("HttpTestFile=").Ug(HttpTestFile);
+			    sb.Append("HttpTestFile=").Append(HttpTestFile);
 			}
 
 			if (!StringHelper.IsNullOrEmpty(SkipHeaders))
 			{
 				AppendSeparator(sb);
-				sb.Ug("SkipHeaders=").Ug(SkipHeaders);
+				sb.Append("SkipHeaders=").Append(SkipHeaders);
 			}
 
 			if (!StringHelper.IsNullOrEmpty(TokenMask))
 			{
 				AppendSeparator(sb);
-				sb.Ug("TokenMask=").Ug(TokenMask);
+				sb.Append("TokenMask=").Append(TokenMask);
 			}
 
 			if (!StringHelper.IsNullOrEmpty(SkipUrlParameters))
 			{
 				AppendSeparator(sb);
-				sb.Ug("SkipURLParameters=").Ug(SkipUrlParameters);
+				sb.Append("SkipURLParameters=").Append(SkipUrlParameters);
 			}
 
 			if (!StringHelper.IsNullOrEmpty(SkipRequestElements))
 			{
 				AppendSeparator(sb);
-				sb.Ug("SkipRequestElements=").Ug(SkipRequestElements);
+				sb.Append("SkipRequestElements=").Append(SkipRequestElements);
 			}
 
 			string resultString = sb.ToString();
@@ -400,7 +400,7 @@ namespace SqlNormalization
 		{
 			if (sb.P() > 0)
 			{
-				sb.Ug(",");
+				sb.Append(",");
 			}
 		}
 	}

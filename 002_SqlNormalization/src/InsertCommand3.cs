@@ -633,18 +633,18 @@ namespace SqlNormalization
 			SqlCollection<SqlExpression[]> values = statement.GetValues();
 			SqlTextBuilder text = new SqlTextBuilder();
 			SqlBuilder builder = SqlBuilder.CreateBuilder();
-			text.Ug(ConnectionHelpers.GetStatementTypeName(Parser.GetStatementType())).Ug(" INTO ").Ug(TargetTable.GetFullName()).Ug(" (")
-				.Ug(builder.BuildColumns(columns))
-				.Ug(") VALUES (");
+			text.Append(ConnectionHelpers.GetStatementTypeName(Parser.GetStatementType())).Append(" INTO ").Append(TargetTable.GetFullName()).Append(" (")
+				.Append(builder.BuildColumns(columns))
+				.Append(") VALUES (");
 			for (int i = 0; i < columns.Size(); i++)
 			{
 				if (i != 0)
 				{
-					text.Ug(", ");
+					text.Append(", ");
 				}
-				text.Ug("@p" + i);
+				text.Append("@p" + i);
 			}
-			text.Ug(")");
+			text.Append(")");
 			SqlParser insertParser = SqlParser.Parse(text.ToString());
 			int total = 0;
 			int rowCount = values.Size();
@@ -754,18 +754,18 @@ namespace SqlNormalization
 			SqlCollection<SqlExpression[]> values = statement.GetValues();
 			SqlTextBuilder text = new SqlTextBuilder();
 			SqlBuilder builder = SqlBuilder.CreateBuilder();
-			text.Ug(ConnectionHelpers.GetStatementTypeName(Parser.GetStatementType())).Ug(" INTO ").Ug(TargetTable.GetFullName()).Ug(" (")
-				.Ug(builder.BuildColumns(columns))
-				.Ug(") VALUES (");
+			text.Append(ConnectionHelpers.GetStatementTypeName(Parser.GetStatementType())).Append(" INTO ").Append(TargetTable.GetFullName()).Append(" (")
+				.Append(builder.BuildColumns(columns))
+				.Append(") VALUES (");
 			for (int i = 0; i < columns.Size(); i++)
 			{
 				if (i != 0)
 				{
-					text.Ug(", ");
+					text.Append(", ");
 				}
-				text.Ug("@p" + i);
+				text.Append("@p" + i);
 			}
-			text.Ug(")");
+			text.Append(")");
 			int total = 0;
 			for (int j = 0; j < values.Size(); j++)
 			{

@@ -172,9 +172,9 @@ namespace SqlNormalization
    {
     if (i == 0)
     {
-     builder.Ug("WITH ");
+     builder.Append("WITH ");
     }
-    builder.Ug("MEMBER ").Ug(memberDefinitions.ItemAt(i)).Ug("\r\n\r\n");
+    builder.Append("MEMBER ").Append(memberDefinitions.ItemAt(i)).Append("\r\n\r\n");
    }
    if (measures.K() > 0)
    {
@@ -183,15 +183,15 @@ namespace SqlNormalization
     // instead.
     if (hierarchyNames.K() > 0 || having.P() == 0)
     {
-     builder.Ug(" ON 0");
+     builder.Append(" ON 0");
     }
     else if (having.P() > 0)
     {
-     builder.Ug("\r\n");
-     builder.Ug(having);
-     builder.Ug("\r\n");
+     builder.Append("\r\n");
+     builder.Append(having);
+     builder.Append("\r\n");
      Indent(builder, 1);
-     builder.Ug("ON 0");
+     builder.Append("ON 0");
     }
    }
    if (hierarchyNames.K() > 0)
@@ -199,20 +199,20 @@ namespace SqlNormalization
     // depth counts the nested SUBSET, ORDER and NONEMPTY wrappers that are opened here. Each ORDER
     // is closed below by decrementing depth, so the indents and the closing brackets stay in step.
     int depth = 0;
-    builder.Ug(",\r\n");
+    builder.Append(",\r\n");
     Indent(builder, 1 + depth);
-    builder.Ug("SUBSET(\r\n");
+    builder.Append("SUBSET(\r\n");
     depth++;
     for (int i = 0; i < orderings.K(); i++)
     {
      Indent(builder, 1 + depth);
-     builder.Ug("ORDER(\r\n");
+     builder.Append("ORDER(\r\n");
      depth++;
     }
     if (measures.K() > 0)
     {
      Indent(builder, 1 + depth);
-     builder.Ug("NONEMPTY(\r\n");
+     builder.Append("NONEMPTY(\r\n");
      depth++;
     }
     // The hierarchy names are converted to a string array for AppendCrossJoin, after the sort.
@@ -220,31 +220,31 @@ namespace SqlNormalization
     AppendCrossJoin(builder, names, depth, hierarchies, levelIndexes);
     if (measures.K() > 0)
     {
-     builder.Ug(",\r\n");
+     builder.Append(",\r\n");
      Indent(builder, 1 + depth);
-     builder.Ug("{\r\n");
+     builder.Append("{\r\n");
      for (int i = 0; i < measures.K(); i++)
      {
       Indent(builder, 2 + depth);
-      builder.Ug(measures.d(i)).Ug(i + 1 < measures.K() ? ",\r\n" : "\r\n");
+      builder.Append(measures.d(i)).Append(i + 1 < measures.K() ? ",\r\n" : "\r\n");
      }
      Indent(builder, 1 + depth);
-     builder.Ug("}\r\n");
+     builder.Append("}\r\n");
      Indent(builder, depth);
-     builder.Ug(")");
+     builder.Append(")");
     }
     for (int i = 0; i < orderings.K(); i++)
     {
      Measure ordering = orderings.d(i);
-     builder.Ug(",\r\n");
+     builder.Append(",\r\n");
      Indent(builder, depth);
      if (ordering.Name != null)
      {
-      builder.Ug(ordering.Name);
+      builder.Append(ordering.Name);
      }
      else
      {
-      builder.Ug(ordering.Hierarchy.Name).Ug(".CurrentMember");
+      builder.Append(ordering.Hierarchy.Name).Append(".CurrentMember");
       // Caption ordering on a level above the deepest registered one climbs .Parent once per level
       // of difference. For example, Position 2 against a Child at index 4 emits .Parent.Parent.
       int deepest = ordering.Hierarchy.Parent.Index;
@@ -254,40 +254,40 @@ namespace SqlNormalization
       }
       for (int level = ordering.Position; level < deepest; level++)
       {
-       builder.Ug(".Parent");
+       builder.Append(".Parent");
       }
-      builder.Ug(".MEMBER_CAPTION");
+      builder.Append(".MEMBER_CAPTION");
      }
-     builder.Ug(", ").Ug(ordering.UniqueName).Ug("\r\n");
+     builder.Append(", ").Append(ordering.UniqueName).Append("\r\n");
      Indent(builder, depth = depth - 1);
-     builder.Ug(")");
+     builder.Append(")");
     }
-    builder.Ug("\r\n");
+    builder.Append("\r\n");
     Indent(builder, 1);
     // The @__EVDEFEN_OFFSET and @__EVDEFEN_LIMIT parameters become SUBSET's start and count.
     // Without paging or a LIMIT, only the start is passed, which leaves the subset open-ended.
     if (paged || limit > 0)
     {
-     builder.Ug(",@").Ug("__EVDEFEN_OFFSET").Ug(",@").Ug("__EVDEFEN_LIMIT").Ug(")");
+     builder.Append(",@").Append("__EVDEFEN_OFFSET").Append(",@").Append("__EVDEFEN_LIMIT").Append(")");
     }
     else
     {
-     builder.Ug(",@").Ug("__EVDEFEN_OFFSET").Ug(")\r\n");
+     builder.Append(",@").Append("__EVDEFEN_OFFSET").Append(")\r\n");
     }
-    builder.Ug("\r\n");
+    builder.Append("\r\n");
     if (having.P() > 0)
     {
-     builder.Ug("\r\n");
-     builder.Ug(having);
+     builder.Append("\r\n");
+     builder.Append(having);
     }
     Indent(builder, depth);
-    builder.Ug("PROPERTIES MEMBER_CAPTION ON 1\r\n");
+    builder.Append("PROPERTIES MEMBER_CAPTION ON 1\r\n");
    }
    else
    {
-    builder.Ug("\r\n");
+    builder.Append("\r\n");
    }
-   builder.Ug("FROM [").Ug(cubeName).Ug("]");
+   builder.Append("FROM [").Append(cubeName).Append("]");
    // The WHERE slicer holds unloaded filter hierarchies. It is skipped when calculated members
    // exist without GROUP BY, because those members then aggregate over groupCrossJoin, which
    // already includes the slicer hierarchies.
@@ -297,14 +297,14 @@ namespace SqlNormalization
     AppendHierarchyCrossJoin(slicer, slicerHierarchies, 0, levelIndexes);
     if (slicer.P() > 0)
     {
-     builder.Ug("\r\n");
-     builder.Ug("WHERE\r\n");
-     builder.Ug(slicer);
+     builder.Append("\r\n");
+     builder.Append("WHERE\r\n");
+     builder.Append(slicer);
     }
    }
    // The guard only matters when the builder is empty. In practice the FROM clause above always
    // puts text in it first.
-   builder.Ug(builder.P() > 0 ? "\r\nCELL PROPERTIES VALUE" : "");
+   builder.Append(builder.P() > 0 ? "\r\nCELL PROPERTIES VALUE" : "");
    mdx = builder.ToString();
   }
   private void CheckResponseRowLimit(KeyedMap<string, Hierarchy> hierarchies, KeyedMap<string, LevelMembers> membersByLevel, int limit)
@@ -404,17 +404,17 @@ namespace SqlNormalization
   private void AppendCalculatedMember(SqlTextBuilder builder, CubeReference reference, ItemCollection<Hierarchy> criteriaHierarchies, KeyedMap<string, int> levelIndexes, SqlTextBuilder groupCrossJoin)
   {
    builder.W(0);
-   builder.Ug("Measures.[").Ug(reference.Catalog).Ug("] AS ");
+   builder.Append("Measures.[").Append(reference.Catalog).Append("] AS ");
    bool isAggregate = IsAggregateFunction(reference.Name);
    bool isCount = StringHelper.QN(reference.Name, "count");
    bool wrap = isAggregate && (groupCrossJoin.P() != 0 && ((SqlQueryStatement) statement).GetGroupBy().Size() <= 0 ? true : isCount);
    if (!wrap)
    {
-    builder.Ug(reference.Schema).Ug("\r\n");
+    builder.Append(reference.Schema).Append("\r\n");
    }
    else
    {
-    builder.Ug(reference.Name).Ug(" (\r\n");
+    builder.Append(reference.Name).Append(" (\r\n");
     // COUNT without a specific column (wildcard or literal) counts the crossjoin of every
     // non-measure hierarchy in the involved tables. Grouped hierarchies stay at CurrentMember,
     // filtered ones use DESCENDANTS of their members, and the rest use their deepest level's
@@ -488,7 +488,7 @@ namespace SqlNormalization
      // With no hierarchies to count over, an empty set is emitted.
      if (hierarchyLevels.S() == 0)
      {
-      builder.Ug("{}");
+      builder.Append("{}");
      }
      else
      {
@@ -501,47 +501,47 @@ namespace SqlNormalization
        string hierarchyName = hierarchyNames[i];
        if (i > 0)
        {
-        builder.Ug(",");
+        builder.Append(",");
        }
        if (i < hierarchyNames.Length - 1)
        {
         open++;
-        builder.Ug("CROSSJOIN(");
+        builder.Append("CROSSJOIN(");
        }
        string levelName = hierarchyLevels.v(hierarchyName);
        if (membersByHierarchy.ContainsKey(hierarchyName))
        {
-        builder.Ug("DESCENDANTS(").Ug("{");
+        builder.Append("DESCENDANTS(").Append("{");
         ItemCollection<string> memberNames = membersByHierarchy.v(hierarchyName);
         for (int j = 0; j < memberNames.GetCount(); j++)
         {
          if (j > 0)
          {
-          builder.Ug(",");
+          builder.Append(",");
          }
-         builder.Ug(memberNames.ItemAt(j));
+         builder.Append(memberNames.ItemAt(j));
         }
-        builder.Ug("},").Ug(levelName).Ug(", SELF)");
+        builder.Append("},").Append(levelName).Append(", SELF)");
        }
        else if (groupedHierarchies.ContainsKey(hierarchyName))
        {
-        builder.Ug(hierarchyName).Ug(".CurrentMember");
+        builder.Append(hierarchyName).Append(".CurrentMember");
        }
        else
        {
-        builder.Ug(levelName).Ug(".AllMembers");
+        builder.Append(levelName).Append(".AllMembers");
        }
       }
       while (open > 0)
       {
        open--;
-       builder.Ug(")");
+       builder.Append(")");
       }
      }
     }
     else if (isCount && reference.Hierarchy.Name == null)
     {
-     builder.Ug("{}");
+     builder.Append("{}");
     }
     else if (isCount)
     {
@@ -572,9 +572,9 @@ namespace SqlNormalization
     }
     else
     {
-     builder.Ug(groupCrossJoin).Ug(",\r\n").Ug("    ").Ug(reference.Schema);
+     builder.Append(groupCrossJoin).Append(",\r\n").Append("    ").Append(reference.Schema);
     }
-    builder.Ug("\r\n)");
+    builder.Append("\r\n)");
    }
   }
   /// <summary>
@@ -872,24 +872,24 @@ namespace SqlNormalization
     if (braces && memberNames.GetCount() > 1)
     {
      Indent(builder, depth++);
-     builder.Ug("{\r\n");
+     builder.Append("{\r\n");
     }
     for (int i = 0; i < memberNames.GetCount(); i++)
     {
      Indent(builder, depth);
-     builder.Ug(memberNames.ItemAt(i)).Ug(i + 1 < memberNames.GetCount() ? ",\r\n" : "");
+     builder.Append(memberNames.ItemAt(i)).Append(i + 1 < memberNames.GetCount() ? ",\r\n" : "");
     }
     if (braces && memberNames.GetCount() > 1)
     {
-     builder.Ug("\r\n");
+     builder.Append("\r\n");
      Indent(builder, depth = depth - 1);
-     builder.Ug("}");
+     builder.Append("}");
     }
    }
    else
    {
     Indent(builder, depth);
-    builder.Ug(levelName).Ug(".ALLMEMBERS");
+    builder.Append(levelName).Append(".ALLMEMBERS");
    }
   }
   /// <summary>
@@ -961,7 +961,7 @@ namespace SqlNormalization
    for (int i = 0; i < hierarchyNames.Length - 1; i++)
    {
     Indent(builder, i + 1 + depth);
-    builder.Ug("CROSSJOIN(\r\n");
+    builder.Append("CROSSJOIN(\r\n");
    }
    int indent = 0;
    for (int i = 0; i < hierarchyNames.Length; i++)
@@ -977,13 +977,13 @@ namespace SqlNormalization
     AppendHierarchySet(hierarchies.v(hierarchyNames[i]), builder, indent, levelIndexes);
     if (i == 0 && hierarchyNames.Length > 1)
     {
-     builder.Ug(",\r\n");
+     builder.Append(",\r\n");
     }
     else if (hierarchyNames.Length > 1)
     {
-     builder.Ug("\r\n");
+     builder.Append("\r\n");
      Indent(builder, indent = indent - 1);
-     builder.Ug(")").Ug(i + 1 < hierarchyNames.Length ? ",\r\n" : "");
+     builder.Append(")").Append(i + 1 < hierarchyNames.Length ? ",\r\n" : "");
     }
    }
   }
@@ -992,7 +992,7 @@ namespace SqlNormalization
    for (int i = 0; i < hierarchies.GetCount() - 1; i++)
    {
     Indent(builder, i + 1 + depth);
-    builder.Ug("CROSSJOIN(\r\n");
+    builder.Append("CROSSJOIN(\r\n");
    }
    int indent = 0;
    for (int i = 0; i < hierarchies.GetCount(); i++)
@@ -1009,13 +1009,13 @@ namespace SqlNormalization
     AppendHierarchySet(hierarchy, builder, indent, levelIndexes);
     if (i == 0 && hierarchies.GetCount() > 1)
     {
-     builder.Ug(",\r\n");
+     builder.Append(",\r\n");
     }
     else if (hierarchies.GetCount() > 1)
     {
-     builder.Ug("\r\n");
+     builder.Append("\r\n");
      Indent(builder, indent = indent - 1);
-     builder.Ug(")").Ug(i + 1 < hierarchies.GetCount() ? ",\r\n" : "");
+     builder.Append(")").Append(i + 1 < hierarchies.GetCount() ? ",\r\n" : "");
     }
    }
   }
@@ -1024,9 +1024,9 @@ namespace SqlNormalization
    SqlTextBuilder list = new SqlTextBuilder();
    foreach (string measure in measures)
    {
-    list.Ug(list.P() > 0 ? ",\r\n" : "").Ug("        ").Ug(measure);
+    list.Append(list.P() > 0 ? ",\r\n" : "").Append("        ").Append(measure);
    }
-   builder.Ug("SELECT\r\n").Ug("    {\r\n").Ug(list).Ug("\r\n    }");
+   builder.Append("SELECT\r\n").Append("    {\r\n").Append(list).Append("\r\n    }");
   }
   /// <summary>
   /// Chooses the set for a hierarchy. It uses listed filter levels when present, a single level
@@ -1038,18 +1038,18 @@ namespace SqlNormalization
    if (hierarchy.Levels.GetCount() > 0)
    {
     Indent(builder, depth++);
-    builder.Ug("{\r\n");
+    builder.Append("{\r\n");
     for (int i = 0; i < hierarchy.Levels.GetCount(); i++)
     {
      if (i > 0)
      {
-      builder.Ug(",\r\n");
+      builder.Append(",\r\n");
      }
      AppendLevel(hierarchy.Levels.ItemAt(i).Name, levelIndexes, depth, builder, false);
     }
-    builder.Ug("\r\n");
+    builder.Append("\r\n");
     Indent(builder, depth = depth - 1);
-    builder.Ug("}");
+    builder.Append("}");
    }
    else if (hierarchy.Child == null)
    {
@@ -1065,18 +1065,18 @@ namespace SqlNormalization
     if (members.memberNames.GetCount() > 1)
     {
      Indent(builder, depth++);
-     builder.Ug("{\r\n");
+     builder.Append("{\r\n");
     }
     for (int i = 0; i < members.memberNames.GetCount(); i++)
     {
      Indent(builder, depth);
-     builder.Ug(members.memberNames.ItemAt(i)).Ug(i + 1 < members.memberNames.GetCount() ? ",\r\n" : "");
+     builder.Append(members.memberNames.ItemAt(i)).Append(i + 1 < members.memberNames.GetCount() ? ",\r\n" : "");
     }
     if (members.memberNames.GetCount() > 1)
     {
-     builder.Ug("\r\n");
+     builder.Append("\r\n");
      Indent(builder, depth = depth - 1);
-     builder.Ug("}");
+     builder.Append("}");
     }
    }
   }
@@ -1088,11 +1088,11 @@ namespace SqlNormalization
   private void AppendDescendants(SqlTextBuilder builder, int depth, Hierarchy hierarchy, Level first, Level second, KeyedMap<string, int> levelIndexes, bool self)
   {
    Indent(builder, depth++);
-   builder.Ug("ADDCALCULATEDMEMBERS(\r\n");
+   builder.Append("ADDCALCULATEDMEMBERS(\r\n");
    Indent(builder, depth++);
-   builder.Ug("DESCENDANTS( \r\n");
+   builder.Append("DESCENDANTS( \r\n");
    Indent(builder, depth++);
-   builder.Ug("{\r\n");
+   builder.Append("{\r\n");
    if (second != null)
    {
     AppendLevel(first.Name, levelIndexes, depth, builder, false);
@@ -1100,32 +1100,32 @@ namespace SqlNormalization
    else
    {
     Indent(builder, depth);
-    builder.Ug(hierarchy.Name).Ug(".CurrentMember");
+    builder.Append(hierarchy.Name).Append(".CurrentMember");
    }
-   builder.Ug("\r\n");
+   builder.Append("\r\n");
    Indent(builder, depth = depth - 1);
-   builder.Ug("},\r\n");
+   builder.Append("},\r\n");
    Indent(builder, depth);
-   builder.Ug(second != null ? second.Name : first.Name).Ug(",\r\n");
+   builder.Append(second != null ? second.Name : first.Name).Append(",\r\n");
    Indent(builder, depth--);
    if (self)
    {
-    builder.Ug("SELF\r\n");
+    builder.Append("SELF\r\n");
    }
    else
    {
-    builder.Ug("LEAVES\r\n");
+    builder.Append("LEAVES\r\n");
    }
    Indent(builder, depth--);
-   builder.Ug(")\r\n");
+   builder.Append(")\r\n");
    Indent(builder, depth);
-   builder.Ug(")");
+   builder.Append(")");
   }
   private void Indent(SqlTextBuilder builder, int depth)
   {
    for (int i = 0; i < depth; i++)
    {
-    builder.Ug("    ");
+    builder.Append("    ");
    }
   }
   /// <summary>
@@ -1214,7 +1214,7 @@ namespace SqlNormalization
     {
      ProcessColumn(countColumn, true, formula, hierarchies, hierarchyNames, measures);
     }
-    builder.Ug("Measures.[").Ug(formula.GetAlias()).Ug("]");
+    builder.Append("Measures.[").Append(formula.GetAlias()).Append("]");
     RegisterFormula(formula, countColumn, hierarchies, hierarchyNames, measures, calculatedMembers, formulaAliases);
    }
    else if (StringHelper.QY("CASE", formula.GetColumnName()))
@@ -1234,16 +1234,16 @@ namespace SqlNormalization
     }
     else if (includeName)
     {
-     builder.Ug(formula.GetColumnName().ToUpper());
+     builder.Append(formula.GetColumnName().ToUpper());
     }
-    builder.Ug("(");
+    builder.Append("(");
     bool first = true;
     for (; index < formula.GetParameters().Size(); index++)
     {
      SqlExpression parameter = formula.GetParameters().Get(index);
      if (!first)
      {
-      builder.Ug(separator);
+      builder.Append(separator);
      }
      if (parameter is SqlFormulaColumn)
      {
@@ -1264,7 +1264,7 @@ namespace SqlNormalization
        ColumnInfo columnInfo = columnsByTable.v(tableName.ToLower()).ColumnByName(column.GetColumnName().ToLower());
        if (StringHelper.Qc(connection.GetConnectionProperty("ExposeMemberKeys"), false) && columnInfo.GetExtraInfo("other:keyproperty") != null)
        {
-        builder.Ug(columnInfo.GetExtraInfo("other:keyproperty"));
+        builder.Append(columnInfo.GetExtraInfo("other:keyproperty"));
         RegisterLevel(columnInfo, hierarchies, true, columnInfo.GetExtraInfo("other:hierarchyuniquename"), false);
         if (!hierarchyNames.Contains(columnInfo.GetExtraInfo("other:hierarchyuniquename")))
         {
@@ -1273,17 +1273,17 @@ namespace SqlNormalization
        }
        else
        {
-        builder.Ug(columnInfo.GetExtraInfo("other:leveluniquename"));
+        builder.Append(columnInfo.GetExtraInfo("other:leveluniquename"));
        }
       }
       else if (parameter is SqlValueExpression)
       {
-       builder.Ug(((SqlValueExpression) formula.GetParameters().Get(index)).Evaluate().GetValueAsString(""));
+       builder.Append(((SqlValueExpression) formula.GetParameters().Get(index)).Evaluate().GetValueAsString(""));
       }
      }
      first = false;
     }
-    builder.Ug(")");
+    builder.Append(")");
    }
   }
   private void AppendExpression(KeyedMap<string, ColumnCollection> columnsByTable, SqlExpression expression, SqlTextBuilder builder, SqlStatement sqlStatement, KeyedMap<string, Hierarchy> hierarchies, ItemList2<string> hierarchyNames, KeyedMap<string, TableInfo> infos, ItemList2<string> measures, ItemList2<CubeReference> calculatedMembers, KeyedMap<string, string> formulaAliases)
@@ -1297,24 +1297,24 @@ namespace SqlNormalization
     SqlFormulaColumn formula = (SqlFormulaColumn) expression;
     if (StringHelper.QN("CASE", formula.GetColumnName()))
     {
-     builder.Ug("\r\n  CASE");
+     builder.Append("\r\n  CASE");
      AppendExpression(columnsByTable, formula.GetParameters().Get(0), builder, sqlStatement, hierarchies, hierarchyNames, infos, measures, calculatedMembers, formulaAliases);
      // The parameters are the CASE operand, then WHEN and THEN pairs, then an optional ELSE. An
      // even count means an ELSE is present. For example, 6 parameters give operand, two pairs and
      // an ELSE.
      for (int i = 1; i < formula.GetParameters().Size() - 1; i++)
      {
-      builder.Ug("\r\n  WHEN ");
+      builder.Append("\r\n  WHEN ");
       AppendExpression(columnsByTable, formula.GetParameters().Get(i++), builder, sqlStatement, hierarchies, hierarchyNames, infos, measures, calculatedMembers, formulaAliases);
-      builder.Ug("THEN");
+      builder.Append("THEN");
       AppendExpression(columnsByTable, formula.GetParameters().Get(i), builder, sqlStatement, hierarchies, hierarchyNames, infos, measures, calculatedMembers, formulaAliases);
      }
      if (formula.GetParameters().Size() % 2 == 0)
      {
-      builder.Ug("\r\n  ELSE ");
+      builder.Append("\r\n  ELSE ");
       AppendExpression(columnsByTable, formula.GetParameters().Get(formula.GetParameters().Size() - 1), builder, sqlStatement, hierarchies, hierarchyNames, infos, measures, calculatedMembers, formulaAliases);
      }
-     builder.Ug("\r\nEND ");
+     builder.Append("\r\nEND ");
     }
     else if (StringHelper.QN("EXPR", formula.GetColumnName()))
     {
@@ -1335,11 +1335,11 @@ namespace SqlNormalization
     string hierarchyName = columnInfo.GetExtraInfo("other:hierarchyuniquename");
     if (!StringHelper.IsNullOrEmpty(hierarchyName))
     {
-     builder.Ug(" ").Ug(hierarchyName).Ug(".CurrentMember.MEMBER_CAPTION ");
+     builder.Append(" ").Append(hierarchyName).Append(".CurrentMember.MEMBER_CAPTION ");
     }
     else
     {
-     builder.Ug(" ").Ug(columnInfo.GetExtraInfo("other:leveluniquename")).Ug(" ");
+     builder.Append(" ").Append(columnInfo.GetExtraInfo("other:leveluniquename")).Append(" ");
     }
     if (StringHelper.Qc(connection.GetConnectionProperty("ExposeMemberKeys"), false) && columnInfo.GetExtraInfo("other:keyproperty") != null)
     {
@@ -1364,19 +1364,19 @@ namespace SqlNormalization
     {
      text = text.Replace("'", "''");
     }
-    builder.Ug(" ").Ug(quoted ? "'" : "").Ug(text).Ug(quoted ? "'" : "").Ug(" ");
+    builder.Append(" ").Append(quoted ? "'" : "").Append(text).Append(quoted ? "'" : "").Append(" ");
    }
    else if (expression is SqlConditionNot)
    {
     SqlConditionNot not = (SqlConditionNot) expression;
-    builder.Ug(" NOT ");
+    builder.Append(" NOT ");
     AppendExpression(columnsByTable, not.GetCondition(), builder, sqlStatement, hierarchies, hierarchyNames, infos, measures, calculatedMembers, formulaAliases);
    }
    else if (expression is SqlCondition)
    {
     SqlCondition condition = (SqlCondition) expression;
     AppendExpression(columnsByTable, condition.GetLeft(), builder, sqlStatement, hierarchies, hierarchyNames, infos, measures, calculatedMembers, formulaAliases);
-    builder.Ug(" " + StringHelper.fc(condition.GetLogicOp().ToString()) + " ");
+    builder.Append(" " + StringHelper.fc(condition.GetLogicOp().ToString()) + " ");
     AppendExpression(columnsByTable, condition.GetRight(), builder, sqlStatement, hierarchies, hierarchyNames, infos, measures, calculatedMembers, formulaAliases);
    }
    else if (expression is SqlCriteria)
@@ -1392,9 +1392,9 @@ namespace SqlNormalization
      // IN and NOT IN lists become an OR chain of equalities, negated for NOT IN.
      if (criteria.GetOperator() == ComparisonType.NOT_IN)
      {
-      builder.Ug("NOT ");
+      builder.Append("NOT ");
      }
-     builder.Ug("(");
+     builder.Append("(");
      comparison = "=";
      SqlExpressionList list = (SqlExpressionList) criteria.GetRight();
      bool first = true;
@@ -1402,14 +1402,14 @@ namespace SqlNormalization
      {
       if (!first)
       {
-       builder.Ug("\r\n    OR");
+       builder.Append("\r\n    OR");
       }
       first = false;
       AppendExpression(columnsByTable, criteria.GetLeft(), builder, sqlStatement, hierarchies, hierarchyNames, infos, measures, calculatedMembers, formulaAliases);
-      builder.Ug(comparison);
+      builder.Append(comparison);
       AppendExpression(columnsByTable, item, builder, sqlStatement, hierarchies, hierarchyNames, infos, measures, calculatedMembers, formulaAliases);
      }
-     builder.Ug(")");
+     builder.Append(")");
     }
     else
     {
@@ -1429,15 +1429,15 @@ namespace SqlNormalization
      }
      if (isNullCheck)
      {
-      builder.Ug(comparison);
-      builder.Ug("isempty(");
+      builder.Append(comparison);
+      builder.Append("isempty(");
       AppendExpression(columnsByTable, criteria.GetLeft(), builder, sqlStatement, hierarchies, hierarchyNames, infos, measures, calculatedMembers, formulaAliases);
-      builder.Ug(") ");
+      builder.Append(") ");
      }
      else
      {
       AppendExpression(columnsByTable, criteria.GetLeft(), builder, sqlStatement, hierarchies, hierarchyNames, infos, measures, calculatedMembers, formulaAliases);
-      builder.Ug(comparison);
+      builder.Append(comparison);
       AppendExpression(columnsByTable, criteria.GetRight(), builder, sqlStatement, hierarchies, hierarchyNames, infos, measures, calculatedMembers, formulaAliases);
      }
     }
@@ -1478,22 +1478,22 @@ namespace SqlNormalization
    if (having.P() == 0)
    {
     Indent(having, 1);
-    having.Ug("HAVING ");
+    having.Append("HAVING ");
    }
    else
    {
-    having.Ug("\r\n");
+    having.Append("\r\n");
     Indent(having, 1);
-    having.Ug("AND ");
+    having.Append("AND ");
    }
    // Without an alias the formula text is written directly.
    if (StringHelper.IsNullOrEmpty(alias))
    {
-    having.Ug(expression).Ug(" ").Ug(comparison).Ug(" ").Ug(value);
+    having.Append(expression).Append(" ").Append(comparison).Append(" ").Append(value);
    }
    else
    {
-    having.Ug(alias).Ug(" ").Ug(comparison).Ug(" ").Ug(value);
+    having.Append(alias).Append(" ").Append(comparison).Append(" ").Append(value);
    }
   }
   private void ProcessOrderBy(ItemList2<Measure> orderings, SqlCollection<SqlOrderSpec> orderBy, KeyedMap<string, string> formulaAliases, KeyedMap<string, Hierarchy> hierarchies, ItemList2<string> hierarchyNames, ItemList2<string> measures, ItemList2<CubeReference> calculatedMembers)

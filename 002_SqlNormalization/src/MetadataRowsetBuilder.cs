@@ -288,7 +288,7 @@ namespace SqlNormalization {
             if (!this.showHidden) {
                 // The visibility clause is appended after the filters without a check, so at least
                 // one filter must already have written the WHERE.
-                conditionsTokenList.Ug(" AND [LEVEL_IS_VISIBLE]");
+                conditionsTokenList.Append(" AND [LEVEL_IS_VISIBLE]");
             }
             string query = StringHelper.pK(LevelsQuery, conditionsTokenList.ToString());
 
@@ -333,18 +333,18 @@ namespace SqlNormalization {
                 // Unlike the level query, this checks whether any filter text exists yet, so it
                 // knows whether to open the WHERE clause itself.
                 if (conditionsTokenList.P() == 0)
-                    conditionsTokenList.Ug("where [MEASURE_IS_VISIBLE]");
+                    conditionsTokenList.Append("where [MEASURE_IS_VISIBLE]");
                 else
-                    conditionsTokenList.Ug(" and [MEASURE_IS_VISIBLE]");
+                    conditionsTokenList.Append(" and [MEASURE_IS_VISIBLE]");
             }
             // Asking for the "Measures" table itself with split measures on returns only measures
             // that are outside any group or folder. When the entry is a display folder, the test
             // is reversed to look at MEASUREGROUP_NAME.
             if (splitMeasures && StringHelper.IsKeyMatch(measureGroup, "Measures")) {
                 if(isDisplayFolder)
-                    conditionsTokenList.Ug(" and [MEASUREGROUP_NAME] = '' ");
+                    conditionsTokenList.Append(" and [MEASUREGROUP_NAME] = '' ");
                 else
-                    conditionsTokenList.Ug(" and [MEASURE_DISPLAY_FOLDER] = '' ");
+                    conditionsTokenList.Append(" and [MEASURE_DISPLAY_FOLDER] = '' ");
             }
             else {
                 // A display-folder table is matched on MEASURE_DISPLAY_FOLDER, and any other table

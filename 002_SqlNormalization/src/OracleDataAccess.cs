@@ -583,7 +583,7 @@ namespace SqlNormalization
                         SqlTextBuilder sb = new SqlTextBuilder();
                         flag =  !(StringHelper.IsNullOrEmpty(toTable.GetSchema()));
 						if (flag){
-							sb.Ug(" i.TABLE_OWNER='").Ug(toTable.GetSchema().Replace("'", "''")).Ug("'");
+							sb.Append(" i.TABLE_OWNER='").Append(toTable.GetSchema().Replace("'", "''")).Append("'");
 						}
 						// Adds the TABLE_NAME filter, prefixing AND only when an owner filter is
 						// already present. Single quotes are doubled so names embed as SQL
@@ -592,11 +592,11 @@ namespace SqlNormalization
 						if (flag){
 							flag =  StringHelper.IsNullOrEmpty(toTable.GetName()) || sb.P()!=0;
 							if ( ! flag){
-								sb.Ug(" i.TABLE_NAME='").Ug(toTable.GetName().Replace("'", "''")).Ug("'");
+								sb.Append(" i.TABLE_NAME='").Append(toTable.GetName().Replace("'", "''")).Append("'");
 							}
 						}else{
-							sb.Ug(" AND ");
-							sb.Ug(" i.TABLE_NAME='").Ug(toTable.GetName().Replace("'", "''")).Ug("'");
+							sb.Append(" AND ");
+							sb.Append(" i.TABLE_NAME='").Append(toTable.GetName().Replace("'", "''")).Append("'");
 						}
 						sb.MV(0, "SELECT i.INDEX_NAME, c.CONSTRAINT_TYPE, c.CONSTRAINT_NAME FROM ALL_INDEXES i LEFT JOIN USER_CONSTRAINTS c ON i.INDEX_NAME=c.INDEX_NAME AND i.TABLE_OWNER=c.OWNER WHERE ");
                         TableRecord bQ1;
@@ -938,9 +938,9 @@ namespace SqlNormalization
 			while (i < param2.GetCount()){
 				string text = param2.ItemAt(i);
 				if (sb3.P() > 0){
-					sb3.Ug(",");
+					sb3.Append(",");
 				}
-				sb3.Ug(this.QuoteIdentifier(text));
+				sb3.Append(this.QuoteIdentifier(text));
 				bool flag = false;
 				int i2 = 0;
 				// A column is a key when its position index appears in the key array, so the array
@@ -949,23 +949,23 @@ namespace SqlNormalization
 					if (param3[i2] == i){
 						flag = true;
 						if (sb.P() > 0){
-							sb.Ug(" AND ");
+							sb.Append(" AND ");
 						}
-						sb.Ug("A.").Ug(this.QuoteIdentifier(text)).Ug("=B.").Ug(this.QuoteIdentifier(text));
+						sb.Append("A.").Append(this.QuoteIdentifier(text)).Append("=B.").Append(this.QuoteIdentifier(text));
 						break;
 					}
 					i2++;
 				}
 				if ( ! flag){
 					if (sb2.P() > 0){
-						sb2.Ug(",");
+						sb2.Append(",");
 					}
-					sb2.Ug("A.").Ug(this.QuoteIdentifier(text)).Ug("=B.").Ug(this.QuoteIdentifier(text));
+					sb2.Append("A.").Append(this.QuoteIdentifier(text)).Append("=B.").Append(this.QuoteIdentifier(text));
 				}
 				if (sb4.P() > 0){
-					sb4.Ug(",");
+					sb4.Append(",");
 				}
-				sb4.Ug("B.").Ug(this.QuoteIdentifier(text));
+				sb4.Append("B.").Append(this.QuoteIdentifier(text));
 				i++;
 			}
 			// Key columns form the ON clause and the rest form UPDATE SET. When every column is a

@@ -562,26 +562,26 @@ namespace SqlNormalization {
             foreach (ColumnInfo ax in ac) {
                 string bf = ax.GetColumnName();
                 if (ap.P() > 0) {
-                    ap.Ug(",");
+                    ap.Append(",");
                 }
-                ap.Ug(QuoteIdentifier(bf));
+                ap.Append(QuoteIdentifier(bf));
                 // Key columns are matched with the name comparison setting from the load options.
                 bool bm = SqlSchemaHelper.FindColumnIndex(ae, bf, af.I) != -1;
                 if (bm) {
                     if (am.P() > 0) {
-                        am.Ug(" AND ");
+                        am.Append(" AND ");
                     }
-                    am.Ug("A.").Ug(QuoteIdentifier(bf)).Ug("=B.").Ug(QuoteIdentifier(bf));
+                    am.Append("A.").Append(QuoteIdentifier(bf)).Append("=B.").Append(QuoteIdentifier(bf));
                 } else {
                     if (ao.P() > 0) {
-                        ao.Ug(",");
+                        ao.Append(",");
                     }
-                    ao.Ug("A.").Ug(QuoteIdentifier(bf)).Ug("=B.").Ug(QuoteIdentifier(bf));
+                    ao.Append("A.").Append(QuoteIdentifier(bf)).Append("=B.").Append(QuoteIdentifier(bf));
                 }
                 if (aq.P() > 0) {
-                    aq.Ug(",");
+                    aq.Append(",");
                 }
-                aq.Ug("B.").Ug(QuoteIdentifier(bf));
+                aq.Append("B.").Append(QuoteIdentifier(bf));
             }
 
             // When every column is a key column, the WHEN MATCHED clause is left out, since there
@@ -710,16 +710,16 @@ namespace SqlNormalization {
                 // TABLE_NAME is joined with AND only when an owner condition already exists;
                 // otherwise it becomes the first condition.
                 if (!StringHelper.IsNullOrEmpty(target.GetSchema())) {
-                    indexFinderQuery.Ug(" i.TABLE_OWNER=:TABLE_OWNER");
+                    indexFinderQuery.Append(" i.TABLE_OWNER=:TABLE_OWNER");
                     indexFinderParameters.Add(new QueryParameter("TABLE_OWNER", (object)target.GetSchema()));
                 }
                 if (!StringHelper.IsNullOrEmpty(target.GetName()) && indexFinderQuery.P() > 0) {
-                    indexFinderQuery.Ug(" AND ");
-                    indexFinderQuery.Ug(" i.TABLE_NAME=:TABLE_NAME");
+                    indexFinderQuery.Append(" AND ");
+                    indexFinderQuery.Append(" i.TABLE_NAME=:TABLE_NAME");
                     indexFinderParameters.Add(new QueryParameter("TABLE_NAME", (object)target.GetName()));
                 } else {
                     if (!StringHelper.IsNullOrEmpty(target.GetName()) && indexFinderQuery.P() == 0) {
-                        indexFinderQuery.Ug(" i.TABLE_NAME=:TABLE_NAME");
+                        indexFinderQuery.Append(" i.TABLE_NAME=:TABLE_NAME");
                         indexFinderParameters.Add(new QueryParameter("TABLE_NAME", (object)target.GetName()));
                     }
                 }
@@ -950,19 +950,19 @@ namespace SqlNormalization {
                 ac = l.v("userid");
             }
             if (ac != null && ac.Length > 0) {
-                s.Ug("User Id=").Ug(ac).Ug(";");
+                s.Append("User Id=").Append(ac).Append(";");
             }
 
             string ae = l.v("password");
             if (ae != null && ae.Length > 0) {
-                s.Ug("Password=").Ug(ae).Ug(";");
+                s.Append("Password=").Append(ae).Append(";");
             }
 
             // An explicit data source takes priority. Otherwise host, protocol, port and a service
             // name or SID are all required, and a missing one throws.
             string af = l.v("datasource");
             if (af != null && af.Length > 0) {
-                s.Ug("Data Source=").Ug(af).Ug(";");
+                s.Append("Data Source=").Append(af).Append(";");
             } else {
                 string ak = l.v("server");
                 if (ak == null || ak.Length <= 0) {
@@ -994,9 +994,9 @@ namespace SqlNormalization {
                 } else {
                     ax = "SID=" + ap;
                 }
-                s.Ug("Data Source=");
+                s.Append("Data Source=");
 
-                s.Ug(StringHelper.FormatString(aq, new string[] {
+                s.Append(StringHelper.FormatString(aq, new string[] {
                     al,
                     ak,
                     am,
@@ -1007,7 +1007,7 @@ namespace SqlNormalization {
             string bf = l.v("integratedsecurity");
             // The integrated security setting begins with ";", which ends the data source entry.
             if (bf != null && bf.Length >= 0 && StringHelper.Qc(bf, false)) {
-                s.Ug(";Integrated Security=yes;");
+                s.Append(";Integrated Security=yes;");
             }
 
             string bm = s.ToString();
@@ -1726,9 +1726,9 @@ namespace SqlNormalization {
             for (int ao = 0; ao < ac.GetCount(); ao++) {
                 string ap = ac.ItemAt(ao);
                 if (al.P() > 0) {
-                    al.Ug(",");
+                    al.Append(",");
                 }
-                al.Ug(QuoteIdentifier(ap));
+                al.Append(QuoteIdentifier(ap));
                 bool aq = false;
                 for (int ax = 0; ax < ae.Length; ax++) {
                     // A column is a key when its position appears in the key index array, and it
@@ -1736,22 +1736,22 @@ namespace SqlNormalization {
                     if (ae[ax] == ao) {
                         aq = true;
                         if (af.P() > 0) {
-                            af.Ug(" AND ");
+                            af.Append(" AND ");
                         }
-                        af.Ug("A.").Ug(QuoteIdentifier(ap)).Ug("=B.").Ug(QuoteIdentifier(ap));
+                        af.Append("A.").Append(QuoteIdentifier(ap)).Append("=B.").Append(QuoteIdentifier(ap));
                         break;
                     }
                 }
                 if (!aq) {
                     if (ak.P() > 0) {
-                        ak.Ug(",");
+                        ak.Append(",");
                     }
-                    ak.Ug("A.").Ug(QuoteIdentifier(ap)).Ug("=B.").Ug(QuoteIdentifier(ap));
+                    ak.Append("A.").Append(QuoteIdentifier(ap)).Append("=B.").Append(QuoteIdentifier(ap));
                 }
                 if (am.P() > 0) {
-                    am.Ug(",");
+                    am.Append(",");
                 }
-                am.Ug("B.").Ug(QuoteIdentifier(ap));
+                am.Append("B.").Append(QuoteIdentifier(ap));
             }
 
             string bx = "MERGE /*+ APPEND */ INTO " + l + " A USING " + s + " B ON (" + af.ToString() + ")" + (ak.P() > 0 ? " WHEN MATCHED THEN UPDATE SET " + ak.ToString() : "") + " WHEN NOT MATCHED THEN INSERT (" + al.ToString() + ") VALUES (" + am.ToString() + ")";
@@ -1822,19 +1822,19 @@ namespace SqlNormalization {
 
             QueryParameterCollection ae = new QueryParameterCollection();
             SqlTextBuilder af = new SqlTextBuilder();
-            af.Ug("SELECT * FROM ALL_SYNONYMS");
+            af.Append("SELECT * FROM ALL_SYNONYMS");
             // Owner and name filter together, or each one alone; with neither, all synonyms are
             // read.
             if (!StringHelper.IsNullOrEmpty(ac) && !(StringHelper.IsNullOrEmpty(s))) {
-                af.Ug(" WHERE OWNER = :OWNER AND SYNONYM_NAME = :SYNONYM_NAME");
+                af.Append(" WHERE OWNER = :OWNER AND SYNONYM_NAME = :SYNONYM_NAME");
                 ae.Add(new QueryParameter("OWNER", (object)s));
                 ae.Add(new QueryParameter("SYNONYM_NAME", (object)ac));
             } else {
                 if (!(StringHelper.IsNullOrEmpty(s))) {
-                    af.Ug(" WHERE OWNER = :OWNER");
+                    af.Append(" WHERE OWNER = :OWNER");
                     ae.Add(new QueryParameter("OWNER", (object)s));
                 } else if (!StringHelper.IsNullOrEmpty(ac)) {
-                    af.Ug(" WHERE SYNONYM_NAME = :SYNONYM_NAME");
+                    af.Append(" WHERE SYNONYM_NAME = :SYNONYM_NAME");
                     ae.Add(new QueryParameter("SYNONYM_NAME", (object)ac));
                 }
             }
@@ -1998,7 +1998,7 @@ namespace SqlNormalization {
                         ci = StringSlicer.n(ci, 1);
                     }
                 }
-                cf.Ug(ci);
+                cf.Append(ci);
             }
 
             // ck is the number of digit bytes. The scale is twice the gap between ck and exponent

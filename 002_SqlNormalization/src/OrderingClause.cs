@@ -241,9 +241,9 @@ namespace SqlNormalization {
             SqlTextBuilder b = new SqlTextBuilder();
             SqlBuilder tmpBuilder = SqlBuilder.CreateBuilder();
             foreach (SqlOrderSpec spec in orderSpecs) {
-                b.Ug(tmpBuilder.BuildExpr(spec.GetExpr()));
-                b.Ug("@").Ug(spec.GetOrder());
-                b.Ug("@").Ug(spec.IsNullsFirst() ? "{nulls_first}" : "{}").Ug(";");
+                b.Append(tmpBuilder.BuildExpr(spec.GetExpr()));
+                b.Append("@").Append(spec.GetOrder());
+                b.Append("@").Append(spec.IsNullsFirst() ? "{nulls_first}" : "{}").Append(";");
             }
 
             return b.ToString().ToLower();
@@ -261,7 +261,7 @@ namespace SqlNormalization {
             using (ItemEnumerator<IOperand> cols = GetChildRows().GetItemEnumerator()) {
                 while (cols.MoveNext()) {
                     IExpressionBase col = cols.Current;
-                    b.Ug(col.XZ()).Ug(";");
+                    b.Append(col.XZ()).Append(";");
                 }
             }
 

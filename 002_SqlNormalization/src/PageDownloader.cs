@@ -211,7 +211,7 @@ namespace SqlNormalization
                     if (suspended)
                     {
                         message.W(0);
-                        message.Ug("[Download resume] ").Ug((object)readyPages.Count).Ug("/").Ug((object)maxReadyPages).Ug("(pages)");
+                        message.Append("[Download resume] ").Append((object)readyPages.Count).Append("/").Append((object)maxReadyPages).Append("(pages)");
                         connection.GetLogger().Log(5, (EvdeFen.Sql.ILogModule)LogModule.ExecPage, message.ToString(), new object[0]);
                     }
                     return;
@@ -223,7 +223,7 @@ namespace SqlNormalization
                 if (!suspended)
                 {
                     message.W(0);
-                    message.Ug("[Download suspend] ").Ug((object)readyPages.Count).Ug("/").Ug((object)maxReadyPages).Ug("(pages)");
+                    message.Append("[Download suspend] ").Append((object)readyPages.Count).Append("/").Append((object)maxReadyPages).Append("(pages)");
                     connection.GetLogger().Log(5, (EvdeFen.Sql.ILogModule)LogModule.ExecPage, message.ToString(), new object[0]);
                 }
                 suspended = true;

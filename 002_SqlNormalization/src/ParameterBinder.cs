@@ -37,13 +37,13 @@ namespace SqlNormalization
                             String text = tokenizer.GetStatementText();
                             // Copies the text seen since the last mark, minus the parameter token
                             // itself, then appends the literal in its place.
-                            result.Ug(StringSlicer.n(text, 0, text.Length - tokenLength));
-                            result.Ug(FormatValue(parameter));
+                            result.Append(StringSlicer.n(text, 0, text.Length - tokenLength));
+                            result.Append(FormatValue(parameter));
                             // Keeps a single space when whitespace follows the token in the source
                             // SQL.
                             if (result.P() > 0 && tokenizer.CurrentPosition() < sql.Length && char.IsWhiteSpace(sql[tokenizer.CurrentPosition()]))
                             {
-                                result.Ug(" ");
+                                result.Append(" ");
                             }
                             tokenizer.MarkStart();
                         }
@@ -53,7 +53,7 @@ namespace SqlNormalization
                         throw DriverErrors.ToOmExceptionFromSource(ex, ErrorSource.CORE);
                     }
                 }
-                result.Ug(tokenizer.GetStatementText());
+                result.Append(tokenizer.GetStatementText());
                 return result.ToString();
             }
             return sql;
@@ -71,9 +71,9 @@ namespace SqlNormalization
             if (IsNumericType(parameter.GetDataType()) || !IsPlainLiteral(value))
             {
                 SqlTextBuilder quoted = new SqlTextBuilder(value.Length + 2);
-                quoted.Ug("'");
-                quoted.Ug(value.Replace("'", "''"));
-                quoted.Ug("'");
+                quoted.Append("'");
+                quoted.Append(value.Replace("'", "''"));
+                quoted.Append("'");
                 return quoted.ToString();
             }
             return value;

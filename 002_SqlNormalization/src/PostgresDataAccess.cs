@@ -144,13 +144,13 @@ namespace SqlNormalization
 				bool hasCondition = whereClause.P() > 0;
 				if (hasCondition)
 				{
-					whereClause.Ug(" AND ");
+					whereClause.Append(" AND ");
 				}
 				else
 				{
-					whereClause.Ug(" WHERE ");
+					whereClause.Append(" WHERE ");
 				}
-				whereClause.Ug("n.nspname='").Ug(this.EscapeSqlString(schema)).Ug("'");
+				whereClause.Append("n.nspname='").Append(this.EscapeSqlString(schema)).Append("'");
 			}
 			bool noTable = StringHelper.IsNullOrEmpty(table);
 			if (!noTable)
@@ -158,39 +158,39 @@ namespace SqlNormalization
 				bool hasCondition = whereClause.P() > 0;
 				if (hasCondition)
 				{
-					whereClause.Ug(" AND ");
+					whereClause.Append(" AND ");
 				}
 				else
 				{
-					whereClause.Ug(" WHERE ");
+					whereClause.Append(" WHERE ");
 				}
-				whereClause.Ug("ct.relname='").Ug(this.EscapeSqlString(table)).Ug("'");
+				whereClause.Append("ct.relname='").Append(this.EscapeSqlString(table)).Append("'");
 			}
 			SqlTextBuilder query = new SqlTextBuilder();
-			query.Ug("SELECT ");
-			query.Ug("       result.TABLE_CAT, ");
-			query.Ug("       result.TABLE_SCHEM, ");
-			query.Ug("       result.TABLE_NAME, ");
-			query.Ug("       result.COLUMN_NAME, ");
-			query.Ug("       result.KEY_SEQ, ");
-			query.Ug("       result.PK_NAME ");
-			query.Ug("FROM ");
-			query.Ug(" (");
-			query.Ug("SELECT '").Ug(this.EscapeSqlString(this.databaseName)).Ug("' AS TABLE_CAT, n.nspname AS TABLE_SCHEM, ");
-			query.Ug("  ct.relname AS TABLE_NAME, a.attname AS COLUMN_NAME, ");
-			query.Ug("  (information_schema._pg_expandarray(i.indkey)).n AS KEY_SEQ, ci.relname AS PK_NAME, ");
-			query.Ug("  information_schema._pg_expandarray(i.indkey) AS KEYS, a.attnum AS A_ATTNUM ");
-			query.Ug("FROM pg_catalog.pg_class ct ");
-			query.Ug("  JOIN pg_catalog.pg_attribute a ON (ct.oid = a.attrelid) ");
-			query.Ug("  JOIN pg_catalog.pg_namespace n ON (ct.relnamespace = n.oid) ");
-			query.Ug("  JOIN pg_catalog.pg_index i ON ( a.attrelid = i.indrelid) ");
-			query.Ug("  JOIN pg_catalog.pg_class ci ON (ci.oid = i.indexrelid) ");
-			query.Ug(whereClause);
-			query.Ug(" AND i.indisprimary ");
-			query.Ug(" ) result ");
-			query.Ug(" where ");
-			query.Ug(" result.A_ATTNUM = (result.KEYS).x ");
-			query.Ug(" ORDER BY result.table_name, result.pk_name, result.key_seq");
+			query.Append("SELECT ");
+			query.Append("       result.TABLE_CAT, ");
+			query.Append("       result.TABLE_SCHEM, ");
+			query.Append("       result.TABLE_NAME, ");
+			query.Append("       result.COLUMN_NAME, ");
+			query.Append("       result.KEY_SEQ, ");
+			query.Append("       result.PK_NAME ");
+			query.Append("FROM ");
+			query.Append(" (");
+			query.Append("SELECT '").Append(this.EscapeSqlString(this.databaseName)).Append("' AS TABLE_CAT, n.nspname AS TABLE_SCHEM, ");
+			query.Append("  ct.relname AS TABLE_NAME, a.attname AS COLUMN_NAME, ");
+			query.Append("  (information_schema._pg_expandarray(i.indkey)).n AS KEY_SEQ, ci.relname AS PK_NAME, ");
+			query.Append("  information_schema._pg_expandarray(i.indkey) AS KEYS, a.attnum AS A_ATTNUM ");
+			query.Append("FROM pg_catalog.pg_class ct ");
+			query.Append("  JOIN pg_catalog.pg_attribute a ON (ct.oid = a.attrelid) ");
+			query.Append("  JOIN pg_catalog.pg_namespace n ON (ct.relnamespace = n.oid) ");
+			query.Append("  JOIN pg_catalog.pg_index i ON ( a.attrelid = i.indrelid) ");
+			query.Append("  JOIN pg_catalog.pg_class ci ON (ci.oid = i.indexrelid) ");
+			query.Append(whereClause);
+			query.Append(" AND i.indisprimary ");
+			query.Append(" ) result ");
+			query.Append(" where ");
+			query.Append(" result.A_ATTNUM = (result.KEYS).x ");
+			query.Append(" ORDER BY result.table_name, result.pk_name, result.key_seq");
 			TableRecord rs = this.ExecuteSimpleQuery(query.ToString(), new EvdeFen.Sql.QueryParameterCollection());
 			return this.ReadPrimaryKeys(rs, catalog, schema);
 		}
@@ -212,30 +212,30 @@ namespace SqlNormalization
 			{
 				maxIndexKeys = settings.GetInt("setting");
 			}
-			sb.Ug("SELECT NULL::text AS PKTABLE_CAT, pkn.nspname AS PKTABLE_SCHEM, pkc.relname AS PKTABLE_NAME, pka.attname AS PKCOLUMN_NAME, NULL::text AS FKTABLE_CAT, fkn.nspname AS FKTABLE_SCHEM, fkc.relname AS FKTABLE_NAME, fka.attname AS FKCOLUMN_NAME, pos.n AS KEY_SEQ, CASE con.confupdtype  WHEN 'c' THEN 0 WHEN 'n' THEN 2 WHEN 'd' THEN 4 WHEN 'r' THEN 1 WHEN 'p' THEN 1 WHEN 'a' THEN 3 ELSE NULL END AS UPDATE_RULE, CASE con.confdeltype  WHEN 'c' THEN 0 WHEN 'n' THEN 2 WHEN 'd' THEN 4 WHEN 'r' THEN 1 WHEN 'p' THEN 1 WHEN 'a' THEN 3 ELSE NULL END AS DELETE_RULE, con.conname AS FK_NAME, pkic.relname AS PK_NAME, CASE  WHEN con.condeferrable AND con.condeferred THEN 5 WHEN con.condeferrable THEN 6 ELSE 7 END AS DEFERRABILITY  FROM  pg_catalog.pg_namespace pkn, pg_catalog.pg_class pkc, pg_catalog.pg_attribute pka,  pg_catalog.pg_namespace fkn, pg_catalog.pg_class fkc, pg_catalog.pg_attribute fka,  pg_catalog.pg_constraint con,  pg_catalog.generate_series(1, ").Ug(maxIndexKeys).Ug(") pos(n),  pg_catalog.pg_class pkic");
+			sb.Append("SELECT NULL::text AS PKTABLE_CAT, pkn.nspname AS PKTABLE_SCHEM, pkc.relname AS PKTABLE_NAME, pka.attname AS PKCOLUMN_NAME, NULL::text AS FKTABLE_CAT, fkn.nspname AS FKTABLE_SCHEM, fkc.relname AS FKTABLE_NAME, fka.attname AS FKCOLUMN_NAME, pos.n AS KEY_SEQ, CASE con.confupdtype  WHEN 'c' THEN 0 WHEN 'n' THEN 2 WHEN 'd' THEN 4 WHEN 'r' THEN 1 WHEN 'p' THEN 1 WHEN 'a' THEN 3 ELSE NULL END AS UPDATE_RULE, CASE con.confdeltype  WHEN 'c' THEN 0 WHEN 'n' THEN 2 WHEN 'd' THEN 4 WHEN 'r' THEN 1 WHEN 'p' THEN 1 WHEN 'a' THEN 3 ELSE NULL END AS DELETE_RULE, con.conname AS FK_NAME, pkic.relname AS PK_NAME, CASE  WHEN con.condeferrable AND con.condeferred THEN 5 WHEN con.condeferrable THEN 6 ELSE 7 END AS DEFERRABILITY  FROM  pg_catalog.pg_namespace pkn, pg_catalog.pg_class pkc, pg_catalog.pg_attribute pka,  pg_catalog.pg_namespace fkn, pg_catalog.pg_class fkc, pg_catalog.pg_attribute fka,  pg_catalog.pg_constraint con,  pg_catalog.generate_series(1, ").Append(maxIndexKeys).Append(") pos(n),  pg_catalog.pg_class pkic");
 			bool condition = this.GetServerVersion().f >= 9;
 			if (!condition)
 			{
-				sb.Ug(", pg_catalog.pg_depend dep ");
+				sb.Append(", pg_catalog.pg_depend dep ");
 			}
-			sb.Ug(" WHERE pkn.oid = pkc.relnamespace AND pkc.oid = pka.attrelid AND pka.attnum = con.confkey[pos.n] AND con.confrelid = pkc.oid  AND fkn.oid = fkc.relnamespace AND fkc.oid = fka.attrelid AND fka.attnum = con.conkey[pos.n] AND con.conrelid = fkc.oid  AND con.contype = 'f' ");
+			sb.Append(" WHERE pkn.oid = pkc.relnamespace AND pkc.oid = pka.attrelid AND pka.attnum = con.confkey[pos.n] AND con.confrelid = pkc.oid  AND fkn.oid = fkc.relnamespace AND fkc.oid = fka.attrelid AND fka.attnum = con.conkey[pos.n] AND con.conrelid = fkc.oid  AND con.contype = 'f' ");
 			condition = (this.GetServerVersion().f >= 11);
 			if (!condition)
 			{
-				sb.Ug("AND pkic.relkind = 'i' ");
+				sb.Append("AND pkic.relkind = 'i' ");
 			}
 			else
 			{
-				sb.Ug("AND (pkic.relkind = 'i' OR pkic.relkind = 'I')");
+				sb.Append("AND (pkic.relkind = 'i' OR pkic.relkind = 'I')");
 			}
 			condition = (this.GetServerVersion().f >= 9);
 			if (!condition)
 			{
-				sb.Ug(" AND con.oid = dep.objid AND pkic.oid = dep.refobjid AND dep.classid = 'pg_constraint'::regclass::oid AND dep.refclassid = 'pg_class'::regclass::oid ");
+				sb.Append(" AND con.oid = dep.objid AND pkic.oid = dep.refobjid AND dep.classid = 'pg_constraint'::regclass::oid AND dep.refclassid = 'pg_class'::regclass::oid ");
 			}
 			else
 			{
-				sb.Ug(" AND pkic.oid = con.conindid ");
+				sb.Append(" AND pkic.oid = con.conindid ");
 			}
 			condition = (keyType != 2);
 			if (!condition)
@@ -243,28 +243,28 @@ namespace SqlNormalization
 				condition = StringHelper.IsNullOrEmpty(schema);
 				if (!condition)
 				{
-					sb.Ug(" AND pkn.nspname = '").Ug(this.EscapeSqlString(schema)).Ug("'");
+					sb.Append(" AND pkn.nspname = '").Append(this.EscapeSqlString(schema)).Append("'");
 				}
 				condition = StringHelper.IsNullOrEmpty(table);
 				if (!condition)
 				{
-					sb.Ug(" AND pkc.relname = '").Ug(this.EscapeSqlString(table)).Ug("'");
+					sb.Append(" AND pkc.relname = '").Append(this.EscapeSqlString(table)).Append("'");
 				}
-				sb.Ug(" ORDER BY fkn.nspname,fkc.relname,con.conname,pos.n");
+				sb.Append(" ORDER BY fkn.nspname,fkc.relname,con.conname,pos.n");
 			}
 			else
 			{
 				condition = StringHelper.IsNullOrEmpty(schema);
 				if (!condition)
 				{
-					sb.Ug(" AND fkn.nspname = '").Ug(this.EscapeSqlString(schema)).Ug("'");
+					sb.Append(" AND fkn.nspname = '").Append(this.EscapeSqlString(schema)).Append("'");
 				}
 				condition = StringHelper.IsNullOrEmpty(table);
 				if (!condition)
 				{
-					sb.Ug(" AND fkc.relname = '").Ug(this.EscapeSqlString(table)).Ug("'");
+					sb.Append(" AND fkc.relname = '").Append(this.EscapeSqlString(table)).Append("'");
 				}
-				sb.Ug(" ORDER BY pkn.nspname,pkc.relname, con.conname,pos.n");
+				sb.Append(" ORDER BY pkn.nspname,pkc.relname, con.conname,pos.n");
 			}
 			TableRecord records = this.ExecuteSimpleQuery(sb.ToString(), new EvdeFen.Sql.QueryParameterCollection());
 			return this.ReadForeignKeys(records, catalog, schema);
@@ -409,7 +409,7 @@ namespace SqlNormalization
 			bool hasHost = text != null && text.Length > 0;
 			if (hasHost)
 			{
-				builder.Ug("Host=").Ug(text).Ug(";");
+				builder.Append("Host=").Append(text).Append(";");
 			}
 			else
 			{
@@ -419,7 +419,7 @@ namespace SqlNormalization
 			bool hasPort = text2 != null && text2.Length > 0;
 			if (hasPort)
 			{
-				builder.Ug("Port=").Ug(text2).Ug(";");
+				builder.Append("Port=").Append(text2).Append(";");
 			}
 			else
 			{
@@ -429,19 +429,19 @@ namespace SqlNormalization
 			bool hasDatabase = text3 != null && text3.Length > 0;
 			if (hasDatabase)
 			{
-				builder.Ug("Database=").Ug(text3).Ug(";");
+				builder.Append("Database=").Append(text3).Append(";");
 			}
 			string text4 = properties.v("userid");
 			bool hasUser = text4 != null && text4.Length > 0;
 			if (hasUser)
 			{
-				builder.Ug("UserName=").Ug(text4).Ug(";");
+				builder.Append("UserName=").Append(text4).Append(";");
 			}
 			string text5 = properties.v("password");
 			bool hasPassword = text5 != null && text5.Length > 0;
 			if (hasPassword)
 			{
-				builder.Ug("Password=").Ug(text5).Ug(";");
+				builder.Append("Password=").Append(text5).Append(";");
 			}
 			return builder.ToString();
 		}
@@ -1148,8 +1148,8 @@ namespace SqlNormalization
 		{
 			SqlTextBuilder update = new SqlTextBuilder();
 			SqlTextBuilder condition = new SqlTextBuilder();
-			update.Ug("UPDATE ").Ug(this.BuildTableName(target)).Ug(" AS A");
-			update.Ug(" SET ");
+			update.Append("UPDATE ").Append(this.BuildTableName(target)).Append(" AS A");
+			update.Append(" SET ");
 			int count = columns.Length;
 			for (int i = 0; i < count; i++)
 			{
@@ -1158,23 +1158,23 @@ namespace SqlNormalization
 				bool notFirst = i > 0;
 				if (notFirst)
 				{
-					update.Ug(",");
+					update.Append(",");
 				}
-				update.Ug(this.QuoteIdentifier(columnName)).Ug("=").Ug("B.").Ug(this.QuoteIdentifier(columnName));
+				update.Append(this.QuoteIdentifier(columnName)).Append("=").Append("B.").Append(this.QuoteIdentifier(columnName));
 				bool isKey = SqlSchemaHelper.IsMergeKeyColumn(columnInfo, options);
 				if (isKey)
 				{
 					bool hasCondition = condition.P() > 0;
 					if (hasCondition)
 					{
-						condition.Ug(" AND ");
+						condition.Append(" AND ");
 					}
-					condition.Ug("A.").Ug(this.QuoteIdentifier(columnName)).Ug("=");
-					condition.Ug("B.").Ug(this.QuoteIdentifier(columnName));
+					condition.Append("A.").Append(this.QuoteIdentifier(columnName)).Append("=");
+					condition.Append("B.").Append(this.QuoteIdentifier(columnName));
 				}
 			}
-			update.Ug(" FROM ").Ug(this.BuildTableName(source)).Ug(" AS B");
-			update.Ug(" WHERE ").Ug(condition.ToString()).Ug(";");
+			update.Append(" FROM ").Append(this.BuildTableName(source)).Append(" AS B");
+			update.Append(" WHERE ").Append(condition.ToString()).Append(";");
 			return update.ToString();
 		}
 		private string BuildInsertSql(EvdeFen.Sql.ColumnInfo[] columns, EvdeFen.Sql.SqlTable source, EvdeFen.Sql.SqlTable target, LoadOptions options)
@@ -1182,9 +1182,9 @@ namespace SqlNormalization
 			SqlTextBuilder insert = new SqlTextBuilder();
 			SqlTextBuilder select = new SqlTextBuilder();
 			SqlTextBuilder condition = new SqlTextBuilder();
-			insert.Ug("INSERT INTO ").Ug(this.BuildTableName(target));
-			insert.Ug(" (");
-			select.Ug("SELECT ");
+			insert.Append("INSERT INTO ").Append(this.BuildTableName(target));
+			insert.Append(" (");
+			select.Append("SELECT ");
 			int count = columns.Length;
 			for (int i = 0; i < count; i++)
 			{
@@ -1193,27 +1193,27 @@ namespace SqlNormalization
 				bool notFirst = i > 0;
 				if (notFirst)
 				{
-					insert.Ug(",");
-					select.Ug(",");
+					insert.Append(",");
+					select.Append(",");
 				}
-				insert.Ug(this.QuoteIdentifier(columnName));
-				select.Ug(this.QuoteIdentifier(columnName));
+				insert.Append(this.QuoteIdentifier(columnName));
+				select.Append(this.QuoteIdentifier(columnName));
 				bool isKey = SqlSchemaHelper.IsMergeKeyColumn(columnInfo, options);
 				if (isKey)
 				{
 					bool hasCondition = condition.P() > 0;
 					if (hasCondition)
 					{
-						condition.Ug(" AND ");
+						condition.Append(" AND ");
 					}
-					condition.Ug(this.QuoteIdentifier(columnName)).Ug(" NOT IN ");
-					condition.Ug(" (SELECT ").Ug(this.QuoteIdentifier(columnName)).Ug(" FROM ").Ug(this.BuildTableName(target)).Ug(")");
+					condition.Append(this.QuoteIdentifier(columnName)).Append(" NOT IN ");
+					condition.Append(" (SELECT ").Append(this.QuoteIdentifier(columnName)).Append(" FROM ").Append(this.BuildTableName(target)).Append(")");
 				}
 			}
-			select.Ug(" FROM ").Ug(this.BuildTableName(source));
-			select.Ug(" WHERE ").Ug(condition.ToString());
-			insert.Ug(") ");
-			insert.Ug(select.ToString());
+			select.Append(" FROM ").Append(this.BuildTableName(source));
+			select.Append(" WHERE ").Append(condition.ToString());
+			insert.Append(") ");
+			insert.Append(select.ToString());
 			return insert.ToString();
 		}
 	}

@@ -838,7 +838,7 @@ internal class QueryPlanner : IQueryPlanner
 		{
 			if (flag)
 			{
-				stringBuilder.Ug(".");
+				stringBuilder.Append(".");
 			}
 			stringBuilder = StringAppender.e(stringBuilder, sqlTable.GetSchema());
 			flag = true;
@@ -847,21 +847,21 @@ internal class QueryPlanner : IQueryPlanner
 		{
 			if (flag)
 			{
-				stringBuilder.Ug(".");
+				stringBuilder.Append(".");
 			}
 			stringBuilder = StringAppender.e(stringBuilder, sqlTable.GetName());
 		}
 		string text = sqlTable.GetAlias();
 		if (!StringComparisons.IsBlank(text))
 		{
-			stringBuilder.Ug(" AS ");
+			stringBuilder.Append(" AS ");
 			stringBuilder = StringAppender.e(stringBuilder, text);
 		}
 		SqlCrossApply crossApply = sqlTable.GetCrossApply();
 		if (crossApply != null)
 		{
 			SqlBuilder sqlBuilder = SqlBuilder.CreateBuilder();
-			stringBuilder.Ug(sqlBuilder.BuildCrossApply(crossApply));
+			stringBuilder.Append(sqlBuilder.BuildCrossApply(crossApply));
 		}
 		return stringBuilder;
 	}
@@ -879,7 +879,7 @@ internal class QueryPlanner : IQueryPlanner
 			// Each plan fragment is added after a fresh copy of the base SELECT text, so the
 			// fragments do not build on each other.
 			SqlTextBuilder builder = new SqlTextBuilder(V.ToString());
-			builder.Ug(" ").Ug(text);
+			builder.Append(" ").Append(text);
 			SqlParser sqlParser = SqlParser.Parse(builder.ToString());
 			QueryParameterCollection parameters = context.GetQueryParameters();
 			if (parameters != null && parameters.Size() > 0)
@@ -949,10 +949,10 @@ internal class QueryPlanner : IQueryPlanner
 	private SqlTextBuilder BuildSelectText(SqlTable sqlTable, ItemCollection<SqlTable> collection, KeyedMap<SqlTable, ItemCollection<IJoinCondition>> columnsByTable, bool distinct, ConnectionBase connection)
 	{
 		SqlTextBuilder stringBuilder = new SqlTextBuilder();
-		stringBuilder.Ug("SELECT ");
+		stringBuilder.Append("SELECT ");
 		if (distinct)
 		{
-			stringBuilder.Ug("DISTINCT ");
+			stringBuilder.Append("DISTINCT ");
 		}
 		bool flag = true;
 		ItemEnumerator<SqlTable> enumerator = collection.GetItemEnumerator();
@@ -1036,9 +1036,9 @@ internal class QueryPlanner : IQueryPlanner
 					{
 						if (flag2)
 						{
-							stringBuilder.Ug(", ");
+							stringBuilder.Append(", ");
 						}
-						stringBuilder.Ug(sqlBuilder.BuildColumns(sqlCollection));
+						stringBuilder.Append(sqlBuilder.BuildColumns(sqlCollection));
 						flag2 = true;
 					}
 					flag = false;
@@ -1055,7 +1055,7 @@ internal class QueryPlanner : IQueryPlanner
 							IJoinCondition condition2 = enumerator4.get_Current();
 							if (!flag5 || condition2.Ma() || condition2.IsExpandable())
 							{
-								stringBuilder = condition2.BuildSelect(flag2 ? stringBuilder.Ug(", ") : stringBuilder);
+								stringBuilder = condition2.BuildSelect(flag2 ? stringBuilder.Append(", ") : stringBuilder);
 								flag2 = true;
 							}
 						}
@@ -1095,7 +1095,7 @@ internal class QueryPlanner : IQueryPlanner
 					SqlFormulaColumn sqlFormulaColumn = StringComparisons.IsBlank(alias) ? new SqlFormulaColumn(name, sqlCollection3) : new SqlFormulaColumn(name, alias, sqlCollection3);
 					SqlCollection<SqlColumn> sqlCollection4 = new SqlCollection<SqlColumn>();
 					sqlCollection4.Add(sqlFormulaColumn);
-					stringBuilder.Ug(", ").Ug(SqlBuilder.CreateBuilder().BuildColumns(sqlCollection4));
+					stringBuilder.Append(", ").Append(SqlBuilder.CreateBuilder().BuildColumns(sqlCollection4));
 				}
 			}
 		}
@@ -1110,14 +1110,14 @@ internal class QueryPlanner : IQueryPlanner
 		// Dummy tables get no FROM clause.
 		if (!SqlUtilities.IsDummyTable(sqlTable.GetName()))
 		{
-			stringBuilder.Ug(" FROM ");
+			stringBuilder.Append(" FROM ");
 			if (sqlTable.IsNestedJoinTable())
 			{
-				stringBuilder.Ug(SqlBuilder.CreateBuilder().BuildTable(sqlTable.GetNestedJoin()));
+				stringBuilder.Append(SqlBuilder.CreateBuilder().BuildTable(sqlTable.GetNestedJoin()));
 			}
 			else if (sqlTable.IsFunctionValueTable())
 			{
-				stringBuilder.Ug(SqlBuilder.CreateBuilder().BuildTableValueFunction(sqlTable.GetTableValueFunction()));
+				stringBuilder.Append(SqlBuilder.CreateBuilder().BuildTableValueFunction(sqlTable.GetTableValueFunction()));
 			}
 			else
 			{
@@ -1518,7 +1518,7 @@ internal class QueryPlanner : IQueryPlanner
 			SqlValue sqlValue = values.Get(0).Evaluate();
 			if (sqlValue != null && sqlValue.GetValueType() == SqlValueType.STRING)
 			{
-				builder.Ug(sqlValue.GetValueAsString("Unknown native query"));
+				builder.Append(sqlValue.GetValueAsString("Unknown native query"));
 				string text = builder.ToString();
 				SqlPassThroughStatement sqlPassThroughStatement = new SqlPassThroughStatement(new SqlTokenizer(text), null);
 				SqlParser[] array = new SqlParser[1];

@@ -21,15 +21,15 @@ namespace SqlNormalization
             SqlTextBuilder sb = new SqlTextBuilder();
             if (Depth == 0)
             {
-                sb.Ug("*");
+                sb.Append("*");
             }
             if (IsAlias)
             {
-                sb.Ug("@");
+                sb.Append("@");
             }
-            sb.Ug(RelationName).Ug("(");
-            sb.Ug(Owner).Ug(".").Ug(Member);
-            sb.Ug(")");
+            sb.Append(RelationName).Append("(");
+            sb.Append(Owner).Append(".").Append(Member);
+            sb.Append(")");
             return sb.ToString();
         }
 

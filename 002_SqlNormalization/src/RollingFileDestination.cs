@@ -174,11 +174,11 @@ namespace SqlNormalization
 				{
 					if ('.' == fileName[i])
 					{
-						builder.Ug("*.");
+						builder.Append("*.");
 					}
 					else
 					{
-						builder.Ug(fileName[i]);
+						builder.Append(fileName[i]);
 					}
 				}
 				fileMask = builder.ToString();

@@ -45,27 +45,27 @@ namespace SqlNormalization {
                 return;
             }
             SqlTextBuilder script = new SqlTextBuilder();
-            script.Ug("<api:script xmlns:api=\"http://apiscript.com/ns?v1\" xmlns:xs=\"http://www.w3.org/2001/XMLSchema\" xmlns:other=\"http://apiscript.com/ns?v1\">\n\n");
-            script.Ug("  <api:info title=\"" + tableName + "\" desc=\"" + description + "\" other:version=\"20\" ");
-            script.Ug(this.GetInfoAttributes());
-            script.Ug(">\n");
-            script.Ug("    <!-- You can modify the name, type, and column size here.  The name must match the values in the api:script block below -->\n");
+            script.Append("<api:script xmlns:api=\"http://apiscript.com/ns?v1\" xmlns:xs=\"http://www.w3.org/2001/XMLSchema\" xmlns:other=\"http://apiscript.com/ns?v1\">\n\n");
+            script.Append("  <api:info title=\"" + tableName + "\" desc=\"" + description + "\" other:version=\"20\" ");
+            script.Append(this.GetInfoAttributes());
+            script.Append(">\n");
+            script.Append("    <!-- You can modify the name, type, and column size here.  The name must match the values in the api:script block below -->\n");
             int columnCount = Request.aZ("ColumnNames");
             if (columnCount != request.aZ("ColumnAutoIncrements") || columnCount != request.aZ("ColumnDataTypes") || columnCount != request.aZ("ColumnSizes") || columnCount != request.aZ("ColumnScales") || columnCount != request.aZ("ColumnIsKeys") || columnCount != request.aZ("ColumnIsNulls") || columnCount != request.aZ("ColumnDefaults")) {
                 throw DriverExceptionFactory.CreateDriverException(EvdeFen.Sql.ErrorSource.CORE, "The count of attribute for columns does not match.", new object[0]);
             }
-            script.Ug(GetColumnsBlock());
-            script.Ug("  </api:info>\n\n");
-            script.Ug(this.GetMethodsBlock());
+            script.Append(GetColumnsBlock());
+            script.Append("  </api:info>\n\n");
+            script.Append(this.GetMethodsBlock());
             foreach (string method in OperationNames) {
                 string body = GetOperationScript(method);
                 if (!StringHelper.IsNullOrEmpty(body)) {
-                    script.Ug("  <api:script method=\"").Ug(method).Ug("\">\n");
-                    script.Ug(body);
-                    script.Ug("  </api:script>\n");
+                    script.Append("  <api:script method=\"").Append(method).Append("\">\n");
+                    script.Append(body);
+                    script.Append("  </api:script>\n");
                 }
             }
-            script.Ug("</api:script>");
+            script.Append("</api:script>");
             try {
                 TextProcessor.K(request, script.ToString(), path, 2, false);
                 request.XN("AffectedTables", "1");

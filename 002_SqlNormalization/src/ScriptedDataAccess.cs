@@ -211,7 +211,7 @@ namespace SqlNormalization {
 					SqlTextBuilder _query = new SqlTextBuilder();
 					// The table name maps straight to the script file name; for example, table
 					// "Orders" looks up "Orders.rsd".
-					_query.Ug(table).Ug(".").Ug("rsd");
+					_query.Append(table).Append(".").Append("rsd");
 					CacheStore srcCache = GetRequestFactory();
 					ObjectDescriptor metaCacheEntry = srcCache.e(_query.ToString(), sourceFlag);
 					if (metaCacheEntry != null && !IsInternalMetaCache(metaCacheEntry)) { 
@@ -420,7 +420,7 @@ namespace SqlNormalization {
 			// built-in procedure is found even when BUILDIN is not enabled.
 			if (ColumnFactory.H(proc)) {
 				SqlTextBuilder _query = new SqlTextBuilder();
-				_query.Ug(proc).Ug(".").Ug("rsb");
+				_query.Append(proc).Append(".").Append("rsb");
 				ObjectDescriptor metaCacheEntry = sourceSchemaCache.e(_query.ToString(), CacheStore.E);
 				if (metaCacheEntry != null) {
 					outputMetaz = sourceSchemaCache.f(metaCacheEntry);
@@ -470,7 +470,7 @@ namespace SqlNormalization {
 				}
 			} else {
 				SqlTextBuilder query = new SqlTextBuilder();
-				query.Ug(proc).Ug(".").Ug("rsb");
+				query.Append(proc).Append(".").Append("rsb");
 				ObjectDescriptor metaCacheEntry = sourceSchemaCache.e(query.ToString(), sourceFlag);
 				if (metaCacheEntry != null) {
 					outputMetaz = sourceSchemaCache.f(metaCacheEntry);
@@ -1097,9 +1097,9 @@ namespace SqlNormalization {
 						convert.W(0);
 						for (int j = 1; j <= count; j++) {
 							if (j > 1) {
-								convert.Ug(",");
+								convert.Append(",");
 							}
-							convert.Ug(nsm.jl("info:value#" + j.ToString()));
+							convert.Append(nsm.jl("info:value#" + j.ToString()));
 						}
 						BaseDataAccess2.AddPair(spProperties, "values", convert.ToString());
 					}

@@ -215,22 +215,22 @@ namespace SqlNormalization
 			
 			if (F.Length == 0)
 			{
-				B.Ug("Column or expression '").Ug(z);
+				B.Append("Column or expression '").Append(z);
 				
-				B.Ug("' is invalid in the ").Ug(j).Ug(" clause because it");
+				B.Append("' is invalid in the ").Append(j).Append(" clause because it");
 			}
 			else
 			{
-				B.Ug("Expression '").Ug(F);
+				B.Append("Expression '").Append(F);
 				
-				B.Ug("' is invalid in the ").Ug(j).Ug(" clause because ");
+				B.Append("' is invalid in the ").Append(j).Append(" clause because ");
 				
-				B.Ug("column or expression '").Ug(z);
+				B.Append("column or expression '").Append(z);
 				
-				B.Ug("'");
+				B.Append("'");
 			}
 			
-			B.Ug(" is not contained in either an aggregate function or the GROUP BY clause.");
+			B.Append(" is not contained in either an aggregate function or the GROUP BY clause.");
 			
 			throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, B.ToString()));
 		}

@@ -7,11 +7,11 @@ namespace SqlNormalization {
             SqlTextBuilder f = new SqlTextBuilder();
             bool g = !e;
             if (!g) {
-                f.Ug("");
+                f.Append("");
             } else {
-                f.Ug("");
+                f.Append("");
             }
-            f.Ug(a).Ug(":").Ug((object)c).Ug("?").Ug(d);
+            f.Append(a).Append(":").Append((object)c).Append("?").Append(d);
             pendingSettings = f.ToString();
         }
 

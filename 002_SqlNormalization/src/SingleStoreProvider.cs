@@ -387,13 +387,13 @@ namespace SqlNormalization
                 // separator is needed before the next column.
                 if (updateList.P() > 0)
                 {
-                    columnList.Ug(",");
-                    updateList.Ug(",");
+                    columnList.Append(",");
+                    updateList.Append(",");
                 }
-                columnList.Ug(QuoteIdentifier(column));
+                columnList.Append(QuoteIdentifier(column));
                 // VALUES(col) in ON DUPLICATE KEY UPDATE refers to the value this insert tried to
                 // write. For columns a, b this gives `a`=VALUES(`a`),`b`=VALUES(`b`).
-                updateList.Ug(QuoteIdentifier(column)).Ug("=").Ug("VALUES(").Ug(QuoteIdentifier(column)).Ug(")");
+                updateList.Append(QuoteIdentifier(column)).Append("=").Append("VALUES(").Append(QuoteIdentifier(column)).Append(")");
             }
             return "INSERT INTO " + targetTable + "(" + columnList + ") SELECT " + columnList.ToString() + " FROM " + sourceTable + " AS B ON DUPLICATE KEY UPDATE " + updateList.ToString();
         }
@@ -413,11 +413,11 @@ namespace SqlNormalization
                 string column = sourceColumns[i].GetColumnName();
                 if (updateList.P() > 0)
                 {
-                    columnList.Ug(",");
-                    updateList.Ug(",");
+                    columnList.Append(",");
+                    updateList.Append(",");
                 }
-                columnList.Ug(QuoteIdentifier(column));
-                updateList.Ug(QuoteIdentifier(column)).Ug("=").Ug("VALUES(").Ug(QuoteIdentifier(column)).Ug(")");
+                columnList.Append(QuoteIdentifier(column));
+                updateList.Append(QuoteIdentifier(column)).Append("=").Append("VALUES(").Append(QuoteIdentifier(column)).Append(")");
             }
             string sql = "INSERT INTO " + targetName + "(" + columnList + ") SELECT " + columnList.ToString() + " FROM " + sourceName + " AS B ON DUPLICATE KEY UPDATE " + updateList.ToString();
             // Runs as a single statement of unknown type through the default-timeout path; no

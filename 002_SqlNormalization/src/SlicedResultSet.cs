@@ -416,9 +416,9 @@ namespace SqlNormalization {
 
 							for (int i = 0; i < metadata.Length; i++) {
 								if (metadata[i].GetIsKey()) {
-									if (kglobal.P() > 0) kglobal.Ug("|");
+									if (kglobal.P() > 0) kglobal.Append("|");
 
-									kglobal.Ug(metadata[i].GetColumnName());
+									kglobal.Append(metadata[i].GetColumnName());
 								}
 							}
 
@@ -567,7 +567,7 @@ namespace SqlNormalization {
 						while (exEnum.MoveNext()) {
 							Exception kN = exEnum.Current;
 							string mex = kN.Message;
-							sbbExcMsg.Ug(mex == null ? kN.ToString() : mex).Ug("\n");
+							sbbExcMsg.Append(mex == null ? kN.ToString() : mex).Append("\n");
 						}
 					}
 

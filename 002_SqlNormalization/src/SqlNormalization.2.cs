@@ -420,25 +420,25 @@ namespace SqlNormalization {
         // Key columns only match rows. Non-key columns both match rows when no key exists and get
         // overwritten on a match.
         if (SqlSchemaHelper.IsMergeKeyColumn(srcCol, recordMerger)) {
-          if (onPartUx.P()>0) onPartUx.Ug(" AND ");
-          onPartUx.Ug(destAlias).Ug(".").Ug(sColNameDest);
-          onPartUx.Ug("=");
-          onPartUx.Ug(sourceAlias).Ug(".").Ug(sColNameSource);
+          if (onPartUx.P()>0) onPartUx.Append(" AND ");
+          onPartUx.Append(destAlias).Append(".").Append(sColNameDest);
+          onPartUx.Append("=");
+          onPartUx.Append(sourceAlias).Append(".").Append(sColNameSource);
         } else {
-          if (onPartU.P()>0) onPartU.Ug(" AND ");
-          onPartU.Ug(destAlias).Ug(".").Ug(sColNameDest);
-          onPartU.Ug("=");
-          onPartU.Ug(sourceAlias).Ug(".").Ug(sColNameSource);
+          if (onPartU.P()>0) onPartU.Append(" AND ");
+          onPartU.Append(destAlias).Append(".").Append(sColNameDest);
+          onPartU.Append("=");
+          onPartU.Append(sourceAlias).Append(".").Append(sColNameSource);
         
-          if (onPartUp.P()>0) onPartUp.Ug(", ");
-          onPartUp.Ug(sColNameDest);
-          onPartUp.Ug("=");
-          onPartUp.Ug(sourceAlias).Ug(".").Ug(sColNameSource);
+          if (onPartUp.P()>0) onPartUp.Append(", ");
+          onPartUp.Append(sColNameDest);
+          onPartUp.Append("=");
+          onPartUp.Append(sourceAlias).Append(".").Append(sColNameSource);
         }
-        if (colsS.P() > 0) colsS.Ug(", ");
-        colsS.Ug(sColNameDest);
-        if (colsD.P()>0) colsD.Ug(", ");
-        colsD.Ug(sourceAlias).Ug(".").Ug(sColNameSource);
+        if (colsS.P() > 0) colsS.Append(", ");
+        colsS.Append(sColNameDest);
+        if (colsD.P()>0) colsD.Append(", ");
+        colsD.Append(sourceAlias).Append(".").Append(sColNameSource);
       }
       // With two columns, id as a key and name as not, this gives ON (D.id=S.id), UPDATE SET
       // name=S.name, INSERT (id, name) VALUES (S.id, S.name).
@@ -446,7 +446,7 @@ namespace SqlNormalization {
       // Builds MERGE INTO dst AS D USING src AS S ON (...) WHEN MATCHED THEN UPDATE SET ... WHEN
       // NOT MATCHED THEN INSERT (...) VALUES (...). The ON clause uses the merge key columns when
       // any exist, and otherwise falls back to comparing every non-key column.
-      qry.Ug("MERGE INTO ").Ug(dstTable).Ug(" AS ").Ug(destAlias).Ug(" USING ").Ug(" ").Ug(srcTable).Ug(" AS ").Ug(sourceAlias).Ug(" ON (").Ug(onPartUx.P() > 0 ? onPartUx : onPartU).Ug(")").Ug(onPartUp.P() > 0 ? " WHEN MATCHED THEN UPDATE SET " + onPartUp : "").Ug(" WHEN NOT MATCHED THEN").Ug(" INSERT (").Ug(colsS).Ug(")").Ug(" VALUES (").Ug(colsD).Ug(");");
+      qry.Append("MERGE INTO ").Append(dstTable).Append(" AS ").Append(destAlias).Append(" USING ").Append(" ").Append(srcTable).Append(" AS ").Append(sourceAlias).Append(" ON (").Append(onPartUx.P() > 0 ? onPartUx : onPartU).Append(")").Append(onPartUp.P() > 0 ? " WHEN MATCHED THEN UPDATE SET " + onPartUp : "").Append(" WHEN NOT MATCHED THEN").Append(" INSERT (").Append(colsS).Append(")").Append(" VALUES (").Append(colsD).Append(");");
       SQLQuery sql = new SQLQuery(EvdeFen.Sql.SqlParser.Parse(qry.ToString()), 1);
       IDataStatement stmt = null;
       EvdeFen.Sql.IResultSet resultSet = null;
@@ -588,13 +588,13 @@ namespace SqlNormalization {
 				return "[]";
 			}
 			SqlTextBuilder sb = new SqlTextBuilder();
-			sb.Ug('[');
+			sb.Append('[');
 			// The loop has no condition. It ends by returning once the last element has been
 			// appended, so there is no trailing separator. For example, {1, 2} gives [1, 2].
 			for (int i = 0; ; i++) {
-				sb.Ug(params1[i]);
-				if (i == k) return sb.Ug(']').ToString();
-				sb.Ug(", ");
+				sb.Append(params1[i]);
+				if (i == k) return sb.Append(']').ToString();
+				sb.Append(", ");
 			}
 		}
 	}

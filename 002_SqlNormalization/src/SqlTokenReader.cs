@@ -219,7 +219,7 @@ namespace SqlNormalization
 			} else if (StringHelper.QW(m_parameterPrefix, c+"", true)) {
 
 				m_buffer.W(0);
-				m_buffer.Ug(c);
+				m_buffer.Append(c);
 				NextChar();
 				//Named Parameters
 				while (!EOF()) {
@@ -231,7 +231,7 @@ namespace SqlNormalization
 						Rewind();
 						break;
 					} else {
-						m_buffer.Ug(c);
+						m_buffer.Append(c);
 					}
 				}
 				currentToken = new EvdeFen.Sql.SqlToken(m_buffer.ToString(), EvdeFen.Sql.TokenKind.Parameter);
@@ -384,13 +384,13 @@ namespace SqlNormalization
 						// Backslashes and single quotes are doubled. For example, it's becomes
 						// 'it''s' and a\b becomes 'a\\b'.
 						if (c == '\\') {
-							tb.Ug('\\');
+							tb.Append('\\');
 						} else if (c == '\'') {
-							tb.Ug('\'');
+							tb.Append('\'');
 						}
-						tb.Ug(c);           
+						tb.Append(c);           
 					}
-					tb.Ug("'");
+					tb.Append("'");
 					return tb.ToString();
 				} else {
 					return token.GetValueAsString("");
@@ -421,13 +421,13 @@ namespace SqlNormalization
 					for (int i=0;i<value.Length;i++) {
 						char c = value[i];
 						if (c == '\\') {
-							tb.Ug('\\');
+							tb.Append('\\');
 						} else if (c == '\'') {
-							tb.Ug('\'');
+							tb.Append('\'');
 						}
-						tb.Ug(c);           
+						tb.Append(c);           
 					}
-					tb.Ug("'");
+					tb.Append("'");
 					return tb.ToString();
 			}
 		}
@@ -509,7 +509,7 @@ namespace SqlNormalization
 
 
 					} else {
-						buffer.Ug(c);
+						buffer.Append(c);
 					}
 				}
 
@@ -558,7 +558,7 @@ namespace SqlNormalization
 						Rewind();
 						break;
 					}
-					buffer.Ug(c);
+					buffer.Append(c);
             }
 
 				return buffer.P() > 0 ? new EvdeFen.Sql.SqlToken(buffer.ToString(), EvdeFen.Sql.TokenKind.Str) : EvdeFen.Sql.SqlToken.None;
@@ -606,7 +606,7 @@ namespace SqlNormalization
 					Rewind();
 					break;
 				} else if (!char.IsWhiteSpace(c)) {
-                    m_buffer.Ug(c);
+                    m_buffer.Append(c);
 				} else {
 					break;
 				}
@@ -663,7 +663,7 @@ namespace SqlNormalization
 					NextChar();
 					break;
 				}
-                buffer.Ug(c);
+                buffer.Append(c);
 			}
 
 			if (buffer.P() > 0) {
@@ -692,7 +692,7 @@ namespace SqlNormalization
                 if (c == '\n' || c == '\r') {
 					break;
 				}
-                buffer.Ug(c);
+                buffer.Append(c);
 			}
 
 			if (buffer.P() > 0) {
@@ -892,14 +892,14 @@ namespace SqlNormalization
 
             if (esc) {
                     //Handle the escaped character.
-					buffer.Ug(c);
+					buffer.Append(c);
                     esc = false;
             } else if (c == end) {				
 					//keep track how often its occured
 
 					if (!EOF() && (CurrentChar() == end || sq)) {
 						if (!sq) {
-							buffer.Ug(c);
+							buffer.Append(c);
 						}
 						sq = !sq;
                 continue;
@@ -911,7 +911,7 @@ namespace SqlNormalization
 					esc = true;
 
 				} else {
-					buffer.Ug(c);
+					buffer.Append(c);
 				}
 			}
 

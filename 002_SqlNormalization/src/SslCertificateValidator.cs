@@ -89,23 +89,23 @@ namespace SqlNormalization
 						SqlTextBuilder st = new SqlTextBuilder();
 						if (p_bServerCert)
 						{
-							st.Ug("Server Certs:\r\n");
+							st.Append("Server Certs:\r\n");
 						}
 						else
 						{
-							st.Ug("Client Certs:\r\n");
+							st.Append("Client Certs:\r\n");
 						}
 						for (int i = 0; i < p_cErrorOutput.GetCount(); i++)
 						{
 							if (p_bServerCert)
 							{
-								st.Ug("Server Cert");
+								st.Append("Server Cert");
 							}
 							else
 							{
-								st.Ug("Client Cert");
+								st.Append("Client Cert");
 							}
-							st.Ug(StringHelper.FormatString("{0}: [{1}]\r\n", "" + i, StringHelper.ToHexString(p_cErrorOutput.ItemAt(i))));
+							st.Append(StringHelper.FormatString("{0}: [{1}]\r\n", "" + i, StringHelper.ToHexString(p_cErrorOutput.ItemAt(i))));
 						}
 						p_cLog.Log(5, LogModule.SslCertificate, st.ToString());
 					}

@@ -76,12 +76,12 @@ namespace SqlNormalization
                   if (queryParameter != null)
                   {
                     if (index != 0)
-                      builder.Ug(", ");
+                      builder.Append(", ");
                     // A parameter without a name is logged under a name generated from its
                     // position.
                     string name = queryParameter.GetName() == null ? StringHelper.nQ(index) : queryParameter.GetName();
-                    builder.Ug(name);
-                    builder.Ug(" = ");
+                    builder.Append(name);
+                    builder.Append(" = ");
                     object obj = queryParameter.GetOriginalValue();
                     string str = name;
                     // For SP and CALL statements, an unnamed slot takes its name from the
@@ -102,16 +102,16 @@ namespace SqlNormalization
                     if (this.parameterMasker.K("parameter", str))
                       obj = (object) "******";
                     if (obj == null)
-                      builder.Ug("null");
+                      builder.Append("null");
                     else if (obj is DateValue)
                     {
                       DateValue dateValue = (DateValue) obj;
                       // A date value is formatted as yyyy-MM-dd when the flag equals 1; otherwise
                       // a helper-supplied format is used.
-                      builder.Ug(dateValue.oY(dateValue.uF() == 1 ? "yyyy-MM-dd" : StringHelper.U));
+                      builder.Append(dateValue.oY(dateValue.uF() == 1 ? "yyyy-MM-dd" : StringHelper.U));
                     }
                     else
-                      builder.Ug(obj);
+                      builder.Append(obj);
                   }
                 }
                 this.Session.LogMessage(2, LogModule.ExecParsed, MessageFormatter.L("Parameter: {0}", new object[1]

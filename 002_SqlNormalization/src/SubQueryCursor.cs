@@ -378,7 +378,7 @@ namespace SqlNormalization
             ComparisonType comparison = ((CriteriaCondition)Mk()).GetComparisonType();
             string str1        = comparison.Equals(ComparisonType.IN) ? "IN (" : (comparison.Equals(ComparisonType.NOT_DISTINCT_FROM) ? "IS NOT DISTINCT FROM (" : "IS DISTINCT FROM (");
             SqlTextBuilder sb  = new SqlTextBuilder();
-            sb.Ug(str1);
+            sb.Append(str1);
             bool flag          = false;
             foreach (IValueNode key in r.Keys)
             {
@@ -386,13 +386,13 @@ namespace SqlNormalization
                 // leading NULL leaves no stray comma.
                 if (flag)
                 {
-                    sb.Ug(", ");
+                    sb.Append(", ");
                 }
                 if (key.IsNull())
                 {
                     if (IsDistinct())
                     {
-                        sb.Ug("NULL");
+                        sb.Append("NULL");
                         flag = true;
                     }
                     continue;
@@ -400,7 +400,7 @@ namespace SqlNormalization
                 string it  = GetQueryContext().GetCache(false).ConvertToString(key.GetValue());
                 if (it != null)
                 {
-                    sb.Ug("'").Ug(it.Replace("'", "''")).Ug("'");
+                    sb.Append("'").Append(it.Replace("'", "''")).Append("'");
                 }
                 flag = true;
             }
@@ -408,7 +408,7 @@ namespace SqlNormalization
             {
                 return null;
             }
-            sb.Ug(")");
+            sb.Append(")");
             return sb.ToString();
         }
 

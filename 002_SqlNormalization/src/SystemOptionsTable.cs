@@ -117,9 +117,9 @@ namespace SqlNormalization
 		                    {
 		                        if (j != 0)
 		                        {
-		                            builder.Ug(",");
+		                            builder.Append(",");
 		                        }
-		                        builder.Ug(strArray[j]);
+		                        builder.Append(strArray[j]);
 		                    }
 		                    list.Add(CreateRow(tableMetadata, Enum.GetName(typeof(DbOptions), dbOptions), builder.ToString()));
 		                }

@@ -785,19 +785,19 @@ namespace SqlNormalization
             else
                 extraInfoBuilder.W(0);
 
-            extraInfoBuilder.Ug("{");
+            extraInfoBuilder.Append("{");
 
             int h;
 
             for (h = 0; h < g.Length; h++)
             {
                 if (h != 0)
-                    extraInfoBuilder.Ug(",");
+                    extraInfoBuilder.Append(",");
 
-                extraInfoBuilder.Ug(StringHelper.ui(g[h], true)).Ug(":").Ug(StringHelper.ui(a.GetExtraInfo(g[h]), true));
+                extraInfoBuilder.Append(StringHelper.ui(g[h], true)).Append(":").Append(StringHelper.ui(a.GetExtraInfo(g[h]), true));
             }
 
-            extraInfoBuilder.Ug("}");
+            extraInfoBuilder.Append("}");
 
             return extraInfoBuilder.ToString();
         }

@@ -1186,7 +1186,7 @@ namespace SqlNormalization {
 				{
 					if (builder.P() > 0)
 					{
-						builder.Ug(",");
+						builder.Append(",");
 					}
 					// Unnamed parameters are labelled p1, p2, … by position, and null values print
 					// as NULL. The result is used only for log text.
@@ -1196,7 +1196,7 @@ namespace SqlNormalization {
 					{
 						value = "NULL";
 					}
-					builder.Ug(name).Ug("=").Ug("'").Ug(value).Ug("'");
+					builder.Append(name).Append("=").Append("'").Append(value).Append("'");
 					index++;
 				}
 			}
@@ -1210,11 +1210,11 @@ namespace SqlNormalization {
 				return;
 			}
 			SqlTextBuilder message = new SqlTextBuilder();
-			message.Ug(MessageFormatter.L("Executing cache query: [{0}]", new object[] { query.GetOriginal() }));
+			message.Append(MessageFormatter.L("Executing cache query: [{0}]", new object[] { query.GetOriginal() }));
 			string args = FormatParameters(parameters);
 			if (!StringHelper.IsNullOrEmpty(args))
 			{
-				message.Ug(" ").Ug(MessageFormatter.L("Args: [{0}].", new object[] { args }));
+				message.Append(" ").Append(MessageFormatter.L("Args: [{0}].", new object[] { args }));
 			}
 			logger.Log(level, LogModule.MetaCache.WithConnId(Connection.GetUserConnectionId()), message.ToString(), new object[0]);
 		}

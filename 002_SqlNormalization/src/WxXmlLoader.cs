@@ -105,9 +105,9 @@ namespace SqlNormalization {
           }
         }catch(Exception e){
           if(extraMessages.P() > 0){
-            extraMessages.Ug(Environment.NewLine);
+            extraMessages.Append(Environment.NewLine);
           }
-          extraMessages.Ug("Sync[" + syncNum + "]: " + StringHelper.GetMessage(e));
+          extraMessages.Append("Sync[" + syncNum + "]: " + StringHelper.GetMessage(e));
         }
 
         // This runs even when the sync failed, so statements queued before the failure are still
@@ -125,9 +125,9 @@ namespace SqlNormalization {
                 totalUpdates += res[i];
               }else{
                 if(extraMessages.P() > 0){
-                  extraMessages.Ug(Environment.NewLine);
+                  extraMessages.Append(Environment.NewLine);
                 }
-                extraMessages.Ug("Sync[" + syncNum + "]: " + StringHelper.GetMessage(error));
+                extraMessages.Append("Sync[" + syncNum + "]: " + StringHelper.GetMessage(error));
               }
             }
           }

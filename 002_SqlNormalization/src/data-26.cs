@@ -684,7 +684,7 @@ namespace SqlNormalization {
                 flag = StringHelper.IsNullOrEmpty(val);
                 if (!flag) {
                     isFoundKey = true;
-                    key.Ug(val);
+                    key.Append(val);
                 }
             }
             flag = !isFoundKey;

@@ -199,7 +199,7 @@ namespace SqlNormalization {
                         }
                         result.expression = leftMatch.c;
                         result.isValid = true;
-                        output.Ug(@"( [LEVEL_UNIQUE_NAME] = '").Ug(leftMatch.c).Ug("\' AND ");
+                        output.Append(@"( [LEVEL_UNIQUE_NAME] = '").Append(leftMatch.c).Append("\' AND ");
                         if ((rightMatch.y == ConnectionHelpers.ValueKind.J)) {
                             String joiner = @" OR ";
                             // With NOT IN every listed caption must differ, so the terms are
@@ -208,23 +208,23 @@ namespace SqlNormalization {
                             if (((criteria.GetOperator() == ComparisonType.NOT_IN) != negated)) {
                                 joiner = @" AND ";
                             }
-                            output.Ug(@"(");
+                            output.Append(@"(");
                             for (int i = 0; (i < rightMatch.L.GetCount()); i = (i + 1)) {
                                 String value = rightMatch.L.ItemAt(i);
                                 if ((i > 0)) {
-                                    output.Ug(joiner);
+                                    output.Append(joiner);
                                 }
-                                output.Ug(@"[MEMBER_CAPTION] ").Ug(operatorText).Ug(" \'").Ug(SchemaOperationBase.EscapeLiteral(value)).Ug("\'");
+                                output.Append(@"[MEMBER_CAPTION] ").Append(operatorText).Append(" \'").Append(SchemaOperationBase.EscapeLiteral(value)).Append("\'");
                             }
-                            output.Ug(@")");
+                            output.Append(@")");
                         }
                         else if ((criteria.GetOperator() == ComparisonType.IS || criteria.GetOperator() == ComparisonType.IS_NOT)) {
-                            output.Ug(@"[MEMBER_CAPTION] ").Ug(operatorText).Ug(" NULL");
+                            output.Append(@"[MEMBER_CAPTION] ").Append(operatorText).Append(" NULL");
                         }
                         else {
-                            output.Ug(@"[MEMBER_CAPTION] ").Ug(operatorText).Ug(" \'").Ug(SchemaOperationBase.EscapeLiteral(rightMatch.c)).Ug("\'");
+                            output.Append(@"[MEMBER_CAPTION] ").Append(operatorText).Append(" \'").Append(SchemaOperationBase.EscapeLiteral(rightMatch.c)).Append("\'");
                         }
-                        output.Ug(@")");
+                        output.Append(@")");
                     }
                     else {
                         unhandledConditions.Add(expression);
@@ -251,22 +251,22 @@ namespace SqlNormalization {
                 }
                 // The separator goes only between entries, so the first condition for a level is
                 // added without a leading AND or OR.
-                group.filterBuilder.Ug((group.filterBuilder.P() > 0 ? separator : "")).Ug(text);
+                group.filterBuilder.Append((group.filterBuilder.P() > 0 ? separator : "")).Append(text);
             }
         }
         private void AppendGroups(SqlTextBuilder filter) {
             if ((groupList.GetCount() > 0)) {
                 // Different levels are joined with OR inside one bracket that follows the catalog
                 // and cube terms, for example "... AND ((level A conds) OR (level B conds))".
-                filter.Ug(" AND (");
+                filter.Append(" AND (");
                 for (int i = 0; (i < groupList.GetCount()); i = (i + 1)) {
                     MemberGroup group = groupList.ItemAt(i);
                     if ((i > 0)) {
-                        filter.Ug(" OR ");
+                        filter.Append(" OR ");
                     }
-                    filter.Ug(group.filterBuilder);
+                    filter.Append(group.filterBuilder);
                 }
-                filter.Ug(@")");
+                filter.Append(@")");
             }
         }
         private String GetOperatorText(ComparisonType op, bool negated) {
@@ -832,7 +832,7 @@ namespace SqlNormalization {
             }
             switch (this.state) {
                 case 3:
-                    this.text.Ug(value);
+                    this.text.Append(value);
                     break;
                 case 14:
                     if ((columnIndex == -1)) {
@@ -852,7 +852,7 @@ namespace SqlNormalization {
                     if (((isMeasure && value.Equals(@"NA")))) {
                         break;
                     }
-                    this.text.Ug(value);
+                    this.text.Append(value);
                     break;
             }
         }

@@ -391,9 +391,9 @@ namespace SqlNormalization
                     flag = !this.positive;
                     if (flag)
                     {
-                        builder.Ug("-");
+                        builder.Append("-");
                     }
-                    builder.Ug(text);
+                    builder.Append(text);
                 }
                 else
                 {
@@ -403,10 +403,10 @@ namespace SqlNormalization
                         flag = !this.positive;
                         if (flag)
                         {
-                            builder.Ug("-");
+                            builder.Append("-");
                         }
-                        builder.Ug(text);
-                        builder.Ug(this.Zeros(num));
+                        builder.Append(text);
+                        builder.Append(this.Zeros(num));
                     }
                     else
                     {
@@ -417,21 +417,21 @@ namespace SqlNormalization
                         if (flag)
                         {
                             builder.MV(0, "0.");
-                            builder.Ug(text);
+                            builder.Append(text);
                         }
                         else
                         {
                             flag = num3 > 0;
                             if (flag)
                             {
-                                builder.Ug(text);
+                                builder.Append(text);
                                 builder.MV(num3, ".");
                             }
                             else
                             {
                                 // When num3 is negative, zeros are put in front. Digits "5" with
                                 // exponent -3 give "0.005".
-                                builder.Ug(text);
+                                builder.Append(text);
                                 builder.MV(0, this.Zeros(-num3));
                                 builder.MV(0, "0.");
                             }
@@ -461,7 +461,7 @@ namespace SqlNormalization
                         num += num2;
                     }
                     SqlTextBuilder builder = new SqlTextBuilder();
-                    builder.Ug(text);
+                    builder.Append(text);
                     // The point is placed after the first digit, so the mantissa is always d.ddd.
                     builder.MV(1, ".");
 
@@ -469,7 +469,7 @@ namespace SqlNormalization
                     if (flag)
                     {
                         // A single digit still gets ".0", so 5 with exponent 0 prints "5.0".
-                        builder.Ug("0");
+                        builder.Append("0");
                     }
 
                     flag = num >= 0;
@@ -481,8 +481,8 @@ namespace SqlNormalization
                         flag = num4 > 0;
                         if (flag)
                         {
-                            builder.Ug("E+");
-                            builder.Ug(num4);
+                            builder.Append("E+");
+                            builder.Append(num4);
                         }
                     }
                     else
@@ -493,16 +493,16 @@ namespace SqlNormalization
                         flag = num3 > 0;
                         if (flag)
                         {
-                            builder.Ug("E+");
-                            builder.Ug(num3);
+                            builder.Append("E+");
+                            builder.Append(num3);
                         }
                         else
                         {
                             flag = num3 < 0;
                             if (flag)
                             {
-                                builder.Ug("E-");
-                                builder.Ug(-num3);
+                                builder.Append("E-");
+                                builder.Append(-num3);
                             }
                         }
                     }
@@ -521,22 +521,22 @@ namespace SqlNormalization
                     flag = !this.positive;
                     if (flag)
                     {
-                        builder.Ug("-");
+                        builder.Append("-");
                     }
-                    builder.Ug(text);
+                    builder.Append(text);
                     flag = this.exponent != 0;
                     if (flag)
                     {
                         flag = this.exponent > 0;
                         if (flag)
                         {
-                            builder.Ug("E+");
-                            builder.Ug(this.exponent);
+                            builder.Append("E+");
+                            builder.Append(this.exponent);
                         }
                         else
                         {
-                            builder.Ug("E-");
-                            builder.Ug(-this.exponent);
+                            builder.Append("E-");
+                            builder.Append(-this.exponent);
                         }
                     }
                     result = builder.ToString();
@@ -556,7 +556,7 @@ namespace SqlNormalization
             SqlTextBuilder builder = new SqlTextBuilder();
             while (count-- > 0)
             {
-                builder.Ug('0');
+                builder.Append('0');
             }
             string result = builder.ToString();
             return result;

@@ -144,9 +144,9 @@ namespace SqlNormalization
                         // Add the separator only once something has been written, so the list
                         // never starts with ", ".
                         if (buffer.P() > 0) {
-                            buffer.Ug(", ");
+                            buffer.Append(", ");
                         }
-                        buffer.Ug(SqlInfoTable.AggregateFunctionNames[i]);
+                        buffer.Append(SqlInfoTable.AggregateFunctionNames[i]);
                     }
                 }
                 rows.Add(this.CreateRow(schema, "AGGREGATE_FUNCTIONS", buffer.ToString()));
@@ -164,9 +164,9 @@ namespace SqlNormalization
                 {
                     string value = array[j];
                     if (sqlOperators.P() > 0) {
-                        sqlOperators.Ug(", ");
+                        sqlOperators.Append(", ");
                     }
-                    sqlOperators.Ug(value);
+                    sqlOperators.Append(value);
                 }
             }
             rows.Add(this.CreateRow(schema, "SUPPORTED_OPERATORS", sqlOperators.ToString()));
@@ -338,9 +338,9 @@ namespace SqlNormalization
                     string text = array[i];
                     string value = text.Trim();
                     if (val.P() > 0) {
-                        val.Ug(",");
+                        val.Append(",");
                     }
-                    val.Ug(value.ToUpper());
+                    val.Append(value.ToUpper());
                 }
                 result = val.ToString();
             } else {
@@ -364,9 +364,9 @@ namespace SqlNormalization
                     string text = array[i];
                     string value = text.Trim();
                     if (val.P() > 0) {
-                        val.Ug(",");
+                        val.Append(",");
                     }
-                    val.Ug(value.ToUpper());
+                    val.Append(value.ToUpper());
                 }
                 result = val.ToString();
             } else {
@@ -390,9 +390,9 @@ namespace SqlNormalization
                     string text = array[i];
                     string value = text.Trim();
                     if (val.P() > 0) {
-                        val.Ug(",");
+                        val.Append(",");
                     }
-                    val.Ug(value.ToUpper());
+                    val.Append(value.ToUpper());
                 }
                 result = val.ToString();
             } else {

@@ -649,12 +649,12 @@ namespace SqlNormalization
                                     if (params_info == null)
                                         params_info = new SqlTextBuilder();
                                     else
-                                        params_info.Ug(", ");
+                                        params_info.Append(", ");
 
                                     if (targetColumn == null)
-                                        params_info.Ug(ErrorMessages.FormatMessage("[Parameter Column:{0}, DataType:{1}, Value:{2}]", p.GetName(), "<UNKNOWN>", "<NULL>"));
+                                        params_info.Append(ErrorMessages.FormatMessage("[Parameter Column:{0}, DataType:{1}, Value:{2}]", p.GetName(), "<UNKNOWN>", "<NULL>"));
                                     else
-                                        params_info.Ug(ErrorMessages.FormatMessage("[Parameter Column:{0}, DataType:{1}, Value:{2}]", targetColumn.GetColumnName(), targetColumn.GetDataType(), (val == null) ? "<NULL>" : val));
+                                        params_info.Append(ErrorMessages.FormatMessage("[Parameter Column:{0}, DataType:{1}, Value:{2}]", targetColumn.GetColumnName(), targetColumn.GetDataType(), (val == null) ? "<NULL>" : val));
                                 }
                             }
 

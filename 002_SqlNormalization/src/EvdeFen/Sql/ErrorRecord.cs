@@ -195,14 +195,14 @@ namespace EvdeFen.Sql {
     /// add the stack frame and one indented "name: value" line per property.
     /// </summary>
     public void Format(SqlTextBuilder sb, bool includeDetails) {
-      sb.Ug(Source().ToString());
+      sb.Append(Source().ToString());
       if ( this._code != 0 ) {
-        sb.Ug(" [").Ug(StringHelper.FormatHexCode(Code(), false)).Ug("]");
+        sb.Append(" [").Append(StringHelper.FormatHexCode(Code(), false)).Append("]");
       }
-      sb.Ug(" ").Ug(Message());
+      sb.Append(" ").Append(Message());
       if ( includeDetails ) {
         if ( this._stackFrame != null ) {
-          sb.Ug("\r\n").Ug(StackFrame());
+          sb.Append("\r\n").Append(StackFrame());
         }
         IEnumerator<string> e = ListProperties().GetEnumerator();
         while ( e.MoveNext() ) {
@@ -217,8 +217,8 @@ namespace EvdeFen.Sql {
             catch ( ConnectionTestException ) {
             }
           }
-          sb.Ug("\r\n").Ug("  ");
-          sb.Ug(name).Ug(": ").Ug(value);
+          sb.Append("\r\n").Append("  ");
+          sb.Append(name).Append(": ").Append(value);
         }
       }
     }

@@ -305,8 +305,8 @@ namespace EvdeFen.Sql
       {
         for (int index = 0; index < length; ++index)
         {
-          builder.Ug(QueryParameter.HEX_CODE[((int)buff[index] & 240) >> 4]);
-          builder.Ug(QueryParameter.HEX_CODE[(int)buff[index] & 15]);
+          builder.Append(QueryParameter.HEX_CODE[((int)buff[index] & 240) >> 4]);
+          builder.Append(QueryParameter.HEX_CODE[(int)buff[index] & 15]);
         }
       }
       return builder.ToString();
@@ -322,8 +322,8 @@ namespace EvdeFen.Sql
       SqlTextBuilder builder = new SqlTextBuilder();
       for (int index = 0; index < data.Length; ++index)
       {
-        builder.Ug(QueryParameter.HEX_CODE[((int)data[index] & 240) >> 4]);
-        builder.Ug(QueryParameter.HEX_CODE[(int)data[index] & 15]);
+        builder.Append(QueryParameter.HEX_CODE[((int)data[index] & 240) >> 4]);
+        builder.Append(QueryParameter.HEX_CODE[(int)data[index] & 15]);
       }
       return builder.ToString();
     }
