@@ -7,10 +7,10 @@ namespace SqlNormalization.PowerBIXMLA {
     /// XMLA defined methods.
     /// </summary>
     ///
-    internal class UcE : UcH, oJ, lUr
+    internal class UcE : CubeColumnsProcessor, oJ, lUr
     {
         /// <summary>
-        /// Same build as UcH, but the command is prepared with UcD.g and UcD.E.
+        /// Same build as CubeColumnsProcessor, but the command is prepared with UcD.g and UcD.E.
         /// </summary>
         public void ss(XoG framework)
         {
@@ -23,7 +23,7 @@ namespace SqlNormalization.PowerBIXMLA {
         #region Public Interface Implementatons
         
         /// <summary>
-        /// Returns null where UcH returns an empty string.
+        /// Returns null where CubeColumnsProcessor returns an empty string.
         /// </summary>
         public string dx() {
 			return null;

@@ -1,5 +1,5 @@
 namespace SqlNormalization.PowerBIXMLA {
-    internal class UcS : UcG, oJ {
+    internal class UcS : OlapTablesProcessor, oJ {
         #region Public Service Implementations
         public string dx() {
 			return "";

@@ -1,7 +1,7 @@
 using EvdeFen.Sql;
 
 namespace SqlNormalization.PowerBIXMLA {
-    internal class UcZ : UcI, oJ, lUr {
+    internal class UcZ : SelectProcessor, oJ, lUr {
         public new void ss(XoG context) {
             U(context);
             UcD.E(context, czy, czz, true);

@@ -7,14 +7,14 @@ namespace SqlNormalization.PowerBIXMLA {
     /// XMLA defined methods.
     /// </summary>
     ///
-    internal class Ucp : Ucr, oJ {
+    internal class Ucp : CubesProcessor, oJ {
         #region Public Service Implementations
         public string dx() {
             return "";
         }
 
         /// <summary>
-        /// Same build as Ucr, but the command is prepared with UcD.g and UcD.E.
+        /// Same build as CubesProcessor, but the command is prepared with UcD.g and UcD.E.
         /// </summary>
         public void ss(XoG framework) {
             U(framework);

@@ -2,7 +2,7 @@ using EvdeFen.Sql;
 
 
 namespace SqlNormalization.PowerBIXMLA {
-    internal class Ukl : UkF, oJ{
+    internal class Ukl : StoredProcedureProcessor, oJ{
         public void ss(XoG context) {
             U(context);
             UcD.E(context, czy, czz, true);

@@ -7,7 +7,7 @@ namespace SqlNormalization.PowerBIXMLA {
     /// <br></br>.
     /// </summary>
     ///
-    internal class UcG : Uck, oJ, lUr {
+    internal class OlapTablesProcessor : Uck, oJ, lUr {
         #region SQL statements
         /// <summary>
         /// Select Dimension from Mondrian deterministic table.

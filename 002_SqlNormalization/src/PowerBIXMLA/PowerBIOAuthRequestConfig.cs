@@ -4,7 +4,7 @@ namespace SqlNormalization.PowerBIXMLA {
     /// <summary>
     /// Power BI OAuth supporting methods
     /// </summary>
-    internal class UcB : Uco {
+    internal class PowerBIOAuthRequestConfig : OAuthRequestConfig {
         private string azureEnvironment ="GLOBAL";
         public override XZY xB(XoG context) {
             // Override the default OAuth values
@@ -13,7 +13,7 @@ namespace SqlNormalization.PowerBIXMLA {
             string scope = connection.GetConnectionProperty("Scope");
             if (mc.PR(scope)) {
                 scope = "offline_access https://analysis.windows.net/powerbi/api/Workspace.Read.All  https://analysis.windows.net/powerbi/api/Dataset.Read.All";
-                if (Uco.q(connection) || mc.rI(connection.GetConnectionProperty("authscheme"), "AzureServicePrincipalCert")) {
+                if (OAuthRequestConfig.q(connection) || mc.rI(connection.GetConnectionProperty("authscheme"), "AzureServicePrincipalCert")) {
                     scope = "https://analysis.windows.net/powerbi/api/.default";
                 }
             }

@@ -5,7 +5,7 @@ namespace SqlNormalization.PowerBIXMLA{
     /// <summary>
     /// SqlProcessor implementation for SELECT statement type.
     /// </summary>
-    internal class UcI : Uck, oJ, lUr{
+    internal class SelectProcessor : Uck, oJ, lUr{
         private XZw rowIterator;
         private bool trackUniqueNames = true;
         private bool isNativeQuery = false;

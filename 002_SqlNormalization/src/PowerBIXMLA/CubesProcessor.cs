@@ -5,7 +5,7 @@ namespace SqlNormalization.PowerBIXMLA
     /// Lists one row per cube in each matching catalog, with BaseCatalogName always set to the
     /// catalog name.
     /// </summary>
-    internal class Ucr : Uck, lUr, oJ
+    internal class CubesProcessor : Uck, lUr, oJ
     {
         public void __BuildOlapMetadata(XoG framework)
         {

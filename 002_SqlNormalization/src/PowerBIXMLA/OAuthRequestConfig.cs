@@ -6,7 +6,7 @@ namespace SqlNormalization.PowerBIXMLA {
     /// <summary>
     /// OAuth request configuration for PowerBIXMLA.
     /// </summary>
-    internal class Uco{
+    internal class OAuthRequestConfig{
     static private string[] ErrorDescriptionPaths = { "/json/error_description" };
     static private string[] ErrorCodePaths = {"/json/error_codes"};
     public virtual XZY xB(XoG context) {
@@ -31,7 +31,7 @@ namespace SqlNormalization.PowerBIXMLA {
         // Request set
         settings.sV("AzureEnvironment", azureEnvironment);
         Sv.a(settings, connection);
-        mc.jD(settings, Uco.ErrorDescriptionPaths, Uco.ErrorCodePaths);
+        mc.jD(settings, OAuthRequestConfig.ErrorDescriptionPaths, OAuthRequestConfig.ErrorCodePaths);
         C(context, settings);
         v(connection, settings);
         XZY result = settings;

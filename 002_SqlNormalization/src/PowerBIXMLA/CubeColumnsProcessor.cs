@@ -7,7 +7,7 @@ namespace SqlNormalization.PowerBIXMLA {
     /// reference column per table or a single MeasuresId column; rows reach ed through the three
     /// scan flags.
     /// </summary>
-    internal class UcH : Uck, oJ, lUr {
+    internal class CubeColumnsProcessor : Uck, oJ, lUr {
 
         #region SQL statements
         ///

@@ -5,7 +5,7 @@ namespace SqlNormalization.PowerBIXMLA {
     /// <summary>
     /// SqlProcessor implementation for Managed Identities OAuth Flow
     /// </summary>
-    internal class UkX : oJ {
+    internal class ManagedIdentityOAuthProcessor : oJ {
         public void ss(XoG context) {
             XZY settings = context.PQ();
             mc.jZ(context.Pt(), settings, false);

@@ -5,7 +5,7 @@ namespace SqlNormalization.PowerBIXMLA {
     /// <summary>
     /// SqlProcessor implementation for a stored procedure request.
     /// </summary>
-    internal class UkF : Uck, oJ {
+    internal class StoredProcedureProcessor : Uck, oJ {
         public string dx() {
             string result = "";
             return result;
