@@ -2,7 +2,7 @@ using System;
 
 namespace SqlNormalization.PowerBIXMLA
 {
-    internal sealed class UGD : ICloneable
+    internal sealed class XmlaConnectionSettings : ICloneable
     {
         private DpT server = new DpT();
         private DpT database = new DpT();
@@ -177,7 +177,7 @@ namespace SqlNormalization.PowerBIXMLA
         {
             // MemberwiseClone is shallow, so each DpT holder is replaced with a new one carrying
             // the same value; the copy and the original can then be changed independently.
-            UGD copy = (UGD)this.MemberwiseClone();
+            XmlaConnectionSettings copy = (XmlaConnectionSettings)this.MemberwiseClone();
             copy.server = CopyHolder(this.server);
             copy.database = CopyHolder(this.database);
             copy.userId = CopyHolder(this.userId);
