@@ -74,14 +74,14 @@ namespace SqlNormalization
 
 			switch (p_cErr.Code())
 			{
-				case 65539:
-				case 196612:
-				case 196613:
-				case 262147:
+				case ErrorCodes.TCP_AUTH_FAILED:
+				case ErrorCodes.OAUTH_NO_ACCESS_TOKEN:
+				case ErrorCodes.OAUTH_TOKEN_EXPIRED:
+				case ErrorCodes.HTTP_AUTH_FAILED:
 					sState = "42506";
 					nNative = 2;
 					break;
-				case 393218:
+				case ErrorCodes.SQL_MISSING_COLUMNS:
 					{
 						string sReqCols = p_cErr.FindProperty("exception.required_columns");
 						nNative = 8;
@@ -103,15 +103,15 @@ namespace SqlNormalization
 
 						return null;
 					}
-				case 131073:
+				case ErrorCodes.TLS_SERVER_UNTRUSTED:
 					sState = "08001";
 					nNative = 7;
 					break;
-				case 196609:
-				case 196610:
-				case 196611:
-				case 196614:
-				case 327683:
+				case ErrorCodes.OAUTH_DECRYPT_FAILED:
+				case ErrorCodes.OAUTH_MISSING_CLIENT_INFO:
+				case ErrorCodes.OAUTH_MISSING_PROP:
+				case ErrorCodes.OAUTH_INVALID_PROP:
+				case ErrorCodes.CORE_CONNECTION_CONFIG:
 					sState = "08001";
 					nNative = 1;
 					break;
