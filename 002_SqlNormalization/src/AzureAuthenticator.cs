@@ -90,7 +90,7 @@ namespace SqlNormalization
             {
                 if (StringHelper.IsNullOrEmpty(dataConnection.GetConnectionProperty(AzureAdOAuthAuthenticator.AzureTenantKey)))
                 {
-                    throw DriverErrors.CreateFromRecord(new ErrorRecord.Builder().WithMessage("When connecting using the AzureAD OpenID Authentication, the AzureTenant must be specified!").WithSource(ErrorSource.OAUTH).WithCode(196611).BuildDefaults());
+                    throw DriverErrors.CreateFromRecord(new ErrorRecord.Builder().WithMessage("When connecting using the AzureAD OpenID Authentication, the AzureTenant must be specified!").WithSource(ErrorSource.OAUTH).WithCode(ErrorCodes.OAUTH_MISSING_PROP).BuildDefaults());
                 }
                 string scope;
                 if (!StringHelper.IsNullOrEmpty(settings.jl("scope")))
@@ -120,9 +120,9 @@ namespace SqlNormalization
             {
                 if (StringHelper.IsKeyMatch(dataConnection.GetConnectionProperty("authscheme"), "AzureServicePrincipalCert"))
                 {
-                    throw DriverErrors.CreateFromRecord(new ErrorRecord.Builder().WithMessage("The OAuthJWTCert connection property is required to connect with the AzureServicePrincipalCert auth scheme.").WithSource(ErrorSource.OAUTH).WithCode(196610).BuildDefaults());
+                    throw DriverErrors.CreateFromRecord(new ErrorRecord.Builder().WithMessage("The OAuthJWTCert connection property is required to connect with the AzureServicePrincipalCert auth scheme.").WithSource(ErrorSource.OAUTH).WithCode(ErrorCodes.OAUTH_MISSING_CLIENT_INFO).BuildDefaults());
                 }
-                throw DriverErrors.CreateFromRecord(new ErrorRecord.Builder().WithMessage("To connect with Azure AD Certificate Authentication, JWT connection properties are required.").WithSource(ErrorSource.OAUTH).WithCode(196611).BuildDefaults());
+                throw DriverErrors.CreateFromRecord(new ErrorRecord.Builder().WithMessage("To connect with Azure AD Certificate Authentication, JWT connection properties are required.").WithSource(ErrorSource.OAUTH).WithCode(ErrorCodes.OAUTH_MISSING_PROP).BuildDefaults());
             }
             string token = null;
             Dispatcher dispatcher = new Dispatcher((TokenIssuerConfig)null, new object());

@@ -141,7 +141,7 @@ namespace SqlNormalization
             // The argument count must lie within the min and max counts given to the constructor.
             if (args.Length < GetMinArgs() || args.Length > GetMaxArgs())
             {
-                throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Wrong list of parameters in the aggregate function " + GetName()));
+                throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Wrong list of parameters in the aggregate function " + GetName()));
             }
             IFunctionArg fa = BuildResultArgument(args);
             if (fa != null) return fa;

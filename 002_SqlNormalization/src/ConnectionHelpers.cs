@@ -2244,7 +2244,7 @@ namespace SqlNormalization
 				String constraintStr = FormatConstraintFlag(constraint);
 				throw DriverErrors.CreateUnsupported(ExceptionMessageBuilder.CreateRecord(
 				"Unable to perform the operation \"{0}\" due to missing constraint \"{1}\".",
-				info, constraintStr).WithSource(EvdeFen.Sql.ErrorSource.CORE).WithCode(327682).BuildDefaults());
+				info, constraintStr).WithSource(EvdeFen.Sql.ErrorSource.CORE).WithCode(ErrorCodes.CORE_OP_NOT_ALLOWED).BuildDefaults());
 			}
 		}
 
@@ -2713,7 +2713,7 @@ namespace SqlNormalization
 						{
 							// As in AddConnectionOptions, an empty intconfig name or value is an
 							// error, here raised with the HTTP source and its own code.
-							throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.HTTP, 327683, "Internal config name and value cannot be empty.");
+							throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.HTTP, ErrorCodes.CORE_CONNECTION_CONFIG, "Internal config name and value cannot be empty.");
 						}
 					}
 				}

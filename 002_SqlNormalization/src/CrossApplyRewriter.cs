@@ -179,7 +179,7 @@ namespace SqlNormalization
 						// needs an alias.
 						if (num2 > 1)
 						{
-							throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Table-valued function '" + sqlFormulaColumn.GetColumnName() + "' in CROSS APPLY clause requires an alias"));
+							throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Table-valued function '" + sqlFormulaColumn.GetColumnName() + "' in CROSS APPLY clause requires an alias"));
 						}
 					}
 					else
@@ -208,7 +208,7 @@ namespace SqlNormalization
 						string value2 = SqlBuilder.CreateBuilder().BuildCrossApply(expr);
 						if (value2 == null)
 						{
-							throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, CrossApplyRowSource.CrossApplyErrorMessage));
+							throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, CrossApplyRowSource.CrossApplyErrorMessage));
 						}
 						sqlCollection.Add(new SqlConstantColumn("CA", new SqlValueExpression(new SqlValue(SqlValueType.STRING, value2))));
 					}
@@ -218,7 +218,7 @@ namespace SqlNormalization
 						// definitions in a WITH clause.
 						if (TableFunctionChecker.Mr(sqlFormulaColumn.GetColumnName()))
 						{
-							throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Cross apply table valued function '" + sqlFormulaColumn.GetColumnName() + "' should be used with WITH clause."));
+							throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Cross apply table valued function '" + sqlFormulaColumn.GetColumnName() + "' should be used with WITH clause."));
 						}
 						sqlCollection.Add(sqlFormulaColumn);
 					}

@@ -440,7 +440,7 @@ namespace SqlNormalization {
                 // Strict validation happens only when checkConnProp is true; GetVerbosity passes
                 // false, so bad input is clamped instead of raising an error.
                 if (checkConnProp && !StringHelper.IsNullOrEmpty(verbosityStr) && !StringHelper.fI(verbosityStr)) {
-                    throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.CONNECTION, 327683, "Invalid Verbosity value: {0}, acceptable values for Verbosity are 1,2,3,4,5", new object[] { verbosityStr });
+                    throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.CONNECTION, EvdeFen.Sql.ErrorCodes.CORE_CONNECTION_CONFIG, "Invalid Verbosity value: {0}, acceptable values for Verbosity are 1,2,3,4,5", new object[] { verbosityStr });
                 }
                 // Clamp to the range 1..5, falling back to 1 when the value does not parse; for
                 // example "9" becomes 5 and "0" becomes 1. The result is cached on ChangeNotifier,

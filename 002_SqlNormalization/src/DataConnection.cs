@@ -269,7 +269,7 @@ namespace SqlNormalization {
                             sourceName = propertyName;
                             token = value;
                         } else if (!token.Equals(value)) {
-                            throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.OAUTH, 327683, "externalToken:// properties '{0}' and '{1}' have different values", new object[] { sourceName, propertyName });
+                            throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.OAUTH, EvdeFen.Sql.ErrorCodes.CORE_CONNECTION_CONFIG, "externalToken:// properties '{0}' and '{1}' have different values", new object[] { sourceName, propertyName });
                         }
                     }
                 }
@@ -282,7 +282,7 @@ namespace SqlNormalization {
                     sourceName = "credentialslocation";
                     token = credentials;
                 } else if (!token.Equals(credentials)) {
-                    throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.OAUTH, 327683, "externalToken:// properties '{0}' and '{1}' have different values", new object[] { sourceName, "credentialslocation" });
+                    throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.OAUTH, EvdeFen.Sql.ErrorCodes.CORE_CONNECTION_CONFIG, "externalToken:// properties '{0}' and '{1}' have different values", new object[] { sourceName, "credentialslocation" });
                 }
             }
             string oauth = GetConnectionProperty("OAuthSettingsLocation");
@@ -291,7 +291,7 @@ namespace SqlNormalization {
                     sourceName = "OAuthSettingsLocation";
                     token = oauth;
                 } else if (!token.Equals(oauth)) {
-                    throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.OAUTH, 327683, "externalToken:// properties '{0}' and '{1}' have different values", new object[] { sourceName, "OAuthSettingsLocation" });
+                    throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.OAUTH, EvdeFen.Sql.ErrorCodes.CORE_CONNECTION_CONFIG, "externalToken:// properties '{0}' and '{1}' have different values", new object[] { sourceName, "OAuthSettingsLocation" });
                 }
             }
             return StringHelper.NullToEmpty(token, "");
@@ -832,11 +832,11 @@ namespace SqlNormalization {
             // Both the cache driver and the cache connection string must be set. Either one
             // missing throws before any settings are built.
             if (StringHelper.IsNullOrEmpty(provider)) {
-                throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.CORE, 327683, "No driver for the cache database was configured. Set this with the CacheDriver property.", new object[0]);
+                throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.CORE, EvdeFen.Sql.ErrorCodes.CORE_CONNECTION_CONFIG, "No driver for the cache database was configured. Set this with the CacheDriver property.", new object[0]);
             }
             string cacheConnection = GetLinkedCache().GetCacheConnectionString();
             if (StringHelper.IsNullOrEmpty(cacheConnection)) {
-                throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.CORE, 327683, "The connection string to the cache was not configured. Set this with the CacheConnection property.", new object[0]);
+                throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.CORE, EvdeFen.Sql.ErrorCodes.CORE_CONNECTION_CONFIG, "The connection string to the cache was not configured. Set this with the CacheConnection property.", new object[0]);
             }
             // SetOrRemoveEntry is used for every key, so entries with empty values are presumably
             // left out of the settings.

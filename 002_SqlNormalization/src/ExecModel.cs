@@ -466,14 +466,14 @@ namespace SqlNormalization
                     else
                     {
                         throw DriverErrors.CreateFromRecord(
-                            new ErrorRecord(393220,
+                            new ErrorRecord(ErrorCodes.SQL_QUERY_NOT_SUPPORTED,
                                 "Expression cannot be assigned in UPDATE statement"));
                     }
                 }
                 else
                 {
                     throw DriverErrors.CreateFromRecord(
-                        new ErrorRecord(393220,
+                        new ErrorRecord(ErrorCodes.SQL_QUERY_NOT_SUPPORTED,
                             "Expression cannot be assigned in UPDATE statement"));
                 }
             }
@@ -645,7 +645,7 @@ namespace SqlNormalization
 
                 if (select.GetColumns().Size() != 1)
                 {
-                    throw DriverErrors.CreateFromRecord(new ErrorRecord(393217,
+                    throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR,
                         "Multiple values cannot be assigned in the SET clause"));
                 }
 
@@ -724,7 +724,7 @@ namespace SqlNormalization
             }
 
             throw DriverErrors.CreateFromRecord(
-                new ErrorRecord(393220,
+                new ErrorRecord(ErrorCodes.SQL_QUERY_NOT_SUPPORTED,
                     "Provider doesn't support query: " + SqlBuilder.CreateBuilder().Build(statement.GetQuery().GetQuery().GetStatement())));
         }
 
@@ -1277,7 +1277,7 @@ namespace SqlNormalization
                 // A non-SELECT that reaches the last link of the chain has no one left to run it.
                 if (chain.IsLast())
                 {
-                    throw DriverErrors.CreateFromRecord(new ErrorRecord(393220,
+                    throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_QUERY_NOT_SUPPORTED,
                         "Provider doesn't support query: " + parser.GetOriginal()));
                 }
 

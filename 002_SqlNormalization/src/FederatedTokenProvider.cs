@@ -30,7 +30,7 @@ namespace SqlNormalization
             }
             catch (Exception ex)
             {
-                throw DriverErrors.Refine(ex, new ErrorRecord.Builder().WithMessage("Failed to read the content of the AZURE_FEDERATED_TOKEN_FILE file!").WithSource(ErrorSource.OAUTH).WithCode(196612).BuildDefaults());
+                throw DriverErrors.Refine(ex, new ErrorRecord.Builder().WithMessage("Failed to read the content of the AZURE_FEDERATED_TOKEN_FILE file!").WithSource(ErrorSource.OAUTH).WithCode(ErrorCodes.OAUTH_NO_ACCESS_TOKEN).BuildDefaults());
             }
             string tokenUrl = authorityHost + tenantId + "/oauth2/v2.0/token";
             SettingsProvider requestSettings = new SettingsProvider(settings, ConnectionHelpers.GetLoggerFromContext(context));
@@ -52,7 +52,7 @@ namespace SqlNormalization
             }
             catch (Exception ex)
             {
-                throw DriverErrors.Refine(ex, new ErrorRecord.Builder().WithMessage("Failed to get Managed Identities OAuth Access Token!").WithSource(ErrorSource.OAUTH).WithCode(196612).BuildDefaults());
+                throw DriverErrors.Refine(ex, new ErrorRecord.Builder().WithMessage("Failed to get Managed Identities OAuth Access Token!").WithSource(ErrorSource.OAUTH).WithCode(ErrorCodes.OAUTH_NO_ACCESS_TOKEN).BuildDefaults());
             }
             string accessToken = StringHelper.uD(json.t(), true);
             connection.SetConnectionProperty("_persist_oauthaccesstoken", accessToken);

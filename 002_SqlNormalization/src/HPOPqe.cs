@@ -775,7 +775,7 @@ namespace SqlNormalization
 				// aggregates. An aggregate in a non-recursive branch of the union is allowed.
 				if (flags.IsRecursiveReference && flags.HasAggregate)
 				{
-					throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(393217, "Aggregate functions, GROUP BY or HAVING are not allowed in the recursive part of a recursive CTE '" + cteName + "'."));
+					throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, "Aggregate functions, GROUP BY or HAVING are not allowed in the recursive part of a recursive CTE '" + cteName + "'."));
 				}
 				return modified;
 			}

@@ -26,7 +26,7 @@ namespace SqlNormalization {
             IOperand window = GetChildren().ItemAt(1);
 
             if (!window.IsConstant() || window.IsNull()) {
-                throw DriverErrors.CreateFromRecord(new ErrorRecord(393217,
+                throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR,
                     "Wrong " + GetAliasPrefix() + " parameter value"));
             }
 
@@ -39,7 +39,7 @@ namespace SqlNormalization {
                 IOperand hop = GetChildren().ItemAt(2);
 
                 if (!hop.IsConstant() || hop.IsNull()) {
-                    throw DriverErrors.CreateFromRecord(new ErrorRecord(393217,
+                    throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR,
                         "Wrong " + GetAliasPrefix() + " parameter value"));
                 }
 
@@ -49,7 +49,7 @@ namespace SqlNormalization {
             // Requires 1 <= hop <= window; window 10 with hop 3 passes, hop 0 or hop 11 is
             // rejected.
             if (windowSize <= 0 || hopSize > windowSize || hopSize < 1) {
-                throw DriverErrors.CreateFromRecord(new ErrorRecord(393217,
+                throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR,
                     "Wrong " + GetAliasPrefix() + " parameter value"));
             }
 
@@ -96,14 +96,14 @@ namespace SqlNormalization {
             if (paramsX == null ||
                 paramsX.Size() > maxArgs ||
                 paramsX.Size() < 1) {
-                throw DriverErrors.CreateFromRecord(new ErrorRecord(393217,
+                throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR,
                     "Wrong parameters in function " + function.GetColumnName()));
             }
 
             SqlExpression param1 = paramsX.Get(0);
 
             if (!(param1 is SqlColumn)) {
-                throw DriverErrors.CreateFromRecord(new ErrorRecord(393217,
+                throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR,
                     "Wrong parameters in function " + function.GetColumnName()));
             }
 
@@ -115,13 +115,13 @@ namespace SqlNormalization {
                 if (StringComparisons.EqualsIgnoreCase(param1Name, "Duration")) {
                     ret = function;
                 } else {
-                    throw DriverErrors.CreateFromRecord(new ErrorRecord(393217,
+                    throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR,
                         "Wrong parameters in function " + function.GetColumnName()));
                 }
             } else {
                 // A plain column as first argument still needs at least a window size after it.
                 if (paramsX.Size() < 2) {
-                    throw DriverErrors.CreateFromRecord(new ErrorRecord(393217,
+                    throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR,
                         "Wrong parameters in function " + function.GetColumnName()));
                 }
 

@@ -28,7 +28,7 @@ namespace SqlNormalization
                         stmt.LogOperation(text, LogLevel.Error);
                         // Any other operand type is logged and raised as an error instead of being
                         // skipped, since the array is sized for every item.
-                        throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, text));
+                        throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, text));
                     }
                     all[i++] = ((IJoinCondition)obj).Eb();
                 }

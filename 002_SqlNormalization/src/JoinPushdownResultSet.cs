@@ -264,7 +264,7 @@ for (int i=0; serverFunctions != null && i < serverFunctions.Length && !supporte
 supported=StringComparisons.EqualsIgnoreCase(table.GetName(), serverFunctions[i]);
 }
 if (!supported) {
-throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(393220, string.Concat("Table value function [", table.GetName(), "] is not supported")));
+throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(ErrorCodes.SQL_QUERY_NOT_SUPPORTED, string.Concat("Table value function [", table.GetName(), "] is not supported")));
 }
 }
 }

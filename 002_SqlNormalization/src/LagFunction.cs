@@ -39,7 +39,7 @@ namespace SqlNormalization
 			
 			if (this.offset < 0)
 			{
-				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(393217, "Offset parameter for LAG function cannot be a negative value."));
+				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Offset parameter for LAG function cannot be a negative value."));
 			}
 			
 			// The default value is converted through its string form into the function's result

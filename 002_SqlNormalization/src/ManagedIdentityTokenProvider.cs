@@ -63,7 +63,7 @@ namespace SqlNormalization
             }
             catch (Exception ex)
             {
-                throw DriverErrors.Refine(ex, new ErrorRecord.Builder().WithMessage("Failed to get Managed Identities OAuth Access Token").WithSource(ErrorSource.OAUTH).WithCode(196612).BuildDefaults());
+                throw DriverErrors.Refine(ex, new ErrorRecord.Builder().WithMessage("Failed to get Managed Identities OAuth Access Token").WithSource(ErrorSource.OAUTH).WithCode(ErrorCodes.OAUTH_NO_ACCESS_TOKEN).BuildDefaults());
             }
             string accessToken = StringHelper.uD(json.t(), true);
             connection.SetConnectionProperty("_persist_oauthaccesstoken", accessToken);

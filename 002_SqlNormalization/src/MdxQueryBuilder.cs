@@ -377,7 +377,7 @@ namespace SqlNormalization
      array[3] = StringHelper.nf(rowLimit);
      array[4] = "], the value specified in the ResponseRowLimit connection property. Either set ResponseRowLimit to a higher value, or modify your query to select less data.";
      string message = string.Concat(array);
-     throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, 393220, message));
+     throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, message));
     }
     // This branch is reached only when 0 < limit < rows. It still fails when the estimate reaches
     // a million, because SSAS builds the whole crossjoin before LIMIT trims it.
@@ -392,7 +392,7 @@ namespace SqlNormalization
      array[5] = StringHelper.nQ(limit);
      array[6] = "], it will be applied in SSAS after the crossjoin has taken place and  will still likely result in a very slow response time. Please set ResponseRowLimit to a higher value, or modify  your query to select less data.";
      string message = string.Concat(array);
-     throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, 393220, message));
+     throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, message));
     }
    }
   }
@@ -647,7 +647,7 @@ namespace SqlNormalization
       column = GetCountColumn(formula);
       if (column == null)
       {
-       throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, 393220, "The count formula may only be executed for a specific column name."));
+       throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "The count formula may only be executed for a specific column name."));
       }
      }
     }
@@ -656,7 +656,7 @@ namespace SqlNormalization
      // Only COUNT accepts a wildcard argument. Any other aggregate over it is rejected.
      if (!isCount)
      {
-      throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, 393220, "Aggregating on the wildcard column is not supported. Please specify an individual column name."));
+      throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "Aggregating on the wildcard column is not supported. Please specify an individual column name."));
      }
      LoadColumnMetadata(column);
     }
@@ -1208,7 +1208,7 @@ namespace SqlNormalization
     SqlGeneralColumn countColumn = GetCountColumn(formula);
     if (countColumn == null)
     {
-     throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, 393220, "The count formula may only be executed for a specific column name."));
+     throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "The count formula may only be executed for a specific column name."));
     }
     if (!(countColumn is SqlWildcardColumn))
     {
@@ -1384,7 +1384,7 @@ namespace SqlNormalization
     SqlCriteria criteria = (SqlCriteria) expression;
     if (criteria.GetOperator() == ComparisonType.LIKE || criteria.GetOperator() == ComparisonType.CUSTOM || criteria.GetOperator() == ComparisonType.CONTAINS || criteria.GetOperator() == ComparisonType.FALSE)
     {
-     throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, 393220, "Comparison type used with a calculated column is not available in Analysis Services."));
+     throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "Comparison type used with a calculated column is not available in Analysis Services."));
     }
     string comparison = GetComparisonOperator(criteria, false);
     if (criteria.GetRight() is SqlExpressionList)

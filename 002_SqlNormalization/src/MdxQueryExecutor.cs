@@ -15,7 +15,7 @@ namespace SqlNormalization
                 string catalogName = Connection.GetCatalogName();
                 if (StringHelper.IsNullOrEmpty(catalogName))
                 {
-                    throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, 327683, "Cannot execute MDX query without a connection Catalog set. Do not know what workspace to use."));
+                    throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.DATA_SOURCE, ErrorCodes.CORE_CONNECTION_CONFIG, "Cannot execute MDX query without a connection Catalog set. Do not know what workspace to use."));
                 }
             }
             ExecuteQuery(context);

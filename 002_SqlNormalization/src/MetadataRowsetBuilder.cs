@@ -61,7 +61,7 @@ namespace SqlNormalization {
                 }
             } catch (CodedException ex) {
                 if (DriverErrors.HasRetryBehavior(ex)) { ClearSession(); }
-                throw DriverErrors.Refine(ex, new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.METADATA, 393220, StringHelper.GetMessage(ex))).SetFatalForMetadata(false);
+                throw DriverErrors.Refine(ex, new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.METADATA, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, StringHelper.GetMessage(ex))).SetFatalForMetadata(false);
             }
         }
 

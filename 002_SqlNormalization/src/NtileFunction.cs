@@ -35,7 +35,7 @@ namespace SqlNormalization
 			// during validation.
 			if (!(w is DerivedTableBase && w.IsConstant()))
 			{
-				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(393217, "Only an outer scope or standalone expressions and sub-queries are allowed in the function 'NTILE'"));
+				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Only an outer scope or standalone expressions and sub-queries are allowed in the function 'NTILE'"));
 			}
 		}
 
@@ -47,13 +47,13 @@ namespace SqlNormalization
 			// long.
 			if (type != 11 && type != 12)
 			{
-				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(393217, "Only constant integer value is allowed in the 'NTILE' argument."));
+				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Only constant integer value is allowed in the 'NTILE' argument."));
 			}
 			long n = (type == 11 ? (int) value.GetValue() : (long) value.GetValue());
 			// Zero or negative bucket counts are rejected before they reach the accumulator.
 			if (n <= 0)
 			{
-				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(393217, "Function 'NTILE' takes only positive integer values"));
+				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Function 'NTILE' takes only positive integer values"));
 			}
 			WindowFormulaColumn window = (WindowFormulaColumn) v();
 			(o as NtileAccumulator).y(n, window.GetOrderIndex(), window.IsRangeMode());

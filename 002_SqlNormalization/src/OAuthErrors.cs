@@ -58,15 +58,15 @@ namespace SqlNormalization {
 		}
 
 		public static CodedException CreateAuthorizationError(string message, params object[] args) {
-			return DriverErrors.CreateFromRecord(CreateErrorBuilder(message, args).WithCode(196610).BuildDefaults());
+			return DriverErrors.CreateFromRecord(CreateErrorBuilder(message, args).WithCode(ErrorCodes.OAUTH_MISSING_CLIENT_INFO).BuildDefaults());
 		}
 
 		public static CodedException CreateValidationError(string message, params object[] args) {
-			return DriverErrors.CreateFromRecord(CreateErrorBuilder(message, args).WithCode(196611).BuildDefaults());
+			return DriverErrors.CreateFromRecord(CreateErrorBuilder(message, args).WithCode(ErrorCodes.OAUTH_MISSING_PROP).BuildDefaults());
 		}
 
 		public static CodedException CreateConfigError(string message, params object[] args) {
-			return DriverErrors.CreateFromRecord(CreateErrorBuilder(message, args).WithCode(196614).BuildDefaults());
+			return DriverErrors.CreateFromRecord(CreateErrorBuilder(message, args).WithCode(ErrorCodes.OAUTH_INVALID_PROP).BuildDefaults());
 		}
 
 		public static ErrorRecord.Builder CreateErrorBuilder(string message, params object[] args) {

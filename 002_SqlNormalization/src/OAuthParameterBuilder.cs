@@ -68,7 +68,7 @@ namespace SqlNormalization
             byte[] key = new byte[7] { 0, 0, 0, 0, 0, 0, 0 };
             if (!IsEmbeddedAppAllowed(properties.Connection()))
             {
-                throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.OAUTH, 327683, "OAuth Application details must be provided manually."));
+                throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.OAUTH, ErrorCodes.CORE_CONNECTION_CONFIG, "OAuth Application details must be provided manually."));
             }
             string clientId;
             string clientSecret;
@@ -85,7 +85,7 @@ namespace SqlNormalization
             {
                 if (StringHelper.IsKeyMatch(properties.GetConnectionProperty("EvdeFenApp"), "CloudHub") && !StringHelper.Qc(parameters.jl("UseEvdeFenCallback"), false))
                 {
-                    throw new DriverException(ErrorSource.OAUTH, 196610, "Custom OAuth credentials must be specified.");
+                    throw new DriverException(ErrorSource.OAUTH, ErrorCodes.OAUTH_MISSING_CLIENT_INFO, "Custom OAuth credentials must be specified.");
                 }
                 parameters.ME("client_id", clientId);
                 parameters.ME("client_secret", clientSecret);

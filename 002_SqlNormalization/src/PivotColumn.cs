@@ -82,7 +82,7 @@ namespace SqlNormalization
             bool valid = children != null && !(children.Length < 1);
             if (!valid)
             {
-                throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(393217, "Pivot column should be specified."));
+                throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, "Pivot column should be specified."));
             }
 
             EvdeFen.Sql.MetaInfo source = children[0].GetMetaInfo(children[0].GetMaxRank(), 0);

@@ -76,7 +76,7 @@ namespace SqlNormalization
                 // 327683 is thrown with the whole option string.
                 if (array2.Length != 2)
                 {
-                    throw DriverExceptionFactory.CreateDriverExceptionWithCode(ErrorSource.CORE, 327683, "Invalid value for Pseudo Columns connection option [{0}]. Expected 'name=value' pairs.", new object[] {
+                    throw DriverExceptionFactory.CreateDriverExceptionWithCode(ErrorSource.CORE, ErrorCodes.CORE_CONNECTION_CONFIG, "Invalid value for Pseudo Columns connection option [{0}]. Expected 'name=value' pairs.", new object[] {
                         str
                     });
                 }

@@ -399,7 +399,7 @@ internal class QueryPlanner : IQueryPlanner
 			{
 				string text4 = node.GetTableAlias();
 				text4 = StringComparisons.IsBlank(text4) ? node.XZ() : text4 + "." + node.XZ();
-				throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Column or function '" + text4 + "' is not recognized"));
+				throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Column or function '" + text4 + "' is not recognized"));
 			}
 		}
 		return result;
@@ -1511,7 +1511,7 @@ internal class QueryPlanner : IQueryPlanner
 			// evaluate to a string; other shapes throw.
 			if (values == null || values.Size() != 1)
 			{
-				throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "The native query cannot be spotted from the SELECT statement with table-valued function"));
+				throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "The native query cannot be spotted from the SELECT statement with table-valued function"));
 			}
 
 			SqlTextBuilder builder = new SqlTextBuilder();
@@ -1528,7 +1528,7 @@ internal class QueryPlanner : IQueryPlanner
 				// rewrite.
 				return new ParsedQuery(array2, false, -1);
 			}
-			throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Cannot extract the native query"));
+			throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Cannot extract the native query"));
 		}
 		ItemCollection<SqlTable> tables = new ItemCollection<SqlTable>();
 		KeyedMap<SqlTable, ItemCollection<IJoinCondition>> columnsByTable = GroupColumnsByTable(V, tables);
@@ -1646,7 +1646,7 @@ internal class QueryPlanner : IQueryPlanner
 		// PIVOT requires an aggregate formula as its value column.
 		if (pivot.GetType() == PIVOTType.PIVOT && (!(pivot.GetValueColumn() is SqlFormulaColumn) || !SelectRewriter.IsAggregateName(pivot.GetValueColumn().GetColumnName())))
 		{
-			throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Wrong pivot column specified."));
+			throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Wrong pivot column specified."));
 		}
 		SqlCollection<SqlColumn> sqlCollection = new SqlCollection<SqlColumn>();
 		if (array != null)
@@ -1822,7 +1822,7 @@ internal class QueryPlanner : IQueryPlanner
 	{
 		if (!(sqlColumn is SqlFormulaColumn) || !SelectRewriter.IsAggregateName(sqlColumn.GetColumnName()))
 		{
-			throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Incorrect column " + sqlColumn.GetColumnName() + ". Aggregate function expected."));
+			throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Incorrect column " + sqlColumn.GetColumnName() + ". Aggregate function expected."));
 		}
 		if (sqlCollection == null)
 		{

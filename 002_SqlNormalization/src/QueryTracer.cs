@@ -442,7 +442,7 @@ namespace SqlNormalization
 			{
 				// Write failures are rethrown with tracing context; the finally block still closes
 				// ResultSet.
-				throw DriverErrors.Refine(e, new EvdeFen.Sql.ErrorRecord(393217, "[Tracing info] Getting result set while tracing has been interrupted by exception."));
+				throw DriverErrors.Refine(e, new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, "[Tracing info] Getting result set while tracing has been interrupted by exception."));
 			}
 			finally
 			{

@@ -150,7 +150,7 @@ namespace SqlNormalization {
 			if (this.leftMetadata.Length != this.rightMetadata.Length) {
 				String msg = "Queries combined using a UNION must have an equal number" +
 						     " of items in their target lists. Top query items: {0}. Bottom query items: {1}";
-				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(393217, String.Format(msg, leftMetadata.Length, rightMetadata.Length)));
+				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, String.Format(msg, leftMetadata.Length, rightMetadata.Length)));
 			}
 
 			KeyedMap<string, ItemCollection<EvdeFen.Sql.ColumnInfo>> sharedMergedBottomColumn = new KeyedMap<string, ItemCollection<EvdeFen.Sql.ColumnInfo>>();
@@ -171,7 +171,7 @@ namespace SqlNormalization {
 				}
 
 				if (!ConfigRoot.Hs.c(higherColumn.GetDataType(), lowerColumn.GetDataType()))
-					throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(393217, "Incompatible data types in UNION query: " + 
+					throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Incompatible data types in UNION query: " + 
 						ColumnFactory.c(leftMetadata[index].GetDataType()) + " and " + ColumnFactory.c(rightMetadata[index].GetDataType())));
 
 				int size = higherColumn.GetColumnSize();
@@ -700,7 +700,7 @@ namespace SqlNormalization {
 			// The counts are compared only when both sides list columns; a wildcard side may have
 			// none yet.
 			if (sl != null && sr != null && sl.Size() != sr.Size())
-				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(393217,
+				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR,
 						"Queries combined using a UNION operator must have an equal number of expressions in their target lists"));
 
 			// Selection is rewritten as a single wildcard over the first outer table, and each
@@ -840,7 +840,7 @@ namespace SqlNormalization {
 		protected override EvdeFen.Sql.MetaInfo[] LoadColumnMetas() {
 			IExpressionBase[] sourceColumn = GetRowChildren();
 			if (null == sourceColumn || sourceColumn.Length == 0)
-				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(393217, "Unpivot columns should be specified."));
+				throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Unpivot columns should be specified."));
 
 			EvdeFen.Sql.MetaInfo[] list = null;
 
@@ -878,7 +878,7 @@ namespace SqlNormalization {
 								0, this.maxLabelColumn, 0, 0, false, false, false, true, true, false, false, null, null, null);
 					} else {
 						if (newInfo.GetDataType() != type)
-							throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(393217, "Incomparable type of unpivot columns."));
+							throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR, "Incomparable type of unpivot columns."));
 					}
 					position++;
 				}

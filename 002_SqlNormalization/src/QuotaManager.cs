@@ -94,7 +94,7 @@ namespace SqlNormalization
 				if (limit > 0 && count >= limit) {
 					string periodName = period == LimitPeriod.day ? "day" : period == LimitPeriod.month ? "month" : "week";
 					string msg = "Query limit exceeded. Current: {0}, Limit: {1}/{2}";
-					throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.Remoting, 262148, StringHelper.FormatString(msg, new string[] { count.ToString(), limit.ToString(), periodName })));
+					throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.Remoting, ErrorCodes.HTTP_LIMIT_EXCEEDED, StringHelper.FormatString(msg, new string[] { count.ToString(), limit.ToString(), periodName })));
 				}
 
 				// Nothing to write when no calls are pending and the file already holds a date; a

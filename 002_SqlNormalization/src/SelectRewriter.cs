@@ -170,7 +170,7 @@ namespace SqlNormalization
 		
 		public static void ThrowAmbiguousColumn(string E, SqlTable A)
 		{
-			throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Ambiguous column name '" + E + "' " + ((A == null) || (A.GetFullName() == null) ? ("") : (" for '" + A.GetFullName() + "'"))));
+			throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, "Ambiguous column name '" + E + "' " + ((A == null) || (A.GetFullName() == null) ? ("") : (" for '" + A.GetFullName() + "'"))));
 		}
 		
 		private static void ThrowWildcardNotAllowed(IJoinCondition x)
@@ -185,7 +185,7 @@ namespace SqlNormalization
 				}
 			}
 			
-			throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "* cannot be put into clause " + p.XZ()));
+			throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, "* cannot be put into clause " + p.XZ()));
 		}
 		
 		private static void ThrowUnknownColumn(IJoinCondition B, Exception F)
@@ -201,11 +201,11 @@ namespace SqlNormalization
 					n = n.Mk();
 				}
 				
-				throw DriverErrors.Refine(F, new ErrorRecord(393217, "Unknown column name '" + E + "'in " + n.XZ()));
+				throw DriverErrors.Refine(F, new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, "Unknown column name '" + E + "'in " + n.XZ()));
 			}
 			else
 			{
-				throw DriverErrors.Refine(F, new ErrorRecord(393217, "Unknown column name '" + E + "'"));
+				throw DriverErrors.Refine(F, new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, "Unknown column name '" + E + "'"));
 			}
 		}
 		
@@ -232,7 +232,7 @@ namespace SqlNormalization
 			
 			B.Append(" is not contained in either an aggregate function or the GROUP BY clause.");
 			
-			throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, B.ToString()));
+			throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, B.ToString()));
 		}
 		
 		private void MergeColumnMaps(SelectRewriter.ColumnMap H, SelectRewriter.ColumnMap j, int R)
@@ -490,7 +490,7 @@ namespace SqlNormalization
 					// is rejected.
 					if ((Mj != null) && Mj.AllowsDistinct())
 					{
-						throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Cannot perform an aggregate function on an expression containing an aggregate"));
+						throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, "Cannot perform an aggregate function on an expression containing an aggregate"));
 					}
 					
 					SqlOverClause j = s.GetOverClause();
@@ -499,12 +499,12 @@ namespace SqlNormalization
 					{
 						if (!IsWindowFunctionName(Er))
 						{
-							throw DriverErrors.CreateFromRecord(new ErrorRecord(393220, "Window function '" + Er + "' is not supported."));
+							throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "Window function '" + Er + "' is not supported."));
 						}
 						else
 						if ((Mj != null) && !(Mj.HasOrderSpecs() && !Mj.IsPartitioned() && !Mj.AllowsDistinct() && !Mj.IsOptional()))
 						{
-							throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Function with the OVER window is valid only in the SELECT list or in the ORDER BY clause."));
+							throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, "Function with the OVER window is valid only in the SELECT list or in the ORDER BY clause."));
 						}
 						
 						n = new WindowFormulaColumn(s, j.GetFrameClause(), Mj);
@@ -512,7 +512,7 @@ namespace SqlNormalization
 					else
 					if (IsWindowFunctionName(Er) && !IsAggregateName(Er))
 					{
-						throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Window function '" + Er + "' requires OVER clause."));
+						throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, "Window function '" + Er + "' requires OVER clause."));
 					}
 					else
 					if (Er.StartsWith("_@@@PIVOT_AGGREGATION@@@_"))
@@ -619,7 +619,7 @@ namespace SqlNormalization
 						// unsupported.
 						if ((apT == null) || (apT.GetMinArgs() > aqb) || (apT.GetMaxArgs() < aqb))
 						{
-							throw DriverErrors.CreateFromRecord(new ErrorRecord(393220, "Statement clause with server-side function is not supported: " + SqlBuilder.CreateBuilder().BuildExpr(s)));
+							throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "Statement clause with server-side function is not supported: " + SqlBuilder.CreateBuilder().BuildExpr(s)));
 						}
 					}
 					else
@@ -684,7 +684,7 @@ namespace SqlNormalization
 				return node;
 			}
 			
-			throw DriverErrors.CreateFromRecord(new ErrorRecord(393220, "Not supported clause: " + izr.GetColumnName()));
+			throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "Not supported clause: " + izr.GetColumnName()));
 		}
 		
 		private IOperand BuildDistinctFromNode(SqlColumn z, IExpressionBase Y, ItemCollection<SqlTable> O)
@@ -872,7 +872,7 @@ namespace SqlNormalization
 				return O;
 			}
 			
-			throw DriverErrors.CreateFromRecord(new ErrorRecord(393220, "Expression is not supported by condition clause: " + z.ToString()));
+			throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "Expression is not supported by condition clause: " + z.ToString()));
 		}
 		
 		private ItemCollection<ContextItem> CollectCorrelatedColumns(SqlQueryStatement N, ItemCollection<SqlTable> aq)
@@ -1032,7 +1032,7 @@ namespace SqlNormalization
 				return BuildListNode((SqlExpressionList)(s), m, l, u, b, r);
 			}
 			
-			throw DriverErrors.CreateFromRecord(new ErrorRecord(393220, "Expression is not supported: " + s.ToString()));
+			throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "Expression is not supported: " + s.ToString()));
 		}
 		
 		private IOperand BuildListNode(SqlExpressionList i, string z, IExpressionBase j, SqlJoin b, bool O, ItemCollection<SqlTable> p)
@@ -1128,7 +1128,7 @@ namespace SqlNormalization
 					{
 						if ((A == 0) || (A > R.Size()))
 						{
-							throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "The ORDER BY position number " + A + " is out of range of the number of items in the select list."));
+							throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, "The ORDER BY position number " + A + " is out of range of the number of items in the select list."));
 						}
 						else
 						{
@@ -1512,7 +1512,7 @@ namespace SqlNormalization
 					{
 						if (W.AllowsDistinct())
 						{
-							throw DriverErrors.CreateFromRecord(new ErrorRecord(393217, "Cannot use an aggregate in GROUP BY clause"));
+							throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_SYNTAX_ERROR, "Cannot use an aggregate in GROUP BY clause"));
 						}
 						else
 						if (!W.IsWindowFunction())

@@ -74,7 +74,7 @@ namespace SqlNormalization {
                 // This is reached only when no access token exists and the caller demanded one.
                 // Otherwise the method continues without resolving workspaces.
                 throw DriverErrors.CreateFromRecord(
-                    new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.DATA_SOURCE, 196611, "Cannot perform this operation without valid OAuth credentials."));
+                    new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.DATA_SOURCE, EvdeFen.Sql.ErrorCodes.OAUTH_MISSING_PROP, "Cannot perform this operation without valid OAuth credentials."));
             }
 
             if (!StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("catalog")))
@@ -85,7 +85,7 @@ namespace SqlNormalization {
                 if (!chatClientForTesting.Contains("_"))
                 {
                     throw DriverErrors.CreateFromRecord(
-                        new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.DATA_SOURCE, 327683, "Invalid Catalog provided. A combined workspace and dataset name is required: MyWorkspace_MyDataset"));
+                        new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.DATA_SOURCE, EvdeFen.Sql.ErrorCodes.CORE_CONNECTION_CONFIG, "Invalid Catalog provided. A combined workspace and dataset name is required: MyWorkspace_MyDataset"));
                 }
 
                 pF.Set("catalog", connection.GetConnectionProperty("catalog"));
@@ -357,7 +357,7 @@ namespace SqlNormalization {
                         throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord.Builder()
                             .WithMessage("Unable to retrieve access token.")
                             .WithSource(EvdeFen.Sql.ErrorSource.OAUTH)
-                            .WithCode(196612)
+                            .WithCode(EvdeFen.Sql.ErrorCodes.OAUTH_NO_ACCESS_TOKEN)
                             .BuildDefaults());
                     }
                 }
@@ -371,7 +371,7 @@ namespace SqlNormalization {
                 throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord.Builder()
                     .WithMessage("When connecting with {0} Authentication, the {1} must be specified!", authscheme, AzureAdOAuthAuthenticator.AzureTenantKey)
                     .WithSource(EvdeFen.Sql.ErrorSource.OAUTH)
-                    .WithCode(196611)
+                    .WithCode(EvdeFen.Sql.ErrorCodes.OAUTH_MISSING_PROP)
                     .BuildDefaults());
             }
 
@@ -403,7 +403,7 @@ namespace SqlNormalization {
                 throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord.Builder()
                     .WithMessage("When using CLIENT OAuthGrantType, the {0} must be specified!", AzureAdOAuthAuthenticator.AzureTenantKey)
                     .WithSource(EvdeFen.Sql.ErrorSource.OAUTH)
-                    .WithCode(196611)
+                    .WithCode(EvdeFen.Sql.ErrorCodes.OAUTH_MISSING_PROP)
                     .BuildDefaults());
             }
             
@@ -450,7 +450,7 @@ namespace SqlNormalization {
                     throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord.Builder()
                         .WithMessage("Failed to get ws-trust assertion.")
                         .WithSource(EvdeFen.Sql.ErrorSource.OAUTH)
-                        .WithCode(196612)
+                        .WithCode(EvdeFen.Sql.ErrorCodes.OAUTH_NO_ACCESS_TOKEN)
                         .BuildDefaults());
                 }
 
@@ -496,7 +496,7 @@ namespace SqlNormalization {
                     throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord.Builder()
                         .WithMessage("Unable to retrieve access token.")
                         .WithSource(EvdeFen.Sql.ErrorSource.OAUTH)
-                        .WithCode(196612)
+                        .WithCode(EvdeFen.Sql.ErrorCodes.OAUTH_NO_ACCESS_TOKEN)
                         .BuildDefaults());
                 }
             }
@@ -562,7 +562,7 @@ namespace SqlNormalization {
                 throw DriverErrors.CreateFromRecord(
                     new EvdeFen.Sql.ErrorRecord.Builder().WithMessage("Azure AD certificate authentication is not supported for Authorization Code grant type. Set AuthScheme to AzureServicePrincipalCert to use certificate authentication with the Client Credentials grant type.")
                         .WithSource(EvdeFen.Sql.ErrorSource.OAUTH)
-                        .WithCode(327683).BuildDefaults());
+                        .WithCode(EvdeFen.Sql.ErrorCodes.CORE_CONNECTION_CONFIG).BuildDefaults());
             }
 
             string tenant = connection.GetConnectionProperty(AzureAdOAuthAuthenticator.AzureTenantKey);
@@ -572,7 +572,7 @@ namespace SqlNormalization {
                 throw DriverErrors.CreateFromRecord(
                     new EvdeFen.Sql.ErrorRecord.Builder().WithMessage("When connecting with Azure AD Certificate Authentication, the AzureTenant must be specified!")
                         .WithSource(EvdeFen.Sql.ErrorSource.OAUTH)
-                        .WithCode(196611).BuildDefaults());
+                        .WithCode(EvdeFen.Sql.ErrorCodes.OAUTH_MISSING_PROP).BuildDefaults());
             }
             // Construct the JWT Audience Domain.
             string endPointSuffix = StringHelper.NullToEmpty(connection.GetConnectionProperty("AzureEnvironment"), "GLOBAL");
@@ -1048,7 +1048,7 @@ namespace SqlNormalization {
 
             if (!splitOnDisplayFolder && !splitOnMeasureGroup)
             {
-                throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.DATA_SOURCE, 327683, "SplitMeasuresOn should include at least one of the following: 'MeasureGroup', 'DisplayFolder'"));
+                throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.DATA_SOURCE, EvdeFen.Sql.ErrorCodes.CORE_CONNECTION_CONFIG, "SplitMeasuresOn should include at least one of the following: 'MeasureGroup', 'DisplayFolder'"));
             }
 
             string tableName = tempcontext.Get("tablename");
@@ -1156,7 +1156,7 @@ namespace SqlNormalization {
             }
             catch (CodedException mse)
             {
-                throw DriverErrors.Refine(mse, new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.METADATA, 393220, StringHelper.GetMessage(mse))).SetFatalForMetadata(false);
+                throw DriverErrors.Refine(mse, new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.METADATA, EvdeFen.Sql.ErrorCodes.SQL_QUERY_NOT_SUPPORTED, StringHelper.GetMessage(mse))).SetFatalForMetadata(false);
             }
         }
 

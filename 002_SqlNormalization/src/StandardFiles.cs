@@ -44,7 +44,7 @@ namespace SqlNormalization {
         }
       }
 
-      throw DriverErrors.CreateFromRecord(new ErrorRecord.Builder().WithMessage("Invalid value provided for connection property {0}. Possible values: [{1}]", new object[] {"TestConnectionBehavior", StringHelper.Join(", ", this.GetSupportedBehaviors())}).WithCode(327683).BuildDefaults());
+      throw DriverErrors.CreateFromRecord(new ErrorRecord.Builder().WithMessage("Invalid value provided for connection property {0}. Possible values: [{1}]", new object[] {"TestConnectionBehavior", StringHelper.Join(", ", this.GetSupportedBehaviors())}).WithCode(ErrorCodes.CORE_CONNECTION_CONFIG).BuildDefaults());
     }
 
 

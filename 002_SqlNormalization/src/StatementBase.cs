@@ -494,7 +494,7 @@ namespace SqlNormalization
           {
             // An error with code 262148 aborts the query. Any other failure while updating the
             // limit file is only logged, and execution continues.
-            if (ex.GetCode().Equals(string.Concat((object) 262148)))
+            if (ex.GetCode().Equals(string.Concat((object) EvdeFen.Sql.ErrorCodes.HTTP_LIMIT_EXCEEDED)))
               throw;
             else
               this.Logger.Log(2, LogModule.SqlTransaction.WithConnId(this.Connection.GetConnectionId()), "Update API Limit file failed. Message: {0}.", new object[1]
@@ -526,7 +526,7 @@ namespace SqlNormalization
           }
           catch (CodedException ex)
           {
-            if (ex.GetCode().Equals(string.Concat((object) 262148)))
+            if (ex.GetCode().Equals(string.Concat((object) EvdeFen.Sql.ErrorCodes.HTTP_LIMIT_EXCEEDED)))
               throw;
             else
               this.Logger.Log(2, LogModule.SqlTransaction.WithConnId(this.Connection.GetConnectionId()), "Update API Limit file failed. Message: {0}.", new object[1]

@@ -343,7 +343,7 @@ namespace SqlNormalization {
                     }
                 } catch (System.Exception ex) {
                     throw DriverErrors.Refine(ex,
-                        new ErrorRecord(393217,
+                        new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR,
                             "[Tracing info] Getting result set while tracing has been interrupted by exception."));
                 } finally {
                     Write("\r\n-->\r\n\r\n");

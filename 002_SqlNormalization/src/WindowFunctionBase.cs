@@ -18,7 +18,7 @@ namespace SqlNormalization {
                 }
 
                 if (!operation.HasJoin()) {
-                    throw DriverErrors.CreateFromRecord(new ErrorRecord(393217,
+                    throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_SYNTAX_ERROR,
                         "Window function is not allowed in " + (operation.IsOptional() ? "HAVING clause" : "WHERE clause")));
                 }
             }
@@ -32,7 +32,7 @@ namespace SqlNormalization {
             } else if (StringComparisons.EqualsIgnoreCase(function.GetColumnName(), "HoppingWindow")) {
                 ret = new HoppingWindow(function, operation);
             } else {
-                throw DriverErrors.CreateFromRecord(new ErrorRecord(393220,
+                throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorCodes.SQL_QUERY_NOT_SUPPORTED,
                     "Unsupported windowing function " + function.GetColumnName()));
             }
 

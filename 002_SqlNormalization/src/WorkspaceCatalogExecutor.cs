@@ -35,7 +35,7 @@ namespace SqlNormalization
                 }
                 if (catalogName == null)
                 {
-                    throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.METADATA, 327683, "Could not find a workspace that matches the connection catalog " + catalog));
+                    throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.METADATA, ErrorCodes.CORE_CONNECTION_CONFIG, "Could not find a workspace that matches the connection catalog " + catalog));
                 }
             }
             workspaces.WriteWorkspaceProperties(workspaceKey, this.Properties);

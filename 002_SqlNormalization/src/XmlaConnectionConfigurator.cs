@@ -44,7 +44,7 @@ namespace SqlNormalization
             }
             else
             {
-                throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.PROVIDER, 327683, StringHelper.FormatString("Property '{0}' must be set to initiate a connection.", new string[] { "Url" })));
+                throw DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.PROVIDER, ErrorCodes.CORE_CONNECTION_CONFIG, StringHelper.FormatString("Property '{0}' must be set to initiate a connection.", new string[] { "Url" })));
             }
 
             if (StringHelper.IsNullOrEmpty(connection.GetConnectionProperty("authscheme")) == false)

@@ -122,7 +122,7 @@ namespace SqlNormalization
             JoinType jtJoinType = join.GetJoinType();
             if (jtJoinType != JoinType.INNER && jtJoinType != JoinType.LEFT && jtJoinType != JoinType.CROSS)
             {
-                pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, 393220, "Invalid join used. Only LEFT, INNER, and CROSS joins are supported."));
+                pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "Invalid join used. Only LEFT, INNER, and CROSS joins are supported."));
                 return (false);
             }
 
@@ -285,19 +285,19 @@ namespace SqlNormalization
                 SqlCondition condition = (SqlCondition)expression;
                 if (condition.GetLogicOp() != SqlLogicalOperator.And)
                 {
-                    pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, 393220, "ON criteria for joins must be combined with an AND."));
+                    pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "ON criteria for joins must be combined with an AND."));
                     return (false);
                 }
                 return (ValidateJoinCondition(condition.GetLeft()) && ValidateJoinCondition(condition.GetRight()));
             }
             else if (expression is SqlConditionNot)
             {
-                pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, 393220, "ON criteria for joins may not be done on a NOT condition."));
+                pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "ON criteria for joins may not be done on a NOT condition."));
                 return (false);
             }
             else if (expression is SqlFormulaColumn)
             {
-                pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, 393220, "ON criteria for joins may not include a formula."));
+                pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "ON criteria for joins may not include a formula."));
                 return (false);
             }
             else if (expression is SqlCriteria)
@@ -305,13 +305,13 @@ namespace SqlNormalization
                 SqlCriteria criteria = (SqlCriteria)expression;
                 if (criteria.GetOperator() != ComparisonType.EQUAL)
                 {
-                    pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, 393220, "ON criteria for joins must be done with an '='."));
+                    pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "ON criteria for joins must be done with an '='."));
                     return (false);
                 }
 
                 if (!(criteria.GetLeft() is SqlGeneralColumn && criteria.GetRight() is SqlGeneralColumn))
                 {
-                    pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, 393220, "ON criteria for joins must use the special join columns."));
+                    pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "ON criteria for joins must use the special join columns."));
                     return (false);
                 }
 
@@ -327,12 +327,12 @@ namespace SqlNormalization
                     ColumnInfo rightInfo = rightColumns.ColumnByName(rightColumn.GetColumnName());
                     if (!"EVDEFEN_REFERENCE".Equals(leftInfo.GetExtraInfo("other:leveluniquename")))
                     {
-                        pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, 393220, "ON criteria for joins must use the special join columns."));
+                        pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "ON criteria for joins must use the special join columns."));
                         return (false);
                     }
                     if (!"EVDEFEN_REFERENCE".Equals(rightInfo.GetExtraInfo("other:leveluniquename")))
                     {
-                        pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, 393220, "ON criteria for joins must use the special join columns."));
+                        pendingError = DriverErrors.CreateFromRecord(new ErrorRecord(ErrorSource.SQL, ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "ON criteria for joins must use the special join columns."));
                         return (false);
                     }
                 }

@@ -147,9 +147,9 @@ internal class XmlaRequestCommand : AuthRequest, ConnectionCallbacks, BufferedLi
             pendingError = DriverErrors.ToOmException(ex);
           }
         } else if (null != jsonParser) {
-          pendingError =  ErrorBuilder.Create(ErrorSource.HIVE, 327685, "Invalid JSON markup. Expected json, but instead found [{0}].", new object[] { contentType });
+          pendingError =  ErrorBuilder.Create(ErrorSource.HIVE, ErrorCodes.CORE_DESERIALIZE, "Invalid JSON markup. Expected json, but instead found [{0}].", new object[] { contentType });
         } else {
-          pendingError =  ErrorBuilder.Create(ErrorSource.HIVE, 327685, "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { contentType });
+          pendingError =  ErrorBuilder.Create(ErrorSource.HIVE, ErrorCodes.CORE_DESERIALIZE, "Invalid XML markup. Expected xml, but instead found [{0}].", new object[] { contentType });
         }
       }
     }

@@ -625,7 +625,7 @@ namespace SqlNormalization
             bool flag = StringSlicer.O(provider, GetDefaultProvider()) || !StringHelper.IsNullOrEmpty(cacheConnection);
             if (!flag)
             {
-                throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.CORE, 327683, "The Cache Connection property was not set.", new object[0]);
+                throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.CORE, ErrorCodes.CORE_CONNECTION_CONFIG, "The Cache Connection property was not set.", new object[0]);
             }
             string connectionProperty = this.connection.GetConnectionProperty("querycache");
             flag = (connectionProperty != null && connectionProperty.Length > 0);
@@ -641,7 +641,7 @@ namespace SqlNormalization
                 }
                 catch (Exception)
                 {
-                    throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.CORE, 327683, "The QueryCache property requires a numeric value.", new object[0]);
+                    throw DriverExceptionFactory.CreateDriverExceptionWithCode(EvdeFen.Sql.ErrorSource.CORE, ErrorCodes.CORE_CONNECTION_CONFIG, "The QueryCache property requires a numeric value.", new object[0]);
                 }
             }
         }

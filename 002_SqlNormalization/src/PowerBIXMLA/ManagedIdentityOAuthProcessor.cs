@@ -64,7 +64,7 @@ namespace SqlNormalization.PowerBIXMLA {
                 throw DD.k(e,new EvdeFen.Sql.ErrorRecord.Builder()
                                           .WithMessage("Failed to get Managed Identities OAuth Access Token")
                                           .WithSource(EvdeFen.Sql.ErrorSource.OAUTH)
-                                          .WithCode(196612)
+                                          .WithCode(ErrorCodes.OAUTH_NO_ACCESS_TOKEN)
                                           .BuildDefaults());
             }
 

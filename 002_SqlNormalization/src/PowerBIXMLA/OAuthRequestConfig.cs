@@ -100,7 +100,7 @@ namespace SqlNormalization.PowerBIXMLA {
                 throw DD.g(new EvdeFen.Sql.ErrorRecord.Builder()
                                         .WithMessage("When connecting using the AzureAD OpenID Authentication, the AzureTenant must be specified!")
                                         .WithSource(EvdeFen.Sql.ErrorSource.OAUTH)
-                                        .WithCode(196611)
+                                        .WithCode(ErrorCodes.OAUTH_MISSING_PROP)
                                         .BuildDefaults());
             }
             // OpenId Scope settings
@@ -131,13 +131,13 @@ namespace SqlNormalization.PowerBIXMLA {
                 throw DD.g(new EvdeFen.Sql.ErrorRecord.Builder()
                                         .WithMessage("The OAuthJWTCert connection property is required to connect with the AzureServicePrincipalCert auth scheme.")
                                         .WithSource(EvdeFen.Sql.ErrorSource.OAUTH)
-                                        .WithCode(196610)
+                                        .WithCode(ErrorCodes.OAUTH_MISSING_CLIENT_INFO)
                                         .BuildDefaults());
             } else {
                 throw DD.g(new EvdeFen.Sql.ErrorRecord.Builder()
                                        .WithMessage("To connect with Azure AD Certificate Authentication, JWT connection properties are required.")
                                        .WithSource(EvdeFen.Sql.ErrorSource.OAUTH)
-                                       .WithCode(196611)
+                                       .WithCode(ErrorCodes.OAUTH_MISSING_PROP)
                                        .BuildDefaults());
             }
         }

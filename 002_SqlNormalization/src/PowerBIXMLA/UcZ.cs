@@ -11,7 +11,7 @@ namespace SqlNormalization.PowerBIXMLA {
             if (isMdxQuery) {
                 string catalog = czz.GetCatalogName();
                 if (mc.PR(catalog)) {
-                    throw DD.g(new ErrorRecord(ErrorSource.DATA_SOURCE, 327683, "Cannot execute MDX query without a connection Catalog set. Do not know what workspace to use."));
+                    throw DD.g(new ErrorRecord(ErrorSource.DATA_SOURCE, ErrorCodes.CORE_CONNECTION_CONFIG, "Cannot execute MDX query without a connection Catalog set. Do not know what workspace to use."));
                 }
            }
 

@@ -22,7 +22,7 @@ namespace SqlNormalization.PowerBIXMLA {
                     }
                 }
                 if (match == null) {
-                    throw DD.g(new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.METADATA, 327683, "Could not find a workspace that matches the connection catalog " + catalog));
+                    throw DD.g(new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.METADATA, ErrorCodes.CORE_CONNECTION_CONFIG, "Could not find a workspace that matches the connection catalog " + catalog));
                 }
 
             }
