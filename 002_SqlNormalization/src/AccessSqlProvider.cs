@@ -208,8 +208,7 @@ namespace SqlNormalization {
 		}
 
 		protected internal override ConnectionTypeInfo CreateSqlDialect(string name, string version, KeyedMap<string, string> properties) {
-			ConnectionTypeInfo dialect = new DataCursor(name, CreateRebuildOptions());
-			return dialect;
+			return new DataCursor(name, CreateRebuildOptions());
 		}
 
 		protected internal override DataAccessOptions2 CreateCapabilities() {

@@ -279,15 +279,12 @@ namespace SqlNormalization
         }
         internal StatementBase CreateStatement(int i, string coll)
         {
-            var c = GetOrCreateSchemaBuilder().DT(DataConnection, i, coll);
-
-            return c;
+            return GetOrCreateSchemaBuilder().DT(DataConnection, i, coll);
         }
         internal IParameterResolver GetOrCreateSchemaBuilder()
         {
             // Lazily created once per connection and then reused.
-            var schemaElements = schemaBuilder == null ? schemaBuilder = DataConnection.CreateDefaultOptions() : schemaBuilder;
-            return schemaElements;
+            return schemaBuilder == null ? schemaBuilder = DataConnection.CreateDefaultOptions() : schemaBuilder;
         }
         internal virtual void Initialize() { }
 

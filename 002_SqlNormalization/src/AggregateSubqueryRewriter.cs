@@ -107,17 +107,15 @@ internal sealed class AggregateSubqueryRewriter : TableAwareBuilder {
 
 		if (this.isNestedAggregatedFunction(leftHavingCrit.GetLeft())) {
 			if (isConstValueExpressionType(leftHavingCrit.GetRight(), false)) {
-				SqlCriteria newCrit = new SqlCriteria((SqlExpression)(new SqlGeneralColumn(this.getNestedCountSqlFormulaColumn().GetAlias())),
+				return new SqlCriteria((SqlExpression)(new SqlGeneralColumn(this.getNestedCountSqlFormulaColumn().GetAlias())),
 						leftHavingCrit.GetOperator(), leftHavingCrit.GetRight());
-				return newCrit;
 				}
 			}
 
 		if (this.isNestedAggregatedFunction(leftHavingCrit.GetRight())) {
 			if (isConstValueExpressionType(leftHavingCrit.GetLeft(), false)) {
-				SqlCriteria newCrit = new SqlCriteria(leftHavingCrit.GetLeft(),
+				return new SqlCriteria(leftHavingCrit.GetLeft(),
 									leftHavingCrit.GetOperator(), (SqlExpression)(new SqlGeneralColumn(this.getNestedCountSqlFormulaColumn().GetAlias())));
-				return newCrit;
 				}
 			}
 		return null;
@@ -164,8 +162,7 @@ internal sealed class AggregateSubqueryRewriter : TableAwareBuilder {
 	private SqlFormulaColumn createNestedCountSqlFormulaColumn() {
 		SqlCollection<SqlExpression> funcParam = new SqlCollection<SqlExpression>();
 		funcParam.Add(new SqlWildcardColumn());
-		SqlFormulaColumn result = new SqlFormulaColumn(FUNC_COUNT, funcParam);
-		return result;
+		return new SqlFormulaColumn(FUNC_COUNT, funcParam);
 		}
 
 
@@ -173,8 +170,7 @@ internal sealed class AggregateSubqueryRewriter : TableAwareBuilder {
     /// Builds a new COUNT(*) column on every call, so the instances are never shared.
     /// </summary>
     private SqlFormulaColumn getNestedCountSqlFormulaColumn() {
-		SqlFormulaColumn result = this.createNestedCountSqlFormulaColumn();
-		return result;
+		return this.createNestedCountSqlFormulaColumn();
 		}
 
 

@@ -11,25 +11,21 @@ namespace SqlNormalization
 		{
 			// Uses the same invariant name that GetProviderName returns, so both must change
 			// together.
-			ConnectionTypeInfo typeInfo = ConnectionTypeInfo.Create("System.Data.CData.AlloyDB");
-			return typeInfo;
+			return ConnectionTypeInfo.Create("System.Data.CData.AlloyDB");
 		}
 		public override string GetProviderName()
 		{
-			string providerName = "System.Data.CData.AlloyDB";
-			return providerName;
+			return "System.Data.CData.AlloyDB";
 		}
 		public static bool IsAlloyDbName(string name)
 		{
 			// Matching ignores case, so "AlloyDB" and "ALLOYDB" both match; a null or empty name
 			// is rejected first.
-			bool isAlloyDb = !StringHelper.IsNullOrEmpty(name) && (StringHelper.EqualsIgnoreCase(name, "alloydb") || StringHelper.EqualsIgnoreCase(name, "System.Data.CData.AlloyDB"));
-			return isAlloyDb;
+			return !StringHelper.IsNullOrEmpty(name) && (StringHelper.EqualsIgnoreCase(name, "alloydb") || StringHelper.EqualsIgnoreCase(name, "System.Data.CData.AlloyDB"));
 		}
 		public override string GetDataAccessName()
 		{
-			string dataAccessName = "CDATAAlloyDBDataAccess";
-			return dataAccessName;
+			return "CDATAAlloyDBDataAccess";
 		}
 	}
 }

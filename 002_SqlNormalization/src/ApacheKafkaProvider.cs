@@ -17,9 +17,7 @@ namespace SqlNormalization
 
 		public override string GetProviderName()
 		{
-			string text = "ApacheKafka";
-
-			return text;
+			return "ApacheKafka";
 		}
 
 		protected internal override void OpenConnection(bool logtrace)
@@ -92,9 +90,7 @@ namespace SqlNormalization
 
 		public override string GetDataAccessName()
 		{
-			string text = "CDATAKafkaDataAccess";
-
-			return text;
+			return "CDATAKafkaDataAccess";
 		}
 
 		/// <summary>

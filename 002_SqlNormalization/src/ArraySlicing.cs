@@ -6,8 +6,7 @@ namespace SqlNormalization {
 		/// Returns the internal array itself, not a copy.
 		/// </summary>
 		internal string[][] GetRows() {
-			string[][] rows = this.r;
-			return rows;
+			return this.r;
 		}
 	}
 }

@@ -315,8 +315,7 @@ namespace SqlNormalization
 		/// </summary>
 		public String GetRequestText()
 		{
-			String request = nt();
-			return request;
+			return nt();
 		}
 
 		public void SetRequestText(string text)

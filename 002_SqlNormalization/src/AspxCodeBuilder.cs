@@ -6,8 +6,7 @@ namespace SqlNormalization
 	{
 		public override string LanguageName()
 		{
-			string result = "ASPX Code Builder";
-			return result;
+			return "ASPX Code Builder";
 		}
 	}
 }

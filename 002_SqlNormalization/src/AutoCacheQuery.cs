@@ -225,8 +225,7 @@ public override C.IResultSet OpenResultSet()
             abq[i] = C.MetaInfo.CreateFrom(i, abv.GetTableName(), abx, abt.GetColumnName(), abw, abv);
         }
     }
-    var laur=new CachedTableResultSet(Session,abo,abq);
-    return laur;
+    return new CachedTableResultSet(Session,abo,abq);
     }
     return ExecuteUncached();
 }
@@ -267,8 +266,7 @@ private void ReplicateTable(C.SqlTable t)
 }
 protected internal C.SqlParser GetCacheParser()
 {
-    var query = BuildCacheParser(null);
-    return query;
+    return BuildCacheParser(null);
 }
 protected internal C.SqlParser BuildCacheParser(string tab)
 {
@@ -357,8 +355,7 @@ this.schemaName=schemaName;
 }
 public bool IsSchemaFound()
 {
-bool f=found;
-return f;
+return found;
 }
 protected override C.SqlTable Visit(C.SqlTable table)
 {
@@ -367,8 +364,7 @@ if(flag)
 {
 found=true;
 }
-var f=base.Visit(table);
-return f;
+return base.Visit(table);
 }
 }
 }

@@ -9,15 +9,13 @@ namespace SqlNormalization
         {
             IPropertyBag settings = context.NV();
             StringHelper.UW(context.NN(), settings, true);
-            IPropertyBag result = ApplyConnectionSettings(context, settings);
-            return result;
+            return ApplyConnectionSettings(context, settings);
         }
 
         public virtual IPropertyBag ApplyConnectionSettings(IDocumentStore context, IPropertyBag settings)
         {
             IDataConnection connection = (IDataConnection)context.jo("connection");
-            IPropertyBag result = ApplyConnectionProperties(context, settings, new DataConnectionProperties(connection));
-            return result;
+            return ApplyConnectionProperties(context, settings, new DataConnectionProperties(connection));
         }
 
         public virtual IPropertyBag ApplyConnectionProperties(IDocumentStore context, IPropertyBag settings, IConnectionProperties properties)
@@ -33,32 +31,27 @@ namespace SqlNormalization
 
         public static bool UsesClientCredentials(IDataConnection dataConnection)
         {
-            bool usesClientCredentials = StringHelper.IsKeyMatch(dataConnection.GetConnectionProperty("oauthgranttype"), "CLIENT") || StringHelper.IsKeyMatch(dataConnection.GetConnectionProperty("authscheme"), "AzureServicePrincipal") || StringHelper.IsKeyMatch(dataConnection.GetConnectionProperty("authscheme"), "AzureServicePrincipalCert");
-            return usesClientCredentials;
+            return StringHelper.IsKeyMatch(dataConnection.GetConnectionProperty("oauthgranttype"), "CLIENT") || StringHelper.IsKeyMatch(dataConnection.GetConnectionProperty("authscheme"), "AzureServicePrincipal") || StringHelper.IsKeyMatch(dataConnection.GetConnectionProperty("authscheme"), "AzureServicePrincipalCert");
         }
 
         public virtual string GetApiBaseUrl()
         {
-            string result = null;
-            return result;
+            return null;
         }
 
         public virtual string GetTokenAudience()
         {
-            string result = null;
-            return result;
+            return null;
         }
 
         public virtual string GetRedirectUri()
         {
-            string result = null;
-            return result;
+            return null;
         }
 
         public virtual string GetClientId()
         {
-            string result = null;
-            return result;
+            return null;
         }
 
         public void ApplySamlGrant(IDocumentStore context, IPropertyBag settings)
@@ -130,8 +123,7 @@ namespace SqlNormalization
             dispatcher.Eo(certType, cert, pass, subject);
             token = dispatcher.CJ();
             string encoded = StringHelper.pQ(StringHelper.ne(StringHelper.pe(token)));
-            string result = encoded;
-            return result;
+            return encoded;
         }
 
         static AzureAuthenticator()

@@ -49,8 +49,7 @@ namespace SqlNormalization {
     }
 
     public override string GetDataAccessName() {
-      string ret = "EVDEFENDriverDataAccess";
-      return ret;
+      return "EVDEFENDriverDataAccess";
     }
 
     /**
@@ -63,8 +62,7 @@ namespace SqlNormalization {
       this.ValidateOpenConnection();
 
       // Return a list of all table catalogs on the data source
-      CatalogInfo[] ret = this.ReadCatalogs(ExecuteSimpleQuery("SELECT CatalogName as TABLE_CATALOG FROM sys_catalogs", null));
-      return ret;
+      return this.ReadCatalogs(ExecuteSimpleQuery("SELECT CatalogName as TABLE_CATALOG FROM sys_catalogs", null));
     }
 
     /**
@@ -76,9 +74,7 @@ namespace SqlNormalization {
       this.WriteLog(string.Format("Invoking getSchemas({0})", catalog), InfoLogLevel);
 
       // The catalog is passed through unchanged; a null catalog is not rejected here.
-      SchemaInfo[] ret = GetEvdeFenSchemaInfos(catalog);
-
-      return ret;
+      return GetEvdeFenSchemaInfos(catalog);
     }
 
     /**
@@ -89,9 +85,7 @@ namespace SqlNormalization {
       this.ValidateOpenConnection();
       this.WriteLog(string.Format("Invoking getColumns({0}, {1}, {2})", catalog, schema, table), WarningLogLevel);
 
-      ColumnInfo[] ret = GetEvdeFenColumnInfos(catalog, schema, table);
-
-      return ret;
+      return GetEvdeFenColumnInfos(catalog, schema, table);
     }
 
     /**
@@ -168,8 +162,7 @@ namespace SqlNormalization {
       this.ValidateOpenConnection();
       this.WriteLog(string.Format("Invoking getPrimaryKeys({0}, {1}, {2})", catalog, schema, table), InfoLogLevel);
 
-      PrimaryKeyInfo[] ret = GetEvdeFenPrimaryKeyInfos(catalog, schema, table);
-      return ret;
+      return GetEvdeFenPrimaryKeyInfos(catalog, schema, table);
     }
 
     /**
@@ -179,8 +172,7 @@ namespace SqlNormalization {
       this.ValidateOpenConnection();
       this.WriteLog(string.Format("Invoking getForeignKeys({0}, {1}, {2}, {3})", catalog, schema, table, type), InfoLogLevel);
 
-      ForeignKeyInfo[] ret = GetEvdeFenForeignKeyInfos(catalog, schema, table, type);
-      return ret;
+      return GetEvdeFenForeignKeyInfos(catalog, schema, table, type);
     }
 
     /**
@@ -198,18 +190,15 @@ namespace SqlNormalization {
     }
 
 		protected internal override string BuildConnectionString(KeyedMap<string, string> properties) {
-			string ac = null;
-			return ac;
+			return null;
 		}
 
     protected internal override ConnectionTypeInfo CreateSqlDialect(string providerName, string productVersion, KeyedMap<string, string> connProps) {
-      ConnectionTypeInfo instance = ConnectionTypeInfo.FromName(providerName);
-      return instance;
+      return ConnectionTypeInfo.FromName(providerName);
     }
 
     protected internal override DataAccessOptions2 CreateCapabilities() {
-      DataAccessOptions2 ret = new DataAccessOptions2(this, true, true);
-      return ret;
+      return new DataAccessOptions2(this, true, true);
     }
 
     /// <summary>
@@ -355,8 +344,7 @@ namespace SqlNormalization {
         }
       }
 
-      ResultBuffer nkd = base.TransferRows(resultSet, table, cloneHelper);
-      return nkd;
+      return base.TransferRows(resultSet, table, cloneHelper);
     }
 
     /// <summary>
@@ -399,8 +387,7 @@ namespace SqlNormalization {
             (perfTarget == null) ? "" : perfTarget.GetFullName(), StringHelper.GetMessage(error));
       }
 
-      SqlTable ret = perfTarget;
-      return ret;
+      return perfTarget;
     }
 
     /// <summary>
@@ -831,8 +818,7 @@ namespace SqlNormalization {
         dataTable.Columns.Add(new DataColumn(column.GetColumnName(), typeof(object)));
       }
 
-      DbCommand ret = statement;
-      return ret;
+      return statement;
     }
 
     public override void SetUpsertParameters(DataTable dataTable, object[] values) {
@@ -854,8 +840,7 @@ namespace SqlNormalization {
           // ignore
         }
       }
-      DataAccessBase flushBuffer = new TableSyncWriter(this, dataConnection.GetLogger(), verbose, this.GetReplicationMode());
-      return flushBuffer;
+      return new TableSyncWriter(this, dataConnection.GetLogger(), verbose, this.GetReplicationMode());
     }
 
     /// <summary>
@@ -982,8 +967,7 @@ namespace SqlNormalization {
     private string[] SplitKeyProperties(string value) {
       // A blank or missing value yields an empty array, never null.
       string[] strings = StringHelper.SplitString(StringHelper.TrimString(value), true, ",");
-      string[] ret = (strings == null || strings.Length == 0) ? new string[0] : strings;
-      return ret;
+      return (strings == null || strings.Length == 0) ? new string[0] : strings;
     }
 
     private TableInfo[] _GetTables(string sql, string[] possibleTypes, QueryParameterCollection collection) {

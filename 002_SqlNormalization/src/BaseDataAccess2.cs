@@ -98,8 +98,7 @@ public virtual void SetConnection(IDataConnection p0) {
 		}
 
 public IDataAccess GetNext() {
-			IDataAccess result = this.next;
-			return result;
+			return this.next;
 		}
 
 /// <summary>
@@ -210,8 +209,7 @@ public ItemCollection <IPropertyBag> LoadMetadataRecords(string sfullPath, bool 
 		}
 
 public IDataConnection GetConnection() {
-      IDataConnection result = this.connection;
-			return result;
+      return this.connection;
 		}
 
 public void CancelQuery(IDataStatement p0) {
@@ -257,8 +255,7 @@ protected internal string ResolveSchemaPath(string sfullPath, bool prefetchSchem
 		}
 
 protected internal ObjectDescriptor LookupMetadata(string path, int dataSize) {
-			ObjectDescriptor a = this.GetRequestFactory().e (path, dataSize);
-			return a;
+			return this.GetRequestFactory().e (path, dataSize);
 		}
 
 /// <summary>
@@ -328,8 +325,7 @@ protected internal string FilterIgnoredTypes(string x) {
 					y = null;
 				}
 			}
-			string value = y;
-			return value;
+			return y;
 		}
 
 /// <summary>
@@ -924,8 +920,7 @@ protected internal static int FindPairIndex(ItemCollection<string> p0, string p1
 		}
 
 public virtual IResultCursor CreateRequestCall(IDocumentStore p0, object p1, PropertyBag p2) {
-			IResultCursor result = new ProviderIterator(this.GetRequestFactory(), p0, p1, p2);
-			return result;
+			return new ProviderIterator(this.GetRequestFactory(), p0, p1, p2);
 		}
 
 internal virtual IResultCursor CreateCall(IDocumentStore p0, object p1, SQLQuery p2, PropertyBag p3, IRequestHandler p4) {
@@ -1088,8 +1083,7 @@ private void AddNamedParameter(PropertyBag p0, string p1, object p2, SpParameter
 /// </summary>
 private SpParameterInfo FindParameter(ProcedureParameterCollection p0, string p1) {
 			int p2 = p0.IndexOfParameter(p1);
-			SpParameterInfo result = (p2 > -1) ? p0.GetItemAt(p2) : null;
-			return result;
+			return (p2 > -1) ? p0.GetItemAt(p2) : null;
 		}
 
 #endregion Other

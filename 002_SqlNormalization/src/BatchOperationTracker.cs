@@ -324,14 +324,12 @@ namespace SqlNormalization
 		}
 		private bool IsAutoCommit()
 		{
-			bool autoCommit = this.connection.IsAutoCommitEnabled();
-			return autoCommit;
+			return this.connection.IsAutoCommitEnabled();
 		}
 		private bool SetAutoCommit(bool enabled)
 		{
 			this.connection.SetAutoCommitMode(enabled);
-			bool result = true;
-			return result;
+			return true;
 		}
 		private void PrepareStatement(SqlParser sqlParser)
 		{

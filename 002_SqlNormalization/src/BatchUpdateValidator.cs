@@ -49,8 +49,7 @@ namespace SqlNormalization {
         private static bool IsCudSupported(EvdeFen.Sql.SqlParser a, DataConnection c, int d) {
             EvdeFen.Sql.SQLQuery f = new EvdeFen.Sql.SQLQuery(a, 1, (string)null, StringHelper.nQ(d));
             EvdeFen.Sql.IQueryEvaluationResult g = c.GetQueryEvaluation().CanExecuteCUD(f);
-            bool h = g != null && g.GetResultInfo() == EvdeFen.Sql.ResultInfo.Complete;
-            return h;
+            return g != null && g.GetResultInfo() == EvdeFen.Sql.ResultInfo.Complete;
         }
 
         public static int GetUpdateOptionFlags(DataConnection a, int c) {

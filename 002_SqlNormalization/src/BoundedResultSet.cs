@@ -67,18 +67,15 @@ namespace SqlNormalization {
 
         public bool Previous() {
             // position steps back only if the inner set moved.
-            bool moved = inner.Previous() && this.StepBack();
-            return moved;
+            return inner.Previous() && this.StepBack();
         }
 
         public bool Next() {
-            bool moved = StepForward() && inner.Next();
-            return moved;
+            return StepForward() && inner.Next();
         }
 
         public bool Absolute(int index) {
-            bool moved = MoveToIndex(index) && inner.Absolute(index);
-            return moved;
+            return MoveToIndex(index) && inner.Absolute(index);
         }
 
         public void Close() {
@@ -86,28 +83,23 @@ namespace SqlNormalization {
         }
 
         public ColumnInfo[] GetMetadata() {
-            ColumnInfo[] metadata = inner.GetMetadata();
-            return metadata;
+            return inner.GetMetadata();
         }
 
         public object GetValue(int idx) {
-            object value = inner.GetValue(idx);
-            return value;
+            return inner.GetValue(idx);
         }
 
         public object GetValue(int idx, int timezoneOffset) {
-            object value = inner.GetValue(idx, timezoneOffset);
-            return value;
+            return inner.GetValue(idx, timezoneOffset);
         }
 
         public int GetColumnCount() {
-            int count = inner.GetColumnCount();
-            return count;
+            return inner.GetColumnCount();
         }
 
         public int GetRowsAffected() {
-            int affected = inner.GetRowsAffected();
-            return affected;
+            return inner.GetRowsAffected();
         }
 
         public void AddNextPageWatcher(INextPageWatcher watcher) {

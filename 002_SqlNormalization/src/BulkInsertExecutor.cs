@@ -198,8 +198,7 @@ namespace SqlNormalization
 			// Copies the staged rows into the target in one INSERT ... SELECT; the column list is
 			// left out when none was given.
 			selInsertSb.Append("INSERT INTO ").Append(builder.BuildTable(TargetTable)).Append(StringHelper.IsNullOrEmpty(columnNames) ? "" : " (" + columnNames + ") ").Append("SELECT ").Append(selCols).Append(" FROM " + builder.BuildTable(EvdeFen.Sql.SqlUtilities.BuildTempTable(TargetTable)));
-			string inSelStmt = selInsertSb.ToString();
-			return inSelStmt;
+			return selInsertSb.ToString();
 		}
 
 		protected internal override bool SetDefaultColumns(EvdeFen.Sql.SqlInsertStatement aSelIns)
@@ -318,8 +317,7 @@ namespace SqlNormalization
 						cnt += ExecuteTempTableBatch(r1, op);
 					}
 				}
-				EvdeFen.Sql.IResultSet orsUpd = new ResultSetBuilder(Connection, null).WithRowCount(cnt).GetResultSet();
-				return orsUpd;
+				return new ResultSetBuilder(Connection, null).WithRowCount(cnt).GetResultSet();
 			}
 			finally
 			{
@@ -444,8 +442,7 @@ namespace SqlNormalization
 					rowsAffected += RunBatch(op);
 				}
 			}
-			EvdeFen.Sql.IResultSet orsUpd = new ResultSetBuilder(Connection, null).WithRowCount(rowsAffected).GetResultSet();
-			return orsUpd;
+			return new ResultSetBuilder(Connection, null).WithRowCount(rowsAffected).GetResultSet();
 		}
 
 		private int RunBatch(EvdeFen.Sql.IBatchOperationMgr op)
@@ -566,8 +563,7 @@ namespace SqlNormalization
 					}
 				}
 			}
-			EvdeFen.Sql.IResultSet orsUpd = new ResultSetBuilder(Connection, null).WithRowCount(rowsAffected).GetResultSet();
-			return orsUpd;
+			return new ResultSetBuilder(Connection, null).WithRowCount(rowsAffected).GetResultSet();
 		}
 
 		private PropertyBag BuildColumnIndexMap(EvdeFen.Sql.ColumnInfo[] colInfos)

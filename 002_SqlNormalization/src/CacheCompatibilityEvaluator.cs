@@ -107,8 +107,7 @@ namespace SqlNormalization {
         }
 
         public virtual IDataConnection GetConnection() {
-            IDataConnection conn = inner.GetConnection();
-            return conn;
+            return inner.GetConnection();
         }
 
         /*

@@ -248,8 +248,7 @@ namespace SqlNormalization
             ValidateOpenConnection();
             WriteLog(StringHelper.FormatString("Invoking getColumns({0}, {1}, {2})", new string[] { catalog, schema, table }), WarningLogLevel);
             TableRecord reader = new TableRecord(Connection.GetSchema("Columns", new String[] { null, null, table }));
-            ColumnInfo[] columns = ReadColumns(reader, new ItemCollection<string>(), catalog, schema, table);
-            return columns;
+            return ReadColumns(reader, new ItemCollection<string>(), catalog, schema, table);
         }
 
         /// <see cref="RealDbDataAccess.GetProcedures(string, string, string)"/>
@@ -351,14 +350,13 @@ namespace SqlNormalization
             cCustomAttrs.Add("isSearchable");
             cCustomAttrs.Add(cIsSearchable);
 
-            ColumnInfo colinfo = new ColumnInfo(reader.GetInt("ordinal_position"), cCatalog, cSchema, cTable,
+            return new ColumnInfo(reader.GetInt("ordinal_position"), cCatalog, cSchema, cTable,
                 cColumn, cType, 0, cLength,
                 ColumnSizeCalculator.d(cType, cLength), reader.GetInt("numeric_scale"),
                 false, true, false,
                 reader.GetBool("isnullable"), reader.GetBool("ISREADONLY"), reader.GetBool("PRIMARY_KEY"),
                 reader.GetBool("AUTOINCREMENT"),
                 null, null, cCustomAttrs);
-            return colinfo;
         }
 
         /// <see cref="RealDbDataAccess.CreatePrimaryKeyInfo(TableRecord, string, string)"/>

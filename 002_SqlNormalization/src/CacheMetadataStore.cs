@@ -987,8 +987,7 @@ namespace SqlNormalization {
         /// </summary>
         public override PrimaryKeyInfo[] GetPrimaryKeys(string catalog, string schema, string table)
         {
-            PrimaryKeyInfo[] primaryKeyInfoArray = new PrimaryKeyInfo[0];
-            return primaryKeyInfoArray;
+            return new PrimaryKeyInfo[0];
          }
 
         /// <summary>
@@ -997,8 +996,7 @@ namespace SqlNormalization {
         /// </summary>
         public override ForeignKeyInfo[] GetForeignKeys(string catalog, string schema, string table, int type)
         {
-            ForeignKeyInfo[] foreignKeyInfoArray = new ForeignKeyInfo[0];
-            return foreignKeyInfoArray;
+            return new ForeignKeyInfo[0];
          }
 
         /// <summary>
@@ -2180,8 +2178,7 @@ namespace SqlNormalization {
         /// cache table in EnsureCacheTables instead.
         /// </summary>
         public override long GetExpireTicks() {
-            long li = NumericBounds.Zero;
-            return li;
+            return NumericBounds.Zero;
         }
         
         /// <summary>

@@ -777,8 +777,7 @@ namespace SqlNormalization
 				// LAST_RECORD_MAX_TIME in the summary row.
 				resultSet = new uii(resultSet, CacheOptions);
 				ResultBuffer buffer = transfer.TransferRows(resultSet, cache.GetTable(), CacheOptions);
-				IResultSet result = CreateResultSet(buffer, base.Connection, ((uii) resultSet).I(), null);
-				return result;
+				return CreateResultSet(buffer, base.Connection, ((uii) resultSet).I(), null);
 			}
 			catch (System.Exception ex)
 			{
@@ -859,8 +858,7 @@ namespace SqlNormalization
 				{
 					CacheOptions.F = previousFlags;
 				}
-				IResultSet result = CreateResultSet(buffer, base.Connection, ((uii) resultSet).I(), null);
-				return result;
+				return CreateResultSet(buffer, base.Connection, ((uii) resultSet).I(), null);
 			}
 			catch (System.Exception ex)
 			{
@@ -1089,8 +1087,7 @@ namespace SqlNormalization
 		// 依 照 輸 入 的 索 引 初 值 、 欄 位 名 稱 、 資 料 型 態 及 大 小 ， 來 設 定 並 傳 回 資 料 行 資 訊 。 
 		private static MetaInfo CreateColumn(int index, String name, int dataType, int size)
 		{
-			MetaInfo info = new MetaInfo(index, "", "", "", "", name, name, dataType, 0, size, 0, 0, false, false, false, true, true, false, false, null, null, null);
-			return info;
+			return new MetaInfo(index, "", "", "", "", name, name, dataType, 0, size, 0, 0, false, false, false, true, true, false, false, null, null, null);
 		}
 
 		private static KeyedMap<System.String, System.String> ToOptionMap(EvdeFen.Sql.SqlCollection<EvdeFen.Sql.SqlCacheOption> options)

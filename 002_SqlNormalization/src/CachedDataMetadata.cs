@@ -94,9 +94,7 @@ namespace SqlNormalization {
     /// Always returns an empty array and never queries the connection.
     /// </summary>
     public SpParameterInfo[] GetProcedureParameterMetadata(string catalog, string schema, string procName) {
-      SpParameterInfo[] result = new SpParameterInfo[0];
-
-      return result;
+      return new SpParameterInfo[0];
     }
 
     public string GetDefaultCatalog() {

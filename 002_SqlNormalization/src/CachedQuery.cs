@@ -61,8 +61,7 @@ namespace SqlNormalization {
                 }
                 dependencies = map;
             }
-            KeyedMap<string, ColumnCollection> result = dependencies;
-            return result;
+            return dependencies;
         }
 
         public override void ApplyPassThrough() {
@@ -103,14 +102,12 @@ namespace SqlNormalization {
             resultSet = base.ProcessResultSet(resultSet);
             CacheSession session = base.Connection.GetCacheSession();
             session.e(GetTable3(), Parser, resultSet);
-            IResultSet result = resultSet;
-            return result;
+            return resultSet;
         }
 
         private IResultSet ExecuteDirect() {
             CurrentStatement = GetActiveDataAccess().CreateStatement(new SQLQuery(Parser, Attempt, (string)null, (string)null));
-            IResultSet resultSet = GetActiveDataAccess().ExecuteQuery(CurrentStatement, base.Parameters, base.ExecutionFlags);
-            return resultSet;
+            return GetActiveDataAccess().ExecuteQuery(CurrentStatement, base.Parameters, base.ExecutionFlags);
         }
 
         private IResultSet ExecuteSelect() {
@@ -151,14 +148,12 @@ namespace SqlNormalization {
             // result metadata, so these lists must stay in the same order; metaColumns may be
             // null, and then result metadata stands in.
             SchemaColumnResolver resolver = new SchemaColumnResolver(expandedParser.GetStatement().GetColumns(), stripped.GetStatement().GetColumns(), metaColumns, resultSet.GetMetadata());
-            IResultSet result = new ResultSetBuilder(base.Connection, resultSet).WithCursorWrapper(mapper, resolver, expandedParser.GetStatement(), true).GetResultSet();
-            return result;
+            return new ResultSetBuilder(base.Connection, resultSet).WithCursorWrapper(mapper, resolver, expandedParser.GetStatement(), true).GetResultSet();
         }
 
         private IDataAccess GetActiveDataAccess() {
             // The injected access wins over the cache connection.
-            IDataAccess access = dataAccess == null ? cacheAccess : dataAccess;
-            return access;
+            return dataAccess == null ? cacheAccess : dataAccess;
         }
 
         private static SqlParser ExtractFunctionArguments(SqlParser parser) {
@@ -193,8 +188,7 @@ namespace SqlNormalization {
             // still used to build the final results.
             SqlParser copy = (SqlParser)parser.Clone();
             copy.GetStatement().SetColumns(columns);
-            SqlParser result = copy;
-            return result;
+            return copy;
         }
 
         private static SqlParser ApplyRowLimit(SqlParser parser, int limit, bool flag) {
@@ -208,8 +202,7 @@ namespace SqlNormalization {
                 modifier.y(!flag);
                 modifier.Modify(parser);
             }
-            SqlParser result = parser;
-            return result;
+            return parser;
         }
 
         private static SqlParser ApplyCacheSchema(SqlParser parser, string schema) {
@@ -223,8 +216,7 @@ namespace SqlNormalization {
                 options.P(schema);
                 options.Modify(parser);
             }
-            SqlParser result = parser;
-            return result;
+            return parser;
         }
 
         internal static readonly IFunctionResolver FunctionResolver = new StubFunctionResolver();
@@ -236,8 +228,7 @@ namespace SqlNormalization {
     internal sealed class ServerFormulaMapper : ExpressionBuilder {
 
         protected internal override ColumnMapping TranslateConstant(SqlConstantColumn column) {
-            ColumnMapping mapping = null;
-            return mapping;
+            return null;
         }
 
         protected internal override ColumnMapping TranslateFormula(SqlFormulaColumn column) {
@@ -273,8 +264,7 @@ namespace SqlNormalization {
             }
 
             public override IFunction GetFunction(FormulaEvaluationContext context) {
-                IFunction function = new SimpleFunction("Dummy", 0, 0, 0);
-                return function;
+                return new SimpleFunction("Dummy", 0, 0, 0);
             }
         }
     }
@@ -341,13 +331,11 @@ namespace SqlNormalization {
     internal sealed class StubFunctionResolver : IFunctionResolver {
 
         public IFunction ResolveFunction(SqlFormulaColumn column, bool flag) {
-            IFunction function = null;
-            return function;
+            return null;
         }
 
         public IFunction Lookup(string name, int count, string owner) {
-            IFunction function = null;
-            return function;
+            return null;
         }
 
         public void Register(IFunction function) {

@@ -15,14 +15,12 @@ namespace SqlNormalization
 		
 		protected virtual long ReadLong(AccumulatorBase o)
 		{
-			long res = o.e();
-			return res;
+			return o.e();
 		}
 		
 		protected virtual System.Object ReadObject(IValueNode o)
 		{
-			System.Object retval = o.GetValue();
-			return retval;
+			return o.GetValue();
 		}
 
 		protected override IValueNode lM(AccumulatorBase o)

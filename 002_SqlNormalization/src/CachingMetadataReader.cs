@@ -76,8 +76,7 @@ internal class CachingMetadataReader:MetadataStoreBase,IMetadataCache,ITableVisi
     /// </summary>
     public override long GetCacheDuration()
     {
-        long result=NumericBounds.MaxUInt;
-        return result;
+        return NumericBounds.MaxUInt;
     }
     /// <summary>
     /// Evicts cached metadata at the level named by containerType. ROOT swaps in a renewed cache
@@ -829,8 +828,7 @@ internal class CachingMetadataReader:MetadataStoreBase,IMetadataCache,ITableVisi
     string BuildCacheKey()
     {
         string connectionString=Host.GetOAuthConnectionString();
-        string result=connectionString.ToUpper();
-        return result;
+        return connectionString.ToUpper();
     }
     /// <summary>
     /// Stores each table's columns as a separate cache entry, so one wide query fills the cache for
@@ -862,8 +860,7 @@ internal class CachingMetadataReader:MetadataStoreBase,IMetadataCache,ITableVisi
                 }
             }
         }
-        ColumnInfo[] result=matches.ToArrayOf(typeof(ColumnInfo));
-        return result;
+        return matches.ToArrayOf(typeof(ColumnInfo));
     }
     /// <summary>
     /// Splits a flat column list into groups per table, keyed case-insensitively and kept in

@@ -178,8 +178,7 @@ namespace EvdeFen.Sql{
 		}
 
 		public virtual int GetVerbosity(){
-			int verbosity = _verbosity;
-			return verbosity;
+			return _verbosity;
 		}
 
 		public virtual bool IsEnabled(int level, ILogModule module){
@@ -340,8 +339,7 @@ namespace EvdeFen.Sql{
 				builder.MV(0, builder.P() == 0 ? ex.StackTrace : ex.StackTrace + "\r\n");
 				ex = ex.InnerException;
 			}
-			string result = builder.ToString();
-			return result;
+			return builder.ToString();
 		}
 	}
 }

@@ -76,8 +76,7 @@ namespace SqlNormalization {
 		/// Creates a <see cref="MetadataQuery"/> for querying all catalogs.
 		/// </summary>
 		public MetadataQuery GetCatalogQuery() {
-			MetadataQuery query = new MetadataQuery(new SqlParser(selectCatalog), new QueryParameterCollection(0));
-			return query;
+			return new MetadataQuery(new SqlParser(selectCatalog), new QueryParameterCollection(0));
 		}
 
 		/// <summary>
@@ -106,8 +105,7 @@ namespace SqlNormalization {
 
 			select.SetOrderBy(selectSchema.GetOrderBy());
 
-			MetadataQuery query = new MetadataQuery(new SqlParser(select), u(select, parameters));
-			return query;
+			return new MetadataQuery(new SqlParser(select), u(select, parameters));
 		}
 
 		/// <summary>
@@ -165,8 +163,7 @@ namespace SqlNormalization {
 
 			select.SetOrderBy(selectTable.GetOrderBy());
 
-			MetadataQuery query = new MetadataQuery(new SqlParser(select), u(select, parameters));
-			return query;
+			return new MetadataQuery(new SqlParser(select), u(select, parameters));
 		}
 
 		/// <summary>
@@ -198,8 +195,7 @@ namespace SqlNormalization {
 
 			select.SetOrderBy(selectProcedure.GetOrderBy());
 
-			MetadataQuery query = new MetadataQuery(new SqlParser(select), new QueryParameterCollection(0));
-			return query;
+			return new MetadataQuery(new SqlParser(select), new QueryParameterCollection(0));
 		}
 
 		/// <summary>
@@ -231,8 +227,7 @@ namespace SqlNormalization {
 
 			select.SetOrderBy(selectFunction.GetOrderBy());
 
-			MetadataQuery query = new MetadataQuery(new SqlParser(select), new QueryParameterCollection(0));
-			return query;
+			return new MetadataQuery(new SqlParser(select), new QueryParameterCollection(0));
 		}
 
 		/// <summary>
@@ -240,8 +235,7 @@ namespace SqlNormalization {
 		/// </summary>
 		public MetadataQuery DeleteCatalogQuery() {
 			// This removes every cached CATALOG row and takes no parameters.
-			MetadataQuery query = new MetadataQuery(new SqlParser(deleteCatalog), new QueryParameterCollection());
-			return query;
+			return new MetadataQuery(new SqlParser(deleteCatalog), new QueryParameterCollection());
 		}
 
 		/// <summary>
@@ -262,8 +256,7 @@ namespace SqlNormalization {
 
 			delete.SetCriteria(SqlUtilities.JoinConditions(conditions, SqlLogicalOperator.And));
 
-			MetadataQuery query = new MetadataQuery(new SqlParser(delete), new QueryParameterCollection());
-			return query;
+			return new MetadataQuery(new SqlParser(delete), new QueryParameterCollection());
 		}
 
 		/// <summary>
@@ -311,8 +304,7 @@ namespace SqlNormalization {
 
 			delete.SetCriteria(SqlUtilities.JoinConditions(conditions, SqlLogicalOperator.And));
 
-			MetadataQuery query = new MetadataQuery(new SqlParser(delete), new QueryParameterCollection());
-			return query;
+			return new MetadataQuery(new SqlParser(delete), new QueryParameterCollection());
 		}
 
 		/// <summary>
@@ -341,8 +333,7 @@ namespace SqlNormalization {
 
 			delete.SetCriteria(SqlUtilities.JoinConditions(conditions, SqlLogicalOperator.And));
 
-			MetadataQuery query = new MetadataQuery(new SqlParser(delete), new QueryParameterCollection());
-			return query;
+			return new MetadataQuery(new SqlParser(delete), new QueryParameterCollection());
 		}
 
 		/// <summary>
@@ -371,48 +362,42 @@ namespace SqlNormalization {
 
 			delete.SetCriteria(SqlUtilities.JoinConditions(conditions, SqlLogicalOperator.And));
 
-			MetadataQuery query = new MetadataQuery(new SqlParser(delete), new QueryParameterCollection());
-			return query;
+			return new MetadataQuery(new SqlParser(delete), new QueryParameterCollection());
 		}
 
 		/// <summary>
 		/// Creates a parser for the statement that inserts a catalog.
 		/// </summary>
 		public SqlParser CatalogInsertParser() {
-			SqlParser parser = new SqlParser(insertCatalog);
-			return parser;
+			return new SqlParser(insertCatalog);
 		}
 
 		/// <summary>
 		/// Creates a parser for the statement that inserts a schema.
 		/// </summary>
 		public SqlParser SchemaInsertParser() {
-			SqlParser parser = new SqlParser(insertSchema);
-			return parser;
+			return new SqlParser(insertSchema);
 		}
 
 		/// <summary>
 		/// Creates a parser for the statement that inserts a table.
 		/// </summary>
 		public SqlParser TableInsertParser() {
-			SqlParser parser = new SqlParser(insertTable);
-			return parser;
+			return new SqlParser(insertTable);
 		}
 
 		/// <summary>
 		/// Creates a parser for the statement that inserts a procedure.
 		/// </summary>
 		public SqlParser ProcedureInsertParser() {
-			SqlParser parser = new SqlParser(insertProcedure);
-			return parser;
+			return new SqlParser(insertProcedure);
 		}
 
 		/// <summary>
 		/// Creates a parser for the statement that inserts a function.
 		/// </summary>
 		public SqlParser FunctionInsertParser() {
-			SqlParser parser = new SqlParser(insertFunction);
-			return parser;
+			return new SqlParser(insertFunction);
 		}
 
 		/// <summary>

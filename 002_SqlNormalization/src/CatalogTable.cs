@@ -27,8 +27,7 @@ namespace SqlNormalization
 
         protected internal override DbOptions? GetDbOptions()
         {
-            var g = new DbOptions?(DbOptions.CustomizedSysCatalogs);
-            return g;
+            return new DbOptions?(DbOptions.CustomizedSysCatalogs);
         }
 
         public override ItemCollection<IPropertyBag> BuildRows(IDataAccess a, SqlQueryStatement g, QueryParameterCollection h)

@@ -270,13 +270,11 @@ namespace SqlNormalization {
       }
 
       public string GetBucket() {
-        string bucketName = this.bucket;
-        return bucketName;
+        return this.bucket;
       }
 
       public string GetKey() {
-        string u = key;
-        return u;
+        return key;
       }
       public static bool StartsWithPrefix(String s, String[] prefixes) {
         for (int i = 0; i < prefixes.Length; i++) {

@@ -470,9 +470,7 @@ internal sealed class RandomSwitchStrategy : SwitchStrategy {
 
         int index = random.Next(connectedChannels.GetCount());
 
-        RefreshScheduler nextChannel = connectedChannels.ItemAt(index);
-
-        return nextChannel;
+        return connectedChannels.ItemAt(index);
     }
 }
 }
@@ -890,9 +888,7 @@ internal class FunctionColumn : ColumnFormulaBase {
     }
 
     protected internal ColumnMapping GetArgument(int i) { 
-        ColumnMapping mz = argumentExpressions.ItemAt(i);
-
-        return mz;
+        return argumentExpressions.ItemAt(i);
     }
 
     protected internal FunctionEvaluationContext CreateEvaluationContext(FormulaEvaluationContext context) { 

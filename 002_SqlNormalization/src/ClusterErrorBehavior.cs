@@ -33,8 +33,7 @@ namespace SqlNormalization {
         }
 		
         public EvdeFen.Sql.IDataAccess GetNext() {
-            EvdeFen.Sql.IDataAccess dataAccess = this.inner;
-            return dataAccess;
+            return this.inner;
         }
 
         public int GetIsolationLevel() {
@@ -776,8 +775,7 @@ namespace SqlNormalization {
 		/// later looks for.
 		/// </summary>
 		public static DriverException CreateUnsupportedException(ErrorRecord errorRecord, Exception exception) {
-			DriverException driverException = DriverErrors.Refine(exception, errorRecord).SetBehavior(new ClusterErrorBehavior());
-			return driverException;
+			return DriverErrors.Refine(exception, errorRecord).SetBehavior(new ClusterErrorBehavior());
 		}
 
 		/// <summary>
@@ -785,8 +783,7 @@ namespace SqlNormalization {
 		/// exception. ShouldFailover calls it on each link of the InnerException chain.
 		/// </summary>
 		public static bool HasRetryBehavior2(Exception exception) {
-			bool flag = !(DriverErrors.FindBehaviorException(exception, typeof(ClusterErrorBehavior), typeof(ClusterException), false) == null);
-			return flag;
+			return !(DriverErrors.FindBehaviorException(exception, typeof(ClusterErrorBehavior), typeof(ClusterException), false) == null);
 		}
 
         public FailoverErrors() {

@@ -31,8 +31,7 @@ namespace SqlNormalization
 
 		public override string ToString()
 		{
-			string result = this.buffer.ToString();
-			return result;
+			return this.buffer.ToString();
 		}
 
 		public CodeBuilder Indent()
@@ -93,8 +92,7 @@ namespace SqlNormalization
 
 		public CodeBuilder WriteNodeComment(NodeInfo node)
 		{
-            CodeBuilder result = this.WriteLineComment(node.djt.H(node.g, node.T));
-			return result;
+            return this.WriteLineComment(node.djt.H(node.g, node.T));
 		}
 
 		public CodeBuilder WriteFormat(string format, params string[] args)
@@ -105,8 +103,7 @@ namespace SqlNormalization
 
 		public CodeBuilder WriteQuoted(string text)
 		{
-			CodeBuilder result = this.WriteEscaped(text, "\"", "  + \"", "\"");
-			return result;
+			return this.WriteEscaped(text, "\"", "  + \"", "\"");
 		}
 
 		/// <summary>
@@ -151,8 +148,7 @@ namespace SqlNormalization
 			// A new name starts at count 0. Each redeclaration adds one, so "x", then "x1", "x2"
 			// are produced.
 			this.variableCounts.v(name, num + 1);
-			string result = this.GetVariableName(name);
-			return result;
+			return this.GetVariableName(name);
 		}
 
 		/// <summary>
@@ -172,26 +168,22 @@ namespace SqlNormalization
 
 		public string DeclareContext()
 		{
-			string result = this.DeclareVariable("ctx");
-			return result;
+			return this.DeclareVariable("ctx");
 		}
 
 		public string CurrentContextName()
 		{
-			string result = this.GetVariableName("ctx");
-			return result;
+			return this.GetVariableName("ctx");
 		}
 
         public string ReleaseContext()
 		{
-			string result = this.ReleaseVariable("ctx");
-			return result;
+			return this.ReleaseVariable("ctx");
 		}
 
 		public CodeBuilder WriteCurrentContext()
 		{
-			CodeBuilder result = this.Write(this.CurrentContextName());
-			return result;
+			return this.Write(this.CurrentContextName());
 		}
 
 		/// <summary>
@@ -261,8 +253,7 @@ namespace SqlNormalization
 			name = StringHelper.Qy(name, ".", "_");
 			name = StringHelper.Qy(name, ":", "_");
 			name = StringHelper.Qy(name, "-", "_");
-			string result = name;
-			return result;
+			return name;
 		}
 
 		public void Unsupported(string feature)
@@ -274,8 +265,7 @@ namespace SqlNormalization
 
 		public static string ToPackageName(string path)
 		{
-			string result = CodeBuilder.ToPackagePath(path, false);
-			return result;
+			return CodeBuilder.ToPackagePath(path, false);
 		}
 
 		/// <summary>
@@ -309,8 +299,7 @@ namespace SqlNormalization
 					parts.Add(CodeBuilder.ToIdentifier(array[i]));
 				}
 			}
-			string result = StringHelper.um(".", (string[])parts.ToArray(typeof(string)));
-			return result;
+			return StringHelper.um(".", (string[])parts.ToArray(typeof(string)));
 		}
 
 		/// <summary>
@@ -324,8 +313,7 @@ namespace SqlNormalization
 			{
 				throw new CodedException("", "Cannot get class name from filename: " + path);
 			}
-			string result = CodeBuilder.ToIdentifier(array[array.Length - 1]);
-			return result;
+			return CodeBuilder.ToIdentifier(array[array.Length - 1]);
 		}
 	}
 }

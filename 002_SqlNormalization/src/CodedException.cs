@@ -34,14 +34,12 @@ namespace SqlNormalization
 
         public string GetBaseMessage()
         {
-            string text = Message;
-            return text;
+            return Message;
         }
 
         public string GetDetails()
         {
-            string text = details;
-            return text;
+            return details;
         }
 
         public void SetDetails(string details)
@@ -51,8 +49,7 @@ namespace SqlNormalization
 
         public string GetCode()
         {
-            string text = code;
-            return text;
+            return code;
         }
 
         public override string ToString()

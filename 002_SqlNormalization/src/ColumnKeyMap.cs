@@ -59,8 +59,7 @@ namespace SqlNormalization {
         }
 
         protected internal virtual bool IsKeyColumn(EvdeFen.Sql.ColumnInfo a) {
-            bool c = a.GetIsKey();
-            return c;
+            return a.GetIsKey();
         }
     }
 

@@ -112,8 +112,7 @@ namespace SqlNormalization {
 		/// </summary>
 		public int GetRowIndex()
 		{
-			int r = this.rowIndex;
-			return r;
+			return this.rowIndex;
 		}
 
 		/// <summary>
@@ -233,8 +232,7 @@ namespace SqlNormalization {
 		public override System.Object GetValue(int column) {
 			// -99 means no type was requested, and ReadColumnValue then returns the inner value
 			// unconverted.
-			object r = ReadColumnValue(column, -99, -1);
-			return r;
+			return ReadColumnValue(column, -99, -1);
 		}
 		
 		/// <summary>
@@ -244,8 +242,7 @@ namespace SqlNormalization {
 		/// <param name="forceToType">Converts return value into the given data type.</param>
 		/// <returns>An Object containing the value.</returns>
 		public override System.Object GetValue(int column, int forceToType) {
-			object r = ReadColumnValue(column, forceToType, -1);
-			return r;
+			return ReadColumnValue(column, forceToType, -1);
 		}
 
 		public bool HasNativeValue(int i, int j) {
@@ -262,14 +259,12 @@ namespace SqlNormalization {
 		public bool ReadBinaryChunk(int i, out byte[] buffer, out int offset, out int length, out Encoding encoding) {
 			// This cast throws when the inner result set does not implement IByteReader; callers
 			// are expected to check HasNativeValue first.
-			bool r = ((IByteReader)((object)_innerRS)).ReadBinaryChunk(this.ColumnIndexes[i], out buffer, out offset, out length, out encoding);
-			return r;
+			return ((IByteReader)((object)_innerRS)).ReadBinaryChunk(this.ColumnIndexes[i], out buffer, out offset, out length, out encoding);
 		}
 
 
 		protected internal virtual ColumnInfo CreateColumnInfo(int i, string s, SqlColumn sqlc, ColumnMapping m) {
-			ColumnInfo r = this.ResolveColumnInfo(i, s, sqlc);
-			return r;
+			return this.ResolveColumnInfo(i, s, sqlc);
 		}
 
 		/// <summary>
@@ -320,8 +315,7 @@ namespace SqlNormalization {
 		protected internal virtual bool ReadsThroughAccessor() {
 			// The base class always reads mapped columns by position; FormulaResultSet overrides
 			// this to prefer its accessors.
-			bool r = false;
-			return r;
+			return false;
 		}
 
 		/// <summary>
@@ -353,8 +347,7 @@ namespace SqlNormalization {
 			catch (Exception sqlE) {
 				throw DriverErrors.ToOmException(sqlE);
 			}
-			object r = obj0;
-			return r;
+			return obj0;
 		}
 
 		/// <summary>
@@ -389,7 +382,7 @@ namespace SqlNormalization {
 			// Constant and formula columns take their type, size, precision and scale from the
 			// mapping, not from any table.
 			ResultDataType avs0 = mCn.GetResultType(this.RowState);
-			ColumnInfo rValue = new MetaInfo(
+			return new MetaInfo(
 				/* order    */ pos,
 				/* catName  */ "",
 				/* schName  */ "",
@@ -413,7 +406,6 @@ namespace SqlNormalization {
 				/* ref      */ null,
 				/* extra    */ null
 			);
-			return rValue;
 		}
 
 		/// <summary>

@@ -35,14 +35,12 @@ namespace SqlNormalization
 		/// </summary>
 		public bool Previous()
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 		
 		public bool Next()
 		{
-			bool result = inner.Next();
-			return result;
+			return inner.Next();
 		}
 		
 		/// <summary>
@@ -50,8 +48,7 @@ namespace SqlNormalization
 		/// </summary>
 		public bool Absolute(int row)
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 		
 		public void Close()
@@ -111,14 +108,12 @@ namespace SqlNormalization
 		/// </summary>
 		public object GetValue(int ordinal)
 		{
-			object result = inner.GetValue(ordinalMap[ordinal]);
-			return result;
+			return inner.GetValue(ordinalMap[ordinal]);
 		}
 		
 		public object GetValue(int ordinal, int type)
 		{
-			object result = inner.GetValue(ordinalMap[ordinal], type);
-			return result;
+			return inner.GetValue(ordinalMap[ordinal], type);
 		}
 		
 		public int GetColumnCount()
@@ -137,8 +132,7 @@ namespace SqlNormalization
 		
 		public int GetRowsAffected()
 		{
-			int result = inner.GetRowsAffected();
-			return result;
+			return inner.GetRowsAffected();
 		}
 		
 		public void AddNextPageWatcher(INextPageWatcher npw)
@@ -591,20 +585,17 @@ namespace SqlNormalization
 		
 		public bool Previous()
 		{
-			bool result = inner.Previous();
-			return result;
+			return inner.Previous();
 		}
 		
 		public bool Next()
 		{
-			bool result = inner.Next();
-			return result;
+			return inner.Next();
 		}
 		
 		public bool Absolute(int row)
 		{
-			bool result = inner.Absolute(row);
-			return result;
+			return inner.Absolute(row);
 		}
 		
 		public void Close()
@@ -774,8 +765,7 @@ namespace SqlNormalization
 		
 		public int GetRowsAffected()
 		{
-			int result = inner.GetRowsAffected();
-			return result;
+			return inner.GetRowsAffected();
 		}
 		
 		public void AddNextPageWatcher(INextPageWatcher npw)
@@ -864,20 +854,17 @@ namespace SqlNormalization
 		
 		public bool Previous()
 		{
-			bool result = inner.Previous();
-			return result;
+			return inner.Previous();
 		}
 		
 		public bool Next()
 		{
-			bool result = inner.Next();
-			return result;
+			return inner.Next();
 		}
 		
 		public bool Absolute(int row)
 		{
-			bool result = inner.Absolute(row);
-			return result;
+			return inner.Absolute(row);
 		}
 		
 		public void Close()
@@ -887,34 +874,29 @@ namespace SqlNormalization
 		
 		public ColumnInfo[] GetMetadata()
 		{
-			ColumnInfo[] metadata = inner.GetMetadata();
-			return metadata;
+			return inner.GetMetadata();
 		}
 		
 		public object GetValue(int ordinal)
 		{
 			object value = inner.GetValue(ordinal);
-			object result = ReplaceNonFinite(value);
-			return result;
+			return ReplaceNonFinite(value);
 		}
 		
 		public object GetValue(int ordinal, int type)
 		{
 			object value = inner.GetValue(ordinal, type);
-			object result = ReplaceNonFinite(value);
-			return result;
+			return ReplaceNonFinite(value);
 		}
 		
 		public int GetColumnCount()
 		{
-			int columnCount = inner.GetColumnCount();
-			return columnCount;
+			return inner.GetColumnCount();
 		}
 		
 		public int GetRowsAffected()
 		{
-			int rowsAffected = inner.GetRowsAffected();
-			return rowsAffected;
+			return inner.GetRowsAffected();
 		}
 		
 		public void AddNextPageWatcher(INextPageWatcher npw)
@@ -966,20 +948,17 @@ namespace SqlNormalization
 		
 		public bool Previous()
 		{
-			bool result = inner.Previous();
-			return result;
+			return inner.Previous();
 		}
 		
 		public bool Next()
 		{
-			bool result = inner.Next();
-			return result;
+			return inner.Next();
 		}
 		
 		public bool Absolute(int row)
 		{
-			bool result = inner.Absolute(row);
-			return result;
+			return inner.Absolute(row);
 		}
 		
 		public void Close()
@@ -1056,15 +1035,13 @@ namespace SqlNormalization
 		public object GetValue(int ordinal)
 		{
 			int ordinal2 = ordinalMap[ordinal];
-			object value = inner.GetValue(ordinal2);
-			return value;
+			return inner.GetValue(ordinal2);
 		}
 		
 		public object GetValue(int ordinal, int type)
 		{
 			int ordinal2 = ordinalMap[ordinal];
-			object value = inner.GetValue(ordinal2, type);
-			return value;
+			return inner.GetValue(ordinal2, type);
 		}
 		
 		public int GetColumnCount()
@@ -1083,8 +1060,7 @@ namespace SqlNormalization
 		
 		public int GetRowsAffected()
 		{
-			int rowsAffected = inner.GetRowsAffected();
-			return rowsAffected;
+			return inner.GetRowsAffected();
 		}
 		
 		public void AddNextPageWatcher(INextPageWatcher npw)
@@ -1232,8 +1208,7 @@ namespace SqlNormalization
 			IDataAccess dataAccess = Connection.CreateCacheAccess(false);
 			// Memory queries are always parsed as SELECT and run against the cache store.
 			CurrentStatement = dataAccess.CreateStatement(new SQLQuery(new SqlParser(Parser.GetMemoryQuery().GetQuery(), null, StatementType.SELECT), 1));
-			IResultSet result = dataAccess.ExecuteQuery(CurrentStatement, Parameters, 0);
-			return result;
+			return dataAccess.ExecuteQuery(CurrentStatement, Parameters, 0);
 		}
 	}
 	internal class CacheQueryStatement : StatementBase
@@ -1318,8 +1293,7 @@ namespace SqlNormalization
 	{
 		public object Convert(object value, LoadOptions options)
 		{
-			object result = value;
-			return result;
+			return value;
 		}
 	}
 	internal sealed class BinaryToHexConverter : ValueConverter

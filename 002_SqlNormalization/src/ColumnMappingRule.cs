@@ -10,30 +10,22 @@ namespace SqlNormalization
 	{
 		public virtual SqlExpression MapColumnExpression(SqlColumn col)
 		{
-			SqlExpression ret = null;
-			
-			return ret;
+			return null;
 		}
 
 		public virtual bool IsMappedColumn(SqlColumn col)
 		{
-			bool ret = false;
-			
-			return ret;
+			return false;
 		}
 
 		public virtual SqlExpression RewriteColumn(SqlColumn col, ColumnMappingContext context)
 		{
-			SqlExpression ret = null;
-			
-			return ret;
+			return null;
 		}
 
 		public virtual bool CanRewriteColumn(SqlColumn col, ColumnMappingContext context)
 		{
-			bool ret = false;
-			
-			return ret;
+			return false;
 		}
 	}
 }

@@ -563,8 +563,7 @@ namespace SqlNormalization
            */
           public Exception GetError()
           {
-              Exception result =  error;
-              return result;
+              return error;
           }
       }
   }

@@ -203,8 +203,7 @@ internal class ColumnResolver3 : ColumnResolver
 			}
 		}
 		SqlSelectStatement q = new SqlSelectStatement(cols, null, null, null, null, false, SqlTable.CreateBuilder(name).Build(), null, false, null, null, false, null);
-		SqlParser p = new SqlParser(q);
-		return p;
+		return new SqlParser(q);
 	}
 
 	private static KeyedMap<string, ColumnCollection> BuildMap(ColumnInfo[] ar)

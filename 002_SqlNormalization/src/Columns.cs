@@ -515,8 +515,7 @@ namespace SqlNormalization {
             sqlSelectColumns.Add(c);
             var sbd = EvdeFen.Sql.SqlBuilder.CreateBuilder();
     		var colBlock = sbd.BuildColumns(sqlSelectColumns);
-            var key = "JSONCoreFunc:QueryContextStateStoreKey:" + colBlock;
-            return key;
+            return "JSONCoreFunc:QueryContextStateStoreKey:" + colBlock;
         }
         private sealed class JsonStateEntry {
             public JsonQueryOptions options;

@@ -265,8 +265,7 @@ namespace SqlNormalization
 			{
 				conditions.Add(qualifies.ItemAt(i).GetCriteria());
 			}
-			SqlConditionNode result = SqlUtilities.JoinConditions(conditions, logicalOperator);
-			return result;
+			return SqlUtilities.JoinConditions(conditions, logicalOperator);
 		}
 
         sealed internal class CriteriaEntry

@@ -30,8 +30,7 @@ namespace SqlNormalization
 
 		public override SqlCollection<SqlOrderSpec> GetOrderBy()
 		{
-			SqlCollection<SqlOrderSpec> result = new SqlCollection<SqlOrderSpec>();
-			return result;
+			return new SqlCollection<SqlOrderSpec>();
 		}
 
 		/// <summary>

@@ -97,11 +97,7 @@ namespace SqlNormalization {
         /// The summary comes from the primary logger only.
         /// </summary>
         public string GetSummary() {
-            string ret = primary.GetSummary();
-
-            
-
-            return ret;
+            return primary.GetSummary();
         }
 
         public void ReleaseOutput() {

@@ -12,9 +12,7 @@ namespace SqlNormalization
 	{
 		protected override SqlConditionNode Visit (SqlConditionNode condition)
 		{
-			SqlConditionNode ret = Normalize(condition);
-
-			return ret;
+			return Normalize(condition);
 		}
 
 		static SqlConditionNode Normalize(SqlConditionNode condition)

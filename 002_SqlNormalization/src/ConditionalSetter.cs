@@ -13,8 +13,7 @@ namespace SqlNormalization
 
 		protected override AccumulatorBase CreateCell(IExpressionCollection cells, int index, bool reset)
 		{
-			AccumulatorBase cell = cells.Count <= index ? new SetterCell() : (AccumulatorBase)cells.@is(index);
-			return cell;
+			return cells.Count <= index ? new SetterCell() : (AccumulatorBase)cells.@is(index);
 		}
 
 		protected override IValueNode ApplyValue(AccumulatorBase cell, IValueNode value)
@@ -35,8 +34,7 @@ namespace SqlNormalization
 
 		public override int GetWidth()
 		{
-			int width = 16;
-			return width;
+			return 16;
 		}
 	}
 }

@@ -25,14 +25,12 @@ namespace SqlNormalization
 
         public string GetCatalogName()
         {
-            string result = null;
-            return result;
+            return null;
         }
 
         public string GetSchemaName()
         {
-            string result = null;
-            return result;
+            return null;
         }
 
         public ItemCollection<string> ListConnectionPropertyNames()
@@ -73,8 +71,7 @@ namespace SqlNormalization
 
         public string GetConnectionProperty(string name)
         {
-            string result = (string)this.properties.I(name.ToLower());
-            return result;
+            return (string)this.properties.I(name.ToLower());
         }
 
         public void SetConnectionProperty(string name, string value)
@@ -123,14 +120,12 @@ namespace SqlNormalization
 
         public object GetDbOption(DbOptions key)
         {
-            object result = null;
-            return result;
+            return null;
         }
 
         public string GetQueryIdName()
         {
-            string result = this.queryIdName;
-            return result;
+            return this.queryIdName;
         }
 
         public void SetQueryIdName(string name)
@@ -144,8 +139,7 @@ namespace SqlNormalization
 
         public IFunctionResolver GetFunctionResolver(SqlStatement sqlStmt)
         {
-            IFunctionResolver result = null;
-            return result;
+            return null;
         }
 
         public IQueryEvaluation GetQueryEvaluation()
@@ -374,8 +368,7 @@ namespace SqlNormalization
 
         public bool GetOptionBool(DbOptions key, bool value)
         {
-            bool result = value;
-            return result;
+            return value;
         }
 
         public int GetOptionInt(DbOptions key, int value)

@@ -34,8 +34,7 @@ namespace SqlNormalization {
 		(
 		)
 		{
-			string objectString = userName.u();
-			return objectString;
+			return userName.u();
 		}
 		public
 		void
@@ -52,8 +51,7 @@ namespace SqlNormalization {
 		(
 		)
 		{
-			string objectString = password.u();
-			return objectString;
+			return password.u();
 		}
 		public
 		void
@@ -70,8 +68,7 @@ namespace SqlNormalization {
 		(
 		)
 		{
-			string objectString = authSource.u();
-			return objectString;
+			return authSource.u();
 		}
 		public
 		void
@@ -88,8 +85,7 @@ namespace SqlNormalization {
 		(
 		)
 		{
-			string objectString = authMechanismProperties.u();
-			return objectString;
+			return authMechanismProperties.u();
 		}
 		public
 		void
@@ -106,8 +102,7 @@ namespace SqlNormalization {
 		(
 		)
 		{
-			int num = authMechanism;
-			return num;
+			return authMechanism;
 		}
 		public
 		void
@@ -131,8 +126,7 @@ namespace SqlNormalization {
 		(
 		)
 		{
-			string objectString = databaseName.u();
-			return objectString;
+			return databaseName.u();
 		}
 		public
 		void
@@ -149,8 +143,7 @@ namespace SqlNormalization {
 		(
 		)
 		{
-			string objectString = serviceName.u();
-			return objectString;
+			return serviceName.u();
 		}
 		public
 		void
@@ -167,8 +160,7 @@ namespace SqlNormalization {
 		(
 		)
 		{
-			string objectString = hostName.u();
-			return objectString;
+			return hostName.u();
 		}
 		public
 		void
@@ -185,8 +177,7 @@ namespace SqlNormalization {
 		(
 		)
 		{
-			string objectString = replicaSetName.u();
-			return objectString;
+			return replicaSetName.u();
 		}
 		public
 		void
@@ -203,8 +194,7 @@ namespace SqlNormalization {
 		(
 		)
 		{
-			string objectString = applicationName.u();
-			return objectString;
+			return applicationName.u();
 		}
 		public
 		void

@@ -160,8 +160,7 @@ namespace SqlNormalization
 		/// <returns>the command behavior's integer value.</returns>
 		public static int GetCommandBehaviorValue(System.Data.CommandBehavior commandBehavior)
 		{
-			int retValue = (int)commandBehavior;
-			return retValue;
+			return (int)commandBehavior;
 		}
 
 		/// <summary>
@@ -2851,8 +2850,7 @@ namespace SqlNormalization
 			result.SetMode(3);
 			result.Generate();
 
-			byte[] data = result.GetBytes();
-			return data;
+			return result.GetBytes();
 		}
 
 		/// <summary>
@@ -2977,8 +2975,7 @@ namespace SqlNormalization
 			String currentVersion = GetVersionFolder();
 
 			// Build the full path of the file
-			string fullPath = testfilesPath + currentVersion + "\\" + fileName;
-			return fullPath;
+			return testfilesPath + currentVersion + "\\" + fileName;
 		}
 
 		/// <summary>
@@ -2990,8 +2987,7 @@ namespace SqlNormalization
 			// becomes "v25". A version string with no dot would make IndexOf return -1, so the
 			// slice end has to be checked before this format changes.
 			string versionString = "25.0.9539.0";
-			string currentVersion = "v" + StringSlicer.Slice(versionString, 0, versionString.IndexOf('.'));
-			return currentVersion;
+			return "v" + StringSlicer.Slice(versionString, 0, versionString.IndexOf('.'));
 		}
 
 		/// <summary>
@@ -3005,8 +3001,7 @@ namespace SqlNormalization
 		{
 			// This cast assumes the context's "connection" object is a DataConnection. A missing
 			// connection throws here, unlike in GetLoggerFromContext.
-			FileUtilityProvider fu = (FileUtilityProvider)((DataConnection)instance.GetObject("connection")).GetResultCache().GetModule("fileutil");
-			return fu;
+			return (FileUtilityProvider)((DataConnection)instance.GetObject("connection")).GetResultCache().GetModule("fileutil");
 		}
 
 		/// <summary>
@@ -3017,8 +3012,7 @@ namespace SqlNormalization
 		/// <returns>The connection or null if not found.</returns>
 		public static FileUtilityProvider GetFileUtilFromConnection(DataConnection connection)
 		{
-			FileUtilityProvider fu = (FileUtilityProvider)(connection.GetResultCache().GetModule("fileutil"));
-			return fu;
+			return (FileUtilityProvider)(connection.GetResultCache().GetModule("fileutil"));
 		}
 
 		/// <summary>

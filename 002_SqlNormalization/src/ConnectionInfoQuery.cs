@@ -51,8 +51,7 @@ namespace SqlNormalization
 
     public override bool ShouldNormalize()
     {
-      bool result = false;
-      return result;
+      return false;
     }
 
     public override void Normalize(EvdeFen.Sql.SqlParser sqlStatement)
@@ -174,8 +173,7 @@ namespace SqlNormalization
 
       CurrentStatement = new DataStatementBase(GetConnection_EvdeFen(), stmt);
 
-      EvdeFen.Sql.IResultSet result = GetDSAccess().ExecuteQuery(CurrentStatement, Parameters, ExecutionFlags);
-      return result;
+      return GetDSAccess().ExecuteQuery(CurrentStatement, Parameters, ExecutionFlags);
     }
 
     private EvdeFen.Sql.IDataAccess GetDSAccess()
@@ -303,44 +301,37 @@ namespace SqlNormalization
 
       public EvdeFen.Sql.IDataAccess GetMetadataAccess()
       {
-        EvdeFen.Sql.IDataAccess result = source.CreateLoggedDataAccess();
-        return result;
+        return source.CreateLoggedDataAccess();
       }
 
       public CacheConnection GetSessionState()
       {
-        CacheConnection result = source.GetLinkedCache();
-        return result;
+        return source.GetLinkedCache();
       }
 
       public EvdeFen.Sql.IRealDbDataAccess GetRealDbAccess(bool requiresLongLived)
       {
-        EvdeFen.Sql.IRealDbDataAccess result = source.CreateCacheAccess(requiresLongLived);
-        return result;
+        return source.CreateCacheAccess(requiresLongLived);
       }
 
       public IParameterResolver GetDataSource()
       {
-        IParameterResolver result = source.CreateDefaultOptions();
-        return result;
+        return source.CreateDefaultOptions();
       }
 
       public string GetCatalogName()
       {
-        string result = source.GetCatalogName();
-        return result;
+        return source.GetCatalogName();
       }
 
       public string GetSchemaName()
       {
-        string result = source.GetSchemaName();
-        return result;
+        return source.GetSchemaName();
       }
 
       public ItemCollection<string> ListConnectionPropertyNames()
       {
-        ItemCollection<string> result = source.ListConnectionPropertyNames();
-        return result;
+        return source.ListConnectionPropertyNames();
       }
 
       public string GetConnectionProperty(string prop)
@@ -371,8 +362,7 @@ namespace SqlNormalization
 
       public int GetIntProperty(string prop, int default_)
       {
-        int result = source.GetIntProperty(prop, default_);
-        return result;
+        return source.GetIntProperty(prop, default_);
       }
 
       public object GetDbOptionValue(EvdeFen.Sql.DbOptions profile)
@@ -402,8 +392,7 @@ namespace SqlNormalization
 
       public string GetQueryId()
       {
-        string result = queryId;
-        return result;
+        return queryId;
       }
       public void SetQueryId(string s)
       {
@@ -412,36 +401,30 @@ namespace SqlNormalization
 
       public bool HasProperty(string on)
       {
-        bool result = source.IsKnownOption(on);
-        return result;
+        return source.IsKnownOption(on);
       }
 
       public string GetIdentifierQuote()
       {
-        string result = source.GetFullConnectionString();
-        return result;
+        return source.GetFullConnectionString();
       }
       public EvdeFen.Sql.SourceDataTimeFormats GetTimeFormats()
       {
-        EvdeFen.Sql.SourceDataTimeFormats result = null;
-        return result;
+        return null;
       }
 
       public ValueConverter2 GetNumericFormats()
       {
-        ValueConverter2 result = source.GetTableCommands();
-        return result;
+        return source.GetTableCommands();
       }
       public ValueConverter2 GetDateFormats()
       {
-        ValueConverter2 result = source.GetViewCommands();
-        return result;
+        return source.GetViewCommands();
       }
 
       public ValueConverter2 GetStringFormats()
       {
-        ValueConverter2 result = source.GetProcCommands();
-        return result;
+        return source.GetProcCommands();
       }
 
       public void SetConnectionProperty(string property, string value)
@@ -450,38 +433,31 @@ namespace SqlNormalization
       }
       public EvdeFen.Sql.CatalogInfo[] GetCatalogs()
       {
-        EvdeFen.Sql.CatalogInfo[] result = source.GetCatalogs();
-        return result;
+        return source.GetCatalogs();
       }
       public EvdeFen.Sql.SchemaInfo[] GetSchemas(string catalog)
       {
-        EvdeFen.Sql.SchemaInfo[] result = source.GetSchemas(catalog);
-        return result;
+        return source.GetSchemas(catalog);
       }
       public EvdeFen.Sql.TableInfo[] GetTables(string catalog, string schema, string tableNamePattern)
       {
-        EvdeFen.Sql.TableInfo[] result = source.GetTables(catalog, schema, tableNamePattern);
-        return result;
+        return source.GetTables(catalog, schema, tableNamePattern);
       }
       public EvdeFen.Sql.TableInfo[] GetViews(string catalog, string schema, string tableNamePattern)
       {
-        EvdeFen.Sql.TableInfo[] result = source.GetViews(catalog, schema, tableNamePattern);
-        return result;
+        return source.GetViews(catalog, schema, tableNamePattern);
       }
       public EvdeFen.Sql.ColumnInfo[] GetColumns(string catalogName, string schemaName, string tableName)
       {
-        EvdeFen.Sql.ColumnInfo[] result = source.GetColumns(catalogName, schemaName, tableName);
-        return result;
+        return source.GetColumns(catalogName, schemaName, tableName);
       }
       public EvdeFen.Sql.SpInfo[] GetProcedures(string catalogName, string schemaName, string procedureName)
       {
-        EvdeFen.Sql.SpInfo[] result = source.GetProcedures(catalogName, schemaName, procedureName);
-        return result;
+        return source.GetProcedures(catalogName, schemaName, procedureName);
       }
       public EvdeFen.Sql.SpParameterInfo[] GetProcedureParameters(string catalogName, string schemaName, string procedureName)
       {
-        EvdeFen.Sql.SpParameterInfo[] result = source.GetProcedureParameters(catalogName, schemaName, procedureName);
-        return result;
+        return source.GetProcedureParameters(catalogName, schemaName, procedureName);
       }
 
       public object GetDbOption(EvdeFen.Sql.DbOptions option)
@@ -521,14 +497,12 @@ namespace SqlNormalization
       public EvdeFen.Sql.NormalizationOption GetNormalizationOption()
       {
         EvdeFen.Sql.NormalizationOption defaultFixes = EvdeFen.Sql.NormalizationOption.BuildNormalizationOption(EvdeFen.Sql.NormalizationOption.DEFAULT_NORMALIZATIONS);
-        EvdeFen.Sql.NormalizationOption result = defaultFixes;
-        return result;
+        return defaultFixes;
       }
 
       public ILogSettings GetFunctionSet()
       {
-        ILogSettings result = source.GetDefaultOptions();
-        return result;
+        return source.GetDefaultOptions();
       }
 
       public void RegisterFunction(EvdeFen.Sql.IFunction newFunc)
@@ -547,26 +521,22 @@ namespace SqlNormalization
       }
       public EvdeFen.Sql.IQueryEvaluation GetQueryEvaluation()
       {
-        EvdeFen.Sql.IQueryEvaluation result = source.GetQueryEvaluation();
-        return result;
+        return source.GetQueryEvaluation();
       }
 
       public CacheSession GetQueryCache()
       {
-        CacheSession result = source.GetCacheSession();
-        return result;
+        return source.GetCacheSession();
       }
 
       public EvdeFen.Sql.ILogger GetLogger()
       {
-        EvdeFen.Sql.ILogger result = source.GetLogger();
-        return result;
+        return source.GetLogger();
       }
 
       public object GetService(Type type)
       {
-        object result = source.ResolveExtension(type);
-        return result;
+        return source.ResolveExtension(type);
       }
 
       public void WriteLog(int level, EvdeFen.Sql.ILogModule module, string message, params object[] parms)
@@ -585,25 +555,21 @@ namespace SqlNormalization
 
       public KeyedMap<string, ColumnCollection> GetColumnMap(EvdeFen.Sql.SqlStatement statement)
       {
-        KeyedMap<string, ColumnCollection> result = source.ExecuteStatementCache(statement);
-        return result;
+        return source.ExecuteStatementCache(statement);
       }
 
       public ConnectionCapabilities GetConnectionPool()
       {
-        ConnectionCapabilities result = source.CreateBuilder();
-        return result;
+        return source.CreateBuilder();
       }
       public uint GetTimeoutSeconds()
       {
-        uint result = source.GetConnectionFlags();
-        return result;
+        return source.GetConnectionFlags();
       }
 
       public DataConnection GetOwner()
       {
-        DataConnection result = source.GetConnection();
-        return result;
+        return source.GetConnection();
       }
 
       public void ClearCache()
@@ -613,13 +579,11 @@ namespace SqlNormalization
 
       public BulkRowsTable GetErrorHandler()
       {
-        BulkRowsTable result = source.GetSessionConnection();
-        return result;
+        return source.GetSessionConnection();
       }
       public ItemCollection<string> ListTableNames(string tableName)
       {
-        ItemCollection<string> result = source.ListPropertyNames(tableName);
-        return result;
+        return source.ListPropertyNames(tableName);
       }
       internal void SetDataAccess(EvdeFen.Sql.IDataAccess source)
       {

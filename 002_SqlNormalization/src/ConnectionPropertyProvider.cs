@@ -15,17 +15,14 @@ namespace SqlNormalization {
 				string key = StringHelper.fH(propertyName);
 				bool found = properties.ContainsKey(key);
 				if (found) {
-					string value = properties.v(key);
-					return value;
+					return properties.v(key);
 				} else return null;
 			}
-			string result = connection.GetConnectionProperty(propertyName);
-			return result;
+			return connection.GetConnectionProperty(propertyName);
 		}
 
 		public bool GetConnectionPropertyAsBoolean(string propertyName, bool defaultValue) {
-			bool result = StringHelper.QD(GetConnectionProperty(propertyName), defaultValue);
-			return result;
+			return StringHelper.QD(GetConnectionProperty(propertyName), defaultValue);
 		}
 
 		/// <summary>
@@ -49,8 +46,7 @@ namespace SqlNormalization {
 		}
 
 		public EvdeFen.Sql.IDataConnection Connection() {
-			EvdeFen.Sql.IDataConnection result = connection;
-			return result;
+			return connection;
 		}
 	}
 }

@@ -334,8 +334,7 @@ namespace SqlNormalization {
 			while (0 < end && char.IsWhiteSpace(source.S(end - 1))) {
 				end--;
 			}
-			string result = StringSlicer.u(source, 0, end);
-			return result;
+			return StringSlicer.u(source, 0, end);
 		}
 
 		/// <summary>
@@ -352,8 +351,7 @@ namespace SqlNormalization {
 					end--;
 				}
 			}
-			string result = StringSlicer.u(source, start, end);
-			return result;
+			return StringSlicer.u(source, start, end);
 		}
 
 		/// <summary>
@@ -361,8 +359,7 @@ namespace SqlNormalization {
 		/// NUL.
 		/// </summary>
 		static bool IsValidKeyName(string key, char keySeparator) {
-			bool valid = key != null && 0 < key.Length && keySeparator != key[0] && !char.IsWhiteSpace(key[0]) && -1 == key.IndexOf('\u0000');
-			return valid;
+			return key != null && 0 < key.Length && keySeparator != key[0] && !char.IsWhiteSpace(key[0]) && -1 == key.IndexOf('\u0000');
 		}
 	}
 }

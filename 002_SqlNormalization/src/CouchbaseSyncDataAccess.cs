@@ -11,8 +11,7 @@ namespace SqlNormalization {
 		}
 		
 		public static bool IsCouchbaseProvider(string constr) {
-			bool check=!StringHelper.IsNullOrEmpty(constr)&&(StringHelper.ContainsIgnoreCase(constr, "SyncCouchbase")||StringHelper.ContainsIgnoreCase(constr, "System.Data.CData.CouchbaseSync"));
-			return check;
+			return !StringHelper.IsNullOrEmpty(constr)&&(StringHelper.ContainsIgnoreCase(constr, "SyncCouchbase")||StringHelper.ContainsIgnoreCase(constr, "System.Data.CData.CouchbaseSync"));
 		}
 		
 		public override RealDbOption GetRealDbOptions() {

@@ -6,8 +6,7 @@ internal class CountedResultSet : GroupedResultSet {
 
 
 	public static CountedResultSet Create(int level, ExecutionOptions options) {
-		CountedResultSet result = new CountedResultSet(level, options);
-		return result;
+		return new CountedResultSet(level, options);
 		}
 
 

@@ -597,8 +597,7 @@ namespace SqlNormalization
 				sqlExpression = columns[0];
 			}
 			SqlExpression sqlExpression2 = new SqlExpressionList(array);
-			SqlCriteria result = new SqlCriteria(sqlExpression, EvdeFen.Sql.ComparisonType.IN, sqlExpression2);
-			return result;
+			return new SqlCriteria(sqlExpression, EvdeFen.Sql.ComparisonType.IN, sqlExpression2);
 		}
 
 		/// <summary>
@@ -667,8 +666,7 @@ namespace SqlNormalization
 			// The combine flag is set only for count-based modes whose size is unlimited (-1) or
 			// greater than 1.
 			bool flag2 = flag && (mode.GetSize() == -1 || mode.GetSize() > 1);
-			ConditionSet result = new ConditionSet(items, flag2);
-			return result;
+			return new ConditionSet(items, flag2);
 		}
 
 		/// <summary>
@@ -735,14 +733,12 @@ namespace SqlNormalization
 
 		protected override IValueNode CompareValues(IValueNode left, IValueNode right)
 		{
-			IValueNode result = strategy.Compare(left, right);
-			return result;
+			return strategy.Compare(left, right);
 		}
 
 		protected override IValueNode CompareOperands(IValueNode left, IValueNode right)
 		{
-			IValueNode result = this.CompareValues(left, right);
-			return result;
+			return this.CompareValues(left, right);
 		}
 
 		/// <summary>
@@ -996,8 +992,7 @@ namespace SqlNormalization
 				text = text.Replace(this.escape + "^", "^");
 				// Anchored at both ends so the pattern has to match the whole value, not a
 				// substring of it.
-				string result = "^" + text + "$";
-				return result;
+				return "^" + text + "$";
 			}
 
             /// <summary>

@@ -339,8 +339,7 @@ namespace SqlNormalization
 
 		public IDataAccess GetNext()
 		{
-			IDataAccess dataAccess = _next;
-			return dataAccess;
+			return _next;
 		}
 
 		public void CancelQuery(IDataStatement queryStatement)
@@ -445,8 +444,7 @@ namespace SqlNormalization
 				}
 			}
 
-			IResultSet ret = new ResultSetBuilder(this._conn, null).WithColumns(mi, dataSet).GetResultSet();
-			return ret;
+			return new ResultSetBuilder(this._conn, null).WithColumns(mi, dataSet).GetResultSet();
 		}
 
 		private void ExecuteDrop(String filepath)

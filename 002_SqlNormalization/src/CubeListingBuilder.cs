@@ -8,9 +8,7 @@ namespace SqlNormalization {
         #region System methods
 
         public string GetCommandName() {
-            string status = "";
-
-            return status;
+            return "";
         }
 
         public void Execute(IDocumentStore clquery) {

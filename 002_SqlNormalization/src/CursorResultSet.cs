@@ -108,8 +108,7 @@ namespace SqlNormalization
 		/// </summary>
 		public virtual object SaveState()
 		{
-			object retval = null;
-			return retval;
+			return null;
 		}
 
 		public virtual void RestoreState(object resultSetSource)
@@ -192,25 +191,21 @@ namespace SqlNormalization
 		public override object GetValue(int columnIndex)
 		{
 			// -99 asks for the column's own data type, and -1 for its own scale.
-			object retval = GetValue(columnIndex, -99, -1);
-			return retval;
+			return GetValue(columnIndex, -99, -1);
 		}
 		public override object GetValue(int columnIndex, int returnDataType)
 		{
-			object retval = GetValue(columnIndex, returnDataType, -1);
-			return retval;
+			return GetValue(columnIndex, returnDataType, -1);
 		}
 
 		public override int GetRowsAffected()
 		{
-			int retval = _affectedRows;
-			return retval;
+			return _affectedRows;
 		}
 
 		public override int GetRow()
 		{
-			int retval = CursorIndex;
-			return retval;
+			return CursorIndex;
 		}
 
 		/// <summary>

@@ -53,8 +53,7 @@ namespace SqlNormalization {
 		/// May return null; callers must check it before chaining.
 		/// </summary>
 		public EvdeFen.Sql.IDataAccess GetNext() {
-			EvdeFen.Sql.IDataAccess next = this.K;
-			return next;
+			return this.K;
 		}
 		public int GetIsolationLevel() {
 			bool noNext = this.K == null;

@@ -202,8 +202,7 @@ namespace SqlNormalization
 							}
 						}
 					}
-					IResultSet t = new ResultSetBuilder(Connection, h).WithCachedCursor(new ExpressionBuilder(), f.GetStatement(), Connection.Dh(DbOptions.SourceResolvesAliases, false)).GetResultSet();
-					return t;
+					return new ResultSetBuilder(Connection, h).WithCachedCursor(new ExpressionBuilder(), f.GetStatement(), Connection.Dh(DbOptions.SourceResolvesAliases, false)).GetResultSet();
 				}
 				return h;
 			}
@@ -320,8 +319,7 @@ namespace SqlNormalization
 			{
 				((SqlQueryStatement)m).SetTable((SqlTable)n.Clone());
 			}
-			IResultSet p = new ResultSetBuilder(this.Connection, e).WithCachedCursor(new ExpressionBuilder(), m, true).GetResultSet();
-			return p;
+			return new ResultSetBuilder(this.Connection, e).WithCachedCursor(new ExpressionBuilder(), m, true).GetResultSet();
 		}
 	}
 }

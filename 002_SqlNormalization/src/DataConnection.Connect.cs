@@ -122,14 +122,12 @@ namespace SqlNormalization
 		{
 			string value = this.GetConnectionProperty("cachecatalog");
 			// An empty property is reported as null, so callers need only a null check.
-			string result = (StringHelper.IsNullOrEmpty(value) ? null : value);
-			return result;
+			return (StringHelper.IsNullOrEmpty(value) ? null : value);
 		}
 		public string GetCacheSchema()
 		{
 			string value = this.GetConnectionProperty("cacheschema");
-			string result = (StringHelper.IsNullOrEmpty(value) ? null : value);
-			return result;
+			return (StringHelper.IsNullOrEmpty(value) ? null : value);
 		}
 		internal void ReleaseResources()
 		{
@@ -203,8 +201,7 @@ namespace SqlNormalization
 		}
 		public virtual IParameterResolver CreateDefaultOptions()
 		{
-			IParameterResolver options = new DefaultOptions();
-			return options;
+			return new DefaultOptions();
 		}
 		internal void ResolveLocation()
 		{
@@ -706,8 +703,7 @@ namespace SqlNormalization
 		}
 		public AtomicCounter GetAuthSettings()
 		{
-			AtomicCounter counter = this.StatementCacheInstance;
-			return counter;
+			return this.StatementCacheInstance;
 		}
 		private void LogConnectionProperties()
 		{
@@ -904,14 +900,12 @@ namespace SqlNormalization
 		}
 		private string GetMaxLogFileSize()
 		{
-			string size = this.GetConnectionProperty("maxlogfilesize");
-			return size;
+			return this.GetConnectionProperty("maxlogfilesize");
 		}
 		private int GetMaxLogFileCount()
 		{
 			// -1 means no maximum file count was set.
-			int count = this.GetIntProperty("maxlogfilecount", -1);
-			return count;
+			return this.GetIntProperty("maxlogfilecount", -1);
 		}
 		private void LoadRuntimeSettings()
 		{

@@ -311,9 +311,7 @@ namespace SqlNormalization
 				args.Sort();
 			}
 
-			TableInfo[] arrRet = args.A();
-
-			return arrRet;
+			return args.A();
 		}
 
 		public TableInfo[] GetViews2(string sCatalog, string sSchema, string sTable, ExecutionFlags oOptions)
@@ -321,14 +319,12 @@ namespace SqlNormalization
 			ITableTypeExtension oTableTypeExt = GetTableTypeExtension();
 			// The view types are passed as explicit table types. GetTables2 therefore sorts them
 			// through FindTableType rather than through the extension's full list.
-			TableInfo[] arrRet = GetTables2(sCatalog, sSchema, sTable, oTableTypeExt.GetViewTypes(), oOptions);
-			return arrRet;
+			return GetTables2(sCatalog, sSchema, sTable, oTableTypeExt.GetViewTypes(), oOptions);
 		}
 
 		public ColumnInfo[] GetColumns2(string sCatalog, string sSchema, string sTable, ConnectionFlags oOptions)
 		{
-			ColumnInfo[] oRet = this.ReadColumns(sCatalog, sSchema, sTable, null, oOptions);
-			return oRet;
+			return this.ReadColumns(sCatalog, sSchema, sTable, null, oOptions);
 		}
 
 		public ColumnInfo[] ReadColumns(string sCatalog, string sSchema, string sTable, string sColumn, ConnectionFlags oOptions)
@@ -653,8 +649,7 @@ namespace SqlNormalization
 				}).SetFatalForMetadata(false);
 			}
 
-			ColumnInfo[] oRet = oColsArl.L();
-			return oRet;
+			return oColsArl.L();
 		}
 
 		internal PrimaryKeyInfo[] GetPrimaryKeys(string sCatalog, string sSchema, string sTable, SelectFlags oOptions)
@@ -1042,9 +1037,7 @@ namespace SqlNormalization
 				oProcs.Sort();
 			}
 
-			SpInfo[] oProcDefns = oProcs.GetItems();
-
-			return oProcDefns;
+			return oProcs.GetItems();
 		}
 	}
 }

@@ -142,8 +142,7 @@ namespace SqlNormalization {
             // All collected filters run together in one pass before the array is built. An empty
             // list leaves the collection unchanged.
             ao.Q(ap);
-            EvdeFen.Sql.SpParameterInfo[] cn = ao.H();
-            return cn;
+            return ao.H();
         }
 
         /// <summary>
@@ -212,8 +211,7 @@ namespace SqlNormalization {
             if (ae.IsRequired) {
                 ao.u();
             }
-            EvdeFen.Sql.SpInfo[] br = ao.d();
-            return br;
+            return ao.d();
         }
 
         internal SpParameterInfo[] ReadFunctionParameters(string a, string s, string ac, TableFlags ae) {
@@ -282,8 +280,7 @@ namespace SqlNormalization {
             MetaFilter bx = new MetaFilter(6, "3", null, "ColumnType");
             ap.Add(bx);
             ao.Q(ap);
-            EvdeFen.Sql.SpParameterInfo[] ca = ao.H();
-            return ca;
+            return ao.H();
         }
 
         /// <summary>
@@ -383,8 +380,7 @@ namespace SqlNormalization {
             if (ae.IsPending) {
                 aq.u();
             }
-            EvdeFen.Sql.IndexInfo[] cf = aq.c();
-            return cf;
+            return aq.c();
         }
 
         /// <summary>
@@ -448,8 +444,7 @@ namespace SqlNormalization {
                     throw SqlNormalization.DriverErrors.ToOmExceptionFromSource(ap, ErrorSource.METADATA);
                 } ;
             }
-            CatalogInfo[] ax = af.v();
-            return ax;
+            return af.v();
         }
 
         /// <summary>
@@ -586,8 +581,7 @@ namespace SqlNormalization {
                     throw SqlNormalization.DriverErrors.ToOmExceptionFromSource(ca, ErrorSource.METADATA);
                 } ;
             }
-            EvdeFen.Sql.SchemaInfo[] cc = ap.H();
-            return cc;
+            return ap.H();
         }
 
         private DataAccessCache GetDataAccessFactory() {
@@ -633,8 +627,7 @@ namespace SqlNormalization {
                     af.AddItem(ak);
                 }
             }
-            EvdeFen.Sql.ColumnInfo[] al = af.L();
-            return al;
+            return af.L();
         }
 
         /// <summary>
@@ -679,9 +672,8 @@ namespace SqlNormalization {
         }
 
         private static bool HasAnyFlag(ColumnRestriction a) {
-            bool s = a.b || a.K || a.r || a.c || a.o || a.G || a.N || a.L
+            return a.b || a.K || a.r || a.c || a.o || a.G || a.N || a.L
                 || a.L || a.e || a.U;
-            return s;
         }
 
         private CacheStore GetMetadataSource() {
@@ -764,8 +756,7 @@ namespace SqlNormalization {
                     s.Add(af);
                 }
             }
-            ColumnCollection ak = new ColumnCollection(s.ToArray());
-            return ak;
+            return new ColumnCollection(s.ToArray());
         }
 
         private static void SetOrRemoveEntry(PropertyBag a, string s, string ac) {
@@ -784,27 +775,23 @@ namespace SqlNormalization {
         internal static string NextUniqueId() {
             // Interlocked keeps ids unique across threads. The counter is static, so ids are
             // unique across all connections in the process.
-            string a = "" + Interlocked.Increment(ref instanceCounter);
-            return a;
+            return "" + Interlocked.Increment(ref instanceCounter);
         }
 
         private static int IndexOfValue(string[] a, string s) {
             if (a != null) {
                 for (int ac = 0; ac < a.Length; ac++)
                     if (StringHelper.IsKeyMatch(a[ac], s)) {
-                        int ae = ac;
-                        return ae;
+                        return ac;
                     }
             }
-            int af = -1;
-            return af;
+            return -1;
         }
 
         private static bool IsConcreteFilter(MetaFilter a) {
             // Kinds 2 to 6 count as concrete and are applied locally. Kind 0 means no filter, and
             // kind 1 has already been passed to the service.
-            bool s = a.Q == 4 || a.Q == 2 || a.Q == 3 || a.Q == 5 || a.Q == 6;
-            return s;
+            return a.Q == 4 || a.Q == 2 || a.Q == 3 || a.Q == 5 || a.Q == 6;
         }
 
         /// <summary>
@@ -829,8 +816,7 @@ namespace SqlNormalization {
             if (!ae) {
                 a.LogMessage(1, LogModule.SqlTransaction, ErrorFormatter.K(s));
             }
-            bool af = ae;
-            return af;
+            return ae;
         }
 
         public void ValidateConnectionProperties() {

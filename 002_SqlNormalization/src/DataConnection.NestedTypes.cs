@@ -175,9 +175,8 @@ namespace SqlNormalization
 
             public override EvdeFen.Sql.ForeignKeyInfo[] GetForeignKeys(string catalogName, string schemaName, string tableName, int foreignKeyType)
             {
-                EvdeFen.Sql.ForeignKeyInfo[] foreignKeys = this.GetNext()
+                return this.GetNext()
 	            	.GetForeignKeys(catalogName, schemaName, tableName, foreignKeyType);
-	            return foreignKeys;
             }
 
             private EvdeFen.Sql.TableInfo[] CollectTables(string catalog, string schema, string table, string[] tableTypes)
@@ -783,8 +782,7 @@ namespace SqlNormalization
 	            {
 	                num |= (long)DataConnection.DataAccessCache.UserViewsFlag;
 	            }
-	            long result = num;
-	            return result;
+	            return num;
 	        }
 
 	        private long ComputeRuntimeFlags()
@@ -814,8 +812,7 @@ namespace SqlNormalization
 	            {
 	                num |= (long)DataConnection.DataAccessCache.UserViewsFlag;
 	            }
-	            long result = num;
-	            return result;
+	            return num;
 	        }
 
 	        private ISchemaReader CreatePseudoTableProvider()
@@ -830,8 +827,7 @@ namespace SqlNormalization
 	            {
 	                reader.SetConnection(this.owner);
 	            }
-	            ISchemaReader result = reader;
-	            return result;
+	            return reader;
 	        }
 	        
 	        /// <summary>
@@ -956,8 +952,7 @@ namespace SqlNormalization
 
 	        private string GetLogModules(DataConnection connection)
 	        {
-	            string connectionProperty = connection.GetConnectionProperty("Logmodules");
-	            return connectionProperty;
+	            return connection.GetConnectionProperty("Logmodules");
 	        }
 
 	        private string GetLogFile(DataConnection connection)
@@ -988,8 +983,7 @@ namespace SqlNormalization
 	                    {}
 	                }
 	            }
-	            string result = text;
-	            return result;
+	            return text;
 	        }
 			
 	        /// <summary>
@@ -1196,8 +1190,7 @@ namespace SqlNormalization
 	                    }
 	                }
 	            }
-	            string v2 = writer.H();
-	            return v2;
+	            return writer.H();
 	        }
 
 	        private void AppendProperty(ConnectionStringWriter writer, string w)

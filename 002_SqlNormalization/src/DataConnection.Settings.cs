@@ -332,13 +332,11 @@ namespace SqlNormalization {
 
         public EvdeFen.Sql.NormalizationOption GetNormalizationOptions() {
             string[] n = (string[])this.GetDbOption(EvdeFen.Sql.DbOptions.NormalizationOptions);
-            EvdeFen.Sql.NormalizationOption no = EvdeFen.Sql.NormalizationOption.BuildNormalizationOption(n);
-            return no;
+            return EvdeFen.Sql.NormalizationOption.BuildNormalizationOption(n);
         }
 
         public ILogSettings GetDefaultOptions() {
-            ILogSettings mf = ExpressionBuilder.Default;
-            return mf;
+            return ExpressionBuilder.Default;
         }
 
         internal DataConnection.ConnectionSettings2 GetExtensionInfo() {
@@ -459,8 +457,7 @@ namespace SqlNormalization {
         }
 
         public ConnectionCapabilities CreateBuilder() {
-            ConnectionCapabilities _nameMapper = new ConnectionCapabilities(this);
-            return _nameMapper;
+            return new ConnectionCapabilities(this);
         }
 
         public object ResolveExtension(System.Type service) {
@@ -596,8 +593,7 @@ namespace SqlNormalization {
         }
 
         public bool IsUpperCaseIdentifiers() {
-            bool uc = GetBoolProperty("UpperCaseIdentifiers", false);
-            return uc;
+            return GetBoolProperty("UpperCaseIdentifiers", false);
         }
 
         /// <summary>
@@ -626,8 +622,7 @@ namespace SqlNormalization {
         }
 
         internal string GetEnvironmentName() {
-            string sp = ApplicationName;
-            return sp;
+            return ApplicationName;
         }
 
         public void LogEnvironmentVariable(string k) {
@@ -641,13 +636,11 @@ namespace SqlNormalization {
             DataConnection.ConnectionStringBuilder labelSrc = new DataConnection.ConnectionStringBuilder(this);
             int csFlags1 = 8193;
             labelSrc.SetOptions(csFlags1);
-            string b64str = labelSrc.Build3();
-            return b64str;
+            return labelSrc.Build3();
         }
 
         public string GetLogConnectionString() {
-            string b64str = BuildLogConnectionString(null);
-            return b64str;
+            return BuildLogConnectionString(null);
         }
 
         public string BuildLogConnectionString(string connStrGivenBySource) {
@@ -669,8 +662,7 @@ namespace SqlNormalization {
             }
             DataConnection.ConnectionStringBuilder labelSrc = connStrGivenBySource == null ? new DataConnection.ConnectionStringBuilder(this) : new DataConnection.ConnectionStringBuilder(this, connStrGivenBySource);
             labelSrc.SetOptions(csFlags1);
-            string b64str = labelSrc.Build3();
-            return b64str;
+            return labelSrc.Build3();
         }
 
         public string GetOAuthConnectionString() {
@@ -685,13 +677,11 @@ namespace SqlNormalization {
                     olbLabelSrc.AddExcludedKey(vSKI);
                 }
             }
-            string b64str = olbLabelSrc.Build3();
-            return b64str;
+            return olbLabelSrc.Build3();
         }
 
         public string GetRootSource() {
-            string catalog = CommandBuilderInstance.GetAssemblyDatabasePath();
-            return catalog;
+            return CommandBuilderInstance.GetAssemblyDatabasePath();
         }
 
         public TableCollection GetMetadata(string catalogName, string schemaName, string tableName, bool onlyAcceptablePseudoColName) {
@@ -726,8 +716,7 @@ namespace SqlNormalization {
         }
 
         public string GetDbOptionText(EvdeFen.Sql.DbOptions option) {
-            string ret = this.GetDbOptionString(option, "");
-            return ret;
+            return this.GetDbOptionString(option, "");
         }
 
         /// <summary>
@@ -748,8 +737,7 @@ namespace SqlNormalization {
         }
 
         public string[] GetDbOptionStrings(EvdeFen.Sql.DbOptions option) {
-            string[] ret = this.GetDbOptionStringsOr(option, new string[0]);
-            return ret;
+            return this.GetDbOptionStringsOr(option, new string[0]);
         }
 
         public string[] GetDbOptionStringsOr(EvdeFen.Sql.DbOptions option, string[] defaultValue) {
@@ -764,8 +752,7 @@ namespace SqlNormalization {
         }
 
         public bool GetDbOptionFlag(EvdeFen.Sql.DbOptions option) {
-            bool ret = this.GetDbOptionBool(option, false);
-            return ret;
+            return this.GetDbOptionBool(option, false);
         }
 
         public bool GetDbOptionBool(EvdeFen.Sql.DbOptions option, bool defaultValue) {
@@ -791,8 +778,7 @@ namespace SqlNormalization {
         }
 
         public object GetDbOptionValue(EvdeFen.Sql.DbOptions option) {
-            object val = this.GetDbOption(option);
-            return val;
+            return this.GetDbOption(option);
         }
 
         public object GetDbOptionObject(EvdeFen.Sql.DbOptions option, object defaultValue) {

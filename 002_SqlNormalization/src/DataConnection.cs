@@ -336,8 +336,7 @@ namespace SqlNormalization {
         public IParameterMapper GetFactory() {
             // The shared factory is only exposed once the connection is loaded. Before that, null
             // is returned.
-            IParameterMapper factory = IsLoaded ? DefaultFactory : null;
-            return factory;
+            return IsLoaded ? DefaultFactory : null;
         }
 
         /// <summary>
@@ -579,8 +578,7 @@ namespace SqlNormalization {
             a.LogQueries = false;
             a.ReadOnly = false;
             EvdeFen.Sql.ITableTypeExtension s = GetTableTypeExtension();
-            EvdeFen.Sql.TableInfo[] ac = GetTables2(catalogPattern, schemaPattern, tablePattern, s.GetTableTypes(), a);
-            return ac;
+            return GetTables2(catalogPattern, schemaPattern, tablePattern, s.GetTableTypes(), a);
         }
 
         /// <summary>
@@ -593,8 +591,7 @@ namespace SqlNormalization {
             a.LogQueries = false;
             a.ReadOnly = false;
             EvdeFen.Sql.ITableTypeExtension s = GetTableTypeExtension();
-            EvdeFen.Sql.TableInfo[] ac = GetTables2(catalogPattern, schemaPattern, tablePattern, s.GetViewTypes(), a);
-            return ac;
+            return GetTables2(catalogPattern, schemaPattern, tablePattern, s.GetViewTypes(), a);
         }
 
         /// <summary>
@@ -608,8 +605,7 @@ namespace SqlNormalization {
             ae.TrimValues = false;
             ae.LogQueries = false;
             ae.ReadOnly = false;
-            EvdeFen.Sql.TableInfo[] af = GetTables2(a, s, ac, null, ae);
-            return af;
+            return GetTables2(a, s, ac, null, ae);
         }
 
         /// <summary>
@@ -621,8 +617,7 @@ namespace SqlNormalization {
             a.ValidateInput = true;
             a.TrackChanges = true;
             a.AllowRetry = false;
-            EvdeFen.Sql.ColumnInfo[] s = GetColumns2(catalogPattern, schemaPattern, tablePattern, a);
-            return s;
+            return GetColumns2(catalogPattern, schemaPattern, tablePattern, a);
         }
 
         /// <summary>
@@ -634,8 +629,7 @@ namespace SqlNormalization {
             a.IsClosed = false;
             a.IsPending = false;
             a.IsBusy = false;
-            EvdeFen.Sql.IndexInfo[] s = ReadIndexes(catalogPattern, schemaPattern, tablePattern, a);
-            return s;
+            return ReadIndexes(catalogPattern, schemaPattern, tablePattern, a);
         }
 
         /// <summary>
@@ -643,8 +637,7 @@ namespace SqlNormalization {
         /// </summary>
         public virtual EvdeFen.Sql.PrimaryKeyInfo[] GetPrimaryKeys(string catalogPattern, string schemaPattern, string tablePattern) {
             SelectFlags a = new SelectFlags();
-            EvdeFen.Sql.PrimaryKeyInfo[] s = GetPrimaryKeys(catalogPattern, schemaPattern, tablePattern, a);
-            return s;
+            return GetPrimaryKeys(catalogPattern, schemaPattern, tablePattern, a);
         }
 
         /// <summary>
@@ -656,8 +649,7 @@ namespace SqlNormalization {
             a.IncludeCount = true;
             a.UseIndex = false;
             a.IsOrdered = false;
-            EvdeFen.Sql.SpInfo[] s = GetProcedures3(catalogPattern, schemaPattern, spNamePattern, a);
-            return s;
+            return GetProcedures3(catalogPattern, schemaPattern, spNamePattern, a);
         }
 
         /// <summary>
@@ -669,8 +661,7 @@ namespace SqlNormalization {
             a.IsUnique = true;
             a.IsPrimary = true;
             a.IsComputed = false;
-            EvdeFen.Sql.SpParameterInfo[] s = ReadProcedureParameters(catalogPattern, schemaPattern, spNamePattern, a);
-            return s;
+            return ReadProcedureParameters(catalogPattern, schemaPattern, spNamePattern, a);
         }
 
         /// <summary>
@@ -682,8 +673,7 @@ namespace SqlNormalization {
             a.IsUnique = true;
             a.IsPrimary = false;
             a.IsComputed = false;
-            EvdeFen.Sql.SpParameterInfo[] s = ReadProcedureParameters(catalogPattern, schemaPattern, spNamePattern, a);
-            return s;
+            return ReadProcedureParameters(catalogPattern, schemaPattern, spNamePattern, a);
         }
 
         public virtual EvdeFen.Sql.SpInfo[] GetProcedureInfos(string catalogPattern, string schemaPattern, string moduleNamePattern) {
@@ -691,8 +681,7 @@ namespace SqlNormalization {
             a.IsVisible = false;
             a.IsEditable = true;
             a.IsHidden = false;
-            EvdeFen.Sql.SpInfo[] s = ReadProcedures(catalogPattern, schemaPattern, moduleNamePattern, a);
-            return s;
+            return ReadProcedures(catalogPattern, schemaPattern, moduleNamePattern, a);
         }
 
         public virtual EvdeFen.Sql.SpParameterInfo[] GetProcedureParameterInfos(string catalogPattern, string schemaPattern, string moduleNamePattern) {
@@ -700,16 +689,14 @@ namespace SqlNormalization {
             a.IsActive = false;
             a.IsEnabled = true;
             a.IsDeleted = false;
-            EvdeFen.Sql.SpParameterInfo[] s = ReadFunctionParameters(catalogPattern, schemaPattern, moduleNamePattern, a);
-            return s;
+            return ReadFunctionParameters(catalogPattern, schemaPattern, moduleNamePattern, a);
         }
 
         /// <summary>
         /// Gets the matching tables.
         /// </summary>
         public TableCollection GetParameterSet(string a, string s, string ac) {
-            TableCollection ae = GetTableSet(a, s, ac, false);
-            return ae;
+            return GetTableSet(a, s, ac, false);
         }
 
         /// <summary>
@@ -734,8 +721,7 @@ namespace SqlNormalization {
         /// Gets the matching views.
         /// </summary>
         public TableCollection GetViewSetOrdered(string a, string s, string ac) {
-            TableCollection ae = GetViewSet(a, s, ac, false);
-            return ae;
+            return GetViewSet(a, s, ac, false);
         }
 
         /// <summary>
@@ -755,8 +741,7 @@ namespace SqlNormalization {
         }
 
         public ProcedureCollection GetColumnSet(string a, string s, string ac) {
-            ProcedureCollection ae = GetProcedures2(a, s, ac, false);
-            return ae;
+            return GetProcedures2(a, s, ac, false);
         }
 
         /// <summary>
@@ -790,8 +775,7 @@ namespace SqlNormalization {
         }
 
         public ColumnCollection GetProcedureSet(string a, string s, string ac) {
-            ColumnCollection ae = GetColumnSetFiltered(a, s, ac, true);
-            return ae;
+            return GetColumnSetFiltered(a, s, ac, true);
         }
 
         /// <summary>
@@ -875,8 +859,7 @@ namespace SqlNormalization {
         /// Returns the output columns of the statement, grouped by table.
         /// </summary>
         public KeyedMap<string, ColumnCollection> ExecuteStatementCache(EvdeFen.Sql.SqlStatement a) {
-            KeyedMap<string, ColumnCollection> s = ExecuteCachedStatement(a, GetPseudoColumns());
-            return s;
+            return ExecuteCachedStatement(a, GetPseudoColumns());
         }
 
         /// <summary>
@@ -909,8 +892,7 @@ namespace SqlNormalization {
         /// Gets the names of all the properties set in the connection.
         /// </summary>
         public ItemCollection<string> ListConnectionPropertyNames() {
-            ItemCollection<string> a = ListPropertyNames(null);
-            return a;
+            return ListPropertyNames(null);
         }
 
         /// <summary>

@@ -25,46 +25,37 @@ namespace SqlNormalization
 		/// </summary>
 		public virtual IDataAccess GetDataAccess()
         {
-			IDataAccess ret = Inner.GetDataAccess();
-			
-			return ret;
+			return Inner.GetDataAccess();
 		}
 
 		public virtual IDataAccess ExceptionWrapper()
         {
-			IDataAccess ret = Inner.ExceptionWrapper();
-			
-			return ret;
+			return Inner.ExceptionWrapper();
 		}
 
 		public virtual IRealDbDataAccess GetRealDataAccess(bool realOnly)
         {
-			IRealDbDataAccess ret = Inner.GetRealDataAccess(realOnly);
-			return ret;
+			return Inner.GetRealDataAccess(realOnly);
 		}
 
 		public virtual CacheConnection GetOptions()
         {
-			CacheConnection ret = Inner.GetOptions();
-			return ret;
+			return Inner.GetOptions();
 		}
 
 		public virtual IParameterResolver GetConnectionInfo()
         {
-			IParameterResolver ret = Inner.GetConnectionInfo();
-			return ret;
+			return Inner.GetConnectionInfo();
 		}
 
 		public virtual string GetCatalogName()
         {
-			string ret = Inner.GetCatalogName();
-			return ret;
+			return Inner.GetCatalogName();
 		}
 
 		public virtual string GetSchemaName()
         {
-			string ret = Inner.GetSchemaName();
-			return ret;
+			return Inner.GetSchemaName();
 		}
 
         /// <summary>
@@ -72,14 +63,12 @@ namespace SqlNormalization
         /// </summary>
         public ItemCollection<string> ListConnectionPropertyNames()
         {
-            ItemCollection<string> names = Inner.ListConnectionPropertyNames();
-            return names;
+            return Inner.ListConnectionPropertyNames();
         }
 
 		public virtual string GetConnectionProperty(string name)
         {
-			string ret = Inner.GetConnectionProperty(name);
-			return ret;
+			return Inner.GetConnectionProperty(name);
 		}
 
 		public virtual void SetConnectionProperty(string name, string value)
@@ -89,50 +78,42 @@ namespace SqlNormalization
 
 		public virtual CatalogInfo[] GetCatalogs()
         {
-			CatalogInfo[] ret = Inner.GetCatalogs();
-			return ret;
+			return Inner.GetCatalogs();
 		}
 
 		public virtual SchemaInfo[] GetSchemas(string catalog)
         {
-			SchemaInfo[] ret = Inner.GetSchemas(catalog);
-			return ret;
+			return Inner.GetSchemas(catalog);
 		}
 
 		public virtual TableInfo[] GetTables(string catalog, string schema, string table)
         {
-			TableInfo[] ret = Inner.GetTables(catalog, schema, table);
-			return ret;
+			return Inner.GetTables(catalog, schema, table);
 		}
 
 		public virtual TableInfo[] GetViews(string catalog, string schema, string view)
         {
-			TableInfo[] ret = Inner.GetViews(catalog, schema, view);
-			return ret;
+			return Inner.GetViews(catalog, schema, view);
 		}
 
 		public virtual ColumnInfo[] GetColumns(string catalog, string schema, string table)
         {
-			ColumnInfo[] ret = Inner.GetColumns(catalog, schema, table);
-			return ret;
+			return Inner.GetColumns(catalog, schema, table);
 		}
 
 		public virtual SpInfo[] GetProcedures(string catalog, string schema, string procedure)
         {
-			SpInfo[] ret = Inner.GetProcedures(catalog, schema, procedure);
-			return ret;
+			return Inner.GetProcedures(catalog, schema, procedure);
 		}
 
 		public virtual SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure)
         {
-			SpParameterInfo[] ret = Inner.GetProcedureParameters(catalog, schema, procedure);
-			return ret;
+			return Inner.GetProcedureParameters(catalog, schema, procedure);
 		}
 
 		public virtual object GetDbOption(DbOptions opt)
         {
-			object ret = Inner.GetDbOption(opt) ;
-			return ret;
+			return Inner.GetDbOption(opt);
 		}
 
 		/// <summary>
@@ -140,8 +121,7 @@ namespace SqlNormalization
 		/// </summary>
 		public string GetConnectionUrl()
         {
-			string ver = Inner.GetConnectionUrl();
-			return ver;
+			return Inner.GetConnectionUrl();
 		}
 
 		/// <summary>
@@ -160,128 +140,107 @@ namespace SqlNormalization
 
 		public virtual bool GetBoolOption(string opt, bool defaultValue)
         {
-			bool ret = Inner.GetBoolOption(opt, defaultValue);
-			return ret;
+			return Inner.GetBoolOption(opt, defaultValue);
 		}
 
 		public virtual int GetIntOption(string opt, int defaultValue)
         {
-			int ret = Inner.GetIntOption(opt, defaultValue);
-			return ret;
+			return Inner.GetIntOption(opt, defaultValue);
 		}
 
 		public virtual object GetDbOptionValue(DbOptions opt)
         {
-			object ret = Inner.GetDbOptionValue(opt) ;
-			return ret;
+			return Inner.GetDbOptionValue(opt);
 		}
 
 		public virtual string GetStringDbOption(DbOptions opt, string defaultValue)
         {
-			string ret = Inner.GetStringDbOption(opt, defaultValue);
-			return ret;
+			return Inner.GetStringDbOption(opt, defaultValue);
 		}
 
 		public virtual string[] GetStringArrayDbOption(DbOptions opt, string[] defaultValue)
         {
-			string[] ret = Inner.GetStringArrayDbOption(opt, defaultValue);
-			return ret;
+			return Inner.GetStringArrayDbOption(opt, defaultValue);
 		}
 
 		public virtual bool GetBoolDbOption(DbOptions opt, bool defaultValue)
         {
-			bool ret = Inner.GetBoolDbOption(opt, defaultValue);
-			return ret;
+			return Inner.GetBoolDbOption(opt, defaultValue);
 		}
 
 		public virtual int GetIntDbOption(DbOptions opt, int defaultValue)
         {
-			int ret = Inner.GetIntDbOption(opt, defaultValue);
-			return ret;
+			return Inner.GetIntDbOption(opt, defaultValue);
 		}
 
 		public virtual bool HasConnectionProperty(string opt)
         {
-			bool ret = Inner.HasConnectionProperty(opt);
-			return ret;
+			return Inner.HasConnectionProperty(opt);
 		}
 
 		public virtual string GetDataSourceName()
         {
-			string ret = Inner.GetDataSourceName();
-			return ret;
+			return Inner.GetDataSourceName();
 		}
 
 		public virtual SourceDataTimeFormats GetDateTimeFormats()
         {
-			SourceDataTimeFormats ret = Inner.GetDateTimeFormats();
-			return ret;
+			return Inner.GetDateTimeFormats();
 		}
 
 		public virtual ValueConverter2 GetTypeMapping()
         {
-			ValueConverter2 ret = Inner.GetTypeMapping();
-			return ret;
+			return Inner.GetTypeMapping();
 		}
 
 		public virtual ValueConverter2 GetOperatorMapping()
         {
-			ValueConverter2 ret = Inner.GetOperatorMapping();
-			return ret;
+			return Inner.GetOperatorMapping();
 		}
 
 		public virtual ValueConverter2 GetCapabilities()
         {
-			ValueConverter2 ret = Inner.GetCapabilities();
-			return ret;
+			return Inner.GetCapabilities();
 		}
 
 		public virtual IFunctionResolver GetFunctionResolver(SqlStatement stmt)
         {
-			IFunctionResolver ret = Inner.GetFunctionResolver(stmt);
-			return ret;
+			return Inner.GetFunctionResolver(stmt);
 		}
 
 		public virtual ILogger GetLogger()
         {
-			ILogger ret = Inner.GetLogger();
-			return ret;
+			return Inner.GetLogger();
 		}
 
 		public virtual IQueryEvaluation GetQueryEvaluation()
         {
-			IQueryEvaluation ret = Inner.GetQueryEvaluation();
-			return ret;
+			return Inner.GetQueryEvaluation();
 		}
 
 		public virtual CacheSession GetSchemaCache()
         {
-			CacheSession ret = Inner.GetSchemaCache();
-			return ret;
+			return Inner.GetSchemaCache();
 		}
 
 		public virtual FormulaEvaluationContext GetEvaluationContext()
         {
-			FormulaEvaluationContext ret = Inner.GetEvaluationContext();
-			return ret;
+			return Inner.GetEvaluationContext();
 		}
 
 		public virtual NormalizationOption GetNormalizationOptions()
         {
-			NormalizationOption ret = Inner.GetNormalizationOptions();
-			return ret;
+			return Inner.GetNormalizationOptions();
 		}
 
 		public virtual ILogSettings GetFunctionRegistry()
         {
-			ILogSettings ret = Inner.GetFunctionRegistry();
-			return ret;
+			return Inner.GetFunctionRegistry();
 		}
 
 		public virtual object GetDefaultValue(Type type)
         {
-			object ret = Inner.GetDefaultValue(type);
-			return ret;
+			return Inner.GetDefaultValue(type);
 		}
 
 		/// <summary>
@@ -311,26 +270,22 @@ namespace SqlNormalization
 		/// </summary>
 		public KeyedMap<string, ColumnCollection> GetResolvedColumns(SqlStatement stmt)
         {
-			KeyedMap<string, ColumnCollection> ret = Inner.GetResolvedColumns(stmt);
-			return ret;
+			return Inner.GetResolvedColumns(stmt);
 		}
 
 		public virtual ConnectionCapabilities GetExecutor()
         {
-			ConnectionCapabilities ret = Inner.GetExecutor();
-			return ret;
+			return Inner.GetExecutor();
 		}
 
 		public virtual uint GetTimeout()
         {
-			uint ret = Inner.GetTimeout();
-			return ret;
+			return Inner.GetTimeout();
 		}
 
 		public virtual DataConnection GetSourceConnection()
         {
-			DataConnection ret = Inner.GetSourceConnection();
-			return ret;
+			return Inner.GetSourceConnection();
 		}
 
 		public virtual void Refresh()
@@ -340,15 +295,12 @@ namespace SqlNormalization
 
 		public virtual BulkRowsTable GetProviderSettings()
         {
-			BulkRowsTable ret = Inner.GetProviderSettings();
-			return ret;
+			return Inner.GetProviderSettings();
 		}
 
 		public virtual ItemCollection<string> GetTableNames(string name)
         {
-			ItemCollection<string> names = Inner.GetTableNames(name);
-			
-			return names;
+			return Inner.GetTableNames(name);
 		}
 
 		#endregion	// IDataConnection implementation

@@ -19,8 +19,7 @@ namespace SqlNormalization {
 
 
     public string BuildStatement() {
-      string sql = this.BuildStatement(null);
-      return sql;
+      return this.BuildStatement(null);
     }
 
 
@@ -46,8 +45,7 @@ namespace SqlNormalization {
       if (builder == null)
         builder = SqlBuilder.CreateBuilder();
 
-      string retVal = builder.Build(statement);
-      return retVal;
+      return builder.Build(statement);
     }
 
 
@@ -102,8 +100,7 @@ namespace SqlNormalization {
       // already in Parameters. So the WHERE placeholders get the higher indexes.
       statement.SetCriteria(BuildCriteria());
       statement.SetColumns(columns);
-      SqlStatement retVal = statement;
-      return retVal;
+      return statement;
     }
 
 
@@ -135,8 +132,7 @@ namespace SqlNormalization {
 
       statement.SetTable(table);
       statement.SetColumns(columns);
-      SqlStatement retVal = statement;
-      return retVal;
+      return statement;
     }
 
 
@@ -168,8 +164,7 @@ namespace SqlNormalization {
 
       statement.SetTable(table);
       statement.SetCriteria(BuildCriteria());
-      SqlStatement retVal = statement;
-      return retVal;
+      return statement;
     }
 
 

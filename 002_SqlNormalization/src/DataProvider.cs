@@ -10,8 +10,7 @@ namespace SqlNormalization {
     /// Always passes true to the builder, so every connection gets the retry layer.
     /// </summary>
     public static EvdeFen.Sql.IDataAccess CreateDataAccess(EvdeFen.Sql.IDataConnection a, EvdeFen.Sql.DataAccessOptions c) {
-      EvdeFen.Sql.IDataAccess e = SqlNormalization.DataAccessBuilder.BuildDataAccess(a, c, true);
-      return e;}
+      return SqlNormalization.DataAccessBuilder.BuildDataAccess(a, c, true);}
     /// <summary>
     /// Registers each procedure name with the type that runs it; KeyedMap is given no duplicate
     /// names here.

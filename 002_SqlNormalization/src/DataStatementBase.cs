@@ -51,14 +51,12 @@ namespace SqlNormalization
 
         public EvdeFen.Sql.IDataConnection GetConnection()
         {
-            EvdeFen.Sql.IDataConnection result = connection;
-            return result;
+            return connection;
         }
 
         public string GetUserStatementId()
         {
-            string result = statementId;
-            return result;
+            return statementId;
         }
 
         public virtual void Close()
@@ -67,8 +65,7 @@ namespace SqlNormalization
 
         public SQLQuery GetQuery()
         {
-            SQLQuery result = query;
-            return result;
+            return query;
         }
 
         public void SetQuery(SQLQuery query)
@@ -78,8 +75,7 @@ namespace SqlNormalization
 
         public QueryParameterCollection GetQueryParameters()
         {
-            QueryParameterCollection result = parameters;
-            return result;
+            return parameters;
         }
 
         public void SetQueryParameters(QueryParameterCollection parameters)
@@ -89,8 +85,7 @@ namespace SqlNormalization
 
         public int GetTimeout()
         {
-            int result = timeout;
-            return result;
+            return timeout;
         }
 
         public void SetTimeout(int timeout)
@@ -100,8 +95,7 @@ namespace SqlNormalization
 
         public bool GetQueryPassThrough()
         {
-            bool result = queryPassThrough;
-            return result;
+            return queryPassThrough;
         }
 
         public void SetQueryPassThrough(bool qpt)
@@ -120,8 +114,7 @@ namespace SqlNormalization
                     names.Add((string)keys.getValue());
                 }
             }
-            string[] result = names.ToArrayOf(typeof(string));
-            return result;
+            return names.ToArrayOf(typeof(string));
         }
 
         /// <summary>
@@ -160,8 +153,7 @@ namespace SqlNormalization
 
         public DataStatementStateStore GetStateStore()
         {
-            DataStatementStateStore store = this.stateStore;
-            return store;
+            return this.stateStore;
         }
 
         internal void SetHandle(StatementBase statement)
@@ -171,8 +163,7 @@ namespace SqlNormalization
 
         public StatementBase GetHandle()
         {
-            StatementBase result = this.handle;
-            return result;
+            return this.handle;
         }
     }
 }

@@ -83,14 +83,12 @@ namespace SqlNormalization
 
 		public virtual bool CanConvertTo(ColumnInfo a, int c)
 		{
-			bool d = false;
-			return d;
+			return false;
 		}
 
 		public virtual object ConvertTo(object a, ColumnInfo c, int d)
 		{
-			object e = null;
-			return e;
+			return null;
 		}
 
 		protected internal bool SupportsNativeDataTypes()

@@ -26,8 +26,7 @@ namespace SqlNormalization
                 objArray = ((DataTypeList)obj).ToArray();
                 ds.AddRow(objArray);
             }
-            IResultSet result = ds;
-            return result;
+            return ds;
         }
 
         public static ColumnDescriptor[] DataTypeColumns = new ColumnDescriptor[]

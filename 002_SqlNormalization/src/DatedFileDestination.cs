@@ -164,8 +164,7 @@ namespace SqlNormalization
 
 			public string CompletedPeriod()
 			{
-				string result = completedPeriod;
-				return result;
+				return completedPeriod;
 			}
 
 			public bool PeriodChanged()

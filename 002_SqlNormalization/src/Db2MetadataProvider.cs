@@ -40,9 +40,7 @@ namespace SqlNormalization {
         }
 
         public override string GetDataAccessName() {
-            String returnName = "DB2DataAccess";
-
-            return returnName;
+            return "DB2DataAccess";
         }
 
         /// <summary>
@@ -591,8 +589,7 @@ namespace SqlNormalization {
             allocationName = base.rebuildOptions.GetStoresUpperCaseIdentifiers() ? StringHelper.ToUpper(allocationName) : allocationName;
             column = base.rebuildOptions.GetStoresUpperCaseIdentifiers() ? StringHelper.ToUpper(column) : column;
 
-            String identitySql = StringHelper.FormatString("SELECT MAX({0}) AS {1} FROM {2}", new string[3] { column, column, allocationName });
-            return identitySql;
+            return StringHelper.FormatString("SELECT MAX({0}) AS {1} FROM {2}", new string[3] { column, column, allocationName });
         }
         
         /// <summary>

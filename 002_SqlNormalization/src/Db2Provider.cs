@@ -13,14 +13,12 @@ namespace SqlNormalization
         {
             // Null or empty names never match. Otherwise the name is checked against the short and
             // the full provider name.
-            bool b = (!StringHelper.IsNullOrEmpty(s) && (StringHelper.Qg(s, "db2") || StringHelper.Qg(s, "System.Data.CData.DB2")));
-            return b;
+            return (!StringHelper.IsNullOrEmpty(s) && (StringHelper.Qg(s, "db2") || StringHelper.Qg(s, "System.Data.CData.DB2")));
         }
 
         public override RebuildOptions CreateRebuildOptions()
         {
-            RebuildOptions ro = _rebuildOptions;
-            return ro;
+            return _rebuildOptions;
         }
 
         public override RealDbOption GetRealDbOptions()
@@ -37,30 +35,26 @@ namespace SqlNormalization
             realDbOptions2.SupportsMultipleSchemas = true;
             realDbOptions2.SupportTransaction = true;
             realDbOptions2.IsRealDb = true;
-            RealDbOption rdbo = realDbOptions2;
-            return rdbo;
+            return realDbOptions2;
         }
 
         public override string GetDataAccessName()
         {
-            string dan = "CDataDB2DataAccess";
-            return dan;
+            return "CDataDB2DataAccess";
         }
 
         public override CatalogInfo[] GetCatalogs()
         {
             base.ValidateOpenConnection();
             WriteLog("Invoking getCatalogs()", RealDbDataAccess.InfoLogLevel);
-            CatalogInfo[] cis = ReadCatalogs(this.ExecuteSimpleQuery("SELECT CatalogName FROM sys_catalogs", null));
-            return cis;
+            return ReadCatalogs(this.ExecuteSimpleQuery("SELECT CatalogName FROM sys_catalogs", null));
         }
 
         public override SchemaInfo[] GetSchemas(string s)
         {
             base.ValidateOpenConnection();
             WriteLog(StringHelper.FormatString("Invoking getSchemas({0})", s), RealDbDataAccess.InfoLogLevel);
-            SchemaInfo[] schemaInfos = this.GetCDataSchemaInfos(s);
-            return schemaInfos;
+            return this.GetCDataSchemaInfos(s);
         }
         public override ColumnInfo[] GetColumns(string c, string s, string t, string p)
         {
@@ -168,16 +162,14 @@ namespace SqlNormalization
         {
             base.ValidateOpenConnection();
             WriteLog(StringHelper.FormatString("Invoking getPrimaryKeys({0}, {1}, {2})", c, s, t), RealDbDataAccess.InfoLogLevel);
-            PrimaryKeyInfo[] pks = GetCDataPrimaryKeyInfos(c, s, t);
-            return pks;
+            return GetCDataPrimaryKeyInfos(c, s, t);
         }
 
         public override ForeignKeyInfo[] GetForeignKeys(string c, string s, string t, int rt)
         {
             base.ValidateOpenConnection();
             WriteLog(StringHelper.FormatString("Invoking getForeignKeys({0}, {1}, {2}, {3})", c, s, t, rt.ToString()), RealDbDataAccess.InfoLogLevel);
-            ForeignKeyInfo[] fks = GetCDataForeignKeyInfos(c, s, t, rt);
-            return fks;
+            return GetCDataForeignKeyInfos(c, s, t, rt);
         }
 
         /// <summary>
@@ -241,22 +233,19 @@ namespace SqlNormalization
 
         public override string GetProviderName()
         {
-            string t = "DB2";
-            return t;
+            return "DB2";
         }
 
         protected internal override ConnectionTypeInfo CreateSqlDialect(string s, string c, KeyedMap<string, string> p)
         {
-            ConnectionTypeInfo ip = ConnectionTypeInfo.Q("System.Data.CData.DB2");
-            return ip;
+            return ConnectionTypeInfo.Q("System.Data.CData.DB2");
         }
 
         protected internal override DataAccessOptions2 CreateCapabilities()
         {
             // Capabilities carry the INDEXOF rewrite, so every query for this provider passes
             // through it.
-            DataAccessOptions2 rd = new Db2Provider.IndexOfRewriter(this, true, true);
-            return rd;
+            return new Db2Provider.IndexOfRewriter(this, true, true);
         }
 
         protected internal override string BuildConnectionString(KeyedMap<string, string> properties)
@@ -297,8 +286,7 @@ namespace SqlNormalization
                 wandTextBuilder.Append("Password=").Append(ps).Append(";");
             }
 
-            string sts = wandTextBuilder.ToString();
-            return sts;
+            return wandTextBuilder.ToString();
         }
 
         protected internal override string GetIdentityValueSql(string c, string s, string t, string it)
@@ -309,8 +297,7 @@ namespace SqlNormalization
             c = _rebuildOptions.GetStoresUpperCaseIdentifiers() ? StringHelper.fc(c) : c;
             // The last identity value is taken as the column maximum, so an empty table yields
             // NULL. The column name is used both as the expression and as its alias.
-            string sqr = StringHelper.FormatString("SELECT MAX({0}) AS {0} FROM {1}", c, ts);
-            return sqr;
+            return StringHelper.FormatString("SELECT MAX({0}) AS {0} FROM {1}", c, ts);
         }
 
         protected internal override DataTypeList GetDefaultDataTypes()
@@ -736,8 +723,7 @@ namespace SqlNormalization
                                             reader.GetBool("IsAutoIncrement"), reader.GetString("Description"), 
                                             remoteName, props));
             }
-            ColumnInfo[] response = columns.ToArrayOf(typeof(ColumnInfo));
-            return response;
+            return columns.ToArrayOf(typeof(ColumnInfo));
         }
 
         private DriverNameSet[] GetForeignKeyColumns(string c, string s, string t)
@@ -795,8 +781,7 @@ namespace SqlNormalization
 
                     _fks.Add(new DriverNameSet(column, ref_catalog, ref_schema, ref_table, ref_column));
                 }
-                DriverNameSet[] fks = _fks.ToArrayOf(typeof(DriverNameSet));
-                return fks;
+                return _fks.ToArrayOf(typeof(DriverNameSet));
             }
             finally
             {
@@ -879,8 +864,7 @@ namespace SqlNormalization
             // column is a key, the statement only inserts rows that do not match. Each column is
             // written under the same quoted name in the column list and the values list, and rows
             // are matched on A.key=B.key for every key column, joined with AND.
-            string q = $@"MERGE INTO {dtt} A USING {stt} B ON ({keysb.ToString()})" + (updatesb.P() > 0 ? " WHEN MATCHED THEN UPDATE SET " + updatesb.ToString() : "") + $@" WHEN NOT MATCHED THEN INSERT ({sb.ToString()}) VALUES ({insertsb2.ToString()})";
-            return q;
+            return $@"MERGE INTO {dtt} A USING {stt} B ON ({keysb.ToString()})" + (updatesb.P() > 0 ? " WHEN MATCHED THEN UPDATE SET " + updatesb.ToString() : "") + $@" WHEN NOT MATCHED THEN INSERT ({sb.ToString()}) VALUES ({insertsb2.ToString()})";
         }
 
         private sealed class IndexOfRewriter : DataAccessOptions2
@@ -951,8 +935,7 @@ namespace SqlNormalization
 
         public override string GetProviderName()
         {
-            string t = "Dynamics365";
-            return t;
+            return "Dynamics365";
         }
 
         protected internal override void OnInitialize(bool v)
@@ -967,8 +950,7 @@ namespace SqlNormalization
         {
             // Null or empty names never match. Otherwise the name is checked against the short and
             // the full provider name.
-            bool b = (!StringHelper.IsNullOrEmpty(s) && (StringHelper.Qg(s, "Dynamics365") || StringHelper.Qg(s, "System.Data.CData.Dynamics365")));
-            return b;
+            return (!StringHelper.IsNullOrEmpty(s) && (StringHelper.Qg(s, "Dynamics365") || StringHelper.Qg(s, "System.Data.CData.Dynamics365")));
         }
 
         private void EnableRealDb()
@@ -979,8 +961,7 @@ namespace SqlNormalization
 
         public override string GetDataAccessName()
         {
-            string dan = "CDATADynamics365DataAccess";
-            return dan;
+            return "CDATADynamics365DataAccess";
         }
     }
 }
