@@ -7,8 +7,7 @@ namespace SqlNormalization
 	{
 		public override string LanguageName()
 		{
-			string result = "Default Code Builder";
-			return result;
+			return "Default Code Builder";
 		}
 
 		/// <summary>

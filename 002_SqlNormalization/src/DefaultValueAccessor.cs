@@ -12,8 +12,7 @@ namespace SqlNormalization
 		{
 			// An existing cell at this index is reused, so state carries across rows; a new one
 			// starts at zero.
-			AccumulatorBase cell = cells.Count <= index ? new NumericCell(0d): (AccumulatorBase)cells.@is(index);
-			return cell;
+			return cells.Count <= index ? new NumericCell(0d): (AccumulatorBase)cells.@is(index);
 		}
 
 		public override void Validate(string functionName, IExpressionBase first, IExpressionBase second, IExpressionBase third, bool distinct)
@@ -40,14 +39,12 @@ namespace SqlNormalization
 		{
 			WindowFormulaColumn column = (WindowFormulaColumn)v();
 			((NumericCell)cell).f(column.GetOrderIndex(), column.IsRangeMode(), !(column.GetRowNumber() == 0));
-			IValueNode result = cell;
-			return result;
+			return cell;
 		}
 
 		public override bool AllowsNull()
 		{
-			bool allows = true;
-			return allows;
+			return true;
 		}
 
 		/// <summary>
@@ -55,8 +52,7 @@ namespace SqlNormalization
 		/// </summary>
 		public override int GetWidth()
 		{
-			int width = 8;
-			return width;
+			return 8;
 		}
 	}
 }

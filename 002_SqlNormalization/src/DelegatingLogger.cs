@@ -77,8 +77,7 @@ namespace SqlNormalization
 
         protected override bool HasDestination()
         {
-            bool flag = destination != null;
-            return flag;
+            return destination != null;
         }
 
         protected override ILogModule AddLogModuleContext(ILogModule module)
@@ -89,8 +88,7 @@ namespace SqlNormalization
                 // A thread id is added only when the module does not already carry one.
                 module = module.WithThreadId(StringHelper.P());
             }
-            ILogModule result = module;
-            return result;
+            return module;
         }
 
         /// <summary>

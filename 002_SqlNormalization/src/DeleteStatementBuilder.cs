@@ -37,8 +37,7 @@ protected internal override bool IsTempTableMode()
 {
     // Temp-table mode applies only when the DELETE wraps a SELECT; GetTargetTable follows the same
     // test, so the two stay in step.
-    bool flag = Parser != null && Parser.GetDelete() != null && Parser.GetDelete().GetSelect() != null;
-    return flag;
+    return Parser != null && Parser.GetDelete() != null && Parser.GetDelete().GetSelect() != null;
 }
 protected internal override C.SqlTable GetTargetTable()
 {
@@ -75,20 +74,17 @@ protected internal override string BuildDeleteSql(C.SqlCollection<C.SqlColumn> c
     // Builds a DELETE with no WHERE clause; the parameter is not used, so every row of the target
     // table is matched.
     builder1.Append("DELETE FROM ").Append(str);
-    string query=builder1.ToString();
-    return query;
+    return builder1.ToString();
 }
 protected internal override bool IsBulkInsertMode()
 {
     // Bulk mode turns on when the batch mode option matches "General" or the statement hint
     // contains "BULK_DELETE", case-insensitive.
-    bool batchenabled=StringHelper.IsKeyMatch("General",Connection.GetOption(C.DbOptions.BatchOperationMode))||StringHelper.ContainsIgnoreCase(Connection.GetStatementHint(this.Parser.GetStatement()),"BULK_DELETE");
-    return batchenabled;
+    return StringHelper.IsKeyMatch("General",Connection.GetOption(C.DbOptions.BatchOperationMode))||StringHelper.ContainsIgnoreCase(Connection.GetStatementHint(this.Parser.GetStatement()),"BULK_DELETE");
 }
 protected internal override int GetResultFlags()
 {
-    int agg=((InsertCommand3)this).ResultFlags;
-    return agg;
+    return ((InsertCommand3)this).ResultFlags;
 }
 protected internal override C.SqlCollection<C.SqlColumn> GetDeleteColumns()
 {

@@ -20,20 +20,17 @@ namespace SqlNormalization
 
         public bool Previous()
         {
-            bool result = this.inner.Previous();
-            return result;
+            return this.inner.Previous();
         }
 
         public bool Next()
         {
-            bool result = this.inner.Next();
-            return result;
+            return this.inner.Next();
         }
 
         public bool Absolute(int position_)
         {
-            bool result = this.inner.Absolute(position_);
-            return result;
+            return this.inner.Absolute(position_);
         }
 
         public void Close()

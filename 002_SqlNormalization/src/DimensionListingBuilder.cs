@@ -8,8 +8,7 @@ namespace SqlNormalization {
         #region System methods
 
         public string GetCommandName() {
-            string status = "";
-            return status;
+            return "";
         }
 
         /// <summary>
@@ -132,9 +131,7 @@ namespace SqlNormalization {
                 conditionsTokenList.Append(" AND [DIMENSION_IS_VISIBLE]");
             }
 
-            string sql = StringHelper.pK(DimensionsQuery, conditionsTokenList.ToString());
-
-            return sql;
+            return StringHelper.pK(DimensionsQuery, conditionsTokenList.ToString());
         }
 
         private string BuildMeasureGroupQuery(IDocumentStore clquery) {
@@ -148,9 +145,7 @@ namespace SqlNormalization {
                 else
                     conditionsTokenList.Append(" and [MEASURE_IS_VISIBLE]");
             }
-            string sql = StringHelper.pK(MeasureGroupsQuery, conditionsTokenList.ToString());
-
-            return sql;
+            return StringHelper.pK(MeasureGroupsQuery, conditionsTokenList.ToString());
         }
 
         private ColumnIndexMap CreateRenameMap(bool splitMeasures) {

@@ -345,8 +345,7 @@ namespace SqlNormalization
 		{
 			// Always throws; the return below exists only to satisfy the compiler.
 			DriverErrors.ThrowDriverException("Subquery to subquery comparisons are not supported for the " + (notDistinct ? "NOT " : "") + "DISTINCT FROM operator.");
-			SqlConditionNode result = null;
-			return result;
+			return null;
 		}
 
 		private SqlConditionNode CompareListToScalar(SqlExpression first, SqlExpression second, bool notDistinct)

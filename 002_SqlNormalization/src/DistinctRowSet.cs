@@ -55,33 +55,28 @@ namespace SqlNormalization {
         private bool AddRow(RowBuilder newRow) {
             int currentSize = Count;
             Add(newRow);
-            bool retValue = currentSize < Count;
-            return retValue;
+            return currentSize < Count;
         }
 
         internal IExpressionCollection ReadRowUnmasked(IResultSet rs) {
-            IExpressionCollection row = BuildRow(rs, null);
-            return row;
+            return BuildRow(rs, null);
         }
 
         internal IExpressionCollection AddReadRow(IResultSet rs, int[] flags) {
             RowBuilder tmpToAdd = BuildRow(rs, flags);
             // Uniqueness is checked on the masked columns, but a new row is returned with all
             // columns read again; a duplicate returns null.
-            IExpressionCollection result = this.AddRow(tmpToAdd) ? flags == null ? tmpToAdd : BuildRow(rs, null) : null;
-            return result;
+            return this.AddRow(tmpToAdd) ? flags == null ? tmpToAdd : BuildRow(rs, null) : null;
         }
 
         internal bool Insert(IExpressionCollection row) {
             RowBuilder newRow = ToRowBuilder(row);
-            bool retValue = this.AddRow(newRow);
-            return retValue;
+            return this.AddRow(newRow);
         }
 
         internal bool ContainsRow(IExpressionCollection row) {
             RowBuilder rowObj = ToRowBuilder(row);
-            bool found = Contains(rowObj);
-            return found;
+            return Contains(rowObj);
         }
 
         /// <summary>

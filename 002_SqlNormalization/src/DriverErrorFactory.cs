@@ -4,8 +4,7 @@ namespace SqlNormalization {
         public static DriverException CreateDriverException(ErrorRecord record) {
             // Tagging with DriverErrorBehavior here is what makes IsDriverFault return true for
             // this exception.
-            DriverException exception = new DriverException(record).SetBehavior(new DriverErrorBehavior());
-            return exception;
+            return new DriverException(record).SetBehavior(new DriverErrorBehavior());
         }
 
         /// <summary>

@@ -18,9 +18,7 @@ namespace SqlNormalization
 
 		public override string GetProviderName()
 		{
-			string text = "DynamicsCRM";
-			
-			return text;
+			return "DynamicsCRM";
 		}
 
 		/// <summary>
@@ -49,9 +47,7 @@ namespace SqlNormalization
 
 		public override string GetDataAccessName()
 		{
-			string text = "CDATADynamicsCRMDataAccess";
-			
-			return text;
+			return "CDATADynamicsCRMDataAccess";
 		}
 
 		/// <summary>

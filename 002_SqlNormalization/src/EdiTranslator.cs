@@ -133,8 +133,7 @@ namespace SqlNormalization
 		}
 
 		public string InputPath() {
-			string value = inputData;
-			return value;
+			return inputData;
 		}
 
 		public void InputPath(string value) {
@@ -142,8 +141,7 @@ namespace SqlNormalization
 		}
 
 		public string InputContent() {
-			string value = inputFile;
-			return value;
+			return inputFile;
 		}
 
 		public void InputContent(string value) {
@@ -151,8 +149,7 @@ namespace SqlNormalization
 		}
 
 		public string OutputText() {
-			string value = outputText.Text();
-			return value;
+			return outputText.Text();
 		}
 
 		public void OutputText(string value) {
@@ -160,8 +157,7 @@ namespace SqlNormalization
 		}
 
 		public string OutputPath() {
-			string value = outputFile;
-			return value;
+			return outputFile;
 		}
 
 		public void OutputPath(string value) {
@@ -169,8 +165,7 @@ namespace SqlNormalization
 		}
 
 		public string Encoding() {
-			string value = encoding;
-			return value;
+			return encoding;
 		}
 
 		public void Encoding(string value) {
@@ -178,8 +173,7 @@ namespace SqlNormalization
 		}
 
 		public string OutputEncoding() {
-			string value = outputEncoding;
-			return value;
+			return outputEncoding;
 		}
 
 		public void OutputEncoding(string value) {
@@ -187,8 +181,7 @@ namespace SqlNormalization
 		}
 
 		public int GetComponentType() {
-			int value = componentType;
-			return value;
+			return componentType;
 		}
 
 		/// <summary>
@@ -359,8 +352,7 @@ namespace SqlNormalization
 		}
 
 		public int RenamingRuleCount() {
-			int count = renameFrom.Count;
-			return count;
+			return renameFrom.Count;
 		}
 
 		/// <summary>
@@ -419,8 +411,7 @@ namespace SqlNormalization
 		}
 
 		public bool Overwrite() {
-			bool value = overwrite;
-			return value;
+			return overwrite;
 		}
 
 		public void Overwrite(bool value) {
@@ -428,8 +419,7 @@ namespace SqlNormalization
 		}
 
 		public bool UseSchemaId() {
-			bool value = useSchemaId;
-			return value;
+			return useSchemaId;
 		}
 
 		public void UseSchemaId(bool value) {
@@ -477,8 +467,7 @@ namespace SqlNormalization
 		}
 
 		public int ControlNumberStyle() {
-			int value = controlNumberStyle;
-			return value;
+			return controlNumberStyle;
 		}
 
 		public void ControlNumberStyle(int value) {
@@ -487,8 +476,7 @@ namespace SqlNormalization
 		}
 
 		public bool ExpandQualifierValues() {
-			bool value = expandQualifierValues;
-			return value;
+			return expandQualifierValues;
 		}
 
 		public void ExpandQualifierValues(bool value) {
@@ -2459,8 +2447,7 @@ namespace SqlNormalization
 		}
 
 		private string TypeAttribute(string type) {
-			string attribute = "type=\"" + type + "\"";
-			return attribute;
+			return "type=\"" + type + "\"";
 		}
 
 		/// <summary>

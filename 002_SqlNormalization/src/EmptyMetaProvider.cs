@@ -9,9 +9,7 @@ namespace SqlNormalization
 	{
 		public string[] GetEmptyNames(string catalog, string schema, string tableName)
 		{
-			string[] list = new string[0];
-
-			return list;
+			return new string[0];
 		}
 
 		/// <summary>
@@ -19,9 +17,7 @@ namespace SqlNormalization
 		/// </summary>
 		public virtual string[] ResolveNames(DataConnection conn, SqlStatement sqlStmt, string catalog, string schema, string tableName)
 		{
-			string[] list = GetEmptyNames(catalog, schema, tableName);
-
-			return list;
+			return GetEmptyNames(catalog, schema, tableName);
 		}
 	}
 }

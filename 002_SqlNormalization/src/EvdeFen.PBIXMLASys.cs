@@ -55,8 +55,7 @@ namespace SqlNormalization {
         /// </summary>
         protected internal override System.Nullable<EvdeFen.Sql.DbOptions> GetDbOptions() {
             // Ties this table to the option that marks customized system tables.
-            System.Nullable<EvdeFen.Sql.DbOptions> options = new System.Nullable<EvdeFen.Sql.DbOptions>(EvdeFen.Sql.DbOptions.CustomizedSysTables);
-            return options;
+            return new System.Nullable<EvdeFen.Sql.DbOptions>(EvdeFen.Sql.DbOptions.CustomizedSysTables);
         }
 
         /// <summary>
@@ -70,8 +69,7 @@ namespace SqlNormalization {
             DataConnection connection = ((DataConnection)(((ConnectionAccessor)(dataAccess)).GetConnection()));
             ColumnDescriptor2[] extraInfos = this.LoadCustomColumns(dataAccess);
             extraInfos = base.AppendExtraInfoColumn(extraInfos, connection.GetBoolProperty("IncludeExtraInfo", false));
-            EvdeFen.Sql.ColumnInfo[] cols = this.MergeColumns(Columns, extraInfos);
-            return cols;
+            return this.MergeColumns(Columns, extraInfos);
         }
 
         /// <summary>
@@ -250,8 +248,7 @@ namespace SqlNormalization {
         /// </summary>
         protected internal override System.Nullable<EvdeFen.Sql.DbOptions> GetDbOptions() {
             // Procedures and functions share the same customization option.
-            System.Nullable<EvdeFen.Sql.DbOptions> options = new System.Nullable<EvdeFen.Sql.DbOptions>(EvdeFen.Sql.DbOptions.CustomizedProcedures);
-            return options;
+            return new System.Nullable<EvdeFen.Sql.DbOptions>(EvdeFen.Sql.DbOptions.CustomizedProcedures);
         }
 
         /// <summary>
@@ -443,8 +440,7 @@ namespace SqlNormalization {
         /// Get DbOptions setting for this system table.
         /// </summary>
         protected internal override System.Nullable<EvdeFen.Sql.DbOptions> GetDbOptions() {
-            System.Nullable<EvdeFen.Sql.DbOptions> options = new System.Nullable<EvdeFen.Sql.DbOptions>(EvdeFen.Sql.DbOptions.CustomizedProcedures);
-            return options;
+            return new System.Nullable<EvdeFen.Sql.DbOptions>(EvdeFen.Sql.DbOptions.CustomizedProcedures);
         }
 
         /// <summary>
@@ -604,8 +600,7 @@ namespace SqlNormalization {
         /// </summary>
         protected internal override System.Nullable<EvdeFen.Sql.DbOptions> GetDbOptions() {
             // Ties this table to the option for customized column tables.
-            System.Nullable<EvdeFen.Sql.DbOptions> options = new System.Nullable<EvdeFen.Sql.DbOptions>(EvdeFen.Sql.DbOptions.CustomizedSysTableColumns);
-            return options;
+            return new System.Nullable<EvdeFen.Sql.DbOptions>(EvdeFen.Sql.DbOptions.CustomizedSysTableColumns);
         }
 
         /// <summary>
@@ -825,8 +820,7 @@ namespace SqlNormalization {
             ColumnDescriptor2[] extraInfos = this.LoadCustomColumns(dataAccess);
             extraInfos = this.AppendTimeCheckColumns(extraInfos, showTimeCheckColumn);
             extraInfos = base.AppendExtraInfoColumn(extraInfos, connection.GetBoolProperty("IncludeExtraInfo", false));
-            EvdeFen.Sql.ColumnInfo[] cols = this.MergeColumns(Columns, extraInfos);
-            return cols;
+            return this.MergeColumns(Columns, extraInfos);
         }
         
         /// <summary>
@@ -858,8 +852,7 @@ namespace SqlNormalization {
         /// text.
         /// </summary>
         private static string ToText(int value) {
-            string result = System.Convert.ToString(value);
-            return result;
+            return System.Convert.ToString(value);
         }
     }
     

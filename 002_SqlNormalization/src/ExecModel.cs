@@ -17,8 +17,7 @@ namespace SqlNormalization
         /// </summary>
         public static string GetThreadKey()
         {
-            string name = System.Threading.Thread.CurrentThread.Name + System.Threading.Thread.CurrentThread.ManagedThreadId;
-            return name;
+            return System.Threading.Thread.CurrentThread.Name + System.Threading.Thread.CurrentThread.ManagedThreadId;
         }
 
         private static int instanceCounter;
@@ -58,8 +57,7 @@ namespace SqlNormalization
 
         public ConnectionBase GetDataConnection()
         {
-            ConnectionBase dataConnection = connection;
-            return dataConnection;
+            return connection;
         }
 
         /// <summary>
@@ -92,14 +90,12 @@ namespace SqlNormalization
 
         public ExecutionOptions GetSettings()
         {
-            ExecutionOptions settings = this.options;
-            return settings;
+            return this.options;
         }
 
         public TopOfChainDataAccess CreateExecutor()
         {
-            TopOfChainDataAccess executor = new TopOfChainDataAccess(GetDataConnection(), GetDataConnection().GetDataAccess2());
-            return executor;
+            return new TopOfChainDataAccess(GetDataConnection(), GetDataConnection().GetDataAccess2());
         }
 
         public IStatementContext CreateWrappedStatement(IDataStatement source, SqlParser sql, QueryParameterCollection bindings, ExecutionContext context)
@@ -740,8 +736,7 @@ namespace SqlNormalization
 
         public virtual IDataAccess GetNext()
         {
-            IDataAccess dataAccess = chain.GetNextAccess();
-            return dataAccess;
+            return chain.GetNextAccess();
         }
 
         private IResultSet ExecuteMetaQuery(IDataStatement statement, QueryParameterCollection bindings, int timeoutSec,
@@ -984,9 +979,7 @@ namespace SqlNormalization
                 projection = clone.GetStatement();
             }
 
-            var resultSet = new ResultSetBuilder(connection, result).WithStreamingCursor(new ExpressionBuilder(), projection, aliasesResolved).GetResultSet();
-
-            return resultSet;
+            return new ResultSetBuilder(connection, result).WithStreamingCursor(new ExpressionBuilder(), projection, aliasesResolved).GetResultSet();
         }
 
         private IResultSet ExecuteEvaluated(IDataStatement source, QueryParameterCollection bindings, int timeout, string reason, bool removeAliases)
@@ -1424,11 +1417,9 @@ namespace SqlNormalization
 
             SqlExpression list =
                 new SqlExpressionList(values.ToArrayOf(typeof(SqlExpression)));
-            SqlCriteria inCriteria =
+            return
                 new SqlCriteria(criteria.GetLeft(), ComparisonType.IN,
                     list);
-
-            return inCriteria;
         }
 
         public IDataStatement CreateStatement(SQLQuery query)
@@ -1450,8 +1441,7 @@ namespace SqlNormalization
 
         public PreparedResult PrepareQuery(IDataStatement statement)
         {
-            PreparedResult prepared = chain.HasNext() ? chain.PrepareQuery(statement) : null;
-            return prepared;
+            return chain.HasNext() ? chain.PrepareQuery(statement) : null;
         }
 
         public CatalogInfo[] GetCatalogs()
@@ -1580,8 +1570,7 @@ namespace SqlNormalization
 
         protected SourceAliases GetQueryContext()
         {
-            SourceAliases aliases = sourceAliases;
-            return aliases;
+            return sourceAliases;
         }
 
         /// <summary>
@@ -1591,8 +1580,7 @@ namespace SqlNormalization
         protected virtual bool OnGetAutoCommit()
         {
             Assertions.Assert(chain.HasNext(), "You should override the method: onGetAutoCommit");
-            bool GetAutoCommit = chain.GetAutoCommit();
-            return GetAutoCommit;
+            return chain.GetAutoCommit();
         }
 
         protected virtual void OnSetAutoCommit(bool auto)
@@ -1622,8 +1610,7 @@ namespace SqlNormalization
         protected virtual int OnGetIsolationLevel()
         {
             Assertions.Assert(chain.HasNext(), "You should override the method: onGetIsolationLevel");
-            int GetIsolationLevel = chain.GetIsolationLevel();
-            return GetIsolationLevel;
+            return chain.GetIsolationLevel();
         }
 
         protected virtual void OnSetIsolationLevel(int il)
@@ -1635,78 +1622,67 @@ namespace SqlNormalization
         protected virtual TableInfo[] OnGetTables(string catalog, string schema, string table, string[] type)
         {
             Assertions.Assert(chain.HasNext(), "You should override the method: onGetTables");
-            TableInfo[] GetTables = chain.GetTables(catalog, schema, table, type);
-            return GetTables;
+            return chain.GetTables(catalog, schema, table, type);
         }
 
         protected virtual ColumnInfo[] OnGetColumns(string catalog, string schema, string table, string column)
         {
             Assertions.Assert(chain.HasNext(), "You should override the method: onGetColumns");
-            ColumnInfo[] GetColumns = chain.GetColumns(catalog, schema, table, column);
-            return GetColumns;
+            return chain.GetColumns(catalog, schema, table, column);
         }
 
         protected virtual PrimaryKeyInfo[] OnGetPrimaryKeys(string catalog, string schema, string table)
         {
             Assertions.Assert(chain.HasNext(), "You should override the method: getPrimaryKeys");
-            PrimaryKeyInfo[] GetPrimaryKeys = chain.GetPrimaryKeys(catalog, schema, table);
-            return GetPrimaryKeys;
+            return chain.GetPrimaryKeys(catalog, schema, table);
         }
 
         protected ForeignKeyInfo[] OnGetForeignKeys(string catalog, string schema, string table, int type)
         {
             Assertions.Assert(chain.HasNext(), "You should override the method: getForeignKeys");
-            ForeignKeyInfo[] GetForeignKeys = chain.GetForeignKeys(catalog, schema, table, type);
-            return GetForeignKeys;
+            return chain.GetForeignKeys(catalog, schema, table, type);
         }
 
         protected IndexInfo[] OnGetIndexes(string catalog, string schema, string table)
         {
             Assertions.Assert(chain.HasNext(), "You should override the method: onGetIndexes");
-            IndexInfo[] GetIndexes = chain.GetIndexes(catalog, schema, table);
-            return GetIndexes;
+            return chain.GetIndexes(catalog, schema, table);
         }
 
         protected virtual SpInfo[] OnGetProcedures(string catalog, string schemaPattern, string procedureNamePattern)
         {
             Assertions.Assert(chain.HasNext(), "You should override the method: onGetProcedures");
-            SpInfo[] GetProcedures = chain.GetProcedures(catalog, schemaPattern, procedureNamePattern);
-            return GetProcedures;
+            return chain.GetProcedures(catalog, schemaPattern, procedureNamePattern);
         }
 
         protected virtual SpParameterInfo[] OnGetProcedureParameters(string catalog, string schemaPattern, string procedureNamePattern)
         {
             Assertions.Assert(chain.HasNext(), "You should override the method: onGetProcedureParameters");
-            SpParameterInfo[] GetProcedureParameters =
+            return
                 chain.GetProcedureParameters(catalog, schemaPattern, procedureNamePattern);
-            return GetProcedureParameters;
         }
 
         protected virtual SpInfo[] OnGetFunctions(string catalog, string schemaPattern, string functionNamePattern)
         {
             Assertions.Assert(chain.HasNext(), "You should override the method: onGetFunctions");
-            SpInfo[] GetFunctions = chain.GetFunctions(catalog, schemaPattern, functionNamePattern);
-            return GetFunctions;
+            return chain.GetFunctions(catalog, schemaPattern, functionNamePattern);
         }
 
         protected virtual SpParameterInfo[] OnGetFunctionParameters(string catalog, string schemaPattern, string functionNamePattern)
         {
             Assertions.Assert(chain.HasNext(), "You should override the method: onGetFunctionParameters");
-            SpParameterInfo[] GetFunctionParameters =
+            return
                 chain.GetFunctionParameters(catalog, schemaPattern, functionNamePattern);
-            return GetFunctionParameters;
         }
 
         public virtual CatalogInfo[] OnGetCatalogs()
         {
-            CatalogInfo[] GetCatalogs = chain.GetCatalogs();
-            return GetCatalogs;
+            return chain.GetCatalogs();
         }
 
         public virtual SchemaInfo[] OnGetSchemas(string catalog)
         {
-            SchemaInfo[] GetSchemas = chain.GetSchemas(catalog);
-            return GetSchemas;
+            return chain.GetSchemas(catalog);
         }
 
         public virtual void OnTestConnection()
@@ -1718,8 +1694,7 @@ namespace SqlNormalization
         {
             public static bool IsSelectQuery(SQLQuery q)
             {
-                bool Equals = ((Enum)q.GetQuery().GetStatementType()).CompareTo(StatementType.SELECT) == 0;
-                return Equals;
+                return ((Enum)q.GetQuery().GetStatementType()).CompareTo(StatementType.SELECT) == 0;
             }
         }
 

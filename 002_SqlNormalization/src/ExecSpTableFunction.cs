@@ -51,8 +51,7 @@ namespace SqlNormalization {
       SqlTable tempTable = SqlTableParser.ParseTable(tokenizer);
       // The table is rebuilt from only its catalog, schema and name, dropping anything else the
       // parse gave.
-      SqlTable fixedTable = SqlTable.CreateBuilder(tempTable.GetCatalog(), tempTable.GetSchema(), tempTable.GetName()).Build();
-      return fixedTable;
+      return SqlTable.CreateBuilder(tempTable.GetCatalog(), tempTable.GetSchema(), tempTable.GetName()).Build();
     }
 
     public static IResultSet QueryProcedureResult(DataConnection connection, SqlParser query, SqlTable table) {
@@ -150,8 +149,7 @@ namespace SqlNormalization {
       }
       execSPQueryString.Append(")");
       var tokenizer = new SqlTokenizer(execSPQueryString.ToString());
-      SqlParser queryExpression = new SqlParser(execSPQueryString.ToString(), new SqlCallSPStatement(tokenizer, connection.GetDialect()), StatementType.CALL);
-      return queryExpression;
+      return new SqlParser(execSPQueryString.ToString(), new SqlCallSPStatement(tokenizer, connection.GetDialect()), StatementType.CALL);
     }
 
     private QueryParameterCollection createParams() {

@@ -3,8 +3,7 @@ using EvdeFen.Sql;
 namespace SqlNormalization {
 internal class ExecuteCommand : AuthRequest {
     public override string GetDefaultText() {
-      String result = "";
-      return result;
+      return "";
     }
 
     public override  void Execute(IDocumentStore listener) {
@@ -77,8 +76,7 @@ internal class ExecuteCommand : AuthRequest {
 
 
     public string GetResponseText() {
-      string result = response;
-      return result;
+      return response;
     }
 }
 }

@@ -80,8 +80,7 @@ namespace SqlNormalization
 		}
 		protected internal virtual SqlColumn RewriteExpression(SqlGeneralColumn column)
 		{
-			SqlColumn result = column;
-			return result;
+			return column;
 		}
 		protected internal virtual SqlColumn RewriteExpression(SqlFormulaColumn column)
 		{
@@ -100,13 +99,11 @@ namespace SqlNormalization
 			// instance.
 			if (column is SqlAnalyticFormulaColumn)
 			{
-				SqlColumn result = (new SqlAnalyticFormulaColumn(column.GetColumnName(), column.GetAlias(), parameters, column.HasAlias(), column.GetOverClause(), ((SqlAnalyticFormulaColumn)column).GetNullPolicy()));
-				return result;
+				return (new SqlAnalyticFormulaColumn(column.GetColumnName(), column.GetAlias(), parameters, column.HasAlias(), column.GetOverClause(), ((SqlAnalyticFormulaColumn)column).GetNullPolicy()));
 			}
 			else
 			{
-				SqlColumn result = (new SqlFormulaColumn(column.GetColumnName(), column.GetAlias(), parameters, column.HasAlias(), column.GetOverClause()));
-				return result;
+				return (new SqlFormulaColumn(column.GetColumnName(), column.GetAlias(), parameters, column.HasAlias(), column.GetOverClause()));
 			}
 		}
 		private SqlColumn RewriteDistinctFrom(SqlDistinctFromColumn column)
@@ -139,24 +136,20 @@ namespace SqlNormalization
 			}
 			if (expression != original)
 			{
-				SqlColumn result = (new SqlOperationColumn(column.GetAlias(), expression, column.HasAlias()));
-				return result;
+				return (new SqlOperationColumn(column.GetAlias(), expression, column.HasAlias()));
 			}
 			else
 			{
-				SqlColumn result = column;
-				return result;
+				return column;
 			}
 		}
 		protected internal virtual SqlColumn RewriteExpression(SqlSubQueryColumn column)
 		{
-			SqlColumn result = column;
-			return result;
+			return column;
 		}
 		protected internal virtual SqlColumn RewriteExpression(SqlConstantColumn column)
 		{
-			SqlColumn result = column;
-			return result;
+			return column;
 		}
 		protected internal virtual SqlConditionNode RewriteExpression(SqlConditionNode condition)
 		{

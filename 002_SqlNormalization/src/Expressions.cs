@@ -12,8 +12,7 @@ namespace SqlNormalization {
             columnIndex = -1;
         }
         public override object ComputeValue(EvdeFen.Sql.FormulaEvaluationContext context, EvdeFen.Sql.IResultSet resultSet) {
-            object value = resultSet.GetValue(GetColumnIndex(resultSet.GetMetadata()));
-            return value;
+            return resultSet.GetValue(GetColumnIndex(resultSet.GetMetadata()));
         }
         public override EvdeFen.Sql.ResultDataType GetResultType(EvdeFen.Sql.FormulaEvaluationContext context) {
             if (this.CachedResultType == null) { 
@@ -157,12 +156,10 @@ namespace SqlNormalization {
 			// not handled above. In those cases left and right are null.
 			object leftValue = this.left.ComputeValue(context, resultSet);
 			object rightValue = right.ComputeValue(context, resultSet);
-			object result = context.GetComparer().Compare(leftValue, rightValue, comparisonType);
-			return result;
+			return context.GetComparer().Compare(leftValue, rightValue, comparisonType);
 		}
 		public override EvdeFen.Sql.ResultDataType GetResultType(EvdeFen.Sql.FormulaEvaluationContext context) {
-			EvdeFen.Sql.ResultDataType type = EvdeFen.Sql.ResultDataType.BOOLEAN;
-			return type;
+			return EvdeFen.Sql.ResultDataType.BOOLEAN;
 		}
 		public override bool IsSpecified() {
 			if (leftItems != null) {
@@ -575,8 +572,7 @@ namespace SqlNormalization {
             EvdeFen.Sql.ResultDataType type = GetResultType(context);
             // The computed value is coerced to the cached result type and scale, so every row has
             // the type reported in metadata.
-            object converted = context.GetConverter().GetValueAsObject(value, type.DataType, type.Scale, null);
-            return converted;
+            return context.GetConverter().GetValueAsObject(value, type.DataType, type.Scale, null);
         }
     }
 	internal sealed class DataTypeCombiner {
@@ -604,8 +600,7 @@ namespace SqlNormalization {
 		public static int CombineDataTypes(int leftType, int rightType) {
 			// Any type not listed maps to index 13, so an unknown input never throws and always
 			// gives 8.
-			int combined = CombinationTable[GetTypeIndex(leftType)][GetTypeIndex(rightType)];
-			return combined;
+			return CombinationTable[GetTypeIndex(leftType)][GetTypeIndex(rightType)];
 		}
 		private static int GetTypeIndex(int dataType) {
 			switch (dataType) {

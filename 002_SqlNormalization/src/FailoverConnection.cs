@@ -44,8 +44,7 @@ namespace SqlNormalization {
             bool switched;
 			bool proceed = this.clusterEnabled;
 			if (!proceed) {
-				bool result = false;
-				return result;
+				return false;
 			}
 			// Walks the InnerException chain. It stops at the first link that carries the cluster
 			// behavior or is a ProviderException, and ends at null when no link qualifies.
@@ -76,43 +75,35 @@ namespace SqlNormalization {
         }
 
         public string GetCatalogName() {
-            string result = this.inner.GetCatalogName();
-            return result;
+            return this.inner.GetCatalogName();
         }
 
         public string GetSchemaName() {
-            string result = this.inner.GetSchemaName();
-            return result;
+            return this.inner.GetSchemaName();
         }
 
         public ItemCollection<string> ListConnectionPropertyNames() {
-            ItemCollection<string> result = this.inner.ListConnectionPropertyNames();
-            return result;
+            return this.inner.ListConnectionPropertyNames();
         }
 
         public EvdeFen.Sql.IDataAccess GetInnerDataAccess() {
-            EvdeFen.Sql.IDataAccess result = this.inner.GetInnerDataAccess();
-            return result;
+            return this.inner.GetInnerDataAccess();
         }
 
         public EvdeFen.Sql.IDataAccess GetInnerDataAccessAlt() {
-            EvdeFen.Sql.IDataAccess result = this.inner.GetInnerDataAccessAlt();
-            return result;
+            return this.inner.GetInnerDataAccessAlt();
         }
 
         public CacheConnection GetInnerDriverInfo() {
-            CacheConnection result = this.inner.GetInnerDriverInfo();
-            return result;
+            return this.inner.GetInnerDriverInfo();
         }
 
         public EvdeFen.Sql.IRealDbDataAccess GetRealDbDataAccess(bool flag) {
-            EvdeFen.Sql.IRealDbDataAccess result = this.inner.GetRealDbDataAccess(flag);
-            return result;
+            return this.inner.GetRealDbDataAccess(flag);
         }
 
         public IParameterResolver GetInnerSourceInfo() {
-            IParameterResolver result = this.inner.GetInnerSourceInfo();
-            return result;
+            return this.inner.GetInnerSourceInfo();
         }
 
         public string GetConnectionProperty(string name) {
@@ -136,38 +127,31 @@ namespace SqlNormalization {
         }
 
         public object GetOptionValue(EvdeFen.Sql.DbOptions dbOptions) {
-            object result = this.inner.GetOptionValue(dbOptions);
-            return result;
+            return this.inner.GetOptionValue(dbOptions);
         }
 
         public bool GetBoolSetting(string key, bool defaultValue) {
-            bool result = this.inner.GetBoolSetting(key, defaultValue);
-            return result;
+            return this.inner.GetBoolSetting(key, defaultValue);
         }
 
         public int GetIntSetting(string key, int defaultValue) {
-            int result = this.inner.GetIntSetting(key, defaultValue);
-            return result;
+            return this.inner.GetIntSetting(key, defaultValue);
         }
 
         public string GetStringOption(EvdeFen.Sql.DbOptions dbOptions, string defaultValue) {
-            string result = this.inner.GetStringOption(dbOptions, defaultValue);
-            return result;
+            return this.inner.GetStringOption(dbOptions, defaultValue);
         }
 
         public bool GetBoolOption(EvdeFen.Sql.DbOptions dbOptions, bool defaultValue) {
-            bool result = this.inner.GetBoolOption(dbOptions, defaultValue);
-            return result;
+            return this.inner.GetBoolOption(dbOptions, defaultValue);
         }
 
         public int GetIntOption(EvdeFen.Sql.DbOptions dbOptions, int defaultValue) {
-            int result = this.inner.GetIntOption(dbOptions, defaultValue);
-            return result;
+            return this.inner.GetIntOption(dbOptions, defaultValue);
         }
 
         public string GetSourceName() {
-            string result = this.sourceName;
-            return result;
+            return this.sourceName;
         }
 
         public void SetSourceName(string str) {
@@ -175,38 +159,31 @@ namespace SqlNormalization {
         }
 
         public bool HasProperty(string str) {
-            bool result = this.inner.HasProperty(str);
-            return result;
+            return this.inner.HasProperty(str);
         }
 
         public string GetInnerPropertyValue() {
-            string result = this.inner.GetInnerPropertyValue();
-            return result;
+            return this.inner.GetInnerPropertyValue();
         }
 
         public string[] GetOptionValues(EvdeFen.Sql.DbOptions dbOptions, string[] defaultValue) {
-            string[] result = this.inner.GetOptionValues(dbOptions, defaultValue);
-            return result;
+            return this.inner.GetOptionValues(dbOptions, defaultValue);
         }
 
         public EvdeFen.Sql.SourceDataTimeFormats GetInnerTimeFormats() {
-            EvdeFen.Sql.SourceDataTimeFormats result = this.inner.GetInnerTimeFormats();
-            return result;
+            return this.inner.GetInnerTimeFormats();
         }
 
         public ValueConverter2 GetInnerResultFormat() {
-            ValueConverter2 result = this.inner.GetInnerResultFormat();
-            return result;
+            return this.inner.GetInnerResultFormat();
         }
 
         public ValueConverter2 GetInnerResultFormatAlt() {
-            ValueConverter2 result = this.inner.GetInnerResultFormatAlt();
-            return result;
+            return this.inner.GetInnerResultFormatAlt();
         }
 
         public ValueConverter2 GetInnerResultFormatOther() {
-            ValueConverter2 result = this.inner.GetInnerResultFormatOther();
-            return result;
+            return this.inner.GetInnerResultFormatOther();
         }
 
         /// <summary>
@@ -264,58 +241,47 @@ namespace SqlNormalization {
         }
 
         public EvdeFen.Sql.CatalogInfo[] GetCatalogs() {
-            EvdeFen.Sql.CatalogInfo[] result = this.inner.GetCatalogs();
-            return result;
+            return this.inner.GetCatalogs();
         }
 
         public EvdeFen.Sql.SchemaInfo[] GetSchemas(string catalog) {
-            EvdeFen.Sql.SchemaInfo[] result = this.inner.GetSchemas(catalog);
-            return result;
+            return this.inner.GetSchemas(catalog);
         }
 
         public EvdeFen.Sql.TableInfo[] GetTables(string schema, string tableName, string tableType) {
-            EvdeFen.Sql.TableInfo[] result = this.inner.GetTables(schema, tableName, tableType);
-            return result;
+            return this.inner.GetTables(schema, tableName, tableType);
         }
 
         public EvdeFen.Sql.TableInfo[] GetViews(string schema, string viewName, string viewType) {
-            EvdeFen.Sql.TableInfo[] result = this.inner.GetViews(schema, viewName, viewType);
-            return result;
+            return this.inner.GetViews(schema, viewName, viewType);
         }
 
         public EvdeFen.Sql.ColumnInfo[] GetColumns(string schema, string tableName, string columnName) {
-            EvdeFen.Sql.ColumnInfo[] result = this.inner.GetColumns(schema, tableName, columnName);
-            return result;
+            return this.inner.GetColumns(schema, tableName, columnName);
         }
 
         public EvdeFen.Sql.SpInfo[] GetProcedures(string schema, string procName, string version) {
-            EvdeFen.Sql.SpInfo[] result = this.inner.GetProcedures(schema, procName, version);
-            return result;
+            return this.inner.GetProcedures(schema, procName, version);
         }
 
         public EvdeFen.Sql.SpParameterInfo[] GetProcedureParameters(string schema, string procName, string version) {
-            EvdeFen.Sql.SpParameterInfo[] result = this.inner.GetProcedureParameters(schema, procName, version);
-            return result;
+            return this.inner.GetProcedureParameters(schema, procName, version);
         }
 
         public object GetDbOption(EvdeFen.Sql.DbOptions dbOptions) {
-            object result = this.inner.GetDbOption(dbOptions);
-            return result;
+            return this.inner.GetDbOption(dbOptions);
         }
 
         public EvdeFen.Sql.FormulaEvaluationContext GetFormulaContext() {
-            EvdeFen.Sql.FormulaEvaluationContext result = this.inner.GetFormulaContext();
-            return result;
+            return this.inner.GetFormulaContext();
         }
 
         public EvdeFen.Sql.NormalizationOption GetNormalizationOption() {
-            EvdeFen.Sql.NormalizationOption result = this.inner.GetNormalizationOption();
-            return result;
+            return this.inner.GetNormalizationOption();
         }
 
         public ILogSettings GetInnerOptionsHolder() {
-            ILogSettings result = this.inner.GetInnerOptionsHolder();
-            return result;
+            return this.inner.GetInnerOptionsHolder();
         }
 
         public void RegisterFunction(EvdeFen.Sql.IFunction func) {
@@ -323,23 +289,19 @@ namespace SqlNormalization {
         }
 
         public EvdeFen.Sql.IFunctionResolver GetFunctionResolver(EvdeFen.Sql.SqlStatement stmt) {
-            EvdeFen.Sql.IFunctionResolver result = this.inner.GetFunctionResolver(stmt);
-            return result;
+            return this.inner.GetFunctionResolver(stmt);
         }
 
         public EvdeFen.Sql.IQueryEvaluation GetQueryEvaluation() {
-            EvdeFen.Sql.IQueryEvaluation result = this.inner.GetQueryEvaluation();
-            return result;
+            return this.inner.GetQueryEvaluation();
         }
 
         public CacheSession GetInnerFunctionRegistry() {
-            CacheSession result = this.inner.GetInnerFunctionRegistry();
-            return result;
+            return this.inner.GetInnerFunctionRegistry();
         }
 
         public object GetTypedOption(Type type) {
-            object result = this.inner.GetTypedOption(type);
-            return result;
+            return this.inner.GetTypedOption(type);
         }
 
         public void WriteLog(int i, EvdeFen.Sql.ILogModule iLogModule, string str, params object[] objArray) {
@@ -353,41 +315,34 @@ namespace SqlNormalization {
         }
 
         public KeyedMap<string, ColumnCollection> GetStatementResolution(EvdeFen.Sql.SqlStatement stmt) {
-            KeyedMap<string, ColumnCollection> result = this.inner.GetStatementResolution(stmt);
-            return result;
+            return this.inner.GetStatementResolution(stmt);
         }
 
         public ConnectionCapabilities GetInnerTypeMapper() {
-            ConnectionCapabilities result = this.inner.GetInnerTypeMapper();
-            return result;
+            return this.inner.GetInnerTypeMapper();
         }
 
         public uint GetZeroCode() {
-            uint num = 0;
-            return num;
+            return 0;
         }
 
         public DataConnection GetInnerCapabilities() {
-            DataConnection result = this.inner.GetInnerCapabilities();
-            return result;
+            return this.inner.GetInnerCapabilities();
         }
 
         public void ClearSessionState() {
         }
 
         public BulkRowsTable GetNullPolicy() {
-            BulkRowsTable result = null;
-            return result;
+            return null;
         }
 
         public ItemCollection<string> GetHostNames(string category) {
-            ItemCollection<string> result = this.inner.GetHostNames(category);
-            return result;
+            return this.inner.GetHostNames(category);
         }
 
         public EvdeFen.Sql.ILogger GetLogger() {
-            EvdeFen.Sql.ILogger result = this.inner.GetLogger();
-            return result;
+            return this.inner.GetLogger();
         }
 
         public void OnWarning(int byteSize, string text) {
@@ -460,8 +415,7 @@ namespace SqlNormalization {
         }
 
         public bool IsClusterEnabled() {
-            bool result = this.clusterEnabled;
-            return result;
+            return this.clusterEnabled;
         }
     }
 }

@@ -418,8 +418,7 @@ internal sealed class
 
         private bool IsCTETable(EvdeFen.Sql.SqlTable t) {
             // Only a bare, unqualified simple table whose name is a declared CTE counts.
-            bool ret = EvdeFen.Sql.SqlUtilities.IsSimpleTable(t) && t.GetCatalog() == null && t.GetSchema() == null && cte.Contains(t.GetName().ToLower());
-            return ret;
+            return EvdeFen.Sql.SqlUtilities.IsSimpleTable(t) && t.GetCatalog() == null && t.GetSchema() == null && cte.Contains(t.GetName().ToLower());
         }
     }
 

@@ -74,8 +74,7 @@ namespace SqlNormalization
             builder.Append("&client_assertion=").Append(clientAssertion);
             builder.Append("&scope=").Append(StringHelper.nY("https://database.windows.net//.default"));
             builder.Append("&grant_type=client_credentials");
-            string result = builder.ToString();
-            return result;
+            return builder.ToString();
         }
     }
 }

@@ -62,8 +62,7 @@ namespace SqlNormalization
 
 		public string GetAccessKey()
 		{
-			string ret_v = this.accessKey.u();
-			return ret_v;
+			return this.accessKey.u();
 		}
 
 		public void SetAccessKey(string Val)
@@ -73,8 +72,7 @@ namespace SqlNormalization
 
 		public string GetAccountName()
 		{
-			string ret_v = this.accountName.u();
-			return ret_v;
+			return this.accountName.u();
 		}
 
 		public void SetAccountName(string Val)
@@ -84,8 +82,7 @@ namespace SqlNormalization
 
 		public string GetEndpointSuffix()
 		{
-			string ret_v = this.endpointSuffix.u();
-			return ret_v;
+			return this.endpointSuffix.u();
 		}
 
 		/// <summary>
@@ -104,8 +101,7 @@ namespace SqlNormalization
 
 		int GetMaxResults()
 		{
-			int ret_v = this.maxResults;
-			return ret_v;
+			return this.maxResults;
 		}
 
 		/// <summary>
@@ -124,14 +120,12 @@ namespace SqlNormalization
 
 		public AttributeList GetMetadata()
 		{
-			AttributeList ret_v = this.metadata;
-			return ret_v;
+			return this.metadata;
 		}
 
 		public string GetRawHeaderText()
 		{
-			string ret_v = this.rawHeaderText.u();
-			return ret_v;
+			return this.rawHeaderText.u();
 		}
 
 		public void SetRawHeaderText(string Val)
@@ -141,8 +135,7 @@ namespace SqlNormalization
 
 		public string GetListPrefix()
 		{
-			string ret_v = this.listPrefix.u();
-			return ret_v;
+			return this.listPrefix.u();
 		}
 
 		public void SetListPrefix(string Val)
@@ -152,14 +145,12 @@ namespace SqlNormalization
 
 		public AttributeList GetQueryParams()
 		{
-			AttributeList ret_v = this.queryParams;
-			return ret_v;
+			return this.queryParams;
 		}
 
 		public override string GetRange()
 		{
-			string ret_v = base.j.u();
-			return ret_v;
+			return base.j.u();
 		}
 
 		public override void SetRange(string Val)
@@ -169,14 +160,12 @@ namespace SqlNormalization
 
 		public AttributeList GetRangeEntries()
 		{
-			AttributeList ret_v = this.rangeEntries;
-			return ret_v;
+			return this.rangeEntries;
 		}
 
 		public byte[] GetContentBytes()
 		{
-			byte[] ret_v = this.contentBuffer.x();
-			return ret_v;
+			return this.contentBuffer.x();
 		}
 
 		public void SetContentBytes(byte[] Val)
@@ -186,8 +175,7 @@ namespace SqlNormalization
 
 		public string GetListMarker()
 		{
-			string ret_v = this.listMarker.u();
-			return ret_v;
+			return this.listMarker.u();
 		}
 
 		public void SetListMarker(string Val)
@@ -197,14 +185,12 @@ namespace SqlNormalization
 
 		public AttributeList GetListedFiles()
 		{
-			AttributeList ret_v = this.listedFiles;
-			return ret_v;
+			return this.listedFiles;
 		}
 
 		public string GetShareName()
 		{
-			string ret_v = this.shareName.u();
-			return ret_v;
+			return this.shareName.u();
 		}
 
 		/// <summary>
@@ -219,14 +205,12 @@ namespace SqlNormalization
 
 		public string GetSharedAccessSignature()
 		{
-			string ret_v = this.sharedAccessSignature.u();
-			return ret_v;
+			return this.sharedAccessSignature.u();
 		}
 
 		public string GetNextMarker()
 		{
-			string ret_v = this.nextMarker.u();
-			return ret_v;
+			return this.nextMarker.u();
 		}
 
 		public void SetNextMarker(string Val)
@@ -236,14 +220,12 @@ namespace SqlNormalization
 
 		public AttributeList GetListedShares()
 		{
-			AttributeList ret_v = this.listedShares;
-			return ret_v;
+			return this.listedShares;
 		}
 
 		public bool IsHttpsEnabled()
 		{
-			bool ret_v = this.useHttps;
-			return ret_v;
+			return this.useHttps;
 		}
 
 		public void SetUseHttps(bool Val)
@@ -253,14 +235,12 @@ namespace SqlNormalization
 
 		public OAuthProfile GetOAuthProfile()
 		{
-			OAuthProfile ret_v = this.oauth.W();
-			return ret_v;
+			return this.oauth.W();
 		}
 
 		public string GetSasToken()
 		{
-			string ret_v = this.authToken.u();
-			return ret_v;
+			return this.authToken.u();
 		}
 
 		public void SetSasToken(string Val)
@@ -486,8 +466,7 @@ namespace SqlNormalization
 			this.m(targetUrl.u(), 5, "");
 			this.ReadCopyStatus();
 
-			string ret_v = this.copyStatus.S("pending") ? this.copyId.u() : "";
-			return ret_v;
+			return this.copyStatus.S("pending") ? this.copyId.u() : "";
 		}
 
 		public string CreateFile(string newFilePath, long fileLength)
@@ -508,8 +487,7 @@ namespace SqlNormalization
 
 			this.m(url.u(), 5, "");
 
-			string ret_v = this.Y.u();
-			return ret_v;
+			return this.Y.u();
 		}
 
 		public string CreateDirectory(string newFolderPath)
@@ -527,8 +505,7 @@ namespace SqlNormalization
 
 			this.m(url.u(), 5, "");
 
-			string ret_v = this.Y.u();
-			return ret_v;
+			return this.Y.u();
 		}
 
 		public void CreateShare()
@@ -753,8 +730,7 @@ namespace SqlNormalization
 				this.ClearRequestState();
 			}
 
-			string ret_v = this.Y.u();
-			return ret_v;
+			return this.Y.u();
 		}
 
 		public void ListFileRanges(string filePath)
@@ -1048,8 +1024,7 @@ namespace SqlNormalization
 			this.UploadFile(path.u());
 			this.Y.Kn(path);
 
-			string ret_v = this.Y.u();
-			return ret_v;
+			return this.Y.u();
 		}
 
 		/// <summary>

@@ -6,9 +6,7 @@ namespace SqlNormalization {
     class FilteredCubeListingBuilder : CubeListingBuilder, CommandBase {
 
         public new string GetCommandName() {
-            string status = "";
-
-            return status;
+            return "";
         }
 
         public new void Execute(IDocumentStore clquery) {

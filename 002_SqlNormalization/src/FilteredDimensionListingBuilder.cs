@@ -19,8 +19,7 @@ namespace SqlNormalization {
         }
 
         public new string GetCommandName() {
-            string status = "";
-            return status;
+            return "";
         }
     }
 }

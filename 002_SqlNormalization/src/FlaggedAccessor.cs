@@ -51,22 +51,19 @@ namespace SqlNormalization
 			{
 				created = new ResettingCounter();
 			}
-			AccumulatorBase cell = created;
-			return cell;
+			return created;
 		}
 
 		protected override IValueNode ApplyValue(AccumulatorBase cell, IValueNode value)
 		{
 			WindowFormulaColumn column = (WindowFormulaColumn)v();
 			((CountingAccumulator)cell).ApplyStep(column.GetRowNumber(), column.IsRangeMode(), u());
-			IValueNode result = cell;
-			return result;
+			return cell;
 		}
 
 		public override int GetWidth()
 		{
-			int width = 12;
-			return width;
+			return 12;
 		}
 	}
 }

@@ -15,8 +15,7 @@ internal class FormulaColumnNode : TableColumnNode, IJoinCondition, IOperand, IE
 
 
 	protected override ColumnKey CreateCopy() {
-		ColumnKey copy = new FormulaColumnNode(this);
-		return copy;
+		return new FormulaColumnNode(this);
 		}
 
 

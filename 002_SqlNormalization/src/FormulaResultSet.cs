@@ -15,8 +15,7 @@ namespace SqlNormalization {
 		protected internal override ColumnInfo CreateColumnInfo(int i, string s, SqlColumn sqlC, ColumnMapping m) {
 			// Every formula column takes its type from the mapping, so ResolveColumnInfo is not
 			// consulted.
-			ColumnInfo r = this.CreateConstantColumnInfo(i, sqlC, m);
-			return r;
+			return this.CreateConstantColumnInfo(i, sqlC, m);
 		}
 
 		/// <summary>
@@ -26,8 +25,7 @@ namespace SqlNormalization {
 		/// get the return value.
 		/// </summary>
 		protected internal override bool ReadsThroughAccessor() {
-			bool r = true;
-			return r;
+			return true;
 		}
 
 		/// <summary>
@@ -43,8 +41,7 @@ namespace SqlNormalization {
 			// the computation.
 			if (connPos > -1) { // direct mapping exists with converter
 				// Use the converted value from the inner result set if present.
-				object obj0 = this.ReadRawValue(column, forceToType, connPos);
-				return obj0;
+				return this.ReadRawValue(column, forceToType, connPos);
 			}
 			// Since our natural mapping has failed, we want to try to
 			// use the schema mapping to retrieve our value explicitly

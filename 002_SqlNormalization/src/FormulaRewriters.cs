@@ -279,8 +279,7 @@ namespace SqlNormalization
                 trans_parm.Add(e);
 
             // The alias is passed on whether or not one was set.
-            SqlFormulaColumn result = new SqlFormulaColumn("CASE", orig.GetAlias(), trans_parm);
-            return result;
+            return new SqlFormulaColumn("CASE", orig.GetAlias(), trans_parm);
         }
 
 
@@ -307,8 +306,7 @@ namespace SqlNormalization
             foreach (SqlExpression e in orig.GetParameters())
                 trans_parm.Add(e);
 
-            SqlFormulaColumn result = new SqlFormulaColumn("STDEV", orig.GetAlias(), trans_parm);
-            return result;
+            return new SqlFormulaColumn("STDEV", orig.GetAlias(), trans_parm);
         }
 
 
@@ -331,8 +329,7 @@ namespace SqlNormalization
             foreach (SqlExpression e in orig.GetParameters())
                 trans_parm.Add(e);
 
-            SqlFormulaColumn result = new SqlFormulaColumn("STDEVP", orig.GetAlias(), trans_parm);
-            return result;
+            return new SqlFormulaColumn("STDEVP", orig.GetAlias(), trans_parm);
         }
 
 
@@ -355,8 +352,7 @@ namespace SqlNormalization
             foreach (SqlExpression e in orig.GetParameters())
                 trans_parm.Add(e);
 
-            SqlFormulaColumn result = new SqlFormulaColumn("VAR", orig.GetAlias(), trans_parm);
-            return result;
+            return new SqlFormulaColumn("VAR", orig.GetAlias(), trans_parm);
         }
 
 
@@ -379,8 +375,7 @@ namespace SqlNormalization
             foreach (SqlExpression e in orig.GetParameters())
                 trans_parm.Add(e);
 
-            SqlFormulaColumn result = new SqlFormulaColumn("VARP", orig.GetAlias(), trans_parm);
-            return result;
+            return new SqlFormulaColumn("VARP", orig.GetAlias(), trans_parm);
         }
 
         public bool Matches(SqlColumn col)

@@ -17,9 +17,7 @@ namespace SqlNormalization
 
 		public override string GetProviderName()
 		{
-			string text = "GoogleBigQuery";
-
-			return text;
+			return "GoogleBigQuery";
 		}
 
 		protected internal override void OpenConnection(bool logtrace)
@@ -30,9 +28,7 @@ namespace SqlNormalization
 
 		public override string GetDataAccessName()
 		{
-			string text = "CDATAGoogleBigQueryDataAccess";
-
-			return text;
+			return "CDATAGoogleBigQueryDataAccess";
 		}
 
 		/// <summary>

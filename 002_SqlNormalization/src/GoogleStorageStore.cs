@@ -28,13 +28,11 @@ namespace SqlNormalization {
             }
 
             public string GetAuthorizationHeader() {
-                string a = this.tokenType + " " + this.accessToken;
-                return a;
+                return this.tokenType + " " + this.accessToken;
             }
 
             public string GetProjectId() {
-                string a = this.projectId;
-                return a;
+                return this.projectId;
             }
 
             public void FetchToken() {

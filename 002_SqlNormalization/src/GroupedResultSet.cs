@@ -57,9 +57,7 @@ internal class GroupedResultSet : BufferedResultSet, IConvertingResultSet, IResu
 			}
 
 		// False only when the source gave no rows, which ends iteration for all children.
-		bool bResult = dataLoopCount > 0;
-
-		return bResult;
+		return dataLoopCount > 0;
 		}
 
 
@@ -68,9 +66,7 @@ internal class GroupedResultSet : BufferedResultSet, IConvertingResultSet, IResu
 		// Uses the source's own row count when it is positive, otherwise the configured batch
 		// size.
 		int nPrqRowCount = SubQueryCursor.CountRows(this.GetSource());
-		int nRowCount = (nPrqRowCount > 0) ? nPrqRowCount : this.options.GetBatchSize();
-
-		return nRowCount;
+		return (nPrqRowCount > 0) ? nPrqRowCount : this.options.GetBatchSize();
 		}
 
 

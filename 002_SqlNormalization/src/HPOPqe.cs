@@ -36,15 +36,13 @@ namespace SqlNormalization
 		{
 			// The indexer throws KeyNotFoundException when the key is absent; no default value is
 			// returned.
-			TValue value = this[key];
-			return value;
+			return this[key];
 		}
 
 		/// <summary>Get the number of keys in the map. </summary>
 		public int KeyCount()
 		{
-			int count = Keys.Count;
-			return count;
+			return Keys.Count;
 		}
 	}
 
@@ -189,20 +187,17 @@ namespace SqlNormalization
 
 		protected ClauseBuilder FetchRow(IExpressionCollection row)
 		{
-			ClauseBuilder result = (ClauseBuilder)base.ReadRow(row);
-			return result;
+			return (ClauseBuilder)base.ReadRow(row);
 		}
 
 		protected IExpressionBase[] GetRowChildren()
 		{
-			IExpressionBase[] children = base.GetInnerKeys();
-			return children;
+			return base.GetInnerKeys();
 		}
 
 		protected EvdeFen.Sql.ColumnInfo[] GetColumnInfos()
 		{
-			EvdeFen.Sql.ColumnInfo[] columns = this.columnMetas;
-			return columns;
+			return this.columnMetas;
 		}
 
 		public override void Evaluate(IQueryContext context)
@@ -360,8 +355,7 @@ namespace SqlNormalization
 			string[] normalizations = EvdeFen.Sql.NormalizationOption.DEFAULT_NORMALIZATIONS;
 			EvdeFen.Sql.NormalizationOption option = EvdeFen.Sql.NormalizationOption.BuildNormalizationOption(normalizations);
 			EvdeFen.Sql.SqlParser.Normalize(parser, connection, option);
-			EvdeFen.Sql.IDataStatement statement = this.dataAccess.CreateStatement(new EvdeFen.Sql.SQLQuery(parser, 1));
-			return statement;
+			return this.dataAccess.CreateStatement(new EvdeFen.Sql.SQLQuery(parser, 1));
 		}
 
 		protected override void InitializeQuery(IQueryContext queryContext)
@@ -433,16 +427,14 @@ namespace SqlNormalization
 		protected override EvdeFen.Sql.IResultSet OpenResultSet(IExpressionCollection row)
 		{
 			EvdeFen.Sql.IDataStatement statement = BuildStatement();
-			EvdeFen.Sql.IResultSet results = this.dataAccess.ExecuteQuery(statement, queryParameters, 0);
-			return results;
+			return this.dataAccess.ExecuteQuery(statement, queryParameters, 0);
 		}
 
 		protected override IValueNode CreateRow(EvdeFen.Sql.IResultSet results, int column)
 		{
 			int dataType = results.GetMetadata()[column].GetDataType();
 			object value = results.GetValue(column, dataType);
-			IValueNode node = new DataValueWrapper(value, dataType, context.UsesRsbTime());
-			return node;
+			return new DataValueWrapper(value, dataType, context.UsesRsbTime());
 		}
 	}
 
@@ -450,104 +442,87 @@ namespace SqlNormalization
 	{
 		public EvdeFen.Sql.IDataAccess GetNext()
 		{
-			EvdeFen.Sql.IDataAccess next = null;
-			return next;
+			return null;
 		}
 
 		public int GetIsolationLevel()
 		{
-			int level = 0;
-			return level;
+			return 0;
 		}
 
 		public bool GetAutoCommit()
 		{
-			bool autoCommit = false;
-			return autoCommit;
+			return false;
 		}
 
 		public EvdeFen.Sql.CatalogInfo[] GetCatalogs()
 		{
-			EvdeFen.Sql.CatalogInfo[] catalogs = new EvdeFen.Sql.CatalogInfo[0];
-			return catalogs;
+			return new EvdeFen.Sql.CatalogInfo[0];
 		}
 
 		public EvdeFen.Sql.SchemaInfo[] GetSchemas(string catalog)
 		{
-			EvdeFen.Sql.SchemaInfo[] schemas = new EvdeFen.Sql.SchemaInfo[0];
-			return schemas;
+			return new EvdeFen.Sql.SchemaInfo[0];
 		}
 
 		public EvdeFen.Sql.TableInfo[] GetTables(string catalog, string schema, string table, string[] types)
 		{
-			EvdeFen.Sql.TableInfo[] tables = new EvdeFen.Sql.TableInfo[0];
-			return tables;
+			return new EvdeFen.Sql.TableInfo[0];
 		}
 
 		public EvdeFen.Sql.ColumnInfo[] GetColumns(string catalog, string schema, string table, string column)
 		{
-			EvdeFen.Sql.ColumnInfo[] columns = new EvdeFen.Sql.ColumnInfo[0];
-			return columns;
+			return new EvdeFen.Sql.ColumnInfo[0];
 		}
 
 		public EvdeFen.Sql.PrimaryKeyInfo[] GetPrimaryKeys(string catalog, string schema, string table)
 		{
-			EvdeFen.Sql.PrimaryKeyInfo[] keys = new EvdeFen.Sql.PrimaryKeyInfo[0];
-			return keys;
+			return new EvdeFen.Sql.PrimaryKeyInfo[0];
 		}
 
 		public EvdeFen.Sql.ForeignKeyInfo[] GetForeignKeys(string catalog, string schema, string table, int type)
 		{
-			EvdeFen.Sql.ForeignKeyInfo[] keys = new EvdeFen.Sql.ForeignKeyInfo[0];
-			return keys;
+			return new EvdeFen.Sql.ForeignKeyInfo[0];
 		}
 
 		public EvdeFen.Sql.IndexInfo[] GetIndexes(string catalog, string schema, string table)
 		{
-			EvdeFen.Sql.IndexInfo[] indexes = new EvdeFen.Sql.IndexInfo[0];
-			return indexes;
+			return new EvdeFen.Sql.IndexInfo[0];
 		}
 
 		public EvdeFen.Sql.SpInfo[] GetProcedures(string catalog, string schema, string procedure)
 		{
-			EvdeFen.Sql.SpInfo[] procedures = new EvdeFen.Sql.SpInfo[0];
-			return procedures;
+			return new EvdeFen.Sql.SpInfo[0];
 		}
 
 		public EvdeFen.Sql.SpParameterInfo[] GetProcedureParameters(string catalog, string schema, string procedure)
 		{
-			EvdeFen.Sql.SpParameterInfo[] parameters = new EvdeFen.Sql.SpParameterInfo[0];
-			return parameters;
+			return new EvdeFen.Sql.SpParameterInfo[0];
 		}
 
 		public EvdeFen.Sql.SpInfo[] GetFunctions(string catalog, string schema, string function)
 		{
-			EvdeFen.Sql.SpInfo[] functions = new EvdeFen.Sql.SpInfo[0];
-			return functions;
+			return new EvdeFen.Sql.SpInfo[0];
 		}
 
 		public EvdeFen.Sql.SpParameterInfo[] GetFunctionParameters(string catalog, string schema, string function)
 		{
-			EvdeFen.Sql.SpParameterInfo[] parameters = new EvdeFen.Sql.SpParameterInfo[0];
-			return parameters;
+			return new EvdeFen.Sql.SpParameterInfo[0];
 		}
 
 		public EvdeFen.Sql.IDataStatement CreateStatement(EvdeFen.Sql.SQLQuery query)
 		{
-			EvdeFen.Sql.IDataStatement statement = null;
-			return statement;
+			return null;
 		}
 
 		public EvdeFen.Sql.PreparedResult PrepareQuery(EvdeFen.Sql.IDataStatement statement)
 		{
-			EvdeFen.Sql.PreparedResult result = null;
-			return result;
+			return null;
 		}
 
 		public EvdeFen.Sql.IResultSet ExecuteQuery(EvdeFen.Sql.IDataStatement statement, EvdeFen.Sql.QueryParameterCollection parameters, int mode)
 		{
-			EvdeFen.Sql.IResultSet results = null;
-			return results;
+			return null;
 		}
 
 		public void TestConnection()
@@ -635,8 +610,7 @@ namespace SqlNormalization
 
 		protected bool IsRemoteFunction(EvdeFen.Sql.IFunction function)
 		{
-			bool remote = function != null && function.IsServerSideFunction() && !(function is AggregateFunction);
-			return remote;
+			return function != null && function.IsServerSideFunction() && !(function is AggregateFunction);
 		}
 
 		public MockQueryRunner Build2(IDataAccessor accessor)
@@ -669,8 +643,7 @@ namespace SqlNormalization
 		protected override MockQueryRunner CreateResult(IDataAccessor accessor, IStatementContext context, bool hasRecursion)
 		{
 			context.SetTable(table);
-			MockQueryRunner result = new MockQueryRunner(accessor, context, hasRecursion);
-			return result;
+			return new MockQueryRunner(accessor, context, hasRecursion);
 		}
 	}
 
@@ -686,8 +659,7 @@ namespace SqlNormalization
 		{
 			// The recursion flag passed in is ignored. The value recorded by ResolveStatement is
 			// used in its place, so ResolveStatement must run first, as Build2 ensures.
-			MockQueryRunner result = base.CreateResult(accessor, context, hasRecursion);
-			return result;
+			return base.CreateResult(accessor, context, hasRecursion);
 		}
 
 		protected override EvdeFen.Sql.SqlQueryStatement ResolveStatement(IStatementContext context)
@@ -784,8 +756,7 @@ namespace SqlNormalization
 			{
 				CteDefinitionCollector.RecursiveCteChecker.RecursionFlags flags = flagStack.Peek();
 				flags.IsRecursiveReference |= StringComparisons.EqualsIgnoreCase(table.GetName(), cteName);
-				EvdeFen.Sql.SqlTable result = base.Visit(table);
-				return result;
+				return base.Visit(table);
 			}
 
 			protected override EvdeFen.Sql.SqlColumn Visit(EvdeFen.Sql.SqlColumn column)
@@ -796,8 +767,7 @@ namespace SqlNormalization
 					CteDefinitionCollector.RecursiveCteChecker.RecursionFlags flags = flagStack.Peek();
 					flags.HasAggregate |= SelectRewriter.IsAggregateName(formula.GetColumnName());
 				}
-				EvdeFen.Sql.SqlColumn result = base.Visit(column);
-				return result;
+				return base.Visit(column);
 			}
 
 			private sealed class RecursionFlags
@@ -925,8 +895,7 @@ namespace SqlNormalization
 			// is reused for every reference.
 			EvdeFen.Sql.SqlParser parser = new EvdeFen.Sql.SqlParser((EvdeFen.Sql.SqlStatement)query.Clone());
 			Modify(parser);
-			EvdeFen.Sql.SqlQueryStatement result = parser.GetSelect();
-			return result;
+			return parser.GetSelect();
 		}
 
 		private void CollectCtes(EvdeFen.Sql.SqlCollection<EvdeFen.Sql.SqlCommonTableExpression> ctes)
@@ -960,26 +929,22 @@ namespace SqlNormalization
 		{
 			// This throws a null reference if no WITH clause has been collected yet, because
 			// cteDefinitions starts as null. Names are matched in lower case.
-			EvdeFen.Sql.SqlCommonTableExpression cte = this.cteDefinitions.Get(name.ToLower());
-			return cte;
+			return this.cteDefinitions.Get(name.ToLower());
 		}
 
 		private EvdeFen.Sql.SqlTable ReplaceTable(EvdeFen.Sql.SqlTable table, EvdeFen.Sql.SqlCommonTableExpression cte)
 		{
-			EvdeFen.Sql.SqlTable result = ReplaceTable(table, cte.GetName(), cte.GetQuery());
-			return result;
+			return ReplaceTable(table, cte.GetName(), cte.GetQuery());
 		}
 
 		private EvdeFen.Sql.SqlTable ReplaceTable(EvdeFen.Sql.SqlTable table, string name, EvdeFen.Sql.SqlQueryStatement query)
 		{
-			EvdeFen.Sql.SqlTable result = EvdeFen.Sql.SqlTable.CreateBuilder(table.GetCatalog(), table.GetSchema(), name).SetAlias(table.GetAlias()).SetJoin(table.GetJoin()).SetNestedJoin(table.GetNestedJoin()).SetQuery(query).SetTableValueFunction(table.GetTableValueFunction()).SetCrossApply(table.GetCrossApply()).SetPivot(table.GetPivot()).Build();
-			return result;
+			return EvdeFen.Sql.SqlTable.CreateBuilder(table.GetCatalog(), table.GetSchema(), name).SetAlias(table.GetAlias()).SetJoin(table.GetJoin()).SetNestedJoin(table.GetNestedJoin()).SetQuery(query).SetTableValueFunction(table.GetTableValueFunction()).SetCrossApply(table.GetCrossApply()).SetPivot(table.GetPivot()).Build();
 		}
 
 		internal bool HasCrossApply()
 		{
-			bool result = hasCrossApply;
-			return result;
+			return hasCrossApply;
 		}
 
 		private KeyedMap<string, EvdeFen.Sql.SqlCommonTableExpression> cteDefinitions = null;
@@ -1022,20 +987,17 @@ namespace SqlNormalization
 
 		public EvdeFen.Sql.IDataAccess GetNextAccess()
 		{
-			EvdeFen.Sql.IDataAccess next = _next;
-			return next;
+			return _next;
 		}
 
 		public bool HasNext()
 		{
-			bool hasNext = _next != null;
-			return hasNext;
+			return _next != null;
 		}
 
 		public bool IsLast()
 		{
-			bool last = _next == null;
-			return last;
+			return _next == null;
 		}
 	}
 

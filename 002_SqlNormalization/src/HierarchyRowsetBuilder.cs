@@ -15,9 +15,7 @@ namespace SqlNormalization {
         }
 
         public new string GetCommandName() {
-            string status = null;
-
-            return status;
+            return null;
         }
     }
 }

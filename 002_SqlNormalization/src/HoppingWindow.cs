@@ -79,10 +79,7 @@ namespace SqlNormalization {
         }
 
         protected override IValueNode BuildRootNode(ItemCollection<IValueNode> parameters) {
-            IValueNode ret = null;
-  
-
-            return ret;
+            return null;
         }
 
         /// <summary>
@@ -158,15 +155,11 @@ namespace SqlNormalization {
             }
 
             public override IExpressionNode GetNodeAt(int depth) {
-                IExpressionNode ret = depth == 0 ? this : (prev == null ? null : prev.GetNodeAt(depth - 1));
-
-                return ret;
+                return depth == 0 ? this : (prev == null ? null : prev.GetNodeAt(depth - 1));
             }
 
             public override int GetDepth() {
-                int ret = prev == null ? 1 : prev.GetDepth() + 1;
-
-                return ret;
+                return prev == null ? 1 : prev.GetDepth() + 1;
             }
 
                         /// <summary>
@@ -190,9 +183,7 @@ namespace SqlNormalization {
                     prev = null; // release
                 }
 
-                bool ret = TryComplete(groupHash);
-
-                return ret;
+                return TryComplete(groupHash);
             }
 
             /// <summary>
@@ -209,11 +200,7 @@ namespace SqlNormalization {
             }
             private bool IsFull(object groupHash) {
   
-                bool ret = currentRows >= hops;
-
-                
-
-                return ret;
+                return currentRows >= hops;
             }
 
             /// <summary>
@@ -234,11 +221,7 @@ namespace SqlNormalization {
 
             private bool CanReleasePrevious(object groupHash) {
   
-                bool ret = currentRows >= hops - span;
-
-                
-
-                return ret;
+                return currentRows >= hops - span;
             }
 
 

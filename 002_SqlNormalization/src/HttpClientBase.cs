@@ -23,8 +23,7 @@ namespace SqlNormalization
 		/// </summary>
 		public string SendRequest(HttpRequestHandler request, string method)
 		{
-			string response = SendRequestBody(request, method, null);
-			return response;
+			return SendRequestBody(request, method, null);
 		}
 
 		/// <summary>
@@ -37,8 +36,7 @@ namespace SqlNormalization
 			this.BeginRequest(request);
 			request.SendRequest(method);
 			this.EndRequest(request);
-			string response = this.CollectResponse(encoding);
-			return response;
+			return this.CollectResponse(encoding);
 		}
 
 		/// <summary>
@@ -46,8 +44,7 @@ namespace SqlNormalization
 		/// </summary>
 		public string Get(HttpRequestHandler request)
 		{
-			string response = SendRequestBody(request, "GET", null);
-			return response;
+			return SendRequestBody(request, "GET", null);
 		}
 
 		/// <summary>
@@ -55,8 +52,7 @@ namespace SqlNormalization
 		/// </summary>
 		public string ReadResponse()
 		{
-			string response = this.CollectResponse(null);
-			return response;
+			return this.CollectResponse(null);
 		}
 
 		/// <summary>

@@ -157,8 +157,7 @@ namespace SqlNormalization {
           column++;
           index++;
         }
-        string result = text.ToString();
-        return result;
+        return text.ToString();
       }
 
       public LogBuffer() : base() {
@@ -1068,8 +1067,7 @@ namespace SqlNormalization {
         }
         text = redactor.c(text, contentType, rules);
       }
-      string result = text;
-      return result;
+      return text;
     }
 
     // Create the multipart http content
@@ -1085,8 +1083,7 @@ namespace SqlNormalization {
         text.Append("\r\n");
         text.Append(StringHelper.pc(boundaryBytes, this.charset));
       }
-      string result = text.ToString();
-      return result;
+      return text.ToString();
     }
 
     /// <summary>
@@ -1176,8 +1173,7 @@ namespace SqlNormalization {
         }
         text.Append("\r\n");
       }
-      string result = text.ToString();
-      return result;
+      return text.ToString();
     }
 
     private void AppendLog(HttpRequestHandler.LogBuffer buffer, byte[] data, bool buffered) {
@@ -1619,8 +1615,7 @@ namespace SqlNormalization {
           text.Append(part.Value is byte[] ? StringHelper.pn((byte[])part.Value) : StringHelper.nY((string)part.Value));
         } catch (ConnectionTestException) {}
       }
-      string result = text.ToString();
-      return result;
+      return text.ToString();
     }
 
     /// <summary>

@@ -392,8 +392,7 @@ namespace SqlNormalization
 				sb.Append("SkipRequestElements=").Append(SkipRequestElements);
 			}
 
-			string resultString = sb.ToString();
-			return resultString;
+			return sb.ToString();
 		}
 
 		private void AppendSeparator(SqlTextBuilder sb)

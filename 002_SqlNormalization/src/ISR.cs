@@ -47,8 +47,7 @@ namespace SqlNormalization {
 		}
 
 		public override object ComputeValue(EvdeFen.Sql.FormulaEvaluationContext ctx, IResultSet rs) {
-		    object value = ((StatementFormulaContext)ctx).GetRowIndex(); 
-			return value;
+		    return ((StatementFormulaContext)ctx).GetRowIndex();
 		}
 		
 		public override bool IsSpecified() {
@@ -79,8 +78,7 @@ namespace SqlNormalization {
 		}
 
 		public override object ComputeValue(EvdeFen.Sql.FormulaEvaluationContext ctx, IResultSet rs) {
-			object value = constantValue;
-			return value;
+			return constantValue;
 		}
 		public override ResultDataType GetResultType(FormulaEvaluationContext ctx) {
 			return null;
@@ -219,8 +217,7 @@ namespace SqlNormalization {
 		}
 
 		public override ResultDataType GetResultType(FormulaEvaluationContext ctx) {
-			var t = resultArg.GetResultType(ctx);
-			return t;
+			return resultArg.GetResultType(ctx);
 		}
 		
 		public override bool IsSpecified() {
@@ -640,8 +637,7 @@ namespace SqlNormalization {
 
 		public override object Evaluate(FunctionEvaluationContext ctx, object[] args) {
 			// Each row counts as 1; the totals are built elsewhere from these per-row values.
-			object returnValue = 1;
-			return returnValue;
+			return 1;
 		}
 	}
 	
@@ -656,8 +652,7 @@ namespace SqlNormalization {
 		}
 
 		public override object Evaluate(FunctionEvaluationContext ctx, object[] args) {
-			object returnValue = 1;
-			return returnValue;
+			return 1;
 		}
 	}
 	#endregion
@@ -713,9 +708,7 @@ namespace SqlNormalization {
 		}
 
 		public override object Evaluate(FunctionEvaluationContext ctx, object[] args) {
-			object returnValue = null;
-			
-			return returnValue;
+			return null;
 		}
 	}
 	#endregion

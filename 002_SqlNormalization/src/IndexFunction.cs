@@ -13,8 +13,7 @@ namespace SqlNormalization
 		protected virtual System.Object ReadIndex(AccumulatorBase o)
 		{
 			int res = (int) o.e();
-			System.Object retval = (System.Object) res;
-			return retval;
+			return (System.Object) res;
 		}
 		
 		protected override AccumulatorBase wk(IExpressionCollection stack, int pos, bool needCached)
@@ -22,8 +21,7 @@ namespace SqlNormalization
 			// The flag is stored per call to wk; ga reads the value from the most recent call.
 			this.needCached = needCached;
 			// A new accumulator starts at the index 0 when the stack has no entry at pos.
-			AccumulatorBase a = (stack.Count <= pos)?new CopyableValueNode((System.Object) 0):(AccumulatorBase) (System.Object) stack.@is(pos);
-			return a;
+			return (stack.Count <= pos)?new CopyableValueNode((System.Object) 0):(AccumulatorBase) (System.Object) stack.@is(pos);
 		}
 		
 		protected override IValueNode ga(AccumulatorBase o, IValueNode v)

@@ -107,8 +107,7 @@ namespace SqlNormalization
             insertStatement.SetTable(destinationTable);
             insertStatement.SetColumns(strSqlCollection);
 
-            string ret = this.Session.RebuildSql(insertStatement);
-            return ret;
+            return this.Session.RebuildSql(insertStatement);
         }
 
         /// <summary>

@@ -125,9 +125,7 @@ namespace SqlNormalization {
 				return null;
 
 			EvdeFen.Sql.SqlConditionNode condition = x.GetCondition();
-			EvdeFen.Sql.SqlJoin result = new EvdeFen.Sql.SqlJoin(this.InvertJoinType(x.GetJoinType()), Visit(x.GetTable()), condition, x.IsEach(), x.HasOuter());
-
-			return result;
+			return new EvdeFen.Sql.SqlJoin(this.InvertJoinType(x.GetJoinType()), Visit(x.GetTable()), condition, x.IsEach(), x.HasOuter());
 		}
 
 		protected override EvdeFen.Sql.SqlTable Visit(EvdeFen.Sql.SqlTable table)

@@ -24,8 +24,7 @@ this.useRsbTime=accessor.GetDataConnection().GetBooleanOption(EvdeFen.Sql.DbOpti
 }
 
 protected override EvdeFen.Sql.ColumnInfo[] ReadMetadata(EvdeFen.Sql.IResultSet result, IQueryPlanner planner) {
-EvdeFen.Sql.ColumnInfo[] metadata=result.GetMetadata();
-return metadata;
+return result.GetMetadata();
 }
 
 protected override void CloseResult(EvdeFen.Sql.IResultSet result) {
@@ -287,14 +286,12 @@ return bound == null ? result : bound;
 }
 
 private EvdeFen.Sql.IResultSet CreateMetadataResult(string alias, EvdeFen.Sql.SqlCollection<EvdeFen.Sql.SqlColumn> columns, EvdeFen.Sql.ColumnInfo[] metadata) {
-EvdeFen.Sql.IResultSet result=new JoinPushdownResultSet.MetadataResultSet(alias, columns, metadata);
-return result;
+return new JoinPushdownResultSet.MetadataResultSet(alias, columns, metadata);
 }
 
 private EvdeFen.Sql.IResultSet ExecuteSlicedQuery(CompositeQueryStatement query, int behavior, IQueryPlanner planner, bool reenter) {
 IStatementContext statement=dataAccessor.CreateWrappedStatement(planner.GetContext().GetStatementSource(), new EvdeFen.Sql.SqlParser((EvdeFen.Sql.SqlStatement)query), null, null);
-EvdeFen.Sql.IResultSet result=planner.GetContext().GetContext().ExecuteSlices(statement, behavior, dataAccessor, dataAccessor.GetDataConnection());
-return result;
+return planner.GetContext().GetContext().ExecuteSlices(statement, behavior, dataAccessor, dataAccessor.GetDataConnection());
 }
 
 private ExecutionContext GetContextForStatement(EvdeFen.Sql.SqlQueryStatement query, IQueryPlanner planner) {
@@ -336,8 +333,7 @@ return chainedAccess.ExecuteQuery(statement, statement.GetQueryParameters(), 0);
 }
 recursive=!((AliasedSelectStatement)query).IsWrapped();
 }
-EvdeFen.Sql.IResultSet result=dataAccessor.ExecuteRecursive(statement, behavior, recursive);
-return result;
+return dataAccessor.ExecuteRecursive(statement, behavior, recursive);
 }
 
 private bool CanPushDirectly(EvdeFen.Sql.SqlQueryStatement query) {

@@ -812,8 +812,7 @@ namespace SqlNormalization
 
 		private ItemCollection<object> GetElements(OperationRank rank)
 		{
-			ItemCollection<object> elements = analyzer.GetElements(rank);
-			return elements;
+			return analyzer.GetElements(rank);
 		}
 
 		private bool IsOnTables(IOperand operand, ItemCollection<SqlTable> tables)
@@ -1197,14 +1196,12 @@ namespace SqlNormalization
 
 		public ItemCollection<IJoinCondition> GetEquivalentColumns(ItemCollection<SqlTable> tables)
 		{
-			ItemCollection<IJoinCondition> columns = propagator.GetEqualities().GetColumnsForTables(tables);
-			return columns;
+			return propagator.GetEqualities().GetColumnsForTables(tables);
 		}
 
 		public KeyedSet GetCriteria(SqlTable table, int index, ColumnLookup lookup)
 		{
-			KeyedSet criteria = conditionBuilder.GetCriteria(table, index, ConditionKind.Full, lookup);
-			return criteria;
+			return conditionBuilder.GetCriteria(table, index, ConditionKind.Full, lookup);
 		}
 
 		private ItemCollection<ConditionItem> CrossCombine(ItemCollection<ConditionItem> first, ItemCollection<ConditionItem> second)
@@ -1360,8 +1357,7 @@ namespace SqlNormalization
 		public bool IsConditionEmpty(SqlTable table)
 		{
 			ConditionSet condition = tableConditions.ContainsKey(table) ? tableConditions.Get(table) : null;
-			bool empty = condition != null && condition.IsEmpty();
-			return empty;
+			return condition != null && condition.IsEmpty();
 		}
 
 		/// <summary>
@@ -1434,20 +1430,17 @@ namespace SqlNormalization
 		{
 			limitedTable = rowLimit <= 0 ? null : table;
 			tableLimit = limitedTable == null ? 0 : rowLimit;
-			TablePair pair = tableLimit > 0 && create != false ? new TablePair(keyTable, table) : null;
-			return pair;
+			return tableLimit > 0 && create != false ? new TablePair(keyTable, table) : null;
 		}
 
 		private TablePair ClearLimitedTable()
 		{
-			TablePair pair = SetLimitedTable(null, null, 0, false);
-			return pair;
+			return SetLimitedTable(null, null, 0, false);
 		}
 
 		private bool IsLimitedTable(SqlTable table)
 		{
-			bool limited = limitedTable == table && tableClauses.ContainsKey(table);
-			return limited;
+			return limitedTable == table && tableClauses.ContainsKey(table);
 		}
 
 		public void SetTableClause(SqlTable table, string clause)
@@ -1470,8 +1463,7 @@ namespace SqlNormalization
 
 		public string GetTableClause(SqlTable table)
 		{
-			string clause = tableClauses.ContainsKey(table) ? tableClauses.Get(table) : null;
-			return clause;
+			return tableClauses.ContainsKey(table) ? tableClauses.Get(table) : null;
 		}
 
 		public int GetJoinLimit(JoinType joinType)
@@ -1713,20 +1705,17 @@ namespace SqlNormalization
 
 			public string[] GetClauses()
 			{
-				string[] result = this.clauses;
-				return result;
+				return this.clauses;
 			}
 
 			public bool GetFlag()
 			{
-				bool result = flag;
-				return result;
+				return flag;
 			}
 
 			public int GetOffset()
 			{
-				int result = this.offset;
-				return result;
+				return this.offset;
 			}
 		}
 
@@ -1736,8 +1725,7 @@ namespace SqlNormalization
 			{
 				// Columns are keyed by alias prefix, table alias and column name in lower case, so
 				// states merge case-insensitively.
-				string key = (column.GetAliasPrefix() + ":" + column.GetTableAlias() + ":" + column.GetColumnName()).ToLower();
-				return key;
+				return (column.GetAliasPrefix() + ":" + column.GetTableAlias() + ":" + column.GetColumnName()).ToLower();
 			}
 
 			public void Register(IJoinCondition column, bool nullable, IConditionJoin join)
@@ -1754,15 +1742,13 @@ namespace SqlNormalization
 			public bool IsNonNullable(IJoinCondition column)
 			{
 				string key = GetKey(column);
-				bool nonNullable = ContainsKey(key) && !Get(key).IsNullable();
-				return nonNullable;
+				return ContainsKey(key) && !Get(key).IsNullable();
 			}
 
 			public bool IsFromJoin(IJoinCondition column, IConditionJoin join)
 			{
 				string key = GetKey(column);
-				bool fromJoin = ContainsKey(key) && Get(key).IsFromJoin(join);
-				return fromJoin;
+				return ContainsKey(key) && Get(key).IsFromJoin(join);
 			}
 
 			internal sealed class ColumnState
@@ -1799,14 +1785,12 @@ namespace SqlNormalization
 
 				public bool IsNullable()
 				{
-					bool result = nullable;
-					return result;
+					return nullable;
 				}
 
 				public bool IsFromJoin(IConditionJoin join)
 				{
-					bool result = this.join == join;
-					return result;
+					return this.join == join;
 				}
 			}
 		}

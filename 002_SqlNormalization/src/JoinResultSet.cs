@@ -52,9 +52,7 @@ namespace SqlNormalization {
 
 				IFunction fnc = mapping.XY(ctx);
 
-				IFunction execFunction = fnc;
-
-				return execFunction;
+				return fnc;
 		}
 		/// <summary>
 		/// Gets the maximum number of detail entries in the filter.
@@ -63,9 +61,7 @@ namespace SqlNormalization {
 		///         filter</returns>
 		public int GetMaxDetails() {
 
-				int maxDetails = this.maxDetails;
-
-				return maxDetails;
+				return this.maxDetails;
 		}
 
 		/// <summary>
@@ -93,9 +89,7 @@ namespace SqlNormalization {
 
 									parms.Add(expr);
 
-									SqlFormulaColumn formula = new SqlFormulaColumn(function.GetName(), parms);
-
-									return formula;
+									return new SqlFormulaColumn(function.GetName(), parms);
 								}
 				}
 				else  {
@@ -106,9 +100,7 @@ namespace SqlNormalization {
 				}
 
 				// A function result that is not a string leaves the original literal unchanged.
-				SqlExpression expr0 = detailRead is string ? new SqlValueExpression(new SqlValue(SqlValueType.STRING, (string) detailRead)) : expr;
-
-				return expr0;
+				return detailRead is string ? new SqlValueExpression(new SqlValue(SqlValueType.STRING, (string) detailRead)) : expr;
 		}
 
 		/// <summary>
@@ -117,9 +109,7 @@ namespace SqlNormalization {
 		/// <returns>true if the function is present</returns>
 		public bool HasFunction() {
 
-				bool present = function != null;
-
-				return present;
+				return function != null;
 		}
 
 		/// <summary>
@@ -128,9 +118,7 @@ namespace SqlNormalization {
 		/// <returns>the name of the function, empty if there is none</returns>
 		public string GetFunctionName() {
 
-				string Fn = function != null ? function.GetName() : "";
-
-				return Fn;
+				return function != null ? function.GetName() : "";
 		}
 }
 
@@ -166,9 +154,7 @@ namespace SqlNormalization {
 		/// <returns>the dispatcher</returns>
 		private StatementResultDispatcher CreateStatementDispatcher() {
 
-				StatementResultDispatcher em = new StatementResultDispatcher(context);
-
-				return em;
+				return new StatementResultDispatcher(context);
 		}
 
 		/// <summary>
@@ -181,9 +167,7 @@ namespace SqlNormalization {
 
 				// A top-level UNION needs the union paging builder; every other select uses the
 				// plain join dispatcher.
-				JoinResultDispatcher rsContainer = isUnion ? new UnionPagingBuilder(context, accessor, planner) : new JoinResultDispatcher(context, accessor, planner);
-			
-				return rsContainer;
+				return isUnion ? new UnionPagingBuilder(context, accessor, planner) : new JoinResultDispatcher(context, accessor, planner);
 		}
 
 		/// <summary>
@@ -194,9 +178,7 @@ namespace SqlNormalization {
 		/// <returns>the rewriter</returns>
 		private SelectRewriter CreateSelectRewriter(IQueryContext context, SqlStatement statement) {
 
-				SelectRewriter reorderer = new SelectRewriter(context, accessor, statement, null);
-
-				return reorderer;
+				return new SelectRewriter(context, accessor, statement, null);
 		}
 
 		/// <summary>
@@ -207,9 +189,7 @@ namespace SqlNormalization {
 		/// <returns>the builder</returns>
 		private UnionSelectBuilder CreateUnionBuilder(IQueryContext context, SqlStatement statement) {
 
-				UnionSelectBuilder builder = new UnionSelectBuilder(context, accessor, statement, null);
-
-				return builder;
+				return new UnionSelectBuilder(context, accessor, statement, null);
 		}
 
 		/// <summary>
@@ -219,9 +199,7 @@ namespace SqlNormalization {
 		/// <returns>the value</returns>
 		private object GetRawValue(int column) {
 
-				object value = query == null ? null : query.Ei().Na(cursor).@is(column).GetValue();
-
-				return value;
+				return query == null ? null : query.Ei().Na(cursor).@is(column).GetValue();
 		}
 
 		/// <summary>
@@ -274,9 +252,7 @@ namespace SqlNormalization {
 
 				node.pM<IPagedQuery>(joinDispatcher);
 
-				IPagedQuery result = joinDispatcher.GetResult();
-
-				return result;
+				return joinDispatcher.GetResult();
 		}
 
 		/// <summary>
@@ -288,9 +264,7 @@ namespace SqlNormalization {
 
 				SqlQueryStatement select = context.GetStatementSource().GetQuery().GetQuery().GetSelect();
 
-				StatementNode<IQueryContext> node = select is SqlSelectUnionStatement ? (StatementNode<IQueryContext>) CreateUnionBuilder(context, select) : CreateSelectRewriter(context, select);
-
-				return node;
+				return select is SqlSelectUnionStatement ? (StatementNode<IQueryContext>) CreateUnionBuilder(context, select) : CreateSelectRewriter(context, select);
 		}
 
 		/// <summary>
@@ -357,9 +331,7 @@ namespace SqlNormalization {
 
 				IRowSelector rows = query == null ? null : query.Ei();
 
-				int size = rows == null ? 0 : rows.EM();
-
-				return size;
+				return rows == null ? 0 : rows.EM();
 		}
 
 		/// <summary>
@@ -375,9 +347,7 @@ namespace SqlNormalization {
 
 				firstPage = false;
 
-				bool hasNext = query.NY(next);
-
-				return hasNext;
+				return query.NY(next);
 		}
 
 		public bool Next() {
@@ -413,18 +383,14 @@ namespace SqlNormalization {
 		public bool Previous() {
 
 				// The cursor only moves forward, so this always returns false.
-				bool moved = false;
-
-				return moved;
+				return false;
 		}
 
 		public ColumnInfo[] GetMetadata() {
 
 				MetaInfo[] meta = query.EN();
 
-				ColumnInfo[] columns = meta ;
-
-				return columns;
+				return meta;
 		}
 
 		public void Close() {
@@ -435,34 +401,26 @@ namespace SqlNormalization {
 		public int GetRowsAffected() {
 
 				// A select changes no rows, so -1 is always returned.
-				int count0 = -1;
-
-				return count0;
+				return -1;
 		}
 
 		public bool Absolute(int row) {
 
 				// Only BeforeFirst (-1) is accepted; any other row returns false and leaves the
 				// cursor where it is.
-				bool moved = row == BeforeFirst && ResetCursor();
-
-				return moved;
+				return row == BeforeFirst && ResetCursor();
 		}
 
 		public int GetColumnCount() {
 
-				int count = query.El();
-
-				return count;
+				return query.El();
 		}
 
 		public object GetValue(int column) {
 
 				// With no requested type the column's own declared type is used, so the value is
 				// not converted.
-				object value = GetValue(column, GetMetadata()[column].GetDataType());
-
-				return value;
+				return GetValue(column, GetMetadata()[column].GetDataType());
 		}
 
 		/// <summary>
@@ -473,9 +431,7 @@ namespace SqlNormalization {
 		/// <returns>the converted value</returns>
 		public object GetValue(int column, int type) {
 
-				object detailRead = ConvertValue(GetRawValue(column), column, type, GetMetadata(), context.GetValueConverter(true));
-
-				return detailRead;
+				return ConvertValue(GetRawValue(column), column, type, GetMetadata(), context.GetValueConverter(true));
 		}
 
 		public void AddNextPageWatcher(INextPageWatcher watcher) {

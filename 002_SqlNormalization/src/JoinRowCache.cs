@@ -45,9 +45,7 @@ namespace SqlNormalization {
 
 				// A new FunctionFilter is built on every call, so the function is looked up again
 				// each time.
-				string ret = this.index != null ? ((JoinRowCache.DetailJoinIndex) this.index).BuildJoinCriteria( new FunctionFilter(maxDetails, function, conn), em) : null;
-
-				return ret;
+				return this.index != null ? ((JoinRowCache.DetailJoinIndex) this.index).BuildJoinCriteria( new FunctionFilter(maxDetails, function, conn), em) : null;
 		}
 
 		/// <summary>
@@ -131,9 +129,7 @@ namespace SqlNormalization {
 		public new int ToArray() {
 
 				// With an index this is the number of rows added, not the number of distinct keys.
-				int masters = this.index != null ? this.index.GetRowCount() : this.GetCount();
-
-				return masters;
+				return this.index != null ? this.index.GetRowCount() : this.GetCount();
 		}
 		/// <summary>
 		/// Clears all cached rows
@@ -206,9 +202,7 @@ namespace SqlNormalization {
 
 				public override int GetHashCode() {
 
-						int hk = base.GetHashCode();
-
-						return hk;
+						return base.GetHashCode();
 				}
 		}
 
@@ -450,9 +444,7 @@ namespace SqlNormalization {
 
 				public int GetRowCount() {
 
-						int s = this.rowCount;
-
-						return s;
+						return this.rowCount;
 				}
 
 

@@ -16,25 +16,21 @@ namespace SqlNormalization {
         }
 
         protected IExpressionCollection JoinRows(IExpressionCollection i, IExpressionCollection k) {
-            IExpressionCollection result = joinOperator.oE(i, k);
-            return result;
+            return joinOperator.oE(i, k);
         }
 
         protected JoinType GetJoinType() {
-            JoinType retValue = joinOperator.EV();
-            return retValue;
+            return joinOperator.EV();
         }
 
         protected bool IsMatched() {
-            bool retValue = matched;
-            return retValue;
+            return matched;
         }
 
         protected virtual IExpressionCollection ResolveUnmatched(IExpressionCollection i, IExpressionCollection k, IExpressionCollection temp) {
             // With no key scope every joined row passes; otherwise the condition must evaluate to
             // ResultState.v.
-            IExpressionCollection result = keyScope == null || keyScope.lw(temp).Equals(ResultState.v) ? temp : null;
-            return result;
+            return keyScope == null || keyScope.lw(temp).Equals(ResultState.v) ? temp : null;
         }
 
         public void SetKeyScope(IExpressionBase boolExpr) {
@@ -42,18 +38,15 @@ namespace SqlNormalization {
         }
 
         public virtual bool ShouldEmitOnMiss() {
-            bool result = true;
-            return result;
+            return true;
         }
 
         public virtual bool IsFirstCall() {
-            bool result = true;
-            return result;
+            return true;
         }
 
         public virtual IExpressionCollection NextRow(IExpressionCollection pkSoFar) {
-            IExpressionCollection result = joinOperator.Ea();
-            return result;
+            return joinOperator.Ea();
         }
 
         public bool TryJoin(IExpressionCollection i, IExpressionCollection k, ItemCollection<IExpressionCollection> output) {
@@ -68,8 +61,7 @@ namespace SqlNormalization {
         }
 
         public virtual bool TryFlush(bool hitKey) {
-            bool retValue = false;
-            return retValue;
+            return false;
         }
 
         public virtual void CollectUnmatched(IExpressionCollection firstAire, ItemCollection<IExpressionCollection> output) {

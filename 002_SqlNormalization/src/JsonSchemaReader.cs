@@ -625,8 +625,7 @@ namespace SqlNormalization
 			// "#" is replaced with the path of the outermost frame, or with the current node's
 			// path when there are no frames. For example, "#/definitions/a" under
 			// "/json/$jsonSchema" becomes "/json/$jsonSchema/definitions/a".
-			string resolved = this.aoz.Replace("#", this.frames.c() == 0 ? this.currentNode.O : this.frames.S(0).Node.O);
-			return resolved;
+			return this.aoz.Replace("#", this.frames.c() == 0 ? this.currentNode.O : this.frames.S(0).Node.O);
 		}
 
 		/// @PRIVATE
@@ -737,8 +736,7 @@ namespace SqlNormalization
 		{
 			// A scalar value is used first, then the string form of the collected array, and
 			// otherwise "".
-			string value = StringHelper.IsNullOrEmpty(aoz) ? arrayValues != null && arrayValues.K() > 0 ? arrayValues.ToString() : "" : aoz;
-			return value;
+			return StringHelper.IsNullOrEmpty(aoz) ? arrayValues != null && arrayValues.K() > 0 ? arrayValues.ToString() : "" : aoz;
 		}
 
 
@@ -748,8 +746,7 @@ namespace SqlNormalization
 
 		private bool IsContainerKind()
 		{
-			bool result = tokenKind == KindProperties || tokenKind == KindDependentSchemas;
-			return result;
+			return tokenKind == KindProperties || tokenKind == KindDependentSchemas;
 		}
 
 		/// @PRIVATE
@@ -1108,8 +1105,7 @@ namespace SqlNormalization
 
 		public string GetName()
 		{
-			string name = Name;
-			return name;
+			return Name;
 		}
 
 		/// @PRIVATE
@@ -1117,8 +1113,7 @@ namespace SqlNormalization
 
 		public SchemaNode GetNode()
 		{
-			SchemaNode node = Node;
-			return node;
+			return Node;
 		}
 	}
 

@@ -38,8 +38,7 @@ namespace SqlNormalization {
         }
 
         public override bool IsHidden() {
-            bool a = this.configured;
-            return a;
+            return this.configured;
         }
 
         /// <summary>

@@ -6,8 +6,7 @@ namespace SqlNormalization
 	{
 		public override string LanguageName()
 		{
-			string result = "JSP Code Builder";
-			return result;
+			return "JSP Code Builder";
 		}
 	}
 }

@@ -8,8 +8,7 @@ namespace SqlNormalization
 
         protected override WindowFunctionBase2 CreateColumnAccessor(IOperand operand, IQueryContext context)
         {
-            WindowFunctionBase2 accessor = new KeyValueColumn.KeyValueAccumulator(this, operand.GetMetaInfo(-1, 1), context);
-            return accessor;
+            return new KeyValueColumn.KeyValueAccumulator(this, operand.GetMetaInfo(-1, 1), context);
         }
 
         private sealed class KeyValueAccumulator : WindowFunctionBase2
@@ -28,8 +27,7 @@ namespace SqlNormalization
                     cell.SetOwner(map);
                 }
 
-                AccumulatorBase result = cell;
-                return result;
+                return cell;
             }
 
             protected override IValueNode ApplyValue(AccumulatorBase cell, IValueNode value)

@@ -14,8 +14,7 @@ namespace SqlNormalization
 		/// </summary>
 		protected override System.Object ReadIndex(AccumulatorBase o)
 		{
-			System.Object res = o.e();
-			return res;
+			return o.e();
 		}
 		
 		public override int Mh()

@@ -62,8 +62,7 @@ namespace SqlNormalization
 
 		public override int GetRowCount()
 		{
-			int retval = _results == null ? 0 : _results.GetCount();
-			return retval;
+			return _results == null ? 0 : _results.GetCount();
 		}
 
 		public override object SaveState()
@@ -71,8 +70,7 @@ namespace SqlNormalization
 			MappedRowState state = new MappedRowState();
 			state.Mappings = _mappings;
 			state.Rows = _results;
-			object retval = state;
-			return retval;
+			return state;
 		}
 
 		public override void RestoreState(object resultSetSource)
@@ -154,8 +152,7 @@ namespace SqlNormalization
 			{
 				return null;
 			}
-			object columnValue = stringValue;
-			return columnValue;
+			return stringValue;
 		}
 
 		private void BuildMappings()

@@ -47,30 +47,22 @@ namespace SqlNormalization
 
 		public override string GetDataAccessName()
 		{
-			string text = "CDATAMariaDBDataAccess";
-
-			return text;
+			return "CDATAMariaDBDataAccess";
 		}
 
 		public override string GetProviderName()
 		{
-			string text = "MariaDB";
-
-			return text;
+			return "MariaDB";
 		}
 
 		protected internal override ConnectionTypeInfo CreateSqlDialect(string prefix, string root, KeyedMap<string, string> pms)
 		{
-            ConnectionTypeInfo typeInfo = ConnectionTypeInfo.Q("System.Data.CData.MariaDB");
-
-			return typeInfo;
+            return ConnectionTypeInfo.Q("System.Data.CData.MariaDB");
 		}
 
 		protected internal override DataAccessOptions2 CreateCapabilities()
 		{
-			DataAccessOptions2 capabilities = innerAccess.CreateCapabilities();
-
-			return capabilities;
+			return innerAccess.CreateCapabilities();
 		}
 
 		/// <summary>

@@ -172,9 +172,7 @@ namespace SqlNormalization
         /// </summary>
         private IValueNode ConvertValue(IValueNode value, int typeCode)
         {
-            IValueNode sqr = ConfigRoot.A(new DataValueWrapper((typeCode == 7) ? (object)0M : (object)0.0), value, this.context);
-
-            return sqr;
+            return ConfigRoot.A(new DataValueWrapper((typeCode == 7) ? (object)0M : (object)0.0), value, this.context);
         }
 
         /// <summary>
@@ -263,9 +261,7 @@ namespace SqlNormalization
             /// </summary>
             public int Compare(IValueNode x, IValueNode y)
             {
-                int wes = x.CompareWith(y, this.context);
-
-                return wes;
+                return x.CompareWith(y, this.context);
             }
         }
     }

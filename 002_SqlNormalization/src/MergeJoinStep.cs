@@ -37,8 +37,7 @@ namespace SqlNormalization {
 
         private bool MatchesMergeKeys(IExpressionCollection temp2) {
             bool matches = mergeCondition != null && mergeCondition.lw(temp2).Equals(ResultState.v);
-            bool tmpRetVal = matches;
-            return tmpRetVal;
+            return matches;
         }
 
         /// <summary>

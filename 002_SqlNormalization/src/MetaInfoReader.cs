@@ -19,8 +19,7 @@ namespace SqlNormalization {
         //== Methods
         //==================================================================================
         public EvdeFen.Sql.SqlStatement GetStatement() {
-            EvdeFen.Sql.SqlStatement stmt = impl.GetStatement();
-            return stmt;
+            return impl.GetStatement();
         }
 
         /// <summary>
@@ -41,8 +40,7 @@ namespace SqlNormalization {
             impl.ResolveColumn(column, collector);
             // Only the first entry is returned, so for a wildcard column the other expanded
             // columns are dropped; null when nothing was resolved.
-            EvdeFen.Sql.MetaInfo info = collector.Results.GetCount() > 0 ? collector.Results.ItemAt(0) : null;
-            return info;
+            return collector.Results.GetCount() > 0 ? collector.Results.ItemAt(0) : null;
         }
 
         internal sealed class MetaInfoCollector : IJoinVisitor {
@@ -94,8 +92,7 @@ namespace SqlNormalization {
                 {
                     columnNameOverride = info.GetColumnName();
                 }
-                EvdeFen.Sql.MetaInfo meta = new EvdeFen.Sql.MetaInfo(ordinal, info.GetCatalogName(), info.GetSchemaName(), info.GetTableName(), tableNameOverride, info.GetColumnName(), columnNameOverride, info.GetDataType(), info.GetBinaryDataType(), info.GetColumnSize(), info.GetPrecision(), info.GetScale(), info.GetIsDbGenerated(), info.GetIsOwnedByDB(), info.GetIsHidden(), info.GetIsNullable(), info.GetIsReadonly(), info.GetIsKey(), info.GetIsAutoIncrement(), info.GetDescription(), info.GetReference(), EvdeFen.Sql.InfoUtilities.CloneExtraInfo(info));
-                return meta;
+                return new EvdeFen.Sql.MetaInfo(ordinal, info.GetCatalogName(), info.GetSchemaName(), info.GetTableName(), tableNameOverride, info.GetColumnName(), columnNameOverride, info.GetDataType(), info.GetBinaryDataType(), info.GetColumnSize(), info.GetPrecision(), info.GetScale(), info.GetIsDbGenerated(), info.GetIsOwnedByDB(), info.GetIsHidden(), info.GetIsNullable(), info.GetIsReadonly(), info.GetIsKey(), info.GetIsAutoIncrement(), info.GetDescription(), info.GetReference(), EvdeFen.Sql.InfoUtilities.CloneExtraInfo(info));
             }
         }
   }

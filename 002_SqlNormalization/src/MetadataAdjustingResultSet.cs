@@ -46,22 +46,19 @@ namespace SqlNormalization
         // Tell if there are previous rows (or not).
         public bool Previous()
         {
-            bool result = this.inner.Previous();
-            return result;
+            return this.inner.Previous();
         }
 
         // Tell if there are more rows.
         public bool Next()
         {
-            bool result = this.inner.Next();
-            return result;
+            return this.inner.Next();
         }
 
         // Move to an absolute position.
         public bool Absolute(int position_)
         {
-            bool result = this.inner.Absolute(position_);
-            return result;
+            return this.inner.Absolute(position_);
         }
 
         // Release resources.
@@ -324,15 +321,13 @@ namespace SqlNormalization
         {
             // The column count is not changed by this wrapper; only metadata and values are
             // adjusted.
-            int result = this.inner.GetColumnCount();
-            return result;
+            return this.inner.GetColumnCount();
         }
 
         // Get the number of rows affected.
         public int GetRowsAffected()
         {
-            int result = this.inner.GetRowsAffected();
-            return result;
+            return this.inner.GetRowsAffected();
         }
 
         // Set up the next page watcher.

@@ -50,8 +50,7 @@ namespace SqlNormalization
 
         public bool Absolute(int rowIndex)
         {
-            bool result = rowIndex >= 0 && rowIndex < this.position;
-            return result;
+            return rowIndex >= 0 && rowIndex < this.position;
         }
 
         public void Close()
@@ -67,8 +66,7 @@ namespace SqlNormalization
 
         public object GetValue(int column)
         {
-            object result = this.rows.ItemAt(this.position)[column];
-            return result;
+            return this.rows.ItemAt(this.position)[column];
         }
 
         public object GetValue(int column, int type)
@@ -98,14 +96,12 @@ namespace SqlNormalization
 
         public int GetColumnCount()
         {
-            int result = this.rows.ItemAt(this.position).Length;
-            return result;
+            return this.rows.ItemAt(this.position).Length;
         }
 
         public int GetRowsAffected()
         {
-            int result = -1;
-            return result;
+            return -1;
         }
 
         public void AddNextPageWatcher(INextPageWatcher watcher)

@@ -12,9 +12,7 @@ namespace SqlNormalization {
         #region System methods
 
         public string GetCommandName() {
-            string status = "";
-
-            return status;
+            return "";
         }
 
         public void Execute(IDocumentStore clquery) {
@@ -290,9 +288,7 @@ namespace SqlNormalization {
                 // one filter must already have written the WHERE.
                 conditionsTokenList.Append(" AND [LEVEL_IS_VISIBLE]");
             }
-            string query = StringHelper.pK(LevelsQuery, conditionsTokenList.ToString());
-
-            return query;
+            return StringHelper.pK(LevelsQuery, conditionsTokenList.ToString());
         }
 
         private string BuildHierarchyQuery(IDocumentStore clquery) {
@@ -307,9 +303,7 @@ namespace SqlNormalization {
 
             SchemaOperationBase.AppendFilter(conditionsTokenList, "DIMENSION_UNIQUE_NAME", "=", dimensionInfo.GetExtraInfo("other:uniquename"));
 
-            string query = StringHelper.pK(HierarchiesQuery, conditionsTokenList.ToString());
-
-            return query;
+            return StringHelper.pK(HierarchiesQuery, conditionsTokenList.ToString());
         }
 
         /// <summary>
@@ -356,9 +350,7 @@ namespace SqlNormalization {
             }
             string baseQuery = MeasuresQuery;
 
-            string query = StringHelper.pK(baseQuery, conditionsTokenList.ToString());
-
-            return query;
+            return StringHelper.pK(baseQuery, conditionsTokenList.ToString());
         }
 
         #endregion
@@ -532,9 +524,7 @@ namespace SqlNormalization {
 
             this.hierarchies.v(condition.jl("HIERARCHY_UNIQUE_NAME"), levelMetadata);
 
-            bool skipTokenGeneration = false;
-
-            return skipTokenGeneration;
+            return false;
         }
 
         public bool WriteLevelRow(IDocumentStore clquery, IPropertyBag condition) {

@@ -78,8 +78,7 @@ namespace SqlNormalization {
 		/// </summary>
 		public override bool Previous()
 		{
-			bool r = base.Previous();
-			return r;
+			return base.Previous();
 		}
 		/// <summary>
 		/// Sets the cursor position to the next record in the RecordSet.
@@ -126,8 +125,7 @@ namespace SqlNormalization {
 		/// <returns> true if row position after jump is valid.</returns>
 		public override bool Absolute(int row)
 		{
-			bool r = base.Absolute(row);
-			return r;
+			return base.Absolute(row);
 		}
 		/// <summary>
 		/// Releases the resources used by this <code>RecordSet</code>.
@@ -224,8 +222,7 @@ namespace SqlNormalization {
 				}
 				this.position ++;
 			}
-			ItemCollection<IPropertyBag> r = vec;
-			return r;
+			return vec;
 		}
 		/// <summary>
 		/// Returns the SP resultset (not schema).

@@ -77,9 +77,7 @@ namespace SqlNormalization
 
         public override bool IsComplete()
         {
-            bool r_val = true;
-
-            return r_val;
+            return true;
         }
 
         /// <summary>
@@ -87,30 +85,22 @@ namespace SqlNormalization
         /// </summary>
         public override bool IsOptional()
         {
-            bool r_val = base.IsOptional() || this.strictMode;
-
-            return r_val;
+            return base.IsOptional() || this.strictMode;
         }
 
         public override bool HasJoin()
         {
-            bool r_val = (this.dimensionsFilter != null) || base.HasJoin();
-
-            return r_val;
+            return (this.dimensionsFilter != null) || base.HasJoin();
         }
 
         public override string GetTableAlias()
         {
-            string r_val = (this.dimensionsFilter == null) ? null : ((this.dimensionsFilter.GetTable() == null) ? null : this.dimensionsFilter.GetTable().GetAlias());
-
-            return r_val;
+            return (this.dimensionsFilter == null) ? null : ((this.dimensionsFilter.GetTable() == null) ? null : this.dimensionsFilter.GetTable().GetAlias());
         }
 
         protected override IValueNode WrapKeyNode(IValueNode target)
         {
-            IValueNode r_val = this.WrapRowNode(target);
-
-            return r_val;
+            return this.WrapRowNode(target);
         }
     }
 }

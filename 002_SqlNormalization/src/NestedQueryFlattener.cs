@@ -316,8 +316,7 @@ namespace SqlNormalization
             // Nested WHERE and HAVING filters can be merged only when the outer query has no
             // joins.
             var filtersAllowed = outer.GetJoins().Size() == 0 || (nestedSelect.GetCriteria() == null && nestedSelect.GetHavingClause() == null);
-            var result = filtersAllowed && !limitBlocks && !hasSubQueryColumn && !hasAmbiguousGroupBy;
-			return result;
+            return filtersAllowed && !limitBlocks && !hasSubQueryColumn && !hasAmbiguousGroupBy;
 		}
 
         private static bool HasWindowFunction(SqlCollection<SqlColumn> columns)

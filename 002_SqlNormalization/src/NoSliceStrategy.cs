@@ -11,8 +11,7 @@ namespace SqlNormalization
 		/// </summary>
 		public ItemCollection<ConditionTree> PlanSlices(ConditionTree tree, SlicingMode mode, IQueryContext context)
 		{
-			ItemCollection<ConditionTree> result = null;
-			return result;
+			return null;
 		}
 	}
 }

@@ -114,8 +114,7 @@ internal sealed class GroupByRemovalNormalizer : NormalizationStep
    }
    protected internal override bool ShouldApply(EvdeFen.Sql.SqlStatement statement)
    {
-      bool result = NormalizationStep.IsSelectWithColumnsAndTable(statement);
-      return result;
+      return NormalizationStep.IsSelectWithColumnsAndTable(statement);
    }
 }
 
@@ -132,8 +131,7 @@ internal sealed class ContradictoryCriteriaNormalizer : NormalizationStep
    }
    protected internal override bool ShouldApply(EvdeFen.Sql.SqlStatement statement)
    {
-      bool result = NormalizationStep.IsSelectWithColumnsAndTable(statement);
-      return result;
+      return NormalizationStep.IsSelectWithColumnsAndTable(statement);
    }
    public override void Apply(EvdeFen.Sql.SqlStatement statement, CommonTableScope scope)
    {
@@ -240,8 +238,7 @@ internal sealed class CountDistinctNormalizer : NormalizationStep
    }
    protected internal override bool ShouldApply(EvdeFen.Sql.SqlStatement statement)
    {
-      bool result = NormalizationStep.IsSelectWithColumnsAndTable(statement);
-      return result;
+      return NormalizationStep.IsSelectWithColumnsAndTable(statement);
    }
 }
 
@@ -540,8 +537,7 @@ internal sealed class CriteriaInJoinNormalizer : NormalizationStep
    }
    protected internal override bool ShouldApply(EvdeFen.Sql.SqlStatement statement)
    {
-      bool result = NormalizationStep.IsSelectWithColumnsAndTable(statement);
-      return result;
+      return NormalizationStep.IsSelectWithColumnsAndTable(statement);
    }
 }
 
@@ -570,8 +566,7 @@ internal sealed class CriteriaNormalizer : NormalizationStep
    }
    protected internal override bool ShouldApply(EvdeFen.Sql.SqlStatement statement)
    {
-      bool result = NormalizationStep.IsSelectWithColumnsAndTable(statement);
-      return result;
+      return NormalizationStep.IsSelectWithColumnsAndTable(statement);
    }
 }
 
@@ -600,8 +595,7 @@ internal sealed class CriteriaWithNotNormalizer : NormalizationStep
    }
    protected internal override bool ShouldApply(EvdeFen.Sql.SqlStatement statement)
    {
-      bool result = NormalizationStep.IsSelectWithColumnsAndTable(statement);
-      return result;
+      return NormalizationStep.IsSelectWithColumnsAndTable(statement);
    }
 }
 
@@ -623,8 +617,7 @@ internal sealed class CriteriaWithSubQueryNormalizer : NormalizationStep
    }
    protected internal override bool ShouldApply(EvdeFen.Sql.SqlStatement statement)
    {
-      bool result = NormalizationStep.IsSelectWithColumnsAndTable(statement);
-      return result;
+      return NormalizationStep.IsSelectWithColumnsAndTable(statement);
    }
 }
 
@@ -697,13 +690,11 @@ internal sealed class DistinctFromNormalizer : NormalizationStep
    protected internal override bool ShouldApply(EvdeFen.Sql.SqlStatement statement)
    {
       // Also runs for insert, update, delete and get-deleted statements, not only queries.
-      bool result = statement is EvdeFen.Sql.SqlXsertStatement
+      return statement is EvdeFen.Sql.SqlXsertStatement
          || statement is EvdeFen.Sql.SqlUpdateStatement
          || statement is EvdeFen.Sql.SqlDeleteStatement
          || statement is EvdeFen.Sql.SqlQueryStatement
          || statement is EvdeFen.Sql.SqlGetDeletedStatement;
-
-      return result;
    }
 }
 
@@ -1003,8 +994,7 @@ internal sealed class DistinctNormalizer : NormalizationStep
       {
          Errors.Add(ex);
       }
-      bool result = detector.HasDistinct();
-      return result;
+      return detector.HasDistinct();
    }
 }
 
@@ -1081,8 +1071,7 @@ internal sealed class DummyTableNormalizer : NormalizationStep
    }
    protected internal override bool ShouldApply(EvdeFen.Sql.SqlStatement statement)
    {
-      bool result = (statement is EvdeFen.Sql.SqlQueryStatement);
-      return result;
+      return (statement is EvdeFen.Sql.SqlQueryStatement);
    }
 
 }

@@ -49,8 +49,7 @@ namespace SqlNormalization {
         }
 
         public bool IsEmpty() {
-            bool result = Count == 0;
-            return result;
+            return Count == 0;
         }
 
         /// <summary>
@@ -63,8 +62,7 @@ namespace SqlNormalization {
             }
 
             public override int GetHashCode() {
-                int result = 0;
-                return result;
+                return 0;
             }
         }
     }

@@ -7,11 +7,7 @@ namespace SqlNormalization {
     internal class NullTraceWriter : IStatementLogger {
         public static NullTraceWriter GetInstance() {
   
-            NullTraceWriter ret = instance;
-
-            
-
-            return ret;
+            return instance;
         }
 
         public void BeginStatement(IDataStatement query, string location_hint, bool batch, int numRows) {
@@ -105,11 +101,7 @@ namespace SqlNormalization {
         }
 
         public string GetSummary() {
-            string ret = "";
-
-            
-
-            return ret;
+            return "";
         }
 
         public void ReleaseOutput() {

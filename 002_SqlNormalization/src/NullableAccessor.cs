@@ -16,8 +16,7 @@ namespace SqlNormalization
 		{
 			// New cells are SimpleCounter, which must still cast to CountingAccumulator in the
 			// inherited ApplyValue.
-			AccumulatorBase cell = cells.Count <= index ? new SimpleCounter(): (AccumulatorBase)cells.@is(index);
-			return cell;
+			return cells.Count <= index ? new SimpleCounter(): (AccumulatorBase)cells.@is(index);
 		}
 	}
 }

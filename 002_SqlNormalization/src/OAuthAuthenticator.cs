@@ -44,8 +44,7 @@ namespace SqlNormalization
         public IPropertyBag[] GetAuthParams(IDocumentStore store, IPropertyBag parameters)
         {
             parameters.ME("PushExtraOAuthParams", "false");
-            IPropertyBag[] result = GetAuthorizationParams(store, parameters, new OAuthTokenCommand());
-            return result;
+            return GetAuthorizationParams(store, parameters, new OAuthTokenCommand());
         }
 
         public void AddTokenParams(IDocumentStore store, IPropertyBag parameters)
@@ -225,8 +224,7 @@ namespace SqlNormalization
         public IPropertyBag[] GetAuthorizationParams(IDocumentStore store, IPropertyBag parameters, AuthRequest request)
         {
             BuildAuthorizationParams(store, parameters);
-            IPropertyBag[] result = store.Xa(request, parameters);
-            return result;
+            return store.Xa(request, parameters);
         }
 
         protected internal virtual void ValidateCredentials()

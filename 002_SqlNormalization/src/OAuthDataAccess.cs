@@ -544,8 +544,7 @@ private void RefreshOrRequestToken() {
 }
 private string GetPersistedToken() {
 
-            string result = this.GetProperty("_persist_credentialstoken");
-            return result;
+            return this.GetProperty("_persist_credentialstoken");
 }
 private string GetExpiresIn() {
 
@@ -561,8 +560,7 @@ private string GetExpiresIn() {
 private string GetProperty(string name) {
 
             string connectionProperty = this.connection.GetConnectionProperty(name);
-            string result = (connectionProperty is null) ? "" : connectionProperty;
-            return result;
+            return (connectionProperty is null) ? "" : connectionProperty;
 }
 private void RequestNewToken() {
 

@@ -4,12 +4,10 @@ namespace SqlNormalization {
 /// <summary>Implements common methods needed by the OAuth actions.</summary>
 internal class OAuthHelper {
     public static bool ShouldPushExtraOAuthParams(IDocumentStore listener) {
-      bool result = StringHelper.ToBool(listener.GetAttribute("PushExtraOAuthParams"), true);
-      return result;
+      return StringHelper.ToBool(listener.GetAttribute("PushExtraOAuthParams"), true);
     }
     public static bool UseAlphanumericParamNames(IDocumentStore listener) {
-      bool result = StringHelper.ToBool(listener.GetAttribute("ExtraOAuthParamAlphanumericNames"), false);
-      return result;
+      return StringHelper.ToBool(listener.GetAttribute("ExtraOAuthParamAlphanumericNames"), false);
     }
     public static void ApplyOAuthSettings(IDocumentStore listener, IPropertyBag converted) {
       IStatementBuilder tr = (IStatementBuilder) listener.GetService("language.service");

@@ -3,8 +3,7 @@ using EvdeFen.Sql;
 namespace SqlNormalization {
 internal class OAuthTokenCommand : AuthRequest {
     public override  string GetDefaultText() {
-      String result = "";
-      return result;
+      return "";
     }
 
     public override  void Execute(IDocumentStore listener) {

@@ -599,8 +599,7 @@ namespace SqlNormalization
 
         public NormalizationOptions GetOptions()
         {
-            NormalizationOptions result = Options;
-            return result;
+            return Options;
         }
     }
 
@@ -687,8 +686,7 @@ namespace SqlNormalization
                     .SetPivot(null)
                     .Build();
             }
-            SqlTable result = table;
-            return result;
+            return table;
         }
 
         private static readonly string AnonymousAliasPrefix = "ANONYMOUSALIAS__";

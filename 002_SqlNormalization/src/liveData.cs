@@ -40,8 +40,7 @@ namespace SqlNormalization
 
         public ICounter GetSession()
         {
-            ICounter result = this.session;
-            return result;
+            return this.session;
         }
 
         /// <summary>
@@ -76,38 +75,32 @@ namespace SqlNormalization
 
         public bool IsPaused()
         {
-            bool result = (this.state & 2) != 0;
-            return result;
+            return (this.state & 2) != 0;
         }
 
         public bool IsStarted()
         {
-            bool result = (this.state & 1) != 0;
-            return result;
+            return (this.state & 1) != 0;
         }
 
         public bool IsRefreshing()
         {
-            bool result = (this.state & 4) != 0;
-            return result;
+            return (this.state & 4) != 0;
         }
 
         public bool IsFinished()
         {
-            bool result = (this.state & 16) != 0;
-            return result;
+            return (this.state & 16) != 0;
         }
 
         public long GetNextRunTime()
         {
-            long result = this.nextRun;
-            return result;
+            return this.nextRun;
         }
 
         public long GetLastCheckTime()
         {
-            long result = this.lastCheck;
-            return result;
+            return this.lastCheck;
         }
 
         public void SetLastCheckTime(long time)
@@ -120,14 +113,12 @@ namespace SqlNormalization
         /// </summary>
         public static long GetCurrentSeconds()
         {
-            long result = Clock.K() / 1000L;
-            return result;
+            return Clock.K() / 1000L;
         }
 
         public long GetSessionId()
         {
-            long result = this.session.I();
-            return result;
+            return this.session.I();
         }
 
         /// <summary>
@@ -197,8 +188,7 @@ namespace SqlNormalization
         /// </summary>
         public int GetExponent()
         {
-            int result = this.exponent;
-            return result;
+            return this.exponent;
         }
 
         /// <summary>
@@ -236,8 +226,7 @@ namespace SqlNormalization
 
         public bool IsPositive()
         {
-            bool result = this.positive;
-            return result;
+            return this.positive;
         }
 
         /// <summary>
@@ -547,8 +536,7 @@ namespace SqlNormalization
 
         public override string ToString()
         {
-            string result = this.Format(NumericValue.GeneralFormat);
-            return result;
+            return this.Format(NumericValue.GeneralFormat);
         }
 
         private string Zeros(int count)
@@ -558,8 +546,7 @@ namespace SqlNormalization
             {
                 builder.Append('0');
             }
-            string result = builder.ToString();
-            return result;
+            return builder.ToString();
         }
 
         private int CountTrailingZeros(string value)
@@ -573,8 +560,7 @@ namespace SqlNormalization
                 num++;
                 num2--;
             }
-            int result = num;
-            return result;
+            return num;
         }
 
         public static int GeneralFormat = 0;
@@ -698,8 +684,7 @@ namespace SqlNormalization
 
         public int GetQueryCacheLimit()
         {
-            int result = this.queryCacheLimit;
-            return result;
+            return this.queryCacheLimit;
         }
 
         public RealDataAccessHolder GetMemoryDatabase(bool create)
@@ -758,8 +743,7 @@ namespace SqlNormalization
             {
                 this.metadataCache = new CachedDataAccess(this.connection, null);
             }
-            CachedDataAccess result = this.metadataCache;
-            return result;
+            return this.metadataCache;
         }
 
         public string GetAssemblyDatabasePath()
@@ -906,14 +890,12 @@ namespace SqlNormalization
                     }
                 }
             }
-            string result = text;
-            return result;
+            return text;
         }
 
         private static string GetDefaultProvider()
         {
-            string result = "System.Data.SQLite";
-            return result;
+            return "System.Data.SQLite";
         }
 
         private string GetCacheLocation()
@@ -924,8 +906,7 @@ namespace SqlNormalization
             {
                 text = StringHelper.xj(text);
             }
-            string result = text;
-            return result;
+            return text;
         }
 
         private DataAccessFactory GetFactory()
@@ -935,8 +916,7 @@ namespace SqlNormalization
             {
                 this.factory = new DataAccessFactory(this.connection);
             }
-            DataAccessFactory result = this.factory;
-            return result;
+            return this.factory;
         }
 
         private IRealDbDataAccess CreateDataAccess(string providerName, string connectionString)
@@ -945,8 +925,7 @@ namespace SqlNormalization
             properties.H("providername", providerName);
             properties.H("connectionstring", connectionString);
             properties.H("userconnectionid", this.connection.GetConnectionId());
-            IRealDbDataAccess realDataAccess = this.GetFactory().CreateDataAccess(providerName, properties);
-            return realDataAccess;
+            return this.GetFactory().CreateDataAccess(providerName, properties);
         }
 
         private string GetFileDatabasePath()
@@ -1025,8 +1004,7 @@ namespace SqlNormalization
                     keys.Add((string)enumerator.pE());
                 }
             }
-            string[] result = keys.ToArrayOf(typeof(string));
-            return result;
+            return keys.ToArrayOf(typeof(string));
         }
 
         public CacheEntry GetEntry(string tableName)
@@ -1041,8 +1019,7 @@ namespace SqlNormalization
 
         private bool Contains(string tableName)
         {
-            bool result = this.entries.ContainsKey(tableName.ToLower());
-            return result;
+            return this.entries.ContainsKey(tableName.ToLower());
         }
 
         private bool Populate(IDataAccess dataAccess, int mode, StatementBase statement, int lifetime)
@@ -1420,8 +1397,7 @@ namespace SqlNormalization
 
         public virtual ColumnInfo[] GetColumnMetadata(string catalog, string schema, string table)
         {
-            ColumnInfo[] columns = this.connection.GetColumns(catalog, schema, table);
-            return columns;
+            return this.connection.GetColumns(catalog, schema, table);
         }
 
         public virtual SpParameterInfo[] GetProcedureParameterMetadata(string catalog, string schema, string procedure)
@@ -1434,32 +1410,27 @@ namespace SqlNormalization
             flags.IsIndexed = true;
             flags.IsReadOnly = true;
             flags.IsComputed = false;
-            SpParameterInfo[] result = connection.ReadProcedureParameters(catalog, schema, procedure, flags);
-            return result;
+            return connection.ReadProcedureParameters(catalog, schema, procedure, flags);
         }
 
         public virtual TableInfo[] GetTableMetadata(string catalog, string schema, string table)
         {
-            TableInfo[] array = this.connection.GetTableSet(catalog, schema, table, false).A();
-            return array;
+            return this.connection.GetTableSet(catalog, schema, table, false).A();
         }
 
         public virtual TableInfo[] GetViewMetadata(string catalog, string schema, string view)
         {
-            TableInfo[] array = this.connection.GetViewSet(catalog, schema, view, false).A();
-            return array;
+            return this.connection.GetViewSet(catalog, schema, view, false).A();
         }
 
         public virtual string GetDefaultCatalog()
         {
-            string catalogName = this.connection.GetCatalogName();
-            return catalogName;
+            return this.connection.GetCatalogName();
         }
 
         public virtual string GetDefaultSchema()
         {
-            string schemaName = this.connection.GetSchemaName();
-            return schemaName;
+            return this.connection.GetSchemaName();
         }
     }
 

@@ -40,38 +40,31 @@ namespace EvdeFen.Sql {
 		}
 		public
 		bool GetSourceResolvesAliases() {
-			var re = SourceResolvesAliases;
-			return re;
+			return SourceResolvesAliases;
 		}
 		public
 		bool GetSupportsAccessMultipleIdSelect() {
-			var re = SupportsAccessMultipleIdSelect;
-			return re;
+			return SupportsAccessMultipleIdSelect;
 		}
 		public
 		string[] GetPreferredDateFormats() {
-			var re = PreferredDateFormats;
-			return re;
+			return PreferredDateFormats;
 		}
 		public
 		string[] GetPreferredTimeFormats() {
-			var re = PreferredTimeFormats;
-			return re;
+			return PreferredTimeFormats;
 		}
 		public
 		string[] GetServerSideFunctions() {
-			var re = ServerSideFunctions;
-			return re;
+			return ServerSideFunctions;
 		}
 		public
 		bool GetHasDynamicProperty() {
-			var re = HasDynamicProperty;
-			return re;
+			return HasDynamicProperty;
 		}
 		public
 		bool GetSourceResolvesConstantColumns() {
-			var re = SourceResolvesConstantColumns;
-			return re;
+			return SourceResolvesConstantColumns;
 		}
 	}
 }

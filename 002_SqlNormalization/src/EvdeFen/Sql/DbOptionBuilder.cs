@@ -27,8 +27,7 @@ namespace EvdeFen.Sql {
 			// The first value set for an option wins; later Config calls for the same option are
 			// ignored, since SetOption only adds absent keys.
 			SetOption(option, val);
-			var re = this;
-			return re;
+			return this;
 		}
 		/// <summary>
 		///   Used internally to query for an option and convert it to a string.
@@ -43,8 +42,7 @@ namespace EvdeFen.Sql {
 		string GetConfigAsString(DbOptions configName) {
 			// A missing option, or one that is neither a string nor a string array, comes back as
 			// an empty string.
-			string re = GetConfigAsString(configName, "");
-			return re;
+			return GetConfigAsString(configName, "");
 		}
 		/// <summary>
 		///   Used internally to query for an option and convert it into a string. The
@@ -64,11 +62,9 @@ namespace EvdeFen.Sql {
 			object obj = GetOption(configName);
 			// A string array is joined with commas; values of any other type fall back to
 			// nullValue.
-			var re = obj is string str? str:
+			return obj is string str? str:
 				obj is string[] arr? StringHelper.Join(",", arr, true):
-				nullValue
-				;
-			return re;
+				nullValue;
 		}
 		/// <summary>
 		///   Used internally to query for an option and convert it to a string[].
@@ -82,8 +78,7 @@ namespace EvdeFen.Sql {
 		public
 		string[] GetConfigAsStringArray(DbOptions configName) {
 			// A new empty array is made on each call, so callers may keep it without sharing it.
-			string[] re = GetConfigAsStringArray(configName, new string[0]);
-			return re;
+			return GetConfigAsStringArray(configName, new string[0]);
 		}
 		/// <summary>
 		///   Used internally to query for an option and convert it into a string[]. The
@@ -103,8 +98,7 @@ namespace EvdeFen.Sql {
 			object obj = GetOption(configName);
 			// There is no conversion; a single string stored for the option gives nullValue, not a
 			// one-element array.
-			var re = obj is string[] arr? arr: nullValue;
-			return re;
+			return obj is string[] arr? arr: nullValue;
 		}
 		/// <summary>
 		///   Used internally to query for an option and convert it to a boolean.
@@ -117,8 +111,7 @@ namespace EvdeFen.Sql {
 		/// </returns>
 		public
 		bool GetConfigAsBoolean(DbOptions configName) {
-			bool re = GetConfigAsBoolean(configName, false);
-			return re;
+			return GetConfigAsBoolean(configName, false);
 		}
 		/// <summary>
 		///   Used internally to query for an option and convert it into a boolean. The
@@ -137,8 +130,7 @@ namespace EvdeFen.Sql {
 		bool GetConfigAsBoolean(DbOptions configName, bool nullValue) {
 			object obj = GetOption(configName);
 			// Only a stored bool counts; a string such as "true" gives nullValue.
-			var re = obj is bool b? b: nullValue;
-			return re;
+			return obj is bool b? b: nullValue;
 		}
 		/// <summary>
 		///   Used internally to query for an option and convert it to a int.
@@ -153,8 +145,7 @@ namespace EvdeFen.Sql {
 		int GetConfigAsInteger(DbOptions configName) {
 			// The -1 default means "not set", so a real value of -1 cannot be told apart from a
 			// missing option.
-			int re = GetConfigAsInteger(configName, -1);
-			return re;
+			return GetConfigAsInteger(configName, -1);
 		}
 		/// <summary>
 		///   Used internally to query for an option and convert it into an integer. The
@@ -173,8 +164,7 @@ namespace EvdeFen.Sql {
 		int GetConfigAsInteger(DbOptions configName, int nullValue) {
 			object obj = GetOption(configName);
 			// Only a boxed int matches; a long or a string falls back to nullValue.
-			var re = obj is int e? e: nullValue;
-			return re;
+			return obj is int e? e: nullValue;
 		}
 		/// <summary>
 		///   Used internally to query for an option and convert it to an object.
@@ -187,8 +177,7 @@ namespace EvdeFen.Sql {
 		/// </returns>
 		public
 		object? GetConfigAsObject(DbOptions configName) {
-			object? re = GetOption(configName);
-			return re;
+			return GetOption(configName);
 		}
 		/// <summary>
 		///   Used internally to query for an option and convert it to an object. The
@@ -207,8 +196,7 @@ namespace EvdeFen.Sql {
 		object GetConfigAsObject(DbOptions configName, object nullValue) {
 			object obj = GetOption(configName);
 			// A stored null and a missing option both give nullValue.
-			var re = obj == null? nullValue: obj;
-			return re;
+			return obj == null? nullValue: obj;
 		}
 		/// <summary>
 		///   Used internally to clear instance
@@ -242,8 +230,7 @@ namespace EvdeFen.Sql {
 
 		object? GetOption(DbOptions configName) {
 			// The key check separates a missing option from a stored value before the Get call.
-			object? re = _options.ContainsKey(configName) ? _options.Get(configName)! : null;
-			return re;
+			return _options.ContainsKey(configName) ? _options.Get(configName)! : null;
 		}
 		private readonly
 		KeyedMap<DbOptions, object> _options = new KeyedMap<DbOptions, object>();

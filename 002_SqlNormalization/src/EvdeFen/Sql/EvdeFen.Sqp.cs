@@ -33,21 +33,17 @@ namespace EvdeFen.Sql {
       return array;
     }
     public string GetCatalogName() {
-      string result = _catalogName;
-      return result;
+      return _catalogName;
     }
     public string GetExtraInfo(string infoName) {
-      string result = InfoUtilities.GetExtraInfo(_extraInfo, infoName);
-      return result;
+      return InfoUtilities.GetExtraInfo(_extraInfo, infoName);
     }
     public string[] ListExtraInfoNames() {
-      string[] result = InfoUtilities.ListExtraInfoNames(_extraInfo);
-      return result;
+      return InfoUtilities.ListExtraInfoNames(_extraInfo);
     }
     public CatalogInfo Clone() {
       // The extra-info list is shared with the clone, not copied.
-      CatalogInfo result = new CatalogInfo(_catalogName, _extraInfo);
-      return result;
+      return new CatalogInfo(_catalogName, _extraInfo);
     }
 		/// <summary>
 		/// Equality ignores case and looks only at the catalog name; extra info is not compared.
@@ -79,8 +75,7 @@ namespace EvdeFen.Sql {
 		/// The hash is based on the catalog name, ignoring case, to match Equals.
 		/// </summary>
 		public override int GetHashCode() {
-      int result = _catalogName == null ? 0 : System.StringComparer.OrdinalIgnoreCase.GetHashCode(_catalogName);
-      return result;
+      return _catalogName == null ? 0 : System.StringComparer.OrdinalIgnoreCase.GetHashCode(_catalogName);
     }
   }
 
@@ -205,14 +200,12 @@ namespace EvdeFen.Sql {
     /// Every field is taken from the arguments. Only the extra-info list is reused from baseInfo.
     /// </summary>
     public static ColumnInfo CreateFrom(ColumnInfo baseInfo, int ordinal, string catalogName, string schemaName, string tableName, string tableAlias, string columnName, string columnAlias, int dataType, int binaryDataType, int columnSize, int precision, int scale, bool isDbGenerated, bool isOwnedByDB, bool isHidden, bool isNullable, bool isReadonly, bool isKey, bool isAutoIncrement, string description, string reference) {
-			ColumnInfo result = new ColumnInfo(ordinal, catalogName, schemaName, tableName, tableAlias, columnName, columnAlias, dataType, binaryDataType, columnSize, precision, scale, InfoUtilities.BuildColumnFlags(isDbGenerated, isOwnedByDB, isHidden, isNullable, isReadonly, isKey, isAutoIncrement), description, reference, baseInfo._extraInfo);
-      return result;
+			return new ColumnInfo(ordinal, catalogName, schemaName, tableName, tableAlias, columnName, columnAlias, dataType, binaryDataType, columnSize, precision, scale, InfoUtilities.BuildColumnFlags(isDbGenerated, isOwnedByDB, isHidden, isNullable, isReadonly, isKey, isAutoIncrement), description, reference, baseInfo._extraInfo);
     }
     public static ColumnInfo CreateFrom(ColumnInfo baseInfo, System.Collections.Hashtable extraInfo) {
 			// Merges the new table into baseInfo's extra info. All other fields are copied
 			// unchanged.
-			ColumnInfo result = new ColumnInfo(baseInfo._ordinal, baseInfo._catalogName, baseInfo._schemaName, baseInfo._tableName, null, baseInfo._columnName, null, baseInfo._dataType, baseInfo._binaryDataType, baseInfo._columnSize, baseInfo._precision, baseInfo._scale, baseInfo._flags, baseInfo._description, baseInfo._reference, InfoUtilities.CreateExtraInfo(baseInfo._extraInfo, extraInfo));
-      return result;
+			return new ColumnInfo(baseInfo._ordinal, baseInfo._catalogName, baseInfo._schemaName, baseInfo._tableName, null, baseInfo._columnName, null, baseInfo._dataType, baseInfo._binaryDataType, baseInfo._columnSize, baseInfo._precision, baseInfo._scale, baseInfo._flags, baseInfo._description, baseInfo._reference, InfoUtilities.CreateExtraInfo(baseInfo._extraInfo, extraInfo));
     }
     /// <summary>
     /// A null base gives null, and options 0 gives a plain clone.
@@ -266,52 +259,40 @@ namespace EvdeFen.Sql {
       return result;
     }
     public int GetOrdinal() {
-      int result = _ordinal;
-      return result;
+      return _ordinal;
     }
     public string GetCatalogName() {
-      string result = _catalogName;
-      return result;
+      return _catalogName;
     }
     public string GetSchemaName() {
-			string result = _schemaName;
-			return result;
+			return _schemaName;
 		}
     public string GetTableName() {
-      string result = _tableName;
-      return result;
+      return _tableName;
     }
     public virtual string GetTableAlias() {
-      string result = null;
-      return result;
+      return null;
     }
     public string GetColumnName() {
-      string result = _columnName;
-      return result;
+      return _columnName;
     }
     public virtual string GetColumnAlias() {
-      string result = null;
-      return result;
+      return null;
     }
     public int GetDataType() {
-      int result = _dataType;
-      return result;
+      return _dataType;
     }
     public int GetBinaryDataType() {
-      int result = _binaryDataType;
-      return result;
+      return _binaryDataType;
     }
     public int GetColumnSize() {
-      int result = _columnSize;
-      return result;
+      return _columnSize;
     }
     public int GetPrecision() {
-      int result = _precision;
-      return result;
+      return _precision;
     }
     public int GetScale() {
-      int result = _scale;
-      return result;
+      return _scale;
     }
     /// <summary>
     /// Reads the "SystemDataType" extra info, and gives null when there is no extra-info list.
@@ -328,56 +309,43 @@ namespace EvdeFen.Sql {
       return result;
     }
     public bool GetIsDbGenerated() {
-      bool result = (_flags & 32) != 0;
-      return result;
+      return (_flags & 32) != 0;
     }
     public bool GetIsOwnedByDB() {
-      bool result = (_flags & 64) != 0;
-      return result;
+      return (_flags & 64) != 0;
     }
     public bool GetIsHidden() {
-      bool result = (_flags & 1) != 0;
-      return result;
+      return (_flags & 1) != 0;
     }
     public bool GetIsNullable() {
-      bool result = (_flags & 2) != 0;
-      return result;
+      return (_flags & 2) != 0;
     }
     public bool GetIsReadonly()	{
-      bool result = (_flags & 4) != 0;
-			return result;
+      return (_flags & 4) != 0;
 		}
     public bool GetIsKey()	{
-      bool result = (_flags & 8) != 0;
-			return result;
+      return (_flags & 8) != 0;
 		}
     public bool GetIsAutoIncrement() {
-      bool result = (_flags & 16) != 0;
-      return result;
+      return (_flags & 16) != 0;
     }
     public string GetDescription() {
-      string result = _description;
-      return result;
+      return _description;
     }
     public string GetReference() {
-      string result = _reference;
-      return result;
+      return _reference;
     }
     public string GetExtraInfo(string infoName) {
-      string result = InfoUtilities.GetExtraInfo(_extraInfo, infoName);
-      return result;
+      return InfoUtilities.GetExtraInfo(_extraInfo, infoName);
     }
     public string[] ListExtraInfoNames() {
-      string[] result = InfoUtilities.ListExtraInfoNames(_extraInfo);
-      return result;
+      return InfoUtilities.ListExtraInfoNames(_extraInfo);
     }
     public ColumnInfo Clone() {
-			ColumnInfo result = new ColumnInfo(_ordinal, _catalogName, _schemaName, _tableName, null, _columnName, null, _dataType, _binaryDataType, _columnSize, _precision, _scale, _flags, _description, _reference, _extraInfo);
-      return result;
+			return new ColumnInfo(_ordinal, _catalogName, _schemaName, _tableName, null, _columnName, null, _dataType, _binaryDataType, _columnSize, _precision, _scale, _flags, _description, _reference, _extraInfo);
     }
     internal IList<string> GetExtraInfo() {
-      IList<string> result = _extraInfo;
-      return result;
+      return _extraInfo;
     }
 
 		/// <summary>
@@ -488,13 +456,11 @@ namespace EvdeFen.Sql {
     /// There is no null check; a null connection fails here on first use.
     /// </summary>
     public string GetConnectionProperty(string name) {
-      string result = _connection.GetConnectionProperty(name);
-      return result;
+      return _connection.GetConnectionProperty(name);
     }
 
     public bool GetConnectionPropertyAsBoolean(string name, bool defValue) {
-      bool result = SqlNormalization.StringHelper.QD(GetConnectionProperty(name), defValue);
-      return result;
+      return SqlNormalization.StringHelper.QD(GetConnectionProperty(name), defValue);
     }
 
     /// <summary>
@@ -521,8 +487,7 @@ namespace EvdeFen.Sql {
     }
 
     public IDataConnection Connection() {
-      IDataConnection result = _connection;
-      return result;
+      return _connection;
     }
   }
 }

@@ -66,11 +66,10 @@ namespace EvdeFen.Sql {
 							string columnName, bool isUnique, bool isPrimary, 
 							int type, string sortOrder, int ordinal) {
 
-							IndexInfo info = new IndexInfo(catalogName, schemaName, 
+							return new IndexInfo(catalogName, schemaName, 
 				                      tableName, indexName, 
 				                      columnName, isUnique, isPrimary, 
 				                      type, sortOrder, ordinal, baseInfo._extraInfo);
-      return info;
       
     }
 
@@ -80,12 +79,11 @@ namespace EvdeFen.Sql {
 		/// </summary>
 		public static IndexInfo CreateFrom(IndexInfo baseInfo, Hashtable extraInfo) {
 
-							IndexInfo info = new IndexInfo(baseInfo._catalogName, baseInfo._schemaName, 
+							return new IndexInfo(baseInfo._catalogName, baseInfo._schemaName, 
 				                      baseInfo._tableName, baseInfo._indexName, 
 				                      baseInfo._columnName, baseInfo._isUnique, baseInfo._isPrimary, 
 				                      baseInfo._Type, baseInfo._sortOrder, baseInfo._ordinal, 
 				                      InfoUtilities.CreateExtraInfo(baseInfo._extraInfo, extraInfo));
-      return info;
       
     }
 

@@ -38,7 +38,7 @@ namespace EvdeFen.Sql {
 		/// </summary>
 		public static MetaInfo CreateFrom(Int32 ordinal, string tableName, string tableAlias, string columnName, string columnAlias,
                                               ColumnInfo baseInfo) {
-			MetaInfo info = new MetaInfo(ordinal,
+			return new MetaInfo(ordinal,
                           baseInfo.GetCatalogName(), 
                           baseInfo.GetSchemaName(), 
                           tableName, 
@@ -60,14 +60,13 @@ namespace EvdeFen.Sql {
                           baseInfo.GetDescription(),
                           baseInfo.GetReference(),
                           InfoUtilities.CloneExtraInfo(baseInfo));
-			return info;
 		}
 
 		/// <summary>
 		/// Copy with a new ordinal only; unlike Clone, this one rebuilds the extra info list.
 		/// </summary>
 		public static MetaInfo CreateFrom(Int32 ordinal, MetaInfo baseInfo) {
-			MetaInfo info = new MetaInfo(ordinal, baseInfo.GetCatalogName(), 
+			return new MetaInfo(ordinal, baseInfo.GetCatalogName(), 
                                baseInfo.GetSchemaName(), 
                                baseInfo.GetTableName(), baseInfo.GetTableAlias(), 
                                baseInfo.GetColumnName(), baseInfo.GetColumnAlias(),
@@ -79,7 +78,6 @@ namespace EvdeFen.Sql {
                                baseInfo.GetDescription(),
                                baseInfo.GetReference(),
                                InfoUtilities.CloneExtraInfo(baseInfo));
-			return info;
 		}
 
 		/// <summary>

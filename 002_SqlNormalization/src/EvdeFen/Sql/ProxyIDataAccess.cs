@@ -267,8 +267,7 @@ namespace EvdeFen.Sql {
     /// Returns null when this layer is the last one.
     /// </summary>
     public virtual IDataAccess GetNext() {
-      IDataAccess nextAccess = _next;
-      return nextAccess;
+      return _next;
     }
 
     public virtual void CancelQuery(IDataStatement statement) {
