@@ -181,8 +181,7 @@ namespace SqlNormalization {
         }
 
         public bool IsPersistent(string a) {
-            bool d = true;
-            return d;
+            return true;
         }
 
         public string GetToken(string a) {
@@ -294,8 +293,7 @@ namespace SqlNormalization {
         }
 
         public static bool IsSupportedLocation(string a) {
-            bool d = OAuthTokenStore.StoreLocation.IsAmazonUrl(a) || OAuthTokenStore.StoreLocation.IsGoogleUrl(a);
-            return d;
+            return OAuthTokenStore.StoreLocation.IsAmazonUrl(a) || OAuthTokenStore.StoreLocation.IsGoogleUrl(a);
         }
 
         public void SetCredentials(string a, string d, string f, string h) {
@@ -478,8 +476,7 @@ namespace SqlNormalization {
             }
 
             public string GetUrl(string a) {
-                string d = url;
-                return d;
+                return url;
             }
 
             static StoreLocation() {

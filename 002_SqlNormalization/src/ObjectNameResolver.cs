@@ -16,8 +16,7 @@ namespace SqlNormalization {
 
         protected internal override bool ShouldApply(SqlStatement statement) {
             // Unlike the other steps, this also applies to column statements that have a table.
-            bool applies = NormalizationStep.IsSelectWithColumnsAndTable(statement) || NormalizationStep.IsColumnStatementWithTable(statement);
-            return applies;
+            return NormalizationStep.IsSelectWithColumnsAndTable(statement) || NormalizationStep.IsColumnStatementWithTable(statement);
         }
     }
 }

@@ -88,23 +88,17 @@ namespace SqlNormalization
 
 		private bool IsOffsetClause()
 		{
-			bool ret = _clause == CLAUSE_TYPE.OFFSET;
-
-			return ret;
+			return _clause == CLAUSE_TYPE.OFFSET;
 		}
 
 		private bool IsZero(SqlValue val)
 		{
-			bool ret = this.IsNumber(val) && (val.GetValueAsLong(0) == 0);
-
-			return ret;
+			return this.IsNumber(val) && (val.GetValueAsLong(0) == 0);
 		}
 
 		private bool IsNumber(SqlValue val)
 		{
-			bool ret = val.GetValueType() == SqlValueType.NUMBER;
-
-			return ret;
+			return val.GetValueType() == SqlValueType.NUMBER;
 		}
 
 		private FormulaEvaluationContext GetContext()

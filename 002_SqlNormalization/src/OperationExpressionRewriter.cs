@@ -27,9 +27,7 @@ namespace SqlNormalization {
         parameters.Add(RewriteExpression(leftExpr));
         parameters.Add(RewriteExpression(rightExpr));
 
-        SqlFormulaColumn formulaExpr = new SqlFormulaColumn("EXPR", parameters);
-
-        return formulaExpr;
+        return new SqlFormulaColumn("EXPR", parameters);
       } else {
         return base.RewriteExpression(colExpr);
       }

@@ -151,11 +151,10 @@ namespace SqlNormalization
 		/// </summary>
 		private static bool IsEqualComp(SqlExpression exp, ComparisonType type)
 		{
-			var t = (exp is SqlCriteria &&
+			return (exp is SqlCriteria &&
 					((SqlCriteria)exp).GetOperator() == type &&
 					((SqlCriteria)exp).GetLeft() is SqlGeneralColumn &&
 					(((SqlCriteria)exp).GetRight() is SqlValueExpression || ((SqlCriteria)exp).GetRight() is SqlExpressionList));
-			return t;
 		}
 
 		private static SqlConditionNode CombineEqualComps(SqlCriteria first, SqlCriteria second)
@@ -163,8 +162,7 @@ namespace SqlNormalization
 			SqlValueExpression left = (SqlValueExpression)first.GetRight();
 			SqlValueExpression right = (SqlValueExpression)second.GetRight();
 			SqlExpression[] exprs = { left, right };
-			SqlConditionNode inComp = new SqlCriteria(first.GetLeft(), ComparisonType.IN, new SqlExpressionList(exprs));
-			return inComp;
+			return new SqlCriteria(first.GetLeft(), ComparisonType.IN, new SqlExpressionList(exprs));
 		}
 
 		/// <summary>
@@ -179,8 +177,7 @@ namespace SqlNormalization
 				newSecond[i] = secondArray[i];
 			}
 			newSecond[newSecond.Length - 1] = first.GetRight();
-			SqlConditionNode inComp = new SqlCriteria(second.GetLeft(), ComparisonType.IN, new SqlExpressionList(newSecond));
-			return inComp;
+			return new SqlCriteria(second.GetLeft(), ComparisonType.IN, new SqlExpressionList(newSecond));
 		}
 
 		/// <summary>
@@ -202,8 +199,7 @@ namespace SqlNormalization
 					combined[i] = secondArray[i - firstArray.Length];
 				}
 			}
-			SqlConditionNode scn = new SqlCriteria(first.GetLeft(), ComparisonType.IN, new SqlExpressionList(combined));
-			return scn;
+			return new SqlCriteria(first.GetLeft(), ComparisonType.IN, new SqlExpressionList(combined));
 		}
 
 		/// <summary>

@@ -407,8 +407,7 @@ namespace SqlNormalization
 			t34.@p = null;
 			t0.Add(t34);
             
-            DataTypeList result0 = t0;
-            return result0;
+            return t0;
         }        
 
 
@@ -1042,8 +1041,7 @@ namespace SqlNormalization
 			{
 				collectionEnum?.Dispose();
 			}
-			string result0 = param1.BuildColumns(sqlCollection0);
-			return result0;
+			return param1.BuildColumns(sqlCollection0);
 		}
 	}
 }

@@ -59,8 +59,7 @@ namespace SqlNormalization {
         }
 
         public override string GetDataAccessName() {
-            string l = "OracleDataAccess";
-            return l;
+            return "OracleDataAccess";
         }
 
         /// <summary>
@@ -234,8 +233,7 @@ namespace SqlNormalization {
 
             TableRecord ak = ExecuteSimpleQuery(ae, af);
 
-            PrimaryKeyInfo[] al = ReadPrimaryKeys(ak, l, s);
-            return al;
+            return ReadPrimaryKeys(ak, l, s);
         }
 
         /// <summary>
@@ -289,8 +287,7 @@ namespace SqlNormalization {
 
             TableRecord aq = ExecuteSimpleQuery(ao, ap);
 
-            ForeignKeyInfo[] ax = ReadForeignKeys(aq, l, s);
-            return ax;
+            return ReadForeignKeys(aq, l, s);
         }
 
         /// <summary>
@@ -398,9 +395,7 @@ namespace SqlNormalization {
         /// <param name="ac">function name</param>
         /// <returns></returns>
         public override SpInfo[] GetFunctions(string l, string s, string ac) {
-            SpInfo[] dr = new SpInfo[0];
-
-            return dr;
+            return new SpInfo[0];
         }
 
         /// <summary>
@@ -411,9 +406,7 @@ namespace SqlNormalization {
         /// <param name="ac">function name</param>
         /// <returns></returns>
         public override SpParameterInfo[] GetFunctionParameters(string l, string s, string ac) {
-            SpParameterInfo[] dr = new SpParameterInfo[0];
-
-            return dr;
+            return new SpParameterInfo[0];
         }
 
         /// <summary>
@@ -480,8 +473,7 @@ namespace SqlNormalization {
                 if (!StringHelper.IsNullOrEmpty(al)) {
                     ak[4].SetValue(al);
                     ak[5].SetValue(al);
-                    ItemCollection<string> am = ReadPrimaryKeyNames(ExecuteSimpleQuery("select * from ALL_CONS_COLUMNS where (OWNER=:OWNER1 or :OWNER2 is null) and (TABLE_NAME=:TABLE_NAME1 or :TABLE_NAME2 is null) and (CONSTRAINT_NAME=:CONSTRAINT_NAME1 or :CONSTRAINT_NAME2 is null)", ak), l, s, ac);
-                    return am;
+                    return ReadPrimaryKeyNames(ExecuteSimpleQuery("select * from ALL_CONS_COLUMNS where (OWNER=:OWNER1 or :OWNER2 is null) and (TABLE_NAME=:TABLE_NAME1 or :TABLE_NAME2 is null) and (CONSTRAINT_NAME=:CONSTRAINT_NAME1 or :CONSTRAINT_NAME2 is null)", ak), l, s, ac);
                 }
             }
             return new ItemCollection<string>();
@@ -612,8 +604,7 @@ namespace SqlNormalization {
         /// <param name="l"></param>
         /// <returns></returns>
         public override string GetTemporaryKeyword(bool l) {
-            string s = "";
-            return s;
+            return "";
         }
 
         /// <summary>
@@ -843,8 +834,7 @@ namespace SqlNormalization {
             }
             OracleDialect ae = new OracleDialect();
             ae.SetRebuildOptions(rebuildOptions);
-            string af = BuildPagedSql(s, rebuildOptions, ae);
-            return af;
+            return BuildPagedSql(s, rebuildOptions, ae);
         }
 
         protected internal override TableInfo[] GetTables(string l, string s, string ac, bool ae) {
@@ -918,28 +908,23 @@ namespace SqlNormalization {
         }
 
         public override string GetProviderName() {
-            string l = "Oracle";
-            return l;
+            return "Oracle";
         }
 
         protected internal override ConnectionTypeInfo CreateSqlDialect(string l, string s, KeyedMap<string, string> ac) {
-            ConnectionTypeInfo ae = ConnectionTypeInfo.Q(dbname);
-            return ae;
+            return ConnectionTypeInfo.Q(dbname);
         }
 
         protected internal override DataAccessOptions2 CreateCapabilities() {
-            DataAccessOptions2 l = new OracleFormatter(this, MaxIdentifierLength, false, true);
-            return l;
+            return new OracleFormatter(this, MaxIdentifierLength, false, true);
         }
 
         protected internal override string GetCatalogName2(TableRecord l) {
-            string s = "EvdeFen";
-            return s;
+            return "EvdeFen";
         }
 
         protected internal override string GetSchemaName2(TableRecord l) {
-            string s = l.GetString("OWNER");
-            return s;
+            return l.GetString("OWNER");
         }
 
         protected internal override string BuildConnectionString(KeyedMap<string, string> l) {
@@ -1010,8 +995,7 @@ namespace SqlNormalization {
                 s.Append(";Integrated Security=yes;");
             }
 
-            string bm = s.ToString();
-            return bm;
+            return s.ToString();
         }
 
         /// <summary>
@@ -1063,8 +1047,7 @@ namespace SqlNormalization {
             ca.Add("isSearchable");
             ca.Add(bm);
 
-            ColumnInfo cb = new ColumnInfo(q, lCatalog, am, ao, ap, ax, 0, bf, ColumnSizeCalculator.d(l.GetInt("PRECISION"), bf), l.GetInt("SCALE", -127), false, true, false, StringHelper.Qc(l.GetString("NULLABLE"), false), false, s.Contains(ap), bx, null, null, ca);
-            return cb;
+            return new ColumnInfo(q, lCatalog, am, ao, ap, ax, 0, bf, ColumnSizeCalculator.d(l.GetInt("PRECISION"), bf), l.GetInt("SCALE", -127), false, true, false, StringHelper.Qc(l.GetString("NULLABLE"), false), false, s.Contains(ap), bx, null, null, ca);
         }
 
         private string GetIdentityColumnName(string l) {
@@ -1214,12 +1197,11 @@ namespace SqlNormalization {
             af = rebuildOptions.GetStoresUpperCaseIdentifiers() ? StringHelper.fc(af) : af;
             l = rebuildOptions.GetStoresUpperCaseIdentifiers() ? StringHelper.fc(l) : l;
 
-            string ak = StringHelper.FormatString("SELECT MAX(\"{0}\") AS \"{1}\" FROM {2}", new string[] {
+            return StringHelper.FormatString("SELECT MAX(\"{0}\") AS \"{1}\" FROM {2}", new string[] {
                 l,
                 l,
                 af
             });
-            return ak;
         }
 
         /// <summary>
@@ -1613,13 +1595,11 @@ namespace SqlNormalization {
         }
 
         protected internal override PrimaryKeyInfo CreatePrimaryKeyInfo(TableRecord l, string s, string ac) {
-            PrimaryKeyInfo ae = new PrimaryKeyInfo(l.GetShort("KEY_SEQ"), l.GetString("PK_NAME"), GetCatalogName2(l), l.GetString("TABLE_SCHEM"), l.GetString("TABLE_NAME"), l.GetString("COLUMN_NAME"), null);
-            return ae;
+            return new PrimaryKeyInfo(l.GetShort("KEY_SEQ"), l.GetString("PK_NAME"), GetCatalogName2(l), l.GetString("TABLE_SCHEM"), l.GetString("TABLE_NAME"), l.GetString("COLUMN_NAME"), null);
         }
 
         protected internal override ForeignKeyInfo BuildForeignKeyInfo(TableRecord l, string s, string ac) {
-            ForeignKeyInfo ae = new ForeignKeyInfo(l.GetShort("KEY_SEQ"), GetCatalogName2(l), l.GetString("PKTABLE_SCHEM"), l.GetString("PKTABLE_NAME"), l.GetString("PKCOLUMN_NAME"), GetCatalogName2(l), l.GetString("FKTABLE_SCHEM"), l.GetString("FKTABLE_NAME"), l.GetString("FKCOLUMN_NAME"), l.GetString("PK_NAME"), l.GetString("FK_NAME"), l.GetInt("DEFERRABILITY"), null);
-            return ae;
+            return new ForeignKeyInfo(l.GetShort("KEY_SEQ"), GetCatalogName2(l), l.GetString("PKTABLE_SCHEM"), l.GetString("PKTABLE_NAME"), l.GetString("PKCOLUMN_NAME"), GetCatalogName2(l), l.GetString("FKTABLE_SCHEM"), l.GetString("FKTABLE_NAME"), l.GetString("FKCOLUMN_NAME"), l.GetString("PK_NAME"), l.GetString("FK_NAME"), l.GetInt("DEFERRABILITY"), null);
         }
 
         protected internal override object ReadParameterValue(DbParameter l) {
@@ -1660,13 +1640,11 @@ namespace SqlNormalization {
                 af = l.GetString("view_name");
                 ak = "VIEW";
             }
-            TableInfo al = new TableInfo(s, StringHelper.NullToEmpty(l.GetString("OWNER"), ac), af, ak, null, null, false, null);
-            return al;
+            return new TableInfo(s, StringHelper.NullToEmpty(l.GetString("OWNER"), ac), af, ak, null, null, false, null);
         }
 
         protected internal override string GetKeyColumnName(TableRecord l, string s, string ac, string ae) {
-            string af = l.GetString("COLUMN_NAME");
-            return af;
+            return l.GetString("COLUMN_NAME");
         }
 
         private void AddDescriptionEntries(System.Collections.Hashtable l, OptionNode s) {
@@ -1754,8 +1732,7 @@ namespace SqlNormalization {
                 am.Append("B.").Append(QuoteIdentifier(ap));
             }
 
-            string bx = "MERGE /*+ APPEND */ INTO " + l + " A USING " + s + " B ON (" + af.ToString() + ")" + (ak.P() > 0 ? " WHEN MATCHED THEN UPDATE SET " + ak.ToString() : "") + " WHEN NOT MATCHED THEN INSERT (" + al.ToString() + ") VALUES (" + am.ToString() + ")";
-            return bx;
+            return "MERGE /*+ APPEND */ INTO " + l + " A USING " + s + " B ON (" + af.ToString() + ")" + (ak.P() > 0 ? " WHEN MATCHED THEN UPDATE SET " + ak.ToString() : "") + " WHEN NOT MATCHED THEN INSERT (" + al.ToString() + ") VALUES (" + am.ToString() + ")";
         }
 
         private string BuildPagedSql(SqlParser l, RebuildOptions s, Dialect ac) {
@@ -1911,9 +1888,7 @@ namespace SqlNormalization {
             // Returns true when the text names one of the listed Oracle providers. The
             // "Oracle.ManagedDataAccess.Client" name must match exactly, while the others go
             // through Qg.
-            bool s = !StringHelper.IsNullOrEmpty(l) && (StringHelper.Qg(l, "oracle database") || StringHelper.Qg(l, "Oracle.DataAccess.Client") || StringHelper.Qg(l, "System.Data.OracleClient") || StringHelper.Qg(l, "Oracle.DataAccess.Client") || StringHelper.IsKeyMatch(l, "Oracle.ManagedDataAccess.Client"));
-
-            return s;
+            return !StringHelper.IsNullOrEmpty(l) && (StringHelper.Qg(l, "oracle database") || StringHelper.Qg(l, "Oracle.DataAccess.Client") || StringHelper.Qg(l, "System.Data.OracleClient") || StringHelper.Qg(l, "Oracle.DataAccess.Client") || StringHelper.IsKeyMatch(l, "Oracle.ManagedDataAccess.Client"));
         }
 
         /// <summary>
@@ -2059,9 +2034,7 @@ namespace SqlNormalization {
             // The first byte of BinData is the length of the number, so decoding starts at offset
             // 1 and reads that many bytes.
             object[] ao = DecodeOracleDecimal(am, 1, am[0]);
-            NumericValue ap = new NumericValue((string)ao[2], (int)ao[1], (bool)ao[0]);
-
-            return ap;
+            return new NumericValue((string)ao[2], (int)ao[1], (bool)ao[0]);
         }
 
 

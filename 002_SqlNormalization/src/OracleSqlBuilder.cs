@@ -17,16 +17,14 @@ namespace SqlNormalization
 
 		public override String GetDialect()
 		{
-			String value = ORACLE_DIALECT;
-			return value;
+			return ORACLE_DIALECT;
 		}
 
 		public override SqlBuilder Clone()
 		{
 			// A new instance rather than a copy, so option changes made after construction are not
 			// carried over.
-			SqlBuilder clone = new OracleSqlBuilder();
-			return clone;
+			return new OracleSqlBuilder();
 		}
 	}
 }

@@ -163,8 +163,7 @@ namespace SqlNormalization {
     }
     private bool IsCaseFormula(SqlExpression expression)
     {
-      bool flag = expression is SqlFormulaColumn sqlFormulaColumn && StringHelper.IsKeyMatch("CASE", sqlFormulaColumn.GetColumnName());
-      return flag;
+      return expression is SqlFormulaColumn sqlFormulaColumn && StringHelper.IsKeyMatch("CASE", sqlFormulaColumn.GetColumnName());
     }
   }
 

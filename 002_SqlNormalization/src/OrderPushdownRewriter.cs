@@ -15,8 +15,7 @@ namespace SqlNormalization
 
 		public override bool IsPassThrough()
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 
 		/// <summary>

@@ -41,23 +41,19 @@ namespace SqlNormalization {
         }
 
         public SqlCollection<SqlOrderSpec> GetOrderSpecs() {
-            SqlCollection<SqlOrderSpec> result = orderSpecs;
-            return result;
+            return orderSpecs;
         }
 
         public override ItemCollection<IOperand> GetChildRows() {
-            ItemCollection<IOperand> result = builder.GetChildRows();
-            return result;
+            return builder.GetChildRows();
         }
 
         protected override MetaInfo ResolveMetaInfo(int start, int length) {
-            MetaInfo result = builder.GetMetaInfo(start, length);
-            return result;
+            return builder.GetMetaInfo(start, length);
         }
 
         protected override IValueNode ResolveValue(IExpressionCollection lookahead) {
-            IValueNode result = builder.lw(lookahead);
-            return result;
+            return builder.lw(lookahead);
         }
 
         /// <summary>
@@ -101,34 +97,28 @@ namespace SqlNormalization {
         }
 
         public override IValueNode EvaluateValue(IExpressionCollection lookahead) {
-            IValueNode tmpRetVal = this.builder.d(lookahead);
-            return tmpRetVal;
+            return this.builder.d(lookahead);
         }
 
         public override bool IsConstant() {
-            bool result = builder.IsConstant();
-            return result;
+            return builder.IsConstant();
         }
 
         public override bool IsPartitioned() {
             // Partitioned if this clause has PARTITION BY or any enclosing element reports it.
-            bool result = Mk() != null && Mk().IsPartitioned() || partitioned;
-            return result;
+            return Mk() != null && Mk().IsPartitioned() || partitioned;
         }
 
         public override bool HasOrderSpecs() {
-            bool result = orderSpecs != null;
-            return result;
+            return orderSpecs != null;
         }
 
         public override bool RequiresOrdering() {
-            bool result = Mk() != null && Mk().RequiresOrdering() || builder != null && builder.RequiresOrdering();
-            return result;
+            return Mk() != null && Mk().RequiresOrdering() || builder != null && builder.RequiresOrdering();
         }
 
         public override bool IsWindowFunction() {
-            bool result = Mk() != null && Mk().IsWindowFunction() || builder != null && builder.IsWindowFunction();
-            return result;
+            return Mk() != null && Mk().IsWindowFunction() || builder != null && builder.IsWindowFunction();
         }
 
         public override void ApplyFilter(IScopeTable rs) {
@@ -138,23 +128,19 @@ namespace SqlNormalization {
         }
 
         public override string GetAliasPrefix() {
-            string result = null;
-            return result;
+            return null;
         }
 
         public override string GetTableAlias() {
-            string result = null;
-            return result;
+            return null;
         }
 
         public override int GetMinRank() {
-            int retValue = Int32.MaxValue;
-            return retValue;
+            return Int32.MaxValue;
         }
 
         public override int GetMaxRank() {
-            int result = Int32.MaxValue;
-            return result;
+            return Int32.MaxValue;
         }
 
         /// <summary>
@@ -182,8 +168,7 @@ namespace SqlNormalization {
         }
 
         public override IExpressionBase[] GetInnerKeys() {
-            IExpressionBase[] innerKeys = builder.GetInnerKeys();
-            return innerKeys;
+            return builder.GetInnerKeys();
         }
 
         /// <summary>
@@ -210,8 +195,7 @@ namespace SqlNormalization {
         /// Requires SetSpecMap to have been called; specMap is not null-checked here.
         /// </summary>
         public SqlOrderSpec FindOrderSpec(IExpressionBase field) {
-            SqlOrderSpec spec = this.specMap.ContainsKey(field) ? this.specMap.v(field) : null;
-            return spec;
+            return this.specMap.ContainsKey(field) ? this.specMap.v(field) : null;
         }
 
         public ItemCollection<IOperand> GetKeyList() {

@@ -342,8 +342,7 @@ namespace SqlNormalization
             {
                 throw DriverExceptionFactory.CreateDriverException(EvdeFen.Sql.ErrorSource.CORE, "Invalid column index", new object[0]);
             }
-            var value = this.values[rowOffsets[row] + column];
-            return value;
+            return this.values[rowOffsets[row] + column];
         }
         public void Submit()
         {

@@ -66,13 +66,11 @@ namespace SqlNormalization {
 		}
 
 		public ItemCollection<IPropertyBag> GetPages() {
-			ItemCollection<IPropertyBag> pages = schemaPages;
-			return pages;
+			return schemaPages;
 		}
 
 		public ColumnCollection GetResultSchema() {
-			ColumnCollection schema = resultSchema;
-			return schema;
+			return resultSchema;
 		}
 
 		/// <summary>
@@ -276,8 +274,7 @@ namespace SqlNormalization {
 		}
 
 		public Exception GetError() {
-			Exception error = lastError;
-			return error;
+			return lastError;
 		}
 
 		protected internal bool HasSchemaResult(ItemCollection<IPropertyBag> pages) {

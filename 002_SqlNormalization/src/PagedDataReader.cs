@@ -30,8 +30,7 @@ namespace SqlNormalization {
 		}
 
 		public IRowSource CurrentBatch() {
-			IRowSource batch = this.currentBatch;
-			return batch;
+			return this.currentBatch;
 		}
 
 		/// <summary>
@@ -63,8 +62,7 @@ namespace SqlNormalization {
 		}
 
 		public string GetQueryText() {
-			string text = reader.GetQueryText();
-			return text;
+			return reader.GetQueryText();
 		}
 
 		/// <summary>
@@ -75,18 +73,15 @@ namespace SqlNormalization {
 		}
 
 		public ItemCollection<IPropertyBag> GetPages() {
-			ItemCollection<IPropertyBag> pages = reader.GetPages();
-			return pages;
+			return reader.GetPages();
 		}
 
 		public ColumnCollection GetResultSchema() {
-			ColumnCollection schema = reader.GetResultSchema();
-			return schema;
+			return reader.GetResultSchema();
 		}
 
 		public Exception GetError() {
-			Exception error = reader.GetError();
-			return error;
+			return reader.GetError();
 		}
 
 		private void LogPage(string queryText, int rowCount, long ticks) {

@@ -40,13 +40,11 @@ namespace SqlNormalization {
         }
 
         public PageDownloader GetPageBuffer() {
-            PageDownloader pageBuffer = this.pageBuffer;
-            return pageBuffer;
+            return this.pageBuffer;
         }
 
         public override string GetQueryText() {
-            string nextToken = this.nextToken;
-            return nextToken;
+            return this.nextToken;
         }
 
         /// <summary>
@@ -90,8 +88,7 @@ namespace SqlNormalization {
         }
 
         public Exception GetError2() {
-            Exception retrieverException = this.retrieverException;
-            return retrieverException;
+            return this.retrieverException;
         }
 
         protected internal override ItemCollection<IPropertyBag> ReadPages() {
@@ -224,8 +221,7 @@ namespace SqlNormalization {
                 columnNames[i] = columns.Get(i);
                 i++;
             }
-            string[] res = columnNames;
-            return res;
+            return columnNames;
         }
 
         /// <summary>
@@ -440,13 +436,11 @@ namespace SqlNormalization {
         }
 
         public bool Advance() {
-            bool flag = this.keepMaxRows ? this.pageBuffer.ReadNext() : this.schemaPageBuffer.ReadNext();
-            return flag;
+            return this.keepMaxRows ? this.pageBuffer.ReadNext() : this.schemaPageBuffer.ReadNext();
         }
 
         public string CurrentToken() {
-            string str = this.keepMaxRows ? this.pageBuffer.GetQueryText() : this.schemaPageBuffer.GetQueryText();
-            return str;
+            return this.keepMaxRows ? this.pageBuffer.GetQueryText() : this.schemaPageBuffer.GetQueryText();
         }
 
         public ItemCollection<IPropertyBag> ReadPage() {
@@ -489,18 +483,15 @@ namespace SqlNormalization {
         }
 
         public ItemCollection<IPropertyBag> PeekPage() {
-            ItemCollection<IPropertyBag> page = this.keepMaxRows ? this.pageBuffer.GetPages() : this.schemaPageBuffer.GetPages();
-            return page;
+            return this.keepMaxRows ? this.pageBuffer.GetPages() : this.schemaPageBuffer.GetPages();
         }
 
         public ColumnCollection GetColumnSet() {
-            ColumnCollection collection = this.keepMaxRows ? this.pageBuffer.GetResultSchema() : this.schemaPageBuffer.GetResultSchema();
-            return collection;
+            return this.keepMaxRows ? this.pageBuffer.GetResultSchema() : this.schemaPageBuffer.GetResultSchema();
         }
 
         public Exception GetError() {
-            Exception schemaPageException = this.schemaPageException;
-            return schemaPageException;
+            return this.schemaPageException;
         }
 
         private void doSchemaPlugins(PageProviderBase targetBuf) {
@@ -761,18 +752,15 @@ namespace SqlNormalization {
         }
 
         public string CurrentToken() {
-            string str = this.child.CurrentToken();
-            return str;
+            return this.child.CurrentToken();
         }
 
         public ItemCollection<IPropertyBag> PeekPage() {
-            ItemCollection<IPropertyBag> page = this.child.PeekPage();
-            return page;
+            return this.child.PeekPage();
         }
 
         public ColumnCollection GetColumnSet() {
-            ColumnCollection collection = this.child.GetColumnSet();
-            return collection;
+            return this.child.GetColumnSet();
         }
 
         /// <summary>
@@ -817,8 +805,7 @@ namespace SqlNormalization {
         }
 
         public Exception GetError() {
-            Exception schemaPageException = this.child.GetError();
-            return schemaPageException;
+            return this.child.GetError();
         }
     }
     /// <summary>
@@ -862,8 +849,7 @@ namespace SqlNormalization {
         }
 
         public IRowSource GetCurrentPage() {
-            IRowSource page = this.currentPage;
-            return page;
+            return this.currentPage;
         }
 
         public void Close() {
@@ -898,28 +884,23 @@ namespace SqlNormalization {
         }
 
         public string CurrentToken() {
-            string str = this.child.GetQueryText();
-            return str;
+            return this.child.GetQueryText();
         }
 
         public ItemCollection<IPropertyBag> ReadPage() {
-            ItemCollection<IPropertyBag> page = this.child.GetAllPages();
-            return page;
+            return this.child.GetAllPages();
         }
 
         public ItemCollection<IPropertyBag> PeekPage() {
-            ItemCollection<IPropertyBag> page = this.child.GetPages();
-            return page;
+            return this.child.GetPages();
         }
 
         public ColumnCollection GetColumnSet() {
-            ColumnCollection collection = this.child.GetResultSchema();
-            return collection;
+            return this.child.GetResultSchema();
         }
 
         public Exception GetError() {
-            Exception schemaPageException = this.child.GetError();
-            return schemaPageException;
+            return this.child.GetError();
         }
 
         private void reportQueryProgress(string token, int count, long start) {
@@ -966,8 +947,7 @@ namespace SqlNormalization {
             // The output is reset to the default for each call, so nothing carries over from one
             // call to the next.
             outputOption = this.defaultOption;
-            int result = t;
-            return result;
+            return t;
         }
 
         protected internal virtual PagingStrategy CreatePageSource(EvdeFen.Sql.IDataConnection conn, EvdeFen.Sql.IDataStatement stmt) {

@@ -13,13 +13,11 @@ namespace SqlNormalization {
         }
 
         public bool SetIndexWithinPage(int index) {
-            bool result = pagedInner.SetIndexWithinPage(index);
-            return result;
+            return pagedInner.SetIndexWithinPage(index);
         }
 
         public int GetRowsInPage() {
-            int rows = pagedInner.GetRowsInPage();
-            return rows;
+            return pagedInner.GetRowsInPage();
         }
 
         public void SetCacheSize(int size) {
@@ -27,26 +25,22 @@ namespace SqlNormalization {
         }
 
         public int GetCacheSize() {
-            int size = pagedInner.GetCacheSize();
-            return size;
+            return pagedInner.GetCacheSize();
         }
 
         public bool MoveToFirstPage() {
-            bool moved = pagedInner.MoveToFirstPage();
-            return moved;
+            return pagedInner.MoveToFirstPage();
         }
 
         public bool NextPage() {
-            bool moved = pagedInner.NextPage();
-            return moved;
+            return pagedInner.NextPage();
         }
 
         /// <summary>
         /// Always true, whatever the inner set reports.
         /// </summary>
         public bool IsPagingSupport() {
-            bool supported = true;
-            return supported;
+            return true;
         }
     }
 }

@@ -123,20 +123,17 @@ namespace SqlNormalization
 
 		public override int GetColumnCount()
 		{
-			int retval = _innerRS.GetColumnCount();
-			return retval;
+			return _innerRS.GetColumnCount();
 		}
 
 		public override ColumnInfo[] GetMetadata()
 		{
-			ColumnInfo[] retval = _innerRS.GetMetadata();
-			return retval;
+			return _innerRS.GetMetadata();
 		}
 
 		public override int GetRow()
 		{
-			int retval = _startOffset + ((CursorResultSet) _innerRS).GetRow();
-			return retval;
+			return _startOffset + ((CursorResultSet) _innerRS).GetRow();
 		}
 
 		public override bool SetIndexWithinPage(int relativeIndex)
@@ -158,8 +155,7 @@ namespace SqlNormalization
 
 		public override int GetRowsInPage()
 		{
-			int retval = ((CursorResultSet) _innerRS).GetRowCount();
-			return retval;
+			return ((CursorResultSet) _innerRS).GetRowCount();
 		}
 
 		public override void SetCacheSize(int size)
@@ -206,20 +202,17 @@ namespace SqlNormalization
 
 		public override bool NextPage()
 		{
-			bool res = MoveToPage();
-			return res;
+			return MoveToPage();
 		}
 
 		public override bool IsPagingSupport()
 		{
-			bool isPagingSupport = true;
-			return isPagingSupport;
+			return true;
 		}
 
 		public IPageReader GetPageSource()
 		{
-			IPageReader result = _runtimeConnection;
-			return result;
+			return _runtimeConnection;
 		}
 
 		private bool MoveToPage()
@@ -339,8 +332,7 @@ namespace SqlNormalization
 
 			public int GetLoadedCount()
 			{
-				int rtn = _offset;
-				return rtn;
+				return _offset;
 			}
 
 			public void SetPageSize(int size)
@@ -351,8 +343,7 @@ namespace SqlNormalization
 
 			public int GetPageSize()
 			{
-				int retval = _size;
-				return retval;
+				return _size;
 			}
 
 			public void AddPage(object datasource)
@@ -363,14 +354,12 @@ namespace SqlNormalization
 
 			public object GetPage(int index)
 			{
-				object retval = _cacheSource.ItemAt(index);
-				return retval;
+				return _cacheSource.ItemAt(index);
 			}
 
 			public int GetPageCount()
 			{
-				int retval = _cacheSource.GetCount();
-				return retval;
+				return _cacheSource.GetCount();
 			}
 
 			private void CheckSize()

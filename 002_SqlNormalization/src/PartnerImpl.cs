@@ -9,8 +9,7 @@ namespace SqlNormalization {
 		public ReplicationBusyException(string message) : base(message) { }
 
 		public override string ToString() {
-			string s = "Replication busy: " + this.Message;
-			return s;
+			return "Replication busy: " + this.Message;
 		}
 	}
 

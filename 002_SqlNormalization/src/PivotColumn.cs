@@ -112,21 +112,18 @@ namespace SqlNormalization
                 }
             }
 
-            EvdeFen.Sql.MetaInfo[] result = metas;
-            return result;
+            return metas;
         }
 
         protected override EvdeFen.Sql.IResultSet OpenResultSet(IExpressionCollection row)
         {
             resultSet.LoadRow(row.@is(row.Count - 1));
-            EvdeFen.Sql.IResultSet result = (EvdeFen.Sql.IResultSet) resultSet;
-            return result;
+            return (EvdeFen.Sql.IResultSet) resultSet;
         }
 
         protected override IValueNode CreateRow(EvdeFen.Sql.IResultSet results, int index)
         {
-            IValueNode value = (IValueNode) results.GetValue(index);
-            return value;
+            return (IValueNode) results.GetValue(index);
         }
     }
 }

@@ -50,14 +50,12 @@ namespace SqlNormalization
 
     public IDataConnection Acquire(string displayName, string connectionString)
     {
-      IDataConnection result = Acquire(displayName, connectionString, (PropertyBag)null);
-      return result;
+      return Acquire(displayName, connectionString, (PropertyBag)null);
     }
 
     public IDataConnection Acquire(string displayName, string connectionString, PropertyBag properties)
     {
-      IDataConnection retval = this.AcquireInternal(displayName, connectionString, properties, (PropertyBag)null);
-      return retval;
+      return this.AcquireInternal(displayName, connectionString, properties, (PropertyBag)null);
     }
 
     public IDataConnection AcquireInternal(string displayName, string connectionString, PropertyBag properties, PropertyBag extraProperties)

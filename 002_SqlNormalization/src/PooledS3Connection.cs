@@ -20,8 +20,7 @@ namespace SqlNormalization {
     }
 
     public override IParameterResolver CreateDefaultOptions() {
-      IParameterResolver options = new DefaultOptions();
-      return options;
+      return new DefaultOptions();
     }
 
     public bool IsReady() {

@@ -15,8 +15,7 @@ namespace SqlNormalization
 			keyProperties[1] = "server";
 			options.KeyProperties = keyProperties;
 			this.realDbOptions2.IsRealDb = true;
-			EvdeFen.Sql.RealDbOption result = this.realDbOptions2;
-			return result;
+			return this.realDbOptions2;
 		}
 		public override string RebuildSql(EvdeFen.Sql.SqlStatement statement)
 		{
@@ -387,8 +386,7 @@ namespace SqlNormalization
 		}
 		protected internal override DataAccessOptions2 CreateCapabilities()
 		{
-			DataAccessOptions2 result = new DataAccessOptions2(this, true, true);
-			return result;
+			return new DataAccessOptions2(this, true, true);
 		}
 		protected internal override string GetCatalogName2(TableRecord record)
 		{
@@ -478,8 +476,7 @@ namespace SqlNormalization
 				text,
 				text4
 			};
-			EvdeFen.Sql.SpParameterInfo result = new EvdeFen.Sql.SpParameterInfo(ordinal, StringHelper.FormatString(format, args), catalog, text3, text, text2, text4, paramType, dataType, size, ColumnSizeCalculator.d(dataType, size), record.GetInt("numeric_scale"), false, false, RealDbDataAccess.GetTypeName(dataType), null, null);
-			return result;
+			return new EvdeFen.Sql.SpParameterInfo(ordinal, StringHelper.FormatString(format, args), catalog, text3, text, text2, text4, paramType, dataType, size, ColumnSizeCalculator.d(dataType, size), record.GetInt("numeric_scale"), false, false, RealDbDataAccess.GetTypeName(dataType), null, null);
 		}
 		protected internal override ItemCollection<EvdeFen.Sql.MetaInfo> ReadMetaInfos(IDataReader reader, EvdeFen.Sql.SqlStatement statement)
 		{

@@ -27,16 +27,12 @@ namespace SqlNormalization
         {
             IQueryEvaluationResult tla = base.CanExecute(statement);
 
-            IQueryEvaluationResult r_val = new EvaluationResult(this.firstEvaluation, tla, this.partialDataSourceTable, this.executeStrictly);
-
-            return r_val;
+            return new EvaluationResult(this.firstEvaluation, tla, this.partialDataSourceTable, this.executeStrictly);
         }
 
         protected internal override bool IsColumnSupported(SqlColumn column, IFunctionResolver resolver)
         {
-            bool r_val = column is SqlGeneralColumn;
-
-            return r_val;
+            return column is SqlGeneralColumn;
         }
 
         protected internal override bool IsTableSupported(SqlTable table)
@@ -61,37 +57,27 @@ namespace SqlNormalization
         /// </summary>
         protected internal override bool IsConditionSupported(SqlExpression expression, IFunctionResolver resolver)
         {
-            bool r_val = false;
-
-            return r_val;
+            return false;
         }
 
         protected internal override bool IsLimitSupported(SqlExpression expression)
         {
-            bool r_val = false;
-
-            return r_val;
+            return false;
         }
 
         protected internal override bool IsOffsetSupported(SqlExpression expression)
         {
-            bool r_val = false;
-
-            return r_val;
+            return false;
         }
 
         protected internal override bool IsGroupingSupported(SqlExpression condition, IFunctionResolver resolver)
         {
-            bool r_val = false;
-
-            return r_val;
+            return false;
         }
 
         protected internal override bool IsHavingSupported(SqlConditionNode condition, IFunctionResolver resolver)
         {
-            bool r_val = false;
-
-            return r_val;
+            return false;
         }
 
         protected internal override bool IsJoinSupported(SqlJoin join, IFunctionResolver resolver)
@@ -100,23 +86,17 @@ namespace SqlNormalization
             // flags, even though the join itself is rejected.
             this.IsTableSupported(join.GetTable());
 
-            bool r_val = false;
-
-            return r_val;
+            return false;
         }
 
         protected internal override bool IsOrderSpecSupported(SqlOrderSpec specification, IFunctionResolver resolver)
         {
-            bool r_val = false;
-
-            return r_val;
+            return false;
         }
 
         protected internal override bool IsUnionSupported(SqlSelectUnionStatement statement)
         {
-            bool r_val = false;
-
-            return r_val;
+            return false;
         }
     }
 
@@ -220,9 +200,7 @@ namespace SqlNormalization
         /// </summary>
         public ResultInfo GetResultInfo()
         {
-            ResultInfo r_val = this.resultInfo;
-
-            return r_val;
+            return this.resultInfo;
         }
 
         /// <summary>
@@ -230,9 +208,7 @@ namespace SqlNormalization
         /// </summary>
         public SQLQuery GetExecutableQuery()
         {
-            SQLQuery r_val = null;
-
-            return r_val;
+            return null;
         }
 
         /// <summary>
@@ -240,9 +216,7 @@ namespace SqlNormalization
         /// </summary>
         public ItemCollection<object> GetUnsupportedElements()
         {
-            ItemCollection<object> r_val = null;
-
-            return r_val;
+            return null;
         }
 
         /// <summary>
@@ -250,9 +224,7 @@ namespace SqlNormalization
         /// </summary>
         public KeyedMap<OperationRank, ItemCollection<object>> GetUnsupportedOperations()
         {
-            KeyedMap<OperationRank, ItemCollection<object>> r_val = this.unsupportedOperations;
-
-            return r_val;
+            return this.unsupportedOperations;
         }
 
         /// <summary>
@@ -261,9 +233,7 @@ namespace SqlNormalization
         /// </summary>
         public KeyedMap<object, object> GetExecutionTips()
         {
-            KeyedMap<object, object> r_val = this.executionTips;
-
-            return r_val;
+            return this.executionTips;
         }
     }
 }

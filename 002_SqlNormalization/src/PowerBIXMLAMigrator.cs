@@ -38,8 +38,7 @@ namespace SqlNormalization {
 		/// passes through without being rewritten.
 		/// </summary>
 		protected internal override bool ShouldApply(SqlStatement statement) {
-			bool result = NormalizationStep.IsSelectWithColumnsAndTable(statement);
-            return result;
+			return NormalizationStep.IsSelectWithColumnsAndTable(statement);
 		}
 	}
 
@@ -315,8 +314,7 @@ namespace SqlNormalization {
 						.Build();
 			}
 
-			SqlTable ret = result;
-			return ret;
+			return result;
 		}
 
 		/**
@@ -550,8 +548,7 @@ namespace SqlNormalization {
 					break;
 				}
 			}
-			bool result = linked; 
-			return result;
+			return linked;
 		}
 
 		// @param condition joinの第一条件
@@ -595,8 +592,7 @@ namespace SqlNormalization {
 					joinable = true;
 				}
 			}
-			bool result = joinable; 
-			return result;
+			return joinable;
 		}
 
 		/// <summary>
@@ -641,8 +637,7 @@ namespace SqlNormalization {
 					}
 				}
 			}
-			bool result = onlyColumns; 
-			return result;
+			return onlyColumns;
 		}
 
 		/// <summary>
@@ -742,14 +737,12 @@ namespace SqlNormalization {
 
         // getWithCTE
 		public EvdeFen.Sql.SqlCollection<EvdeFen.Sql.SqlCommonTableExpression> GetCommonTableExpressions() {
-			EvdeFen.Sql.SqlCollection<EvdeFen.Sql.SqlCommonTableExpression> result = commonTableExpressions;
-			return result;
+			return commonTableExpressions;
 		}
 		
 		// getPreviousCTE
 		public CommonTableScope GetParentScope() {
-			CommonTableScope result = parentScope;
-			return result;
+			return parentScope;
 		}
 
 		/**
@@ -761,8 +754,7 @@ namespace SqlNormalization {
 		 */
 		public static CommonTableScope Create(SqlStatement self) {
 			// Top-level scope with no parent.
-			CommonTableScope scope = new CommonTableScope.Builder2().WithStatement(self).WithCommonTableExpressions(self.GetWithClause()).Build();
-			return scope;
+			return new CommonTableScope.Builder2().WithStatement(self).WithCommonTableExpressions(self.GetWithClause()).Build();
 		}
 		
 		/**
@@ -775,8 +767,7 @@ namespace SqlNormalization {
 		 */
 		public static CommonTableScope CreateChild(CommonTableScope cteDefine, SqlStatement self) {
 			// Child scope linked to the given parent, so names from the outer WITH stay visible.
-			CommonTableScope scope = new CommonTableScope.Builder2().WithStatement(self).WithCommonTableExpressions(self.GetWithClause()).WithParent(cteDefine).Build();
-			return scope;
+			return new CommonTableScope.Builder2().WithStatement(self).WithCommonTableExpressions(self.GetWithClause()).WithParent(cteDefine).Build();
 		}
 
 		public sealed class Builder2
@@ -789,25 +780,21 @@ namespace SqlNormalization {
             public CommonTableScope.Builder2 WithStatement(SqlStatement statement) 
 			{
 				Statement = statement;
-				CommonTableScope.Builder2 builder = this;
-				return builder;
+				return this;
 			}
 
 			public CommonTableScope.Builder2 WithCommonTableExpressions(SqlCollection<SqlCommonTableExpression> expressions) {
 				CommonTableExpressions = expressions;
-				CommonTableScope.Builder2 builder = this;
-				return builder;
+				return this;
 			}
 			
 			public CommonTableScope.Builder2 WithParent(CommonTableScope parent) {
 				ParentScope = parent;
-				CommonTableScope.Builder2 builder = this;
-				return builder;
+				return this;
 			}
 			
 			public CommonTableScope Build() {
-				CommonTableScope scope = new CommonTableScope(this);
-			    return scope;
+				return new CommonTableScope(this);
 			}
         }
     }

@@ -33,8 +33,7 @@ namespace SqlNormalization
 
         public override string GetApiBaseUrl()
         {
-            string result = ResolvePowerBiHost(azureEnvironment, powerBiEnvironment);
-            return result;
+            return ResolvePowerBiHost(azureEnvironment, powerBiEnvironment);
         }
 
         public static string ResolvePowerBiHost(string azureEnv, string powerBIEnv)
@@ -66,20 +65,17 @@ namespace SqlNormalization
 
         public override string GetTokenAudience()
         {
-            string result = EmbeddedKeys.PrimaryKeyMaterial;
-            return result;
+            return EmbeddedKeys.PrimaryKeyMaterial;
         }
 
         public override string GetRedirectUri()
         {
-            string result = EmbeddedKeys.SecondaryKeyMaterial;
-            return result;
+            return EmbeddedKeys.SecondaryKeyMaterial;
         }
 
         public override string GetClientId()
         {
-            string result = "YOUR_CLIENT_ID";
-            return result;
+            return "YOUR_CLIENT_ID";
         }
 
         private string azureEnvironment = "GLOBAL";

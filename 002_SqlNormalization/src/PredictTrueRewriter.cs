@@ -39,14 +39,12 @@ namespace SqlNormalization
 				if (!(inner is SqlConditionNode))
 				{
 					SqlValue trueValue = new SqlValue(SqlValueType.BOOLEAN, "TRUE");
-					SqlConditionNode result = new SqlConditionNot(new SqlCriteria(inner, ComparisonType.IS, "PREDICT TRUE", new SqlValueExpression(trueValue)));
-					return result;
+					return new SqlConditionNot(new SqlCriteria(inner, ComparisonType.IS, "PREDICT TRUE", new SqlValueExpression(trueValue)));
 				}
 			}
 			else
 			{
-				SqlConditionNode result = base.RewriteExpression(condition);
-				return result;
+				return base.RewriteExpression(condition);
 			}
 			return condition;
 		}

@@ -14,8 +14,7 @@ namespace SqlNormalization
 
 		protected override AccumulatorBase CreateCell(IExpressionCollection cells, int index, bool reset)
 		{
-			AccumulatorBase cell = cells.Count <= index ? new CounterCell() : (AccumulatorBase)cells.@is(index);
-			return cell;
+			return cells.Count <= index ? new CounterCell() : (AccumulatorBase)cells.@is(index);
 		}
 
 		protected override IValueNode ComputeResult(AccumulatorBase cell, IValueNode value)
@@ -60,8 +59,7 @@ namespace SqlNormalization
 
 		protected override object ReadObject(IValueNode value)
 		{
-			object result = value.GetValue();
-			return result;
+			return value.GetValue();
 		}
 
 		/// <summary>

@@ -44,8 +44,7 @@ namespace SqlNormalization
       protected internal override bool ShouldApply(SqlStatement statement)
       {
           // Runs only on select statements that have both columns and a table.
-          bool result = NormalizationStep.IsSelectWithColumnsAndTable(statement);
-          return result;
+          return NormalizationStep.IsSelectWithColumnsAndTable(statement);
       }
   }
 }

@@ -15,8 +15,7 @@ namespace SqlNormalization {
         private CultureInfo culture;
 
         public string GetName() {
-            string a = this.name;
-            return a;
+            return this.name;
         }
 
         public void SetName(string name) {
@@ -24,13 +23,11 @@ namespace SqlNormalization {
         }
 
         public System.Type GetValueType() {
-            System.Type a = this.valueType;
-            return a;
+            return this.valueType;
         }
 
         public System.Type GetNativeType() {
-            System.Type a = this.nativeType;
-            return a;
+            return this.nativeType;
         }
 
         public CultureInfo GetCurrentCulture() {
@@ -90,8 +87,7 @@ namespace SqlNormalization {
         }
 
         public bool IsEnabled() {
-            bool a = this.enabled;
-            return a;
+            return this.enabled;
         }
     }
 }

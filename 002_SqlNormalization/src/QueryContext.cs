@@ -78,8 +78,7 @@ namespace SqlNormalization {
                 int processors = Environment.ProcessorCount;
                 count += new Random((int)Clock.K()).Next(processors) + 1;
             }
-            int result = Math.Max(count, 1);
-            return result;
+            return Math.Max(count, 1);
         }
         public ConnectionBase GetConnection() { return connection; }
         /// <summary>
@@ -246,8 +245,7 @@ namespace SqlNormalization {
             double[] point = new double[1];
             point[0] = threads;
             double[] output = model.Step(input, point);
-            int result = (int)Math.Ceiling(output[0]);
-            return result;
+            return (int)Math.Ceiling(output[0]);
         }
 
         /// <summary>

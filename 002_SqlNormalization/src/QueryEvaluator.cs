@@ -394,8 +394,7 @@ namespace SqlNormalization
 		/// <returns>Whether the multiple table query is supported natively.</returns>
 		protected internal virtual bool IsMultiTableSupported(EvdeFen.Sql.SqlSelectStatement statement, EvdeFen.Sql.IFunctionResolver functionResolver)
 		{
-			bool supported = this.CommaJoinAllowed;
-			return supported;
+			return this.CommaJoinAllowed;
 		}
 
 		/// <summary>
@@ -700,8 +699,7 @@ namespace SqlNormalization
 		{
 			// Only a key column or one with a reference can be probed; a name that is not in the
 			// table fails before columnInfo is read.
-			bool queryable = columns.ContainsName(leftName) && (columnInfo.GetIsKey() || !StringHelper.IsNullOrEmpty(columnInfo.GetReference()));
-			return queryable;
+			return columns.ContainsName(leftName) && (columnInfo.GetIsKey() || !StringHelper.IsNullOrEmpty(columnInfo.GetReference()));
 		}
 
 		/// <summary>
@@ -769,8 +767,7 @@ namespace SqlNormalization
 		/// <returns>Whether this distinct clause can be processed with the external source.</returns>
 		protected internal virtual bool IsDistinctSupported(EvdeFen.Sql.SqlQueryStatement statement)
 		{
-			bool supported = this.DistinctAllowed;
-			return supported;
+			return this.DistinctAllowed;
 		}
 
 		/// <summary>
@@ -780,8 +777,7 @@ namespace SqlNormalization
 		/// <returns>Whether the source supports limiting the number of rows returned.</returns>
 		protected internal virtual bool IsLimitSupported(EvdeFen.Sql.SqlExpression expression)
 		{
-			bool supported = this.LimitAllowed;
-			return supported;
+			return this.LimitAllowed;
 		}
 
 		/// <summary>
@@ -791,8 +787,7 @@ namespace SqlNormalization
 		/// <returns>Whether the source supports skipping the first rows.</returns>
 		protected internal virtual bool IsOffsetSupported(EvdeFen.Sql.SqlExpression expression)
 		{
-			bool supported = this.OffsetAllowed;
-			return supported;
+			return this.OffsetAllowed;
 		}
 
 		/// <summary>
@@ -803,8 +798,7 @@ namespace SqlNormalization
 		/// <returns>Whether the source supports processing such a statement.</returns>
 		protected internal virtual bool IsUnionSupported(EvdeFen.Sql.SqlSelectUnionStatement unionStatement)
 		{
-			bool supported = this.UnionAllowed;
-			return supported;
+			return this.UnionAllowed;
 		}
 
 		/// <summary>
@@ -815,8 +809,7 @@ namespace SqlNormalization
 		/// <returns>Whether the source supports processing such a statement.</returns>
 		protected internal virtual bool IsCteSupported(EvdeFen.Sql.SqlCollection<EvdeFen.Sql.SqlCommonTableExpression> ctes)
 		{
-			bool supported = this.CteAllowed;
-			return supported;
+			return this.CteAllowed;
 		}
 
 		/// <summary>
@@ -844,8 +837,7 @@ namespace SqlNormalization
 		/// <returns>The operator names.</returns>
 		protected internal virtual string[] GetOptionNames()
 		{
-			string[] names = ConnectionSettings2.ComparisonOperators();
-			return names;
+			return ConnectionSettings2.ComparisonOperators();
 		}
 
 		protected internal void RecordUnsupported(object item, EvdeFen.Sql.OperationRank rank)

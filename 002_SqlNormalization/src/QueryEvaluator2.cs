@@ -16,9 +16,7 @@ namespace SqlNormalization
         {
             IQueryEvaluationResult first = this.CanExecute(statement);
 
-            IQueryEvaluationResult r_val = new SqlSupportChecker(first).CanExecute(statement);
-
-            return r_val;
+            return new SqlSupportChecker(first).CanExecute(statement);
         }
     }
 }

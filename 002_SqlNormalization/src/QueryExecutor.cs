@@ -12,8 +12,7 @@ namespace SqlNormalization
 
         public string GetCatalogPrefix()
         {
-            string result = "";
-            return result;
+            return "";
         }
 
         public void Execute(IDocumentStore context)

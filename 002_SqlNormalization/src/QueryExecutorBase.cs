@@ -24,8 +24,7 @@ namespace SqlNormalization
 		/// </summary>
 		public string GetCommandName()
 		{
-			string name = null;
-			return name;
+			return null;
 		}
 
 		/// <summary>
@@ -244,8 +243,7 @@ namespace SqlNormalization
 				columns.Add(column);
 			}
 			b.SetCreateColumns(columns);
-			string sql = b.Build();
-			return sql;
+			return b.Build();
 		}
 
 	}

@@ -118,8 +118,7 @@ namespace SqlNormalization
 			else
 			{
 				CurrentStatement = dw.CreateStatement(new SQLQuery(Parser, Attempt, null, null));
-				IResultSet rs = dw.ExecuteQuery(CurrentStatement, Parameters, ExecutionFlags);
-				return rs;
+				return dw.ExecuteQuery(CurrentStatement, Parameters, ExecutionFlags);
 			}
 		}
 

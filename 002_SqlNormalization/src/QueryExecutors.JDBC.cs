@@ -29,8 +29,7 @@ namespace SqlNormalization
 
 		protected internal override bool IsTempTableMode()
 		{
-			bool clauseRemoved = false;
-			return clauseRemoved;
+			return false;
 		}
 	}
 }

@@ -27,8 +27,7 @@ namespace SqlNormalization
 		/// </summary>
 		public override IResultSet OpenResultSet()
 		{
-			IResultSet rs = ExecuteUncached();
-			return rs;
+			return ExecuteUncached();
 		}
 
 		protected internal override IResultSet ProcessResultSet(IResultSet rs)

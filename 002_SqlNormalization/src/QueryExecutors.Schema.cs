@@ -190,8 +190,7 @@ namespace SqlNormalization
 			}
 
 			// This always returns 0, whatever the script affected.
-			IResultSet rs = new ResultSetBuilder(this.Connection, null).WithRowCount(0).GetResultSet();
-			return rs;
+			return new ResultSetBuilder(this.Connection, null).WithRowCount(0).GetResultSet();
 		}
 
 		private CacheStore GetCacheStore()
@@ -319,9 +318,7 @@ namespace SqlNormalization
 			// executors.
 			CurrentStatement = daowner.CreateStatement(query);
 
-			IResultSet rs = daowner.ExecuteQuery(CurrentStatement, Parameters, ExecutionFlags);
-
-			return rs;
+			return daowner.ExecuteQuery(CurrentStatement, Parameters, ExecutionFlags);
 		}
 	}
 }

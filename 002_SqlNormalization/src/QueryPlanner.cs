@@ -225,8 +225,7 @@ internal class QueryPlanner : IQueryPlanner
 		{
 			node = node.Mk();
 		}
-		bool result = node is ScalarSubQuery2;
-		return result;
+		return node is ScalarSubQuery2;
 	}
 
 	private bool IsSelectAlias(string alias)
@@ -500,8 +499,7 @@ internal class QueryPlanner : IQueryPlanner
 
 	public bool GetKeepAliasCase()
 	{
-		bool result = keepAliasCase;
-		return result;
+		return keepAliasCase;
 	}
 
 	public void SetSources(OrderedStoreBase<string, IPageState> states, bool z)
@@ -786,8 +784,7 @@ internal class QueryPlanner : IQueryPlanner
 
 	public IQueryContext GetContext()
 	{
-		IQueryContext result = context;
-		return result;
+		return context;
 	}
 
 	public void LoadNativeOrderFlag()
@@ -1357,20 +1354,17 @@ internal class QueryPlanner : IQueryPlanner
 
 	public ItemCollection<IExpressionBase> GetMergeTargets()
 	{
-		ItemCollection<IExpressionBase> result = mergeTargets;
-		return result;
+		return mergeTargets;
 	}
 
 	public int GetPendingJoinCount()
 	{
-		int result = pendingJoinCount;
-		return result;
+		return pendingJoinCount;
 	}
 
 	public int GetDepthLevel()
 	{
-		int result = depthLevel;
-		return result;
+		return depthLevel;
 	}
 
 	public void SetDepthLevel(int num)
@@ -1380,8 +1374,7 @@ internal class QueryPlanner : IQueryPlanner
 
 	public int GetSequenceNumber()
 	{
-		int result = sequenceNumber;
-		return result;
+		return sequenceNumber;
 	}
 
 	public void SetSequenceNumber(int num)
@@ -1391,26 +1384,22 @@ internal class QueryPlanner : IQueryPlanner
 
 	public ItemCollection<IExpressionBase> GetLeftBranch()
 	{
-		ItemCollection<IExpressionBase> result = leftBranch;
-		return result;
+		return leftBranch;
 	}
 
 	public ItemCollection<IExpressionBase> GetRightBranch()
 	{
-		ItemCollection<IExpressionBase> result = rightBranch;
-		return result;
+		return rightBranch;
 	}
 
 	public ItemCollection<ItemCollection<IExpressionBase>> GetGroupedPaths()
 	{
-		ItemCollection<ItemCollection<IExpressionBase>> result = groupedPaths;
-		return result;
+		return groupedPaths;
 	}
 
 	public ItemCollection<SqlTable> GetTablesAtLevel(int num)
 	{
-		ItemCollection<SqlTable> result = tablesByLevel.v(num);
-		return result;
+		return tablesByLevel.v(num);
 	}
 
 	public void SetTablesAtLevel(int num, ItemCollection<SqlTable> tables)
@@ -1480,8 +1469,7 @@ internal class QueryPlanner : IQueryPlanner
 
 	public bool CanMergeTable(SqlTable sqlTable)
 	{
-		bool result = joinResolver.x(sqlTable);
-		return result;
+		return joinResolver.x(sqlTable);
 	}
 
 	public void SetTableKey(SqlTable sqlTable, string str)
@@ -1491,14 +1479,12 @@ internal class QueryPlanner : IQueryPlanner
 
 	public bool IsTableIndependent(SqlTable sqlTable)
 	{
-		bool result = joinResolver.z(sqlTable);
-		return result;
+		return joinResolver.z(sqlTable);
 	}
 
 	public KeyedSet GetTableMapping(SqlTable sqlTable, int num)
 	{
-		KeyedSet result = joinResolver.m(sqlTable, num, null);
-		return result;
+		return joinResolver.m(sqlTable, num, null);
 	}
 
 	public IParserSet BuildTableQuery(bool distinct, bool pushDown, SqlTable V)
@@ -1848,8 +1834,7 @@ internal class QueryPlanner : IQueryPlanner
 
 	private bool SameColumnName(SqlColumn sqlColumn, SqlColumn sqlColumn2)
 	{
-		bool result = StringComparisons.EqualsIgnoreCase(sqlColumn.GetColumnName(), sqlColumn2.GetColumnName());
-		return result;
+		return StringComparisons.EqualsIgnoreCase(sqlColumn.GetColumnName(), sqlColumn2.GetColumnName());
 	}
 
 	public void SetSelectColumns(SqlCollection<SqlColumn> collection)
@@ -1869,14 +1854,12 @@ internal class QueryPlanner : IQueryPlanner
 
 	public ExecutionContext GetStatementContext(SqlQueryStatement sqlQueryStatement)
 	{
-		ExecutionContext result = statementContexts.v(sqlQueryStatement);
-		return result;
+		return statementContexts.v(sqlQueryStatement);
 	}
 
 	public int GetJoinMethod(JoinType joinType)
 	{
-		int result = joinResolver.MS(joinType);
-		return result;
+		return joinResolver.MS(joinType);
 	}
 
 	public IJoinResolver CreateMergeStrategy(SqlTable sqlTable, IJoinOperator joinOperator)
@@ -2008,8 +1991,7 @@ internal class QueryPlanner : IQueryPlanner
 		{
 			// Subtraction is safe only while ranks stay small; a very large difference would
 			// overflow and reverse the order.
-			int result = v1.GetMaxRank() - v2.GetMaxRank();
-			return result;
+			return v1.GetMaxRank() - v2.GetMaxRank();
 		}
 	}
 
@@ -2028,20 +2010,17 @@ internal class QueryPlanner : IQueryPlanner
 
 		public SqlParser[] GetParsers()
 		{
-			SqlParser[] result = parsers;
-			return result;
+			return parsers;
 		}
 
 		public bool GetRequiresRewrite()
 		{
-			bool result = requiresRewrite;
-			return result;
+			return requiresRewrite;
 		}
 
 		public int GetRowLimit()
 		{
-			int result = rowLimit;
-			return result;
+			return rowLimit;
 		}
 	}
 }

@@ -298,8 +298,7 @@ namespace SqlNormalization
 		{
 			EvdeFen.Sql.SQLQuery q = dataStatement.GetQuery();
 			EvdeFen.Sql.SqlParser p = q == null?null:q.GetQuery();
-			EvdeFen.Sql.SqlStatement stmt = p == null?null:p.GetStatement();
-			return stmt;
+			return p == null?null:p.GetStatement();
 		}
 		
 		private void  WriteOperationHeader(System.String desc)

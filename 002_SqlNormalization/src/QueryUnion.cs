@@ -239,8 +239,7 @@ namespace SqlNormalization {
 				}
 			}
 			
-			EvdeFen.Sql.ColumnInfo[] result = mergedColumns.ToArrayOf(typeof(EvdeFen.Sql.ColumnInfo));
-			return result;
+			return mergedColumns.ToArrayOf(typeof(EvdeFen.Sql.ColumnInfo));
 		}
 
 		/// <summary>
@@ -420,9 +419,8 @@ namespace SqlNormalization {
 			}
 
 			this.recursionWriter.EnqueueRows(resultSetWrapper);
-			bool prog = resultSetWrapper.GetCount() > 0 || this.K()
+			return resultSetWrapper.GetCount() > 0 || this.K()
 					|| this.recursionWriter.IsQueueEmpty();
-			return prog;
 		}
 
 		protected override bool IsNonRecursive() {
@@ -746,8 +744,7 @@ namespace SqlNormalization {
 		}
 
 		protected override EvdeFen.Sql.SqlTable ResolveSourceTable(EvdeFen.Sql.SqlStatement query, EvdeFen.Sql.SqlTable joined) {
-			EvdeFen.Sql.SqlTable result = joined;
-			return result;
+			return joined;
 		}
 
 		protected override void ResolveJoinChain(ItemCollection<EvdeFen.Sql.SqlTable> outerTables) {
@@ -771,14 +768,12 @@ namespace SqlNormalization {
 
 		protected override int GetLimit(StatementNode<IQueryContext> mgr) {
 			EvdeFen.Sql.SqlSelectUnionStatement sqlSelect = (EvdeFen.Sql.SqlSelectUnionStatement) mgr.GetStatement();
-			int limit = sqlSelect.GetLimit();
-			return limit;
+			return sqlSelect.GetLimit();
 		}
 
 		protected override int GetOffset(StatementNode<IQueryContext> mgr) {
 			EvdeFen.Sql.SqlSelectUnionStatement sqlSelect = (EvdeFen.Sql.SqlSelectUnionStatement) mgr.GetStatement();
-			int limit = sqlSelect.GetOffset();
-			return limit;
+			return sqlSelect.GetOffset();
 		}
 	}
 
@@ -888,13 +883,11 @@ namespace SqlNormalization {
 		}
 
 		protected override EvdeFen.Sql.IResultSet OpenResultSet(IExpressionCollection processing) {
-			EvdeFen.Sql.IResultSet computing = new UnpivotResultSet(this.sources, this.FetchRow(processing), this.GetColumnInfos());
-			return computing;
+			return new UnpivotResultSet(this.sources, this.FetchRow(processing), this.GetColumnInfos());
 		}
 		
 		protected override IValueNode CreateRow(EvdeFen.Sql.IResultSet processing, int seq) {
-			IValueNode result = (IValueNode) processing.GetValue(seq);
-			return result;
+			return (IValueNode) processing.GetValue(seq);
 		}
 	}
 
@@ -915,8 +908,7 @@ namespace SqlNormalization {
 		}
 
 		public bool Previous() {
-			bool result = false;
-			return result;
+			return false;
 		}
 
 		public bool Next() {
@@ -951,8 +943,7 @@ namespace SqlNormalization {
 		}
 
 		public EvdeFen.Sql.ColumnInfo[] GetMetadata() {
-			EvdeFen.Sql.ColumnInfo[] result = meta;
-			return result;
+			return meta;
 		}
 
 		public Object GetValue(int colIndex) {
@@ -966,18 +957,15 @@ namespace SqlNormalization {
 		}
 
 		public Object GetValue(int row, int colIndex) {
-			Object result = GetValue(colIndex);
-			return result;
+			return GetValue(colIndex);
 		}
 
 		public int GetColumnCount() {
-			int result = meta.Length;
-			return result;
+			return meta.Length;
 		}
 
 		public int GetRowsAffected() {
-			int result = 0;
-			return result;
+			return 0;
 		}
 
 		public void AddNextPageWatcher(EvdeFen.Sql.INextPageWatcher watcher) {
@@ -987,27 +975,22 @@ namespace SqlNormalization {
 	internal class StringComparisons {
 
 		public static int CompareIgnoreCase(String a, String b) {
-			int result = String.Compare(a, b, true);
-			return result;
+			return String.Compare(a, b, true);
 		}
 		public static int CompareCaseSensitive(String a, String b) {
-			int result = String.Compare(a, b, false);
-			return result;
+			return String.Compare(a, b, false);
 		}
 
 		public static bool EqualsIgnoreCase(String value1, String value2) {
-			bool result = 0 == CompareIgnoreCase(value1, value2);
-			return result;
+			return 0 == CompareIgnoreCase(value1, value2);
 		}
 
 		public static bool IsBlank(String test) {
-			bool result = (null == test || 0 == test.Length);
-			return result;
+			return (null == test || 0 == test.Length);
 		}
 
 		public static bool IsPlainTable(EvdeFen.Sql.SqlTable table) {
-			bool result = !table.IsNestedQueryTable() && !table.IsNestedJoinTable();
-			return result;
+			return !table.IsNestedQueryTable() && !table.IsNestedJoinTable();
 		}
 
 		/**
@@ -1017,8 +1000,7 @@ namespace SqlNormalization {
 		 * @return true if the string is contained.
 		 */
 		public static bool ContainsIgnoreCase(String [] array, String value) {
-			bool result = ContainsName(array, value, true);
-			return result;
+			return ContainsName(array, value, true);
 		}
 
 		/// <summary>
@@ -1057,8 +1039,7 @@ namespace SqlNormalization {
 		protected override AccumulatorBase CloneState() {
 			CountingAccumulator result = new CountingAccumulator();
 			result.pendingCount = this.pendingCount;
-			AccumulatorBase pg = result;
-			return pg;
+			return result;
 		}
 
 		protected override void ResetState() {
@@ -1089,8 +1070,7 @@ namespace SqlNormalization {
 		}
 
 		public override Object GetCurrentValue() {
-			Object result = e();
-			return result;
+			return e();
 		}
 	}
 
@@ -1098,8 +1078,7 @@ namespace SqlNormalization {
 
 		protected override AccumulatorBase CloneState() {
 			ResettingCounter result = new ResettingCounter();
-			AccumulatorBase pg = result;
-			return pg;
+			return result;
 		}
 
 		protected override void ResetState() {
@@ -1118,8 +1097,7 @@ namespace SqlNormalization {
 	internal sealed class SimpleCounter : ResettingCounter {
 
 		protected override AccumulatorBase CloneState() {
-			AccumulatorBase result = new SimpleCounter();
-			return result;
+			return new SimpleCounter();
 		}
 
 		public override void ApplyStep(int newValue, bool keepCount, IQueryContext ep) {
@@ -1178,8 +1156,7 @@ namespace SqlNormalization {
 			LagLeadWindow result = new LagLeadWindow(this.GetCurrentValue());
 			result.lagQueue = lagQueue;
 			result.history = history;
-			AccumulatorBase pg = result;
-			return pg;
+			return result;
 		}
 
 		protected override void ResetState() {

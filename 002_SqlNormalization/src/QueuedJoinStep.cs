@@ -62,8 +62,7 @@ namespace SqlNormalization {
         }
 
         public override bool ShouldEmitOnMiss() {
-            bool retValue = false;
-            return retValue;
+            return false;
         }
 
         /// <summary>
@@ -89,8 +88,7 @@ namespace SqlNormalization {
         }
 
         public override bool TryFlush(bool hitKey) {
-            bool flushed = BufferRow(lastRow, IsMatched(), hitKey);
-            return flushed;
+            return BufferRow(lastRow, IsMatched(), hitKey);
         }
 
         /// <summary>

@@ -215,8 +215,7 @@ namespace SqlNormalization
 			DateTime value = date.K();
 			// Days back to Monday: Sunday gives (0-1+7)%7 = 6, Wednesday gives 2.
 			int offset = ((int)(value.DayOfWeek - 1) + 7)%7;
-			DateTimeValue start = DateTimeValue.H(value.AddDays(-offset));
-			return start;
+			return DateTimeValue.H(value.AddDays(-offset));
 		}
 
 		public DateTimeValue StartOfWeek(DateTimeValue date)
@@ -224,8 +223,7 @@ namespace SqlNormalization
 			DateTime value = date.K();
 			// Days back to Sunday: Wednesday gives 3, Sunday gives 0.
 			int offset = ((int)value.DayOfWeek + 7)%7;
-			DateTimeValue start = DateTimeValue.H(value.AddDays(-offset));
-			return start;
+			return DateTimeValue.H(value.AddDays(-offset));
 		}
 
 		private LimitRecord ReadLimitFile()
@@ -261,8 +259,7 @@ namespace SqlNormalization
 
 		private string FormatDate(DateTimeValue date)
 		{
-			string text = date.S("yyyy-MM-dd");
-			return text;
+			return date.S("yyyy-MM-dd");
 		}
 
 		public DateTimeValue ParseDate(string text)
@@ -289,14 +286,12 @@ namespace SqlNormalization
 
 			public int Current()
 			{
-				int current = value;
-				return current;
+				return value;
 			}
 
 			public int Increment()
 			{
-				int previous = Interlocked.Increment(ref value) - 1;
-				return previous;
+				return Interlocked.Increment(ref value) - 1;
 			}
 
 			public void Assign(int newValue)

@@ -12,8 +12,7 @@ namespace SqlNormalization
 		}
 		public IRealDbDataAccess GetDataAccess()
 		{
-			IRealDbDataAccess to = _da;
-			return to;
+			return _da;
 		}
 
 		/// <summary>

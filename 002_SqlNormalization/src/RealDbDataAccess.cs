@@ -231,26 +231,22 @@ namespace SqlNormalization
 
     protected internal virtual DbType MapDbType(DbType type)
     {
-      DbType s = type;
-      return s;
+      return type;
     }
 
     protected internal virtual string GetCatalogName2(TableRecord record)
     {
-      String s = record.GetString("TABLE_CATALOG");
-      return s;
+      return record.GetString("TABLE_CATALOG");
     }
 
     protected internal virtual string GetSchemaName2(TableRecord record)
     {
-      String s = record.GetString("TABLE_SCHEMA");
-      return s;
+      return record.GetString("TABLE_SCHEMA");
     }
 
     protected internal virtual string GetSpecificCatalog(TableRecord record)
     {
-      String s = record.GetString("specific_catalog");
-      return s;
+      return record.GetString("specific_catalog");
     }
 
     protected internal virtual int GetDataTypeCodeFromName(string typeName)
@@ -425,8 +421,7 @@ namespace SqlNormalization
 
     protected internal virtual string ResolveParameters(string sql, QueryParameterCollection parameters)
     {
-      var bn = sql;
-      return bn;
+      return sql;
     }
 
     protected internal virtual SchemaInfo CreateSchemaInfo(TableRecord record, string catalog)
@@ -2067,8 +2062,7 @@ namespace SqlNormalization
 
     protected internal virtual string IsMySqlDriverName(string name)
     {
-      var bn = name;
-      return bn;
+      return name;
     }
 
     protected internal byte[] ReadBytes(IDataReader rdr, int ordinal)
@@ -2767,14 +2761,12 @@ namespace SqlNormalization
 
     protected internal virtual bool IsCustomTypeSupported(string typeName)
     {
-      bool s = false;
-      return s;
+      return false;
     }
 
     protected internal virtual Object ReadParameterValue(DbParameter parameter)
     {
-      Object s = parameter.Value;
-      return s;
+      return parameter.Value;
     }
 
     protected internal virtual DbDataAdapter CreateDataAdapter()
@@ -3190,8 +3182,7 @@ namespace SqlNormalization
     /// </summary>
     protected internal virtual PropertyBag ParseDriverProperties(string properties)
     {
-      var bn = ConnectionHelpers.ParseSettingsMap(properties);
-      return bn;
+      return ConnectionHelpers.ParseSettingsMap(properties);
     }
 
     protected internal virtual QueryParameterCollection BuildProcedureParameters(string sql, QueryParameterCollection parameters)
@@ -3363,8 +3354,7 @@ namespace SqlNormalization
 
     protected internal CodedException CreateDataAccessException(string message)
     {
-      CodedException ex = new CodedException(GetProviderName() + "DataAccess", message);
-      return ex;
+      return new CodedException(GetProviderName() + "DataAccess", message);
     }
 
     protected internal void LogConnectionDetails()
@@ -3929,8 +3919,7 @@ namespace SqlNormalization
 
     protected internal virtual int GetRealDbExtendDataType(string typeName, int dataType)
     {
-      int bn = dataType;
-      return bn;
+      return dataType;
     }
 
     private ItemCollection<ForeignKeyInfo> GetSqliteCrossReference(String primaryTable, String foreignTable)
@@ -4287,12 +4276,10 @@ namespace SqlNormalization
 
     public static bool IsUnsignedType(int typeCode)
     {
-      bool bn = typeCode == 1014
+      return typeCode == 1014
       || typeCode == 1010
       || typeCode == 1011
-      || typeCode == 1012
-      ;
-      return bn;
+      || typeCode == 1012;
     }
 
     public virtual int[] MapColumnIndexes(ColumnInfo[] targetColumns, ColumnInfo[] sourceColumns, LoadOptions options)
@@ -4344,26 +4331,22 @@ namespace SqlNormalization
     {
       // DBNull and null both give the default. Other values go through Convert, which throws on
       // text that cannot be converted.
-      var bn = (value != null && value != DBNull.Value) ? Convert.ToInt32(value) : defaultValue;
-      return bn;
+      return (value != null && value != DBNull.Value) ? Convert.ToInt32(value) : defaultValue;
     }
 
     public static short ToInt16OrDefault(object value, short defaultValue)
     {
-      var bn = (value != null && value != DBNull.Value) ? Convert.ToInt16(value) : defaultValue;
-      return bn;
+      return (value != null && value != DBNull.Value) ? Convert.ToInt16(value) : defaultValue;
     }
 
     public static bool ToBooleanOrDefault(object value, bool defaultValue)
     {
-      var bn = (value != null && value != DBNull.Value) ? Convert.ToBoolean(value) : defaultValue;
-      return bn;
+      return (value != null && value != DBNull.Value) ? Convert.ToBoolean(value) : defaultValue;
     }
 
     public static string ToStringOrDefault(object value, string defaultValue)
     {
-      var bn = (value != null && value != DBNull.Value) ? Convert.ToString(value) : defaultValue;
-      return bn;
+      return (value != null && value != DBNull.Value) ? Convert.ToString(value) : defaultValue;
     }
 
     public static string GetTypeName(int typeCode)
@@ -4529,8 +4512,7 @@ namespace SqlNormalization
     /// </summary>
     protected internal static TimeSpan CreateTimeSpan(DateValue value)
     {
-      TimeSpan bn = new TimeSpan(0, value.GetHour(), value.GetMinute(), value.GetSecond(), value.GetMillisecond());
-      return bn;
+      return new TimeSpan(0, value.GetHour(), value.GetMinute(), value.GetSecond(), value.GetMillisecond());
     }
 
     protected internal object ReadValue(IDataReader reader, int ordinal, Boolean asUtc)
@@ -4563,8 +4545,7 @@ namespace SqlNormalization
       if (statement != null && columnIndex < statement.GetColumns().Size())
       {
         SqlColumn sqlColumn = statement.GetColumns().Get(columnIndex);
-        SqlTable sqlTable = statement.GetResolvedTable(sqlColumn.GetTable() == null ? null : sqlColumn.GetTable().GetAlias());
-        return sqlTable;
+        return statement.GetResolvedTable(sqlColumn.GetTable() == null ? null : sqlColumn.GetTable().GetAlias());
       }
       else
       {
@@ -4686,7 +4667,7 @@ namespace SqlNormalization
 
     protected internal static bool IsNumericType(int typeCode)
     {
-      bool bn = typeCode == 11
+      return typeCode == 11
       || typeCode == 12
       || typeCode == 10
       || typeCode == 15
@@ -4696,18 +4677,14 @@ namespace SqlNormalization
       || typeCode == 1014
       || typeCode == 1010
       || typeCode == 1011
-      || typeCode == 1012
-      ;
-      return bn;
+      || typeCode == 1012;
     }
 
     public static bool IsDateTimeType(int typeCode)
     {
-      bool bn = typeCode == 17
+      return typeCode == 17
       || typeCode == 5
-      || typeCode == 6
-      ;
-      return bn;
+      || typeCode == 6;
     }
 
     private SpParameterInfo[] GetStoredProcedureParameters(SQLQuery query, QueryParameterCollection parameters)
@@ -4806,8 +4783,7 @@ namespace SqlNormalization
       SetOrRemoveProperty(val2, "connectionstring", s1);
       SetOrRemoveProperty(val2, "commandtimeout", connection.GetConnectionProperty("cachecommandtimeout"));
 
-      var s2 = new ConnectionAdapter2(val2, dataConnection);
-      return s2;
+      return new ConnectionAdapter2(val2, dataConnection);
     }
 
     private static void SetOrRemoveProperty(PropertyBag properties, String name, String value)

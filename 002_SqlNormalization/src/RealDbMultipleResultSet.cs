@@ -194,14 +194,12 @@ namespace SqlNormalization
         {
             // There is no null guard here. Calling this once no result is current throws
             // NullReferenceException.
-            object value = currentResultSet.GetValue(columnIndex);
-            return value;
+            return currentResultSet.GetValue(columnIndex);
         }
 
         public object GetValue(int columnIndex, int dataType)
         {
-            object value = currentResultSet.GetValue(columnIndex, dataType);
-            return value;
+            return currentResultSet.GetValue(columnIndex, dataType);
         }
 
         public int GetColumnCount()
@@ -277,8 +275,7 @@ namespace SqlNormalization
                     }
                 }
             }
-            bool result = currentResultSet != null;
-            return result;
+            return currentResultSet != null;
         }
 
         public bool IsSPResult()
@@ -297,8 +294,7 @@ namespace SqlNormalization
 
         public EvdeFen.Sql.SpParameterInfo[] GetOutputParameters()
         {
-            EvdeFen.Sql.SpParameterInfo[] result = outputParameters;
-            return result;
+            return outputParameters;
         }
 
         /// <summary>
@@ -316,8 +312,7 @@ namespace SqlNormalization
             {
                 inputObject = cachedOutputValues.get(name);
             }
-            object result = ConvertOutputValue(inputObject, inputDataType);
-            return result;
+            return ConvertOutputValue(inputObject, inputDataType);
         }
 
         public object GetReturnValue(int inputDataType)
@@ -346,8 +341,7 @@ namespace SqlNormalization
                     }
                 }
             }
-            object result = ConvertOutputValue(inputObject, inputDataType);
-            return result;
+            return ConvertOutputValue(inputObject, inputDataType);
         }
 
         private EvdeFen.Sql.SpParameterInfo[] parseParameterInfo(EvdeFen.Sql.QueryParameterCollection parameters)

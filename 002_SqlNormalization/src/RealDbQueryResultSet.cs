@@ -96,8 +96,7 @@ namespace SqlNormalization
         public bool Previous()
         {
             ExceptionMessageBuilder.error("RealDbQueryResultSet", "Moving previous is not supported by current cursor.", new object[0]);
-            bool result = default(bool);
-            return result;
+            return default(bool);
         }
 
         public bool Next()
@@ -182,14 +181,12 @@ namespace SqlNormalization
 
         public object GetValue(int columnIndex)
         {
-            object obj = getValueInternal(columnIndex);
-            return obj;
+            return getValueInternal(columnIndex);
         }
 
         public object GetValue(int columnIndex, int dataType)
         {
-            object obj = getValueInternal(columnIndex, dataType);
-            return obj;
+            return getValueInternal(columnIndex, dataType);
         }
 
         /// <summary>
@@ -205,14 +202,12 @@ namespace SqlNormalization
             catch (Exception)
             {
             }
-            int count = num;
-            return count;
+            return num;
         }
 
         public int GetRowsAffected()
         {
-            int num = rowsAffected;
-            return num;
+            return rowsAffected;
         }
 
         public void AddNextPageWatcher(INextPageWatcher nextPageWatcher)
@@ -223,8 +218,7 @@ namespace SqlNormalization
         {
             // -99 means "no requested type": the raw value is returned after date wrapping, with
             // no scale lookup.
-            object value = getValueInternal(i, -99, 0);
-            return value;
+            return getValueInternal(i, -99, 0);
         }
 
         private object getValueInternal(int i, int dataType)
@@ -254,8 +248,7 @@ namespace SqlNormalization
                         break;
                 }
             }
-            object value = getValueInternal(i, dataType, scale);
-            return value;
+            return getValueInternal(i, dataType, scale);
         }
 
         private object getValueInternal(int columnIndex, int dataType, int scale)
@@ -611,8 +604,7 @@ namespace SqlNormalization
 
         public bool IsSPResult()
         {
-            bool resultTo = false;
-            return resultTo;
+            return false;
         }
 
         private void prepareMetadata()

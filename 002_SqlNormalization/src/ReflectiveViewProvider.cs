@@ -65,8 +65,7 @@ namespace SqlNormalization {
         }
 
         protected internal override bool ApplyChange(int mode, string name, SqlQueryStatement query) {
-            bool f = false;
-            return f;
+            return false;
         }
     }
 }

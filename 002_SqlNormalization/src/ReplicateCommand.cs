@@ -203,8 +203,7 @@ namespace SqlNormalization {
 			/// </summary>
 			/// <return>returns the count.</return>
 			public int GetAffectedRows() {
-				int a = this.AffectedRows;
-				return a;
+				return this.AffectedRows;
 			}
 
 			/// <summary>
@@ -212,8 +211,7 @@ namespace SqlNormalization {
 			/// </summary>
 			/// <return>returns the count.</return>
 			public int GetUpdatedRows() {
-				int a = this.UpdatedRows;
-				return a;
+				return this.UpdatedRows;
 			}
 
 			/// <summary>
@@ -375,8 +373,7 @@ namespace SqlNormalization {
 			/// <param name="a">the table</param>
 			/// <return>returns the table to return.</return>
 			protected SqlTable CopyTable(SqlTable a) {
-				SqlTable h = SqlTable.CreateBuilder(a.GetCatalog(), a.GetSchema(), a.GetName()).Build();
-				return h;
+				return SqlTable.CreateBuilder(a.GetCatalog(), a.GetSchema(), a.GetName()).Build();
 			}
 
 			/// <summary>
@@ -403,8 +400,7 @@ namespace SqlNormalization {
 						Logger.Log(2, LogModule.SqlCache.WithConnId(Owner.Connection.GetConnectionId()), ("ErrorMessage.ERR_GET_PK" + StringHelper.GetMessage(z)));
 					}
 				}
-				string[] ae = h;
-				return ae;
+				return h;
 			}
 
 			/// <summary>
@@ -456,8 +452,7 @@ namespace SqlNormalization {
 						}
 					}
 				}
-				SqlColumn ae = a;
-				return ae;
+				return a;
 			}
 
 			/// <summary>
@@ -512,8 +507,7 @@ namespace SqlNormalization {
 				// into one candidate list. The first candidate present in the table becomes the
 				// filter column.
 				StringHelper.pa(ae, z);
-				string[] af = ae.ToArray();
-				return af;
+				return ae.ToArray();
 			}
 
 			/// <summary>
@@ -909,8 +903,7 @@ namespace SqlNormalization {
 						}
 					}
 				}
-				string ac = p;
-				return ac;
+				return p;
 			}
 
 			/// <summary>
@@ -938,8 +931,7 @@ namespace SqlNormalization {
 						}
 					}
 				}
-				ItemCollection<string> z = h;
-				return z;
+				return h;
 			}
 			private sealed class ChangeWindow {
 				/// <summary>
@@ -1076,8 +1068,7 @@ namespace SqlNormalization {
 			/// <return>returns the table.</return>
 			public override SqlTable GetReplicateTable() {
 				SqlTable a = this.ResolvedTable;
-				SqlTable h = a;
-				return h;
+				return a;
 			}
 
 			/// <summary>
@@ -1086,8 +1077,7 @@ namespace SqlNormalization {
 			/// <return>returns the read query.</return>
 			public override SqlStatement GetStatement3() {
 				SqlStatement a = this.selectStatement;
-				SqlStatement h = a;
-				return h;
+				return a;
 			}
 
 			/// <summary>
@@ -1096,8 +1086,7 @@ namespace SqlNormalization {
 			/// <return>returns the table.</return>
 			public override SqlTable GetCacheTable() {
 				SqlTable a = this.CacheTable;
-				SqlTable h = a;
-				return h;
+				return a;
 			}
 
 			/// <summary>
@@ -1160,8 +1149,7 @@ namespace SqlNormalization {
 						this.FilterColumn = ReplicateCommand.noFilterColumn;
 					}
 				}
-				SqlColumn z = this.FilterColumn;
-				return z;
+				return this.FilterColumn;
 			}
 
 			/// <summary>
@@ -1170,8 +1158,7 @@ namespace SqlNormalization {
 			/// <param name="a">the column</param>
 			/// <return>returns the status.</return>
 			protected override ColumnCollection GetTableMetadata(SqlTable a) {
-				ColumnCollection h = this.tableColumns;
-				return h;
+				return this.tableColumns;
 			}
 
 			/// <summary>
@@ -1187,8 +1174,7 @@ namespace SqlNormalization {
 					SqlColumn h = o.Current;
 					p = !StringHelper.IsKeyMatch(a, h.GetColumnName());
 					if (!p) {
-						SqlColumn l = h;
-						return l;
+						return h;
 					}
 				}
 				return null;
@@ -1254,8 +1240,7 @@ namespace SqlNormalization {
 			/// <return>returns the read query.</return>
 			public override SqlStatement GetStatement3() {
 				SqlStatement a = this.sourceStatement;
-				SqlStatement h = a;
-				return h;
+				return a;
 			}
 
 			/// <summary>
@@ -1264,8 +1249,7 @@ namespace SqlNormalization {
 			/// <return>returns the table.</return>
 			public override SqlTable GetCacheTable() {
 				SqlTable a = this.CacheTable;
-				SqlTable h = a;
-				return h;
+				return a;
 			}
 
 			/// <summary>
@@ -1383,8 +1367,7 @@ namespace SqlNormalization {
 						this.FilterColumn = ReplicateCommand.noFilterColumn;
 					}
 				}
-				SqlColumn aq = this.FilterColumn;
-				return aq;
+				return this.FilterColumn;
 			}
 
 			/// <summary>
@@ -1525,8 +1508,7 @@ namespace SqlNormalization {
 						a.Add(new QueryParameter("replparam2", QueryParameterType.DATE, this.EndParam));
 					}
 				}
-				QueryParameterCollection p = a;
-				return p;
+				return a;
 			}
 		}
 		internal sealed class ReplicateResultReader {
@@ -1895,8 +1877,7 @@ namespace SqlNormalization {
 					this.destinationAccess = this.Connection.CreateCacheAccess(false);
 				}
 			}
-			IRealDbDataAccess g = this.destinationAccess;
-			return g;
+			return this.destinationAccess;
 		}
 
 		/// <summary>
@@ -1906,8 +1887,7 @@ namespace SqlNormalization {
 		/// <param name="g">the parameter</param>
 		/// <return>returns the result set</return>
 		protected internal IResultSet RunQuery(CacheQueryHandler a, QueryParameterCollection g) {
-			IResultSet h = a.Execute(g);
-			return h;
+			return a.Execute(g);
 		}
 
 		/// <summary>
@@ -2117,8 +2097,7 @@ namespace SqlNormalization {
 					}
 				}
 			}
-			ReplicateCommand.ReplicateTarget[] ae2 = g.ToArray();
-			return ae2;
+			return g.ToArray();
 		}
 
 		/// <summary>
@@ -2127,8 +2106,7 @@ namespace SqlNormalization {
 		/// <param name="a">the table</param>
 		/// <return>returns the status.</return>
 		private ColumnCollection GetTableColumns(SqlTable a) {
-			ColumnCollection g = this.Connection.GetColumnSetFiltered(a.GetCatalog(), a.GetSchema(), a.GetName(), true);
-			return g;
+			return this.Connection.GetColumnSetFiltered(a.GetCatalog(), a.GetSchema(), a.GetName(), true);
 		}
 
 		/// <summary>
@@ -2151,8 +2129,7 @@ namespace SqlNormalization {
 					o.Dispose();
 				}
 			}
-			KeyedMap<string, ColumnCollection> l = g;
-			return l;
+			return g;
 		}
 
 		/// <summary>
@@ -2234,8 +2211,7 @@ namespace SqlNormalization {
 			p.SetTable(ac);
 			p.SetCacheStatement(h);
 			o.Statement = p;
-			ReplicateCommand.ReplicateTarget ae = o;
-			return ae;
+			return o;
 		}
 
 		/// <summary>
@@ -2287,8 +2263,7 @@ namespace SqlNormalization {
 					}
 				}
 			}
-			DateValue l = g;
-			return l;
+			return g;
 		}
 
 		/// <summary>
@@ -2356,8 +2331,7 @@ namespace SqlNormalization {
 					}
 				}
 			}
-			DateValue am = p;
-			return am;
+			return p;
 		}
 
 		/// <summary>
@@ -2426,8 +2400,7 @@ namespace SqlNormalization {
 					}
 				}
 			}
-			DateValue am = p;
-			return am;
+			return p;
 		}
 
 		/// <summary>
@@ -2467,8 +2440,7 @@ namespace SqlNormalization {
 					}
 				}
 			}
-			bool af = l;
-			return af;
+			return l;
 		}
 
 		/// <summary>
@@ -2549,8 +2521,7 @@ namespace SqlNormalization {
 		/// <return>returns the result set</return>
 		private IResultSet ExecuteStatusReplicate(SqlReplicateStatement a) {
 			nnw g = this.GetStatusTable();
-			IResultSet h = new ResultSetBuilder(this.Connection, null).WithRowCount(g.P(a, this.statusSaver.z(), this.statusSaver.MK())).GetResultSet();
-			return h;
+			return new ResultSetBuilder(this.Connection, null).WithRowCount(g.P(a, this.statusSaver.z(), this.statusSaver.MK())).GetResultSet();
 		}
 
 		/// <summary>
@@ -2603,8 +2574,7 @@ namespace SqlNormalization {
 				}
 				throw;
 			}
-			IResultSet ag = o;
-			return ag;
+			return o;
 		}
 
 		/// <summary>
@@ -2638,8 +2608,7 @@ namespace SqlNormalization {
 				}
 			}
 			int z = g.RowCount;
-			int ac = z;
-			return ac;
+			return z;
 		}
 
 		/// <summary>
@@ -2653,8 +2622,7 @@ namespace SqlNormalization {
 			// The wait time is in milliseconds, with a default of 1200000 (20 minutes).
 			int l = StringHelper.ParseInt(this.Connection.GetConnectionProperty("ReplicateWaitTime"), 1200000);
 			h.WaitForSignal(l);
-			ReplicationLock o = h;
-			return o;
+			return h;
 		}
 
 		/// <summary>
@@ -2678,8 +2646,7 @@ namespace SqlNormalization {
 			if (!h) {
 				a.SetDataAccess(this.destinationAccess);
 			}
-			CacheQueryHandler l = a;
-			return l;
+			return a;
 		}
 
 		/// <summary>
@@ -2767,8 +2734,7 @@ namespace SqlNormalization {
 					}
 				}
 			}
-			QueryOptions z = g;
-			return z;
+			return g;
 		}
 
 		/// <summary>
@@ -2828,8 +2794,7 @@ namespace SqlNormalization {
 					}
 				}
 				
-				KeyedMap<string, string> l = g;
-				return l;
+				return g;
 			}
 			return null;
 		}

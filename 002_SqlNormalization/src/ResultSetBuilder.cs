@@ -133,8 +133,7 @@ namespace SqlNormalization
 			MappedResultSet rs = new MappedResultSet(_parent, query, rows);
 			rs.SetMetadataProvider(new ColumnInfoResolver(query.GetColumns(), columns.GetColumnInfos()));
 			rs.Initialize(null);
-			IResultSet retval = rs;
-			return retval;
+			return rs;
 		}
 
 		public IResultSet CreateFromTable(ColumnCollection columns, ItemCollection<IPropertyBag> rows, SqlTable table)
@@ -147,8 +146,7 @@ namespace SqlNormalization
 			MappedResultSet rs = new MappedResultSet(_parent, query, rows);
 			rs.SetMetadataProvider(metaDataProvider);
 			rs.Initialize(tableMap);
-			IResultSet retval = rs;
-			return retval;
+			return rs;
 		}
 
 		public IResultSet GetResultSet()

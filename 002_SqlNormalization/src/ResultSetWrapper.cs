@@ -128,8 +128,7 @@ namespace SqlNormalization
         /// </summary>
         public int GetRowsAffected()
         {
-            int rows = rowsAffected;
-            return rows;
+            return rowsAffected;
         }
 
         public void AddNextPageWatcher(INextPageWatcher nextPageWatcher)

@@ -10,8 +10,7 @@ namespace SqlNormalization.PowerBIXMLA
     {
         public bool VB(SqlExpression expression, SqlExpression parent)
         {
-            bool result = CollectConcatOperands(expression, null);
-            return result;
+            return CollectConcatOperands(expression, null);
         }
         
         /// <summary>

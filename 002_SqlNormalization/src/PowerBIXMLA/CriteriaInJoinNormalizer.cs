@@ -21,8 +21,7 @@ namespace SqlNormalization.PowerBIXMLA
 
         protected internal override bool MG(SqlStatement statement)
         {
-            bool result = lcr.X(statement);
-            return result;
+            return lcr.X(statement);
         }
     }
 }

@@ -299,8 +299,7 @@ namespace SqlNormalization.PowerBIXMLA {
                 // AND.
                 measuresConstraints.he(" AND [LEVEL_IS_VISIBLE]");
             }
-            string returnString = mc.WS(__levelsExpression, measuresConstraints.ToString());
-            return returnString;
+            return mc.WS(__levelsExpression, measuresConstraints.ToString());
         }
 
         ///
@@ -362,9 +361,7 @@ namespace SqlNormalization.PowerBIXMLA {
                     Uck.b(measuresConstraints, "MEASUREGROUP_NAME", "=", splitName);
                 }
             }
-            string returnString = mc.WS(__measuresExpressionWithEXPRESSION, measuresConstraints.ToString());
-
-            return returnString;
+            return mc.WS(__measuresExpressionWithEXPRESSION, measuresConstraints.ToString());
         }
 
         ///
@@ -383,8 +380,7 @@ namespace SqlNormalization.PowerBIXMLA {
                 fwMetadata.cr("tablename"), true, false);
             if (dimTableInfo != null)
                 Uck.b(measuresConstraints, "DIMENSION_UNIQUE_NAME", "=", dimTableInfo.GetExtraInfo("other:uniquename"));
-            string returnString = mc.WS(__hierarchiesExpression, measuresConstraints.ToString());
-            return returnString;
+            return mc.WS(__hierarchiesExpression, measuresConstraints.ToString());
         }
 
         ///
@@ -716,8 +712,7 @@ namespace SqlNormalization.PowerBIXMLA {
 
         #region Public Interface Implementaton
         public string dx() {
-            string re = "";
-            return re;
+            return "";
         }
 
         /// <summary>

@@ -77,8 +77,7 @@ namespace SqlNormalization.PowerBIXMLA
         }
         #region Public Interface Implementatons
 		public string dx() {
-			string re = "";
-			return re;
+			return "";
 		}
 
         /// <summary>

@@ -91,8 +91,7 @@ namespace SqlNormalization.PowerBIXMLA {
         }
 
         public string dx() {
-            string result = null;
-            return result;
+            return null;
         }
     }
 }

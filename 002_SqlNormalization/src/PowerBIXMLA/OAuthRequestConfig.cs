@@ -15,8 +15,7 @@ namespace SqlNormalization.PowerBIXMLA {
         // Include any OAuth configuration connection properties in the Response Set.
         mc.jZ(context.Pt(), settings, true);
         // Request
-        XZY requestSet = k(context, settings);
-        return requestSet;
+        return k(context, settings);
     }
 
     /// <summary>
@@ -34,37 +33,31 @@ namespace SqlNormalization.PowerBIXMLA {
         mc.jD(settings, OAuthRequestConfig.ErrorDescriptionPaths, OAuthRequestConfig.ErrorCodePaths);
         C(context, settings);
         v(connection, settings);
-        XZY result = settings;
-        return result;
+        return settings;
     }
 
     public static bool q(EvdeFen.Sql.IDataConnection connection) {
-        bool isClientCredentials = mc.rI(connection.GetConnectionProperty("oauthgranttype"), "CLIENT") || mc.rI(connection.GetConnectionProperty("authscheme"), "AzureServicePrincipal") || mc.rI(connection.GetConnectionProperty("authscheme"), "AzureServicePrincipalCert");
-        return isClientCredentials;
+        return mc.rI(connection.GetConnectionProperty("oauthgranttype"), "CLIENT") || mc.rI(connection.GetConnectionProperty("authscheme"), "AzureServicePrincipal") || mc.rI(connection.GetConnectionProperty("authscheme"), "AzureServicePrincipalCert");
     }
 
     public virtual string ly() {
         // Return the appropriate OAuth Access Token URL for OAuth calls.
-        string url = null;
-        return url;
+        return null;
     }
 
     public virtual string le() {
         // Return the appropriate OAuth Authorization URL for OAuth calls.
-        string url = null;
-        return url;
+        return null;
     }
 
     public virtual string lM() {
         // Return the default OAuth scope for OAuth calls.
-        string scope = null;
-        return scope;
+        return null;
     }
 
     public virtual string lu() {
         // Return the default OAuth Client Id for OAuth calls.
-        string clientId = null;
-        return clientId;
+        return null;
     }
 
 
@@ -146,8 +139,7 @@ namespace SqlNormalization.PowerBIXMLA {
         jwtBuilder.WiQ(2);
         jwtBuilder.yQ(certType, cert, certPassword, subject);
         jwt = jwtBuilder.En();
-        string result = mc.PY(mc.Pc(mc.uc(jwt)));
-        return result;
+        return mc.PY(mc.Pc(mc.uc(jwt)));
     }
 }
 }

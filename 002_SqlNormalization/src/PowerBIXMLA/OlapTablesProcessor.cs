@@ -25,8 +25,7 @@ namespace SqlNormalization.PowerBIXMLA {
 
         #region publicInterface
         public string dx() {
-			string re = "";
-			return re;
+			return "";
 		}
 
         public void ss(XoG framework) {
@@ -163,9 +162,7 @@ namespace SqlNormalization.PowerBIXMLA {
             if (!__showHideDims) {
                 measuresConstraints.he(" AND [DIMENSION_IS_VISIBLE]");
             }
-            string returnString = mc.WS(__dimensionsExpression, measuresConstraints.ToString());
-
-            return returnString;
+            return mc.WS(__dimensionsExpression, measuresConstraints.ToString());
         }
 
 
@@ -190,9 +187,7 @@ namespace SqlNormalization.PowerBIXMLA {
             }
 			// The distinct select yields one row per group and folder pair, each tagged with
 			// [Measures] as its unique name.
-			string returnString = mc.WS(__measureGroupTablesExpression, measuresConstraints.ToString());
-
-			return returnString;
+			return mc.WS(__measureGroupTablesExpression, measuresConstraints.ToString());
         }
 
         private UlH __mondrianColumnMapping(bool measures) {

@@ -30,8 +30,7 @@ namespace SqlNormalization.PowerBIXMLA {
             requestSet.sV("useEvdeFenCallback", "true");
             requestSet.sV("scope", scope);
             requestSet.sV("oauthendpointversion",  "2.0");
-            XZY result = requestSet;
-            return result;
+            return requestSet;
         }
 
         public override string ly() {
@@ -51,20 +50,17 @@ namespace SqlNormalization.PowerBIXMLA {
 
         public override string le() {
             // Return the appropriate OAuth Authorization URL for OAuth calls.
-            string url = UcY.B;
-            return url;
+            return UcY.B;
         }
 
         public override string lM() {
             // Return the default OAuth scope for OAuth calls.
-            string scope = UcY.F;
-            return scope;
+            return UcY.F;
         }
 
         public override string lu() {
             // Return the default OAuth Client Id for OAuth calls.
-            string clientId = "YOUR_OAUTH_CLIENT_ID";
-            return clientId;
+            return "YOUR_OAUTH_CLIENT_ID";
         }
     }
 }

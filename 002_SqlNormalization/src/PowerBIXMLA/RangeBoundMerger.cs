@@ -270,8 +270,7 @@ namespace SqlNormalization.PowerBIXMLA
             {
                 conditions.Add(entries.eV(index).GetCriteria());
             }
-            SqlConditionNode joined = SqlUtilities.JoinConditions(conditions, logicOperator);
-            return joined;
+            return SqlUtilities.JoinConditions(conditions, logicOperator);
         }
 
         /// <summary>
@@ -295,20 +294,17 @@ namespace SqlNormalization.PowerBIXMLA
 
             public SqlCriteria GetCriteria()
             {
-                SqlCriteria result = criteria;
-                return result;
+                return criteria;
             }
 
             public string GetColumnName()
             {
-                string result = columnName;
-                return result;
+                return columnName;
             }
 
             public bool IsMergeable()
             {
-                bool result = mergeable;
-                return result;
+                return mergeable;
             }
         }
         

@@ -14,8 +14,7 @@ namespace SqlNormalization.PowerBIXMLA{
         private Xmm<string, string> columnAliases = null;
 
         public string dx() {
-            string result = "";
-            return result;
+            return "";
         }
 
         public void ss(XoG context) {

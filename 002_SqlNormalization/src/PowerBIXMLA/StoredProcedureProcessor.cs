@@ -7,8 +7,7 @@ namespace SqlNormalization.PowerBIXMLA {
     /// </summary>
     internal class StoredProcedureProcessor : Uck, oJ {
         public string dx() {
-            string result = "";
-            return result;
+            return "";
         }
 
         public void ss(XoG context) {

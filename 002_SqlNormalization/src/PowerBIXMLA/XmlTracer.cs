@@ -232,8 +232,7 @@ namespace SqlNormalization.PowerBIXMLA {
         private static SqlStatement getStatement(IDataStatement statement) {
             SQLQuery sqlQuery = statement.GetQuery();
             SqlParser parser = ((sqlQuery == null) ? null : sqlQuery.GetQuery());
-            SqlStatement query = ((parser == null) ? null : parser.GetStatement());
-            return query;
+            return ((parser == null) ? null : parser.GetStatement());
         }
 
         private void writeOperationAttributes(string description) {

@@ -38,8 +38,7 @@ namespace SqlNormalization.PowerBIXMLA
         // Server
         public string k()
         {
-            string result = this.server.H();
-            return result;
+            return this.server.H();
         }
 
         /// <summary>
@@ -54,8 +53,7 @@ namespace SqlNormalization.PowerBIXMLA
         // Database
         public string Y()
         {
-            string result = this.database.H();
-            return result;
+            return this.database.H();
         }
 
         public void X(string value)
@@ -66,8 +64,7 @@ namespace SqlNormalization.PowerBIXMLA
         // User Id
         public string R()
         {
-            string result = this.userId.H();
-            return result;
+            return this.userId.H();
         }
 
         public void q(string value)
@@ -78,8 +75,7 @@ namespace SqlNormalization.PowerBIXMLA
         // Password
         public string H()
         {
-            string result = this.password.H();
-            return result;
+            return this.password.H();
         }
 
         public void j(string value)
@@ -90,8 +86,7 @@ namespace SqlNormalization.PowerBIXMLA
         // AuthMechanism
         public int v()
         {
-            int result = this.authMechanism;
-            return result;
+            return this.authMechanism;
         }
 
         public void U(int value)
@@ -112,8 +107,7 @@ namespace SqlNormalization.PowerBIXMLA
         // AdditionalHeaders
         public string g()
         {
-            string result = this.additionalHeaders.H();
-            return result;
+            return this.additionalHeaders.H();
         }
 
         /// <summary>
@@ -127,8 +121,7 @@ namespace SqlNormalization.PowerBIXMLA
         // ApplicationIntent
         public string a()
         {
-            string result = this.applicationIntent.H();
-            return result;
+            return this.applicationIntent.H();
         }
 
         public void n(string value)
@@ -139,8 +132,7 @@ namespace SqlNormalization.PowerBIXMLA
         // AuthToken
         public string C()
         {
-            string result = this.authToken.H();
-            return result;
+            return this.authToken.H();
         }
 
         public void f(string value)
@@ -151,8 +143,7 @@ namespace SqlNormalization.PowerBIXMLA
         // ExecuteType
         public string S()
         {
-            string result = this.executeType.H();
-            return result;
+            return this.executeType.H();
         }
 
         public void I(string value)
@@ -163,8 +154,7 @@ namespace SqlNormalization.PowerBIXMLA
         // RowsetFormat
         public string m()
         {
-            string result = this.rowsetFormat.H();
-            return result;
+            return this.rowsetFormat.H();
         }
 
         public void p(string value)
@@ -187,8 +177,7 @@ namespace SqlNormalization.PowerBIXMLA
             copy.authToken = CopyHolder(this.authToken);
             copy.executeType = CopyHolder(this.executeType);
             copy.rowsetFormat = CopyHolder(this.rowsetFormat);
-            object result = copy;
-            return result;
+            return copy;
         }
 
         private static DpT CopyHolder(DpT source)

@@ -83,13 +83,11 @@ namespace SqlNormalization.PowerBIXMLA {
 
         public override int Vo(int type, bool flag) {
             // The incoming flag is ignored and replaced by whether the type is not 7.
-            int result = base.Vo(type, !(type == 7));
-            return result;
+            return base.Vo(type, !(type == 7));
         }
 
         public override int Gd(int type, int size, bool flag) {
-            int result = base.Gd(type, size, !(type == 7));
-            return result;
+            return base.Gd(type, size, !(type == 7));
         }
 
         /// <summary>

@@ -5,13 +5,11 @@ namespace SqlNormalization.PowerBIXMLA {
         public XrN(Xvw accessor, ColumnInfo column, XJl context) : base(accessor, column, context) { }
 
         protected virtual long oK(XAo state) {
-            long result = state.T();
-            return result;
+            return state.T();
         }
 
         protected virtual object oz(XAp value) {
-            object result = value.sB();
-            return result;
+            return value.sB();
         }
 
         /// <summary>
