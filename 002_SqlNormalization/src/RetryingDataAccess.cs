@@ -59,14 +59,12 @@ namespace SqlNormalization {
             try {
                 h = this.next != null;
                 if (h) {
-                    bool c = this.next.GetAutoCommit();
-                    return c;
+                    return this.next.GetAutoCommit();
                 }
             } catch (CodedException a) {
                 h = this.TryRefresh(a);
                 if (h) {
-                    bool r = this.GetAutoCommit();
-                    return r;
+                    return this.GetAutoCommit();
                 }
                 throw;
             }
@@ -147,8 +145,7 @@ namespace SqlNormalization {
         }
 
         public IDataAccess GetNext() {
-            IDataAccess a = this.next;
-            return a;
+            return this.next;
         }
 
         public int GetIsolationLevel() {
@@ -157,14 +154,12 @@ namespace SqlNormalization {
             try {
                 h = this.next != null;
                 if (h) {
-                    int k = this.next.GetIsolationLevel();
-                    return k;
+                    return this.next.GetIsolationLevel();
                 }
             } catch (CodedException a) {
                 h = this.TryRefresh(a);
                 if (h) {
-                    int r = this.GetIsolationLevel();
-                    return r;
+                    return this.GetIsolationLevel();
                 }
                 throw;
             }
@@ -209,14 +204,12 @@ namespace SqlNormalization {
             try {
                 h = this.next != null;
                 if (h) {
-                    CatalogInfo[] k = this.next.GetCatalogs();
-                    return k;
+                    return this.next.GetCatalogs();
                 }
             } catch (CodedException a) {
                 h = this.TryRefresh(a);
                 if (h) {
-                    CatalogInfo[] c = this.GetCatalogs();
-                    return c;
+                    return this.GetCatalogs();
                 }
                 throw;
             }
@@ -230,14 +223,12 @@ namespace SqlNormalization {
             try {
                 h = this.next != null;
                 if (h) {
-                    SchemaInfo[] k = this.next.GetSchemas(catalog);
-                    return k;
+                    return this.next.GetSchemas(catalog);
                 }
             } catch (CodedException c) {
                 h = this.TryRefresh(c);
                 if (h) {
-                    SchemaInfo[] q = this.GetSchemas(catalog);
-                    return q;
+                    return this.GetSchemas(catalog);
                 }
                 throw;
             }
@@ -250,14 +241,12 @@ namespace SqlNormalization {
             try {
                 r = this.next != null;
                 if (r) {
-                    TableInfo[] q = this.next.GetTables(catalog, schema, table, types);
-                    return q;
+                    return this.next.GetTables(catalog, schema, table, types);
                 }
             } catch (CodedException l) {
                 r = this.TryRefresh(l);
                 if (r) {
-                    TableInfo[] p = this.GetTables(catalog, schema, table, types);
-                    return p;
+                    return this.GetTables(catalog, schema, table, types);
                 }
                 throw;
             }
@@ -270,14 +259,12 @@ namespace SqlNormalization {
             try {
                 r = this.next != null;
                 if (r) {
-                    ColumnInfo[] q = this.next.GetColumns(catalog, schema, table, column);
-                    return q;
+                    return this.next.GetColumns(catalog, schema, table, column);
                 }
             } catch (CodedException l) {
                 r = this.TryRefresh(l);
                 if (r) {
-                    ColumnInfo[] p = this.GetColumns(catalog, schema, table, column);
-                    return p;
+                    return this.GetColumns(catalog, schema, table, column);
                 }
                 throw;
             }
@@ -316,14 +303,12 @@ namespace SqlNormalization {
             try {
                 q = this.next != null;
                 if (q) {
-                    IndexInfo[] l = this.next.GetIndexes(catalog, schema, table);
-                    return l;
+                    return this.next.GetIndexes(catalog, schema, table);
                 }
             } catch (CodedException k) {
                 q = this.TryRefresh(k);
                 if (q) {
-                    IndexInfo[] m = this.GetIndexes(catalog, schema, table);
-                    return m;
+                    return this.GetIndexes(catalog, schema, table);
                 }
                 throw;
             }
@@ -336,14 +321,12 @@ namespace SqlNormalization {
             try {
                 q = this.next != null;
                 if (q) {
-                    SpInfo[] l = this.next.GetProcedures(catalog, schema, procedure);
-                    return l;
+                    return this.next.GetProcedures(catalog, schema, procedure);
                 }
             } catch (CodedException k) {
                 q = this.TryRefresh(k);
                 if (q) {
-                    SpInfo[] m = this.GetProcedures(catalog, schema, procedure);
-                    return m;
+                    return this.GetProcedures(catalog, schema, procedure);
                 }
                 throw;
             }
@@ -356,14 +339,12 @@ namespace SqlNormalization {
             try {
                 q = this.next != null;
                 if (q) {
-                    SpParameterInfo[] l = this.next.GetProcedureParameters(catalog, schema, procedure);
-                    return l;
+                    return this.next.GetProcedureParameters(catalog, schema, procedure);
                 }
             } catch (CodedException k) {
                 q = this.TryRefresh(k);
                 if (q) {
-                    SpParameterInfo[] m = this.GetProcedureParameters(catalog, schema, procedure);
-                    return m;
+                    return this.GetProcedureParameters(catalog, schema, procedure);
                 }
                 throw;
             }
@@ -376,14 +357,12 @@ namespace SqlNormalization {
             try {
                 q = this.next != null;
                 if (q) {
-                    SpInfo[] l = this.next.GetFunctions(catalog, schema, function);
-                    return l;
+                    return this.next.GetFunctions(catalog, schema, function);
                 }
             } catch (CodedException k) {
                 q = this.TryRefresh(k);
                 if (q) {
-                    SpInfo[] m = this.GetFunctions(catalog, schema, function);
-                    return m;
+                    return this.GetFunctions(catalog, schema, function);
                 }
                 throw;
             }
@@ -396,14 +375,12 @@ namespace SqlNormalization {
             try {
                 q = this.next != null;
                 if (q) {
-                    SpParameterInfo[] l = this.next.GetFunctionParameters(catalog, schema, function);
-                    return l;
+                    return this.next.GetFunctionParameters(catalog, schema, function);
                 }
             } catch (CodedException k) {
                 q = this.TryRefresh(k);
                 if (q) {
-                    SpParameterInfo[] m = this.GetFunctionParameters(catalog, schema, function);
-                    return m;
+                    return this.GetFunctionParameters(catalog, schema, function);
                 }
                 throw;
             }
@@ -452,14 +429,12 @@ namespace SqlNormalization {
                         k.AddNextPageWatcher(this);
                     }
 
-                    IResultSet q = k;
-                    return q;
+                    return k;
                 }
             } catch (CodedException l) {
                 r = this.TryRefresh(l);
                 if (r) {
-                    IResultSet p = this.ExecuteQuery(statement, parameters, flags);
-                    return p;
+                    return this.ExecuteQuery(statement, parameters, flags);
                 }
                 throw;
             }

@@ -16,8 +16,7 @@ namespace SqlNormalization {
         }
 
         protected internal override bool ShouldApply(SqlStatement statement) {
-            bool applies = NormalizationStep.IsSelectWithColumnsAndTable(statement);
-            return applies;
+            return NormalizationStep.IsSelectWithColumnsAndTable(statement);
         }
     }
 }

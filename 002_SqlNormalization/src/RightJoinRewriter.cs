@@ -155,8 +155,7 @@ namespace SqlNormalization {
                     }
                 }
             }
-            SqlTable result = table;
-            return result;
+            return table;
         }
     }
 }

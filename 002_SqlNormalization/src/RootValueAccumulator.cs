@@ -12,8 +12,7 @@ namespace SqlNormalization
 
 		protected override object ReadObject(IValueNode value)
 		{
-			object result = ComputeSqrt(value);
-			return result;
+			return ComputeSqrt(value);
 		}
 	}
 }

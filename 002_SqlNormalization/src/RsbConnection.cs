@@ -25,8 +25,7 @@ namespace SqlNormalization
       {
         return null;
       }
-      string text = StringHelper.NullToEmpty(descriptor.Catalog, str);
-      return text;
+      return StringHelper.NullToEmpty(descriptor.Catalog, str);
     }
 
     /// <summary>
@@ -204,8 +203,7 @@ namespace SqlNormalization
       } else
         throw DriverExceptionFactory.CreateDriverException(Sql.ErrorSource.RSB, "Invalid object name '{0}'.", "sys_catalogs.rsd");
 
-      var catalogs = result.ToArrayOf(typeof(Sql.CatalogInfo));
-      return catalogs;
+      return result.ToArrayOf(typeof(Sql.CatalogInfo));
     }
 
     /// <summary>
@@ -252,8 +250,7 @@ namespace SqlNormalization
       } else
         throw DriverExceptionFactory.CreateDriverException(Sql.ErrorSource.RSB, "Invalid object name '{0}'.", "sys_schemas.rsd");
 
-      var schemas = result.ToArrayOf(typeof(Sql.SchemaInfo));
-      return schemas;
+      return result.ToArrayOf(typeof(Sql.SchemaInfo));
     }
 
     /// <summary>
@@ -1064,8 +1061,7 @@ namespace SqlNormalization
 
     protected override Sql.IResultSet CreateResultSet(Sql.IDataStatement statement, Sql.SQLQuery query, Sql.QueryParameterCollection parameters, int flags, string scriptPath, PropertyBag inputs)
     {
-      var result = base.CreateResultSet(statement, query, parameters, flags, scriptPath, inputs);
-      return result;
+      return base.CreateResultSet(statement, query, parameters, flags, scriptPath, inputs);
     }
 
     /// <summary>

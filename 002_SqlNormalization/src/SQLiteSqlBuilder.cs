@@ -17,15 +17,13 @@ namespace SqlNormalization
 
 		public override String GetDialect()
 		{
-			String value = DEFAULT_DIALECT;
-			return value;
+			return DEFAULT_DIALECT;
 		}
 
 		public override SqlBuilder Clone()
 		{
 			// Builds a fresh instance, so the clone gets its own copy of the build options.
-			SqlBuilder clone = new SQLiteSqlBuilder();
-			return clone;
+			return new SQLiteSqlBuilder();
 		}
 	}
 }

@@ -36,24 +36,22 @@ namespace SqlNormalization
 									bool 		isJoin, 
 									IDataAccessor 	sessionCxt, 
 									IQueryContext 	dbMgr) {
-			ISubQuery newRelated = new ScalarSubQuery(newSqlExpr, 
+			return new ScalarSubQuery(newSqlExpr, 
 										newAlias, 
                                         newCond, 
 										isJoin, 
 										sessionCxt, 
 										dbMgr);
-			return newRelated;
 		}
 
 		/// <summary>
 		/// Valid only with one column and at most one affected row.
 		/// </summary>
 		protected override bool IsValidResult(IResultSet ors) {
-			bool ok	= 
+			return
 					ors.GetColumnCount() == 1 
 					&& 
-					ors.GetRowsAffected() <= 1 ;
-			return ok;
+					ors.GetRowsAffected() <= 1;
 		}
         
 		protected override IValueNode ReadResult(IResultSet rs) {

@@ -21,8 +21,7 @@ namespace SqlNormalization {
 
         protected override ISubQuery CreateInstance(SqlSubQueryExpression expr, string alias, IExpressionBase parent, bool primeWithMin,
             IDataAccessor otherPredicate, IQueryContext rs) {
-            ISubQuery result = new ScalarSubQuery2(deferAllowed, CopyTables(), expr, alias, parent, primeWithMin, otherPredicate, rs);
-            return result;
+            return new ScalarSubQuery2(deferAllowed, CopyTables(), expr, alias, parent, primeWithMin, otherPredicate, rs);
         }
 
         protected override IValueNode ReadResult(IResultSet rs) {
@@ -47,8 +46,7 @@ namespace SqlNormalization {
         }
 
         public override bool IsCached() {
-            bool result = deferAllowed;
-            return result;
+            return deferAllowed;
         }
 
         protected override MetaInfo GetMetaInfo2(int index, int length) {
@@ -77,8 +75,7 @@ namespace SqlNormalization {
         /// The caller's executionState is ignored; the state held in subQueryState always wins.
         /// </summary>
         protected override IResultSet ExecuteSubQuery(bool force, int executionState) {
-            IResultSet result = base.ExecuteSubQuery(force, subQueryState);
-            return result;
+            return base.ExecuteSubQuery(force, subQueryState);
         }
     }
 }

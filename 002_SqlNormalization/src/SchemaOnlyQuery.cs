@@ -66,8 +66,7 @@ protected internal override C.IResultSet ExecuteUncached()
     var Oa = new C.SQLQuery(Parser,GetAttempt(),null,null);
     int Lu = GetExecutionFlags();
     CurrentStatement=Oc.CreateStatement(Oa);
-    var Tu = Oc.ExecuteQuery(CurrentStatement,Parameters,Lu);
-    return Tu;
+    return Oc.ExecuteQuery(CurrentStatement,Parameters,Lu);
 }
 }
 } //namespace

@@ -28,8 +28,7 @@ namespace SqlNormalization
                 if (result is List<string>)
                 {
                     List<string> schemas = (List<string>)result;
-                    ItemCollection<string> collection = new ItemCollection<string>((IEnumerable<string>)schemas);
-                    return collection;
+                    return new ItemCollection<string>((IEnumerable<string>)schemas);
                 }
                 return new ItemCollection<string>();
             }
@@ -56,8 +55,7 @@ namespace SqlNormalization
                 int methodIndex = 1;
                 object[] args = new object[1];
                 args[0] = name;
-                string schema = (string)this.u(methodIndex, args);
-                return schema;
+                return (string)this.u(methodIndex, args);
             }
             catch (Exception ex)
             {

@@ -32,8 +32,7 @@ namespace SqlNormalization
 
         protected internal override DbOptions? GetDbOptions()
         {
-            var g = new DbOptions?(DbOptions.CustomizedSysSchemas);
-            return g;
+            return new DbOptions?(DbOptions.CustomizedSysSchemas);
         }
 
         public override ItemCollection<IPropertyBag> BuildRows(IDataAccess a, SqlQueryStatement g, QueryParameterCollection h)

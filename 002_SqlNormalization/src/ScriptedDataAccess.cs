@@ -660,8 +660,7 @@ namespace SqlNormalization {
 		// Interface IQueryEvaluation
 		//////////////////////////////////////////////////
 		public IQueryEvaluationResult CanExecute(SQLQuery query) {
-			IQueryEvaluationResult result = CanExecute(new DataStatementBase(this.connection, query));
-			return result;
+			return CanExecute(new DataStatementBase(this.connection, query));
 		}
 
 		/// <summary>
@@ -674,16 +673,14 @@ namespace SqlNormalization {
 				return new QueryEvaluationResult(ResultInfo.None);
 			}
 			IQueryEvaluation eval = this.connection.GetQueryEvaluation();
-			IQueryEvaluationResult queryEvalResult = eval.CanExecute(query);
-			return queryEvalResult;
+			return eval.CanExecute(query);
 		}
 
 		public IQueryEvaluationResult CanExecuteCUD(SQLQuery query) {
 			IQueryEvaluation eval = this.connection.GetQueryEvaluation();
 			// Falls back to ResultInfo.None when the connection has no evaluator, unlike
 			// CanExecute, which uses the evaluator unconditionally.
-			IQueryEvaluationResult queryEvalResult = eval != null ? eval.CanExecuteCUD(query) : new QueryEvaluationResult(ResultInfo.None);
-			return queryEvalResult;
+			return eval != null ? eval.CanExecuteCUD(query) : new QueryEvaluationResult(ResultInfo.None);
 		}
 
 		//////////////////////////////////////////////////
@@ -995,8 +992,7 @@ namespace SqlNormalization {
 		}
 
 		private String GetFileName(String fullPath) {
-			String outval = Path.GetFileNameWithoutExtension(fullPath);	
-			return outval;
+			return Path.GetFileNameWithoutExtension(fullPath);
 		}
 
 		private Boolean IsRsHidden(ScriptDefinition rsb) {
@@ -1293,8 +1289,7 @@ namespace SqlNormalization {
 					}
 				}
 			}
-			TableInfo[] finalResults = results.ToArrayOf(typeof(TableInfo));
-			return finalResults;
+			return results.ToArrayOf(typeof(TableInfo));
 		}
 
 		/// <summary>
@@ -1384,8 +1379,7 @@ namespace SqlNormalization {
 				}
 				internResults.AddItem(new TableInfo(tabType, tabDesc, tabTable, tn, tabProp, tabDesc2, isHidden, tableProperties));
 			}
-			TableInfo[] results = internResults.A();
-			return results;
+			return internResults.A();
 		}
 
 		/// <summary>
@@ -1406,8 +1400,7 @@ namespace SqlNormalization {
 			if (!StringHelper.IsNullOrEmpty(column.GetColumnName())) {
 				outVal.Append(column.GetColumnName());
 			}
-			String result = outVal.ToString().ToLower();
-			return result;
+			return outVal.ToString().ToLower();
 		}
 		
 		/// <summary>
@@ -1427,8 +1420,7 @@ namespace SqlNormalization {
 				tableName = tableInfo.GetTableName();
 			}
 			outVal.Append(tableName);
-			String result = outVal.ToString().ToLower();
-			return result;
+			return outVal.ToString().ToLower();
 		}
 
 		/// <summary>
@@ -1497,8 +1489,7 @@ namespace SqlNormalization {
 			if (StringHelper.IsKeyMatch(tableOpt, "User")) {
 				result = CacheStore.D | CacheStore.l;
 			}
-			int outval = result;
-			return outval;
+			return result;
 		}
 
 		private static Boolean IsReservedInfoKey(String infoKey) {
@@ -1629,8 +1620,7 @@ namespace SqlNormalization {
 					schemas.Add(new SchemaInfo(defCat, defSchema, null));
 				}
 			}
-			SchemaInfo[] finalSchemas = schemas.ToArray();
-			return finalSchemas;
+			return schemas.ToArray();
 		}
 
 		/// <summary>

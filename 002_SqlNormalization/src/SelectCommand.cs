@@ -120,8 +120,7 @@ namespace SqlNormalization
 				this.PreparedQuery != null &&
 				StringHelper.IsKeyMatch(CurrentStatement.GetQuery().GetQuery().GetOriginal(), Parser.GetOriginal()))
 			{
-				IResultSet rs = daowner.ExecuteQuery(CurrentStatement, Parameters, endRow);
-				return rs;
+				return daowner.ExecuteQuery(CurrentStatement, Parameters, endRow);
 			}
 
 			SQLQuery query = new SQLQuery(Parser, GetAttempt(), null, null);
@@ -132,8 +131,7 @@ namespace SqlNormalization
 
 			CurrentStatement = CreateStatement2(daowner, query);
 
-			IResultSet result = daowner.ExecuteQuery(CurrentStatement, Parameters, endRow);
-			return result;
+			return daowner.ExecuteQuery(CurrentStatement, Parameters, endRow);
 		}
 
 		/// <summary>

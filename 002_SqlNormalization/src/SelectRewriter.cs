@@ -18,31 +18,23 @@ namespace SqlNormalization
 		
 		public static bool IsAggregateName(String f)
 		{
-			bool r = (f != null) && AggregateNames.Contains(f.ToUpper());
-			
-			return r;
+			return (f != null) && AggregateNames.Contains(f.ToUpper());
 		}
 		
 		public static bool IsWindowFunctionName(String f)
 		{
-			bool r = (f != null) && WindowFunctionNames.Contains(f.ToUpper());
-			
-			return r;
+			return (f != null) && WindowFunctionNames.Contains(f.ToUpper());
 		}
 		
 		public static bool IsTimeWindowColumn(SqlFormulaColumn c)
 		{
 			string f = c.GetColumnName();
-			bool r = StringComparisons.EqualsIgnoreCase(f, "TumblingWindow") || StringComparisons.EqualsIgnoreCase(f, "HoppingWindow");
-			
-			return r;
+			return StringComparisons.EqualsIgnoreCase(f, "TumblingWindow") || StringComparisons.EqualsIgnoreCase(f, "HoppingWindow");
 		}
 		
 		public static bool IsNativeQueryTable(SqlTable c)
 		{
-			bool r = c.IsFunctionValueTable() && StringComparisons.EqualsIgnoreCase(c.GetName(), "NativeQuery");
-			
-			return r;
+			return c.IsFunctionValueTable() && StringComparisons.EqualsIgnoreCase(c.GetName(), "NativeQuery");
 		}
 		
 		public sealed class ColumnMap : OrderedStoreBase<string, ExpressionList>
@@ -77,9 +69,7 @@ namespace SqlNormalization
 			{
 				// The key is table alias, then a dot, then the column alias, and it is compared
 				// without regard to case.
-				string r = (b + "." + a);
-				
-				return r;
+				return (b + "." + a);
 			}
 			
 			public void AddColumn(int a, int f, IJoinCondition n)
@@ -867,9 +857,7 @@ namespace SqlNormalization
 				
 				SqlSubQueryExpression m = new SqlSubQueryExpression(K);
 				
-				CorrelatedSubQuery O = new CorrelatedSubQuery(g, m, W, X, r, dataAccessor, GetNode());
-				
-				return O;
+				return new CorrelatedSubQuery(g, m, W, X, r, dataAccessor, GetNode());
 			}
 			
 			throw DriverErrors.CreateFromRecord(new ErrorRecord(EvdeFen.Sql.ErrorCodes.SQL_QUERY_NOT_SUPPORTED, "Expression is not supported by condition clause: " + z.ToString()));
@@ -1002,9 +990,7 @@ namespace SqlNormalization
 						
 						int h = J.GetColumns().Size();
 						
-						IOperand Y = (h == 1) ? ((IOperand)(new SubQueryCursor((SqlSubQueryExpression)(s), m, (CriteriaCondition)(l), b, dataAccessor, GetNode(), o))) : (new MultiColumnSubQueryCursor((SqlSubQueryExpression)(s), m, (CriteriaCondition)(l), b, dataAccessor, GetNode(), o, h));
-						
-						return Y;
+						return (h == 1) ? ((IOperand)(new SubQueryCursor((SqlSubQueryExpression)(s), m, (CriteriaCondition)(l), b, dataAccessor, GetNode(), o))) : (new MultiColumnSubQueryCursor((SqlSubQueryExpression)(s), m, (CriteriaCondition)(l), b, dataAccessor, GetNode(), o, h));
 					}
 					
 					ItemCollection<ContextItem> i = CollectCorrelatedColumns(J, r);
@@ -1061,9 +1047,7 @@ namespace SqlNormalization
 			
 			// An operator expression is rewritten as an EXPR formula call whose arguments are the
 			// operator text, the left side and the right side.
-			IOperand N = BuildColumnNode(new SqlFormulaColumn("EXPR", l, T), q, O, B);
-			
-			return N;
+			return BuildColumnNode(new SqlFormulaColumn("EXPR", l, T), q, O, B);
 		}
 		
 		protected ItemCollection<IJoinCondition> ExpandSelectColumns(IExpressionBase X, SqlCollection<SqlColumn> R, SqlJoin e, bool J, ItemCollection<SqlTable> k)
@@ -1170,9 +1154,7 @@ namespace SqlNormalization
 		
 		private SqlTable ResolveTable(SqlStatement O, SqlTable P)
 		{
-			SqlTable Q = ResolveSourceTable(O, P);
-			
-			return Q;
+			return ResolveSourceTable(O, P);
 		}
 		
 		private void ApplyGroupingAndOrdering(SqlStatement F, ItemCollection<SqlTable> D)
@@ -1182,23 +1164,17 @@ namespace SqlNormalization
 		
 		private SqlCollection<SqlExpression> GroupByOf(SqlStatement H)
 		{
-			SqlCollection<SqlExpression> S = GetGroupByExpressions(H);
-			
-			return S;
+			return GetGroupByExpressions(H);
 		}
 		
 		private SqlCollection<SqlOrderSpec> OrderByOf(SqlStatement F)
 		{
-			SqlCollection<SqlOrderSpec> D = GetOrderByItems(F);
-			
-			return D;
+			return GetOrderByItems(F);
 		}
 		
 		private SqlCollection<SqlColumn> ColumnsOf(SqlStatement a)
 		{
-			SqlCollection<SqlColumn> d = GetStatementColumns(a);
-			
-			return d;
+			return GetStatementColumns(a);
 		}
 		
 		private void ApplyHaving(SqlStatement a, ItemCollection<SqlTable> g)
@@ -1632,9 +1608,7 @@ namespace SqlNormalization
 		
 		private OrderedStoreBase<string, IPageState> GetGroupedColumns()
 		{
-			OrderedStoreBase<string, IPageState> a = columnMap.GetFlattenedColumns();
-			
-			return a;
+			return columnMap.GetFlattenedColumns();
 		}
 		
 		private SqlConditionNode AddSliceBound(SqlConditionNode s, TimeSpanSlicing S, bool C)
@@ -1781,9 +1755,7 @@ namespace SqlNormalization
 		{
 			SqlTable Y = base.GetStatementTable(j);
 			
-			SqlTable G = this.ResolveTable(j, Y);
-			
-			return G;
+			return this.ResolveTable(j, Y);
 		}
 		
 		protected virtual void ResolveSelectColumns(SqlCollection<SqlColumn> D, ItemCollection<SqlTable> W)
@@ -1805,25 +1777,19 @@ namespace SqlNormalization
 		{
 			SqlSelectStatement J = (SqlSelectStatement)(p);
 			
-			SqlCollection<SqlExpression> U = J.GetGroupBy();
-			
-			return U;
+			return J.GetGroupBy();
 		}
 		
 		protected virtual SqlCollection<SqlOrderSpec> GetOrderByItems(SqlStatement p)
 		{
 			SqlSelectStatement O = (SqlSelectStatement)(p);
 			
-			SqlCollection<SqlOrderSpec> j = O.GetOrderBy();
-			
-			return j;
+			return O.GetOrderBy();
 		}
 		
 		protected virtual SqlCollection<SqlColumn> GetStatementColumns(SqlStatement a)
 		{
-			SqlCollection<SqlColumn> G = a.GetColumns();
-			
-			return G;
+			return a.GetColumns();
 		}
 		
 		protected virtual void ApplyHavingFilter(SqlStatement a, ItemCollection<SqlTable> j)
@@ -1963,9 +1929,7 @@ namespace SqlNormalization
 		
 		protected virtual SqlTable ResolveSourceTable(SqlStatement b, SqlTable Z)
 		{
-			SqlTable k = BuildJoinTree(Z, (SqlSelectStatement)(b));
-			
-			return k;
+			return BuildJoinTree(Z, (SqlSelectStatement)(b));
 		}
 		
 		public sealed class ColumnGroup : ItemCollection<IJoinCondition>, IPageState
@@ -1977,9 +1941,7 @@ namespace SqlNormalization
 			
 			public int lM()
 			{
-				int a = this.ordinal;
-				
-				return a;
+				return this.ordinal;
 			}
 			
 			public void CN(int a)
@@ -1989,9 +1951,7 @@ namespace SqlNormalization
 			
 			public ItemCollection<IJoinCondition> li()
 			{
-				ItemCollection<IJoinCondition> a = this;
-				
-				return a;
+				return this;
 			}
 			
 			public void Cp(IJoinCondition a)
@@ -2037,16 +1997,12 @@ namespace SqlNormalization
 			/// </summary>
 			public override bool IsConstant()
 			{
-				bool R = !this.evaluating;
-				
-				return R;
+				return !this.evaluating;
 			}
 			
 			protected override ColumnKey CreateCopy()
 			{
-				ColumnKey V = new ExpandedColumn(this.GetMinRank(), this.iZ(), this.iF());
-				
-				return V;
+				return new ExpandedColumn(this.GetMinRank(), this.iZ(), this.iF());
 			}
 			
 			private bool evaluating = false;

@@ -29,8 +29,7 @@ namespace SqlNormalization {
             } catch (Exception ex) {
                 Errors.Add(ex);
             }
-            bool applies = detector.HasInSelectCondition();
-            return applies;
+            return detector.HasInSelectCondition();
         }
     }
 }

@@ -24,8 +24,7 @@ namespace SqlNormalization
 
         protected string GetSliceAlias(int index)
         {
-            String b = StatementRewriter.NextAlias("VST_") + index;
-            return b;
+            return StatementRewriter.NextAlias("VST_") + index;
         }
         /// <summary>
         /// Adds every key column of a plain table, then follows its join chain and nested join. A
@@ -246,8 +245,7 @@ namespace SqlNormalization
         }
         protected override MockQueryRunner CreateResult(IDataAccessor accessor, IStatementContext context, bool flag)
         {
-            MockQueryRunner c = base.CreateResult(accessor, context, false);
-            return c;
+            return base.CreateResult(accessor, context, false);
         }
         /// <summary>
         /// When options are not preferred, registers each join table's alias on an aliased select

@@ -631,9 +631,7 @@ namespace SqlNormalization {
 				IStatementLogger lgt = ExecModel.GetTracer(this.planner.GetContext().GetStatementSource()); lgt.LogOperation("Pushing slice query to the driver", LogLevel.Verbose);
 				lgt.LogParameters(s);
 
-				EvdeFen.Sql.IResultSet set = queryStarter.ExecuteQuery(s, s.GetQueryParameters(), this.pageNumber);
-
-				return set;
+				return queryStarter.ExecuteQuery(s, s.GetQueryParameters(), this.pageNumber);
 			}
 
 			public EvdeFen.Sql.ColumnInfo[] InitializeMetadata()
@@ -642,9 +640,7 @@ namespace SqlNormalization {
 
 				firstResult = this.ExecuteSlice(statements.ItemAt(0), 0);
 
-				EvdeFen.Sql.ColumnInfo[] result =firstResult == null ? null : firstResult.GetMetadata();
-
-				return result;
+				return firstResult == null ? null : firstResult.GetMetadata();
 			}
 
 			public SliceChain SetNext(SliceChain kR)
@@ -727,16 +723,12 @@ namespace SqlNormalization {
 			{
 				// Only the upper bound is checked; callers must have moved to a row with
 				// MoveNextRow first.
-				object retV = cursor < rows.GetCount() ? rows.ItemAt(cursor).ItemAt(opIndex).GetValue() : null;
-
-				return retV;
+				return cursor < rows.GetCount() ? rows.ItemAt(cursor).ItemAt(opIndex).GetValue() : null;
 			}
 
 			public object GetValueFromSlice(int un, int ref2)
 			{
-				object ret = this.GetColumnValue(un);
-
-				return ret;
+				return this.GetColumnValue(un);
 			}
 
 			public int GetRowCount()

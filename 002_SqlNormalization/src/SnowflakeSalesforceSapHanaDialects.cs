@@ -16,8 +16,7 @@ namespace SqlNormalization
 		}
 		public override string GetDataAccessName()
 		{
-			string dataAccessName = "CDataSalesforceDataAccess";
-			return dataAccessName;
+			return "CDataSalesforceDataAccess";
 		}
 		#region SchemaSupport
 		protected internal override DataTypeList GetDefaultDataTypes()
@@ -220,8 +219,7 @@ namespace SqlNormalization
 		public SapHanaDialect(EvdeFen.Sql.IDataConnection connection) : base(connection) { }
 		public override string GetProviderName()
 		{
-			string providerName = "SAPHana";
-			return providerName;
+			return "SAPHana";
 		}
 		public static bool IsSapHanaConnection(string connectionString)
 		{
@@ -229,15 +227,13 @@ namespace SqlNormalization
 		}
 		public override string GetDataAccessName()
 		{
-			string dataAccessName = "CDATASAPHanaDataAccess";
-			return dataAccessName;
+			return "CDATASAPHanaDataAccess";
 		}
 		public override string GetTemporaryKeyword(bool IsGlobal)
 		{
 			// An empty keyword means temp tables on this source are created without a TEMP
 			// qualifier.
-			string keyword = "";
-			return keyword;
+			return "";
 		}
 		public override void DropTable(EvdeFen.Sql.SqlTable ToDropTempTable, bool IgnoreError)
 		{
@@ -297,8 +293,7 @@ namespace SqlNormalization
 			realDbOptions2 = base.GetRealDbOptions();
 			realDbOptions2.SupportsHistoryMode = true;
 			realDbOptions2.IsRealDb = true;
-			EvdeFen.Sql.RealDbOption options = realDbOptions2;
-			return options;
+			return realDbOptions2;
 		}
 		public override string RebuildSql(EvdeFen.Sql.SqlStatement sqlStatement)
 		{
@@ -338,8 +333,7 @@ namespace SqlNormalization
 		}
 		public override string GetDataAccessName()
 		{
-			string dataAccessName = "CDATASnowflakeDataAccess";
-			return dataAccessName;
+			return "CDATASnowflakeDataAccess";
 		}
 		#region SchemaSupport
 		/// <summary>
@@ -769,8 +763,7 @@ namespace SqlNormalization
 		{
 			// Servers with major version 21 or later get "LOCAL TEMP"; older ones get "TEMP".
 			// IsGlobal does not affect the result.
-			string keyword = this.GetServerVersion().MajorVersion >= 21 ? "LOCAL TEMP" : "TEMP";
-			return keyword;
+			return this.GetServerVersion().MajorVersion >= 21 ? "LOCAL TEMP" : "TEMP";
 		}
 		public override EvdeFen.Sql.SqlTable CreateTempTable(EvdeFen.Sql.SqlTable OriginalTable, EvdeFen.Sql.SqlTable TempTable, bool DropifExists, LoadOptions SupressLog)
 		{

@@ -11,13 +11,11 @@ namespace SqlNormalization {
         }
 
         public ICollection<TKey> GetKeyCollection() {
-            ICollection<TKey> result = Keys;
-            return result;
+            return Keys;
         }
 
         public ICollection<TValue> GetValueCollection() {
-            ICollection<TValue> result = Values;
-            return result;
+            return Values;
         }
 
         public sealed class KeyComparer : IComparer<TKey> {
@@ -29,10 +27,9 @@ namespace SqlNormalization {
 
             public int Compare(TKey x, TKey y) {
                 // A null x sorts before any non-null y; a null y is left to x.gs to handle.
-                int result = x == null
+                return x == null
                     ? y == null ? 0 : -Int32.MaxValue
                     : x.gs(y, context);
-                return result;
             }
         }
     }

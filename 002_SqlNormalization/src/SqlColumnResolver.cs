@@ -43,8 +43,7 @@ namespace SqlNormalization {
 		}
 		
 		public SqlStatement GetStatement() {
-			SqlStatement ret = statement;
-			return ret;
+			return statement;
 		}
 		
 		public void SetStatement(SqlStatement query) {
@@ -535,28 +534,23 @@ namespace SqlNormalization {
 			}
 			
 			public override IDataConnection GetConnection() {
-				IDataConnection ret = context.GetConnection();
-				return ret;
+				return context.GetConnection();
 			}
 			
 			public override IValueConverter GetConverter() {
-				IValueConverter ret = context.GetConverter();
-				return ret;
+				return context.GetConverter();
 			}
 			
 			public override IValueConverter GetClientConverter() {
-				IValueConverter ret = context.GetClientConverter();
-				return ret;
+				return context.GetClientConverter();
 			}
 			
 			public override ICoreTypeConverter GetInvariantTypeConverter() {
-				ICoreTypeConverter ret = context.GetInvariantTypeConverter();
-				return ret;
+				return context.GetInvariantTypeConverter();
 			}
 			
 			public override IValueComparer GetComparer() {
-				IValueComparer ret = context.GetComparer();
-				return ret;
+				return context.GetComparer();
 			}
 			
 			public override ColumnInfo GetMetadata(SqlColumn expression) {
@@ -575,18 +569,15 @@ namespace SqlNormalization {
 			}
 			
 			public override IFunction GetFunction(SqlFormulaColumn expression) {
-				IFunction ret = context.GetFunction(expression);
-				return ret;
+				return context.GetFunction(expression);
 			}
 			
 			public override Boolean GetAcceptSourceDateTimeString() {
-				Boolean ret = _acceptSourceDateTimeString;
-				return ret;
+				return _acceptSourceDateTimeString;
 			}
 			
 			public override KeyedMap<String, Object> GetPreEvaluateValues() {
-				KeyedMap<String, Object> ret = _preEvaluateValues;
-				return ret;
+				return _preEvaluateValues;
 			}
 		}
 		
@@ -644,13 +635,11 @@ namespace SqlNormalization {
 			}
 			
 			public int ItemCount() {
-				int ret = Count;
-				return ret;
+				return Count;
 			}
 			
 			public TItem GetAt(int index) {
-				TItem ret = this[index];
-				return ret;
+				return this[index];
 			}
 		}
 		

@@ -10,14 +10,12 @@ namespace SqlNormalization
 
 		protected override SqlQueryStatement CreateStatement(SqlQueryAnalyzer analyzer, IStatementContext context)
 		{
-			SqlQueryStatement statement = (SqlQueryStatement)null;
-			return statement;
+			return (SqlQueryStatement)null;
 		}
 
 		protected static bool IsKnownTable(SqlTable table)
 		{
-			bool known = ColumnFactory.f(table.GetCatalog(), table.GetSchema(), table.GetName());
-			return known;
+			return ColumnFactory.f(table.GetCatalog(), table.GetSchema(), table.GetName());
 		}
 
 		/// <summary>

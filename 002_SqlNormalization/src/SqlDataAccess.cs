@@ -753,8 +753,7 @@ namespace SqlNormalization {
         }
 
         protected virtual IStatementContext PrepareStatement(EvdeFen.Sql.SqlQueryStatement query, ExecutionContext context) {
-            IStatementContext prepared = accessor.CreateWrappedStatement(queryContext.GetStatementSource(), new EvdeFen.Sql.SqlParser((EvdeFen.Sql.SqlStatement)query), null, context);
-            return prepared;
+            return accessor.CreateWrappedStatement(queryContext.GetStatementSource(), new EvdeFen.Sql.SqlParser((EvdeFen.Sql.SqlStatement)query), null, context);
         }
 
         protected virtual bool ShouldRefresh(bool refresh) {

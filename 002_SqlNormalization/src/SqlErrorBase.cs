@@ -6,12 +6,10 @@ namespace SqlNormalization {
 	[Serializable]
 	internal abstract partial class SqlErrorBase : CodedException {
 		public int GetCode() {
-			int code = this.cvt;
-			return code;
+			return this.cvt;
 		}
 		public string GetBaseMessage() {
-			string state = this.cvu;
-			return state;
+			return this.cvu;
 		}
 		[SecurityPermissionAttribute(SecurityAction.Demand, SerializationFormatter=true )]
 		public override void GetObjectData(SerializationInfo info, StreamingContext context) {

@@ -30,8 +30,7 @@ namespace SqlNormalization {
     /// <returns>An object describing the capabilities.</returns>
     protected internal override DataAccessOptions2 CreateCapabilities()
     {
-      DataAccessOptions2 fc = new DataAccessOptions2(this, false, true);
-      return fc;
+      return new DataAccessOptions2(this, false, true);
     }
     /// <summary>
     /// Create a global temporary table that preserves rows on commit, with the columns of the original table.
@@ -126,8 +125,7 @@ namespace SqlNormalization {
     /// <summary>Gets real data access name.</summary>
     /// <returns>The real data access name.</returns>
     public override string GetDataAccessName() {
-      string dataAccessName = "CDataTeradataDataAccess";
-      return dataAccessName;
+      return "CDataTeradataDataAccess";
     }
     /// <summary>
     /// Hands the statement to the inner data access when there is one. Otherwise it parses the
@@ -154,8 +152,7 @@ namespace SqlNormalization {
     /// is never a match.
     /// </summary>
     public static bool IsTeradataConnection(string jdbcURL) {
-      bool b = !StringHelper.IsNullOrEmpty(jdbcURL) && StringHelper.Qg(jdbcURL, "System.Data.CData.Teradata");
-      return b;
+      return !StringHelper.IsNullOrEmpty(jdbcURL) && StringHelper.Qg(jdbcURL, "System.Data.CData.Teradata");
     }
     /// <summary>
     /// Get the connection type information of Teradata.
@@ -165,8 +162,7 @@ namespace SqlNormalization {
     /// <param name="nameValuePairs">Connection properties.</param>
     protected internal override ConnectionTypeInfo CreateSqlDialect(string url, string urlOriginal, KeyedMap<string, string> nameValuePairs)
     {
-      ConnectionTypeInfo conObj = ConnectionTypeInfo.Q("System.Data.CData.Teradata");
-      return conObj;
+      return ConnectionTypeInfo.Q("System.Data.CData.Teradata");
     }
 
     /// <summary>
@@ -177,8 +173,7 @@ namespace SqlNormalization {
     {
       // The returned object is the column-altering writer, bound to this data access and to the
       // connection's logger.
-      ColumnTypeAlterer provider = new ColumnTypeAlterer(this, this.dataConnection.GetLogger());
-      return provider;
+      return new ColumnTypeAlterer(this, this.dataConnection.GetLogger());
     }
 
     /// <summary>
@@ -612,8 +607,7 @@ namespace SqlNormalization {
 		public static bool SupportsNativeDataType(string driverName) {
 			// Matches on the CSV data access name, the same value that GetDataAccessName returns.
 			// A null or empty string never matches.
-			bool l = !StringHelper.IsNullOrEmpty(driverName) && StringHelper.Qg(driverName, "CSVRealDbDataAccess");
-			return l;
+			return !StringHelper.IsNullOrEmpty(driverName) && StringHelper.Qg(driverName, "CSVRealDbDataAccess");
 		}
 
 		/// <summary>
@@ -653,22 +647,19 @@ namespace SqlNormalization {
     /// <summary>Gets real data access name.</summary>
     /// <returns>The real data access name.</returns>
     public override string GetDataAccessName() {
-      string dataAccessName = "CSVRealDbDataAccess";
-      return dataAccessName;
+      return "CSVRealDbDataAccess";
     }
 
 		/// <summary>Gets the local catalogs</summary>
     public override CatalogInfo[] GetCatalogs() {
-			CatalogInfo[] catalogs = csvAccess.GetCatalogs();
-			return catalogs;
+			return csvAccess.GetCatalogs();
     }
 
 		/// <summary>List the local schemas in a catalog.</summary>
 		/// <param name="catalogName">The local catalog.</param>
 		/// <returns>An array of schema meta information.</returns>
     public override SchemaInfo[] GetSchemas(string catalogName) {
-			SchemaInfo[] schemas = csvAccess.GetSchemas(catalogName);
-			return schemas;
+			return csvAccess.GetSchemas(catalogName);
     }
 
 		/// <summary>Gets the tables in a schema.</summary>
@@ -678,8 +669,7 @@ namespace SqlNormalization {
 		/// <param name="tableTypes">A table type.</param>
 		/// <returns>An array of the table meta information.</returns>
     public override TableInfo[] GetTables(string catalogName, string schemaName, string tableName, string[] tableTypes) {
-			TableInfo[] tables = csvAccess.GetTables(catalogName, schemaName, tableName, tableTypes);
-			return tables;
+			return csvAccess.GetTables(catalogName, schemaName, tableName, tableTypes);
     }
 
 		/// <summary>List the table columns.</summary>
@@ -690,8 +680,7 @@ namespace SqlNormalization {
 		/// <returns>An array of the table columns.</returns>
     public override ColumnInfo[] GetColumns(string catalogName, string schemaName, string tableName, string columnName) {
 			// The column filter is always dropped, so every column of the table is returned.
-			ColumnInfo[] columns = csvAccess.GetColumns(catalogName, schemaName, tableName, null);
-			return columns;
+			return csvAccess.GetColumns(catalogName, schemaName, tableName, null);
     }
 
 		/// <summary>List the table foreign keys.</summary>
@@ -701,8 +690,7 @@ namespace SqlNormalization {
 		/// <param name="foreignKeyAttribute">A foreign key attribute.</param>
 		/// <returns>An array of the table foreign keys.</returns>
     public override ForeignKeyInfo[] GetForeignKeys(string catalogName, string schemaName, string tableName, int foreignKeyAttribute) {
-			ForeignKeyInfo[] fkis = csvAccess.GetForeignKeys(catalogName, schemaName, tableName, foreignKeyAttribute);
-			return fkis;
+			return csvAccess.GetForeignKeys(catalogName, schemaName, tableName, foreignKeyAttribute);
     }
 
 		/// <summary>List the table primary keys.</summary>
@@ -711,8 +699,7 @@ namespace SqlNormalization {
 		/// <param name="tableName">A table name.</param>
 		/// <returns>An array of the table primary keys.</returns>
     public override PrimaryKeyInfo[] GetPrimaryKeys(string catalogName, string schemaName, string tableName) {
-			PrimaryKeyInfo[] pkis = csvAccess.GetPrimaryKeys(catalogName, schemaName, tableName);
-			return pkis;
+			return csvAccess.GetPrimaryKeys(catalogName, schemaName, tableName);
     }
 
 		/// <summary>List the table indexes.</summary>
@@ -721,8 +708,7 @@ namespace SqlNormalization {
 		/// <param name="tableName">A table name.</param>
 		/// <returns>An array of the table indexes.</returns>
     public override IndexInfo[] GetIndexes(string catalogName, string schemaName, string tableName) {
-			IndexInfo[] indexes = csvAccess.GetIndexes(catalogName, schemaName, tableName);
-			return indexes;
+			return csvAccess.GetIndexes(catalogName, schemaName, tableName);
     }
 
 		/// <summary>List procedures.</summary>
@@ -731,8 +717,7 @@ namespace SqlNormalization {
 		/// <param name="procedureName">A procedure name.</param>
 		/// <returns>An array of the procedures.</returns>
     public override SpInfo[] GetProcedures(string catalogName, string schemaName, string procedureName) {
-			SpInfo[] sps = csvAccess.GetProcedures(catalogName, schemaName, procedureName);
-			return sps;
+			return csvAccess.GetProcedures(catalogName, schemaName, procedureName);
     }
 
 		/// <summary>List procedure parameters.</summary>
@@ -741,8 +726,7 @@ namespace SqlNormalization {
 		/// <param name="procedureName">A procedure name.</param>
 		/// <returns>An array of the procedure parameters.</returns>
     public override SpParameterInfo[] GetProcedureParameters(string catalogName, string schemaName, string procedureName) {
-			SpParameterInfo[] spParams = csvAccess.GetProcedureParameters(catalogName, schemaName, procedureName);
-			return spParams;
+			return csvAccess.GetProcedureParameters(catalogName, schemaName, procedureName);
     }
 
 		/// <summary>List functions.</summary>
@@ -751,8 +735,7 @@ namespace SqlNormalization {
 		/// <param name="functionName">A function name.</param>
 		/// <returns>An array of the functions.</returns>
     public override SpInfo[] GetFunctions(string catalogName, string schemaName, string functionName) {
-			SpInfo[] sps = csvAccess.GetFunctions(catalogName, schemaName, functionName);
-			return sps;
+			return csvAccess.GetFunctions(catalogName, schemaName, functionName);
     }
 
 		/// <summary>List function parameters.</summary>
@@ -761,16 +744,14 @@ namespace SqlNormalization {
 		/// <param name="functionName">A function name.</param>
 		/// <returns>An array of the function parameters.</returns>
     public override SpParameterInfo[] GetFunctionParameters(string catalogName, string schemaName, string functionName) {
-			SpParameterInfo[] spParams = csvAccess.GetFunctionParameters(catalogName, schemaName, functionName);
-			return spParams;
+			return csvAccess.GetFunctionParameters(catalogName, schemaName, functionName);
     }
 
 		/// <summary>Prepares a SQL query.</summary>
 		/// <param name="query">A SQL query.</param>
 		/// <returns>A prepared query result.</returns>
     public override EvdeFen.Sql.PreparedResult PrepareQuery(EvdeFen.Sql.IDataStatement query) {
-			EvdeFen.Sql.PreparedResult result = csvAccess.PrepareQuery(query);
-			return result;
+			return csvAccess.PrepareQuery(query);
     }
 
 		/// <summary>Executes a SQL query.</summary>
@@ -779,15 +760,13 @@ namespace SqlNormalization {
 		/// <param name="timeout">An expiring time for the query.</param>
 		/// <returns>A result set of the SQL query.</returns>
     public override EvdeFen.Sql.IResultSet ExecuteQuery(EvdeFen.Sql.IDataStatement query, QueryParameterCollection parameters, int timeout) {
-			EvdeFen.Sql.IResultSet resultSet = csvAccess.ExecuteQuery(query, parameters, timeout);
-			return resultSet;
+			return csvAccess.ExecuteQuery(query, parameters, timeout);
     }
 
 		/// <summary>Gets the real database product name.</summary>
 		/// <returns>"CSV".</returns>
     public override string GetProviderName() {
-			string productName = "CSV";
-			return productName;
+			return "CSV";
     }
 
 		/// <summary>
@@ -797,8 +776,7 @@ namespace SqlNormalization {
 		/// <returns>Null.</returns>
     protected internal override string BuildConnectionString(KeyedMap<string, string> conninfo) {
 			// The CSV reader connects through its own settings, so no connection string is built.
-			string _null = null;
-			return _null;
+			return null;
     }
 
 		/// <summary>
@@ -809,8 +787,7 @@ namespace SqlNormalization {
 		/// <param name="nameValuePairs">Doesn't matter.</param>
 		/// <returns>Null.</returns>
     protected internal override ConnectionTypeInfo CreateSqlDialect(string url, string urlOriginal, KeyedMap<string, string> nameValuePairs) {
-			ConnectionTypeInfo conObj = null;
-			return conObj;
+			return null;
     }
 
 		/// <summary>
@@ -818,8 +795,7 @@ namespace SqlNormalization {
 		/// </summary>
 		/// <returns>Null.</returns>
     protected internal override DataAccessOptions2 CreateCapabilities() {
-      DataAccessOptions2 metas = null;
-			return metas;
+      return null;
     }
 
 		/// <summary>Null.</summary>
@@ -829,8 +805,7 @@ namespace SqlNormalization {
 		/// <returns>Null.</returns>
     public override object ConvertValue(object field, int operator1, int operationCase) {
 			// Every value converts to null here.
-			object value = null;
-			return value;
+			return null;
     }
 
     /// <summary>

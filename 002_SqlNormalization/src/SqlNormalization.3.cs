@@ -180,14 +180,12 @@ namespace SqlNormalization
                 elseResult = new ConditionalValueExpression(ValueExpression.TrueValue, result);
             }
 
-            ColumnMapping ncc = new CaseFunctionColumn(fc, baseForExprCond, whenList, elseResult);
-            return ncc;
+            return new CaseFunctionColumn(fc, baseForExprCond, whenList, elseResult);
         }
 
         protected internal virtual ColumnMapping TranslateConstant(EvdeFen.Sql.SqlConstantColumn scc)
         {
-            ColumnMapping evaluator = new ValueExpression(scc.Evaluate());
-            return evaluator;
+            return new ValueExpression(scc.Evaluate());
         }
 
         protected internal virtual ColumnMapping TranslateFormula(EvdeFen.Sql.SqlFormulaColumn fc)
@@ -295,16 +293,14 @@ namespace SqlNormalization
             EvdeFen.Sql.SqlExpression leftExpr = column.GetLeft();
             EvdeFen.Sql.SqlExpression rightExpr = column.GetRight();
             EvdeFen.Sql.ComparisonType op = column.IsNotDistinct() ? EvdeFen.Sql.ComparisonType.NOT_DISTINCT_FROM : EvdeFen.Sql.ComparisonType.DISTINCT_FROM;
-            ComparisonExpression cv = TranslateComparison(leftExpr, rightExpr, op);
-            return cv;
+            return TranslateComparison(leftExpr, rightExpr, op);
         }
 
         private ComparisonExpression TranslateComparison(EvdeFen.Sql.SqlExpression leftExpr, EvdeFen.Sql.SqlExpression rightExpr, EvdeFen.Sql.ComparisonType op)
         {
             ItemCollection<ColumnMapping> left = TranslateList(leftExpr);
             ItemCollection<ItemCollection<ColumnMapping>> right = TranslateRows(rightExpr);
-            ComparisonExpression vv = new ComparisonExpression(left, op, right);
-            return vv;
+            return new ComparisonExpression(left, op, right);
         }
 
         private ItemCollection<ColumnMapping> TranslateList(EvdeFen.Sql.SqlExpression expr)
@@ -458,8 +454,7 @@ namespace SqlNormalization
 
         public ConnectionSettings CreateStatement(string connectionString)
         {
-            ConnectionSettings q = new ConnectionSettings(connectionString);
-            return q;
+            return new ConnectionSettings(connectionString);
         }
 
         public void ApplySettings(ConnectionSettings settings)
@@ -590,8 +585,7 @@ namespace SqlNormalization
             batchManager.AddBatch(cds, parser, wrapper.DeriveParameters());
 
             // Following ADO.Net spec
-            int count = commandCount++;
-            return count;
+            return commandCount++;
         }
 
         /// <summary>
@@ -777,8 +771,7 @@ namespace SqlNormalization
                     DeleteCommand.Prepare();
                 }
 
-                int rowsAffected = base.Update(dataRows, tableMapping);
-                return rowsAffected;
+                return base.Update(dataRows, tableMapping);
             }
             finally
             {

@@ -282,8 +282,7 @@ namespace SqlNormalization {
 
         public string GetDescription()
         {
-            string text = "";
-            return text;
+            return "";
         }
 
         public OAuthGrantBase()
@@ -296,8 +295,7 @@ namespace SqlNormalization {
     {
         public new string GetDescription()
         {
-            string ss = null;
-            return ss;
+            return null;
         }
 
         public new void Run(IDocumentStore a)
@@ -584,8 +582,7 @@ namespace SqlNormalization {
 
         virtual public string GetRedirectUrl(EvdeFen.Sql.IDataConnection connection, AzureAuthenticator clientManager)
         {
-            string defaultRedirectUri = clientManager.GetApiBaseUrl();
-            return defaultRedirectUri;
+            return clientManager.GetApiBaseUrl();
         }
 
         public virtual void Run(IDocumentStore context)
@@ -594,8 +591,7 @@ namespace SqlNormalization {
 
         public string GetDescription()
         {
-            string text = "";
-            return text;
+            return "";
         }
 
         public AzureOAuthBase()
@@ -645,8 +641,7 @@ namespace SqlNormalization {
 
         public virtual string GetRedirectTarget(EvdeFen.Sql.IDataConnection connection, AzureAuthenticator clientManager)
         {
-            string defaultRedirectUri = clientManager.GetApiBaseUrl();
-            return defaultRedirectUri;
+            return clientManager.GetApiBaseUrl();
         }
 
         public virtual void Run(IDocumentStore context)
@@ -656,8 +651,7 @@ namespace SqlNormalization {
 
         public string GetDescription()
         {
-            string text = "";
-            return text;
+            return "";
         }
 
         public OAuthPromptBase()
@@ -731,15 +725,13 @@ namespace SqlNormalization {
         public bool IsWorkspaceMapLoaded()
         {
             // the connection filter on workspace only includes specific workspace names
-            bool exactNamesSet = !(this.WorkspaceMap == null);
-            return exactNamesSet;
+            return !(this.WorkspaceMap == null);
         }
 
         public bool IsWorkspaceAllowed(string name)
         {
             // the connection filter on workspace is not set at all (wildcard) or allows this workspace with an exact name
-            bool nameIsIncluded = this.WorkspaceMap == null || this.WorkspaceMap.ContainsKey(name);
-            return nameIsIncluded;
+            return this.WorkspaceMap == null || this.WorkspaceMap.ContainsKey(name);
         }
 
         public string[] GetWorkspaceKeys()
@@ -749,14 +741,12 @@ namespace SqlNormalization {
                 CachedWorkspaceKeys = StringHelper.GetKeys<string, WorkspaceCatalog.WorkspaceEntry>(Workspaces);
             }
 
-            string[] array = CachedWorkspaceKeys;
-            return array;
+            return CachedWorkspaceKeys;
         }
 
         public WorkspaceCatalog.WorkspaceEntry GetWorkspace(string w)
         {
-            WorkspaceCatalog.WorkspaceEntry workspace = Workspaces.Get(w);
-            return workspace;
+            return Workspaces.Get(w);
         }
 
         public string ExtractCatalogName(string dataset, string id)
@@ -795,8 +785,7 @@ namespace SqlNormalization {
 
         public bool HasNoWorkspaces()
         {
-            bool flagFail = Workspaces.Size() == 0;
-            return flagFail;
+            return Workspaces.Size() == 0;
         }
 
         public void Reset()
@@ -832,38 +821,32 @@ namespace SqlNormalization {
             /// </summary>
             public bool HasCapacity()
             {
-                bool flag = !StringHelper.IsNullOrEmpty(this.rawFqdn) && !StringHelper.IsNullOrEmpty(this.azureServer);
-                return flag;
+                return !StringHelper.IsNullOrEmpty(this.rawFqdn) && !StringHelper.IsNullOrEmpty(this.azureServer);
             }
 
             public string GetObjectId()
             {
-                string text = this.objectId;
-                return text;
+                return this.objectId;
             }
 
             public string GetCapacityUrl()
             {
-                string text = this.capacityUrl;
-                return text;
+                return this.capacityUrl;
             }
 
             public string GetCapacityObjectId()
             {
-                string text = this.capacityObjectId;
-                return text;
+                return this.capacityObjectId;
             }
 
             public string GetAzureServer()
             {
-                string text = this.azureServer;
-                return text;
+                return this.azureServer;
             }
 
             public string GetRawFqdn()
             {
-                string text = this.rawFqdn;
-                return text;
+                return this.rawFqdn;
             }
 
             public void SetCapacityObjectId(string a)
@@ -1012,8 +995,7 @@ namespace SqlNormalization {
 
         internal protected static string EscapeIdentifier(string val)
         {
-            string result = val.Replace("]", "]]");
-            return result;
+            return val.Replace("]", "]]");
         }
 
         internal protected static string EscapeLiteral(string val)
@@ -1229,8 +1211,7 @@ namespace SqlNormalization {
 
         public string GetDescription()
         {
-            string text = "";
-            return text;
+            return "";
         }
 
         public CatalogQuery()

@@ -426,8 +426,7 @@ namespace SqlNormalization
 
         private MockQueryRunner TryBuild(QueryStatementBuilder builder, IDataAccessor accessor)
         {
-            MockQueryRunner runner = builder.Build2(accessor);
-            return runner;
+            return builder.Build2(accessor);
         }
 
         private void Release(MockQueryRunner res)

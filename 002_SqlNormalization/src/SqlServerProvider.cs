@@ -111,8 +111,7 @@ namespace SqlNormalization
                     // sp_rename takes both names as N'...' string literals, so embedded single
                     // quotes are doubled. The new name is passed unqualified because sp_rename
                     // keeps the existing schema.
-                    string ret = string.Format("EXEC sp_rename N'{0}', N'{1}'", EscapeQuotes(BuildTableName(stmt.GetTable())), EscapeQuotes(base.NormalizeIdentifier(action.GetNameToTable().GetName())));
-                    return ret;
+                    return string.Format("EXEC sp_rename N'{0}', N'{1}'", EscapeQuotes(BuildTableName(stmt.GetTable())), EscapeQuotes(base.NormalizeIdentifier(action.GetNameToTable().GetName())));
                 }
                 else if (stmt.GetAlterTableAction() is EvdeFen.Sql.ReNameColumnAction)
                 {
@@ -122,8 +121,7 @@ namespace SqlNormalization
                     // is bracket-encoded and quoted before the whole string is escaped for the
                     // literal.
                     string oldColumnUri = EscapeQuotes(BuildTableName(stmt.GetTable()) + "." + rebuildOptions.QuoteIdentifierWithDot(EncodeIdentifier(action.GetSrcColumn().GetColumnName())));
-                    string ret = string.Format("EXEC sp_rename N'{0}', N'{1}', 'COLUMN'", oldColumnUri, EscapeQuotes(base.NormalizeIdentifier(action.GetNameToColumn().GetColumnName())));
-                    return ret;
+                    return string.Format("EXEC sp_rename N'{0}', N'{1}', 'COLUMN'", oldColumnUri, EscapeQuotes(base.NormalizeIdentifier(action.GetNameToColumn().GetColumnName())));
                 }
             }
 
@@ -665,8 +663,7 @@ namespace SqlNormalization
 
         protected internal override int GetDataTypeCodeFromName(string typeName)
         {
-            int columnType = LookupTypeCode(typeName);
-            return columnType;
+            return LookupTypeCode(typeName);
         }
 
         protected internal override DataAccessBase CreateLogger()

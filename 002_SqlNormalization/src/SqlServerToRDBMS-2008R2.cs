@@ -46,8 +46,7 @@ namespace SqlNormalization
 			SqlColumn column
 			)
 			{
-				SqlColumn result = Visit(column);
-				return result;
+				return Visit(column);
 			}
 
 			protected override SqlExpression Visit(
@@ -245,9 +244,7 @@ namespace SqlNormalization
 
 			NormalizationOption option = NormalizationOption.BuildNormalizationOption(options);
 			QueryNormalizer normalizer = new QueryNormalizer();
-			SqlSelectStatement result = (SqlSelectStatement) normalizer.Normalize(option, statement, analyzer.GetOptions());
-
-			return result;
+			return (SqlSelectStatement) normalizer.Normalize(option, statement, analyzer.GetOptions());
 		}
 	}
 
@@ -264,9 +261,7 @@ namespace SqlNormalization
 
 		public override bool IsPassThrough()
 		{
-			bool result = true;
-
-			return result;
+			return true;
 		}
 
 		// Return a copy of the table which carries the given join.
@@ -560,9 +555,7 @@ namespace SqlNormalization
 
 		public override bool IsPassThrough()
 		{
-			bool result = false;
-
-			return result;
+			return false;
 		}
 
 		private static AliasedSelectStatement BuildGroupedSelect(
@@ -788,9 +781,7 @@ namespace SqlNormalization
 		KeyedMap<SqlColumn, SqlColumn> columnMap
 		)
 		{
-			SqlConditionNode result = (SqlConditionNode) SqlColumnRewriter.RewriteExpression(condition, columnMap);
-
-			return result;
+			return (SqlConditionNode) SqlColumnRewriter.RewriteExpression(condition, columnMap);
 		}
 
 		protected static void ReplaceImplicitColumns(

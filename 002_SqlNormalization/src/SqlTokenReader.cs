@@ -839,8 +839,7 @@ namespace SqlNormalization
 		char c = NextChar();
             char end = '"';
 			lastTokenQuoted = true;
-			string ret = ReadQuotedText(end, buffer);
-         return ret;
+			return ReadQuotedText(end, buffer);
 		}
 
 		/// <summary>
@@ -851,8 +850,7 @@ namespace SqlNormalization
 		char c = NextChar();
       char end = '`';
 		lastTokenQuoted = true;
-		string ret = ReadQuotedText(end, buffer);
-         return ret;
+		return ReadQuotedText(end, buffer);
 		}
 
 		/// <summary>
@@ -866,8 +864,7 @@ namespace SqlNormalization
 				end = c;
 			}
 			lastTokenQuoted = true;
-			string ret = ReadQuotedText(end, buffer);
-         return ret;
+			return ReadQuotedText(end, buffer);
 		}
 
 		/// <summary>

@@ -152,9 +152,7 @@ namespace SqlNormalization {
     /// false.
     /// </summary>
     public override ResultDataType GetDataType(int dataType, object columnSize, object precision, object scale) {
-      ResultDataType result = ResolveDataType(dataType, columnSize, precision, scale, false);
-
-      return result;
+      return ResolveDataType(dataType, columnSize, precision, scale, false);
     }
 
     /// <summary>
@@ -166,15 +164,11 @@ namespace SqlNormalization {
       int precisionValue = ToInt(precision);
       int scaleValue = ToInt(scale);
 
-      ResultDataType result = ResolveDataType(dataType, sizeValue, precisionValue, scaleValue, isKey);
-
-      return result;
+      return ResolveDataType(dataType, sizeValue, precisionValue, scaleValue, isKey);
     }
 
     public override ResultDataType GetDataType(int dataType, int columnSize, int precision, int scale) {
-      ResultDataType result = ResolveDataType(dataType, columnSize, precision, scale, false);
-
-      return result;
+      return ResolveDataType(dataType, columnSize, precision, scale, false);
     }
 
     /// <summary>
@@ -2162,9 +2156,7 @@ namespace SqlNormalization {
     /// Key size is 255 unless MaxKeyColumnSize was set, either by property or by database option.
     /// </summary>
     protected internal int GetKeyColumnSize() {
-      int result = MaxKeyColumnSize == -1 ? 255 : MaxKeyColumnSize;
-
-      return result;
+      return MaxKeyColumnSize == -1 ? 255 : MaxKeyColumnSize;
     }
 
     /// <summary>

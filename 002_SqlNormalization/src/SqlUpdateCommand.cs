@@ -299,8 +299,7 @@ namespace SqlNormalization {
 			l.SetUpdateStatement(o);
 			l.SetUpdateColumns(n);
 			l.SetCriteria(null);
-			string m = l.Build();
-			return m;
+			return l.Build();
 		}
 
 		protected internal virtual string BuildSelectSql(SqlCollection<SqlColumn> l) {
@@ -549,8 +548,7 @@ namespace SqlNormalization {
 				}
 			}
 
-			QueryPlan result = new QueryPlan(SqlParser.Parse(SqlBuilder.CreateBuilder().Build(p)), subQueryParameters);
-			return result;
+			return new QueryPlan(SqlParser.Parse(SqlBuilder.CreateBuilder().Build(p)), subQueryParameters);
 		}
 		private static void RequireKeyCriteria(SqlStatement l, KeyedMap<string, ColumnCollection> m) {
 			if (l == null || m == null) {
@@ -1501,13 +1499,11 @@ namespace SqlNormalization {
 			}
 
 			public SqlParser Parser() {
-				SqlParser l = parser;
-				return l;
+				return parser;
 			}
 
 			public QueryParameterCollection Parameters() {
-				QueryParameterCollection l = parameters;
-				return l;
+				return parameters;
 			}
 		}
 	}

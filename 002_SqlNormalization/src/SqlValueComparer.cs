@@ -137,46 +137,39 @@ namespace SqlNormalization
 
     private bool IsUnsignedLong(object obj)
     {
-      bool lE = (obj is ulong);
-      return lE;
+      return (obj is ulong);
     }
 
     private bool IsInteger(object obj)
     {
-      bool lE = (obj is sbyte || obj is byte || obj is short || obj is ushort || obj is int || obj is uint || obj is long);
-      return lE;
+      return (obj is sbyte || obj is byte || obj is short || obj is ushort || obj is int || obj is uint || obj is long);
     }
 
     private bool IsFloatingPoint(object obj)
     {
-      bool lE = (obj is double || obj is float);
-      return lE;
+      return (obj is double || obj is float);
     }
 
     private bool IsDecimal(object obj)
     {
-      bool lE = (obj is decimal);
-      return lE;
+      return (obj is decimal);
     }
 
     private bool IsDateOnly(object obj)
     {
       // A DateValue counts as date-only only when uF() returns 1; every other DateValue falls
       // through to the timestamp test.
-      bool lE = (obj is DateValue && ((DateValue)obj).uF() == 1);
-      return lE;
+      return (obj is DateValue && ((DateValue)obj).uF() == 1);
     }
 
     private bool IsDateTime(object obj)
     {
-      bool lE = (obj is DateValue);
-      return lE;
+      return (obj is DateValue);
     }
 
     private bool IsBoolean(object obj)
     {
-      bool lE = (obj is bool);
-      return lE;
+      return (obj is bool);
     }
 
     /// <summary>

@@ -283,8 +283,7 @@ namespace SqlNormalization
 			*/
 		public static string FormatCertificateInfo(CertificateReader p_cParser)
 		{
-			string sCertDetails = StringHelper.FormatString("Subject: {0} SubjectAltNames: {1} Issuer: {2} Expires: {3}", p_cParser.EH(), p_cParser.gQ(), p_cParser.n(), p_cParser.P());
-			return sCertDetails;
+			return StringHelper.FormatString("Subject: {0} SubjectAltNames: {1} Issuer: {2} Expires: {3}", p_cParser.EH(), p_cParser.gQ(), p_cParser.n(), p_cParser.P());
 		}
 		protected virtual void OnValidated(IDocumentStore p_cStore)
 		{

@@ -49,8 +49,7 @@ namespace SqlNormalization {
 
 
     public string GetDefaultName() {
-      string str = "";
-      return str;
+      return "";
     }
 
 
@@ -178,20 +177,17 @@ namespace SqlNormalization {
       int columnSize = this.dataType == 16 ? 255 : typeInfo.GetColumnSize(this.dataType);
       // When Uppercase is set, every name written into the metadata row is upper-cased, including
       // the fixed catalog and schema labels.
-      ColumnInfo retVal = new MetaInfo(ordinal, this.Options.Uppercase ? StringHelper.ToUpper("EvdeFen") : "EvdeFen", this.Options.Uppercase ? StringHelper.ToUpper("PowerBIXMLA") : "PowerBIXMLA", this.Options.Uppercase ? StringHelper.ToUpper(tableName) : tableName,
+      return new MetaInfo(ordinal, this.Options.Uppercase ? StringHelper.ToUpper("EvdeFen") : "EvdeFen", this.Options.Uppercase ? StringHelper.ToUpper("PowerBIXMLA") : "PowerBIXMLA", this.Options.Uppercase ? StringHelper.ToUpper(tableName) : tableName,
                                        this.Options.Uppercase ? StringHelper.ToUpper(tableName) : tableName, this.Options.Uppercase ? StringHelper.ToUpper(this.ColumnName) : this.ColumnName, this.Options.Uppercase ? StringHelper.ToUpper(this.ColumnName) : this.ColumnName, this.dataType, 0, columnSize,
                                        typeInfo.GetPrecision(this.dataType), typeInfo.GetScale(this.dataType), false, false, false, true, false, false, false, this.defaultValue, null, null);
-      return retVal;
     }
 
     public virtual string GetTypeName() {
-      string retVal = this.TypeName;
-      return retVal;
+      return this.TypeName;
     }
 
     public string GetDescription() {
-      string retVal = this.description;
-      return retVal;
+      return this.description;
     }
   }
 
@@ -204,8 +200,7 @@ namespace SqlNormalization {
     /// regard to case.
     /// </summary>
     public static bool IsPassthroughTable(SqlTable table) {
-      bool retVal = table != null && table.IsFunctionValueTable() && StringHelper.ContainsIgnoreCase(PassthroughDataAccess.SpecialFunctionNames, table.GetName());
-      return retVal;
+      return table != null && table.IsFunctionValueTable() && StringHelper.ContainsIgnoreCase(PassthroughDataAccess.SpecialFunctionNames, table.GetName());
     }
     public override IResultSet ExecuteQuery(IDataStatement statement, QueryParameterCollection parameters, int maxRows) {
       // When QueryPassthrough is off or missing, the statement goes to the wrapped data access
@@ -229,12 +224,10 @@ namespace SqlNormalization {
           TableFunctionExecutorBase executor = new ExecSpTableFunction((DataConnection) base._connObj);
           executor.SetQuery(query);
           executor.SetParameters(parameters);
-          IResultSet retVal = executor.Execute(maxRows);
-          return retVal;
+          return executor.Execute(maxRows);
         } else if (StringHelper.IsKeyMatch(name, "NativeQuery") || StringHelper.IsKeyMatch(name, "VALUES_DERIVED_TABLE")) {
 
-          IResultSet retVal = base.ExecuteQuery(statement, parameters, maxRows);
-          return retVal;
+          return base.ExecuteQuery(statement, parameters, maxRows);
         }
       }
 
@@ -248,9 +241,7 @@ namespace SqlNormalization {
 
       // The table must be resolved before the result set is opened.
       command.ResolveTable();
-      IResultSet result = command.OpenResultSet();
-
-      return result;
+      return command.OpenResultSet();
     }
   }
 
@@ -260,8 +251,7 @@ namespace SqlNormalization {
       this.connection = connection;
     }
     public IDataConnection GetConnection() {
-      IDataConnection retVal = this.connection;
-      return retVal;
+      return this.connection;
     }
 
     public virtual string[] GetTableTypes() {

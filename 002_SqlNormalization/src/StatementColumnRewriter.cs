@@ -38,8 +38,7 @@ namespace SqlNormalization
 
 		private bool ShouldResolveColumns()
 		{
-			bool result = !this.skipResolution;
-			return result;
+			return !this.skipResolution;
 		}
 
 		protected override SqlColumn Visit(SqlColumn column)

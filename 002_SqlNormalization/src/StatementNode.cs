@@ -23,8 +23,7 @@ namespace SqlNormalization
 		#region members
 		
 		private SqlTable FindTable() {
-			SqlTable store = GetStatementTable(GetStatement());
-			return store;
+			return GetStatementTable(GetStatement());
 		}
 
 		#endregion
@@ -32,18 +31,15 @@ namespace SqlNormalization
 		#region accessors
 		
 		internal TNode GetNode() {
-			TNode result = node;
-			return result;
+			return node;
 		}
 
 		public ItemCollection<IVisitorTarget<TNode>> GetChildren() {
-			ItemCollection<IVisitorTarget<TNode>> result = children;
-			return result;
+			return children;
 		}
 		
 		public SqlStatement GetStatement() {
-			SqlStatement result = statement;
-			return result;
+			return statement;
 		}
 
 		#endregion
@@ -139,8 +135,7 @@ namespace SqlNormalization
         protected abstract void ApplyAt(int depth, IQueryPlanner planner);
 
 		protected virtual SqlTable GetStatementTable(SqlStatement st) {
-			SqlTable table = st.GetTable();
-			return table;
+			return st.GetTable();
 		}
 
         #endregion

@@ -31,22 +31,19 @@ namespace SqlNormalization {
         public virtual bool IsPassThrough() { return false; }
     protected static IFunction ResolveFunction(SqlFormulaColumn column, SqlQueryAnalyzer queryAnalyzer) {
             IFunctionResolver resolver = GetFunctionResolver(queryAnalyzer);
-            IFunction function = resolver.ResolveFunction(column, false);
-            return function;
+            return resolver.ResolveFunction(column, false);
         }
         protected static IFunctionResolver GetFunctionResolver(SqlQueryAnalyzer queryAnalyzer) {
             SqlStatement statement = queryAnalyzer.GetStatement2();
             IDataConnection connection = queryAnalyzer.GetOptions();
-            IFunctionResolver resolver = connection.GetFunctionResolver(statement);
-            return resolver;
+            return connection.GetFunctionResolver(statement);
         }
         /// <summary>
         /// Same as BuildNestedSelect with no extra columns, giving "SELECT alias.* FROM (select)
         /// alias" plus the limit.
         /// </summary>
         internal static SqlSelectStatement WrapInNestedSelect(SqlSelectStatement select, string alias, SqlExpression limit) {
-            SqlSelectStatement nested = BuildNestedSelect(select, alias, limit, new SqlCollection<SqlColumn>());
-            return nested;
+            return BuildNestedSelect(select, alias, limit, new SqlCollection<SqlColumn>());
         }
         /// <summary>
         /// The wildcard is inserted at position 0, so caller-supplied columns follow it; the passed
@@ -197,8 +194,7 @@ namespace SqlNormalization {
         /// </summary>
         private static int aliasCounter = 1000;
         public static string NextAlias(string prefix) {
-            string alias = prefix + aliasCounter++;
-            return alias;
+            return prefix + aliasCounter++;
         }
     }
 }

@@ -19,28 +19,22 @@ namespace SqlNormalization {
 			}
 		}
 		protected internal override RequestArgs NewRequestArgs() {
-			RequestArgs args = new RequestArgs();
-			return args;
+			return new RequestArgs();
 		}
 		protected internal override ResponseArgs NewResponseArgs() {
-			ResponseArgs args = new ResponseArgs();
-			return args;
+			return new ResponseArgs();
 		}
 		protected internal override ItemArgs NewItemArgs() {
-			ItemArgs args = new ItemArgs();
-			return args;
+			return new ItemArgs();
 		}
 		protected internal override AttributeList GetPendingQueue() {
-			AttributeList queue = this.pendingQueue;
-			return queue;
+			return this.pendingQueue;
 		}
 		protected internal override AttributeList GetReadyQueue() {
-			AttributeList queue = this.readyQueue;
-			return queue;
+			return this.readyQueue;
 		}
 		protected internal override AttributeList GetDoneQueue() {
-			AttributeList queue = this.doneQueue;
-			return queue;
+			return this.doneQueue;
 		}
 		public override void SetFlags(int kind, int value, bool[] flags) {
 			bool hasTarget = this.flagTarget != null;

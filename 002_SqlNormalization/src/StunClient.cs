@@ -173,8 +173,7 @@ internal class StunClient :StunBaseClient
 
  public byte[] GetNonce()
  {
-  byte[] value = nonce;
-  return value;
+  return nonce;
  }
 
  public void SetNonce(byte[] value)
@@ -189,8 +188,7 @@ internal class StunClient :StunBaseClient
 
  public byte[] GetThirdPartyAttribute()
  {
-  byte[] value = thirdPartyAttribute;
-  return value;
+  return thirdPartyAttribute;
  }
 
  public void SetAccessToken(string value)
@@ -205,8 +203,7 @@ internal class StunClient :StunBaseClient
 
  public AttributeList GetExtraAttributes()
  {
-  AttributeList value = extraAttributes;
-  return value;
+  return extraAttributes;
  }
 
  public string GetLocalHost()
@@ -632,8 +629,7 @@ internal class StunClient :StunBaseClient
  {
   PaddingBuffer buffer = new PaddingBuffer(16);
   buffer.R(System.Guid.NewGuid().ToByteArray());
-  byte[] id = buffer.I(0, classic ? 16 : 12);
-  return id;
+  return buffer.I(0, classic ? 16 : 12);
  }
 
  /// <summary>
@@ -642,32 +638,27 @@ internal class StunClient :StunBaseClient
  /// </summary>
  public static bool IsIndication(int messageType)
  {
-  bool result = (messageType & 272) == 16;
-  return result;
+  return (messageType & 272) == 16;
  }
 
  public static bool IsResponse(int messageType)
  {
-  bool result = (messageType & 256) == 256;
-  return result;
+  return (messageType & 256) == 256;
  }
 
  public static bool IsRequest(int messageType)
  {
-  bool result = (messageType & 272) == 0;
-  return result;
+  return (messageType & 272) == 0;
  }
 
  public static bool IsError(int messageType)
  {
-  bool result = (messageType & 272) == 272;
-  return result;
+  return (messageType & 272) == 272;
  }
 
  public static bool IsSuccess(int messageType)
  {
-  bool result = (messageType & 272) == 256;
-  return result;
+  return (messageType & 272) == 256;
  }
 
  /// <summary>
@@ -676,8 +667,7 @@ internal class StunClient :StunBaseClient
  /// </summary>
  public static bool IsStunMessage(byte[] packet)
  {
-  bool result = packet != null && packet.Length > 0 && packet[0] >> 6 == 1;
-  return result;
+  return packet != null && packet.Length > 0 && packet[0] >> 6 == 1;
  }
 
  protected internal override string GetPropertyValue(ParameterReader parameter)
@@ -910,8 +900,7 @@ internal class StunClient :StunBaseClient
   message.oP(GetThirdPartyAttribute());
   message.n().AddRange((System.Collections.ICollection)GetExtraAttributes());
   message.Q();
-  byte[] data = message.n(classicMode);
-  return data;
+  return message.n(classicMode);
  }
 
  /// <summary>

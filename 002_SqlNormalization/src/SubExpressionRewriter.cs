@@ -18,8 +18,7 @@ namespace SqlNormalization {
 		}
 
 		protected internal override bool ShouldApply(SqlStatement statement) {
-			bool result = IsSelectWithColumnsAndTable(statement);
-			return result;
+			return IsSelectWithColumnsAndTable(statement);
 		}
 	}
 }

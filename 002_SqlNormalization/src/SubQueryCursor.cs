@@ -174,8 +174,7 @@ namespace SqlNormalization
 
         protected override bool IsValidResult(IResultSet ors)
         {
-            bool i = ors.GetColumnCount() == 1;
-            return i;
+            return ors.GetColumnCount() == 1;
         }
 
         /// <summary>
@@ -183,8 +182,7 @@ namespace SqlNormalization
         /// </summary>
         protected override bool ShouldRefresh(bool b)
         {
-            bool v = b && (!resultRead && !exhausted);
-            return v;
+            return b && (!resultRead && !exhausted);
         }
 
         /// <summary>
@@ -215,8 +213,7 @@ namespace SqlNormalization
         /// </summary>
         protected override IResultSet ExecuteSubQuery(bool dc, int t)
         {
-            IResultSet i       = cachedResult != null ? cachedResult : base.ExecuteSubQuery(dc, t);
-            return i;
+            return cachedResult != null ? cachedResult : base.ExecuteSubQuery(dc, t);
         }
 
         #endregion
@@ -418,8 +415,7 @@ namespace SqlNormalization
 
         public override bool IsSourceOf(object query)
         {
-            bool eq = this.Eb() == query || (this.Eb() is SqlSubQueryExpression && ((SqlSubQueryExpression)this.Eb()).GetQuery() == query);
-            return eq;
+            return this.Eb() == query || (this.Eb() is SqlSubQueryExpression && ((SqlSubQueryExpression)this.Eb()).GetQuery() == query);
         }
 
         public void EnableFetch()
@@ -747,14 +743,12 @@ namespace SqlNormalization
 
         protected override ISubQuery CreateInstance(SqlSubQueryExpression newSqlExpr, string newAlias, IExpressionBase newCond, bool isJoin, IDataAccessor sessionCxt, IQueryContext dbMgr)
         {
-            ISubQuery v    = new MultiColumnSubQueryCursor(newSqlExpr, newAlias, (CriteriaCondition)newCond, isJoin, sessionCxt, dbMgr, GetSliceContext(), this.columnCount);
-            return v;
+            return new MultiColumnSubQueryCursor(newSqlExpr, newAlias, (CriteriaCondition)newCond, isJoin, sessionCxt, dbMgr, GetSliceContext(), this.columnCount);
         }
 
         protected override bool IsValidResult(IResultSet ors)
         {
-            bool i = ors.GetColumnCount() == this.columnCount;
-            return i;
+            return ors.GetColumnCount() == this.columnCount;
         }
 
         protected override IValueNode ReadResult(IResultSet rs)

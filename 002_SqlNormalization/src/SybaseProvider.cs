@@ -13,8 +13,7 @@ namespace SqlNormalization
 
         public override string GetProviderName()
         {
-            string name = "Sybase";
-            return name;
+            return "Sybase";
         }
 
         /// <summary>
@@ -30,8 +29,7 @@ namespace SqlNormalization
 
         public override string GetDataAccessName()
         {
-            string dataAccessName = "CDATASyBaseDataAccess";
-            return dataAccessName;
+            return "CDATASyBaseDataAccess";
         }
 
         protected internal override bool IsCustomTypeSupported(string typeName)

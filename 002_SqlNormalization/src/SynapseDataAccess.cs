@@ -245,8 +245,7 @@ namespace SqlNormalization {
 	/// Temp tables get no name prefix, whichever flag is passed.
 	/// </summary>
 	public override string GetTempTablePrefix(bool ss) {
-		string d="";
-		return d;
+		return "";
 	}
 
 	
@@ -321,8 +320,7 @@ namespace SqlNormalization {
 				}
 			}
 
-			string[] eefv=new string[] { catValue, schValue };
-			return eefv;
+			return new string[] { catValue, schValue };
 		}
 		catch (System.Exception ex) {
 			this.WriteLog("Failed to get the sys_connection_properties info, error message: "+StringHelper.GetMessage(ex), 3);
@@ -679,8 +677,7 @@ namespace SqlNormalization {
 	/// adds to it.
 	/// </summary>
 	public static bool IsSynapseProvider(string vv) {
-		bool csv=!StringHelper.IsNullOrEmpty(vv)&&(StringHelper.ContainsIgnoreCase(vv, "synapse")||StringHelper.ContainsIgnoreCase(vv, "System.Data.CData.AzureSynapse"));
-		return csv;
+		return !StringHelper.IsNullOrEmpty(vv)&&(StringHelper.ContainsIgnoreCase(vv, "synapse")||StringHelper.ContainsIgnoreCase(vv, "System.Data.CData.AzureSynapse"));
 	}
 	}
 

@@ -37,8 +37,7 @@ namespace SqlNormalization
 
         public virtual string[] GetCustomColumnNames()
         {
-            string[] a = null;
-            return a;
+            return null;
         }
 
         /// <summary>
@@ -48,8 +47,7 @@ namespace SqlNormalization
         public virtual ColumnInfo[] GetColumns(IDataAccess a)
         {
             ColumnDescriptor2[] g = LoadCustomColumns(a);
-            ColumnInfo[] h = MergeColumns(Columns, g);
-            return h;
+            return MergeColumns(Columns, g);
         }
 
         public void SetNaming(ColumnOptions a)
@@ -63,8 +61,7 @@ namespace SqlNormalization
 
         protected internal virtual DbOptions? GetDbOptions()
         {
-            DbOptions? a = null;
-            return a;
+            return null;
         }
 
         /// <summary>
@@ -222,43 +219,37 @@ namespace SqlNormalization
             ItemCollection<string> k = new ItemCollection<string>(2);
             k.Add("IsPseudoColumn");
             k.Add("true");
-            ColumnInfo l = new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
+            return new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
                 Naming.L ? StringHelper.fc(g) : g, Naming.L ? StringHelper.fc(g) : g, 16, 0, h, h, 0, false, false, false, true, true, false, false, null, null, k);
-            return l;
         }
 
         protected internal ColumnInfo CreateBooleanColumn(int a, string g, int h)
         {
-            ColumnInfo k = new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
+            return new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
                 Naming.L ? StringHelper.fc(g) : g, Naming.L ? StringHelper.fc(g) : g, 16, 0, h, h, 0, false, false, false, true, true, false, false, null, null, null);
-            return k;
         }
 
         protected internal ColumnInfo CreateIntegerColumn(int a, string g)
         {
-            ColumnInfo h = new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
+            return new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
                 Naming.L ? StringHelper.fc(g) : g, Naming.L ? StringHelper.fc(g) : g, 11, 0, 4, 10, 0, false, false, false, true, true, false, false, null, null, null);
-            return h;
         }
 
         protected internal ColumnInfo CreateSmallIntColumn(int a, string g)
         {
-            ColumnInfo h = new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
+            return new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
                 Naming.L ? StringHelper.fc(g) : g, Naming.L ? StringHelper.fc(g) : g, 10, 0, 2, 5, 0, false, false, false, true, true, false, false, null, null, null);
-            return h;
         }
 
         protected internal ColumnInfo CreateBigIntColumn(int a, string g)
         {
-            ColumnInfo h = new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
+            return new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
                 Naming.L ? StringHelper.fc(g) : g, Naming.L ? StringHelper.fc(g) : g, 12, 0, 8, 19, 0, false, false, false, true, true, false, false, null, null, null);
-            return h;
         }
 
         protected internal ColumnInfo CreateBitColumn(int a, string g)
         {
-            ColumnInfo h = CreateBitColumnWithOptions(a, g, false);
-            return h;
+            return CreateBitColumnWithOptions(a, g, false);
         }
 
         /// <summary>
@@ -276,16 +267,14 @@ namespace SqlNormalization
                 k.Add("true");
             }
 
-            ColumnInfo l = new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
+            return new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
                 Naming.L ? StringHelper.fc(g) : g, Naming.L ? StringHelper.fc(g) : g, 3, 0, 1, 1, 0, false, false, false, true, true, false, false, null, null, k);
-            return l;
         }
 
         protected internal ColumnInfo CreateFloatColumn(int a, string g)
         {
-            ColumnInfo h = new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
+            return new MetaInfo(a, Naming.L ? StringHelper.fc("EvdeFen") : "EvdeFen", Naming.L ? StringHelper.fc("PowerBIXMLA") : "PowerBIXMLA", Naming.L ? StringHelper.fc(TableName) : TableName, Naming.L ? StringHelper.fc(TableName) : TableName,
                 Naming.L ? StringHelper.fc(g) : g, Naming.L ? StringHelper.fc(g) : g, 6, 0, 8, 0, 7, false, false, false, true, true, false, false, null, null, null);
-            return h;
         }
 
         /// <summary>
@@ -328,8 +317,7 @@ namespace SqlNormalization
 
         protected internal string GetPrimaryFilter(SqlQueryStatement a, string g, QueryParameterCollection h)
         {
-            string k = ResolveColumnFilter(a, g, h, false);
-            return k;
+            return ResolveColumnFilter(a, g, h, false);
         }
 
         /// <summary>

@@ -311,14 +311,12 @@ namespace SqlNormalization
             row.c(a.P());
             row.n(SqlInfoTable.NameColumn, g);
             row.n(SqlInfoTable.ValueColumn, h);
-            IPropertyBag result = new IResultSetMeta(new RowSource("", new RowDefinition(false, a, row, null)), true);
-            return result;
+            return new IResultSetMeta(new RowSource("", new RowDefinition(false, a, row, null)), true);
         }
 
         private static string[] GetSupportedOperators()
         {
-            string[] result = ConnectionSettings2.ComparisonOperators();
-            return result;
+            return ConnectionSettings2.ComparisonOperators();
         }
 
         /// <summary>
@@ -425,8 +423,7 @@ namespace SqlNormalization
 
         private static string GetSqlCapabilities()
         {
-            string result = ConnectionSettings2.SupportedFeatures();
-            return result;
+            return ConnectionSettings2.SupportedFeatures();
         }
 
         /// <summary>
@@ -492,8 +489,7 @@ namespace SqlNormalization
         {
             string field = this.GetPrimaryFilter(g, "Id", k);
             string field2 = this.GetPrimaryFilter(g, "ConnectionId", k);
-            ItemCollection<IPropertyBag> result = this.BuildStatsRows(field2, field);
-            return result;
+            return this.BuildStatsRows(field2, field);
         }
 
         private ItemCollection<IPropertyBag> BuildStatsRows(string a, string g)
@@ -525,8 +521,7 @@ namespace SqlNormalization
             // string.Concat turns Tally into its text form, so AffectedRows is stored as a string
             // here.
             row.n(QueryStatsTable.AffectedRowsColumn, string.Concat(a.Tally));
-            IPropertyBag result = new IResultSetMeta(new RowSource("", new RowDefinition(false, schema, row, null)), true);
-            return result;
+            return new IResultSetMeta(new RowSource("", new RowDefinition(false, schema, row, null)), true);
         }
 
         public static readonly int IdColumn = 0;
@@ -573,8 +568,7 @@ namespace SqlNormalization
         {
             DataConnection connection = (DataConnection)((ConnectionAccessor)a).GetConnection();
             string field = this.GetPrimaryFilter(g, "Query", h);
-            ItemCollection<IPropertyBag> result = this.BuildStatusRows(field, connection);
-            return result;
+            return this.BuildStatusRows(field, connection);
         }
 
         private ItemCollection<IPropertyBag> BuildStatusRows(string a, DataConnection g)

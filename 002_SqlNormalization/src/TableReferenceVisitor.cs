@@ -28,8 +28,7 @@ namespace SqlNormalization {
 		protected override SqlTable Visit(SqlTable node) {
 			listener.Filter(null, node);
 			
-			SqlTable ret = base.Visit(node);
-			return ret;
+			return base.Visit(node);
 		}
 	}
 }

@@ -773,8 +773,7 @@ namespace SqlNormalization
 
 		public int GetCurrentPacketSize()
 		{
-			int result = this.currentPacketSize;
-			return result;
+			return this.currentPacketSize;
 		}
 
 		public void SetDebugLogging(bool enabled)
@@ -789,8 +788,7 @@ namespace SqlNormalization
 
 		private double Now()
 		{
-			double result = BbrCongestionControl.NowMilliseconds();
-			return result;
+			return BbrCongestionControl.NowMilliseconds();
 		}
 
 		public void OnPacketSent(RateSample packet)
@@ -970,20 +968,17 @@ namespace SqlNormalization
 
 		public bool HasHeadroom()
 		{
-			bool result = this.packetsInFlight < this.cwnd;
-			return result;
+			return this.packetsInFlight < this.cwnd;
 		}
 
 		public bool CanSendMore()
 		{
-			bool result = this.HasHeadroom();
-			return result;
+			return this.HasHeadroom();
 		}
 
 		public double GetPacingInterval()
 		{
-			double result = this.nextSendTimeInterval;
-			return result;
+			return this.nextSendTimeInterval;
 		}
 
 		private void ResetRateSample()
@@ -1261,8 +1256,7 @@ namespace SqlNormalization
 		{
 			// Assumes max - min + 1 fits a byte. Here 0..6 maps to cycleIndex 1..7, and the
 			// advance then gives 2..7 or 0, so phase 1 (0.75) is never the starting phase.
-			int result = RandomBytes.sJ(1)[0] % (max - min + 1) + min;
-			return result;
+			return RandomBytes.sJ(1)[0] % (max - min + 1) + min;
 		}
 
 		private void EnterProbeBw()
@@ -1413,8 +1407,7 @@ namespace SqlNormalization
 
 		private bool InLossRecovery()
 		{
-			bool result = false;
-			return result;
+			return false;
 		}
 
 		private long SaveCwnd()
@@ -1481,22 +1474,19 @@ namespace SqlNormalization
 
 		private long Max(long first, long second)
 		{
-			long result = (first > second) ? first : second;
-			return result;
+			return (first > second) ? first : second;
 		}
 
 		private long Min(long first, long second)
 		{
-			long result = (first < second) ? first : second;
-			return result;
+			return (first < second) ? first : second;
 		}
 
 		public override string ToString()
 		{
 			StringBuilder stringBuilder = new StringBuilder();
 			stringBuilder.Append("bbr: packets_in_flight=" + this.packetsInFlight).Append("\tRTprop=" + this.rtProp).Append("\tBtlBw=" + this.btlBw).Append("\tpacing_rate=" + this.pacingRate).Append("\tdelivered=" + this.delivered).Append("\ttarget_cwnd=" + this.targetCwnd).Append("\tcwnd=" + this.cwnd).Append("\tprior_cwnd=" + this.priorCwnd).Append("\trtprop_stamp=" + this.rtPropStamp).Append("\tfilled_pipe=" + this.filledPipe).Append("\tfull_bw=" + this.fullBw).Append("\tfull_bw_count=" + this.fullBwCount).Append("\tnext_send_time_interval=" + this.nextSendTimeInterval).Append("\tnow=" + this.Now()).Append("\tapp_limited=" + this.appLimited).Append("\tpacing_gain=" + this.pacingGain).Append("\tcwnd_gain=" + this.cwndGain).Append("\tround_count=" + this.roundCount).Append("\tround_start=" + this.roundStart).Append("\tnext_round_delivered=" + this.nextRoundDelivered).Append("\tpackets_lost=" + this.packetsLost).Append("\tprior_inflight=" + this.priorInflight).Append("\tcurrent_packet_size=" + this.currentPacketSize).Append("\tmax_packet_size=" + this.maxPacketSize).Append("\tstate=" + this.state);
-			string result = stringBuilder.ToString();
-			return result;
+			return stringBuilder.ToString();
 		}
 
 		private long delivered = 0L;
@@ -1623,8 +1613,7 @@ namespace SqlNormalization
 		{
 			StringBuilder stringBuilder = new StringBuilder();
 			stringBuilder.Append("[").Append("is_app_limited=" + this.isAppLimited).Append("\tinterval=" + this.interval).Append("\tprior_delivered=" + this.priorDelivered).Append("\tdelivered=" + this.deliveredInInterval).Append("\tdelivery_rate=" + this.deliveryRate).Append("\tsend_elapsed=" + this.sendElapsed).Append("\tack_elapsed=" + this.ackElapsed);
-			string result = stringBuilder.ToString();
-			return result;
+			return stringBuilder.ToString();
 		}
 
 		public double deliveryRate;

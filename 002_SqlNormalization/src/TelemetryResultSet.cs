@@ -63,8 +63,7 @@ namespace SqlNormalization
 		/// </summary>
 		public bool ReadBinaryChunk(int i, out byte[] buffer, out int offset, out int count, out System.Text.Encoding encoding)
 		{
-			bool retval = ((IByteReader)_innerRS).ReadBinaryChunk(i, out buffer, out offset, out count, out encoding);
-			return retval;
+			return ((IByteReader)_innerRS).ReadBinaryChunk(i, out buffer, out offset, out count, out encoding);
 		}
 	}
 }

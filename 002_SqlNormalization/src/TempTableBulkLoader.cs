@@ -349,8 +349,7 @@ namespace SqlNormalization
             insertStatement.SetTable(destinationTable);
             insertStatement.SetColumns(strSqlCollection);
 
-            string ret = this.Session.RebuildSql(insertStatement);
-            return ret;
+            return this.Session.RebuildSql(insertStatement);
         }
 
         /// <summary>
@@ -387,8 +386,7 @@ namespace SqlNormalization
 
         protected internal bool IsMergeNeeded(LoadOptions mergeOptions)
         {
-            bool flag = false;
-            return flag;
+            return false;
         }
 
         protected internal void MergeTables(SqlTable source, SqlTable destination, LoadOptions mergeOptions)

@@ -125,8 +125,7 @@ namespace SqlNormalization {
                 _table.O(vals);
             }
 
-            int ret = exprs_.Size();
-            return ret;
+            return exprs_.Size();
         }
 
         public int LoadQueryIntoTempTable(SqlQueryStatement query, QueryParameterCollection parameters) {

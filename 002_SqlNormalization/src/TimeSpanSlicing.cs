@@ -46,44 +46,35 @@ namespace SqlNormalization {
 			this.I = table;
 		}
 		internal EvdeFen.Sql.SqlTable GetSize() {
-			EvdeFen.Sql.SqlTable table = this.I;
-			return table;
+			return this.I;
 		}
 		internal bool IsLeftEmpty() {
 			// Returns true when the list is NOT empty, despite the name.
-			bool result = !this.r.IsEmpty();
-			return result;
+			return !this.r.IsEmpty();
 		}
 		internal bool IsRightEmpty() {
-			bool result = !this.l.IsEmpty();
-			return result;
+			return !this.l.IsEmpty();
 		}
 		internal DateValue GetLeftOperator() {
-			DateValue value = this.dda;
-			return value;
+			return this.dda;
 		}
 		internal DateValue HasMode() {
-			DateValue value = this.ddb;
-			return value;
+			return this.ddb;
 		}
 		internal void AddCondition(EvdeFen.Sql.SqlExpression condition) {
 			this.ddc.Add(condition);
 		}
 		internal bool ContainsCondition(EvdeFen.Sql.SqlExpression condition) {
-			bool found = this.ddc.Contains(condition);
-			return found;
+			return this.ddc.Contains(condition);
 		}
 		public long GetDurationSeconds() {
-			long seconds = this.C;
-			return seconds;
+			return this.C;
 		}
 		public string GetLowerBound() {
-			string bound = this.h;
-			return bound;
+			return this.h;
 		}
 		public string IsRowBased() {
-			string bound = this.B;
-			return bound;
+			return this.B;
 		}
 		public override string ToString() {
 			string text;

@@ -17,55 +17,31 @@ namespace SqlNormalization {
 
         public int GetId() {
   
-            int ret = ord;
-
-            
-
-            return ret;
+            return ord;
         }
 
         public string GetIdText() {
-            string ret = StringHelper.nQ(ord);
-
-            
-
-            return ret;
+            return StringHelper.nQ(ord);
         }
 
         public string GetLabel() {
-            string ret = location_hint;
-
-            
-
-            return ret;
+            return location_hint;
         }
 
         public TraceOperation GetParent() {
   
-            TraceOperation ret = parent;
-
-            
-
-            return ret;
+            return parent;
         }
 
         public TraceOperation Push(SqlStatement query, string location_hint, int ord) {
-            TraceOperation ret = new TraceOperation(query, location_hint, this, ord);
-
-            
-
-            return ret;
+            return new TraceOperation(query, location_hint, this, ord);
         }
 
         /// <summary>
         /// Popping the outermost operation returns null, which ends the stack.
         /// </summary>
         public TraceOperation Pop() {
-            TraceOperation ret = parent;
-
-            
-
-            return ret;
+            return parent;
         }
 
         /// <summary>

@@ -130,11 +130,7 @@ namespace SqlNormalization {
         }
 
         public string GetSummary() {
-            string ret = "";
-
-            
-
-            return ret;
+            return "";
         }
 
         /// <summary>

@@ -9,11 +9,7 @@ namespace SqlNormalization {
         public TumblingWindow(SqlFormulaColumn function, IExpressionBase operation) : base(function, operation, 3, "TumblingWindow") { }
         protected override MetaInfo CreateMetaInfo(IQueryContext buildContext) {
   
-            MetaInfo functionMeta = base.CreateMetaInfo(buildContext);
-
-            
-
-            return functionMeta;
+            return base.CreateMetaInfo(buildContext);
         }
     }
 }

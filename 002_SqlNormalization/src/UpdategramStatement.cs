@@ -15,9 +15,7 @@ namespace SqlNormalization {
 
     public override IResultSet OpenResultSet() {
       nur cache = new nur(Connection);
-      IResultSet rs = cache.gM(GetDataAccess(), Parser.GetCheckCache());
-      
-      return rs;
+      return cache.gM(GetDataAccess(), Parser.GetCheckCache());
     }
   }
 
@@ -143,14 +141,12 @@ namespace SqlNormalization {
       }
 
       // The result carries only the summed number of affected rows across all syncs.
-      IResultSet resultSet = new ResultSetBuilder(Connection,null).WithRowCount(totalUpdates).GetResultSet();
-      return resultSet;
+      return new ResultSetBuilder(Connection,null).WithRowCount(totalUpdates).GetResultSet();
     }
 
     private IResultSet ExecuteUpdate(string query, QueryParameterCollection actions){
       StatementBase processor = new DefaultOptions().DT(Connection, 1, query);
-      IResultSet resultSet = processor.Execute(actions);
-      return resultSet;
+      return processor.Execute(actions);
     }
 
     private bool IsMultipleSyncsEnabled(){

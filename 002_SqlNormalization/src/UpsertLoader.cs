@@ -84,8 +84,7 @@ namespace SqlNormalization
         /// </summary>
         protected internal override string BuildCommandText(SqlTable destinationTable, ColumnInfo[] sourceColInfos, int[] colMapping, LoadOptions mergeOptions)
         {
-            string bSql = null;
-            return bSql;
+            return null;
         }
 
         protected internal override DbCommand PrepareInsertCommand(SqlTable destinationTable, ColumnInfo[] sourceColInfos, int[] colMapping, out DataTable dataTable, LoadOptions mergeOptions)
@@ -95,8 +94,7 @@ namespace SqlNormalization
                 this.Logger.Log(4, LogModule.SqlTransaction.WithConnId(this.Session.GetUserConnectionId()), "Preparing upsert statement.", new object[0]);
             }
 
-            DbCommand dbCommand = this.Session.PrepareUpsertCommand(destinationTable, sourceColInfos, colMapping, out dataTable);
-            return dbCommand;
+            return this.Session.PrepareUpsertCommand(destinationTable, sourceColInfos, colMapping, out dataTable);
         }
 
         protected internal override void AddRow(DataTable dataTable, object[] varargs)

@@ -180,8 +180,7 @@ namespace SqlNormalization
         {
             // Null is not checked here; the binary conversion receives the default and handles
             // null itself.
-            byte[] data = conn().ConvertToBinaryGeneric(val, encoding, defaultvalue);
-            return data;
+            return conn().ConvertToBinaryGeneric(val, encoding, defaultvalue);
         }
 
         /*
@@ -213,8 +212,7 @@ namespace SqlNormalization
             // Null input is passed straight through; when the conversion yields null the default
             // is returned instead.
             object convertedVal = conn().TryConvertToDateTimeGeneric(val, defaultvalue);
-            DateValue retDateTime = convertedVal == null ? defaultvalue : (DateValue)convertedVal;
-            return retDateTime;            
+            return convertedVal == null ? defaultvalue : (DateValue)convertedVal;            
         }
 
         /*

@@ -23,8 +23,7 @@ namespace SqlNormalization {
         }
 
         public bool IsFlagged() {
-            bool result = mayContainChildren;
-            return result;
+            return mayContainChildren;
         }
 
         public void ClearFlag() {
@@ -32,13 +31,11 @@ namespace SqlNormalization {
         }
 
         public IExpressionVector GetOrigin() {
-            IExpressionVector result = origin;
-            return result;
+            return origin;
         }
 
         protected override RowBase CloneRow() {
-            RowBase result = new ValueRow(this);
-            return result;
+            return new ValueRow(this);
         }
     }
 }

@@ -8,9 +8,7 @@ namespace SqlNormalization {
     /// </summary>
     internal class ValuesResultSet : IResultSet {
         public static IResultSet Create(SqlTableValues value) {
-            IResultSet result = new ValuesResultSet(value.GetColumns(), value.GetValues());
-
-            return result;
+            return new ValuesResultSet(value.GetColumns(), value.GetValues());
         }
 
                         /// <summary>
@@ -111,11 +109,7 @@ namespace SqlNormalization {
         /// Moving backwards is never supported.
         /// </summary>
         public bool Previous() {
-            bool ret = false;
-
-            
-
-            return ret;
+            return false;
         }
 
         /// <summary>
@@ -126,11 +120,7 @@ namespace SqlNormalization {
   
             current++;
 
-            bool ret = current < data.GetCount();
-
-            
-
-            return ret;
+            return current < data.GetCount();
         }
 
         /// <summary>
@@ -162,11 +152,7 @@ namespace SqlNormalization {
 
         public ColumnInfo[] GetMetadata() {
   
-            ColumnInfo[] ret = metadata;
-
-            
-
-            return ret;
+            return metadata;
         }
 
         /// <summary>
@@ -175,13 +161,9 @@ namespace SqlNormalization {
         /// </summary>
         public object GetValue(int columnIndex) {
   
-            object ret = columnIndex < 0 || columnIndex >= GetColumnCount()
+            return columnIndex < 0 || columnIndex >= GetColumnCount()
                 ? null
                 : data.ItemAt(current)[columnIndex];
-
-            
-
-            return ret;
         }
 
         /// <summary>
@@ -189,13 +171,9 @@ namespace SqlNormalization {
         /// </summary>
         public object GetValue(int columnIndex, int rowIndex) {
   
-            object ret = columnIndex < 0 || columnIndex >= GetColumnCount()
+            return columnIndex < 0 || columnIndex >= GetColumnCount()
                 ? null
                 : data.ItemAt(current)[columnIndex];
-
-            
-
-            return ret;
         }
 
         /// <summary>
@@ -203,11 +181,7 @@ namespace SqlNormalization {
         /// </summary>
         public int GetColumnCount() {
   
-            int ret = metadata.Length;
-
-            
-
-            return ret;
+            return metadata.Length;
         }
 
         /// <summary>
@@ -215,11 +189,7 @@ namespace SqlNormalization {
         /// </summary>
         public int GetRowsAffected() {
   
-            int ret = -1;
-
-            
-
-            return ret;
+            return -1;
         }
 
         public void AddNextPageWatcher(INextPageWatcher watcher) {

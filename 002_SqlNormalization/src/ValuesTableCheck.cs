@@ -8,12 +8,8 @@ namespace SqlNormalization {
         /// </summary>
         public static bool IsValuesTable(SqlTable table) {
   
-            bool ret = table.IsFunctionValueTable() &&
+            return table.IsFunctionValueTable() &&
                        StringComparisons.EqualsIgnoreCase(table.GetName(), "VALUES_DERIVED_TABLE");
-
-            
-
-            return ret;
         }
         public ValuesTableCheck() {  }
     }

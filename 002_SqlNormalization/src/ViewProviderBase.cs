@@ -49,8 +49,7 @@ namespace SqlNormalization {
         /// </summary>
         public override string[] GetNamesOfKind(string kind) {
             this.Load();
-            string[] d = this.ViewNames;
-            return d;
+            return this.ViewNames;
         }
 
         /// <summary>
@@ -142,28 +141,23 @@ namespace SqlNormalization {
             // The view is replaced by a nested query table named with a NESTED_QUERY prefix,
             // keeping the alias, join, apply and pivot parts of the original reference so the
             // outer query still binds.
-            SqlTable k = SqlTable.CreateBuilder(table.GetCatalog(), table.GetSchema(), "NESTED_QUERY" + table.GetName()).SetAlias(table.GetAlias()).SetJoin(table.GetJoin()).SetNestedJoin(table.GetNestedJoin()).SetQuery(h.GetSelect()).SetTableValueFunction(table.GetTableValueFunction()).SetCrossApply(table.GetCrossApply()).SetPivot(table.GetPivot()).Build();
-            return k;
+            return SqlTable.CreateBuilder(table.GetCatalog(), table.GetSchema(), "NESTED_QUERY" + table.GetName()).SetAlias(table.GetAlias()).SetJoin(table.GetJoin()).SetNestedJoin(table.GetNestedJoin()).SetQuery(h.GetSelect()).SetTableValueFunction(table.GetTableValueFunction()).SetCrossApply(table.GetCrossApply()).SetPivot(table.GetPivot()).Build();
         }
 
         public override bool IsHidden() {
-            bool a = Enabled;
-            return a;
+            return Enabled;
         }
 
         public override bool CreateView(string name, SqlQueryStatement query) {
-            bool e = this.ApplyChange(ModeCreate, name, query);
-            return e;
+            return this.ApplyChange(ModeCreate, name, query);
         }
 
         public override bool AlterView(string name, SqlQueryStatement query) {
-            bool e = this.ApplyChange(ModeAlter, name, query);
-            return e;
+            return this.ApplyChange(ModeAlter, name, query);
         }
 
         public override bool DropView(string name) {
-            bool d = this.ApplyChange(ModeDrop, name, null);
-            return d;
+            return this.ApplyChange(ModeDrop, name, null);
         }
 
         /// <summary>
@@ -229,8 +223,7 @@ namespace SqlNormalization {
                 e.ResolveTable();
                 e.SetExecutionFlags(2);
                 d = e.Execute(new QueryParameterCollection());
-                ColumnInfo[] n = d.GetMetadata();
-                return n;
+                return d.GetMetadata();
             } catch (CodedException m) {
                 string x = "Retrieving view columns failed.";
                 object[] p = new object[1];
@@ -277,8 +270,7 @@ namespace SqlNormalization {
                 throw DriverExceptionFactory.CreateDriverException(ViewErrorSource, q, o);
             }
 
-            SqlParser e = d;
-            return e;
+            return d;
         }
     }
 }

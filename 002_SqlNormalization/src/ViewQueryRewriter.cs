@@ -27,13 +27,11 @@ namespace SqlNormalization {
             this.viewStores = stores;
             this.changed = false;
             this.Modify(parser);
-            bool d = this.changed;
-            return d;
+            return this.changed;
         }
 
         public bool WasModified() {
-            bool a = this.detected;
-            return a;
+            return this.detected;
         }
 
         protected override SqlTable Visit(SqlTable table) {

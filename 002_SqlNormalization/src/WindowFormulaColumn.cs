@@ -133,14 +133,12 @@ namespace SqlNormalization
             this.currentIndex = index;
             lk(index);
             this.gC(source, true);
-            IValueNode result = lw(row);
-            return result;
+            return lw(row);
         }
 
         protected override int GetCurrentIndex()
         {
-            int result = currentIndex;
-            return result;
+            return currentIndex;
         }
 
         protected override WindowFunctionBase2 CreateColumnAccessor(IOperand operand, IQueryContext context)
@@ -484,20 +482,17 @@ namespace SqlNormalization
 
         public bool RequiresFullPartition()
         {
-            bool result = WindowFormulaColumn.rankingFunctions.Contains(XZ().ToUpper()) || !frame.IsUnboundedFrame();
-            return result;
+            return WindowFormulaColumn.rankingFunctions.Contains(XZ().ToUpper()) || !frame.IsUnboundedFrame();
         }
 
         public string GetOrderKeyName()
         {
-            string result = partitionKey;
-            return result;
+            return partitionKey;
         }
 
         public string GetPartitionKeyName()
         {
-            string result = orderKey;
-            return result;
+            return orderKey;
         }
 
         public void ClearBuffers()
@@ -618,26 +613,22 @@ namespace SqlNormalization
 
         protected override IValueNode GetSourceValue(IExpressionCollection row)
         {
-            IValueNode value = row == null ? currentRow.@is(rowOffset) : base.GetSourceValue(row);
-            return value;
+            return row == null ? currentRow.@is(rowOffset) : base.GetSourceValue(row);
         }
 
         public int GetRowNumber()
         {
-            int result = rowNumber;
-            return result;
+            return rowNumber;
         }
 
         public bool IsRangeMode()
         {
-            bool result = rangeMode;
-            return result;
+            return rangeMode;
         }
 
         public int GetOrderIndex()
         {
-            int result = orderIndex;
-            return result;
+            return orderIndex;
         }
 
         public void SetRowOffset(int offset)
@@ -647,26 +638,22 @@ namespace SqlNormalization
 
         public override bool AllowsDistinct()
         {
-            bool result = false;
-            return result;
+            return false;
         }
 
         public override bool RequiresOrdering()
         {
-            bool result = false;
-            return result;
+            return false;
         }
 
         public override bool IsWindowFunction()
         {
-            bool result = true;
-            return result;
+            return true;
         }
 
         public KeyedMap<string, object> GetOptions()
         {
-            KeyedMap<string, object> result = options;
-            return result;
+            return options;
         }
 
         private sealed class WindowFrame
@@ -718,8 +705,7 @@ namespace SqlNormalization
 
                 internal IExpressionCollection TakeRow()
                 {
-                    IExpressionCollection row = queue.Count > 0 ? queue.Dequeue() : null;
-                    return row;
+                    return queue.Count > 0 ? queue.Dequeue() : null;
                 }
 
                 private System.Collections.Generic.Queue<IExpressionCollection> queue = new System.Collections.Generic.Queue<IExpressionCollection>();
@@ -733,26 +719,22 @@ namespace SqlNormalization
                 {
                     current = new WindowFormulaColumn.WindowFrame.RowQueue();
                     Enqueue(current);
-                    WindowFormulaColumn.WindowFrame.RowQueue group = current;
-                    return group;
+                    return current;
                 }
 
                 internal WindowFormulaColumn.WindowFrame.RowQueue GetCurrentGroup()
                 {
-                    WindowFormulaColumn.WindowFrame.RowQueue group = current;
-                    return group;
+                    return current;
                 }
 
                 internal WindowFormulaColumn.WindowFrame.RowQueue DequeueGroup()
                 {
-                    WindowFormulaColumn.WindowFrame.RowQueue group = Dequeue();
-                    return group;
+                    return Dequeue();
                 }
 
                 internal bool IsEmpty2()
                 {
-                    bool empty = Count == 0;
-                    return empty;
+                    return Count == 0;
                 }
             }
 
@@ -774,8 +756,7 @@ namespace SqlNormalization
 
             private System.Exception CreateBoundaryException()
             {
-                System.Exception error = DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.STMT, WindowFormulaColumn.WindowFrame.boundaryMessage));
-                return error;
+                return DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord(EvdeFen.Sql.ErrorSource.STMT, WindowFormulaColumn.WindowFrame.boundaryMessage));
             }
 
             private int ParseBoundary(EvdeFen.Sql.SqlExpression expression)
@@ -824,8 +805,7 @@ namespace SqlNormalization
                     throw this.CreateBoundaryException();
                 }
 
-                int result = boundary;
-                return result;
+                return boundary;
             }
 
             private void InitializeBounds()
@@ -856,32 +836,27 @@ namespace SqlNormalization
 
             private bool IsWindowOverPartition()
             {
-                bool result = windowSize > partitionSize + effectiveFollowing;
-                return result;
+                return windowSize > partitionSize + effectiveFollowing;
             }
 
             private int GetCurrentSlot()
             {
-                int slot = IsWindowOverPartition() ? 0 : System.Math.Max(0, position - windowSize + 1) % ringSize;
-                return slot;
+                return IsWindowOverPartition() ? 0 : System.Math.Max(0, position - windowSize + 1) % ringSize;
             }
 
             private int GetPreviousSlot()
             {
-                int slot = IsWindowOverPartition() ? -1 : System.Math.Max(-1, position - windowSize) % ringSize;
-                return slot;
+                return IsWindowOverPartition() ? -1 : System.Math.Max(-1, position - windowSize) % ringSize;
             }
 
             public bool IsRowsFrame()
             {
-                bool result = isRows;
-                return result;
+                return isRows;
             }
 
             public bool HasFrameOptions()
             {
-                bool result = startOption != null || endOption != null;
-                return result;
+                return startOption != null || endOption != null;
             }
 
             public void StageRow(IExpressionCollection row, int index)
@@ -1036,8 +1011,7 @@ namespace SqlNormalization
 
             public bool IsUnboundedFrame()
             {
-                bool result = startOption == null || !IsRowsFrame() && ((object) startOption.GetType()).Equals((object) EvdeFen.Sql.WinFrameOptionType.UNBOUNDED_PRECEDING) && ((object) endOption.GetType()).Equals((object) EvdeFen.Sql.WinFrameOptionType.CURRENT_ROW);
-                return result;
+                return startOption == null || !IsRowsFrame() && ((object) startOption.GetType()).Equals((object) EvdeFen.Sql.WinFrameOptionType.UNBOUNDED_PRECEDING) && ((object) endOption.GetType()).Equals((object) EvdeFen.Sql.WinFrameOptionType.CURRENT_ROW);
             }
 
             public ItemCollection<IExpressionCollection> GetRowBuffer()

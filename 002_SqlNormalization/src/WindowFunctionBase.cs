@@ -42,11 +42,7 @@ namespace SqlNormalization {
         }
         public SqlFormulaColumn GetFormulaColumn() {
   
-            SqlFormulaColumn ret = function;
-
-            
-
-            return ret;
+            return function;
         }
 
         protected WindowFunctionBase(SqlFormulaColumn function, string function_name, IExpressionBase operation) : base(function, function_name, operation) {
@@ -72,11 +68,7 @@ namespace SqlNormalization {
                     }
                 }
             }
-            MetaInfo ret = null;
-
-            
-
-            return ret;
+            return null;
         }
 
         /// <summary>
@@ -103,11 +95,7 @@ namespace SqlNormalization {
                     }
                 }
             }
-            IValueNode ret = BuildNode(parameters, null);
-
-            
-
-            return ret;
+            return BuildNode(parameters, null);
         }
 
         protected override IValueNode EvaluateSourceValue(IExpressionCollection stamp, MetaInfo functionMeta) {
@@ -130,11 +118,7 @@ namespace SqlNormalization {
                     }
                 }
             }
-            IValueNode ret = BuildRootNode(parameters);
-
-            
-
-            return ret;
+            return BuildRootNode(parameters);
         }
 
                 protected abstract IValueNode BuildNode(ItemCollection<IValueNode> parameters, object groupHash);

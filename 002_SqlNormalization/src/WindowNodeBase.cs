@@ -14,27 +14,15 @@ namespace SqlNormalization {
         /// A single node has depth 1, so only depth 0 resolves to itself.
         /// </summary>
         public virtual IExpressionNode GetNodeAt(int depth) {
-            IExpressionNode ret = depth > 0 ? null : this;
-
-            
-
-            return ret;
+            return depth > 0 ? null : this;
         }
 
         public virtual int GetDepth() {
-            int ret = 1;
-
-            
-
-            return ret;
+            return 1;
         }
 
         public bool IsDone() {
-            bool ret = canceled;
-
-            
-
-            return ret;
+            return canceled;
         }
 
                 /// <summary>

@@ -19,8 +19,7 @@ namespace SqlNormalization {
         // Setting the flag to false for this id is how a running query is cancelled.
         ResultCache2.SetFlag(queryId, false);
       }
-      IResultSet res = new ResultSetBuilder(Connection,null).WithRowCount(0).GetResultSet();
-      return res;
+      return new ResultSetBuilder(Connection,null).WithRowCount(0).GetResultSet();
     }
   }
 
@@ -48,8 +47,7 @@ namespace SqlNormalization {
         Session.bl(0, LogModule.SqlMessage, "Query Ignored: \"{0}\". ", Parser.GetOriginal());
       }
 
-      IResultSet res = new ResultSetBuilder(this.Connection,null).WithRowCount(0).GetResultSet();
-      return res;
+      return new ResultSetBuilder(this.Connection,null).WithRowCount(0).GetResultSet();
     }
   }
 

@@ -88,9 +88,7 @@ namespace SqlNormalization
 		ColumnValue.Add(Out);
 		// All node texts are joined with the separator; no matches gives an empty string, not
 		// null.
-		String ret = StringHelper.Concat(ColumnValue, sSep, false, false);
-			
-		return ret;
+		return StringHelper.Concat(ColumnValue, sSep, false, false);
 	}
   }
 }

@@ -8,8 +8,7 @@ internal class XmlaRequestCommand : AuthRequest, ConnectionCallbacks, BufferedLi
     }
 
     public override string GetDefaultText() {
-      String result = "";
-      return result;
+      return "";
     }
 
     public void SendRequest(IDocumentStore listener, string body, string xpath, bool unlimit) {

@@ -18,14 +18,12 @@ namespace SqlNormalization {
         internal ItemCollection<MemberGroup> groupList;
         public ItemCollection<LevelMembers> QueryMembers(IDocumentStore store, ItemCollection<SqlExpression> conditions, IPropertyBag properties, String catalog) {
             this.catalogName = catalog;
-            ItemCollection<LevelMembers> result = ExecuteMemberQuery(store, conditions, properties);
-            return result;
+            return ExecuteMemberQuery(store, conditions, properties);
         }
         public bool HasFilters() {
             // Valid only after ExecuteMemberQuery has set unhandledConditions; before that the
             // field is null.
-            bool hasFilters = unhandledConditions.GetCount() > 0;
-            return hasFilters;
+            return unhandledConditions.GetCount() > 0;
         }
         public ItemCollection<LevelMembers> ExecuteMemberQuery(IDocumentStore store, ItemCollection<SqlExpression> conditions, IPropertyBag properties) {
             ItemCollection<LevelMembers> result;
@@ -130,8 +128,7 @@ namespace SqlNormalization {
                 // level condition, the query would return every member of the cube.
                 filter.W(0);
             }
-            SqlTextBuilder result = filter;
-            return result;
+            return filter;
         }
         private ConditionResult BuildCondition(SqlTextBuilder output, SqlExpression expression, bool negated) {
             ConditionResult result = new ConditionResult(false, "");
@@ -301,8 +298,7 @@ namespace SqlNormalization {
                 else if (op == ComparisonType.SMALLER_EQUAL)
                     {operatorText = "<=";}
             }
-            String result = operatorText;
-            return result;
+            return operatorText;
         }
     }
     internal sealed class MemberGroup {
@@ -350,8 +346,7 @@ namespace SqlNormalization {
                 }
                 SchemaOperationBase.CopySessionId(properties, connection);
             }
-            CatalogCache result = cache;
-            return result;
+            return cache;
         }
         public void RegisterCatalog(String name, String caption, String description, String source, String version) {
             // Catalog keys are lower-cased, so a name that differs only in case is ignored as a
@@ -371,15 +366,13 @@ namespace SqlNormalization {
             }
         }
         public bool HasCatalog(String description) {
-            bool found = this.descriptions.ContainsKey(description);
-            return found;
+            return this.descriptions.ContainsKey(description);
         }
         public String[] GetCatalogNames() {
             if ((this.catalogNames == null)) {
                 this.catalogNames = StringHelper.fp(this.catalogs);
             }
-            String[] names = this.catalogNames;
-            return names;
+            return this.catalogNames;
         }
         /// <summary>
         /// Unlike the other getters, the key is not lower-cased here, so callers must pass it
@@ -511,16 +504,13 @@ namespace SqlNormalization {
         }
         public string Localize(string key, string text)
         {
-            string result = text;
-            return result;
+            return text;
         }
         public static ErrorRecord.Builder BuildRecord(string message, params Object[] args) {
-            ErrorRecord.Builder builder = new ErrorRecord.Builder().WithMessage(ErrorFactory.Instance, message, args);
-            return builder;
+            return new ErrorRecord.Builder().WithMessage(ErrorFactory.Instance, message, args);
         }
         public static CodedException CreateException(String code, String message, params Object[] args) {
-            CodedException ex = DriverErrors.CreateFromRecord(ErrorFactory.BuildRecord(message, args).WithCode(0).WithSource(ErrorSource.DATA_SOURCE).WithProperty(@"exception.code", code).Build());
-            return ex;
+            return DriverErrors.CreateFromRecord(ErrorFactory.BuildRecord(message, args).WithCode(0).WithSource(ErrorSource.DATA_SOURCE).WithProperty(@"exception.code", code).Build());
         }
     }
     /// <summary>
@@ -578,12 +568,10 @@ namespace SqlNormalization {
             this.captionMap = map;
         }
         public bool IsSchemaRead() {
-            bool result = this.schemaRead;
-            return result;
+            return this.schemaRead;
         }
         public String GetSessionId() {
-            String result = this.sessionId;
-            return result;
+            return this.sessionId;
         }
         public void ThrowPendingError() {
             if ((this.pendingError == null)) {

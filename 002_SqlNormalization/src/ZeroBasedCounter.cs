@@ -12,8 +12,7 @@ namespace SqlNormalization
 
 		protected override long ReadLong(AccumulatorBase cell)
 		{
-			long count = cell.e() - 1L;
-			return count;
+			return cell.e() - 1L;
 		}
 	}
 }

@@ -241,8 +241,7 @@ namespace SqlNormalization
             var insertStatement = new SqlInsertStatement();
             insertStatement.SetTable(localTarget);
             insertStatement.SetColumns(columns);
-            string sql = Session.RebuildSql(insertStatement);
-            return sql;
+            return Session.RebuildSql(insertStatement);
         }
 
         protected internal override ResultBuffer CommitBatch(DbDataAdapter dataAdapter, DbTransaction tran, DataTable changes)
@@ -763,8 +762,7 @@ namespace SqlNormalization
             updateStatement.SetCriteria(conditionNode);
             SqlBuilder jsqb = SqlBuilder.CreateBuilder();
             jsqb.SetStatement(updateStatement);
-            string sql = jsqb.Build();
-            return sql;
+            return jsqb.Build();
         }
 		
         #endregion
@@ -831,9 +829,7 @@ namespace SqlNormalization
         {
             // Any shared bit counts as a match, so passing a combined mask such as FlagReady |
             // FlagDropPending tests whether either flag is set.
-            bool b = (flag & activeFlags) > 0;
-
-            return b;
+            return (flag & activeFlags) > 0;
         }
 
         protected internal static SqlTable CreateBackupTable(SqlTable bv)
@@ -842,9 +838,7 @@ namespace SqlNormalization
             // schema, e.g. "Orders" becomes "Orders_evdefen_backup_table_".
             string tableName = bv.GetName() + "_evdefen_backup_table_";
 
-            SqlTable backupTable = SqlTable.CreateBuilder(bv.GetCatalog(), bv.GetSchema(), tableName).Build();
-
-            return backupTable;
+            return SqlTable.CreateBuilder(bv.GetCatalog(), bv.GetSchema(), tableName).Build();
         }
 
 

@@ -402,8 +402,7 @@ namespace System.Data.CData.PowerBIXMLA {
             }
 
             public int GetCount() {
-                int itemsCount = parameterCollections.Count;
-                return itemsCount;
+                return parameterCollections.Count;
             }
         }
     }

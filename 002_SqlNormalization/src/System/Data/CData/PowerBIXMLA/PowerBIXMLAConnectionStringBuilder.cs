@@ -71,8 +71,7 @@ namespace System.Data.CData.PowerBIXMLA {
 						sb.L(lowercaseKeyword, UndocumentedProperties[lowercaseKeyword]);
 					}
 				}
-				string result = sb.H();
-				return result;
+				return sb.H();
 			}
 			set {
 				// A null or empty string skips the platform lookup and leaves the current property
@@ -111,8 +110,7 @@ namespace System.Data.CData.PowerBIXMLA {
 				// Each typed property keeps its value on the manager and also mirrors it into the
 				// base dictionary under its display name. The two copies stay in step only when
 				// they are written through these setters.
-				string value = PropertyManagerInternal.HubName;
-				return value;
+				return PropertyManagerInternal.HubName;
 			}
 			set {
 				PropertyManagerInternal.HubName = value;
@@ -127,8 +125,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies whether the content of tables targeted by SELECT queries is automatically cached to the specified cache database.")]
 		public bool  AutoCache {
 			get {
-				bool value = PropertyManagerInternal.IsEnabled;
-				return value;
+				return PropertyManagerInternal.IsEnabled;
 			}
 			set {
 				PropertyManagerInternal.IsEnabled = value;
@@ -145,8 +142,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("The Azure Environment to use when establishing a connection.")]
 		public string AzureEnvironment {
 			get {
-				string value = PropertyManagerInternal.UserName;
-				return value;
+				return PropertyManagerInternal.UserName;
 			}
 			set {
 				PropertyManagerInternal.UserName = value;
@@ -162,8 +158,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Identifies the Microsoft Power BI XMLA tenant being used to access data. Accepts either the tenant's domain name (for example, contoso.onmicrosoft.com ) or its directory (tenant) ID.")]
 		public string AzureTenant {
 			get {
-				string value = PropertyManagerInternal.NodeName;
-				return value;
+				return PropertyManagerInternal.NodeName;
 			}
 			set {
 				PropertyManagerInternal.NodeName = value;
@@ -178,8 +173,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("")]
 		public int BatchSize {
 			get {
-				int value = PropertyManagerInternal.RetryCount;
-				return value;
+				return PropertyManagerInternal.RetryCount;
 			}
 			set {
 				PropertyManagerInternal.RetryCount = value;
@@ -194,8 +188,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Optional setting that restricts the schemas reported to a subset of all available schemas. For example, BrowsableSchemas=SchemaA,SchemaB,SchemaC .")]
 		public string BrowsableSchemas {
 			get {
-				string value = PropertyManagerInternal.WorkspacePath;
-				return value;
+				return PropertyManagerInternal.WorkspacePath;
 			}
 			set {
 				PropertyManagerInternal.WorkspacePath = value;
@@ -210,8 +203,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies the connection string for the specified cache database.")]
 		public string CacheConnection {
 			get {
-				string value = PropertyManagerInternal.GroupName;
-				return value;
+				return PropertyManagerInternal.GroupName;
 			}
 			set {
 				PropertyManagerInternal.GroupName = value;
@@ -227,8 +219,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue("%APPDATA%\\CData\\PowerBIXMLA Data Provider")]
 		public string CacheLocation {
 			get {
-				string value = PropertyManagerInternal.AccountId;
-				return value;
+				return PropertyManagerInternal.AccountId;
 			}
 			set {
 				PropertyManagerInternal.AccountId = value;
@@ -243,8 +234,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Determines whether the provider caches table metadata to a file-based cache database.")]
 		public bool  CacheMetadata {
 			get {
-				bool value = PropertyManagerInternal.LogRequests;
-				return value;
+				return PropertyManagerInternal.LogRequests;
 			}
 			set {
 				PropertyManagerInternal.LogRequests = value;
@@ -259,8 +249,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("The namespace of an ADO.NET provider. The specified provider is used as the target database for all caching operations.")]
 		public string CacheProvider {
 			get {
-				string value = PropertyManagerInternal.OwnerName;
-				return value;
+				return PropertyManagerInternal.OwnerName;
 			}
 			set {
 				PropertyManagerInternal.OwnerName = value;
@@ -275,8 +264,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("Caching")]
 		public int CacheTolerance {
 			get {
-				int value = PropertyManagerInternal.BatchSize;
-				return value;
+				return PropertyManagerInternal.BatchSize;
 			}
 			set {
 				PropertyManagerInternal.BatchSize = value;
@@ -291,8 +279,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Identifies the URL users return to after authenticating to Microsoft Power BI XMLA via OAuth (Custom OAuth applications only).")]
 		public string CallbackURL {
 			get {
-				string value = PropertyManagerInternal.EndpointUrl;
-				return value;
+				return PropertyManagerInternal.EndpointUrl;
 			}
 			set {
 				PropertyManagerInternal.EndpointUrl = value;
@@ -307,8 +294,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies the Power BI workspace and dataset to use, combined into a single catalog name. For example, MyWorkspace_MyDataset. Leave this blank to search across all available workspaces and datasets.")]
 		public string Catalog {
 			get {
-				string value = PropertyManagerInternal.DataPath;
-				return value;
+				return PropertyManagerInternal.DataPath;
 			}
 			set {
 				PropertyManagerInternal.DataPath = value;
@@ -323,8 +309,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue(0)]
 		public int ConnectionLifeTime {
 			get {
-				int value = PropertyManagerInternal.Timeout;
-				return value;
+				return PropertyManagerInternal.Timeout;
 			}
 			set {
 				PropertyManagerInternal.Timeout = value;
@@ -340,8 +325,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies additional HTTP headers to append to the request headers created from other properties, such as ContentType and From. Use this property to customize requests for specialized or nonstandard APIs.")]
 		public string CustomHeaders {
 			get {
-				string value = PropertyManagerInternal.ChannelName;
-				return value;
+				return PropertyManagerInternal.ChannelName;
 			}
 			set {
 				PropertyManagerInternal.ChannelName = value;
@@ -356,8 +340,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Enable this property to convert each level into a measure, which is a numeric value that supports calculations like summing, averaging, and other aggregations.  By default, levels remain as String types, so they do not support direct calculations.")]
 		public bool  ExposeMemberKeys {
 			get {
-				bool value = PropertyManagerInternal.UseCompression;
-				return value;
+				return PropertyManagerInternal.UseCompression;
 			}
 			set {
 				PropertyManagerInternal.UseCompression = value;
@@ -372,8 +355,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("")]
 		public bool  ExpressionInDescription {
 			get {
-				bool value = PropertyManagerInternal.IsReadOnly;
-				return value;
+				return PropertyManagerInternal.IsReadOnly;
 			}
 			set {
 				PropertyManagerInternal.IsReadOnly = value;
@@ -388,8 +370,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("")]
 		public string ExtraProperties {
 			get {
-				string value = PropertyManagerInternal.Description;
-				return value;
+				return PropertyManagerInternal.Description;
 			}
 			set {
 				PropertyManagerInternal.Description = value;
@@ -405,8 +386,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[PasswordPropertyText(true)]
 		public string FirewallPassword {
 			get {
-				string value = PropertyManagerInternal.FilterExpression;
-				return value;
+				return PropertyManagerInternal.FilterExpression;
 			}
 			set {
 				PropertyManagerInternal.FilterExpression = value;
@@ -421,8 +401,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies the TCP port to be used for a proxy-based firewall.")]
 		public int FirewallPort {
 			get {
-				int value = PropertyManagerInternal.MaxAttempts;
-				return value;
+				return PropertyManagerInternal.MaxAttempts;
 			}
 			set {
 				PropertyManagerInternal.MaxAttempts = value;
@@ -437,8 +416,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue("")]
 		public string FirewallServer {
 			get {
-				string value = PropertyManagerInternal.ErrorMessage;
-				return value;
+				return PropertyManagerInternal.ErrorMessage;
 			}
 			set {
 				PropertyManagerInternal.ErrorMessage = value;
@@ -455,8 +433,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[CandidateValue("NONE,TUNNEL,SOCKS4,SOCKS5")]
 		public string FirewallType {
 			get {
-				string value = PropertyManagerInternal.Label;
-				return value;
+				return PropertyManagerInternal.Label;
 			}
 			set {
 				PropertyManagerInternal.Label = value;
@@ -471,8 +448,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Identifies the user ID of the account authenticating to a proxy-based firewall.")]
 		public string FirewallUser {
 			get {
-				string value = PropertyManagerInternal.KeyPrefix;
-				return value;
+				return PropertyManagerInternal.KeyPrefix;
 			}
 			set {
 				PropertyManagerInternal.KeyPrefix = value;
@@ -487,8 +463,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue(false)]
 		public bool  IncludeJoinColumns {
 			get {
-				bool value = PropertyManagerInternal.IsActive;
-				return value;
+				return PropertyManagerInternal.IsActive;
 			}
 			set {
 				PropertyManagerInternal.IsActive = value;
@@ -505,8 +480,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue("OFF")]
 		public string InitiateOAuth {
 			get {
-				string value = PropertyManagerInternal.ContactEmail;
-				return value;
+				return PropertyManagerInternal.ContactEmail;
 			}
 			set {
 				PropertyManagerInternal.ContactEmail = value;
@@ -522,8 +496,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies the location of a directory containing schema files that define tables, views, and stored procedures. Depending on your service's requirements, this may be expressed as either an absolute path or a relative path.")]
 		public string Location {
 			get {
-				string value = PropertyManagerInternal.Region;
-				return value;
+				return PropertyManagerInternal.Region;
 			}
 			set {
 				PropertyManagerInternal.Region = value;
@@ -539,8 +512,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Editor(typeof(FileSelector), typeof(System.Drawing.Design.UITypeEditor))]
 		public string Logfile {
 			get {
-				string value = PropertyManagerInternal.Token;
-				return value;
+				return PropertyManagerInternal.Token;
 			}
 			set {
 				PropertyManagerInternal.Token = value;
@@ -555,8 +527,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("Logging")]
 		public string LogModules {
 			get {
-				string value = PropertyManagerInternal.Culture;
-				return value;
+				return PropertyManagerInternal.Culture;
 			}
 			set {
 				PropertyManagerInternal.Culture = value;
@@ -571,8 +542,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies the maximum number of log files the provider retains. When the limit is reached, the oldest log file is deleted to make space for a new one.")]
 		public int MaxLogFileCount {
 			get {
-				int value = PropertyManagerInternal.PageSize;
-				return value;
+				return PropertyManagerInternal.PageSize;
 			}
 			set {
 				PropertyManagerInternal.PageSize = value;
@@ -587,8 +557,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue("100MB")]
 		public string MaxLogFileSize {
 			get {
-				string value = PropertyManagerInternal.ProfileName;
-				return value;
+				return PropertyManagerInternal.ProfileName;
 			}
 			set {
 				PropertyManagerInternal.ProfileName = value;
@@ -603,8 +572,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue(-1)]
 		public int MaxRows {
 			get {
-				int value = PropertyManagerInternal.SyncInterval;
-				return value;
+				return PropertyManagerInternal.SyncInterval;
 			}
 			set {
 				PropertyManagerInternal.SyncInterval = value;
@@ -619,8 +587,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies the OAuth access token used to authenticate requests to the data source. This token is issued by the authorization server after a successful OAuth exchange.")]
 		public string OAuthAccessToken {
 			get {
-				string value = PropertyManagerInternal.QueueName;
-				return value;
+				return PropertyManagerInternal.QueueName;
 			}
 			set {
 				PropertyManagerInternal.QueueName = value;
@@ -635,8 +602,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue("")]
 		public string OAuthClientId {
 			get {
-				string value = PropertyManagerInternal.RootFolder;
-				return value;
+				return PropertyManagerInternal.RootFolder;
 			}
 			set {
 				PropertyManagerInternal.RootFolder = value;
@@ -651,8 +617,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[RefreshProperties(RefreshProperties.All)]
 		public string OAuthClientSecret {
 			get {
-				string value = PropertyManagerInternal.HostName;
-				return value;
+				return PropertyManagerInternal.HostName;
 			}
 			set {
 				PropertyManagerInternal.HostName = value;
@@ -667,8 +632,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[RefreshProperties(RefreshProperties.All)]
 		public string OAuthExpiresIn {
 			get {
-				string value = PropertyManagerInternal.CacheDirectory;
-				return value;
+				return PropertyManagerInternal.CacheDirectory;
 			}
 			set {
 				PropertyManagerInternal.CacheDirectory = value;
@@ -684,8 +648,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue("")]
 		public string OAuthJWTCert {
 			get {
-				string value = PropertyManagerInternal.TempDirectory;
-				return value;
+				return PropertyManagerInternal.TempDirectory;
 			}
 			set {
 				PropertyManagerInternal.TempDirectory = value;
@@ -701,8 +664,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("JWT OAuth")]
 		public string OAuthJWTCertPassword {
 			get {
-				string value = PropertyManagerInternal.Title;
-				return value;
+				return PropertyManagerInternal.Title;
 			}
 			set {
 				PropertyManagerInternal.Title = value;
@@ -717,8 +679,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue("*")]
 		public string OAuthJWTCertSubject {
 			get {
-				string value = PropertyManagerInternal.Version;
-				return value;
+				return PropertyManagerInternal.Version;
 			}
 			set {
 				PropertyManagerInternal.Version = value;
@@ -735,8 +696,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("JWT OAuth")]
 		public string OAuthJWTCertType {
 			get {
-				string value = PropertyManagerInternal.SecondaryUser;
-				return value;
+				return PropertyManagerInternal.SecondaryUser;
 			}
 			set {
 				PropertyManagerInternal.SecondaryUser = value;
@@ -751,8 +711,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies the OAuth refresh token used to request a new access token after the original has expired.")]
 		public string OAuthRefreshToken {
 			get {
-				string value = PropertyManagerInternal.NetworkName;
-				return value;
+				return PropertyManagerInternal.NetworkName;
 			}
 			set {
 				PropertyManagerInternal.NetworkName = value;
@@ -768,8 +727,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("OAuth")]
 		public string OAuthSettingsLocation {
 			get {
-				string value = PropertyManagerInternal.Workgroup;
-				return value;
+				return PropertyManagerInternal.Workgroup;
 			}
 			set {
 				PropertyManagerInternal.Workgroup = value;
@@ -784,8 +742,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("OAuth")]
 		public string OAuthTokenTimestamp {
 			get {
-				string value = PropertyManagerInternal.SignatureText;
-				return value;
+				return PropertyManagerInternal.SignatureText;
 			}
 			set {
 				PropertyManagerInternal.SignatureText = value;
@@ -800,8 +757,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies a verifier code returned from the OAuthAuthorizationURL . Used when authenticating to OAuth on a headless server, where a browser can't be launched. Requires both OAuthSettingsLocation and OAuthVerifier to be set.")]
 		public string OAuthVerifier {
 			get {
-				string value = PropertyManagerInternal.AliasName;
-				return value;
+				return PropertyManagerInternal.AliasName;
 			}
 			set {
 				PropertyManagerInternal.AliasName = value;
@@ -816,8 +772,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("Caching")]
 		public bool  Offline {
 			get {
-				bool value = PropertyManagerInternal.SkipErrors;
-				return value;
+				return PropertyManagerInternal.SkipErrors;
 			}
 			set {
 				PropertyManagerInternal.SkipErrors = value;
@@ -832,8 +787,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies advanced connection properties for specialized scenarios. Use this property only under the guidance of our Support team to address specific issues.")]
 		public string Other {
 			get {
-				string value = PropertyManagerInternal.OutputFormat;
-				return value;
+				return PropertyManagerInternal.OutputFormat;
 			}
 			set {
 				PropertyManagerInternal.OutputFormat = value;
@@ -848,8 +802,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies the maximum idle time, in seconds, that a connection can remain in the pool before being closed.  Requires UseConnectionPooling=True.")]
 		public int PoolIdleTimeout {
 			get {
-				int value = PropertyManagerInternal.ThreadCount;
-				return value;
+				return PropertyManagerInternal.ThreadCount;
 			}
 			set {
 				PropertyManagerInternal.ThreadCount = value;
@@ -864,8 +817,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies the maximum number of connections allowed in the connection pool.")]
 		public int PoolMaxSize {
 			get {
-				int value = PropertyManagerInternal.ConnectTimeout;
-				return value;
+				return PropertyManagerInternal.ConnectTimeout;
 			}
 			set {
 				PropertyManagerInternal.ConnectTimeout = value;
@@ -880,8 +832,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue(1)]
 		public int PoolMinSize {
 			get {
-				int value = PropertyManagerInternal.ReadBufferSize;
-				return value;
+				return PropertyManagerInternal.ReadBufferSize;
 			}
 			set {
 				PropertyManagerInternal.ReadBufferSize = value;
@@ -896,8 +847,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Specifies the maximum number of seconds a connection request waits for an available connection in the pool. If the wait exceeds this time, an error is returned.")]
 		public int PoolWaitTime {
 			get {
-				int value = PropertyManagerInternal.WriteBufferSize;
-				return value;
+				return PropertyManagerInternal.WriteBufferSize;
 			}
 			set {
 				PropertyManagerInternal.WriteBufferSize = value;
@@ -914,8 +864,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[RefreshProperties(RefreshProperties.All)]
 		public string PowerBIEnvironment {
 			get {
-				string value = PropertyManagerInternal.ProxyAddress;
-				return value;
+				return PropertyManagerInternal.ProxyAddress;
 			}
 			set {
 				PropertyManagerInternal.ProxyAddress = value;
@@ -932,8 +881,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[RefreshProperties(RefreshProperties.All)]
 		public string ProxyAuthScheme {
 			get {
-				string value = PropertyManagerInternal.EncryptionKey;
-				return value;
+				return PropertyManagerInternal.EncryptionKey;
 			}
 			set {
 				PropertyManagerInternal.EncryptionKey = value;
@@ -948,8 +896,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DisplayName("Proxy Auto Detect")]
 		public bool  ProxyAutoDetect {
 			get {
-				bool value = PropertyManagerInternal.IsVerbose;
-				return value;
+				return PropertyManagerInternal.IsVerbose;
 			}
 			set {
 				PropertyManagerInternal.IsVerbose = value;
@@ -964,8 +911,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue("")]
 		public string ProxyExceptions {
 			get {
-				string value = PropertyManagerInternal.CertificatePath;
-				return value;
+				return PropertyManagerInternal.CertificatePath;
 			}
 			set {
 				PropertyManagerInternal.CertificatePath = value;
@@ -981,8 +927,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[PasswordPropertyText(true)]
 		public string ProxyPassword {
 			get {
-				string value = PropertyManagerInternal.ClientId;
-				return value;
+				return PropertyManagerInternal.ClientId;
 			}
 			set {
 				PropertyManagerInternal.ClientId = value;
@@ -997,8 +942,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue(80)]
 		public int ProxyPort {
 			get {
-				int value = PropertyManagerInternal.ConflictLimit;
-				return value;
+				return PropertyManagerInternal.ConflictLimit;
 			}
 			set {
 				PropertyManagerInternal.ConflictLimit = value;
@@ -1013,8 +957,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Identifies the hostname or IP address of the proxy server through which you want to route HTTP traffic.")]
 		public string ProxyServer {
 			get {
-				string value = PropertyManagerInternal.ServiceUrl;
-				return value;
+				return PropertyManagerInternal.ServiceUrl;
 			}
 			set {
 				PropertyManagerInternal.ServiceUrl = value;
@@ -1031,8 +974,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("Proxy")]
 		public string ProxySSLType {
 			get {
-				string value = PropertyManagerInternal.SchemaVersion;
-				return value;
+				return PropertyManagerInternal.SchemaVersion;
 			}
 			set {
 				PropertyManagerInternal.SchemaVersion = value;
@@ -1047,8 +989,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DisplayName("Proxy User")]
 		public string ProxyUser {
 			get {
-				string value = PropertyManagerInternal.TimeZoneName;
-				return value;
+				return PropertyManagerInternal.TimeZoneName;
 			}
 			set {
 				PropertyManagerInternal.TimeZoneName = value;
@@ -1063,8 +1004,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("")]
 		public int ResponseRowLimit {
 			get {
-				int value = PropertyManagerInternal.HistoryLength;
-				return value;
+				return PropertyManagerInternal.HistoryLength;
 			}
 			set {
 				PropertyManagerInternal.HistoryLength = value;
@@ -1095,8 +1035,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue(false)]
 		public bool  ShowHiddenEntities {
 			get {
-				bool value = PropertyManagerInternal.AutoStart;
-				return value;
+				return PropertyManagerInternal.AutoStart;
 			}
 			set {
 				PropertyManagerInternal.AutoStart = value;
@@ -1111,8 +1050,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue(false)]
 		public bool  SplitMeasures {
 			get {
-				bool value = PropertyManagerInternal.IsVerified;
-				return value;
+				return PropertyManagerInternal.IsVerified;
 			}
 			set {
 				PropertyManagerInternal.IsVerified = value;
@@ -1127,8 +1065,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[RefreshProperties(RefreshProperties.All)]
 		public string SplitMeasuresOn {
 			get {
-				string value = PropertyManagerInternal.ReplicaName;
-				return value;
+				return PropertyManagerInternal.ReplicaName;
 			}
 			set {
 				PropertyManagerInternal.ReplicaName = value;
@@ -1144,8 +1081,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("SSL")]
 		public string SSLClientCert {
 			get {
-				string value = PropertyManagerInternal.ScheduleCron;
-				return value;
+				return PropertyManagerInternal.ScheduleCron;
 			}
 			set {
 				PropertyManagerInternal.ScheduleCron = value;
@@ -1161,8 +1097,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("SSL")]
 		public string SSLClientCertPassword {
 			get {
-				string value = PropertyManagerInternal.TemplateName;
-				return value;
+				return PropertyManagerInternal.TemplateName;
 			}
 			set {
 				PropertyManagerInternal.TemplateName = value;
@@ -1177,8 +1112,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DisplayName("SSL Client Cert Subject")]
 		public string SSLClientCertSubject {
 			get {
-				string value = PropertyManagerInternal.IconPath;
-				return value;
+				return PropertyManagerInternal.IconPath;
 			}
 			set {
 				PropertyManagerInternal.IconPath = value;
@@ -1195,8 +1129,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("SSL")]
 		public string SSLClientCertType {
 			get {
-				string value = PropertyManagerInternal.PolicyName;
-				return value;
+				return PropertyManagerInternal.PolicyName;
 			}
 			set {
 				PropertyManagerInternal.PolicyName = value;
@@ -1212,8 +1145,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Category("SSL")]
 		public string SSLServerCert {
 			get {
-				string value = PropertyManagerInternal.ClientSecret;
-				return value;
+				return PropertyManagerInternal.ClientSecret;
 			}
 			set {
 				PropertyManagerInternal.ClientSecret = value;
@@ -1228,8 +1160,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue("")]
 		public string Tables {
 			get {
-				string value = PropertyManagerInternal.RedirectUri;
-				return value;
+				return PropertyManagerInternal.RedirectUri;
 			}
 			set {
 				PropertyManagerInternal.RedirectUri = value;
@@ -1244,8 +1175,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DisplayName("Timeout")]
 		public int Timeout {
 			get {
-				int value = PropertyManagerInternal.QuotaMb;
-				return value;
+				return PropertyManagerInternal.QuotaMb;
 			}
 			set {
 				PropertyManagerInternal.QuotaMb = value;
@@ -1260,8 +1190,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue(false)]
 		public bool  UseConnectionPooling {
 			get {
-				bool value = PropertyManagerInternal.IsPaused;
-				return value;
+				return PropertyManagerInternal.IsPaused;
 			}
 			set {
 				PropertyManagerInternal.IsPaused = value;
@@ -1276,8 +1205,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[Description("Enable this property to pass MDX queries directly to Microsoft Power BI XMLA. When disabled, the provider translates SQL-92 queries into operations on the modeled views.")]
 		public bool  UseMDX {
 			get {
-				bool value = PropertyManagerInternal.NotifyOnError;
-				return value;
+				return PropertyManagerInternal.NotifyOnError;
 			}
 			set {
 				PropertyManagerInternal.NotifyOnError = value;
@@ -1292,8 +1220,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue("")]
 		public string UserDefinedViews {
 			get {
-				string value = PropertyManagerInternal.BackupPath;
-				return value;
+				return PropertyManagerInternal.BackupPath;
 			}
 			set {
 				PropertyManagerInternal.BackupPath = value;
@@ -1308,8 +1235,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DefaultValue("1")]
 		public string Verbosity {
 			get {
-				string value = PropertyManagerInternal.StatusText;
-				return value;
+				return PropertyManagerInternal.StatusText;
 			}
 			set {
 				PropertyManagerInternal.StatusText = value;
@@ -1324,8 +1250,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DisplayName("Views")]
 		public string Views {
 			get {
-				string value = PropertyManagerInternal.LastSyncStamp;
-				return value;
+				return PropertyManagerInternal.LastSyncStamp;
 			}
 			set {
 				PropertyManagerInternal.LastSyncStamp = value;
@@ -1340,8 +1265,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		[DisplayName("Workspace")]
 		public string Workspace {
 			get {
-				string value = PropertyManagerInternal.SourceTag;
-				return value;
+				return PropertyManagerInternal.SourceTag;
 			}
 			set {
 				PropertyManagerInternal.SourceTag = value;
@@ -1542,7 +1466,7 @@ namespace System.Data.CData.PowerBIXMLA {
 		/// affect other instances.
 		/// </summary>
 		private static List<string> GetDefaultUndocumentedPropertyList() {
-			List<string> list = new List<string>(new string[] {
+			return new List<string>(new string[] {
 				"allownormalizebitasbool",
 				"allowreadonlycolumnsinupdate",
 				"appendzerosuffixtodecimal",
@@ -1681,7 +1605,6 @@ namespace System.Data.CData.PowerBIXMLA {
 				"validatestoredprocedureparameters",
 				"webservertimeout",
 			});
-			return list;
 		}
 
 		/// <summary>

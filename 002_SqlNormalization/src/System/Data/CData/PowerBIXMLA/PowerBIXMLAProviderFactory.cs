@@ -33,33 +33,27 @@ public class PowerBIXMLAProviderFactory : ProviderFactoryBase, IServiceProvider 
   /// command text themselves.
   /// </summary>
   public override DbConnection CreateConnection() {
-    DbConnection connection = new PowerBIXMLAConnection();
-    return connection;
+    return new PowerBIXMLAConnection();
   }
 
   public override DbCommand CreateCommand() {
-    DbCommand command = new PowerBIXMLACommand();
-    return command;
+    return new PowerBIXMLACommand();
   }
 
   public override DbConnectionStringBuilder CreateConnectionStringBuilder() {
-    DbConnectionStringBuilder connectionStringBuilder = new PowerBIXMLAConnectionStringBuilder();
-    return connectionStringBuilder;
+    return new PowerBIXMLAConnectionStringBuilder();
   }
 
   public override DbParameter CreateParameter() {
-    DbParameter parameter = new PowerBIXMLAParameter();
-    return parameter;
+    return new PowerBIXMLAParameter();
   }
 
   public override DbDataAdapter CreateDataAdapter() {
-    DbDataAdapter adapter = new PowerBIXMLADataAdapter();
-    return adapter;
+    return new PowerBIXMLADataAdapter();
   }
 
   public override DbCommandBuilder CreateCommandBuilder() {
-    DbCommandBuilder commandBuilder = new PowerBIXMLACommandBuilder();
-    return commandBuilder;
+    return new PowerBIXMLACommandBuilder();
   }
 
   /// <summary>
