@@ -537,7 +537,7 @@ Friend Class Task
       Dim lObjectList As ObjectList = Nothing
       Dim lNumberOfItemsPerJobs As Integer = Integer.MinValue
       Dim lObjectListPerJob As ObjectList = Nothing
-      Dim lShouldErectTaskExecutionContext As Boolean = False
+      Dim lShouldCreateTaskExecutionContext As Boolean = False
 
       'If the Task is not parallelized, return no parallelization details
       If Not pTask.EnableParallelization Then
@@ -571,7 +571,7 @@ Friend Class Task
 
       'Get the number of jobs that the task should be parallelized on and how the parameter values should be distributed across the jobs
       If TaskExecutionContext.Current Is Nothing Then
-        lShouldErectTaskExecutionContext = True
+        lShouldCreateTaskExecutionContext = True
         TaskExecutionContext.Current = New TaskExecutionContext(pTask, lEvaluatedParameterValues)
       End If
       Try
@@ -621,7 +621,7 @@ Friend Class Task
       Catch ex As Exception
         Throw
       Finally
-        If lShouldErectTaskExecutionContext Then
+        If lShouldCreateTaskExecutionContext Then
           TaskExecutionContext.Current = Nothing
         End If
       End Try
