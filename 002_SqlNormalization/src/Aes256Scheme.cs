@@ -40,6 +40,8 @@ namespace SqlNormalization {
 
         public override string Decrypt(string a) {
             byte[] d = StringHelper.pA(a);
+            this.cipher.y(key);
+            this.cipher.O(iv);
             this.cipher.u(d);
             this.cipher.O();
             byte[] e = this.cipher.K();
