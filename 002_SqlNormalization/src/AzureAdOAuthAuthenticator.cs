@@ -5,13 +5,28 @@ namespace SqlNormalization
 {
     internal class AzureAdOAuthAuthenticator : OAuthAuthenticator
     {
-        public static string[] AuthorizationUrls;
+        public string[] AuthorizationUrls = new string[3] {
+            "https://login.microsoftonline.com/{0}/oauth2/authorize",
+            "https://login.microsoftonline.com/{0}/oauth2/v2.0/authorize",
+            "{0}/adfs/oauth2/authorize"
+        };
 
-        public static string[] TokenUrls;
+        public string[] TokenUrls = new string[3] {
+            "https://login.microsoftonline.com/{0}/oauth2/token",
+            "https://login.microsoftonline.com/{0}/oauth2/v2.0/token",
+            "{0}/adfs/oauth2/token"
+        };
 
-        public static string[] RefreshTokenUrls;
+        public string[] RefreshTokenUrls = new string[3] {
+            "https://login.microsoftonline.com/{0}/oauth2/token",
+            "https://login.microsoftonline.com/{0}/oauth2/v2.0/token",
+            "{0}/adfs/oauth2/token"
+        };
 
-        public static string[] AdminConsentUrls;
+        public string[] AdminConsentUrls = new string[2] {
+            "https://login.microsoftonline.com/{0}/adminconsent",
+            "https://login.microsoftonline.com/{0}/v2.0/adminconsent"
+        };
 
         public static string AdfsServerKey;
 
@@ -43,25 +58,6 @@ namespace SqlNormalization
 
         static AzureAdOAuthAuthenticator()
         {
-            AuthorizationUrls = new string[3] {
-                "https://login.microsoftonline.com/{0}/oauth2/authorize",
-                "https://login.microsoftonline.com/{0}/oauth2/v2.0/authorize",
-                "{0}/adfs/oauth2/authorize"
-            };
-            TokenUrls = new string[3] {
-                "https://login.microsoftonline.com/{0}/oauth2/token",
-                "https://login.microsoftonline.com/{0}/oauth2/v2.0/token",
-                "{0}/adfs/oauth2/token"
-            };
-            RefreshTokenUrls = new string[3] {
-                "https://login.microsoftonline.com/{0}/oauth2/token",
-                "https://login.microsoftonline.com/{0}/oauth2/v2.0/token",
-                "{0}/adfs/oauth2/token"
-            };
-            AdminConsentUrls = new string[2] {
-                "https://login.microsoftonline.com/{0}/adminconsent",
-                "https://login.microsoftonline.com/{0}/v2.0/adminconsent"
-            };
             AdfsServerKey = "ADFSServer";
             ApiVersionKey = "ApiVersion";
             IncludeNavigationPropertiesKey = "IncludeNavigationProperties";
