@@ -107,9 +107,8 @@ namespace SqlNormalization
 			if (this.current != null)
 			{
 				object obj = this.current.GetValue(index);
-				// Only the NullMarkers.Null sentinel and a plain null are told apart here. The
-				// result is true for the sentinel and for any non-null value, and false only for a
-				// plain null.
+				// Both the NullMarkers.Null sentinel and a plain null count as null; any other
+				// value does not.
 				if (NullMarkers.Null == obj)
 				{
 					result = true;
@@ -118,11 +117,11 @@ namespace SqlNormalization
 				{
 					if (obj == null)
 					{
-						result = false;
+						result = true;
 					}
 					else
 					{
-						result = true;
+						result = false;
 					}
 				}
 			}
