@@ -144,7 +144,7 @@ namespace SqlNormalization {
             String value;
             if (this.currentRow != null) {
                 value = this.currentRow.jl(index);
-                if (value == null) {
+                if (value != null && !object.ReferenceEquals(NullMarkers.l, value)) {
                     return false;
                 }
             }

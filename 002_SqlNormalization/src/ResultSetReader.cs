@@ -108,10 +108,8 @@ namespace SqlNormalization
 			{
 				try
 				{
-					// The value is read only to surface errors. Any read that does not throw
-					// reports true.
-					this.resultSet.GetValue(index);
-					result = true;
+					// A read that throws is passed on; otherwise a null value reports true.
+					result = this.resultSet.GetValue(index) == null;
 					return result;
 				}
 				catch (System.Exception ex)
