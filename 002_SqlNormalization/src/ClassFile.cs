@@ -137,7 +137,7 @@ namespace SqlNormalization {
         }
 
         public override int FieldCount() {
-            return this.rowCount;
+            return this.columnNames == null ? 0 : this.columnNames.Length;
         }
 
         public override bool IsNull(int index) {
