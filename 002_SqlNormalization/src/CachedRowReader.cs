@@ -94,12 +94,9 @@ namespace SqlNormalization
 		{
 			return this.columnTypes;
 		}
-		/// <summary>
-		/// This returns the number of rows, not the number of columns.
-		/// </summary>
 		public override int FieldCount()
 		{
-			return this.rowCount;
+			return this.columnNames == null ? 0 : this.columnNames.Length;
 		}
 		public override bool IsNull(int index)
 		{
