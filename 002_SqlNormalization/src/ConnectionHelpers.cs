@@ -1767,10 +1767,10 @@ namespace SqlNormalization
 		/// <param name="sqlName">Handler for the check's left side.</param>
 		/// <param name="param">Handler for the check's right side.</param>
 		/// <param name="columnInfo">Source metatdata used to determine if source is not metadata complete</param>
-		/// <param name="op">Comparison type of the given criteria.</param>
+		/// <param name="op">Comparison type of the given criteria; inverted when the column is on the right.</param>
 		/// <param name="origCol">Extra info key whose value names the column, if any.</param>
 		/// <returns>Returns true or false state ot indicate if the two expressions are ready for JSON.</returns>
-		public static bool ApplyCriteria(EvdeFen.Sql.SqlCriteria check, FilterBuilder sqlName, FilterBuilder param, ColumnCollection columnInfo, EvdeFen.Sql.ComparisonType op, string origCol)
+		public static bool ApplyCriteria(EvdeFen.Sql.SqlCriteria check, FilterBuilder sqlName, FilterBuilder param, ColumnCollection columnInfo, ref EvdeFen.Sql.ComparisonType op, string origCol)
 		{
 			if (check.GetLeft() is EvdeFen.Sql.SqlGeneralColumn && check.GetRight() is EvdeFen.Sql.SqlValueExpression)
 			{
@@ -1786,7 +1786,7 @@ namespace SqlNormalization
 			{
 				ApplyColumnExpression((EvdeFen.Sql.SqlGeneralColumn)check.GetRight(), sqlName, columnInfo, origCol);
 				ApplyValueExpression((EvdeFen.Sql.SqlValueExpression)check.GetLeft(), param);
-				InvertComparison(op);
+				InvertComparison(ref op);
 			}
 			// The pair is usable only when both sides got a kind and the column side got a name. A
 			// criterion shaped as neither column-vs-value nor column-vs-list leaves the kinds
@@ -1865,18 +1865,18 @@ namespace SqlNormalization
 		/// and an operator requires a certain order.
 		/// </summary>
 		/// <param name="check">Check to determine if the comparison type was slanted.</param>
-		public static void InvertComparison(EvdeFen.Sql.ComparisonType check)
+		public static void InvertComparison(ref EvdeFen.Sql.ComparisonType check)
 		{
 			if (check == EvdeFen.Sql.ComparisonType.BIGGER)
 				check = EvdeFen.Sql.ComparisonType.SMALLER;
 
-			if (check == EvdeFen.Sql.ComparisonType.SMALLER)
+			else if (check == EvdeFen.Sql.ComparisonType.SMALLER)
 				check = EvdeFen.Sql.ComparisonType.BIGGER;
 
-			if (check == EvdeFen.Sql.ComparisonType.BIGGER_EQUAL)
+			else if (check == EvdeFen.Sql.ComparisonType.BIGGER_EQUAL)
 				check = EvdeFen.Sql.ComparisonType.SMALLER_EQUAL;
 
-			if (check == EvdeFen.Sql.ComparisonType.SMALLER_EQUAL)
+			else if (check == EvdeFen.Sql.ComparisonType.SMALLER_EQUAL)
 				check = EvdeFen.Sql.ComparisonType.BIGGER_EQUAL;
 		}
 

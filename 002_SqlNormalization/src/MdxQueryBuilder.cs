@@ -1715,7 +1715,8 @@ namespace SqlNormalization
     }
     tableName = statement.GetResolvedTableName(tableName).ToLower();
     ColumnCollection columns = tableColumns.v(tableName);
-    bool matchedColumn = ConnectionHelpers.ApplyCriteria(criteria, expected, actual, columns, criteria.GetOperator(), "other:leveluniquename");
+    ComparisonType op = criteria.GetOperator();
+    bool matchedColumn = ConnectionHelpers.ApplyCriteria(criteria, expected, actual, columns, ref op, "other:leveluniquename");
     if (matchedColumn && (criteria.GetOperator() == ComparisonType.LIKE || criteria.GetOperator() == ComparisonType.CUSTOM || criteria.GetOperator() == ComparisonType.CONTAINS || criteria.GetOperator() == ComparisonType.FALSE))
     {
      matchedColumn = false;

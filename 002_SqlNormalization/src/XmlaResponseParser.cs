@@ -182,12 +182,13 @@ namespace SqlNormalization {
                     // finds the cached columns.
                     table = selectStatement.GetResolvedTableName(table).ToLower();
                     columns = tableColumns.v(table);
-                    bool matched = ConnectionHelpers.ApplyCriteria(criteria, leftMatch, rightMatch, columns, criteria.GetOperator(), @"other:leveluniquename");
+                    ComparisonType op = criteria.GetOperator();
+                    bool matched = ConnectionHelpers.ApplyCriteria(criteria, leftMatch, rightMatch, columns, ref op, @"other:leveluniquename");
                     // Only a non-measure level column compared against a literal becomes a member
                     // filter; measures, column-to-column comparisons and unmatched columns go to
                     // the unhandled list instead.
                     if ((matched && !StringHelper.IsKeyMatch(leftMatch.R.GetExtraInfo(@"OLAPType"), @"Measure") && !StringHelper.IsNullOrEmpty(leftMatch.c) && leftMatch.y == ConnectionHelpers.ValueKind.V && rightMatch.y != ConnectionHelpers.ValueKind.V)) {
-                        String operatorText = this.GetOperatorText(criteria.GetOperator(), negated);
+                        String operatorText = this.GetOperatorText(op, negated);
                         // An empty operator text means the comparison type has no member filter
                         // form, such as LIKE, so the condition stays unhandled.
                         if ((operatorText.Equals(""))) {
