@@ -50,7 +50,12 @@ namespace SqlNormalization
 
         public bool Absolute(int rowIndex)
         {
-            return rowIndex >= 0 && rowIndex < this.position;
+            bool flag = rowIndex >= -1 && rowIndex < this.rows.GetCount();
+            if (flag)
+            {
+                this.position = rowIndex;
+            }
+            return flag;
         }
 
         public void Close()
