@@ -509,7 +509,7 @@ namespace SqlNormalization
                     while (enumerator.MoveNext())
                     {
 						// Check alias column name with name of SqlGeneralColumn.
-						if (StringHelper.IsKeyMatch(enumerator.Current, column.GetAlias()))
+						if (StringHelper.IsKeyMatch(enumerator.Current, column.GetColumnName()))
 						{
 							return true;
 						}
