@@ -36,9 +36,9 @@ internal class OAuthTokenCommand : AuthRequest {
         throw new ConnectionTestException("proxy_auto should be set to one of these values: TRUE,FALSE");
     }
 
-    if (StringHelper.IsNullOrEmpty(converted.GetValue( ""))) {
+    if (StringHelper.IsNullOrEmpty(converted.GetValue( "proxy_authscheme"))) {
         converted.SetValue("proxy_authscheme", "BASIC");
-    } else if (!(StringHelper.IsNullOrEmpty(converted.GetValue("")) || StringHelper.IsKeyMatch(converted.GetValue(""), "BASIC") || StringHelper.IsKeyMatch(converted.GetValue(""), "DIGEST") || StringHelper.IsKeyMatch(converted.GetValue(""), "NONE") || StringHelper.IsKeyMatch(converted.GetValue(""), "NTLM") || StringHelper.IsKeyMatch(converted.GetValue(""), "NEGOTIATE"))) {
+    } else if (!(StringHelper.IsNullOrEmpty(converted.GetValue("proxy_authscheme")) || StringHelper.IsKeyMatch(converted.GetValue("proxy_authscheme"), "BASIC") || StringHelper.IsKeyMatch(converted.GetValue("proxy_authscheme"), "DIGEST") || StringHelper.IsKeyMatch(converted.GetValue("proxy_authscheme"), "NONE") || StringHelper.IsKeyMatch(converted.GetValue("proxy_authscheme"), "NTLM") || StringHelper.IsKeyMatch(converted.GetValue("proxy_authscheme"), "NEGOTIATE"))) {
         throw new ConnectionTestException("proxy_authscheme should be set to one of these values: BASIC,DIGEST,NONE,NTLM,NEGOTIATE");
     }
 
