@@ -158,6 +158,7 @@ namespace SqlNormalization
                     {
                         SqlTable sqlTable = sqlSelectStatement.GetTable();
                         KeyedMap<string, string> uniqueNames = new KeyedMap<string, string>();
+                        this.uniqueNameMapping = new KeyedMap<string, string>();
                         while (sqlTable != null)
                         {
                             if (StringHelper.IsNullOrEmpty(sqlTable.GetCatalog()) || StringHelper.IsNullOrEmpty(sqlTable.GetSchema()))
@@ -167,7 +168,6 @@ namespace SqlNormalization
                                 string tableSchema = StringHelper.NullToEmpty(sqlTable.GetSchema(), schema);
                                 sqlTable = SqlTable.CreateBuilder(tableCatalog, tableSchema, sqlTable.GetName()).SetAlias(sqlTable.GetAlias()).SetJoin(sqlTable.GetJoin()).SetNestedJoin(sqlTable.GetNestedJoin()).SetQuery(sqlTable.GetQuery()).SetTableValueFunction(sqlTable.GetTableValueFunction()).Build();
                             }
-                            this.uniqueNameMapping = new KeyedMap<string, string>();
                             QueryExecutor.BuildUniqueNameMapping(uniqueNames, sqlTable, this.Connection, sqlSelectStatement, this.uniqueNameMapping);
                             if (sqlTable.GetJoin() != null)
                             {
