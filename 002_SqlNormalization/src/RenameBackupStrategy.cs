@@ -112,9 +112,6 @@ namespace SqlNormalization
                     try
                     {
                         SqlSchemaHelper.RenameTable(this.DataSource, destination_table, table);
-                        // The flag returns to FlagReady before the commit. If the commit throws,
-                        // the flag already says restored even though the transaction rolls back.
-                        base.activeFlags = BackupTableBase.FlagReady;
                     }
                     catch (Exception exception2)
                     {
@@ -126,6 +123,9 @@ namespace SqlNormalization
                         throw;
                     }
                     SqlSchemaHelper.CommitDdlTransaction(this.DataSource, true, this.transactionFlag, base.Logger);
+                    // The flag returns to FlagReady only after the commit, so a rolled-back
+                    // restore keeps the backup marked for restoration.
+                    base.activeFlags = BackupTableBase.FlagReady;
                 }
                 catch (Exception exception3)
                 {
