@@ -49,9 +49,6 @@ namespace SqlNormalization
                     try
                     {
                         SqlSchemaHelper.RenameTable(this.DataSource, table, destination_table);
-                        // This is set only after the rename succeeds, so Cleanup never tries to
-                        // restore a backup that was never made.
-                        base.activeFlags = BackupTableBase.FlagDropPending;
                     }
                     catch (Exception exception2)
                     {
@@ -65,6 +62,9 @@ namespace SqlNormalization
                         throw;
                     }
                     SqlSchemaHelper.CommitDdlTransaction(this.DataSource, true, this.transactionFlag, base.Logger);
+                    // This is set only after the rename is committed, so Cleanup never tries to
+                    // restore a backup that was never made or was rolled back.
+                    base.activeFlags = BackupTableBase.FlagDropPending;
                 }
                 catch (Exception exception3)
                 {
