@@ -44,12 +44,11 @@ namespace SqlNormalization
                         }
                         throw;
                     }
-                    // Only the copy of the data moves the state to FlagDropPending. A failure in
-                    // either step rolls back the transaction and keeps FlagReady.
+                    // Only the committed copy of the data moves the state to FlagDropPending. A
+                    // failure in either step or in the commit rolls back and keeps FlagReady.
                     try
                     {
                         SqlSchemaHelper.CopyTableData(this.DataSource, table, this.backupTable);
-                        base.activeFlags = BackupTableBase.FlagDropPending;
                     }
                     catch (Exception exception2)
                     {
@@ -61,6 +60,7 @@ namespace SqlNormalization
                         throw;
                     }
                     SqlSchemaHelper.CommitDdlTransaction(this.DataSource, true, this.transactionFlag, base.Logger);
+                    base.activeFlags = BackupTableBase.FlagDropPending;
                 }
                 catch (Exception exception3)
                 {
@@ -108,9 +108,6 @@ namespace SqlNormalization
                         // leaves the backup in place for the rollback.
                         SqlSchemaHelper.CopyTableData(this.DataSource, this.backupTable, table);
                         base.DropBackup(table);
-                        // The flag is reset inside the transaction before the commit. A failed
-                        // commit rolls back the data but leaves the flag at FlagReady.
-                        base.activeFlags = BackupTableBase.FlagReady;
                     }
                     catch (Exception exception2)
                     {
@@ -122,6 +119,9 @@ namespace SqlNormalization
                         throw;
                     }
                     SqlSchemaHelper.CommitDdlTransaction(this.DataSource, true, this.transactionFlag, base.Logger);
+                    // The flag is reset only after the commit, so a failed commit keeps
+                    // FlagDropPending.
+                    base.activeFlags = BackupTableBase.FlagReady;
                 }
                 catch (Exception exception3)
                 {
