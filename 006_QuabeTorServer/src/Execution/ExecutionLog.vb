@@ -266,12 +266,12 @@ Namespace Execution
 
 						'AdditionalInformation
 						lHtmlContent.Append("<td style='vertical-align:top;padding:5px;'>")
-						lHtmlContent.Append(lNotification.AdditionalInformation.Replace(Environment.NewLine, "<br>"))
+						lHtmlContent.Append(System.Net.WebUtility.HtmlEncode(lNotification.AdditionalInformation).Replace(Environment.NewLine, "<br>"))
 						lHtmlContent.Append("</td>")
 
 						'StackTrace
 						lHtmlContent.Append("<td style='vertical-align:top;padding:5px;'>")
-						lHtmlContent.Append(lNotification.StackTrace.Replace(Environment.NewLine, "<br>"))
+						lHtmlContent.Append(System.Net.WebUtility.HtmlEncode(lNotification.StackTrace).Replace(Environment.NewLine, "<br>"))
 						lHtmlContent.Append("</td>")
 
 						lHtmlContent.Append("</tr>")
