@@ -181,13 +181,13 @@ Namespace Execution
 						lValueComplete &= ";""" & LocalizationSupporter.GetEnumValueCaption(lNotification.Type).GetLocalizedText(pDictionary) & """"
 
 						'Message
-						lValueComplete &= ";""" & New String(" ", lEntry.Value * 4) & Web.HtmlSupporter.ConvertHtmlToPlainText(lNotification.Message) & """"
+						lValueComplete &= ";""" & New String(" ", lEntry.Value * 4) & Web.HtmlSupporter.ConvertHtmlToPlainText(lNotification.Message).Replace("""", """""") & """"
 
 						'AdditionalInformation
-						lValueComplete &= ";""" & lNotification.AdditionalInformation.Replace(Environment.NewLine, "\n") & """"
+						lValueComplete &= ";""" & lNotification.AdditionalInformation.Replace(Environment.NewLine, "\n").Replace("""", """""") & """"
 
 						'StackTrace
-						lValueComplete &= ";""" & lNotification.StackTrace.Replace(Environment.NewLine, "\n") & """"
+						lValueComplete &= ";""" & lNotification.StackTrace.Replace(Environment.NewLine, "\n").Replace("""", """""") & """"
 
 						' Line breaks were replaced by a literal \n, so each entry stays on one
 						' line.
