@@ -73,6 +73,7 @@ Namespace Services.Designer
           Case Else
             If Not pRequest.Parameters.ContainsKey("WorkspaceId") Then Throw New Exception("The parameter 'WorkspaceId' needs to be supplied.")
             Dim lWorkspace = RuntimeContext.Repository.QueryEntity(Of Workspace)(New Guid(pRequest.Parameters("WorkspaceId")))
+            If pRequest.User Is Nothing OrElse Not pRequest.User.HasWorkspaceAuthorization(lWorkspace, WorkspaceAuthorization.WorkspacePermission.ManageContent) Then Throw New Exception($"The user may not manage the content of the workspace '{pRequest.Parameters("WorkspaceId")}'.")
             Workspace.Current = lWorkspace
             Try
               Select Case pRequest.Parameters("RequestType")
