@@ -17,7 +17,7 @@ namespace SqlNormalization
 		}
 		public override void OnAttribute(int type, byte[] value, bool mandatory, bool[] handled)
 		{
-			this.OnAttribute(type, value, mandatory, handled);
+			base.OnAttribute(type, value, mandatory, handled);
 		}
 	}
 }
