@@ -19,9 +19,12 @@ namespace SqlNormalization
 			return null; // NULL-safe  	
 		}
 			
-		// An unconvertible value falls back to a default DateValue, so its year is returned
-		// instead of an error.
-		DateValue inputDateTime = converter.GetValueAsRSBDateTime(args[0],  new DateValue());	
+		// An unconvertible value gives no date and is raised as an error.
+		DateValue inputDateTime = converter.GetValueAsRSBDateTime(args[0],  null);	
+		if (inputDateTime == null)
+		{
+			throw DriverExceptionFactory.CreateDriverException(EvdeFen.Sql.ErrorSource.SQL, "Invalid {0} expression.", "YEAR");
+		}
 		
 		return inputDateTime.GetYear();
 	}
