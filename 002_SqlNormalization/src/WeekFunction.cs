@@ -20,7 +20,10 @@ namespace SqlNormalization
 			return null; // NULL-safe  	
 		}
 			
-		DateValue inputDateTime = converter.GetValueAsRSBDateTime(args[0],  new DateValue());
+		DateValue inputDateTime = converter.GetValueAsRSBDateTime(args[0],  null);
+		if (inputDateTime == null) {
+			throw DriverExceptionFactory.CreateDriverException(EvdeFen.Sql.ErrorSource.SQL, "Invalid {0} expression.", "WEEK");
+		}
                 // Weeks start on Sunday and week 1 is the week holding January 1, so a Saturday
                 // January 1 is week 1 and Sunday January 2 is week 2.
                 return System.Globalization.CultureInfo.CurrentCulture.Calendar.GetWeekOfYear(inputDateTime.ToDateTime(), System.Globalization.CalendarWeekRule.FirstDay, System.DayOfWeek.Sunday);
