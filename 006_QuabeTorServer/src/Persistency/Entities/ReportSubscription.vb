@@ -34,10 +34,11 @@ Namespace Persistency.Entities
         .Workspace = Me.Workspace
         .Actions.Add(New CreateReportDocumentAction)
         With .Actions.Last.CastAs(Of CreateReportDocumentAction)()
-          .Specification = Me.Specification
+          .Specification = DirectCast(Me.Specification.GetClone(), CreateReportDocumentFromReportSpecification)
           .ReportDocumentName = "Report"
-          ' Custom filter actions are added before custom variable actions. Either step is skipped
-          ' when its collection is Nothing.
+          ' Custom filter actions are added before custom variable actions, to the clone, so the
+          ' subscription's own specification stays as stored. Either step is skipped when its
+          ' collection is Nothing.
           If Me.CustomFilters IsNot Nothing Then
             .Specification.CustomPreparationActions.AddRange(Me.CustomFilters.GetPreparationActions())
           End If

@@ -1,0 +1,42 @@
+Imports System.Data.SQLite
+Imports System.IO
+Imports System.Threading
+Imports QuabeTor.Server.Persistency
+Imports QuabeTor.Server.Persistency.Entities
+Imports QuabeTor.Server.Persistency.Querying
+Imports QuabeTor.Server.Runtime
+Imports Xunit
+
+''' <summary>
+''' Jobs on stored entities: a subscription's task, a directory synchronization, the repository's
+''' connection and the cleaning of the execution history.
+''' </summary>
+<Collection("Server")>
+Public Class PersistencyJobsTests
+  Implements IClassFixture(Of RuntimeFixture)
+
+  Private ReadOnly _Fixture As RuntimeFixture
+
+  Public Sub New(pFixture As RuntimeFixture)
+    _Fixture = pFixture
+  End Sub
+
+  Private ReadOnly Property Repository As Repository
+    Get
+      Return RuntimeContext.Repository
+    End Get
+  End Property
+
+  <Fact>
+  Public Sub EachTaskOfASubscriptionCarriesItsCustomFilterOnce()
+    Dim lSubscription As New ReportSubscription With {.User = New User With {.Language = Repository.QueryEntities(Of Language)().First()}, .CustomFilters = New DatasourceFilterCollection}
+    lSubscription.Specification.Report = New CsvReport With {.Name = "Csv"}
+    lSubscription.CustomFilters.Filters.Add(New Filter With {.FieldName = "Region"})
+    Dim lCreateTask = GetType(ReportSubscription).GetMethod("CreateTask", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+    For lRun = 1 To 2
+      Dim lTask = DirectCast(lCreateTask.Invoke(lSubscription, Nothing), QuabeTor.Server.Persistency.Entities.Task)
+      Assert.Single(lTask.Actions.OfType(Of CreateReportDocumentAction)().Single().Specification.CustomPreparationActions)
+    Next
+    Assert.Empty(lSubscription.Specification.CustomPreparationActions)
+  End Sub
+End Class
