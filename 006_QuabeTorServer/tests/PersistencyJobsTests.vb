@@ -39,4 +39,18 @@ Public Class PersistencyJobsTests
     Next
     Assert.Empty(lSubscription.Specification.CustomPreparationActions)
   End Sub
+
+  <Fact>
+  Public Sub APasswordChangedInTheDirectoryReachesTheUser()
+    Dim lId = Guid.NewGuid().ToString("N")
+    Dim lFile = Path.Combine(_Fixture.Root, lId & ".csv")
+    Dim lDirectory As New CsvFileUserDirectory With {.Name = "Csv " & lId, .FilePath = lFile}
+    Assert.True(Repository.PersistEntity(lDirectory).Success)
+    For Each lPassword In {"old", "new"}
+      File.WriteAllText(lFile, $"user;{lId};User {lId};{lId};0;en;;UTC;en-US;False;;True;login;{lPassword}")
+      lDirectory.Synchronize()
+    Next
+    Dim lUser = Repository.QueryEntities(Of User)(New EntityPropertyQueryCondition("UserDirectoryId", EntityPropertyQueryOperator.Equals, lId)).Single()
+    Assert.Equal("new", lUser.CustomPassword.PlainText)
+  End Sub
 End Class

@@ -210,8 +210,8 @@ Namespace Persistency.Entities
       Dim lMatchCode As String = String.Empty
 
       If pUser.HasCustomCredentials = True Then
-        ' Keeps the old username and plain password so that the password can be applied again if
-        ' the username is unchanged after the copy.
+        ' Keeps the old username so that the copied password can be applied again below if the
+        ' username is unchanged after the copy.
         lCustomCredentialsByUsername.Add(pUser.CustomUsername, pUser.CustomPassword.PlainText)
       End If
       lThemeName = pUser.ThemeName
@@ -250,9 +250,9 @@ Namespace Persistency.Entities
       'in order to really set the new password regardless of the settings for EncryptionMode or requirement of encryption. The PersistenceMode of the 
       'changed custom password will increase to the setting of the container object once it is assigned to the custom password property of a PersistableObject.
       If pUser.HasCustomCredentials = True AndAlso lCustomCredentialsByUsername.ContainsKey(pUser.CustomUsername) Then
-        ' Runs only when the username after copying equals the one held before; a different
-        ' username keeps the copied password.
-        pUser.CustomPassword = EncryptedString.FromPlainText(lCustomCredentialsByUsername(pUser.CustomUsername))
+        ' Runs only when the username after copying equals the one held before; the copied
+        ' password is set again, so a password changed in the directory is kept.
+        pUser.CustomPassword = EncryptedString.FromPlainText(pUser.CustomPassword.PlainText)
       End If
 
     End Sub
