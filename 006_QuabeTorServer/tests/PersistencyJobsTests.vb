@@ -53,4 +53,13 @@ Public Class PersistencyJobsTests
     Dim lUser = Repository.QueryEntities(Of User)(New EntityPropertyQueryCondition("UserDirectoryId", EntityPropertyQueryOperator.Equals, lId)).Single()
     Assert.Equal("new", lUser.CustomPassword.PlainText)
   End Sub
+
+  <Fact>
+  Public Sub TheRepositoryConnectionWaitsWhileTheFileIsLocked()
+    Using Repository.CreateExclusiveWriteContext()
+      Using lCommand As New SQLiteCommand("PRAGMA busy_timeout;", Repository.Connection)
+        Assert.Equal(Integer.MaxValue, Convert.ToInt32(lCommand.ExecuteScalar()))
+      End Using
+    End Using
+  End Sub
 End Class

@@ -536,8 +536,8 @@ Namespace Persistency
         Me.Connection.Open()
 
         ' Makes SQLite wait on a locked database file instead of failing at once with a busy
-        ' error.
-        Using vCommand As SQLiteCommand = Me.GetCommand("PRAGMA busy_timeout=9999999999;")
+        ' error. The value must fit a 32-bit integer, or SQLite reads it as 0 (no waiting).
+        Using vCommand As SQLiteCommand = Me.GetCommand("PRAGMA busy_timeout=2147483647;")
           vCommand.ExecuteNonQuery()
         End Using
 
