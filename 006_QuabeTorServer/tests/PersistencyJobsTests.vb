@@ -62,4 +62,47 @@ Public Class PersistencyJobsTests
       End Using
     End Using
   End Sub
+
+  <Fact>
+  Public Sub CleaningTheHistoryEndsPastAnExecutionItCannotDelete()
+    Dim lWorkspace As New Workspace With {.Name = "Workspace " & Guid.NewGuid().ToString("N")}
+    Dim lUser As New User With {.Name = "User " & Guid.NewGuid().ToString("N"), .Type = QuabeTor.Server.Security.UserType.StandardUser, .Language = Repository.QueryEntities(Of Language)().First()}
+    Dim lTask = QuabeTor.Server.Persistency.Entities.Task.Create(lWorkspace)
+    lTask.Name = "Task"
+    Dim lRequest As New ExecuteTaskRequest With {.Task = lTask, .User = lUser}
+    Dim lExecution As New PastRequestedTaskExecution With {.Request = lRequest, .StartDateTimeUtc = New DateTime(2000, 1, 1), .EndDateTimeUtc = New DateTime(2000, 1, 1)}
+    For Each lEntity As RootEntity In {lWorkspace, lUser, lTask, lRequest, lExecution}
+      Assert.True(Repository.PersistEntity(lEntity).Success)
+    Next
+    ' With its request gone from the file, the execution stays after every pass.
+    Using lConnection As New SQLiteConnection("Data Source=" & RuntimeContext.RepositoryPath)
+      lConnection.Open()
+      Using lCommand As New SQLiteCommand("DELETE FROM [Entity] WHERE [Id]=@Id", lConnection)
+        lCommand.Parameters.AddWithValue("Id", lRequest.Id.ToString())
+        lCommand.ExecuteNonQuery()
+      End Using
+    End Using
+
+    Dim lDomain = AppDomain.CreateDomain("Cli", Nothing, AppDomain.CurrentDomain.SetupInformation)
+    Try
+      Dim lRunner = CType(lDomain.CreateInstanceAndUnwrap(GetType(CleanHistoryRunner).Assembly.FullName, GetType(CleanHistoryRunner).FullName), CleanHistoryRunner)
+      Assert.Contains(lRunner.Run(RuntimeContext.RepositoryPath), Function(pLine) pLine.StartsWith("No more pages"))
+    Finally
+      AppDomain.Unload(lDomain)
+    End Try
+  End Sub
+End Class
+
+''' <summary>
+''' Cleans the history older than ten years as the CLI does, in a domain of its own (the CLI sets
+''' up the entity model apart from the runtime these tests start); stops after 10 s.
+''' </summary>
+Public Class CleanHistoryRunner
+  Inherits MarshalByRefObject
+
+  Public Function Run(pRepositoryPath As String) As String()
+    Dim lLines As New List(Of String)
+    Call New CliHelper(pRepositoryPath).CleanHistory(New CancellationTokenSource(TimeSpan.FromSeconds(10)), 3650, -1, True, AddressOf lLines.Add, False)
+    Return lLines.ToArray()
+  End Function
 End Class

@@ -427,12 +427,14 @@ Namespace Runtime
 
                 l_PageCounter += 1
 
-                ' Each pass asks again for the newest 1000 matching entries instead of moving an
-                ' offset. Deleted entries drop out of the next result, so the following query
-                ' returns the next batch.
+                ' Each pass asks again for the newest 1000 matching entries. Deleted entries drop
+                ' out of the next result; the entries examined but left in place (skipped or
+                ' failed) stay at its top and are skipped, so the following query returns the next
+                ' batch.
                 Dim l_Condtitions As New List(Of EntityQueryComponent) From
                     {
                         New EntityPropertyQueryOrderBy("StartDateTimeUtc", EntityQuerySortOrder.Descending),
+                        New EntityQuerySkip(l_DeletedReportDocumentsCount - l_DeletedEntitiesCount),
                         New EntityQueryLimit(l_MaxTasks)
                     }
 
