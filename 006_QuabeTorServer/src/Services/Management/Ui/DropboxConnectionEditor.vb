@@ -86,6 +86,10 @@ Namespace Services.Management.Ui
 
                                                                .Wait()
 
+                                                               ' A refused code (an error status) throws here and is
+                                                               ' reported by the catch block.
+                                                               .Result.EnsureSuccessStatusCode()
+
                                                                Dim lPostTask = .Result.Content.ReadAsStringAsync()
 
                                                                lPostTask.Wait()
