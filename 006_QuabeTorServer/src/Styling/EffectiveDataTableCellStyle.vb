@@ -301,8 +301,8 @@ Friend Class EffectiveDataTableCellStyle
     End Function
 
     ''' <summary>
-    ''' Builds the full cell CSS, writing each setting only when it is set. FontItalic, WrapText and
-    ''' Format are never written.
+    ''' Builds the full cell CSS, writing each setting only when it is set. WrapText and Format are
+    ''' never written.
     ''' </summary>
     Friend Overrides Function GetCssStylePropertyCollection() As CssStylePropertyCollection
         Dim lCssStyleProperties As New List(Of CssStyleProperty)
@@ -314,6 +314,13 @@ Friend Class EffectiveDataTableCellStyle
                 lCssStyleProperties.Add(CssStyleFontWeightProperty.FromBold())
             Else
                 lCssStyleProperties.Add(CssStyleFontWeightProperty.FromNormal())
+            End If
+        End If
+        If FontItalic.IsApplicable Then
+            If FontItalic.Value Then
+                lCssStyleProperties.Add(CssStyleFontStyleProperty.FromItalic())
+            Else
+                lCssStyleProperties.Add(CssStyleFontStyleProperty.FromNormal())
             End If
         End If
         If FontUnderlined.IsApplicable Then
@@ -406,9 +413,9 @@ Friend Class EffectiveDataTableCellStyle
     End Function
 
     ''' <summary>
-    ''' Text-only subset: font name, size, bold, underline and colour, matching the first part of
-    ''' GetCssStylePropertyCollection; keep the two in step. Alignment, background, padding and
-    ''' borders are left out.
+    ''' Text-only subset: font name, size, bold, italic, underline and colour, matching the first
+    ''' part of GetCssStylePropertyCollection; keep the two in step. Alignment, background, padding
+    ''' and borders are left out.
     ''' </summary>
     Friend Function GetTextCssStylePropertyCollection() As CssStylePropertyCollection
         Dim lCssStyleProperties As New List(Of CssStyleProperty)
@@ -420,6 +427,13 @@ Friend Class EffectiveDataTableCellStyle
                 lCssStyleProperties.Add(CssStyleFontWeightProperty.FromBold())
             Else
                 lCssStyleProperties.Add(CssStyleFontWeightProperty.FromNormal())
+            End If
+        End If
+        If FontItalic.IsApplicable Then
+            If FontItalic.Value Then
+                lCssStyleProperties.Add(CssStyleFontStyleProperty.FromItalic())
+            Else
+                lCssStyleProperties.Add(CssStyleFontStyleProperty.FromNormal())
             End If
         End If
         If FontUnderlined.IsApplicable Then

@@ -700,6 +700,27 @@ Namespace Web
         End Function
 #End Region
     End Class
+    Friend Class CssStyleFontStyleProperty
+        Inherits CssStyleTextValueProperty
+
+#Region "Properties"
+        Friend Overrides ReadOnly Property Name As String = "font-style"
+#End Region
+
+#Region "Instantiation"
+
+        Private Sub New(pText As String)
+            MyBase.New(pText)
+        End Sub
+
+        Friend Shared Function FromNormal() As CssStyleFontStyleProperty
+            Return New CssStyleFontStyleProperty("normal")
+        End Function
+        Friend Shared Function FromItalic() As CssStyleFontStyleProperty
+            Return New CssStyleFontStyleProperty("italic")
+        End Function
+#End Region
+    End Class
     Friend Class CssStylePaddingTopProperty
         Inherits CssStyleLengthValueProperty
 
