@@ -235,7 +235,7 @@ Namespace Data
 			If (Double.IsNaN(pValue) = True) Then
 				'Value is no real number at all.
 				Return False
-			ElseIf (pValue < 657435D) Then
+			ElseIf (pValue < -657435D) Then
 				'Value is not big enough (in comparison to "1.1.0100")
 				Return False
 			ElseIf (pValue > 2958465.99999999D) Then
