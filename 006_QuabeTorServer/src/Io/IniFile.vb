@@ -27,10 +27,10 @@ Namespace Io
 #Region " Methods "
 
     ''' <summary>
-    ''' Sections are cleared before the file is read, so a read failure leaves this object empty. A
-    ''' key=value line needs a section header above it, because entries go into the last section
-    ''' read. Lines that are neither headers nor contain "=" are dropped, so SaveAs does not write
-    ''' them back.
+    ''' Sections are cleared before the file is read, so a read failure leaves this object empty.
+    ''' Entries go into the last section read; those above the first header go into a first section
+    ''' with an empty name, which SaveAs writes back without a header. Lines that are neither headers
+    ''' nor contain "=" are dropped, so SaveAs does not write them back.
     ''' </summary>
     Public Sub Load(pFilePath As String)
       Dim tmpLine As String = String.Empty
@@ -49,6 +49,10 @@ Namespace Io
           tmpSection = New Section(tmpLine.Substring(1, tmpLine.Length - 2))
           Me.Sections.Add(tmpSection)
         ElseIf tmpLine.Contains("=") Then
+          If tmpSection Is Nothing Then
+            tmpSection = New Section(String.Empty)
+            Me.Sections.Add(tmpSection)
+          End If
           ' The name is the text before the first "=" and the value is everything after it,
           ' neither trimmed: "a = b=c" gives name "a " and value " b=c".
           tmpSection.Entries.Add(New Entry(tmpLine.Split("="c).First(), tmpLine.Substring(tmpLine.IndexOf("=") + 1)))
@@ -62,7 +66,9 @@ Namespace Io
       'String builder it
       With builder
         For Each section In Me.Sections
-          .AppendLine("[" & section.Name & "]")
+          If section IsNot Me.Sections.First() OrElse section.Name <> String.Empty Then
+            .AppendLine("[" & section.Name & "]")
+          End If
           For Each entry In section.Entries
             .AppendLine(entry.Name & "=" & entry.Value)
           Next
