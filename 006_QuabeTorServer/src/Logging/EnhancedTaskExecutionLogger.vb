@@ -104,7 +104,7 @@ Namespace Logging
 
 
       Catch ex As Exception
-        Debugger.Break()
+        If Debugger.IsAttached Then Debugger.Break()
 
         Try
           Dim tJson = JsonConvert.SerializeObject(New With {
@@ -119,7 +119,7 @@ Namespace Logging
 
           LogWriter.Write(tJson)
         Catch ex2 As Exception
-          Debugger.Break()
+          If Debugger.IsAttached Then Debugger.Break()
         End Try
       End Try
     End Sub
