@@ -108,14 +108,14 @@ Namespace Logging
 
 
         Catch ex As Exception
-          Debugger.Break()
+          If Debugger.IsAttached Then Debugger.Break()
           LogWriter.WriteException(ex, $"Error in {NameOf(ProcessLogQueue)}. This logger will stop generating output.")
         Finally
           IsRunning = False
           If tStreamWriter IsNot Nothing Then tStreamWriter.Dispose()
         End Try
       Catch ex As Exception
-        Debugger.Break()
+        If Debugger.IsAttached Then Debugger.Break()
         IsRunning = False
         LogWriter.WriteException(ex, $"Error in {NameOf(ProcessLogQueue)}.")
       End Try
