@@ -66,4 +66,16 @@ Public Class SupportTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub NumberField_KeepsAValueAboveTheShortRangeWhenItsFieldGetsTheFocus()
+        Using lField As New NumberField() With {.MaximumValue = Integer.MaxValue}
+            lField.Value = 40000
+
+            GetType(System.Windows.Forms.Control).GetMethod("OnGotFocus", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Instance).Invoke(lField.ValueFld, {EventArgs.Empty})
+            lField.ValueFld.Text = String.Empty
+
+            Assert.Equal(40000, lField.Value)
+        End Using
+    End Sub
+
 End Class

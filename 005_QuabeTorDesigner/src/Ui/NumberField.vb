@@ -42,7 +42,7 @@ Partial Friend Class NumberField
         End Set
     End Property
 
-    Private Property CachedValue As Short = 0
+    Private Property CachedValue As Integer = 0
 
 #Region " Value increase/decrease range "
     ''' <summary>
@@ -175,7 +175,7 @@ Partial Friend Class NumberField
 
     Private Sub ValueFld_GotFocus(sender As Object, e As EventArgs) Handles ValueFld.GotFocus
         ' Cache value
-        Me.CachedValue = CShort(Me.Value)
+        Me.CachedValue = Me.Value
     End Sub
 
     Private Sub ValueFld_LostFocus(sender As Object, e As EventArgs) Handles ValueFld.LostFocus
