@@ -38,6 +38,7 @@ Friend Class HtmlSupporter
 
         Using pMemoryStream As New MemoryStream()
             pMemoryStream.Write(pBuffer, 0, pBuffer.Length)
+            pMemoryStream.Position = 0
             Using pImage As Image = Image.FromStream(pMemoryStream)
                 pResult = New Bitmap(pImage)
             End Using
