@@ -36,7 +36,7 @@ Partial Friend Class TableReportElementPropertyGrid
             )
         End With
 
-        ' The SQL source list shows only datasources with AllowFillingMsoChart, sorted by name.
+        ' The SQL source list shows only datasources with SQL query support, sorted by name.
         ' Each item's value is the DatasourceStructure itself.
         With ContentCtg_SqlQueryDatasourceFld
             .ClearItems()
