@@ -8,8 +8,8 @@ Imports QuabeTor.Server.Runtime
 Imports Xunit
 
 ''' <summary>
-''' Jobs on stored entities: a subscription's task, a directory synchronization, the repository's
-''' connection and the cleaning of the execution history.
+''' Jobs on stored entities: the tasks of the two kinds of subscription, a directory
+''' synchronization, the repository's connection and the cleaning of the execution history.
 ''' </summary>
 <Collection("Server")>
 Public Class PersistencyJobsTests
@@ -33,6 +33,18 @@ Public Class PersistencyJobsTests
     lSubscription.Specification.Report = New CsvReport With {.Name = "Csv"}
     lSubscription.CustomFilters.Filters.Add(New Filter With {.FieldName = "Region"})
     Dim lCreateTask = GetType(ReportSubscription).GetMethod("CreateTask", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+    For lRun = 1 To 2
+      Dim lTask = DirectCast(lCreateTask.Invoke(lSubscription, Nothing), QuabeTor.Server.Persistency.Entities.Task)
+      Assert.Single(lTask.Actions.OfType(Of CreateReportDocumentAction)().Single().Specification.CustomPreparationActions)
+    Next
+    Assert.Empty(lSubscription.Specification.CustomPreparationActions)
+  End Sub
+
+  <Fact>
+  Public Sub EachTaskOfADatasourceObjectSubscriptionCarriesItsCustomFilterOnce()
+    Dim lSubscription As New DatasourceObjectSubscription With {.User = New User With {.Language = Repository.QueryEntities(Of Language)().First()}, .CustomFilters = New DatasourceFilterCollection, .Specification = New CreateReportDocumentFromDatasourceObjectSpecification}
+    lSubscription.CustomFilters.Filters.Add(New Filter With {.FieldName = "Region"})
+    Dim lCreateTask = GetType(DatasourceObjectSubscription).GetMethod("CreateTask", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
     For lRun = 1 To 2
       Dim lTask = DirectCast(lCreateTask.Invoke(lSubscription, Nothing), QuabeTor.Server.Persistency.Entities.Task)
       Assert.Single(lTask.Actions.OfType(Of CreateReportDocumentAction)().Single().Specification.CustomPreparationActions)

@@ -60,7 +60,7 @@ Namespace Persistency.Entities
                 ' Create report document action
                 .Actions.Add(New CreateReportDocumentAction())
                 With .Actions.Last().CastAs(Of CreateReportDocumentAction)()
-                    .Specification = Me.Specification.GetCopy.CastAs(Of CreateReportDocumentFromDatasourceObjectSpecification)
+                    .Specification = DirectCast(Me.Specification.GetClone(), CreateReportDocumentFromDatasourceObjectSpecification)
                     ' Filter preparation actions are added before variable value actions; a
                     ' collection left as Nothing adds none.
                     If Me.CustomFilters IsNot Nothing Then
