@@ -542,10 +542,12 @@ namespace SqlNormalization
 				}
 				string code = StringHelper.NullToEmpty(reader.GetString(statusIndex), "BatchException");
 				string message = reader.GetString(messageIndex);
+				reader.Close();
 				throw DriverErrors.CreateFromRecord(new ErrorRecord.Builder().WithSource(ErrorSource.BULK).WithMessage(StringHelper.IsNullOrEmpty(message) ? "An unknown exception occurred." : message)
 					.WithPropertyIfNonEmpty("exception.code", code)
 					.Build());
 			}
+			reader.Close();
 			return new ResultSetBuilder(base.Connection, null).WithRowCount(total).GetResultSet();
 		}
 
