@@ -364,11 +364,13 @@ namespace SqlNormalization
 				{
 					string firstErrorCode = StringHelper.NullToEmpty(resTable.GetString(colErrorCode), "BatchException");
 					string firstErrorMessage = resTable.GetString(colError);
+					resTable.Close();
 					// The first failed result row aborts the whole insert; earlier counts are
 					// lost.
 					throw DriverErrors.CreateFromRecord(new EvdeFen.Sql.ErrorRecord.Builder().WithSource(EvdeFen.Sql.ErrorSource.BULK).WithMessage(StringHelper.IsNullOrEmpty(firstErrorMessage) ? "An unknown exception occurred." : firstErrorMessage).WithPropertyIfNonEmpty("exception.code", firstErrorCode).Build());
 				}
 			}
+			resTable.Close();
 			op.ClearRows(BulkRowsTable.LastResultTable);
 			return cnt;
 		}
