@@ -121,7 +121,12 @@ metadata=dataAccessor.GetDataConnection().GetColumns(table.GetCatalog(), table.G
 else {
 EvdeFen.Sql.SqlTable source=EvdeFen.Sql.SqlTable.CreateBuilder(table.GetCatalog(), table.GetSchema(), table.GetName()).SetAlias(table.GetAlias()).SetJoin(table.GetJoin()).SetNestedJoin(table.GetNestedJoin()).SetQuery(table.GetQuery()).SetTableValueFunction(table.GetTableValueFunction()).SetCrossApply(table.GetCrossApply()).SetPivot((EvdeFen.Sql.SqlPivot)null).Build();
 EvdeFen.Sql.IResultSet sourceResult=this.BuildResult(planner, source, outerColumns, outerValues, 2);
+try {
 metadata=sourceResult.GetMetadata();
+}
+finally {
+this.CloseResult(sourceResult);
+}
 }
 }
 if (metadata == null) {
