@@ -59,10 +59,13 @@ namespace SqlNormalization
 									&& rightCriteria.GetRight().Evaluate().IsNull())
 								{
 									string leftValue = parameters.Get(2).Evaluate().GetValueAsString("");
-									// Only "CASE ... <> v" with the same v is rewritten: "CASE
-									// WHEN a IN (l) OR b IS NULL THEN 'v' ... END <> 'v'" becomes
+									// Only "CASE ... <> v" with the same v, one WHEN and an ELSE
+									// value that is neither v nor NULL is rewritten: "CASE WHEN a
+									// IN (l) OR b IS NULL THEN 'v' ELSE 'w' END <> 'v'" becomes
 									// "a NOT IN (l) AND b IS NOT NULL".
-									if (condition.GetOperator() == ComparisonType.NOT_EQUAL && leftValue.Equals(rightValue))
+									if (condition.GetOperator() == ComparisonType.NOT_EQUAL && leftValue.Equals(rightValue)
+										&& parameters.Size() == 4 && parameters.Get(3) is SqlValueExpression
+										&& !parameters.Get(3).Evaluate().IsNull() && !parameters.Get(3).Evaluate().GetValueAsString("").Equals(rightValue))
 									{
 										SqlCriteria newLeft = new SqlCriteria(leftCriteria.GetLeft(), ComparisonType.NOT_IN, leftCriteria.GetRight());
 										SqlCriteria newRight = new SqlCriteria(rightCriteria.GetLeft(), ComparisonType.IS_NOT, rightCriteria.GetRight());
