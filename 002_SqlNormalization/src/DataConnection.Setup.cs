@@ -475,8 +475,7 @@ namespace SqlNormalization {
             ColumnCollection result = new ColumnCollection();
             foreach (EvdeFen.Sql.SqlColumn column in statement.GetColumns())
             {
-                // A wildcard replaces the whole result collected so far with the table's column
-                // list, the very collection stored in the map.
+                // A wildcard adds the table's column list to the result collected so far.
                 if (column is EvdeFen.Sql.SqlWildcardColumn)
                 {
                     EvdeFen.Sql.SqlTable table = column.GetTable();
@@ -488,16 +487,16 @@ namespace SqlNormalization {
                         string tableName = statement.GetTable().GetValidName().ToLower();
                         if (tables.ContainsKey(tableName))
                         {
-                            result = tables.Get(tableName);
+                            result.AddAllFrom(tables.Get(tableName));
                         }
                         else
                         {
-                            result = MergeColumnInfos(tables);
+                            result.AddAllFrom(MergeColumnInfos(tables));
                         }
                     }
                     else if (tables.ContainsKey(table.GetValidName().ToLower()))
                     {
-                        result = tables.Get(table.GetValidName().ToLower());
+                        result.AddAllFrom(tables.Get(table.GetValidName().ToLower()));
                     }
                 }
                 else if (column is EvdeFen.Sql.SqlGeneralColumn)
