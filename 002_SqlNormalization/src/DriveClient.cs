@@ -2877,7 +2877,7 @@ namespace SqlNormalization
 				else if (G(exType.u(), "png") == 0)
 					resourceDesc.m("image/png");
 				else if (G(exType.u(), "svg") == 0)
-					resourceDesc.m("");
+					resourceDesc.m("image/svg+xml");
 				else
 					throw (new AuthMechanismException(202, "Invalid value set for DrawingsExportFormat setting."));
 			}
