@@ -870,11 +870,11 @@ namespace SqlNormalization
 				return string.Concat(
 					parsedDelimiters.SegmentDelimiter(),
 					parsedDelimiters.ElementDelimiter(),
-					delimiters.ComponentDelimiter(),
+					parsedDelimiters.ComponentDelimiter(),
 					parsedDelimiters.SubComponentDelimiter(),
 					parsedDelimiters.RepetitionChar(),
-					delimiters.ReleaseChar(),
-					delimiters.SegmentSuffix());
+					parsedDelimiters.ReleaseChar(),
+					parsedDelimiters.SegmentSuffix());
 			}
 			else if (setting.Is("ElementDelimiter")) {
 				if (!setting.IsQuery()) {
