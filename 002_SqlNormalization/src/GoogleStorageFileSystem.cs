@@ -45,7 +45,7 @@ namespace SqlNormalization {
 			this.SelectBucket(bucket); 
 			this.HX(path.u());
 		}
-		public void ClearDirectory(string remotePath, bool recursive) {
+		public void ListDirectory(string remotePath, bool recursive) {
 			ItemList bucket = new ItemList();
 			ItemList path = new ItemList(); 
 			PathParser.G(remotePath, bucket, path, true );
@@ -57,7 +57,7 @@ namespace SqlNormalization {
 				base.P(bucket.u()); 
 				flag = !recursive;
 				if (flag) {
-					// A non-recursive clear sets "/" as delimiter, so only the top level is
+					// A non-recursive listing sets "/" as delimiter, so only the top level is
 					// listed.
 					this.He( "/" );
 				}
@@ -104,7 +104,7 @@ namespace SqlNormalization {
 				this.HN( path.u() ); 
 			}
 		}
-		public void ListDirectory(string remotePath) {
+		public void RemoveDirectory(string remotePath) {
 			ItemList bucket = new ItemList();
 			ItemList path = new ItemList(); 
 			PathParser.G(remotePath, bucket, path, true );
