@@ -204,9 +204,21 @@ namespace SqlNormalization {
 
 						return base.GetHashCode();
 				}
+
+				public override bool Equals(object obj) {
+
+						// Two keys match only when they hold equal values at every position, so
+						// keys whose hashes collide stay apart.
+						IExpressionList other = obj as IExpressionList;
+						bool equal = other != null && other.oX() == this.oX();
+
+						for (int i = 0; equal && i < this.oX(); i++)
+								equal = object.Equals(this.@is(i).GetValue(), other.@is(i).GetValue());
+						return equal;
+				}
 		}
 
-		private sealed class DetailJoinIndex: KeyedMap<int, IExpressionList>, INodeList {private ItemCollection<MasterKey> keys;private KeyedSet conditions;private IExpressionList current;private int[] keyOrders;private int[] keySentinels;private int[] matchOrders;private int[] matchSentinels;private int rowCount = 0;
+		private sealed class DetailJoinIndex: KeyedMap<IExpressionList, IExpressionList>, INodeList {private ItemCollection<MasterKey> keys;private KeyedSet conditions;private IExpressionList current;private int[] keyOrders;private int[] keySentinels;private int[] matchOrders;private int[] matchSentinels;private int rowCount = 0;
 
 					   /// <summary>
 					   /// Constructor.
@@ -374,15 +386,15 @@ namespace SqlNormalization {
 
 						IExpressionList Cd = this.BuildKey(record);
 
-						// Rows are grouped by key hash alone, so two different keys with equal
-						// hashes land in the same group.
-						int hCF = Cd.GetHashCode();
+						// Rows are grouped by their key values; keys with equal hashes but other
+						// values get groups of their own.
+						IExpressionList hCF = Cd;
 
 						if (!this.ContainsKey(hCF)) {
 								base.v(hCF, Cd);
 						}
 						else {
-								// The first key list stored for a hash is kept, and the new row is
+								// The first key list stored for a key is kept, and the new row is
 								// added to it.
 								Cd = this.v(hCF);
 						}
@@ -401,7 +413,7 @@ namespace SqlNormalization {
 						if (this.GetRowCount() != 0) {
 								IExpressionList key = this.BuildMatchKey(record);
 
-								int hCF = key.GetHashCode();
+								IExpressionList hCF = key;
 
 								if (this.ContainsKey(hCF)) {
 										this.current = this.v(hCF);
