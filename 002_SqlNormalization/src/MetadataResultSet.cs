@@ -101,7 +101,7 @@ namespace SqlNormalization
 
         public int GetColumnCount()
         {
-            return this.rows.ItemAt(this.position).Length;
+            return this.columns.Length;
         }
 
         public int GetRowsAffected()
