@@ -77,7 +77,7 @@ internal class OAuthTokenCommand : AuthRequest {
     }
     if (!StringHelper.IsNullOrEmpty(store.GetVerifier()) || StringHelper.IsNullOrEmpty(listener.GetAttribute("oauthverifier"))) {
      } else {
-        store.SetToken( listener.GetAttribute("oauthverifier"));
+        store.SetVerifier( listener.GetAttribute("oauthverifier"));
     }
     store.SetConnectionProperties( listener);
     OAuthHelper.BuildOAuthParams(store, converted);
