@@ -211,7 +211,7 @@ namespace SqlNormalization {
                         }
                     }
                 } finally {
-                    tokenCache.v(d, f);
+                    tokenCache.v(d, f ?? OAuthTokenStore.TokenValue.Empty);
                 }
                 l = f.Content;
             }
