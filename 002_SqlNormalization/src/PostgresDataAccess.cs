@@ -1203,12 +1203,12 @@ namespace SqlNormalization
 					{
 						condition.Append(" AND ");
 					}
-					condition.Append(this.QuoteIdentifier(columnName)).Append(" NOT IN ");
-					condition.Append(" (SELECT ").Append(this.QuoteIdentifier(columnName)).Append(" FROM ").Append(this.BuildTableName(target)).Append(")");
+					condition.Append("A.").Append(this.QuoteIdentifier(columnName)).Append("=");
+					condition.Append("B.").Append(this.QuoteIdentifier(columnName));
 				}
 			}
-			select.Append(" FROM ").Append(this.BuildTableName(source));
-			select.Append(" WHERE ").Append(condition.ToString());
+			select.Append(" FROM ").Append(this.BuildTableName(source)).Append(" AS B");
+			select.Append(" WHERE NOT EXISTS (SELECT 1 FROM ").Append(this.BuildTableName(target)).Append(" AS A WHERE ").Append(condition.ToString()).Append(")");
 			insert.Append(") ");
 			insert.Append(select.ToString());
 			return insert.ToString();
