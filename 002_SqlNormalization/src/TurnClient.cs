@@ -89,7 +89,7 @@ namespace SqlNormalization
 				{
 					this.refreshing = true;
 					AttributeList refreshedHosts = new AttributeList();
-					IEnumerator keys = CollectionHelper.GetKeyEnumerator(this.channels);
+					IEnumerator keys = CollectionHelper.GetKeyEnumerator((Hashtable)this.channels.Clone());
 					while(keys.MoveNext())
 					{
 						TurnChannel channel = (TurnChannel)CollectionHelper.GetValue(this.channels, keys.Current);
