@@ -175,7 +175,8 @@ namespace SqlNormalization.PowerBIXMLA{
                                     tableInfo = SqlTable.CreateBuilder(tableCatalog, tableSchema, tableInfo.GetName()).SetAlias(tableInfo.GetAlias()).SetJoin(tableInfo.GetJoin()).SetNestedJoin(tableInfo.GetNestedJoin()).SetQuery(tableInfo.GetQuery()).SetTableValueFunction(tableInfo.GetTableValueFunction()).Build();
                                 }
 
-                                columnAliases = new Xmm<string, string>();
+                                // One alias map for all joined tables: it is made new while no unique name is mapped yet, at the first table.
+                                columnAliases = uniqueNameMapping.j() == 0 ? new Xmm<string, string>() : columnAliases;
                                 MapUniqueNames(uniqueNameMapping, tableInfo, czz, select, columnAliases);
 
                                 if (tableInfo.GetJoin() != null) {
