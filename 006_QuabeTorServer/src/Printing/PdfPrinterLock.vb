@@ -5,16 +5,27 @@ Namespace Printing
   ''' A class used for providing the locking mechanism when using the PDF printer.
   ''' </summary>
   Friend Class PdfPrinterLock
+    Implements IDisposable
+
 #Region "Private Fields"
     ''' <summary>
     ''' Shared, so every PdfPrinterLock instance contends for this one Lockable.
     ''' </summary>
     Private Shared _Lock As New Lockable
+
+    ''' <summary>
+    ''' The lock taken by this instance, held until it is disposed.
+    ''' </summary>
+    Private ReadOnly _Handle As IDisposable
 #End Region
 
 #Region "Constructors"
     Friend Sub New()
-      Lock.CreateLock()
+      _Handle = Lock.CreateLock()
+    End Sub
+
+    Private Sub Dispose() Implements IDisposable.Dispose
+      _Handle.Dispose()
     End Sub
 #End Region
 
