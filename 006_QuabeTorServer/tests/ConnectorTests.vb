@@ -280,6 +280,16 @@ Public Class ConnectorTests
   End Sub
 
   <Fact>
+  Public Sub QlikViewTableDumpInATaskHasItsTitle()
+    Dim lDatasource = Persisted(New QlikViewLocalDocumentDatasource With {.QvwPath = "C:" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sample.qvw").Replace("/", "\")})
+    Dim lDump As New CreateReportDocumentAction With {.ReportDocumentName = "Dump", .Specification = New CreateReportDocumentFromDatasourceObjectTableDumpSpecification With {
+      .DatasourceObject = New DatasourceObjectReference(lDatasource, "CH01"), .ReportDocumentTitle = Expression.FromCode("""Sales by region"""), .FileType = QuabeTor.Server.Io.FileType.CsvFile}}
+    Dim lDocument = DocumentsFixture.RunIn(lDatasource.Workspace, {lDatasource}, lDump).GetReportDocument("Dump")
+    Assert.Equal("Sales by region", lDocument.Title)
+    Assert.Contains("North", System.Text.Encoding.UTF8.GetString(lDocument.Content))
+  End Sub
+
+  <Fact>
   Public Sub QlikViewSaveIntoAMissingFolderLeavesTheDocumentSavable()
     Dim lDatasource = Persisted(New QlikViewLocalDocumentDatasource With {.QvwPath = "C:" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sample", "Sample.qvw").Replace("/", "\")})
     Dim lCopyPath = Path.Combine(Path.GetTempPath(), "quabetor-" & Guid.NewGuid().ToString("N") & ".qvw")

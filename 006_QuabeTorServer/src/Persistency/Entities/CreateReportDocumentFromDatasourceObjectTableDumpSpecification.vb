@@ -48,7 +48,8 @@ Namespace Persistency.Entities
       lContent = TaskExecutionContext.Current.GetDatasourceConnector(DatasourceObject.Datasource).ExtractTableDump(DatasourceObject.ObjectId, FileType)
 
       Dim lReportDocument As New ReportDocument With {
-        .Content = lContent
+        .Content = lContent,
+        .Title = ReportDocumentTitle.EvaluateScalar(Of String)()
       }
       lReportDocument.SetOriginDatasourceObject(DatasourceObject)
       ' Must stay equal to the FileType passed to ExtractTableDump, or the declared type would not
