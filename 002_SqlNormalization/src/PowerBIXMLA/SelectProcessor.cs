@@ -10,7 +10,7 @@ namespace SqlNormalization.PowerBIXMLA{
         private bool trackUniqueNames = true;
         private bool isNativeQuery = false;
         private int rowLimit = 0;
-        private Xmm<string, Xmm<string, string>> memberUniqueNames = null;
+        private Xmm<string, Xmm<string, string>> memberUniqueNames = new Xmm<string, Xmm<string, string>>();
         private Xmm<string, string> columnAliases = null;
 
         public string dx() {
