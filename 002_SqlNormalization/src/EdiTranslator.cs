@@ -1665,11 +1665,10 @@ namespace SqlNormalization
 				"            </xs:sequence>\r\n          </xs:complexType>\r\n        </xs:element>\r\n        <xs:choice>\r\n          <xs:element name=\"FunctionalGroup\" type=\"functionalgroup\" minOccurs=\"0\" maxOccurs =\"unbounded\"></xs:element>\r\n          <xs:element name=\"TransactionSet\" type=\"transactionset\" minOccurs=\"0\" maxOccurs =\"unbounded\"></xs:element>\r\n        </xs:choice>\r\n"
 			);
 			EdiDialect dialect = this.writer.GetDialect();
-			// With raw EDI input the writer's dialect is XML, so the trailer IDs come from its
-			// inner EDI dialect.
+			// With raw EDI input the writer's dialect is XML or JSON, so the trailer IDs come from
+			// its inner EDI dialect.
 			if (inputFormat == 0) {
-				XmlDialect xmlDialect = (XmlDialect)dialect;
-				dialect = xmlDialect.InnerDialect();
+				dialect = dialect.InnerDialect();
 			}
 			if (dialect != null) {
 				SegmentSchema trailer = dialect.GetSegmentSchema(dialect.InterchangeTrailerId());
@@ -1794,8 +1793,7 @@ namespace SqlNormalization
 			childIndent = indent + "    ";
 			EdiDialect dialect = this.writer.GetDialect();
 			if (inputFormat == 0) {
-				XmlDialect xmlDialect = (XmlDialect)dialect;
-				dialect = xmlDialect.InnerDialect();
+				dialect = dialect.InnerDialect();
 			}
 			int childCount = ((SchemaNode)transaction).ChildCount();
 			// When footers are excluded, the last child is dropped only if it is the trailer
