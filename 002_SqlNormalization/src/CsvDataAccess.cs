@@ -268,9 +268,9 @@ namespace SqlNormalization
 			}
 			else if (sqlparser.GetInsert() != null)
 			{
-                // An insert writes a row only when it was prepared. A direct insert falls through
-                // and still reports one row.
-                if (_prepared_stmt != null)
+                // An insert writes its parameters as a row, whether it was prepared or executed
+                // directly with parameters.
+                if (_prepared_stmt != null || parameters != null)
                 {
                     m_PreparedInsert(parameters);
                 }
