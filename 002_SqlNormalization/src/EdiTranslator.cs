@@ -1594,8 +1594,8 @@ namespace SqlNormalization
 		}
 
 		/// <summary>
-		/// Elements renamed to "" are omitted. Any exception while writing elements is discarded,
-		/// so the segment is still closed.
+		/// Elements renamed to "" are omitted. An exception while writing elements is passed on,
+		/// so the translation fails instead of reporting success with elements missing.
 		/// </summary>
 		private void WriteElements(EdiSegment segment) {
 			try {
@@ -1611,6 +1611,7 @@ namespace SqlNormalization
 				}
 			}
 			catch (System.Exception) {
+				throw;
 			}
 		}
 
