@@ -405,7 +405,7 @@ namespace SqlNormalization
                 }
                 else
                 {
-                    peer = peerFlags.ItemAt(index);
+                    peer = peerFlags.ItemAt(start + index);
                 }
 
                 if (peer != 0)
@@ -419,7 +419,7 @@ namespace SqlNormalization
                         {
                             if (!direct && pending.GetCount() > 0)
                             {
-                                FillFrames(true, null, pending, pending, 0, pending.GetCount(), peerFlags, null, context, int.MaxValue);
+                                FillFrames(true, null, pending, pending, index - pending.GetCount(), pending.GetCount(), peerFlags, null, context, int.MaxValue);
                                 pending.Clear();
                                 groupOffset += currentGroupSize;
                             }
@@ -470,7 +470,7 @@ namespace SqlNormalization
 
             if (!direct)
             {
-                FillFrames(true, null, pending, pending, 0, pending.GetCount(), peerFlags, null, context, int.MaxValue);
+                FillFrames(true, null, pending, pending, index - pending.GetCount(), pending.GetCount(), peerFlags, null, context, int.MaxValue);
             }
             else
             {
