@@ -2137,7 +2137,7 @@ namespace SqlNormalization
 			{
 				searchResults.Clear();
 			}
-			else if (!ekq || resourcesPageToken.d() == 0)
+			else if (!isSearch && (!ekq || resourcesPageToken.d() == 0))
 			{
 				fileItems.Clear();
 			}
