@@ -382,18 +382,18 @@ namespace SqlNormalization
 		}
 
 		/// <summary>
-		/// Gets the value held by the base component's range setting.
+		/// Gets the format in which documents are exported.
 		/// </summary>
 		public override string GetDocsExportFormat()
 		{
-			return (base.j.u());
+			return (docsExportFormat.u());
 		}
 		/// <summary>
-		/// Sets the value held by the base component's range setting.
+		/// Sets the format in which documents are exported.
 		/// </summary>
 		public override void SetDocsExportFormat(string value)
 		{
-			base.j.m(value);
+			docsExportFormat.m(value);
 		}
 
 		/// <summary>
