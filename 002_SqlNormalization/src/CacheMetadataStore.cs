@@ -2706,6 +2706,10 @@ namespace SqlNormalization {
             {
                 sqlTable = this.statusTable.GetStatusQuery(null, null, null, "SCHEMA", "FUNCTION");
             }
+            else if (p2.Equals("Indexes"))
+            {
+                sqlTable = this.statusTable.GetStatusQuery(null, null, null, "TABLE", "INDEXES");
+            }
             else
             {
                 if (!p2.Equals("SPParameters"))
