@@ -146,6 +146,10 @@ namespace SqlNormalization {
             string decimalText = typeConverter.ConvertToString(value);
             result = typeConverter.ConvertToObject(decimalText, typeId, scale);
           }
+        } else if (typeId == 12 && value is long) {
+          result = value;
+        } else if (typeId == 12 && value is decimal) {
+          result = Convert.ToInt64(Math.Floor((decimal) value));
         } else if (typeId == 12) {
           double longValue = Convert.ToDouble(value);
           result = Convert.ToInt64(Math.Floor(longValue));
