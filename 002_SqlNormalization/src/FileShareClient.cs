@@ -1305,8 +1305,8 @@ namespace SqlNormalization
 		}
 
 		/// <summary>
-		/// Usage and quota are parsed with int.Parse, which throws on non-numeric input or on
-		/// values beyond int range.
+		/// Usage is parsed with long.Parse and quota with int.Parse; both throw on non-numeric
+		/// input.
 		/// </summary>
 		void ParseShareJson(JsonNode node, ListingItem share)
 		{
@@ -1321,7 +1321,7 @@ namespace SqlNormalization
 						if (((EmptyBytes)this).S(property.J(), "lastModifiedTime") == 0)
 							share.J(property.gd());
 						else if (((EmptyBytes)this).S(property.J(), "shareUsageBytes") == 0)
-							share.K(int.Parse(property.gd()));
+							share.K(long.Parse(property.gd()));
 						else if (((EmptyBytes)this).S(property.J(), "shareQuota") == 0)
 							share.d(int.Parse(property.gd()));
 						else if (((EmptyBytes)this).S(property.J(), "metadata") == 0)
