@@ -673,11 +673,12 @@ namespace SqlNormalization
 		}
 		public override object ConvertValue(object value, int dataType, int size)
 		{
-			bool isNonBoolBit = dataType == 3 && !(value is bool);
+			bool isNonBoolBit = dataType == 3 && value != null && !(value is bool);
 			object result;
 			if (isNonBoolBit)
 			{
-				result = value.Equals(1);
+				decimal number;
+				result = decimal.TryParse(Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, out number) && number == 1;
 			}
 			else
 			{
