@@ -746,7 +746,7 @@ namespace SqlNormalization
         OnConnectionOpened(Connection);
 
         // Show driver basic information
-        if (isLogging && OpenOnInitialize)
+        if (OpenOnInitialize)
         {
           // The logger and token store are set on the connection before Open, so that they are in
           // place when the connection opens.
@@ -776,7 +776,10 @@ namespace SqlNormalization
             }
           }
 
-          LogConnectionDetails();
+          if (isLogging)
+          {
+            LogConnectionDetails();
+          }
         }
       }
       else
@@ -1786,8 +1789,7 @@ namespace SqlNormalization
         li.ValidateConnection(table);
         return;
       }
-      // A missing Connection is opened lazily without opening the driver, so metadata calls can
-      // run before Connect.
+      // A missing Connection is opened lazily, so metadata calls can run before Connect.
       if (dataConnection == null)
       {
         throw ErrorMessages.CreateException(GetProviderName(), "The '{0}' connection is not opened", new object[] { GetProviderName() });
