@@ -103,6 +103,28 @@ Public Class PersistencyJobsTests
       AppDomain.Unload(lDomain)
     End Try
   End Sub
+
+  <Fact>
+  Public Sub AFileThatCannotBeOpenedLeavesNoLockOfTheRepositoryBehind()
+    Dim lFolder = Path.Combine(_Fixture.Root, Guid.NewGuid().ToString("N"))
+    Directory.CreateDirectory(lFolder)
+    Dim lRepository As New Repository(Path.Combine(lFolder, "Repository.db"))
+    Dim lAttempt = Function(pAction As System.Action) New Thread(Sub()
+                                                            Try
+                                                              pAction()
+                                                            Catch
+                                                            End Try
+                                                          End Sub) With {.IsBackground = True}
+    ' Without its folder the file cannot be opened by a reader; a commit follows once it is back.
+    Directory.Delete(lFolder, True)
+    Dim lReader = lAttempt(Sub() lRepository.QueryEntities(Of Workspace)())
+    lReader.Start()
+    lReader.Join()
+    Directory.CreateDirectory(lFolder)
+    Dim lWriter = lAttempt(Sub() lRepository.PersistEntity(New Workspace With {.Name = "Workspace"}))
+    lWriter.Start()
+    Assert.True(lWriter.Join(TimeSpan.FromSeconds(10)))
+  End Sub
 End Class
 
 ''' <summary>

@@ -735,7 +735,14 @@ Namespace Persistency
         ' holds the lock exclusively. The lock is taken before the connection opens and released
         ' after it closes.
         Me.Repository.CommitLock.EnterReadLock()
-        Me.Repository.Open()
+        Try
+          Me.Repository.Open()
+        Catch
+          ' No Using block reaches Dispose when the connection cannot be opened, so the count and
+          ' the lock are given back here.
+          Me.Close()
+          Throw
+        End Try
       End Sub
 
       Protected Overrides Sub Close()
@@ -754,7 +761,12 @@ Namespace Persistency
       Protected Overrides Sub Open()
         ' Allows only one writer per repository at a time. Readers are not blocked by this lock.
         Me.Repository.WriteLock.EnterWriteLock()
-        Me.Repository.Open()
+        Try
+          Me.Repository.Open()
+        Catch
+          Me.Close()
+          Throw
+        End Try
       End Sub
 
       Protected Overrides Sub Close()
@@ -775,7 +787,12 @@ Namespace Persistency
         ' a thread that holds the read lock asks for the write lock, even with recursion enabled.
         ' So a commit context must not be opened inside a read context on the same thread.
         Me.Repository.CommitLock.EnterWriteLock()
-        Me.Repository.Open()
+        Try
+          Me.Repository.Open()
+        Catch
+          Me.Close()
+          Throw
+        End Try
       End Sub
 
       Protected Overrides Sub Close()
