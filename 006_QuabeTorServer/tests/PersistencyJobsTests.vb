@@ -105,6 +105,25 @@ Public Class PersistencyJobsTests
   End Sub
 
   <Fact>
+  Public Sub ATaskRunThroughTheApiIsAnsweredWhileNoEngineRuns()
+    ' These tests start no execution engine, so the request is never processed.
+    Dim lWorkspace As New Workspace With {.Name = "Workspace " & Guid.NewGuid().ToString("N")}
+    Dim lTask = QuabeTor.Server.Persistency.Entities.Task.Create(lWorkspace)
+    lTask.Name = "Task"
+    For Each lEntity As RootEntity In {lWorkspace, lTask}
+      Assert.True(Repository.PersistEntity(lEntity).Success)
+    Next
+    Dim lService As New QuabeTor.Server.Services.Api.ApiService
+    lService.Initialize()
+    Dim lAnswer As Byte() = Nothing
+    Dim lCaller As New Thread(Sub() lAnswer = lService.ProcessRequest(New QuabeTor.Server.Http.HttpRequest(New QuabeTor.Server.Data.Url("http", "localhost", 14999, "Api"), "POST", New Dictionary(Of String, String) From {
+      {"Method", "ExecuteTask"}, {"TaskId", lTask.Id.ToString()}}, {}, Repository.QueryEntities(Of User)().First(Function(q) q.Type = QuabeTor.Server.Security.UserType.Administrator))).Content) With {.IsBackground = True}
+    lCaller.Start()
+    Assert.True(lCaller.Join(TimeSpan.FromSeconds(10)))
+    Assert.Contains("not running", System.Text.Encoding.UTF8.GetString(lAnswer))
+  End Sub
+
+  <Fact>
   Public Sub AFileThatCannotBeOpenedLeavesNoLockOfTheRepositoryBehind()
     Dim lFolder = Path.Combine(_Fixture.Root, Guid.NewGuid().ToString("N"))
     Directory.CreateDirectory(lFolder)

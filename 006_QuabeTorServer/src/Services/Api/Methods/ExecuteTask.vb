@@ -66,6 +66,7 @@ Namespace Services.Api.Methods
       Do
         vRequest = CType(RuntimeContext.Repository.QueryEntity(Of Persistency.Entities.Request)(vRequest.Id), ExecuteTaskRequest)
         If vRequest.HasBeenProcessed = True Then Exit Do
+        If RuntimeContext.ExecutionEngine.GetExecutionEngineState = Execution.ExecutionEngineState.Stopped Then Throw New Exception("The execution engine is not running, so the request has not been processed.")
         System.Threading.Thread.Sleep(TimeSpan.FromSeconds(1))
       Loop
 
