@@ -144,6 +144,14 @@ Public Class PersistencyJobsTests
     lWriter.Start()
     Assert.True(lWriter.Join(TimeSpan.FromSeconds(10)))
   End Sub
+
+  <Fact>
+  Public Sub ADeploymentPassesOverAnEntityThatIsNeitherReportNorTask()
+    Dim lWorkspace As New Workspace With {.Name = "Workspace " & Guid.NewGuid().ToString("N")}
+    Assert.True(Repository.PersistEntity(lWorkspace).Success)
+    Dim lResult = Repository.DeployEntities("Deployment", "", "Source", True, New ValueTable With {.Name = "Values", .Workspace = lWorkspace})
+    Assert.Equal(QuabeTor.Server.Deployment.DeploymentResultType.Success, lResult.Type)
+  End Sub
 End Class
 
 ''' <summary>

@@ -1635,7 +1635,7 @@ Friend NotInheritable Class Repository
             Me.Name = pName
             Me.Description = pDescription
             Me.Repository = pRepository
-            Me.DeployedRemoteEntities.AddRange(pDeployedEntities)
+            Me.DeployedRemoteEntities.AddRange(pDeployedEntities.Where(Function(pEntity) TypeOf pEntity Is Report OrElse TypeOf pEntity Is Task))
             'Assure that all deployed remote entities belong to the same workspace
             For lIndex = 1 To pDeployedEntities.Count - 1
                 If pDeployedEntities(lIndex).Workspace.Id <> pDeployedEntities(lIndex - 1).Workspace.Id Then Throw New Exception("All deployed entities must belong to the same workspace.")
