@@ -109,9 +109,9 @@ Namespace Services.Hub.Ui
             lConditions.Add(New ChildEntityListQueryCondition("Users", ChildEntityListQueryOperator.Contains, ServiceRequestContext.User))
 
             If Me.TopContainer_SearchTextGroup_SearchTextField.Text <> String.Empty Then
-                ' The text is used as a regular expression pattern, so characters with regex
-                ' meaning are taken as such. An empty field adds no filter.
-                lConditions.Add(New EntityPropertyQueryCondition("SearchText", EntityPropertyQueryOperator.MatchRegularExpressionPattern, Me.TopContainer_SearchTextGroup_SearchTextField.Text))
+                ' The text is escaped into a regular expression pattern, so it is searched as typed,
+                ' brackets too. An empty field adds no filter.
+                lConditions.Add(New EntityPropertyQueryCondition("SearchText", EntityPropertyQueryOperator.MatchRegularExpressionPattern, Text.RegularExpressionSupporter.Escape(Me.TopContainer_SearchTextGroup_SearchTextField.Text)))
             End If
 
             For Each lCondition As EntityQueryCondition In lConditions
