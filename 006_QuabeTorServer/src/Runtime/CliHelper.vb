@@ -1023,7 +1023,8 @@ Namespace Runtime
                 l_User.Type = UserType.Administrator
             End If
 
-            m_Repository.PersistEntity(l_User)
+            Dim l_Result As RepositoryOperationResult = m_Repository.PersistEntity(l_User)
+            If l_Result.Success = False Then Throw New Exception($"Error creating user - {l_Result.ValidationResult}")
 
             Return New Tuple(Of String, String)(l_Username, l_Password)
 
@@ -1120,7 +1121,8 @@ Namespace Runtime
 
             l_AzureAdUserDirectory.CallbackUrlFolder = pUrl
 
-            m_Repository.PersistEntity(l_AzureAdUserDirectory)
+            Dim l_Result As RepositoryOperationResult = m_Repository.PersistEntity(l_AzureAdUserDirectory)
+            If l_Result.Success = False Then Throw New Exception($"Error updating callback URL - {l_Result.ValidationResult}")
 
         End Sub
 
